@@ -1,0 +1,4 @@
+Partial Class SheetMetalOperationForm
+    Inherits System.Windows.Forms.Form
+
+End Class

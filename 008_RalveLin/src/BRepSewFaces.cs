@@ -1,0 +1,9 @@
+namespace RalveLin
+{
+    /// <summary>
+    /// BRepのサーフェス接合
+    /// </summary>
+    class BRepSewFaces
+    {
+    }
+}
