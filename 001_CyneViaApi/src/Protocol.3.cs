@@ -51,8 +51,9 @@ public static class LocalProtocol
                 if (session?.ApiVersion != 1) continue;
                 using var process = Process.GetProcessById(session.ProcessId);
                 // Matching the start time rejects a stale file whose process id was reused by a
-                // later process.
-                if (!process.HasExited && process.StartTime.ToUniversalTime().Ticks == session.ProcessStartUtcTicks) sessions.Add(session);
+                // later process. Another process reads the start time a few milliseconds off on
+                // Linux, so it must match within a second rather than to the tick.
+                if (!process.HasExited && Math.Abs(process.StartTime.ToUniversalTime().Ticks - session.ProcessStartUtcTicks) < TimeSpan.TicksPerSecond) sessions.Add(session);
             }
             catch (Exception ex) when (ex is IOException or UnauthorizedAccessException or JsonException or ArgumentException or InvalidOperationException or System.ComponentModel.Win32Exception) { }
         }
