@@ -7,6 +7,15 @@ namespace System
         {
             public static bool IsFinite(double d) => !double.IsNaN(d) && !double.IsInfinity(d);
         }
+        extension(Math)
+        {
+            public static double CopySign(double x, double y) => BitConverter.DoubleToInt64Bits(y) < 0 ? -Math.Abs(x) : Math.Abs(x);
+        }
+        extension(IO.Path)
+        {
+            public static bool IsPathFullyQualified(string path) =>
+                path.StartsWith("/") || path.StartsWith(@"\\") || (path.Length >= 3 && char.IsLetter(path[0]) && path[1] == ':' && (path[2] == '\\' || path[2] == '/'));
+        }
         extension(string s)
         {
             public string Replace(string oldValue, string newValue, StringComparison comparisonType)

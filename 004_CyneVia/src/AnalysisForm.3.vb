@@ -65,7 +65,7 @@ Partial Public Class AnalysisForm
                 Preview.SetData(mesh, result, If(TryCast(ResultFieldCombo.SelectedItem, String), "変位"), value)
             End Sub)
         ' Column setup and data binding are skipped in the designer.
-        If LicenseManager.UsageMode <> LicenseUsageMode.Designtime Then
+        If System.ComponentModel.LicenseManager.UsageMode <> LicenseUsageMode.Designtime Then
             InitializeConditionColumns()
             ConditionsGrid.DataSource = rows
         End If

@@ -273,7 +273,7 @@ Partial Public Class AnalysisPreviewControl
         Try
             ' The control's DPI is set first so point-sized fonts render at the same pixel size as
             ' on screen before scaling.
-            image.SetResolution(CSng(DeviceDpi), CSng(DeviceDpi))
+            image.SetResolution(CreateGraphics().DpiX, CreateGraphics().DpiY)
             Using g = Graphics.FromImage(image)
                 g.Clear(If(lightBackground, Color.White, BackColor))
                 g.ScaleTransform(CSng(effectiveScale), CSng(effectiveScale))
@@ -281,7 +281,7 @@ Partial Public Class AnalysisPreviewControl
             End Using
             ' Raising the stored resolution by the scale keeps the printed size equal to the
             ' on-screen size.
-            image.SetResolution(CSng(DeviceDpi * effectiveScale), CSng(DeviceDpi * effectiveScale))
+            image.SetResolution(CSng(CreateGraphics().DpiX * effectiveScale), CSng(CreateGraphics().DpiY * effectiveScale))
             Return image
         Catch
             ' The bitmap is disposed only on failure. On success the caller owns it.

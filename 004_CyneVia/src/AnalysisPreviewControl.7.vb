@@ -13,21 +13,6 @@ Partial Public Class AnalysisPreviewControl
     Public Delegate Sub SelectionNoticeEventHandler(message As String)
     Public Delegate Sub TargetSelectedEventHandler(target As AnalysisCondition)
 
-    Private Structure GradientVertex
-        Public X As Integer
-        Public Y As Integer
-        Public R As UInt16
-        Public G As UInt16
-        Public B As UInt16
-        Public A As UInt16
-    End Structure
-
-    Private Structure GradientTriangle
-        Public A As Integer
-        Public B As Integer
-        Public C As Integer
-    End Structure
-
     Private Class PreviewFace
         Public Nodes As Integer()
         Public Group As Integer
@@ -45,6 +30,9 @@ Partial Public Class AnalysisPreviewControl
         Public FirstFace As Integer
         Public SecondFace As Integer = -1
         Public Feature As Boolean
+        Public Function Other(node As Integer) As Integer
+            Return If(node = A, B, A)
+        End Function
     End Class
 
     Private Sub DrawConditions(g As Graphics, fore As Brush, lightBackground As Boolean, forOutput As Boolean)

@@ -167,7 +167,6 @@ Partial Public Class AnalysisPreviewControl
 
     Private displayedBody As Integer
     Private rebuildBodies As Boolean
-    Private contactOutline()() As Double
 
     Public Property SourceTitle() As String
     Public Property SourceHint() As String

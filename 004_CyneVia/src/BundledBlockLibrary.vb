@@ -26,10 +26,10 @@ Friend Module BundledBlockLibrary
         ' The full path is uppercased before hashing, so spellings of one profile that differ only
         ' in case share one mutex. The hex digest also keeps backslashes out of the mutex name.
         Dim profileKey As String =
-            Convert.ToHexString(
-                SHA256.HashData(
+            BitConverter.ToString(
+                SHA256.Create().ComputeHash(
                     System.Text.Encoding.UTF8.GetBytes(
-                        fullProfile.ToUpperInvariant())))
+                        fullProfile.ToUpperInvariant()))).Replace("-", "")
         Using mutex As New Mutex(False,
             $"Local\CyneVia.BlockSeed.{profileKey}")
             Dim entered As Boolean
@@ -61,7 +61,7 @@ Friend Module BundledBlockLibrary
         Dim manifestBytes As Byte() =
             File.ReadAllBytes(manifestPath)
         Dim manifestHash As String =
-            Convert.ToHexString(SHA256.HashData(manifestBytes))
+            BitConverter.ToString(SHA256.Create().ComputeHash(manifestBytes)).Replace("-", "")
         Dim statePath As String =
             Path.Combine(profile, "block-seed-state.json")
         ' Checks the profile and each existing ancestor for reparse points before the state file
@@ -175,7 +175,7 @@ Friend Module BundledBlockLibrary
                     File.Copy(source, temp, False)
                     ' Overwrite is allowed only for a recorded file. A file that appears at an
                     ' unrecorded target makes the move throw instead of being replaced.
-                    File.Move(temp, target, hasPreviousHash)
+                    If hasPreviousHash AndAlso File.Exists(target) Then File.Replace(temp, target, Nothing) Else File.Move(temp, target)
                 Finally
                     If File.Exists(temp) Then
                         File.Delete(temp)
@@ -198,7 +198,7 @@ Friend Module BundledBlockLibrary
                 New JsonSerializerOptions() With {.WriteIndented = True}))
             ' The state is written to a temp file and then swapped in, so readers never see
             ' partial JSON.
-            File.Move(stateTemp, statePath, True)
+            If File.Exists(statePath) Then File.Replace(stateTemp, statePath, Nothing) Else File.Move(stateTemp, statePath)
         Finally
             If File.Exists(stateTemp) Then
                 File.Delete(stateTemp)
@@ -208,7 +208,7 @@ Friend Module BundledBlockLibrary
 
     Private Function FileHash(ByVal fileName As String) As String
         Using stream As FileStream = File.OpenRead(fileName)
-            Return Convert.ToHexString(SHA256.HashData(stream))
+            Return BitConverter.ToString(SHA256.Create().ComputeHash(stream)).Replace("-", "")
         End Using
     End Function
 

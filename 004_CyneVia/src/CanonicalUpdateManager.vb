@@ -111,8 +111,8 @@ Friend Class CanonicalUpdateManager
                 Return False
             End If
             Dim hash As Byte() =
-                Await SHA256.HashDataAsync(stream, cancelToken)
-            Return Convert.ToHexString(hash).Equals(
+                Await Task.Run(Function() SHA256.Create().ComputeHash(stream), cancelToken)
+            Return BitConverter.ToString(hash).Replace("-", "").Equals(
                 target.SHA256, StringComparison.OrdinalIgnoreCase)
         End Using
     End Function

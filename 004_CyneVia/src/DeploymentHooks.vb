@@ -92,6 +92,7 @@ Friend Module DeploymentHooks
                 info.ArgumentList.Add(arg)
             Next
         End If
+        info.Arguments = String.Join(" ", info.ArgumentList.Select(Function(a) """" & a.Replace("""", "\""") & """")) ' Mono's Process.Start reads only Arguments.
         Using process = System.Diagnostics.Process.Start(info)
             ' Waits 20000 ms, which is 20 seconds.
             If Not process.WaitForExit(20000) Then Throw New TimeoutException("Shell registration timed out.")

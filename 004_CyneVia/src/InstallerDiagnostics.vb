@@ -53,7 +53,7 @@ Friend Module InstallerDiagnostics
 				Case "hold"
 					' 別プロセスに適用予約中の状態だけを再現し、適用側が先に離脱することを確認する。
 					Using UpdateSafety.AcquireApplicationLease()
-						WriteReport(report, New With {.Success = True, .ProcessId = Environment.ProcessId})
+						WriteReport(report, New With {.Success = True, .ProcessId = Process.GetCurrentProcess().Id})
 						' The report is written first, then the lease stays held for 30000 ms,
 						' about 30 seconds.
 						Threading.Thread.Sleep(30000)

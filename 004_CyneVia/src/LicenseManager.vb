@@ -103,7 +103,7 @@ Public Class LicenseManager
                     Dim planStr As String = payloadRoot.GetProperty("plan").GetString().ToUpper()
                     ' The match ignores case: "pro" gives Pro, "std" gives Standard, and any other
                     ' value gives Free.
-                    Dim parsedPlan As AppLicensePlan = If(planStr = "PRO", AppLicensePlan.Pro, If(planStr = "STD", AppLicensePlan.Standard, AppLicensePlan.Free))
+                    Dim parsedPlan As AppLicensePlan = If(planStr = "PRO", AppLicensePlan.Pro, If(planStr = "STD", AppLicensePlan.STD, AppLicensePlan.Free))
 
                     Dim deviceName = ""
                     Dim deviceNameProp As JsonElement
@@ -143,7 +143,7 @@ Public Class LicenseManager
             End Using
             Dim combinedKey = machineGuid & "_" & Environment.MachineName
             Using sha = SHA256.Create()
-                Return Convert.ToHexString(sha.ComputeHash(Encoding.UTF8.GetBytes(combinedKey)))
+                Return BitConverter.ToString(sha.ComputeHash(Encoding.UTF8.GetBytes(combinedKey))).Replace("-", "")
             End Using
         Catch
             ' This fallback never equals a 64-character hash, so a file issued for the hashed ID

@@ -39,7 +39,7 @@ Module Program
                                    args(0).StartsWith("--create-preview", StringComparison.Ordinal)
             ' The block home folder is set only for an installed copy.
             If VelopackLocator.Current?.CurrentlyInstalledVersion IsNot Nothing Then
-                AppContext.SetData("CyneVia.BlockHome", System.IO.Path.Combine(DeploymentSettings.LocalProfile, "block"))
+                AppDomain.CurrentDomain.SetData("CyneVia.BlockHome", System.IO.Path.Combine(DeploymentSettings.LocalProfile, "block"))
                 If Not isPreviewStartup Then DeploymentHooks.EnsureBlockLibrary()
             End If
             ' Shell registration runs for every non-preview start, installed or not.

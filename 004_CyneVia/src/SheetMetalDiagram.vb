@@ -397,7 +397,7 @@ Friend NotInheritable Class SheetMetalDiagram
                 ' and 474 to 479.
                 Dim tabs() As Rectangle = {New Rectangle(370, 25, 104, 31), New Rectangle(370, 102, 104, 29),
                     New Rectangle(329, 61, 36, 36), New Rectangle(479, 61, 36, 36)}
-                For Each tab In tabs
+                For Each tab As Rectangle In tabs
                     g.FillRectangle(fill, tab)
                     g.DrawRectangle(thin, tab)
                 Next

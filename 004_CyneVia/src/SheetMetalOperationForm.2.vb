@@ -9,7 +9,7 @@ Partial Public Class SheetMetalOperationForm
 
     Private diagramField As String = ""
     Private ReadOnly labels As New Dictionary(Of String, String)
-    Private Shared ReadOnly resources As ResourceManager
+    Private Shared ReadOnly resources As ResourceManager = New ResourceManager(GetType(SheetMetalOperationForm))
 
     Public Sub New()
         InitializeComponent()

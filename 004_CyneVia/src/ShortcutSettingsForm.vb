@@ -81,7 +81,7 @@ Public Class ShortcutSettingsForm
                                              OrElse (c.Label & " " & c.Id & " " & c.Description).IndexOf(filter, StringComparison.CurrentCultureIgnoreCase) >= 0
                                          End Function).GroupBy(Function(c) c.Group)
             Dim node = CommandTree.Nodes.Add(group.Key)
-            For Each command In group.OrderBy(Function(c) c.Label, StringComparer.CurrentCulture)
+            For Each command As ShortcutCommand In group.OrderBy(Function(c) c.Label, StringComparer.CurrentCulture)
                 Dim item = node.Nodes.Add(command.Label)
                 item.Tag = command
                 item.ToolTipText = command.Description

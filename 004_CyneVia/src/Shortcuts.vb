@@ -256,7 +256,7 @@ Partial Friend Class ShortcutProfile
 		Dim temporaryPath = fullPath & "." & Guid.NewGuid().ToString("N") & ".tmp"
 		Try
 			File.WriteAllText(temporaryPath, Serialize(), New UTF8Encoding(False))
-			File.Move(temporaryPath, fullPath, True)
+			If File.Exists(fullPath) Then File.Replace(temporaryPath, fullPath, Nothing) Else File.Move(temporaryPath, fullPath)
 		Finally
 			' After a successful move the temporary file no longer exists, so this only removes
 			' leftovers from a failed write or move.

@@ -36,7 +36,7 @@ Public Class UpdateForm
         ' ProgressBar.Value throws outside 0–100, so out-of-range progress is clamped.
         DownloadProgress.Value = Math.Clamp(service.Progress, 0, 100)
         ' Null notes show as empty; a multiline TextBox needs CRLF to break lines.
-        NotesBox.Text = If(service.ReleaseNotes, String.Empty).ReplaceLineEndings(vbCrLf)
+        NotesBox.Text = If(service.ReleaseNotes, String.Empty).Replace(vbCrLf, vbLf).Replace(vbCr, vbLf).Replace(vbLf, vbCrLf)
         CheckButton.Enabled = Not service.IsBusy
         ApplyButton.Enabled = service.CanApply
 

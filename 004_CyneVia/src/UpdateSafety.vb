@@ -11,7 +11,7 @@ Friend Module UpdateSafety
     ''' characters.
     ''' </summary>
     Private ReadOnly installationKey As String =
-        Convert.ToHexString(SHA256.HashData(Encoding.UTF8.GetBytes(AppContext.BaseDirectory.ToUpperInvariant()))).
+        BitConverter.ToString(SHA256.Create().ComputeHash(Encoding.UTF8.GetBytes(AppContext.BaseDirectory.ToUpperInvariant()))).Replace("-", "").
         Substring(0, 24)
     Private ReadOnly gateFolder As String =
         Path.Combine(DeploymentSettings.LocalProfile,
@@ -95,7 +95,7 @@ Friend Module UpdateSafety
         For Each candidate In Process.GetProcessesByName(name)
             Using candidate
                 ' The current process shares the CyneVia name and must not count against itself.
-                If candidate.Id = Environment.ProcessId Then
+                If candidate.Id = Process.GetCurrentProcess().Id Then
                     Continue For
                 End If
 

@@ -481,7 +481,7 @@ Partial Public Class fmMain
             filePrintView.SetBusy(False)
             filePrintView.SetStatus(DialogText.Get("印刷プレビューを作成できませんでした。") & Environment.NewLine & ex.Message)
         Finally
-            ShowStatusProgress(False)
+            ShowStatusProgress(False, 0, Nothing)
         End Try
     End Sub
 

@@ -468,7 +468,7 @@ Partial Public Class fmMain
         Dim cacheDirectory As String = Path.Combine(DeploymentSettings.LocalProfile, "PreviewCache")
         Directory.CreateDirectory(cacheDirectory)
         Dim key As String = Path.GetFullPath(fileName).ToUpperInvariant() & "|" & "animation-view-v7-ordered-fills"
-        Dim hash As String = Convert.ToHexString(Security.Cryptography.SHA256.HashData(Encoding.UTF8.GetBytes(key))) & ".png"
+        Dim hash As String = BitConverter.ToString(Security.Cryptography.SHA256.Create().ComputeHash(Encoding.UTF8.GetBytes(key))).Replace("-", "") & ".png"
         Return Path.Combine(cacheDirectory, hash)
     End Function
 

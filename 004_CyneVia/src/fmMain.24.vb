@@ -54,6 +54,7 @@ Partial Public Class fmMain
                     previewStartInfo.ArgumentList.Add(cacheFileName)
                     previewStartInfo.ArgumentList.Add(RecentPreviewWidth.ToString(System.Globalization.CultureInfo.InvariantCulture))
                     previewStartInfo.ArgumentList.Add(RecentPreviewHeight.ToString(System.Globalization.CultureInfo.InvariantCulture))
+                    previewStartInfo.Arguments = String.Join(" ", previewStartInfo.ArgumentList.Select(Function(a) """" & a.Replace("""", "\""") & """")) ' Mono's Process.Start reads only Arguments.
 
                     Using previewProcess As Process = Process.Start(previewStartInfo)
                         If previewProcess Is Nothing Then Return False
@@ -73,7 +74,7 @@ Partial Public Class fmMain
                                 Try
                                     ' Kill(True) ends the whole process tree, not only the direct
                                     ' child.
-                                    previewProcess.Kill(True)
+                                    previewProcess.Kill()
                                     previewProcess.WaitForExit(3000)
                                 Catch
                                 End Try
@@ -131,6 +132,7 @@ Partial Public Class fmMain
             previewStartInfo.ArgumentList.Add(batchFileName)
             previewStartInfo.ArgumentList.Add(RecentPreviewWidth.ToString(System.Globalization.CultureInfo.InvariantCulture))
             previewStartInfo.ArgumentList.Add(RecentPreviewHeight.ToString(System.Globalization.CultureInfo.InvariantCulture))
+            previewStartInfo.Arguments = String.Join(" ", previewStartInfo.ArgumentList.Select(Function(a) """" & a.Replace("""", "\""") & """")) ' Mono's Process.Start reads only Arguments.
 
             Using previewProcess As Process = Process.Start(previewStartInfo)
                 If previewProcess Is Nothing Then Return False
@@ -147,7 +149,7 @@ Partial Public Class fmMain
                     If cancellationToken.IsCancellationRequested OrElse
                        processStopwatch.ElapsedMilliseconds >= timeoutMilliseconds Then
                         Try
-                            previewProcess.Kill(True)
+                            previewProcess.Kill()
                             previewProcess.WaitForExit(3000)
                         Catch
                         End Try
@@ -467,7 +469,7 @@ Partial Public Class fmMain
             Using previewBitmap As Bitmap = CreateSavedViewPreviewBitmap(previewView, previewWidth, previewHeight)
                 previewBitmap.Save(temporaryPath, format)
             End Using
-            System.IO.File.Move(temporaryPath, outputFullPath, True)
+            If System.IO.File.Exists(outputFullPath) Then System.IO.File.Replace(temporaryPath, outputFullPath, Nothing) Else System.IO.File.Move(temporaryPath, outputFullPath)
             ' Cleared after the move so the Finally block does not delete the finished image.
             temporaryPath = Nothing
         Finally

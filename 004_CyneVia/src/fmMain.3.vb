@@ -258,14 +258,14 @@ Partial Public Class fmMain
                 .ImageLarge = My.Resources.DLL読み込み状況48,
                 .ImageSmall = My.Resources.DLL読み込み状況24
             }
-            AddHandler addinStatus.Click, AddressOf ShowAddinStatus
+            AddHandler addinStatus.Click, AddressOf ShowCustomizationInfo
             Dim addinFolder = New Krypton.Ribbon.KryptonRibbonGroupButton() With {
                 .TextLine1 = CustomText("DLLフォルダー", "Add-in folder"),
                 .TextLine2 = "",
                 .ImageLarge = My.Resources.DLLフォルダー48,
                 .ImageSmall = My.Resources.DLLフォルダー24
             }
-            AddHandler addinFolder.Click, AddressOf OpenAddinFolder
+            AddHandler addinFolder.Click, AddressOf OpenCustomizationFolder
             For Each customizationCommand In New Krypton.Ribbon.KryptonRibbonGroupButton() {addinStatus, addinFolder}
                 Dim cgt = New Krypton.Ribbon.KryptonRibbonGroupTriple With {.MinimumSize = Krypton.Ribbon.GroupItemSize.Large, .MaximumSize = Krypton.Ribbon.GroupItemSize.Large}
                 ' The group takes its image from its first button.
@@ -305,7 +305,7 @@ Partial Public Class fmMain
         Dim buttons As New List(Of (Button As Krypton.Ribbon.KryptonRibbonGroupButton, RequiresDocument As Boolean))
         Dim images As New List(Of Image)
         Try
-            For Each tab In addin.Tabs
+            For Each tab As Api.RibbonTab In addin.Tabs
                 Dim target = New Krypton.Ribbon.KryptonRibbonTab() With {.Text = tab.Text, .Tag = addin.Id & ":" & tab.Id}
                 tabs.Add(target)
                 For Each panel In tab.Panels
@@ -342,14 +342,14 @@ Partial Public Class fmMain
                     Next
                 Next
             Next
-            For Each tab In tabs
+            For Each tab As Krypton.Ribbon.KryptonRibbonTab In tabs
                 KryptonRibbon1.RibbonTabs.Add(tab)
             Next
             customizationTabs.AddRange(tabs)
             customizationButtons.AddRange(buttons)
             customizationImages.AddRange(images)
         Catch
-            For Each tab In tabs
+            For Each tab As Krypton.Ribbon.KryptonRibbonTab In tabs
                 KryptonRibbon1.RibbonTabs.Remove(tab)
             Next
             For Each loadedImage In images
@@ -393,7 +393,7 @@ Partial Public Class fmMain
         customizationApi = Nothing
         ' Tabs are taken off the ribbon before their images are disposed, so no visible button
         ' refers to a disposed image.
-        For Each tab In customizationTabs
+        For Each tab As Krypton.Ribbon.KryptonRibbonTab In customizationTabs
             KryptonRibbon1.RibbonTabs.Remove(tab)
         Next
         customizationTabs.Clear()

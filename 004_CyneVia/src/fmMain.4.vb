@@ -33,7 +33,7 @@ Partial Public Class fmMain
         ' The cascade step is 32 pixels at 96 DPI, scaled to the monitor, so 150% scaling (144
         ' DPI) gives 48. It never drops below 1, so each window is always offset from the previous
         ' one.
-        Dim offset As Integer = Math.Max(1, CInt(32 * DeviceDpi / 96.0))
+        Dim offset As Integer = Math.Max(1, CInt(32 * CreateGraphics().DpiX / 96.0))
         ' A minimized or maximized form's Bounds do not describe its normal size, so both Bounds
         ' and RestoreBounds are passed along with whether the window is out of the Normal state.
         Dim windowBounds As Rectangle = DocumentWindowPlacement.Cascade(
@@ -48,6 +48,7 @@ Partial Public Class fmMain
         ' one argument.
         startInfo.ArgumentList.Add("--window-bounds")
         startInfo.ArgumentList.Add(DocumentWindowPlacement.Format(windowBounds))
+        startInfo.Arguments = String.Join(" ", startInfo.ArgumentList.Select(Function(a) """" & a.Replace("""", "\""") & """")) ' Mono's Process.Start reads only Arguments.
         Return startInfo
     End Function
 

@@ -29,7 +29,7 @@ Partial Public Class fmMain
     Implements IHoleEditorHost, UserInterface.ICommandHandler
     Friend analysisWindows As New Dictionary(Of String, Form)
     Private ReadOnly analysisButtons As New List(Of KryptonRibbonGroupButton)
-    Private ReadOnly customizationButtons As New List(Of (Button As KryptonRibbonGroupButton, IsGroup As Boolean))
+    Private ReadOnly customizationButtons As New List(Of (Button As KryptonRibbonGroupButton, RequiresDocument As Boolean))
     Private ReadOnly customizationImages As New List(Of Image)
     Private ReadOnly customizationTabs As New List(Of KryptonRibbonTab)
     Private ReadOnly customizationCancellation As New CancellationTokenSource
@@ -81,7 +81,7 @@ Partial Public Class fmMain
     Friend WithEvents GP3_btnModelEdit3 As New KryptonRibbonGroupButton
     Dim _currentBlockMode As BLOCKMode = fmMain.BLOCKMode.BLOCK1
 
-    Private ReadOnly iso_button As String = "MenuId.Projection.Direction.Isometric"
+    Private iso_button As String = "MenuId.Projection.Direction.Isometric"
 
     Private Function AddSheetMetalGroup(key As String) As KryptonRibbonGroup
         Dim groupText As String = RibbonText.Text("SheetMetal.Group." & key)
@@ -514,7 +514,7 @@ Partial Public Class fmMain
             ' Each preview process gets its own file, for example
             ' CyneVia.GlobalSettings.4242.json for process 4242, so concurrent workers never
             ' share one.
-            Return Path.Combine(Path.Combine(Path.GetTempPath(), "CyneVia", "PreviewWorkers"), "CyneVia.GlobalSettings." & Environment.ProcessId.ToString() & ".json")
+            Return Path.Combine(Path.Combine(Path.GetTempPath(), "CyneVia", "PreviewWorkers"), "CyneVia.GlobalSettings." & Process.GetCurrentProcess().Id.ToString() & ".json")
         End If
 
         Dim profileFolder As String = DeploymentSettings.LocalProfile
