@@ -191,7 +191,7 @@ internal sealed class AnnularShoulderFillet
     }
 
     private double SectionAngle(double rho)
-        => Acos(Clamp(1 - (rho - stemRadius) / radius, -1, 1));
+        => Acos(Math.Clamp(1 - (rho - stemRadius) / radius, -1, 1));
     private GeoPoint Top(GeoPoint p)
     {
         double rho = Rho(p);

@@ -65,7 +65,7 @@ internal static class AssociativeDimensionHistory {
 					// moved, yet Update still runs for all dimensions of the view so their values
 					// are recalculated from the new geometry.
 					if (complete && changed) dimension.ChangeAssociativeDimension(updated);
-					AssociativeDimensionSupport.Update(patch, dimension, edgeLookup, recalculateAutomaticValue: true);
+					AssociativeDimensionSupport.Update(patch, dimension, edgeLookup);
 				}
 			}
 		}

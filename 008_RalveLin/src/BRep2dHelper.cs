@@ -1,23 +1,11 @@
 #nullable disable
 using RalveLin.GeoObject;
-using RalveLin.GeoObject.Surfaces;
-using RalveLin.GeoObject.Surfaces.StepExchange;
-using RalveLin.GeoObject.Transforms;
-using RalveLin.GeoObject.Faces;
-using RalveLin.GeoObject.Shells;
-using RalveLin.GeoObject.Solids;
 using System;
 using System.Collections.Generic;
 using System.Linq;
 using MathNet.Numerics.LinearAlgebra.Double;
 using RalveLin.Curve2D;
-using RalveLin.GeoObject.Edges;
-using RalveLin.ExchangeHelper;
-using RalveLin.UndoRedo;
 using Svg;
-using RalveLin.PMI;
-using Constraint = RalveLin.GeoObject.Constraint;
-using RalveLin.Exchange.Occt;
 
 namespace RalveLin { 
     public partial class BRepOperation : OctTree<BRepItem> {

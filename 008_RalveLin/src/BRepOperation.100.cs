@@ -1,7 +1,6 @@
 using RalveLin.Curve2D;
 using RalveLin.GeoObject;
 using RalveLin.Shapes;
-using RalveLin.Utilities;
 using System;
 using System.Collections.Generic;
 using System.Linq;

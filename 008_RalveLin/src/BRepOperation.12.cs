@@ -1,9 +1,6 @@
-using RalveLin.Attributes;
 using RalveLin.Curve2D;
-using RalveLin.Curve3D;
 using RalveLin.GeoObject;
 using RalveLin.Shapes;
-using RalveLin.Surface;
 using MathNet.Numerics.Providers.LinearAlgebra;
 using System;
 using System.Collections.Generic;

@@ -528,9 +528,9 @@ public partial class BRepOperation : OctTree<BRepItem>
             GeoPoint v = extrusion.StartCurve.PointAt(vSection);
             GeoVector currentAxis = extrusionDirection;
             ICurve sectionSpine;
-            if (extrusion.StartCurve is not Curve3D.Line)
+            if (extrusion.StartCurve is not GeoObject.Line)
             {
-                sectionSpine = new Curve3D.Path(new[] { v, extrusion.EndCurve.PointAt(vSection) });
+                sectionSpine = new GeoObject.Path(new[] { v, extrusion.EndCurve.PointAt(vSection) });
                 GeoPoint midpoint = sectionSpine.PointAt(0.5);
                 GeoVector midAxis = extrusion.StartCurve.PointAt(vSection + extrusion.StartCurve.EndParameter) - midpoint;
                 midAxis -= (midAxis * sectionNormal) * sectionNormal;
@@ -542,7 +542,7 @@ public partial class BRepOperation : OctTree<BRepItem>
             }
             else
             {
-                sectionSpine = new Curve3D.Line(v, v + extrusionDirection);
+                sectionSpine = new GeoObject.Line(v, v + extrusionDirection);
             }
             if (!currentAxis.IsNullVector())
             {
@@ -575,7 +575,7 @@ public partial class BRepOperation : OctTree<BRepItem>
             candidateCenter = radiusResult[0];
             ICurve profileLine = new Edge(
                 null,
-                new Curve3D.Line(corner, corner + outwardNormal),
+                new GeoObject.Line(corner, corner + outwardNormal),
                 precision).Curve3D;
             GeoPoint[] extrusionIntersections = extrusion.Intersect(
                 profileLine,

@@ -1,12 +1,13 @@
 #nullable enable
 
 using RalveLin.GeoObject;
+using ParVector2 = RalveLin.GeoPoint2D;
 using System.Collections.Generic;
 using System.Linq;
 
 namespace RalveLin
 {
-    public class BRepOperation : OctTree<BRepItem>
+    public partial class BRepOperation : OctTree<BRepItem>
     {
         /// <summary>
         /// Returns 0, 1 or 2: one per end of the edge whose vertex touches a qualifying cylinder

@@ -1,17 +1,11 @@
 namespace RalveLin;
 
-using static RalveLin.HalfEdgeDS;
-using RalveLin.Curve;
 using RalveLin.Curve2D;
 using RalveLin.GeoObject;
-using RalveLin.Surface;
-using RalveLin.Operation;
-using Curve = GeoObject.Curve;
 using Ellipse = GeoObject.Ellipse;
 using Line = GeoObject.Line;
 using Path = GeoObject.Path;
 using Point = GeoObject.Point;
-using Surface = GeoObject.Surface;
 
 public partial class BRepOperation : OctTree<BRepItem>
 {

@@ -1,6 +1,5 @@
 using RalveLin.GeoObject;
 using RalveLin.Shapes;
-using RalveLin.WorkBench;
 using System;
 using System.Linq;
 using Wintellect.PowerCollections;

@@ -2,7 +2,6 @@ using RalveLin.Curve2D;
 using RalveLin.Shapes;
 using RalveLin;
 using RalveLin.GeoObject;
-using RalveLin.Planar;
 using System;
 using System.Collections.Generic;
 using System.Linq;

@@ -5,23 +5,15 @@ using System.Data;
 using System.Drawing.Drawing2D;
 using System.Drawing.Printing;
 using System.Linq;
-using System.Reflection.Metadata.Ecma335;
 using System.Runtime.CompilerServices;
 using System.Security.AccessControl;
 using System.Timers;
-using ACadSharp.IO.DWG;
-using ACadSharp.Objects;
 using RalveLin;
-using RalveLin.Canvas;
-using RalveLin.Constructions;
 using RalveLin.Curve2D;
 using RalveLin.GeoObject;
 using RalveLin.Shapes;
-using RalveLin.StaticExtender;
-using RalveLin.Undo;
 using MathNet.Numerics;
 using MathNet.Numerics.Statistics;
-using static RalveLin.Canvas.Constructor2D;
 using Path = RalveLin.GeoObject.Path;
 
 namespace RalveLin

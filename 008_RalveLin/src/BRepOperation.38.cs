@@ -1,13 +1,7 @@
-using Interior;
 using Wintellect.PowerCollections;
 using MathNet.Numerics.LinearAlgebra;
 using MathNet.Numerics.LinearAlgebra.Double;
 using Svg;
-using ACadSharp;
-using ACadSharp.Entities;
-using ACadSharp.Tables;
-using ACadSharp.Blocks;
-using CSMath;
 using RalveLin.Curve2D;
 using RalveLin.GeoObject;
 using System;
@@ -26,7 +20,7 @@ namespace RalveLin
     /// Es entsteht eine neue Shell. Es werden von sämtlichen Flächen die zugehörigen 2D-Kurven so berechnet, dass die Flächen
     /// in 2D korrekt zerschnitten werden. Eine neue Shell enthält dann die Instanzen.
     /// </summary>
-    public partial class BRepOperation : Interior.OctTree<BRepItem>
+    public partial class BRepOperation : OctTree<BRepItem>
     {
         private static Edge[] IxviToOpenEdgesByReference(IEnumerable<Face> faces)
         {

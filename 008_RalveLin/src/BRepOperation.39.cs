@@ -4,10 +4,8 @@ using System.Collections;
 using System.Collections.Generic;
 using MathNet.Numerics.LinearAlgebra;
 using RalveLin.GeoObject;
-using RalveLin.Operation;
 using RalveLin.Shapes;
 using RalveLin.Curve2D;
-using RalveLin.AddFace;
 using System.Globalization;
 
 namespace RalveLin

@@ -1,4 +1,3 @@
-using ACadSharp;
 using System;
 using System.Collections;
 using System.Collections.Concurrent;

@@ -1,4 +1,3 @@
-using RalveLin.Constraints;
 using RalveLin.Curve2D;
 using RalveLin.GeoObject;
 using RalveLin.Shapes;

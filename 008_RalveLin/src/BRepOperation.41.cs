@@ -9,7 +9,6 @@ using System.Data.Common;
 using Svg;
 using RalveLin;
 using System.Numerics;
-using ACadSharp.Entities;
 using static System.Net.Mime.MediaTypeNames;
 using System.Globalization;
 using MathNet.Numerics.RootFinding;

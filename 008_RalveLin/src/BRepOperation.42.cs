@@ -6,11 +6,8 @@ using System.Text;
 
 using RalveLin;
 using RalveLin.GeoObject;
-using RalveLin.Operations;
 using RalveLin.Shapes;
-using RalveLin.Attributes;
 using RalveLin.Curve2D;
-using RalveLin.Algorithms;
 using System.Security.Cryptography;
 
 namespace RalveLin {

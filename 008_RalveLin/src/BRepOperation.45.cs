@@ -2,14 +2,10 @@ using System;
 using System.Collections.Generic;
 using System.Drawing;
 using System.IO;
-using ACadSharp;
-using ACadSharp.Entities;
-using ACadSharp.Tables;
 using System.Linq;
 using Svg;
 using RalveLin.GeoObject;
 using RalveLin.Curve2D;
-using RalveLin.Plot2D;
 using RalveLin.Shapes;
 
 namespace RalveLin

@@ -11,7 +11,7 @@ using static RalveLin.GeoObject.Edge;
 
 namespace RalveLin
 {
-	public class BRepOperation : OctTree<BRepItem>
+	public partial class BRepOperation : OctTree<BRepItem>
 	{
         private static RalveLin.GeoObject.Shell TryChamferGeneralSurfaceLoopFromRollingTopology(RalveLin.GeoObject.Face primaryFace, Edge[] edges, double distance)
         {

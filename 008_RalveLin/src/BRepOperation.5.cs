@@ -6,8 +6,7 @@ using System;
 using System.Collections;
 using System.Collections.Generic;
 using System.Linq;
-using static RalveLin.GeoObject.ImplicitPSurface;
-using static RalveLin.GeoObject.Plane;
+using static RalveLin.Plane;
 
 namespace RalveLin
 {

@@ -775,7 +775,7 @@ namespace RalveLin
                         double constructedTolerance = Math.Max(area * 0.02, Precision.eps * 1000.0);
                         if (constructedMismatch > constructedTolerance)
                         {
-                            bool acceptedBooleanCut = operation == Operation.Union &&
+                            bool acceptedBooleanCut = operation == Operation.union &&
                                 survivalRank > 0 &&
                                 wrappedConstructedArea > Precision.eps &&
                                 wrappedConstructedArea >= area * 0.05 &&
@@ -893,7 +893,7 @@ namespace RalveLin
         private int IxviToBoundaryReplacementArcSurvivalRank(RalveLin.GeoObject.Face faceToSplit, Edge candidate, out string detail)
         {
             detail = "not-ranked";
-            if (operation != Operation.Union)
+            if (operation != Operation.union)
             {
                 return 1;
             }

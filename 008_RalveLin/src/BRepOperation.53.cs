@@ -690,7 +690,7 @@ namespace RalveLin {
         /// </summary>
         private void IxviToCaptureUnionReferenceShells()
         {
-            if (operation != Operation.UnionOp || shell1 == null || shell2 == null)
+            if (operation != Operation.union || shell1 == null || shell2 == null)
             {
                 return;
             }

@@ -2,13 +2,11 @@ using System.Collections.Generic;
 using RalveLin.Curve2D;
 using RalveLin.GeoObject;
 using Line = RalveLin.GeoObject.Line;
-using Plane = RalveLin.GeoObject.Plane;
-using RalveLin.SurfaceIntersection;
-using RalveLin.TriTree;
+using Plane = RalveLin.Plane;
 
 namespace RalveLin
 {
-    public class BRepOperation : OctTree<BRepItem>
+    public partial class BRepOperation : OctTree<BRepItem>
     {
         /// <summary>
         /// Rebuilds the 2D curve of every loop edge on this face, checks each against its 3D edge,

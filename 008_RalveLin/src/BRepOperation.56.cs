@@ -135,8 +135,8 @@ namespace RalveLin
                     interiorEndError.ToString("G17"));
                 // When both faces are Coons surfaces, a probe is only traced. A probe exception is
                 // logged and does not stop the repair attempts below.
-                if (edge.PrimaryFace?.Surface is GeoObject.CoonsBoundarySurface primaryCoons &&
-                    edge.SecondaryFace?.Surface is GeoObject.CoonsBoundarySurface secondaryCoons)
+                if (edge.PrimaryFace?.Surface is CoonsBoundarySurface primaryCoons &&
+                    edge.SecondaryFace?.Surface is CoonsBoundarySurface secondaryCoons)
                 {
                     try
                     {
@@ -156,9 +156,9 @@ namespace RalveLin
                     edge.Curve3D is GeoObject.SurfaceCurve &&
                     startError <= geometricTolerance &&
                     endError <= geometricTolerance &&
-                    ((edge.PrimaryFace?.Surface is GeoObject.CoonsBoundarySurface &&
+                    ((edge.PrimaryFace?.Surface is CoonsBoundarySurface &&
                       edge.SecondaryFace?.Surface is GeoObject.CylindricalSurface) ||
-                     (edge.SecondaryFace?.Surface is GeoObject.CoonsBoundarySurface &&
+                     (edge.SecondaryFace?.Surface is CoonsBoundarySurface &&
                       edge.PrimaryFace?.Surface is GeoObject.CylindricalSurface));
                 if (singularSurfaceCurveEndpoint)
                 {
@@ -171,23 +171,23 @@ namespace RalveLin
                     continue;
                 }
                 bool touchesCoonsOrFilletFace =
-                    edge.PrimaryFace?.Surface is GeoObject.CoonsBoundarySurface ||
-                    edge.PrimaryFace?.Surface is GeoObject.RollingBallFilletSurface ||
-                    edge.SecondaryFace?.Surface is GeoObject.CoonsBoundarySurface ||
-                    edge.SecondaryFace?.Surface is GeoObject.RollingBallFilletSurface;
+                    edge.PrimaryFace?.Surface is CoonsBoundarySurface ||
+                    edge.PrimaryFace?.Surface is RollingBallFilletSurface ||
+                    edge.SecondaryFace?.Surface is CoonsBoundarySurface ||
+                    edge.SecondaryFace?.Surface is RollingBallFilletSurface;
                 // Trimming through the collapsed-junction path needs both faces to carry one of
                 // these surface types.
                 bool primaryCanSupportTrim =
-                    edge.PrimaryFace?.Surface is GeoObject.CoonsBoundarySurface ||
-                    edge.PrimaryFace?.Surface is GeoObject.RollingBallFilletSurface ||
+                    edge.PrimaryFace?.Surface is CoonsBoundarySurface ||
+                    edge.PrimaryFace?.Surface is RollingBallFilletSurface ||
                     edge.PrimaryFace?.Surface is GeoObject.RuledSurface ||
                     edge.PrimaryFace?.Surface is GeoObject.SphericalSurface ||
                     edge.PrimaryFace?.Surface is GeoObject.CylindricalSurface ||
                     edge.PrimaryFace?.Surface is GeoObject.PlaneSurface ||
                     edge.PrimaryFace?.Surface is GeoObject.ConicalSurface;
                 bool secondaryCanSupportTrim =
-                    edge.SecondaryFace?.Surface is GeoObject.CoonsBoundarySurface ||
-                    edge.SecondaryFace?.Surface is GeoObject.RollingBallFilletSurface ||
+                    edge.SecondaryFace?.Surface is CoonsBoundarySurface ||
+                    edge.SecondaryFace?.Surface is RollingBallFilletSurface ||
                     edge.SecondaryFace?.Surface is GeoObject.RuledSurface ||
                     edge.SecondaryFace?.Surface is GeoObject.SphericalSurface ||
                     edge.SecondaryFace?.Surface is GeoObject.CylindricalSurface ||
@@ -255,10 +255,10 @@ namespace RalveLin
                 // The Coons face is preferred as primary. If neither face is Coons, coonsFace is
                 // null and supportFace becomes the primary face.
                 GeoObject.Face coonsFace =
-                    edge.PrimaryFace?.Surface is GeoObject.CoonsBoundarySurface ? edge.PrimaryFace :
-                    (edge.SecondaryFace?.Surface is GeoObject.CoonsBoundarySurface ? edge.SecondaryFace : null);
+                    edge.PrimaryFace?.Surface is CoonsBoundarySurface ? edge.PrimaryFace :
+                    (edge.SecondaryFace?.Surface is CoonsBoundarySurface ? edge.SecondaryFace : null);
                 GeoObject.Face supportFace = ReferenceEquals(coonsFace, edge.PrimaryFace) ? edge.SecondaryFace : edge.PrimaryFace;
-                bool fillet = supportFace?.Surface is GeoObject.RollingBallFilletSurface;
+                bool fillet = supportFace?.Surface is RollingBallFilletSurface;
                 // Coons beside a rolling-ball fillet: the Coons pcurve is rebuilt as the exact 3D
                 // boundary, then projected onto the fillet.
                 if (coonsFace != null && fillet && edge.Curve3D is GeoObject.SurfaceCurve)
@@ -543,9 +543,9 @@ namespace RalveLin
                 }
                 bool ruledCoonsParameterMismatch =
                     (edge.PrimaryFace?.Surface is GeoObject.RuledSurface &&
-                     edge.SecondaryFace?.Surface is GeoObject.CoonsBoundarySurface) ||
+                     edge.SecondaryFace?.Surface is CoonsBoundarySurface) ||
                     (edge.SecondaryFace?.Surface is GeoObject.RuledSurface &&
-                     edge.PrimaryFace?.Surface is GeoObject.CoonsBoundarySurface);
+                     edge.PrimaryFace?.Surface is CoonsBoundarySurface);
                 bool torusConicMismatch =
                     edge.Curve3D is GeoObject.Ellipse &&
                     ((edge.PrimaryFace?.Surface is GeoObject.ToroidalSurface &&

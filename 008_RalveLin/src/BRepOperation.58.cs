@@ -1,7 +1,5 @@
-using RalveLin.BooleanOperations;
 using RalveLin.Curve2D;
 using RalveLin.GeoObject;
-using RalveLin.Operations;
 using RalveLin.Shapes;
 using System;
 using System.Collections.Generic;

@@ -4,7 +4,6 @@ using System.Collections.Generic;
 using Geom = RalveLin.GeoObject;
 using RalveLin.GeoObject;
 using MathNet.Numerics.LinearAlgebra.Complex;
-using RalveLin.Geometry;
 
 namespace RalveLin
 {

@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using RalveLin.Collision;
 using RalveLin.Curve2D;
 using RalveLin.GeoObject;
 using Wintellect.PowerCollections;

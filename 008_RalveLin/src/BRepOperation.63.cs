@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.Diagnostics;
 using Wintellect.PowerCollections;
-using RalveLin.Attributes;
 using RalveLin.GeoObject;
 using RalveLin.Shapes;
 

@@ -5,6 +5,6 @@ using Wintellect.PowerCollections;
 
 namespace RalveLin
 {
-    public class BRepOperation : OctTree<BRepItem>
+    public partial class BRepOperation : OctTree<BRepItem>
     { }
 }

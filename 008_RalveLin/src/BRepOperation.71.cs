@@ -14,15 +14,8 @@ namespace RalveLin
         /// to test, the candidate end cylinders, tolerances and the face list the repaired shell is
         /// built from.
         /// </summary>
-        private sealed class kh
+        private sealed partial class kh
         {
-            public Face planeFace;
-            public Face extrusionFace;
-            public Face[] endCylinders;
-            public double precision;
-            public double exactBoundaryTolerance;
-            public double radius;
-            public List<Face> resultFaces;
 
             /// <summary>
             /// Repairs a shell whose open edges lie on both a support face and an end cylinder by

@@ -58,7 +58,7 @@ namespace RalveLin
             internal GeoPoint ShiftIfOriginal(GeoPoint p) { return originalPositions.Values.Any((GeoPoint v) => (v | p) <= rimScope.tolerance) ? p + shift : p; }
             internal bool IsUnchanged(Edge e) { return !changed.Contains(e); }
         }
-        private sealed class FullRectangularEndScope
+        private sealed partial class FullRectangularEndScope
         {
             public Action<string> trace;
             public double radius;
@@ -473,7 +473,7 @@ namespace RalveLin
                 Console.Error.WriteLine("[RoundEdges existing-overrun] " + stage + " open=" + this.rebuilt.OpenEdges.Length + " invalidFaces=" + invalidFaces);
             }
         }
-        private sealed class PlaneLinearExtendedScope
+        private sealed partial class PlaneLinearExtendedScope
         {
             public bool traceLocal;
             public bool planePlaneSupportPair;

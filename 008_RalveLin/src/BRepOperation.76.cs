@@ -6,7 +6,7 @@ namespace RalveLin
 {
     public partial class BRepOperation : OctTree<BRepItem>
     {
-        private sealed partial class RoundEdges
+        private sealed partial class RoundEdgesState
         {
             /// <summary>
             /// Rounds one edge between a plane and a linear-extrusion face, trying the

@@ -1,24 +1,16 @@
 using System;
-using ACadSharp;
-using ACadSharp.Entities;
-using ACadSharp.IO;
-using ACadSharp.Tables;
 using System.Linq;
 using MathNet.Numerics;
 using RalveLin;
 using RalveLin.GeoObject;
-using RalveLin.LinearAlgebra;
 using RalveLin.Shapes;
-using RalveLin.Operations;
 using RalveLin.Curve2D;
 using Svg;
-using Svg.CoordinateSystems;
 using Svg.DataTypes;
 using Drawing = System.Drawing;
 using MathNet.Numerics.Distributions;
 using MathNet.Numerics.LinearAlgebra.Double;
 using MathNet.Numerics.Statistics;
-using RalveLin.Common;
 
 namespace RalveLin
 {

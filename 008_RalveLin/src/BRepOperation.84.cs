@@ -1,11 +1,5 @@
-using RalveLin.Attributes;
-using RalveLin.Collections;
 using RalveLin.Curve2D;
-using RalveLin.Exceptions;
-using RalveLin.GeoObject.Topology;
-using RalveLin.Interfaces;
 using RalveLin.Shapes;
-using RalveLin.Tools;
 using System;
 using System.Collections;
 using System.Collections.Concurrent;

@@ -1,18 +1,10 @@
 using RalveLin.Curve2D;
-using RalveLin.CurveUtil;
-using RalveLin.Exceptions;
-using RalveLin.FilletAlgorithm.Detail;
 using RalveLin.GeoObject;
-using RalveLin.NativeOperations;
-using RalveLin.NativeOperations.Details;
-using RalveLin.Serializable;
-using RalveLin.Utils;
 using MathNet.Numerics.LinearAlgebra.Double;
 using System;
 using System.Collections.Concurrent;
 using System.Collections.Generic;
 using System.Linq;
-using static RalveLin.Utils.Geometry;
 
 namespace RalveLin
 {
@@ -474,7 +466,7 @@ namespace RalveLin
             gfo(GeoPoint q) => q | p;
         }
 
-        private sealed class sj
+        private sealed partial class sj
         {
             public Edge edge;
             public ISurface contactSurface;

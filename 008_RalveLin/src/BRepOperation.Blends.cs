@@ -52,7 +52,7 @@ namespace RalveLin
                     // The threshold grows with the blend radius, so a large model is not held to
                     // an absolute epsilon. For example, radius 1000 gives max(eps*100, 1e-5).
                     double bitangentSegmentEpsilon =
-                        System.Math.Max(RalveLin.GeoObject.Precision.eps * 100d,
+                        System.Math.Max(RalveLin.Precision.eps * 100d,
                         System.Math.Abs(radius) * 1e-8d);
                     // A bitangent blend can produce an edge whose ends coincide. Such an edge is
                     // dropped only if five samples along the curve also stay within the threshold.
@@ -283,7 +283,7 @@ namespace RalveLin
                         if (areaBuildOutParametersValue.supportFace.Surface.IsUPeriodic &&
                             double.IsFinite(areaBuildOutParametersValue.supportFace.Surface.UPeriod) &&
                             areaBuildOutParametersValue.supportFace.Surface.UPeriod >
-                            RalveLin.GeoObject.Precision.eps)
+                            RalveLin.Precision.eps)
                         {
                             shiftU = System.Math.Round((previousExit.x -
                                 pcurve.StartPoint.x) /
@@ -293,7 +293,7 @@ namespace RalveLin
                         if (areaBuildOutParametersValue.supportFace.Surface.IsVPeriodic &&
                             double.IsFinite(areaBuildOutParametersValue.supportFace.Surface.VPeriod) &&
                             areaBuildOutParametersValue.supportFace.Surface.VPeriod >
-                            RalveLin.GeoObject.Precision.eps)
+                            RalveLin.Precision.eps)
                         {
                             shiftV = System.Math.Round((previousExit.y -
                                 pcurve.StartPoint.y) /
@@ -406,7 +406,7 @@ namespace RalveLin
                 // just a rough sign estimate, so it is replaced by the exact line/arc area when
                 // that can be computed.
                 double signedArea2 = 0.0;
-                var outlinePoints = new System.Collections.Generic.List<RalveLin.GeoObject.GeoPoint2D>();
+                var outlinePoints = new System.Collections.Generic.List<RalveLin.GeoPoint2D>();
                 for (int i = 0; i < rawCorners.Count; i++)
                     outlinePoints.Add(rawCorners[i].StartPoint);
                 for (int i = 0; i < outlinePoints.Count; i++)
@@ -657,7 +657,7 @@ namespace RalveLin
                         }
                         double curveTolerance = System.Math.Max(
                             localPrecision * 2.0,
-                            RalveLin.GeoObject.Precision.eps * 1000.0);
+                            RalveLin.Precision.eps * 1000.0);
                         if (!double.IsFinite(maxCurveError) ||
                             maxCurveError > curveTolerance)
                         {

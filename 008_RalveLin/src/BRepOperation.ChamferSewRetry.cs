@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using MathNet.Numerics.LinearAlgebra.Double;
 using RalveLin.GeoObject;
-using RalveLin.Curve;
 using RalveLin.Curve2D;
 using System.Runtime.InteropServices;
 using System.Runtime.Serialization.Formatters.Binary;
@@ -10,8 +9,6 @@ using System.Linq;
 using System.Text.Json;
 using System.Xml.Serialization;
 using System.Drawing;
-using ACadSharp;
-using ACadSharp.IO;
 
 namespace RalveLin
 {

@@ -1,4 +1,3 @@
-global using Net;
 global using System;
 global using System.Collections.Generic;
 global using System.Drawing;

@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.Globalization;
-using ACadSharp;
 using MathNet.Numerics;
 using MathNet.Numerics.LinearAlgebra;
 using RalveLin.Curve2D;

@@ -5,7 +5,7 @@ using System.Globalization;
 using System.Linq;
 using RalveLin.Curve2D;
 using RalveLin.GeoObject;
-using Plane = RalveLin.GeoObject.Plane;
+using Plane = RalveLin.Plane;
 
 namespace RalveLin {
     public partial class BRepOperation : OctTree<BRepItem> {

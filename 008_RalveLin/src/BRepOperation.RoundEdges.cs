@@ -1,6 +1,5 @@
 using RalveLin.GeoObject;
 using RalveLin.Shapes;
-using RalveLin.Shapes.Logic;
 using System;
 using System.Collections.Generic;
 using System.Globalization;

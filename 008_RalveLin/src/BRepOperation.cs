@@ -5,14 +5,11 @@ using Wintellect.PowerCollections;
 using static System.Math;
 using System.Linq;
 
-using Triangulation;
-using Triangulation.GeoInterfaces;
 
 using MathNet.Numerics.LinearAlgebra;
 
 using System.Text.Json;
 
-using GeoNames = RalveLin.GeoObject.ConstructionNameSpace;
 
 namespace RalveLin
 {

@@ -294,11 +294,6 @@ namespace RalveLin
             }
         }
 
-        internal static string FormatPoint(GeoPoint point)
-        {
-            return point.x.ToString("F6") + "," + point.y.ToString("F6") + "," + point.z.ToString("F6");
-        }
-
         private static List<Curve2D.ICurve2D> OutlineSegmentsBetween(double start, double end, ref ReplacementScope scope)
         {
             Curve2D.ICurve2D[] outlineSegments = scope.outline.Segments;

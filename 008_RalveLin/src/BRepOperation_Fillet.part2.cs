@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using RalveLin.Shapes;
 using RalveLin.Curve2D;
-using RalveLin.Curve3D;
 
 namespace RalveLin
 {
@@ -457,7 +456,7 @@ namespace RalveLin
                     // The strict loop check uses at least 100 eps, even when precision is smaller.
                     bool sharedChainValid = RalveLin.GeoObject.BRepFaceLoopValidator.ValidateFace(
                         targetFace,
-                        System.Math.Max(precision, RalveLin.GeoObject.Precision.eps * 100.0),
+                        System.Math.Max(precision, RalveLin.Precision.eps * 100.0),
                         out sharedChainValidation);
                     if (trace)
                     {
@@ -601,7 +600,7 @@ namespace RalveLin
         {
             try
             {
-                if ((a | b) <= RalveLin.GeoObject.Precision.eps * 1000.0)
+                if ((a | b) <= RalveLin.Precision.eps * 1000.0)
                 {
                     return true;
                 }
@@ -609,7 +608,7 @@ namespace RalveLin
                 {
                     GeoPoint pa = face.Surface.PointAt(a);
                     GeoPoint pb = face.Surface.PointAt(b);
-                    return (pa | pb) <= RalveLin.GeoObject.Precision.eps * 1000.0;
+                    return (pa | pb) <= RalveLin.Precision.eps * 1000.0;
                 }
             }
             catch
@@ -830,7 +829,7 @@ namespace RalveLin
                 uv = face.Surface.PositionOf(point);
                 uv = IxviToAdjustPeriodicNear(face.Surface, near, uv);
                 double error = face.Surface.PointAt(uv) | point;
-                double tol = System.Math.Max(precision * 100.0, RalveLin.GeoObject.Precision.eps * 1000.0);
+                double tol = System.Math.Max(precision * 100.0, RalveLin.Precision.eps * 1000.0);
                 return error <= tol;
             }
             catch
@@ -872,7 +871,7 @@ namespace RalveLin
             double preferred = IxviToClamp(preferredPosition, 0.0, 1.0);
             // Distances within this band count as ties, and ties are broken by closeness to the
             // preferred position.
-            double tieTolerance = System.Math.Max(precision * 10.0, RalveLin.GeoObject.Precision.eps * 1000.0);
+            double tieTolerance = System.Math.Max(precision * 10.0, RalveLin.Precision.eps * 1000.0);
 
             // An end of the pcurve that already lies on the point is taken
             // directly, starting with the end nearer to the preferred position.

@@ -75,6 +75,7 @@ namespace RalveLin
 		Whole = 0,
 		First = 1,
 		Second = 2,
+		Both = 3,
 	}
 
 	public enum ExternalReferenceAttachmentType

@@ -1,8 +1,6 @@
 using System.Collections.Generic;
 using System.ComponentModel.Design.Serialization;
 using RalveLin.GeoObject;
-using RalveLin.GeoPrimitives;
-using RalveLin.Util;
 using MathNet.Numerics.LinearAlgebra;
 using MathNet.Numerics.LinearAlgebra.Double;
 using Wintellect.PowerCollections;

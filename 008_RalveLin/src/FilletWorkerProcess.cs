@@ -2,6 +2,7 @@ using RalveLin.GeoObject;
 using System.Diagnostics;
 using System.Globalization;
 using System.IO;
+using Path = System.IO.Path;
 
 namespace RalveLin;
 

@@ -7,6 +7,7 @@ using System.Security.Cryptography;
 using System.Text;
 
 using RalveLin.GeoObject;
+using Path = System.IO.Path;
 
 namespace RalveLin
 {

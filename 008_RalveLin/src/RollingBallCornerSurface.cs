@@ -247,19 +247,19 @@ internal sealed class RollingBallCornerSurface : GeneralSweptCurve, ISerializabl
         }
         double residual = (center - commonSupport.PointAt(commonUv)) *
             commonSupport.GetNormal(commonUv);
-        ISurface support = commonSupport.GetOffsetSurface(residual < 0 ? -radius : radius);
-        SphericalSurface sphere = new SphericalSurface(pole, radius * GeoVector.XAxis,
+        ISurface offsetSupport = commonSupport.GetOffsetSurface(residual < 0 ? -radius : radius);
+        SphericalSurface poleSphere = new SphericalSurface(pole, radius * GeoVector.XAxis,
             radius * GeoVector.YAxis, radius * GeoVector.ZAxis);
-        GeoPoint2D startUv = sphere.PositionOf(center);
+        GeoPoint2D startUv = poleSphere.PositionOf(center);
         GeoPoint refined;
-        if (!InterpolatedDualSurfaceCurve.TryRefineStation(support, sphere,
+        if (!InterpolatedDualSurfaceCurve.TryRefineStation(offsetSupport, poleSphere,
             center, derivative, ref commonUv, ref startUv, out refined, 1e-11))
         {
             throw new InvalidOperationException("Corner offset station refinement failed.");
         }
         // After refinement, the centre is taken from the offset support at the refined parameters,
         // not from the refined point, so it lies exactly on the offset.
-        center = support.PointAt(commonUv);
+        center = offsetSupport.PointAt(commonUv);
         if (Math.Abs((center | pole) - radius) > 1e-9)
         {
             throw new InvalidOperationException("Corner offset sphere residual.");

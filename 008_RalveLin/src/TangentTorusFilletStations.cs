@@ -132,8 +132,10 @@ namespace RalveLin
                 if (cylinderNeighbours.Length != 1)
                     return false;
                 Edge next = cylinderNeighbours[0];
-                if (CollapsedPairCenter(next, offset, out center) &&
-                    edge.Faces.All(f => f.Surface.GetOffsetSurface(offset) is { } s && s.GetDistance(center) < 1e-7))
+                bool pairFound = CollapsedPairCenter(next, offset, out center);
+                GeoPoint pairCenter = center;
+                if (pairFound &&
+                    edge.Faces.All(f => f.Surface.GetOffsetSurface(offset) is { } s && s.GetDistance(pairCenter) < 1e-7))
                     return true;
                 // The terminal case applies only when the neighbour's far vertex has no other
                 // selected edge.
@@ -201,7 +203,7 @@ namespace RalveLin
                                 // if it lies within 8·|offset| of the vertex and on the other two
                                 // offset surfaces.
                                 center = hits.Select(surface.PointAt).OrderBy(p => p | vertex.Position).First();
-                                if (center | vertex.Position < 8 * Math.Abs(offset) &&
+                                if ((center | vertex.Position) < 8 * Math.Abs(offset) &&
                                     one.Surface.GetOffsetSurface(offset).GetDistance(center) < Tol &&
                                     two.Surface.GetOffsetSurface(offset).GetDistance(center) < Tol)
                                     return true;
@@ -249,7 +251,7 @@ namespace RalveLin
                             if (hits != null && hits.Length > 0)
                             {
                                 center = hits.OrderBy(p => p | vertex.Position).First();
-                                if (center | vertex.Position < 8 * Math.Abs(offset) &&
+                                if ((center | vertex.Position) < 8 * Math.Abs(offset) &&
                                     one.Surface.GetOffsetSurface(offset).GetDistance(center) < Tol &&
                                     two.Surface.GetOffsetSurface(offset).GetDistance(center) < Tol)
                                     return true;

@@ -1,11 +1,7 @@
 using System.Text.Json;
-using CyneVia;
 using RalveLin.Analysis;
-using RalveLin.Curve;
 using RalveLin.Curve2D;
 using RalveLin.GeoObject;
-using RalveLin.Operation;
-using RalveLin.PointPickerHandler;
 using RalveLin.Shapes;
 
 namespace RalveLin.Actions;

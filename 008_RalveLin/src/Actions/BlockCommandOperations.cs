@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.IO;
 using RalveLin.GeoObject;
 using RalveLin.Substitutes;
+using Path = System.IO.Path;
 
 namespace RalveLin.Actions
 {

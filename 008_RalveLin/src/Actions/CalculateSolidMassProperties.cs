@@ -1,7 +1,7 @@
 using System.Collections.Generic;
 using System.Linq;
-using RalveLin.Drawing;
 using RalveLin.GeoObject;
+using Point = RalveLin.GeoObject.Point;
 
 namespace RalveLin.Actions;
 

@@ -106,7 +106,7 @@ namespace RalveLin.Actions
         protected void ClearTextResult()
         {
             resultValue = string.Empty;
-            Array.Clear(resultRows);
+            Array.Clear(resultRows, 0, resultRows.Length);
             HasResult = false;
             ActiveObject = null;
         }

@@ -7,6 +7,7 @@ using System.Collections.Generic;
 using System.Drawing;
 using System.Linq;
 using System.Runtime.CompilerServices;
+using Point = System.Drawing.Point;
 
 namespace RalveLin.Actions {
     class Constr3DMoveFaces : ConstructAction {

@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Drawing;
 using Substitutes=RalveLin.Substitutes;
+using Point = System.Drawing.Point;
 
 namespace RalveLin.Actions
 {

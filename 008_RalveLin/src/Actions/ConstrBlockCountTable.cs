@@ -1,6 +1,5 @@
 using RalveLin.GeoObject;
 using RalveLin.UserInterface;
-using RalveLin.Drawing;
 
 namespace RalveLin.Actions
 {

@@ -4,7 +4,7 @@ using System.Drawing;
 using RalveLin.Attribute;
 using RalveLin.Curve2D;
 using RalveLin.GeoObject;
-using RalveLin.Settings;
+using static RalveLin.Settings;
 
 namespace RalveLin.Actions
 {

@@ -4,6 +4,7 @@ using System.IO;
 using System.Text;
 using RalveLin.GeoObject;
 using RalveLin.UserInterface;
+using Path = System.IO.Path;
 
 namespace RalveLin.Actions
 {

@@ -7,6 +7,7 @@ using RalveLin.Attribute;
 using RalveLin.GeoObject;
 using RalveLin.Substitutes;
 using RalveLin.UserInterface;
+using Point = System.Drawing.Point;
 
 namespace RalveLin.Actions
 {

@@ -6,6 +6,7 @@ using RalveLin;
 using RalveLin.Attribute;
 using RalveLin.GeoObject;
 using RalveLin.Substitutes;
+using Point = System.Drawing.Point;
 
 namespace RalveLin.Actions
 {

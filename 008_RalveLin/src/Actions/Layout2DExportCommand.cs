@@ -3,6 +3,7 @@ using System.IO;
 using System.Drawing;
 using RalveLin.GeoObject;
 using RalveLin.UserInterface;
+using Path = System.IO.Path;
 
 namespace RalveLin.Actions
 {

@@ -628,7 +628,7 @@ namespace RalveLin.Actions
 		void Face(string key, bool planar = false, bool multiple = false, bool optional = false) => Pick(key, o => o is Face f && (!planar || f.Surface is PlaneSurface) && BelongsToTarget(f), multiple, optional);
 		void Edge(string key) => Pick(key, o => o is Edge e && e.Faces.Any(BelongsToTarget) && ((command is SheetMetalCommand.EdgeFlange or SheetMetalCommand.ContourFlange or SheetMetalCommand.Hem or SheetMetalCommand.Jog) ? e.Curve3D is Line : true) && (key != "BendEnds" || (e.Curve3D is Ellipse arc && arc.IsArc && e.Faces.Any(f => f.Surface is CylindricalSurface))), command is not (SheetMetalCommand.EdgeFlange or SheetMetalCommand.Hem or SheetMetalCommand.Jog));
 		bool BelongsToTarget(Face face) => target is not null && face.Owner is Shell shell && ReferenceEquals(shell.Owner, target) && ReferenceEquals(target.Owner, model);
-		void Pick(string key, Func<object, bool> accepts, bool multiple, bool optional)
+		void Pick(string key, Func<object, bool> accepts, bool multiple, bool optional = false)
 		{
 			var input = new BRepObjectInput("SheetMetal." + key) { MultipleInput = true, Optional = optional };
 			if(command == SheetMetalCommand.Recognize && key == "BaseFace" || key is "Edges" or "BendEnds" or "BendFace") input.SelectionColor = Color.Orange;

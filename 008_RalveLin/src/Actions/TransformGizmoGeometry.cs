@@ -2,6 +2,7 @@ using System;
 using System.Drawing;
 using RalveLin.GeoObject;
 using RalveLin.Substitutes;
+using Point = System.Drawing.Point;
 
 namespace RalveLin.Actions
 {

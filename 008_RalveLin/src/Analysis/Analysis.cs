@@ -2,10 +2,10 @@ using System.Diagnostics;
 using System.Text;
 using System.Text.Json;
 using System.Text.Json.Serialization;
-using CyneVia;
 using RalveLin.GeoObject;
-using RalveLin.Operation;
 using RalveLin.UserInterface;
+using System.IO;
+using Path = System.IO.Path;
 
 namespace RalveLin.Analysis;
 
@@ -64,7 +64,7 @@ public static class AnalysisWorkerProcess
 	/// </summary>
 	public static Task<AnalysisResult> SolveAsync(AnalysisProblem problem, CancellationToken cancellation, Action<string>? progress = null) => RunAsync<AnalysisResult>(async folder =>
 	{
-		await using var s = File.Create(Path.Combine(folder, "problem.json"));
+		using var s = File.Create(Path.Combine(folder, "problem.json"));
 		await System.Text.Json.JsonSerializer.SerializeAsync(s, problem, cancellationToken: cancellation);
 	}, "analysis-solve-v1", "solve", problem.Settings.TimeoutSeconds, cancellation, progress);
 
@@ -132,7 +132,7 @@ public static class AnalysisWorkerProcess
 				// A zero exit code alone is not enough; the result file must also exist.
 				if (child.ExitCode != 0 || !File.Exists(result))
 					throw new InvalidOperationException(WorkerFailureMessage(error)) { Data = { ["WorkerDetails"] = error } };
-				await using var r = File.OpenRead(result);
+				using var r = File.OpenRead(result);
 				return await System.Text.Json.JsonSerializer.DeserializeAsync<T>(r, cancellationToken: cancellation) ?? throw new InvalidDataException("解析結果が空です。");
 			}
 		}

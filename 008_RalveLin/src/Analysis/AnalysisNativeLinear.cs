@@ -4,6 +4,7 @@ using System.Threading;
 using System.Runtime.InteropServices;
 using System.Text;
 using System.Diagnostics;
+using Path = System.IO.Path;
 
 namespace RalveLin.Analysis;
 

@@ -2,6 +2,8 @@ using System.Diagnostics;
 using System.Globalization;
 using System.Runtime.InteropServices;
 using System.Runtime.Intrinsics.X86;
+using System.IO;
+using Path = System.IO.Path;
 
 namespace RalveLin.Analysis;
 public static class AnalysisNativeMesher
@@ -192,7 +194,7 @@ public static class AnalysisNativeMesher
         if (dimension == 2 && refinements != null && refinements.Count > 0)
         {
             var refined = AnalysisMeshRefinement.Refine(points, elements.ToArray(), boundaries.ToArray(), refinements);
-            return AnalysisMeshConversion.Convert(2, refined.Points, refined.Elements, refined.Boundaries, pairRectangles);
+            return AnalysisMeshConversion.Convert(2, refined.Input, refined.Cells, refined.Boundary, pairRectangles);
         }
         if (dimension != 3) return AnalysisMeshConversion.Convert(dimension, points, elements.ToArray(), boundaries.ToArray(), pairRectangles);
         result = AnalysisTetrahedron.Convert(points, elements.ToArray(), boundaries.ToArray());

@@ -1,10 +1,7 @@
 using System;
 using System.Collections.Generic;
 using ACadSharp.Entities;
-using RalveLin.Entities;
-using RalveLin.Export;
 using System.Linq;
-using RalveLin.Solver;
 
 namespace RalveLin.Analysis;
 

@@ -2,10 +2,7 @@ using System.Numerics;
 using ACadSharp;
 using ACadSharp.Entities;
 using RalveLin.Curve2D;
-using RalveLin.Entities;
-using RalveLin.Export;
 using RalveLin.GeoObject;
-using RalveLin.Geometry;
 
 namespace RalveLin.Analysis;
 

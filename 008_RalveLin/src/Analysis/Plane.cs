@@ -1,6 +1,6 @@
 using System.ComponentModel;
 using System.Text.Json.Serialization;
-using Geo;
+using Geo = RalveLin;
 
 namespace RalveLin.Analysis;
 public static class AnalysisPlane

@@ -1,5 +1,7 @@
 using System.Globalization;
+using System.IO;
 using System.Text;
+using Path = System.IO.Path;
 using ACadSharp;
 using ACadSharp.Entities;
 using ACadSharp.IO;

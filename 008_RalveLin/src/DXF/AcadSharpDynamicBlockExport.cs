@@ -288,8 +288,8 @@ sealed class AcadSharpDynamicBlockExport
                 reference.DynamicExportEndPoints(id, out var op, out var ep);
                 // Points in the cache are stored relative to the placement's local base point, not
                 // the block origin.
-                XYZ first = new(op.x, op.y, op.z) - cacheOrigin;
-                XYZ second = new(ep.x, ep.y, ep.z) - cacheOrigin;
+                XYZ first = new XYZ(op.x, op.y, op.z) - cacheOrigin;
+                XYZ second = new XYZ(ep.x, ep.y, ep.z) - cacheOrigin;
                 var frame = reference.DynamicParameterFrame(id);
                 XYZ Transformed(XYZ point)
                 {

@@ -1,7 +1,7 @@
 using System;
 using System.Collections.Generic;
 using RalveLin.Curve2D;
-using RalveLin.Shapes.Border;
+using static RalveLin.Shapes.Border;
 
 namespace RalveLin.GeoObject
 {

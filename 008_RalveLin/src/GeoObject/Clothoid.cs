@@ -311,6 +311,13 @@ namespace RalveLin.GeoObject
         }
 
         public override UserInterface.IPropertyEntry? GetShowProperties(IFrame frame) => new ClothoidProperties(this, frame);
+        /// <summary>
+        /// The property entries of the attributes (layer, colour, line width, line pattern) of this clothoid.
+        /// </summary>
+        internal UserInterface.IPropertyEntry[] GetAttributeProperties(IFrame frame)
+        {
+            throw new NotImplementedException();
+        }
         private sealed class ClothoidProperties : UserInterface.PropertyEntryImpl
         {
             private readonly UserInterface.IPropertyEntry[] entries;

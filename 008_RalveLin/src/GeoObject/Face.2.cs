@@ -665,7 +665,7 @@ namespace RalveLin.GeoObject {
                                 needsParameter = false;
                             }
                         }
-                        if (needsParameter && edge.Curve3D is RalveLin.Curve3D.SurfaceCurve surfaceCurve) {
+                        if (needsParameter && edge.Curve3D is RalveLin.GeoObject.SurfaceCurve surfaceCurve) {
                             double roughParameter = parameter;
                             if ((surfaceCurve.PointAt(1.0 - roughParameter) | surfacePoint)
                                 < (candidate | surfacePoint)) {
@@ -714,7 +714,7 @@ namespace RalveLin.GeoObject {
                         double exactParameter;
                         try {
                             double roughParameter = parameter;
-                            if (edge.Curve3D is RalveLin.Curve3D.SurfaceCurve surfaceCurve) {
+                            if (edge.Curve3D is RalveLin.GeoObject.SurfaceCurve surfaceCurve) {
                                 if ((surfaceCurve.PointAt(1.0 - roughParameter) | surfacePoint)
                                     < (surfaceCurve.PointAt(roughParameter) | surfacePoint)) {
                                     roughParameter = 1.0 - roughParameter;

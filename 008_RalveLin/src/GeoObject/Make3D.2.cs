@@ -1,5 +1,4 @@
 using RalveLin.Curve2D;
-using RalveLin.Execution;
 using RalveLin.Shapes;
 using System;
 using System.Collections.Generic;
@@ -663,7 +662,7 @@ namespace RalveLin.GeoObject
                 // Paths with a reliable plane are left to the planar sweep; this only applies to
                 // non-planar paths whose joints are tangent-continuous, including the closing
                 // joint.
-                if (along.GetPlanarState() == RalveLin.PlanarState.UnderDetermined) return false;
+                if (along.GetPlanarState() == RalveLin.GeoObject.PlanarState.UnderDetermined) return false;
                 GeoVector ignoredNormal;
                 if (GeneralSweptCurve.TryGetReliablePlanarNormal(along, out ignoredNormal)) return false;
             }

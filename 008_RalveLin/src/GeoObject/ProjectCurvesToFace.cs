@@ -1,7 +1,6 @@
 using System;
 using System.Linq;
 using RalveLin.Shapes;
-using RalveLin.Operation;
 
 #nullable disable
 namespace RalveLin.GeoObject

@@ -563,7 +563,7 @@ namespace RalveLin.GeoObject
                 if (i != 0) { newFace.CopyAttributes(plane); surfaces[newFace] = plane.Surface.Clone(); originals[newFace] = plane; }
                 loops[newFace] = new List<List<Use>> { outlines[i].ring };
                 foreach (var hole in components.Where(c => c.area < 0))
-                    if (outlines[i].border.GetPosition(plane.Surface.PositionOf(hole.ring[0].Start.Position)) == BorderPositionEnum.Inside)
+                    if (outlines[i].border.GetPosition(plane.Surface.PositionOf(hole.ring[0].Start.Position)) == Border.Position.Inside)
                     {
                         Check(assigned.Add(hole.ring), "ambiguous hole owner");
                         loops[newFace].Add(hole.ring);

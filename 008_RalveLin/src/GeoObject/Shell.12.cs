@@ -1,10 +1,7 @@
-using RalveLin.Core;
 using RalveLin.Curve2D;
-using RalveLin.GeoObject.Enum;
 using Math = System.Math;
 using MathNet.Numerics.LinearAlgebra.Factorization;
-using RalveLin.Shapes.Base;
-using RalveLin.Shapes.Border;
+using static RalveLin.Shapes.Border;
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -173,8 +170,8 @@ namespace RalveLin.GeoObject
                 try
                 {
                     GeoPoint2D uv = curve.PointAt(parameters[i]);
-                    Position position = face.Area.GetPosition(uv, areaTolerance);
-                    if (position == Position.Outside)
+                    RalveLin.Shapes.Border.Position position = face.Area.GetPosition(uv, areaTolerance);
+                    if (position == RalveLin.Shapes.Border.Position.Outside)
                     {
                         return false;
                     }

@@ -3,19 +3,15 @@ using System.Collections.Generic;
 using System.Drawing;
 using System.Text.Json;
 using System.Runtime.Serialization;
-using RalveLin.GeoObject.STL;
 using RalveLin.Shapes;
 using RalveLin.Attribute;
 using static System.Net.Mime.MediaTypeNames;
 using System.Collections.Concurrent;
 using RalveLin.Actions;
-using RalveLin.GeoObject.Gem;
 using RalveLin.Curve2D;
 using Line2D = RalveLin.Curve2D.Line2D;
-using Shapes;
-using ACadSharp.Blocks;
 using Svg.DataTypes;
-using RalveLin.Plane;
+using static RalveLin.Plane;
 
 
 namespace RalveLin.GeoObject

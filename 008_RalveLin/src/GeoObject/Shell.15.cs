@@ -1,5 +1,3 @@
-using RalveLin.Algo;
-using RalveLin.Topo;
 using System;
 using System.Collections.Generic;
 using System.Linq;

@@ -2,9 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Runtime.Serialization;
 using System.Collections.Concurrent;
-using RalveLin.GeoObject.SurfaceInternal;
 using RalveLin.Attribute;
-using RalveLin.NurbsInternal;
 
 namespace RalveLin.GeoObject
 {

@@ -3,10 +3,9 @@ using System.Collections.Generic;
 using System.Runtime.Serialization;
 using RalveLin;
 using RalveLin.Attribute;
-using RalveLin.Operation;
 using RalveLin.Curve2D;
 using RalveLin.Shapes;
-using RalveLin.Surfaces;
+using RalveLin.GeoObject;
 
 namespace RalveLin.GeoObject
 {

@@ -4,7 +4,6 @@ using System.Linq;
 using System;
 using System.Runtime.Serialization;
 using RalveLin.Attribute;
-using RalveLin.DoubleExt;
 
 namespace RalveLin.GeoObject
 {

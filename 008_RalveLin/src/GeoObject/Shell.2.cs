@@ -1,5 +1,5 @@
 using RalveLin.Curve2D;
-using RalveLin.GeoObject.Surfaces;
+using System.Runtime.Serialization;
 using System;
 using System.Collections.Generic;
 using System.Linq;

@@ -2,16 +2,11 @@
 
 using RalveLin.Attribute;
 using RalveLin.Curve2D;
-using RalveLin.UI;
 using MathNet.Numerics.LinearAlgebra.Double;
-using StepParser.Entities;
-using StepParser.Interpreter;
-using StepParser.Parsers;
 using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Runtime.Serialization;
-using static RalveLin.DebugFlags;
 
 namespace RalveLin.GeoObject
 {

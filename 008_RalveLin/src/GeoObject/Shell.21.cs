@@ -2,10 +2,8 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using RalveLin.Attribute;
-using RalveLin.Algorithm;
 using System.Runtime.Serialization;
 using RalveLin.Curve2D;
-using RalveLin.Mathematics;
 using RalveLin.Shapes;
 
 namespace RalveLin.GeoObject

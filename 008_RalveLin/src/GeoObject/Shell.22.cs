@@ -2,7 +2,6 @@ using Microsoft.Win32;
 
 using RalveLin.Actions;
 using RalveLin.Curve2D;
-using RalveLin.DebugView;
 
 using System;
 using System.Collections.Generic;

@@ -1,19 +1,13 @@
-using RalveLin.Curve3D;
+using RalveLin.GeoObject;
 using RalveLin.Curve2D;
-using RalveLin.Surfaces;
+using RalveLin.GeoObject;
 using RalveLin.Attribute;
 using System;
 using System.Collections.Generic;
 using System.Runtime.Serialization;
-using IxviToUtility;
-using static IxviToUtility.PerformanceCounterHelper;
-using RalveLin.Geometry;
 using MathNet.Numerics;
 using System.Linq;
 using System.Text.Json.Serialization;
-using static RalveLin.GeoObject.IxviToStepInterfaceCaptureLog;
-using static RalveLin.GeoObject.IxviToObjectTracker;
-using RalveLin.Geometry.Triangulation;
 namespace RalveLin.GeoObject
 {
     /// <summary>

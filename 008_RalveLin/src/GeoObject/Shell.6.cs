@@ -1,4 +1,3 @@
-using RalveLin.Geom;
 
 using System;
 using System.Collections.Generic;
@@ -7,7 +6,6 @@ using System.Linq;
 using System.Runtime.Serialization;
 using RalveLin.Curve2D;
 using RalveLin.Shapes;
-using RalveLin.Exchange;
 using RalveLin.Attribute;
 
 namespace RalveLin.GeoObject

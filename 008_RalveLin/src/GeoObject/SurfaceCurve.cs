@@ -680,6 +680,20 @@ namespace RalveLin.GeoObject
             InvalidateSecondaryData();
         }
 
+        /// <summary>
+        /// The bounding cube of points sampled at the base points and between them.
+        /// </summary>
+        public override BoundingCube GetBoundingCube()
+        {
+            BoundingCube res = BoundingCube.EmptyBoundingCube;
+            double[] basePoints = GetBasePoints();
+            for (int i = 0; i < basePoints.Length; i++)
+            {
+                res.MinMax(PointAt(basePoints[i]));
+                if (i > 0) res.MinMax(PointAt((basePoints[i - 1] + basePoints[i]) / 2.0));
+            }
+            return res;
+        }
         protected override double[] GetBasePoints()
         {
             // Inflection points plus fixed quarter points, sorted; duplicates are kept.

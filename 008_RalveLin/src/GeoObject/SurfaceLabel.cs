@@ -1,4 +1,5 @@
 using System.Drawing.Drawing2D;
+using System.IO;
 
 namespace RalveLin.GeoObject;
 
@@ -65,7 +66,7 @@ public sealed class SurfaceLabel : IJsonSerialize
         GeoVector wv = width * (Math.Cos(rad) * e1 + Math.Sin(rad) * e2);
         GeoVector hv = height * (-Math.Sin(rad) * e1 + Math.Cos(rad) * e2);
         SurfaceLabel result = new() { Center = p, XAxis = Param(wv), YAxis = Param(hv), Width = width, Height = height,
-            RotationDegrees = rotationDegrees, Text = text, ImageName = hasImage ? Path.GetFileName(imagePath) : null,
+            RotationDegrees = rotationDegrees, Text = text, ImageName = hasImage ? System.IO.Path.GetFileName(imagePath) : null,
             FontName = fontName, ColorArgb = colorArgb };
         // The sum of the absolute axis components is the label's extent along a periodic
         // direction; reaching a full period would make the label overlap itself after wrapping.
@@ -80,7 +81,7 @@ public sealed class SurfaceLabel : IJsonSerialize
 
     static System.Drawing.Bitmap ReadImage(string path)
     {
-        if (!Path.IsPathFullyQualified(path)) throw new ArgumentException("画像には絶対パスを指定してください。");
+        if (!System.IO.Path.IsPathFullyQualified(path)) throw new ArgumentException("画像には絶対パスを指定してください。");
         using var image = System.Drawing.Image.FromFile(path);
         if ((long)image.Width * image.Height > 64000000) throw new ArgumentException("画像は6400万画素以下にしてください。");
         // Downscales so that the longer side is at most 2048 px; for example 4096x1024 becomes

@@ -1,10 +1,7 @@
 using ACadSharp;
-using RalveLin.Config;
-using RalveLin.Surfaces;
+using RalveLin.GeoObject;
 using System.Text.Json;
 
-using RalveLin.ScreenProjection;
-using RalveLin.Media;
 
 namespace RalveLin.GeoObject
 {

@@ -1,5 +1,6 @@
 using System;
 using RalveLin.GeoObject;
+using Point = RalveLin.GeoObject.Point;
 
 namespace RalveLin.Jww
 {

@@ -4,6 +4,7 @@ using System.Drawing;
 using System.IO;
 using System.Linq;
 using RalveLin.GeoObject;
+using Point = RalveLin.GeoObject.Point;
 
 namespace RalveLin.Jww;
 

@@ -255,5 +255,19 @@ namespace RalveLin.SheetMetal
             SheetMetalOperations.ValidateSolid(piece);
             return piece;
         }
+        /// <summary>
+        /// The material face of the panel beside this bend on the given side (true: outer side).
+        /// </summary>
+        internal Face PanelFace(bool outerSide)
+        {
+            throw new NotImplementedException();
+        }
+        /// <summary>
+        /// The outer (true) or inner cylindrical material face of this bend.
+        /// </summary>
+        internal Face OuterFace(bool outer)
+        {
+            throw new NotImplementedException();
+        }
     }
 }

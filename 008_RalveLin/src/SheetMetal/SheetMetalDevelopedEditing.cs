@@ -635,5 +635,13 @@ namespace RalveLin.SheetMetal
             }
             return true;
         }
+        /// <summary>
+        /// The developed (flat) solid with the borders of the bend regions of the part as edges, so that
+        /// the regions can be picked and edited one by one.
+        /// </summary>
+        internal static Solid WithRegionEdges(Solid developed, SheetMetalPart part)
+        {
+            throw new System.NotImplementedException();
+        }
     }
 }

@@ -77,7 +77,7 @@ internal static class SheetMetalLoftMachining
     {
         SheetMetalRollData roll = part.Roll; double t = part.Rules.Thickness, k = part.Rules.KFactor;
         List<Patch> result = [];
-        if (roll.FormingMode == SheetMetalForming.Roll && roll.LoftKind != SheetMetalLoftKind.Truncated)
+        if (roll.FormingMode == SheetMetalFormingMode.Roll && roll.LoftKind != SheetMetalLoftKind.Truncated)
         {
             SheetMetalLoft.Mesh mesh = SheetMetalLoft.Layout(roll);
             GeoPoint[] inside = SheetMetalLoft.Offset(mesh, mesh.Points, -k * t), outside = SheetMetalLoft.Offset(mesh, mesh.Points, (1 - k) * t);

@@ -1,8 +1,6 @@
-using Surfaces = RalveLin.Surfaces;
+using Surfaces = RalveLin.GeoObject.Surfaces;
 using RalveLin.GeoObject;
-using RalveLin.PlatformService;
 using RalveLin.Curve2D;
-using DoubleNumerics;
 
 namespace RalveLin.SheetMetal;
 

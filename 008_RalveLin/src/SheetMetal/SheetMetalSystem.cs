@@ -1,9 +1,4 @@
-using C3D.Json;
 using RalveLin.GeoObject;
-using RalveLin.Helpers;
-using IxviTo.Json;
-using JData;
-using RalveLin.GeoObjectOperations;
 using MathNet.Numerics.LinearAlgebra.Double;
 using MathNet.Numerics.LinearAlgebra;
 using MathNet.Numerics;
@@ -26,7 +21,6 @@ using System.Runtime.Serialization.Json;
 using System.Security.Cryptography;
 using System.Text.Encodings.Web;
 using System.Text.Json;
-using JsonSerialize;
 
 namespace RalveLin.SheetMetal
 {
@@ -204,7 +198,7 @@ namespace RalveLin.SheetMetal
         items.Take(13).All(v => v is double d && double.IsFinite(d)) &&
         items[13] is string mode && Enum.TryParse(mode, out ModOp.ModificationMode parsed) &&
         Enum.IsDefined(typeof(ModOp.ModificationMode), parsed))
-      { matrix = new ModOp(new JsonArray(items, null)); return true; }
+      { double[] m = items.Take(12).Cast<double>().ToArray(); matrix = new ModOp(m[0], m[1], m[2], m[3], m[4], m[5], m[6], m[7], m[8], m[9], m[10], m[11]); return true; }
       throw SheetMetalOperations.Error("InvalidData");
     }
 

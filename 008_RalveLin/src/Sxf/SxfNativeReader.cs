@@ -1,6 +1,8 @@
 using System.Diagnostics;
 using System.Text;
 using System.Text.Json;
+using System.IO;
+using Path = System.IO.Path;
 namespace RalveLin.Sxf;
 public static class SxfNativeReader
 {
@@ -19,7 +21,7 @@ public static class SxfNativeReader
         var token=linked.Token;
         try
         {
-            await using(var source=File.OpenRead(input.FullName)) await using(var target=File.Create(Path.Combine(folder,"input"+extension))) await source.CopyToAsync(target,token).ConfigureAwait(false);
+            using(var source=File.OpenRead(input.FullName)) using(var target=File.Create(Path.Combine(folder,"input"+extension))) await source.CopyToAsync(target,token).ConfigureAwait(false);
             // Size is checked again on the copy because the source file may have grown after the
             // first length check.
             if(new FileInfo(Path.Combine(folder,"input"+extension)).Length>MaximumInput) throw new InvalidDataException("SXFファイルのサイズが上限を超えました。");

@@ -1,0 +1,69 @@
+using System;
+
+namespace RalveLin.Actions
+{
+    public partial class Constr3DFaceRotate
+    {
+        /// <summary>
+        /// Topmost feedback: an arc around the rotation axis through the face centre that can be
+        /// dragged to change the angle.
+        /// </summary>
+        public class RotationGizmoFeedback : ITopmostFeedBack
+        {
+            private GeoPoint faceCenter, axisPoint;
+            private GeoVector faceNormal, axisDirection;
+            private double angle, faceSize;
+
+            public event FeedBackChangedDelegate FeedBackChangedEvent;
+
+            public bool Visible { get; private set; }
+
+            /// <summary>The point of the axis nearest to the face centre.</summary>
+            public GeoPoint Center
+            {
+                get
+                {
+                    double l2 = axisDirection * axisDirection;
+                    if (l2 == 0.0) return faceCenter;
+                    return axisPoint + (((faceCenter - axisPoint) * axisDirection) / l2) * axisDirection;
+                }
+            }
+
+            public void Set(GeoPoint faceCenter, GeoVector faceNormal, GeoPoint axisPoint, GeoVector axisDirection, double angle, double faceSize)
+            {
+                this.faceCenter = faceCenter;
+                this.faceNormal = faceNormal;
+                this.axisPoint = axisPoint;
+                this.axisDirection = axisDirection;
+                this.angle = angle;
+                this.faceSize = faceSize;
+                Visible = true;
+                FeedBackChangedEvent?.Invoke(this);
+            }
+
+            public void Hide()
+            {
+                if (!Visible) return;
+                Visible = false;
+                FeedBackChangedEvent?.Invoke(this);
+            }
+
+            /// <summary>A point of the arc on <paramref name="side"/> (+1/-1) at <paramref name="t"/> (0..1) of its sweep.</summary>
+            public GeoPoint ArcPoint(int side, double t)
+            {
+                throw new NotImplementedException();
+            }
+
+            public void PaintTo3D(IPaintTo3D paintTo3D)
+            {
+                throw new NotImplementedException();
+            }
+
+            public BoundingCube GetExtent()
+            {
+                if (!Visible) return BoundingCube.EmptyBoundingCube;
+                return new BoundingCube(faceCenter, Math.Max(faceSize, Precision.eps * 100.0));
+            }
+        }
+    }
+}

@@ -1,0 +1,52 @@
+using System;
+using System.Globalization;
+
+namespace RalveLin.Attribute
+{
+    /// <summary>
+    /// The project's line widths.
+    /// </summary>
+    [Serializable]
+    public class LineWidthList : AttributeList<LineWidth>
+    {
+        private bool currentByLayer;
+        private bool currentByBlock;
+
+        public bool CurrentByLayer
+        {
+            get => currentByLayer;
+            set { currentByLayer = value; if (value) currentByBlock = false; OnDidModify(); }
+        }
+
+        public bool CurrentByBlock
+        {
+            get => currentByBlock;
+            set { currentByBlock = value; if (value) currentByLayer = false; OnDidModify(); }
+        }
+
+        /// <summary>The line width with this name set to the given width; added when there is none.</summary>
+        public LineWidth CreateOrModify(string name, double width)
+        {
+            LineWidth found = Find(name);
+            if (found == null)
+            {
+                found = new LineWidth(name, width);
+                Add(found);
+            }
+            found.Width = width;
+            return found;
+        }
+
+        /// <summary>The first line width with this width and scaling; a new one (named after the width) when there is none.</summary>
+        public LineWidth CreateOrFind(double width, LineWidth.Scaling scaling)
+        {
+            LineWidth found = items.Find(item => item.Scale == scaling && Math.Abs(item.Width - width) < 1e-9);
+            if (found == null)
+            {
+                found = new LineWidth(width.ToString("0.###", CultureInfo.InvariantCulture) + " mm", width) { Scale = scaling };
+                Add(found);
+            }
+            return found;
+        }
+    }
+}

@@ -1,0 +1,1352 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using RalveLin.Curve2D;
+using RalveLin.GeoObject;
+using RalveLin.Shapes;
+using Wintellect.PowerCollections;
+
+namespace RalveLin
+{
+    using Path = RalveLin.GeoObject.Path;
+
+    public partial class BRepOperation : OctTree<BRepItem>
+    {
+        /// <summary>
+        /// The kind of Boolean operation (the constructors with two shells take it).
+        /// </summary>
+        public enum Operation
+        {
+            union,
+            intersection,
+            difference,
+            testonly
+        }
+
+        /// <summary>
+        /// What the two operands promise: closed volumes, or one of them may be an open auxiliary shell.
+        /// </summary>
+        [Flags]
+        public enum OperandContract
+        {
+            ClosedVolume = 0,
+            Shell1MayBeOpenAuxiliary = 1,
+            Shell2MayBeOpenAuxiliary = 2
+        }
+
+        /// <summary>
+        /// Where a face lies relative to the other operand.
+        /// </summary>
+        internal enum IxviToBRepFaceSide
+        {
+            Unknown,
+            Inside,
+            Outside,
+            Boundary
+        }
+
+        internal static class BRepRoundEdges
+        {
+            internal static ISurface ExtrudeArc(ICurve locus, GeoVector startDirection, GeoVector endDirection, double radius)
+            {
+                throw new NotImplementedException();
+            }
+        }
+
+        internal static class BoxedSurfaceEx
+        {
+            internal static bool NewtonCurveIntersection(ICurve curve, ISurface surface, BoundingRect uvExtent, ref GeoPoint startPoint, out GeoPoint2D uv, out double curveParameter)
+            {
+                throw new NotImplementedException();
+            }
+        }
+
+        /// <summary>
+        /// Connects the faces to shells: the faces are sewn along common edges (no second operand).
+        /// </summary>
+        public BRepOperation(IEnumerable<Face> faces)
+        {
+            multipleFaces = new List<Face>(faces);
+            operation = Operation.union;
+        }
+
+        /// <summary>
+        /// Clips a face by a shell: the result keeps the parts of the face inside the shell.
+        /// </summary>
+        public BRepOperation(Face toClip, Shell clipBy)
+            : this(Shell.FromFaces(toClip), clipBy, Operation.intersection)
+        {
+            operandContract = OperandContract.Shell1MayBeOpenAuxiliary;
+        }
+
+        public BRepOperation(Shell s1, Shell s2, Operation operation, bool dontCombineConnectedFaces = false)
+        {
+            shell1 = s1;
+            shell2 = s2;
+            this.operation = operation;
+            this.dontCombineConnectedFaces = dontCombineConnectedFaces;
+            operandContract = OperandContract.ClosedVolume;
+        }
+
+        public BRepOperation(Shell s1, Shell s2, Dictionary<Edge, Tuple<Face, Face>> knownIntersections, Operation operation, OperandContract operandContract)
+            : this(s1, s2, operation)
+        {
+            this.knownIntersections = knownIntersections;
+            this.operandContract = operandContract;
+        }
+
+        internal Shell AcceptCandidate(Shell p0, string p1, ref GeoPoint p02, ref GeoPoint p12, ref Face primaryFace, ref Face secondaryFace, ref double localPrecision, ref double sourceVolume, ref double volumeTolerance)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static Shell AcceptOrientedClosedShell(IEnumerable<Shell> sewn, out double p1)
+        {
+            throw new NotImplementedException();
+        }
+
+        private void AddFacesToIntersectionVertices(Face face1, Face face2, IntersectionVertex iv)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static bool ApplyExistingOverrunEndpointCut(IxviToAdaptiveFilletSection startSection, ICurve startCapCurve, string p2)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static Face BuildCut(double trimParameter, ref RailTrimContext context)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static double BuildTrimParameter(double outlineStart, double outlineEnd, ref RailTrimContext context)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool BuildVariablePathFilletSectionArc(ICurve curve, double sectionT, double radius, GeoVector floorOutwardDirection, GeoVector bossDirection, GeoVector floorNormal, double orientationSign, out Ellipse p7)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static GeoPoint CenterOfFaceVertices(Face floorFace)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static double cnq(Face face)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static void cny(GeoPoint firstContact, double p1, bool p2, ref aav a)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static bool coc(Edge p0, Edge p1, ref abe a)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool coe(Face owner, IEnumerable<Edge> component)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static void coi(Edge p0, double firstCurveParameter, double firstParameter, ref abx split)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static double coj(ICurve2D oldCurve, ref aby faceScope, ref abz edgeScope, ref aca directionScope)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal void combineEdges()
+        {
+            throw new NotImplementedException();
+        }
+
+        internal void combineVertices()
+        {
+            throw new NotImplementedException();
+        }
+
+        internal Dictionary<Face, Wintellect.PowerCollections.Set<Edge>> Common(Face face1, Face face2, ModOp2D inverse)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static Face CommonFace(Edge s, Face a)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static int CountSelectedRailSamples(Face firstCandidate, ref RailTrimContext context)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static double cqo(ICurve curve3D, ICurve curve3D2)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static void cqp(Vertex replacementStart, Vertex sharedStart, ref kk best)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool cra(Edge edge, Vertex topVertex)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static ICurve CreateAdaptiveCutCurveFromEndFace(Face commonFace, Face endFace0, GeoPoint position, GeoPoint common0, string p4)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static Face CreateAssociatedEndFaceBySplittingForIxviTo(Face endFace0, Face startCut0, Face startCut1, GeoPoint position, GeoPoint common0, GeoPoint other0, ICurve commonEdge0, string p7)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal void createEdgeFaceIntersections()
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static ISurface CreateExactSweptSurface(ICurve sweptPreviewPath)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal void createInnerFaceIntersections()
+        {
+            throw new NotImplementedException();
+        }
+
+        internal void createNewEdges()
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool CreateSupportFaceBetweenBoundaries(Face commonFace, IEnumerable<Edge> closedLoopRails, out SimpleShape directShape, out Face directExactBoundaryFace)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static ICurve crg(ICurve curve, bool reverse)
+        {
+          throw new NotImplementedException();
+        }
+
+        internal static double cua(double seed)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static double CurveSurfaceResidual(ICurve p0, ISurface surface)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool CutFaceAlongFilletSeam(Edge selected, Face primaryFace, Edge railPrimary, bool addedPrimary, GeoPoint contactPrimary)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static bool cwp(Vertex vertex1, Vertex endVertex, ref us state)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static double cwq(Face face, GeoPoint point)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static ICylinder cxk(Face cylinderFace)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool cxm(ISurface offsetSurface1, ISurface offsetSurface2, ISurface nextOffset, ref GeoPoint pointRef, ref GeoPoint2D wallRef, ref GeoPoint2D nextRef, ref GeoPoint2D otherRef)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static ICurve2D cxo(Edge oldRail, Face support)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static bool cya(Edge edge, ref ud incidence)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool cyb(Face face2, Edge edge)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static double cyc(Edge sectionEdge1, ref uf lookup)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static void cyd(IxviToFilletStripeData firstStripe, Edge firstJoint, Edge exactFirstSection)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static ICurve cye(ICurve firstSectionCurve, GeoPoint p1, GeoPoint p2)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static bool cyf(Face p0, GeoPoint p1, GeoPoint p2, out ICurve2D p3, out ICurve firstSegment, ref ue corner)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static Edge cyg(Face firstPatch1, GeoPoint p1, GeoPoint p2, ref ue corner)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static bool cyi(Face stripeFace, Edge firstJoint, Edge exactFirstSection, ref ue corner)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static Edge cyj(ICurve2D u0Left, ref uh composite)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static Edge dae(IxviToFilletStripeData firstStripe, Face commonPlane)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static Edge daf(IxviToFilletStripeData firstStripe, Face commonPlane)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static Edge dag(IxviToFilletStripeData firstStripe, Vertex firstVertex)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static GeoPoint dai(Edge firstSection, Face commonPlane)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static ICurve daj(Edge firstRail, GeoPoint firstContact, double p2, Face commonPlane)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static void dak(GeoPoint point, ref wg tolerances, ref wi rails, ref wj search)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static GeoPoint dal(Face support1, ref wk junction)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static GeoPoint dam(Face support1, ref wk junction)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static bool dan(IxviToFilletStripeData firstStripe, Edge firstSection, Face transitionFace, ICurve firstBoundary, out Edge sharedEdge, out string firstShareReason, ref wg tolerances)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static ICurve dao(IxviToFilletStripeData firstStripe, Edge firstSection)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static string DescribePoint(GeoPoint point)
+        {
+            return FormatPoint(point);
+        }
+
+        internal List<Face> Difference(Face sourceFace, Face toolFace, ModOp2D toolToSource, bool toolIsOpposite)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool DoesCollapseDuplicateGeneratedBoundary(Face fillet)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static double Dot(GeoVector first, GeoVector second)
+        {
+            return first.x * second.x + first.y * second.y + first.z * second.z;
+        }
+
+        public static List<Face> endpointCapFaces;
+
+        public static Dictionary<Face, List<SimpleShape>> endpointCuts;
+
+        internal static bool EnsurePocketWallVoidDirectionSideForIxviTo(ref GeoVector wallVoidDirection)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static ICurve ExactBoundaryCurve(Edge provisionalEdge, ICurve authoritativeCurve3D, double pairTolerance, ref string curveIntervalFailure)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static Shell ExistingChainTrace(string p0, bool traceExistingChain)
+        {
+            throw new NotImplementedException();
+        }
+
+        public static HashSet<Face> facesToReplace;
+
+        internal static Shell Fail(string message)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static Shell Fail(Action<string> trace, string p1)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static Shell FailExistingOverrun(string p0)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static Shell FailFilletTrace(bool trace, string p1)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal Face FindEndFace(GeoPoint p0, Shell sourceShell, Edge edgeToRound)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static Face FindEndFaceForFaceFillet(GeoPoint position)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static ICurve FindExactCurveOnFaceBetweenBoundaryEndpoints(Face stripeCommonReplacement, Edge stripeRail, GeoPoint p2, GeoPoint p3)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static void FindExactRailParameterOnSupport(Edge stripeRail, GeoPoint junctionEnd, out double junctionAttachmentParameter, out double junctionAttachmentResidual)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static Face FindFilletSurface(Face face)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static Face FindOpenEndFace(Edge selected, Vertex endpoint)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal void findOverlappingFaces()
+        {
+            throw new NotImplementedException();
+        }
+
+        private static Face FindRectangularNeighbourFace(Edge edge, Face face)
+        {
+          throw new NotImplementedException();
+        }
+
+        internal static bool FindSupportContact(Face primaryFace, GeoPoint center, double sectionRadius, out GeoPoint centerOnPrimary)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool FindTangentContactWithExactSupport(Edge selected, Face fillet, Face primaryFace, out GeoPoint contactPrimary)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static Edge FindTangentRailCrossingUniquePoint(Edge mixedEdge, Face mixedFillet, Face primaryFace)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static string Format(GeoPoint point)
+        {
+            return FormatPoint(point);
+        }
+
+        internal static string FormatPoint2DForIxviTo(GeoPoint2D point)
+        {
+            return point.x.ToString("G17") + "," + point.y.ToString("G17");
+        }
+
+        internal static string FormatUV(GeoPoint2D uv)
+        {
+            return uv.x.ToString("G17") + "," + uv.y.ToString("G17");
+        }
+
+        private static bool gav(Face commonPlane, Edge firstNeighbour, IxviToFilletStripeData firstStripe, ICurve curve3D, GeoPoint firstContact, GeoPoint pole, Edge firstCommonRail, out IxviToFilletStripeData firstTrimmed, out ICurve trimmedCurve, out GeoPoint trimmedPoint, out string firstTrimReason, GeoPoint? p11, GeoPoint? p12, object p13)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static List<List<Edge>> generateCycles(Wintellect.PowerCollections.Set<Edge> representativeEdgesForGraph, Face faceToSplit, double eps)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static double GetIntersectionParameterForIxviTo(double p0)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static Face GetOtherFace(Edge edge, Face commonFace)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool IsBoundaryDesignatedConvexFillet(Face primaryFace, Edge edge)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static string IsCalculationHelperRail(Edge calculationRail)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool IsCalculationOnlyFilletRail(Edge physicalReplacement)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static bool IsCombinableEndpointPlanarFace(Face face)
+        {
+          throw new NotImplementedException();
+        }
+
+        internal static string IsConstructionOnlyRail(Edge rail)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static bool IsConsumedTouchingEndPatch(Face face)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool IsExactConvexFilletCylinder(Face face, double radius, double tolerance)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool IsPointInFace(Face f, GeoPoint far)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool IsTangentAtEdgeVertex(Face p0, Vertex edgeVertex)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool IsToroidalWrapperEdge(Edge key)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal void IxviToAddEdgeToSplit(Edge bestEdge, Vertex vertex, double bestParameter)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static void IxviToAppendSweptCylinderClipInterval(GeneralSweptCurve swept, Face sweptFace, ICylinder cylinder, Face cylinderFace, IxviToSweptCylinderTrack track, IEnumerable<RalveLin.GeoPoint> points, IList<RalveLin.Vertex> originalVertices, int originalPointCount, IxviToSweptCylinderSample first, bool firstInside, IxviToSweptCylinderSample middle, bool middleInside, IEnumerable<IxviToSweptCylinderSegment> segments, double precision, ref List<IxviToSweptCylinderSample> currentSegment)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal bool IxviToBooleanResultVolumeFeasible(Shell shell, string stage)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal bool IxviToBoundaryEndsInsidePlanarUnion(Face source, Face otherFace, Edge boundary, Edge edge)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static ICurve IxviToBuildChangedStripeBoundaryLine(ISurface p0, GeoPoint polePoint, GeoPoint previousWall, string p3)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static NurbsSurface IxviToBuildExistingCylinderPiecewiseTransition(int intervals, Face existingCylinderFace, Face firstSupport, Face secondSupport, ICurve sourceUpper, ICurve2D upperPCurve, IEnumerable<GeoVector> endpointTangents, GeoVector outward, double transitionLength, double tolerance, Action<string> trace)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static NurbsSurface IxviToBuildExistingCylinderSmoothTransition(int samples, Face existingCylinderFace, Face firstSupport, Face secondSupport, ICurve sourceUpper, ICurve2D upperPCurve, IEnumerable<GeoVector> endpointTangents, GeoVector outward, double transitionLength, double tolerance, Action<string> trace)
+        {
+            throw new NotImplementedException();
+        }
+
+        public static string IxviToCalculationOnlyRailOrigin;
+
+        internal static double IxviToClampFilletParameter(double candidate, double p1, double p2)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal string IxviToConnectivityInfo(Wintellect.PowerCollections.Set<Face> candidateFaces, int p1)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static void IxviToConsoleWriteLine(string message)
+        {
+            Console.Error.WriteLine(message);
+        }
+
+        internal static int IxviToCountBadOrientedConnections(IEnumerable<Face> allFaces)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static List<Face> IxviToDirectFailure(string p0)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static void IxviToDumpOperationFaces(IEnumerable<Face> faces, string stage)
+        {
+          throw new NotImplementedException();
+        }
+
+        internal bool IxviToEdgeExistsInShell(Edge firstEdge, Shell referenceShell1, double tolerance)
+        {
+            throw new NotImplementedException();
+        }
+
+        private bool IxviToEdgesMatch(Edge p0, Edge openEdge, ref SewValues sewValues)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static GeoVector IxviToExistingCylinderEndTangent(Face p0, GeoPoint p1, GeoVector cylinderNormal, GeoVector outward, double tolerance)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal string IxviToFaceAuditSuffix(Face face, Shell shell1, Shell shell2)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal string IxviToFaceOrigin(Face face, Shell shell1, Shell shell2)
+        {
+          throw new NotImplementedException();
+        }
+
+        internal string IxviToFaceSetInfo(IEnumerable<Face> faces)
+        {
+          throw new NotImplementedException();
+        }
+
+        internal bool IxviToFindSmoothCylindricalEndpointChain(Edge firstEdge, Edge secondEdge, out GeoPoint cylinderBoundaryEnd1, out GeoPoint cylinderBoundaryEnd2, double tolerance)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool IxviToFitFaceBoundaryToCurveSupport(Edge edge, bool fixedU, int fixedIndex, Face opposite, out double supportResidual, ref double targetTolerance, ref double maximumRepairTolerance, ref GeoPoint[,] repairedPoles, ref double[,] repairedWeights)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal bool IxviToForeignFaceEndsInsidePlanarUnion(Face source, Face otherFace)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal bool IxviToHasSameIntersectionEdge(Face face1, Face face2, GeoPoint position, GeoPoint position2)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal bool IxviToLoopIsInsideOrientedLoop(IEnumerable<ICurve2D> sourceCurves, double p1, IEnumerable<ICurve2D> second)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool IxviToOldPlaneHasCylinderEndpoint(Face planeFace, Edge edge)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool IxviToParameterInsideCurveOrWithinPrecision(ICurve2D commonCurve, double commonParameter, double tolerance)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static GeoPoint[] IxviToPlaneCircleIntersections(ConstOrientedCircle candidateCircle, GeoVector commonPlaneInward, GeoPoint corner)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool IxviToPositiveResidual(double regularResidual)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool IxviToRebuildFaceBoundaryFromDescendingEdges(Face face, IEnumerable<Edge> p1)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool IxviToScoreLoopDirections(Face face, IEnumerable<Edge> loop, double localTolerance, bool firstForward, out bool[] forwardAlternative, out int forwardDiscontinuities, out double forwardGap)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static GeoPoint IxviToSectionBoundaryContact(IEnumerable<GeoPoint> extrusionIntersections, ISurface extrusion, GeoPoint2D cornerUv, double precision)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool IxviToShellHasConsistentUMinusVPlus(Shell candidateShell)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static void IxviToTraceCoonsBoundaryCurveProbe(string p0, CoonsBoundarySurface primaryCoons, Edge edge, double geometricTolerance, Action<string> trace)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal void IxviToTraceFaceSetAudit(string p0, Wintellect.PowerCollections.Set<Face> candidateFaces, Shell shell1, Shell shell2)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static void IxviToTraceLocalFilletRebuildShell(string p0, Shell candidateShell, ref IxviToPlanePlaneLocalFilletCandidate candidate)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static bool IxviToTransitionSectionAndResidual(double parameter, out GeoPoint[] section, out double residual, ref VertexChamferSupport_d a)
+        {
+            throw new NotImplementedException();
+        }
+
+        public static string IxviToTruncatedRailLineageOrigin;
+
+        internal void IxviToTryAddSortedSplitVertex(SortedList<double, RalveLin.Vertex> splitPoints, double parameter, Vertex endpoint, double minimumSplitParameter)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool IxviToTryAppendLocalDualSurfaceIntersectionSegment(ISurface surface1, BoundingRect bounds1, ISurface surface2, BoundingRect bounds2, IList<RalveLin.GeoPoint> points, IList<RalveLin.GeoPoint2D> uvPoints1, IList<RalveLin.GeoPoint2D> uvPoints2, ICurve2D sameParameterOnFirst, ICurve2D sameParameterOnSecond, ICurve globalCurve, IEnumerable<double> sharedParameters, double tolerance, int index, int segmentEnd, IEnumerable<ICurve> segments, IEnumerable<ICurve2D> segmentPCurves1, IEnumerable<ICurve2D> segmentPCurves2, ref double maximumResidual1, ref double maximumResidual2)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool IxviToTryAssignMatchingFaceEdge(IEnumerable<Face> candidates, ICurve boundary, ISurface surface, ICurve2D boundaryOnSurface, string label, out Edge edge, out Face face)
+        {
+          throw new NotImplementedException();
+        }
+
+        internal static bool IxviToTryBuildDuplicateCoplanarShell(IEnumerable<Face> faces, IEnumerable<Tuple<int, int, double>> duplicatePairs, bool p2, out Shell cleaned)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal bool IxviToTryBuildSweptCylinderTracks(Face face1, Face face2, bool face1Cylinder, Face cylinderFace, Face sweptFace, ICylinder cylinder, GeneralSweptCurve sweptCurve, IEnumerable<RalveLin.GeoPoint> points, object p8, out ICurve[] curves3d, out ICurve2D[] curvesOnFace1, out ICurve2D[] curvesOnFace2, out double[,] params3d, out double[,] params2dFace1, out double[,] params2dFace2, out GeoPoint2D[] paramsuvsurf1, out GeoPoint2D[] paramsuvsurf2, double precision)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool IxviToTryFindCurve2DMember(IEnumerable<ICurve2D[]> loops, Edge commonStoredBoundary, out int commonLoop, out int commonIndex, out double commonError)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool IxviToTryGetRailOrigin(ICurve curve3D, out string origin)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static bool IxviToTryGetSweptCylinderTrackPointParameters(GeneralSweptCurve swept, Face sweptFace, ICylinder cylinder, Face cylinderFace, IEnumerable<IxviToSweptCylinderSample> segmentSamples, ICurve sharedCurve, ICurve2D secondaryCurve, ICurve2D tertiaryCurve, GeoPoint p8, Vertex p9, double precision, out IxviToSweptCylinderCurvePoint contact)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static bool IxviToTryMakeFaceParameterCurve(Face ruledFace, ICurve repairedCurve3D, out ICurve2D repairedOnRuled, ref GeometricTolerance tolerance)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool IxviToTryMeasureBoundaryCurveAgainstCurve(ICurve rebound, ICurve curve3D, out ICurve firstNormalized, out double railTrim)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool IxviToTryMeasureBoundaryCurveSample(Edge edge, Face support, ICurve curve3D, out double afterResidual)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static bool IxviToTryMeasureBoundaryParameterDrift(Face transition, ICurve2D oldChord, ICurve2D newChord, ICurve2D repaired, out double preTransferParameterDrift, ref GeometricTolerance tolerance)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static bool IxviToTryMeasureCandidateContainment(ICurve repairedCurve3D, Face ruledFace, out double preCilipParameterDrift, ref GeometricTolerance tolerance)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool IxviToTryOldAssignMatchingFaceEdge(IEnumerable<Face> planeRetained, ICurve fillet1ProjectedBoundary, ISurface surface, string p3, int p4, out Edge planeRailFilletEdge, out Face planeRailFilletFace)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool IxviToTryRequireComplementaryPair(Face planeRailSupportFace, Edge planeRailSupportEdge, Face probeFace, Edge probeEdge, ICurve upperBoundary, string p5, out bool filletEndReverse)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool IxviToVerifyAssignedFaceEdgePair(Face planeRailSupportFace, Edge planeRailSupportEdge, Face planeRailFilletFace, Edge planeRailFilletEdge, ICurve upperBoundary, string p5)
+        {
+            throw new NotImplementedException();
+        }
+
+        public Dictionary<Edge, Dictionary<Face, (ICurve2D curve2D, bool forward)>> knownSupportPCurves;
+
+        internal static void LogRound(string p0)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static Face MakeAdaptiveCutCurveReplacementForFace(Face commonFace, Face endFace0, GeoPoint position, GeoPoint common0)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static Ellipse MakeArcOnSphere(GeoPoint sphereCenter, GeoPoint arcStart, GeoPoint arcEnd, GeoVector along)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static ICurve2D MakeFaceReplacementCurve2DForChamferRoundForIxviTo(Face face, Func<IxviToAdaptiveFilletSection, GeoPoint> tangentOf, GeoPoint start, GeoPoint end, string label)
+        {
+          throw new NotImplementedException();
+        }
+
+        internal static Face MakeFilletedCornerShereFace(IEnumerable<Ellipse> cornerArcs)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static Face MakeParallelCap(IEnumerable<GeoPoint> primaryCut)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static Face MakeSplinePocketFaceOnPlainSurface(GeoPoint sphereCenter, ICurve p1, GeoVector p2)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static GeoPoint MidPoint(GeoPoint startPoint, GeoPoint endPoint)
+        {
+            return new GeoPoint((startPoint.x + endPoint.x) / 2.0, (startPoint.y + endPoint.y) / 2.0, (startPoint.z + endPoint.z) / 2.0);
+        }
+
+        internal static int PathCurveFilletIntervalCountForIxviTo(ICurve curve, ref GeoVector bossDirection, ref GeoVector floorNormal, double radius, double orientationSign)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static double PCurveEndpointError(Face filletFace, ICurve2D filletPCurve, Edge provisionalEdge)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool PCurveMatchesVertices(Face filletFace, ICurve2D filletPCurve, Edge provisionalEdge, double pairTolerance)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static double PCurveResidual(Face filletFace, ICurve2D preservedFilletPCurve, ICurve exactBoundary)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool PreferOtherSupportForEndSections()
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static ICurve2D ProjectFaceChamferTransitionCurveToFillet(ICurve commonReplacementCurve3d, GeoPoint common0, GeoPoint common1, GeoPoint2D uvCommon0, GeoPoint2D uvCommon1, string p5)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static void ReapplyEveryConstructionOnlyRailWatermark(string p0)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static Edge RebuildJunctionSectionOnSharedSurface(ICurve sectionA)
+        {
+            throw new NotImplementedException();
+        }
+
+        public static Shell rebuilt;
+
+        internal static bool RefineStationIntersection(ISurface offsetSurface1, ISurface offsetSurface2, ISurface stationPlane, ref GeoPoint center, ref GeoPoint2D uvFirst, ref GeoPoint2D uvSecond, ref GeoPoint2D uvPlane)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static void RegisterCurvedJunctionSupportRails()
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static Shell Reject(string p0)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static Shell RejectConcaveWall(string p0)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static Shell RejectConsumedStrip(string p0)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal void removeIdenticalOppositeFaces()
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool ReplaceCoveredFaceWithJunction(Face sourceFace, Face planarWorking, IEnumerable<Edge> chain, out Face updated, object p4)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal bool ReplaceEndCap(Face endFace, GeoPoint point, GeoPoint arcStart, GeoPoint arcEnd, ICurve sectionArc, out Face startCap, out string reason)
+        {
+          throw new NotImplementedException();
+        }
+
+        internal static bool ReplacePlanarEndpointBoundary(Face clone, GeoPoint item1, ICurve item2, out Face endpointCutFace, bool p4)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal Shell[] Result()
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool RetireConstructionOnlyEntityForOutput(Face retiredPatch, string p1)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static void RetirePublicWatermarkOnlyEdgeTransaction(string p0)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool SameEdge(Edge edge, Edge source, double tolerance)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal bool SameOrPartialEdge(Edge open, Edge container, double tolerance)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static Shell SelectLocalResultShell(IEnumerable<Shell> p0, string p1, out double resultScore)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static Shell SewExactKnownClosedFaces(IEnumerable<Face> faces)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal bool ShareRoundBoundary(Face startCap, ICurve sectionArc, Edge p2)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool ShareTransitionBoundary(Face stripe, Face transitionFace, ICurve previousOblique, out string failure)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static GeoPoint Shifted(GeoPoint startPoint)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool ShouldEmitOnOutput(Edge edge)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static bool ShouldRetireEntirePatchForFinalProvenance(Face face)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static (Shell[] upperpanel, Shell[] mainpanel) SplitByFaces(Shell shell, IEnumerable<Face> allfaces)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static (Shell[] positivePieces, Shell[] negativePieces) SplitByPlane(Shell candidate, Plane cutPlane)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal void splitEdges()
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static List<List<Edge>> SplitPlanarOutputRails(IEnumerable<Edge> activeSupportJunctionRails)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool SupportNeedsDirectJunctionReplacement(Edge selected, Face support)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static void Trace(string p0, ref LocalRoundContext context)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static void TraceAssemblyStage(string p0)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static void TraceExistingOverrunStage(string p0)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static Shell TraceFallback(string p0)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static void TraceFilletStep(string p0)
+        {
+            throw new NotImplementedException();
+        }
+
+        public static bool traceRoundEdges;
+
+        private static ICurve2D TransitionStripPCurve(IxviToExistingCylinderEndTransition p0, bool p1, double p2)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static ICurve2D TransitionStripSidePCurve(IxviToExistingCylinderEndTransition p0, bool p1, bool p2)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static ICurve TrimRailBetweenContacts(Edge stripeRail, GeoPoint p1, GeoPoint p2)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool TryAddPocketFilletPatchFacesForBoundaryLoopsIxviTo(IEnumerable<Face> seedFaces, IEnumerable<Edge> openEdges, Plane patchPlane, double patchMeshTolerance, out List<Face> directPatchFaces)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool TryAlignOwnedCollapsedPCurve(ICurve2D exactOwnedReplacementPCurve)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool TryApproximateSurfaceSupportedCurveWithProjectedBoundary(GeoPoint sharedContactPoint, Face sharedFace, string p2, out GeoPoint sharedCylinderPoint, bool traceExistingEndpoint)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static Shell TryCreateAssociatedEndFacesAcrossFaceCrossingsForIxviTo(Face startAssociatedFace, Face endAssociatedFace, GeoVector p2, string p3)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static bool TryCutEdgeEndpointWithTrimTransitionsForIxviTo(IxviToAdaptiveFilletSection p0, ICurve topEndpointCurve, double localMoveTolerance, Dictionary<Face, List<SimpleShape>> endpointCuts, Dictionary<Face, List<SimpleShape>> endpointExtensions)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool TryDeleteCalculationRail(Edge calculationRail, object p1, IEnumerable<Face> p2, string p3)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static void TryExtractSectionDistanceResidual(GeoPoint candidateCenter, ICurve sectionSpine, GeoPoint candidateExtrusionPoint, out double alignment, out double residual)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool TryFindCompleteExistingCylinderEnd(Shell toRound, Edge edge, GeoPoint p2, out Face p3, out Edge p4, out Edge p5, out Edge p6, out Face p7)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool TryFindExactRailParameterOnSupport(Edge rail0, out double candidateParameter0, out double candidateContact0)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool TryFindExistingCylinderOldSupportHit(int index, GeoPoint pP, Face planeFace, Edge p3, bool alternateBoundaryHitRequested, out GeoPoint p5)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool TryFixedIsoparameter(bool preferUseRow, out double preferredStart, out double preferredEnd, out double preferredLow, out double preferredHigh, out double preferredResidual, out string preferred)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool TryGetBossFloorDirection(ICurve curve, out GeoVector floorDirection)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool TryGetCommonEndFaceFilletBoundarySection(Face endFace1, GeoVector edgeV12, GeoPoint common0, GeoPoint other0, ICurve commonEdge0, out GeoPoint common1, out GeoPoint other1, out ICurve commonEdge1, out ICurve2D commonCurve1)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool TryGetFaceFilletBoundarySection(Face endFace0, GeoPoint position, out GeoPoint common0, out GeoPoint other0, out ICurve commonEdge0, out ICurve2D commonCurve0)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool TryGetFinalPrimaryPCurveInterval(Edge edge, Face primaryFace, ICurve2D p2, bool p3, double bestStart, double bestEnd, ICurve bestExactCurve, out ICurve2D trimmedPrimary, out double primaryPCurveResidual)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool TryGetInwardDirectionOnAnyFace(Face planeFace, Edge edge, GeoPoint referenceCorner, GeoVector edgeVector, out GeoVector planeInward)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool TryGetInwardDirectionOnFace(Face primaryFace, Edge edge, GeoPoint probe, GeoVector axis, out GeoVector axisToFirst)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static bool TryGetJointParameter(GeoPoint p0, out double lowerJoint, ref GuideScope guide)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool TryGetPlanarEndFace(int planarEndIndex, Face existingCylinderFace, out Face planarEndFace)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool TryGetPlane(Face floorFace, out Plane floorPlane)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool TryGetRoundCornerFacesFromShell(Shell toRound, Edge edge, GeoPoint p2, out Face candidateExistingFace, out Face candidateSharedFace, out Face candidateOtherFace, out GeoVector candidateSharedInward, out GeoVector candidateOtherInward, out Edge candidateSharedBoundaryEdge, out Edge candidateExistingBoundaryEdge)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool TryMakeExistingFilletStripOrMountainFaceFromAnalyticSharedBoundaries(Face key, Dictionary<Edge, ICurve2D> value, out Face analyticReplacementFace)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool TryPlaneIsoparameter(bool preferUseRow, out double preferredStart, out double preferredEnd, out double preferredLow, out double preferredHigh, out double preferredResidual, out string preferred)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static Shell TryRebuildBySewing(bool connectOpenEdges)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static Shell TryRebuildBySplittingCutFaces()
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static Shell TryRebuildPocketFilletClosedShellFromSeedAndPatchFacesIxviTo(IEnumerable<Face> seedFaces, IEnumerable<Face> patchFaces, double patchMeshTolerance, Shell patchShell)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool TryRemapUnchangedBoundaryTopology(Face outputTopologyFace, IEnumerable<Face> compoundReplacementFaces, double unchangedBoundaryMatchTolerance, HashSet<Edge> deliberatelyRebuiltEdges)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool TryReplaceCalculationRailAndPromote(Edge rail, IEnumerable<Face> finalCandidateFaces, string p2, out Edge physicalReplacement)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool TryReplaceDirectCurvedJunctionSupport(Face support, out Face replacementFace)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool TryReplaceRollingChainSupportWithExactBoundary(Face support, out Face replacementFace)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool TryReplaceUnchangedBoundaryEdgeForOperation(Edge oldRetained, Face primaryCopy, IEnumerable<Face> primaryRetained, double unchangedBoundaryTolerance, HashSet<Edge> usedReplacementEdges)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static Shell TryReverseFacesForSharedOrientation(Shell candidateShell, bool p1)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static Shell TryRoundBossConcaveRetainedDirection(GeoVector floorDirection)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static Shell TryRoundBossConcaveVariableSectionDirection(GeoVector floorDirection, out double variableError)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static Shell TryRoundBossConvexRidgeWallDirection(GeoVector inward, out double forwardScore)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool TrySetExactBoundaryPCurves(ISurface p0, IEnumerable<(string Name, bool Forward)> p1, Dictionary<string, ICurve> boundaryCurves, out ICurve2D[] p3)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool TrySnapFilletTransitionTrimPointForIxviTo(Face face, GeoPoint newStart, GeoPoint2D startPoint, double precision, out GeoPoint2D snappedStartPoint)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static bool TrySplitSharedCurveAtSplitterEndpoints(Edge cut, out object _)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static bool TryUseCurrentPlanarBasePointForExistingFilletEndpoint(IxviToAdaptiveFilletSection p0, string p1, double radius, double localMoveTolerance, string p4, bool traceExistingChain, Dictionary<IxviToAdaptiveFilletSection, Face> planarEndpointFaces)
+        {
+            throw new NotImplementedException();
+        }
+
+        internal static Shell ValidateResult(Shell result)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static void IxviToTrace(string message)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static bool TryConnectOpenEdgePairsWithTolerance(Shell shell, double tolerance, bool allowSingleOpenEdgeCompletion, string operationName, bool requireConsistentInterval)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static bool TryConnectOpenEdgePairsWithTolerance(Shell shell, double tolerance, bool allowDifferentSurfaceOwners, Edge[] openEdges, bool repairApproximateSpline, bool enforceBestFitOrientation, bool requireComplexOwner, bool allowSameFaceSeams = true)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static int TrySharePcurveAuthoritativeOpenEdgesForIxviTo(List<Face> faces, double tolerance, bool trace, string diagnosticName, bool updateEdgeEndpointsFromVertices, bool requireBothFacesNonPlanar = false)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static Shell SewChamferFacesForIxviTo(List<Face> faces, string diagnosticName, bool repairSewnEdges, bool edgesAreUnambiguous = false)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static bool TryConnectBestOpenEdgePairsWithTolerance(Shell shell, double endpointTolerance, double curveTolerance, string diagnosticName, bool requireDistinctFaces, bool allowSameFaceSeams = false)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static Shell TryRebuildClosedShellForIxviTo(Shell sourceShell, bool useLocalTangentNormalization, bool recalcAndOrient = true)
+        {
+            throw new NotImplementedException();
+        }
+
+        private static bool TryOrderClosedSmoothCurvePathByGeometry(Edge[] edges, out Path path, bool reverseFaceNormal, bool allowPersistedLooseTangency = false)
+        {
+            throw new NotImplementedException();
+        }
+
+        /// <summary>
+        /// Rounds the edges of the shell with the radius (the state of the rounding is held by RoundEdgesState).
+        /// </summary>
+        internal static Shell RoundEdges(Shell toRound, Edge[] edges, double radius)
+        {
+            throw new NotImplementedException();
+        }
+    }
+}

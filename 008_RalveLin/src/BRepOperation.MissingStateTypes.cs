@@ -1,0 +1,819 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using RalveLin.Curve2D;
+using RalveLin.GeoObject;
+using RalveLin.Shapes;
+using Wintellect.PowerCollections;
+
+namespace RalveLin
+{
+    using Path = RalveLin.GeoObject.Path;
+
+    public partial class BRepOperation : OctTree<BRepItem>
+    {
+        private struct ExistingEndpointRebuild_r
+        {
+            public ICurve commonTransitionBoundary;
+
+            public GeoPoint[] corners;
+
+            public List<Edge> deliberatelyRebuiltEdges;
+
+            public Edge edge;
+
+            public double edgeLength;
+
+            public double exactBoundaryTolerance;
+
+            public Face existingCylinderFace;
+
+            public System.Diagnostics.Stopwatch existingEndpointStopwatch;
+
+            public double @extension;
+
+            public GeoVector fromPlaneToCylinderDirection;
+
+            public ICurve lowerTransitionBoundary;
+
+            public ICurve otherTransitionBoundary;
+
+            public double precision;
+
+            public GeoVector primaryInward;
+
+            public GeoVector secondaryInward;
+
+            public GeoVector selectedDirection;
+
+            public double tangentDistance;
+
+            public Shell toRound;
+
+            public bool traceExistingEndpoint;
+
+            public ICurve upperTransitionBoundary;
+        }
+
+        private struct LastTransitionRebuild_r
+        {
+            public Edge bestBoundary;
+
+            public Face bestFace;
+        }
+
+        private struct VertexChamferSupport_d
+        {
+            public Face firstSupport;
+
+            public GeoVector outward;
+
+            public Face secondSupport;
+
+            public double tolerance;
+
+            public Action<string> trace;
+
+            public double transitionLength;
+        }
+
+        private struct VertexChamfer_d
+        {
+            public List<Face> cornerFaces;
+
+            public bool traceCorner;
+        }
+
+        private class aag
+        {
+            public Dictionary<Edge, ICurve2D> exactSupportPCurves;
+
+            public Face supportFace;
+        }
+
+        private struct aai
+        {
+            public GeoPoint corner;
+
+            public Face face;
+        }
+
+        private struct aas
+        {
+            public double containingRailTolerance;
+
+            public List<Face> rollingStripeFaces;
+        }
+
+        private struct aav
+        {
+            public double bestLength;
+
+            public List<Tuple<Edge, bool>> bestPath;
+
+            public Edge[] boundaryEdges;
+
+            public double connectionTolerance;
+
+            public List<Tuple<Edge, bool>> currentPath;
+
+            public GeoPoint secondContact;
+
+            public double sourceMatchTolerance;
+
+            public Edge sourceRail;
+
+            public HashSet<Edge> used;
+        }
+
+        private struct aax
+        {
+            public KeyValuePair<Edge, Tuple<Face, Face>> item;
+        }
+
+        private struct abe
+        {
+
+        }
+
+        private struct abi
+        {
+            public Dictionary<ICurve, RalveLin.GeoPoint[]> coarsePoints;
+        }
+
+        private class abk
+        {
+            public Edge[] component;
+
+            public abc guh;
+
+            internal void guj()
+            {
+                throw new NotImplementedException();
+            }
+
+            public ISurface originalSurface;
+
+            public Face owner;
+
+            public ICurve2D[] savedCurves;
+
+            public bool[] savedForward;
+
+            public Edge[][] savedHoles;
+
+            public Edge[] savedOutline;
+
+            public Vertex[] savedVertex1;
+
+            public Vertex[] savedVertex2;
+        }
+
+        private class abv
+        {
+            public Face face;
+
+            public abc gvf;
+
+            internal bool gvg(Edge edge, out double originalResidual)
+            {
+                throw new NotImplementedException();
+            }
+        }
+
+        private struct abx
+        {
+            public GeoPoint2D crossingUv;
+
+            public Vertex crossingVertex;
+
+            public Face cylinderFace;
+
+            public int cylinderFaceIndex;
+
+            public GeoPoint surfacePoint;
+        }
+
+        private class aby
+        {
+            public Face repairFace;
+        }
+
+        private class abz
+        {
+            public Edge repairEdge;
+        }
+
+        private class aca
+        {
+            public bool forward;
+        }
+
+        private struct kk
+        {
+            public Edge bestBoundary;
+
+            public Face bestFace;
+        }
+
+        private struct kl
+        {
+            public ICurve exactCurve;
+        }
+
+        private struct km
+        {
+            public List<Edge> orderedOpenEdges;
+
+            public double patchBoundaryTolerance;
+
+            public Face patchFace;
+        }
+
+        private struct kz
+        {
+            public List<string> keys;
+
+            public List<(string key, bool sameDirection)> path;
+
+            public GeoPoint startPoint;
+
+            public HashSet<string> used;
+        }
+
+        private struct om
+        {
+            public GeoPoint corner;
+
+            public Face endFace;
+
+            public PlaneSurface endPlane;
+        }
+
+        private struct oo
+        {
+            public double planeTolerance;
+        }
+
+        private struct oq
+        {
+            public Face supportFace;
+        }
+
+        private struct os
+        {
+            public double pointTolerance;
+
+            public List<RalveLin.GeoPoint2D> uvPoints;
+        }
+
+        private struct ot
+        {
+            public string label;
+        }
+
+        private struct ou
+        {
+            public PlaneSurface candidatePlane;
+        }
+
+        private struct qo
+        {
+            public Face fillet;
+
+            public Face primaryFace;
+
+            public RollingBallFilletSurface rolling;
+
+            public Face secondaryFace;
+
+            public double v0;
+
+            public double v1;
+        }
+
+        private struct qv
+        {
+            public bool moreThreeCornerTopology;
+        }
+
+        private struct qy
+        {
+            public ISurface ts;
+        }
+
+        private struct rb
+        {
+            public double axialPlaneVariable;
+
+            public bool verticalFixedU;
+        }
+
+        private struct rd
+        {
+            public Edge edge;
+
+            public GeoVector edgeDirection;
+        }
+
+        private struct rf
+        {
+            public double sharedBoundaryPrecision;
+        }
+
+        private struct rp
+        {
+            public GeoVector sourceDirection;
+
+            public double strictTolerance;
+        }
+
+        private struct sb
+        {
+            public List<RalveLin.GeoPoint2D> firstUV;
+
+            public List<RalveLin.GeoPoint> points;
+
+            public List<RalveLin.GeoPoint2D> secondUV;
+        }
+
+        private struct se
+        {
+            public ToroidalSurface torus;
+        }
+
+        private struct sg
+        {
+            public GeoPoint sphereCenter;
+        }
+
+        private struct sm
+        {
+            public GeoPoint jointCenter;
+        }
+
+        private struct tf
+        {
+            public List<double> centerParameters;
+
+            public List<RalveLin.GeoPoint> centers;
+
+            public double residualTolerance;
+
+            public BoundingRect searchBounds1;
+
+            public BoundingRect searchBounds2;
+
+            public List<RalveLin.GeoPoint2D> uvOnFirst;
+
+            public List<RalveLin.GeoPoint2D> uvOnSecond;
+        }
+
+        private struct th
+        {
+            public ISurface nextBase;
+
+            public bool nextDefinesSeam;
+
+            public ISurface nextOffset;
+
+            public ICurve2D seamOnNext;
+
+            public ICurve2D seamOnWall;
+
+            public ISurface wallBase;
+        }
+
+        private struct tj
+        {
+            public double jointTolerance;
+
+            public ICurve originalGuide;
+        }
+
+        private struct tm
+        {
+            public Face commonFace;
+
+            public double maximumExtension;
+        }
+
+        private struct tq
+        {
+            public double exactTolerance;
+        }
+
+        private struct tt
+        {
+            public GeoPoint candidatePoint;
+        }
+
+        private struct tu
+        {
+            public double lineZeroTolerance;
+
+            public GeoPoint movingContact;
+
+            public Edge movingRail;
+
+            public Face stripeFace;
+
+            public Line2D stripeLine;
+
+            public GeoVector2D supportDirection;
+
+            public double supportDirectionLength;
+
+            public Line2D supportLine;
+
+            public BoundingRect supportReference;
+
+            public double supportTolerance;
+        }
+
+        private struct tv
+        {
+            public BoundingRect supportReference;
+
+            public ICurve2D workingSupportLine;
+        }
+
+        private struct tw
+        {
+            public double bestDistance;
+
+            public double resultParameter;
+
+            public GeoPoint resultPoint;
+
+            public double resultSupportResidual;
+
+            public GeoPoint2D resultUv;
+
+            public double resultValue;
+        }
+
+        private struct tx
+        {
+            public ICurve currentSection;
+        }
+
+        private struct ub
+        {
+            public double boundaryTolerance;
+
+            public ICurve exactJointCurve;
+
+            public Face newFace;
+
+            public Face oldFace;
+        }
+
+        private struct ud
+        {
+            public Vertex jointVertex;
+
+            public double vertexTolerance;
+        }
+
+        private struct ue
+        {
+            public bool allowSingleCompositePatch;
+
+            public double endpointTolerance;
+
+            public ICurve firstSection;
+
+            public Edge firstSourceEdge;
+
+            public List<Tuple<Edge, Face, Face>> firstToSecondLinks;
+
+            public Vertex jointVertex;
+
+            public ICurve secondSection;
+
+            public Edge secondSourceEdge;
+
+            public double tolerance;
+        }
+
+        private struct uf
+        {
+            public ICurve expectedSection;
+
+            public IxviToFilletStripeData stripe;
+        }
+
+        private struct uh
+        {
+            public ICurve bottom;
+
+            public Face completedPatch;
+
+            public string exactFailure;
+
+            public ICurve[] firstConnectorCurves;
+
+            public ICurve2D[] firstConnectorPCurves;
+
+            public GeoPoint[] firstContacts;
+
+            public Edge firstJoint;
+
+            public IxviToFilletStripeData firstStripe;
+
+            public Face[] firstSupports;
+
+            public GeoPoint[] liveContacts;
+
+            public ICurve[] secondConnectorCurves;
+
+            public ICurve2D[] secondConnectorPCurves;
+
+            public GeoPoint[] secondContacts;
+
+            public Edge secondJoint;
+
+            public IxviToFilletStripeData secondStripe;
+
+            public Face[] secondSupports;
+
+            public ICurve top;
+        }
+
+        private class uj
+        {
+            public string exactFailure;
+        }
+
+        private struct um
+        {
+            public ICurve bottom;
+
+            public Face completedPatch;
+
+            public string exactFailure;
+
+            public ICurve[] firstConnectorCurves;
+
+            public ICurve2D[] firstConnectorPCurves;
+
+            public GeoPoint[] firstContacts;
+
+            public Edge firstJoint;
+
+            public ICurve firstJointCurve;
+
+            public GeoPoint[] firstLiveContacts;
+
+            public IxviToFilletStripeData firstStripe;
+
+            public Face[] firstSupports;
+
+            public ICurve[] middleConnectorCurves;
+
+            public ICurve[] secondConnectorCurves;
+
+            public ICurve2D[] secondConnectorPCurves;
+
+            public GeoPoint[] secondContacts;
+
+            public Edge secondJoint;
+
+            public ICurve secondJointCurve;
+
+            public GeoPoint[] secondLiveContacts;
+
+            public IxviToFilletStripeData secondStripe;
+
+            public Face[] secondSupports;
+
+            public ICurve top;
+        }
+
+        private struct uo
+        {
+            public ICurve authoritativeWorkingRail;
+
+            public double bestAuthoritativeWorkingParameter;
+
+            public Edge liveEdge;
+
+            public Face oppositeSupport;
+
+            public IxviToFilletStripeData stripe;
+        }
+
+        private struct uq
+        {
+            public double bestAuthoritativeScore;
+
+            public ICurve liveCurve3D;
+
+            public GeoPoint refinedContact;
+
+            public double refinedLiveParameter;
+
+            public GeoPoint uvCandidateContact;
+        }
+
+        private struct us
+        {
+            public Face endFace0;
+
+            public Face endFace1;
+
+            public double localPrecision;
+
+            public GeoPoint p0;
+
+            public GeoPoint p1;
+
+            public ICurve selectedLine;
+
+            public double sourceVolume;
+
+            public double volumeTolerance;
+        }
+
+        private struct uw
+        {
+            public string exactSplitFailure;
+        }
+
+        private struct ux
+        {
+            public Face completedPatch;
+
+            public string exactBoundaryFailure;
+
+            public IxviToFilletStripeData movingStripe;
+        }
+
+        private struct uy
+        {
+            public Face commonFace;
+
+            public double cornerTolerance;
+
+            public Vertex jointVertex;
+        }
+
+        private struct uz
+        {
+            public ICurve section;
+        }
+
+        private struct vc
+        {
+            public Face setbackFace;
+        }
+
+        private struct vf
+        {
+            public Face planarPerimeterTransition;
+        }
+
+        private struct vg
+        {
+            public GeoPoint boundaryEnd;
+
+            public GeoPoint boundaryStart;
+
+            public Edge exact;
+        }
+
+        private struct vh
+        {
+            public Face curvedWallSupport;
+        }
+
+        private struct vj
+        {
+            public bool traceLocal;
+        }
+
+        private struct vk
+        {
+            public double collapsedWallTolerance;
+        }
+
+        private struct vl
+        {
+            public Face pointCornerFace;
+
+            public bool rebuildLensRailsByArcLength;
+        }
+
+        private struct vo
+        {
+            public double directSectionTolerance;
+        }
+
+        private struct vr
+        {
+            public ICurve exactJointCurve;
+        }
+
+        private struct vu
+        {
+            public Face collapsedWallFace;
+        }
+
+        private struct wb
+        {
+            public ICurve extendedAnalyticAxis;
+        }
+
+        private struct wd
+        {
+            public double localPrecision;
+
+            public double originalVolume;
+        }
+
+        private struct wg
+        {
+            public double overrunTolerance;
+        }
+
+        private struct wi
+        {
+            public Face commonPlane;
+
+            public double @extension;
+
+            public GeoPoint firstContact;
+
+            public Edge firstRail;
+
+            public GeoPoint secondContact;
+
+            public Edge secondRail;
+        }
+
+        private struct wj
+        {
+            public GeoPoint bestPole;
+
+            public double bestScore;
+
+            public bool found;
+        }
+
+        private struct wk
+        {
+            public Face commonPlane;
+
+            public GeoPoint firstOtherContact;
+
+            public GeoPoint pole;
+
+            public GeoPoint secondOtherContact;
+        }
+
+        private struct wq
+        {
+            public double collapsedTolerance;
+        }
+
+        private struct ws
+        {
+            public double boundaryPrecision;
+        }
+
+        private struct wx
+        {
+            public GeoVector direction;
+
+            public Edge oldSection;
+        }
+
+        private struct wy
+        {
+            public Face cap;
+
+            public string capReason;
+        }
+
+        private struct xr
+        {
+            public Edge edge;
+        }
+
+        private class zn
+        {
+            public Edge selectedEdge;
+        }
+
+        private struct zt
+        {
+            public Edge rail;
+        }
+
+        private struct zy
+        {
+            public double exactCoincidenceTolerance;
+        }
+    }
+}

@@ -1,0 +1,165 @@
+using System;
+using System.Collections.Generic;
+
+namespace RalveLin.Curve2D
+{
+    /// <summary>
+    /// A chain of straight segments through the vertices. Segment i covers the positions i/n .. (i+1)/n (n segments).
+    /// </summary>
+    [Serializable]
+    public class Polyline2D : GeneralCurve2D
+    {
+        private GeoPoint2D[] vertex;
+
+        public Polyline2D(GeoPoint2D[] vertex)
+        {
+            this.vertex = (GeoPoint2D[])vertex.Clone();
+        }
+        /// <summary>
+        /// The polyline through the points without consecutive duplicates; null if fewer than two distinct points remain.
+        /// </summary>
+        public static Polyline2D MakePolyline2D(GeoPoint2D[] points)
+        {
+            List<GeoPoint2D> pts = new List<GeoPoint2D>();
+            foreach (GeoPoint2D p in points)
+            {
+                if (pts.Count == 0 || (pts[pts.Count - 1] | p) > Precision.eps) pts.Add(p);
+            }
+            if (pts.Count < 2) return null;
+            return new Polyline2D(pts.ToArray());
+        }
+        private int Segments => vertex.Length - 1;
+        private void Locate(double Position, out int seg, out double t)
+        {
+            double s = Position * Segments;
+            seg = (int)Math.Floor(s);
+            if (seg < 0) seg = 0;
+            if (seg >= Segments) seg = Segments - 1;
+            t = s - seg;
+        }
+        public override GeoPoint2D PointAt(double Position)
+        {
+            Locate(Position, out int seg, out double t);
+            return vertex[seg] + t * (vertex[seg + 1] - vertex[seg]);
+        }
+        public override GeoVector2D DirectionAt(double Position)
+        {
+            Locate(Position, out int seg, out double _);
+            return Segments * (vertex[seg + 1] - vertex[seg]);
+        }
+        public override GeoPoint2D StartPoint
+        {
+            get { return vertex[0]; }
+            set
+            {
+                vertex[0] = value;
+                ClearTriangulation();
+            }
+        }
+        public override GeoPoint2D EndPoint
+        {
+            get { return vertex[vertex.Length - 1]; }
+            set
+            {
+                vertex[vertex.Length - 1] = value;
+                ClearTriangulation();
+            }
+        }
+        protected override int InitialSampleCount => Segments;
+        public override double Length
+        {
+            get
+            {
+                double l = 0.0;
+                for (int i = 1; i < vertex.Length; i++) l += vertex[i] | vertex[i - 1];
+                return l;
+            }
+        }
+        public override double PositionOf(GeoPoint2D p)
+        {
+            double best = double.MaxValue, res = 0.0;
+            for (int i = 0; i < Segments; i++)
+            {
+                GeoVector2D d = vertex[i + 1] - vertex[i];
+                double l2 = d * d;
+                double t = l2 == 0.0 ? 0.0 : Math.Max(0.0, Math.Min(1.0, ((p - vertex[i]) * d) / l2));
+                double dist = p | (vertex[i] + t * d);
+                if (dist < best)
+                {
+                    best = dist;
+                    res = (i + t) / Segments;
+                }
+            }
+            return res;
+        }
+        public override BoundingRect GetExtent()
+        {
+            return new BoundingRect(vertex);
+        }
+        public override double GetArea()
+        {
+            double a = 0.0;
+            for (int i = 1; i < vertex.Length; i++) a += 0.5 * (vertex[i - 1].x * vertex[i].y - vertex[i - 1].y * vertex[i].x);
+            return a;
+        }
+        /// <summary>
+        /// The segments as lines.
+        /// </summary>
+        public ICurve2D[] GetSubCurves()
+        {
+            ICurve2D[] res = new ICurve2D[Segments];
+            for (int i = 0; i < Segments; i++) res[i] = new Line2D(vertex[i], vertex[i + 1]);
+            return res;
+        }
+        public override ICurve2D Clone()
+        {
+            return new Polyline2D(vertex);
+        }
+        public override void Copy(ICurve2D toCopyFrom)
+        {
+            vertex = (GeoPoint2D[])((Polyline2D)toCopyFrom).vertex.Clone();
+            ClearTriangulation();
+        }
+        public override void Reverse()
+        {
+            Array.Reverse(vertex);
+            ClearTriangulation();
+        }
+        public override ICurve2D GetModified(ModOp2D m)
+        {
+            GeoPoint2D[] v = new GeoPoint2D[vertex.Length];
+            for (int i = 0; i < v.Length; i++) v[i] = m * vertex[i];
+            return new Polyline2D(v);
+        }
+        public override void Move(double x, double y)
+        {
+            for (int i = 0; i < vertex.Length; i++) vertex[i] = new GeoPoint2D(vertex[i].x + x, vertex[i].y + y);
+            ClearTriangulation();
+        }
+        public override ICurve2D Trim(double StartPos, double EndPos)
+        {
+            if (StartPos == EndPos) return null;
+            bool rev = StartPos > EndPos;
+            double a = Math.Min(StartPos, EndPos), b = Math.Max(StartPos, EndPos);
+            List<GeoPoint2D> pts = new List<GeoPoint2D> { PointAt(a) };
+            for (int i = 1; i < vertex.Length - 1; i++)
+            {
+                double pos = (double)i / Segments;
+                if (pos > a && pos < b) pts.Add(vertex[i]);
+            }
+            pts.Add(PointAt(b));
+            Polyline2D res = MakePolyline2D(pts.ToArray());
+            if (res == null) return new Line2D(pts[0], pts[pts.Count - 1]);
+            if (rev) res.Reverse();
+            return res;
+        }
+        public override IGeoObject MakeGeoObject(Plane p)
+        {
+            GeoPoint[] pts = new GeoPoint[vertex.Length];
+            for (int i = 0; i < pts.Length; i++) pts[i] = p.ToGlobal(vertex[i]);
+            Polyline res = Polyline.Construct();
+            res.SetPoints(pts, false);
+            return res;
+        }
+    }
+}

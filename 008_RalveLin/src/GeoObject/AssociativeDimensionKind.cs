@@ -1,0 +1,12 @@
+namespace RalveLin.GeoObject
+{
+    /// <summary>
+    /// The kind of an associative dimension.
+    /// </summary>
+    public enum AssociativeDimensionKind
+    {
+        Linear,
+        Circular,
+        Angular
+    }
+}

@@ -1,0 +1,306 @@
+using System;
+using System.Collections.Generic;
+using System.Runtime.Serialization;
+
+namespace RalveLin.GeoObject
+{
+    /// <summary>
+    /// Base of the curves that are only known by their evaluation (PointAt, DirectionAt) and a set of
+    /// base points (positions in 0..1 between which the curve behaves well). Gives the ICurve members
+    /// that can be computed from these numerically.
+    /// </summary>
+    [Serializable]
+    public abstract class GeneralCurve : IGeoObjectImpl, ICurve, ISerializable, Attribute.IColorDef, Attribute.ILineWidth, Attribute.ILinePattern
+    {
+        private Attribute.ColorDef colorDef;
+        private Attribute.LineWidth lineWidth;
+        private Attribute.LinePattern linePattern;
+
+        protected GeneralCurve() { }
+        protected GeneralCurve(SerializationInfo info, StreamingContext context)
+        {
+            colorDef = (Attribute.ColorDef)info.GetValue("ColorDef", typeof(Attribute.ColorDef));
+            lineWidth = (Attribute.LineWidth)info.GetValue("LineWidth", typeof(Attribute.LineWidth));
+            linePattern = (Attribute.LinePattern)info.GetValue("LinePattern", typeof(Attribute.LinePattern));
+        }
+        public virtual void GetObjectData(SerializationInfo info, StreamingContext context)
+        {
+            info.AddValue("ColorDef", colorDef);
+            info.AddValue("LineWidth", lineWidth);
+            info.AddValue("LinePattern", linePattern);
+        }
+
+        public Attribute.ColorDef ColorDef
+        {
+            get => colorDef;
+            set { using (new ChangingAttribute(this, "ColorDef", colorDef)) { colorDef = value; } }
+        }
+        public void SetTopLevel(Attribute.ColorDef newValue, bool overwriteChildNullColor = false)
+        {
+            ColorDef = newValue;
+        }
+        public Attribute.LineWidth LineWidth
+        {
+            get => lineWidth;
+            set { using (new ChangingAttribute(this, "LineWidth", lineWidth)) { lineWidth = value; } }
+        }
+        public Attribute.LinePattern LinePattern
+        {
+            get => linePattern;
+            set { using (new ChangingAttribute(this, "LinePattern", linePattern)) { linePattern = value; } }
+        }
+
+        /// <summary>
+        /// Positions (0..1, ascending, first 0 and last 1) between which the curve has no turning points.
+        /// </summary>
+        protected abstract double[] GetBasePoints();
+        /// <summary>
+        /// Called when the geometry changed: cached data must be recomputed.
+        /// </summary>
+        protected virtual void InvalidateSecondaryData() { }
+
+        public abstract GeoPoint PointAt(double position);
+        public abstract GeoVector DirectionAt(double position);
+        public virtual bool TryPointDeriv2At(double position, out GeoPoint point, out GeoVector deriv, out GeoVector deriv2)
+        {
+            point = PointAt(position);
+            deriv = DirectionAt(position);
+            deriv2 = GeoVector.NullVector;
+            return false;
+        }
+        public abstract void Reverse();
+        public abstract void Trim(double startPos, double endPos);
+        public abstract ICurve[] Split(double position);
+        public virtual ICurve[] Split(double position1, double position2)
+        {
+            if (position1 > position2) { double t = position1; position1 = position2; position2 = t; }
+            ICurve[] first = Split(position1);
+            if (first.Length < 2) return Split(position2);
+            ICurve second = first[1];
+            double p2 = second.PositionOf(PointAt(position2));
+            ICurve[] rest = second.Split(p2);
+            List<ICurve> res = new List<ICurve> { first[0] };
+            res.AddRange(rest);
+            return res.ToArray();
+        }
+
+        /// <summary>
+        /// Polygon through points of the curve, 16 per base interval.
+        /// </summary>
+        private GeoPoint[] SamplePoints(out double[] positions)
+        {
+            double[] bp = GetBasePoints();
+            List<GeoPoint> points = new List<GeoPoint>();
+            List<double> pos = new List<double>();
+            for (int i = 0; i < bp.Length - 1; ++i)
+            {
+                for (int j = 0; j < 16; ++j)
+                {
+                    double t = bp[i] + j * (bp[i + 1] - bp[i]) / 16;
+                    pos.Add(t);
+                    points.Add(PointAt(t));
+                }
+            }
+            pos.Add(bp[bp.Length - 1]);
+            points.Add(PointAt(bp[bp.Length - 1]));
+            positions = pos.ToArray();
+            return points.ToArray();
+        }
+        public virtual double Length
+        {
+            get
+            {
+                GeoPoint[] pnts = SamplePoints(out double[] _);
+                double l = 0.0;
+                for (int i = 1; i < pnts.Length; ++i) l += pnts[i - 1] | pnts[i];
+                return l;
+            }
+        }
+        public virtual double PositionAtLength(double length)
+        {
+            GeoPoint[] pnts = SamplePoints(out double[] pos);
+            double l = 0.0;
+            for (int i = 1; i < pnts.Length; ++i)
+            {
+                double d = pnts[i - 1] | pnts[i];
+                if (l + d >= length && d > 0) return pos[i - 1] + (length - l) / d * (pos[i] - pos[i - 1]);
+                l += d;
+            }
+            return 1.0;
+        }
+        public virtual double PositionToParameter(double position) => position;
+        public virtual double EndParameter => PositionToParameter(1.0);
+        public virtual double ParameterToPosition(double parameter) => parameter;
+
+        public virtual double PositionOf(GeoPoint p)
+        {
+            GeoPoint[] pnts = SamplePoints(out double[] pos);
+            int best = 0;
+            double bestDist = double.MaxValue;
+            for (int i = 0; i < pnts.Length; ++i)
+            {
+                double d = pnts[i] | p;
+                if (d < bestDist) { bestDist = d; best = i; }
+            }
+            // golden section search in the neighbouring intervals
+            double lo = pos[Math.Max(0, best - 1)], hi = pos[Math.Min(pos.Length - 1, best + 1)];
+            const double invPhi = 0.3819660112501051;
+            for (int k = 0; k < 60; ++k)
+            {
+                double m1 = lo + (hi - lo) * invPhi, m2 = hi - (hi - lo) * invPhi;
+                if ((PointAt(m1) | p) < (PointAt(m2) | p)) hi = m2; else lo = m1;
+            }
+            return (lo + hi) / 2;
+        }
+        public virtual double PositionOf(GeoPoint p, double prefer)
+        {
+            return PositionOf(p);
+        }
+        public virtual double PositionOf(GeoPoint p, Plane pl)
+        {
+            return PositionOf(p);
+        }
+        public virtual double DistanceTo(GeoPoint p)
+        {
+            return p | PointAt(PositionOf(p));
+        }
+
+        public virtual GeoPoint StartPoint
+        {
+            get => PointAt(0.0);
+            set => throw new NotImplementedException();
+        }
+        public virtual GeoPoint EndPoint
+        {
+            get => PointAt(1.0);
+            set => throw new NotImplementedException();
+        }
+        public virtual GeoVector StartDirection => DirectionAt(0.0);
+        public virtual GeoVector EndDirection => DirectionAt(1.0);
+        public virtual bool IsClosed => (StartPoint | EndPoint) < Precision.eps;
+        public virtual bool IsSingular => Length < Precision.eps;
+        public virtual bool IsComposed => false;
+        public virtual ICurve[] SubCurves => new ICurve[0];
+
+        ICurve ICurve.Clone() => (ICurve)Clone();
+        public virtual ICurve CloneModified(ModOp m)
+        {
+            ICurve res = (ICurve)Clone();
+            res.Modify(m);
+            return res;
+        }
+        BoundingCube ICurve.GetExtent() => GetBoundingCube();
+
+        public virtual PlanarState GetPlanarState()
+        {
+            Plane.FromPoints(SamplePoints(out double[] _), out double maxDistance, out bool isLinear);
+            if (isLinear) return PlanarState.UnderDetermined;
+            return maxDistance < Precision.eps ? PlanarState.Planar : PlanarState.NonPlanar;
+        }
+        public virtual Plane GetPlane()
+        {
+            return Plane.FromPoints(SamplePoints(out double[] _), out double _, out bool _);
+        }
+        public virtual bool IsInPlane(Plane p)
+        {
+            foreach (GeoPoint pnt in SamplePoints(out double[] _))
+            {
+                if (Math.Abs(p.Distance(pnt)) > Precision.eps) return false;
+            }
+            return true;
+        }
+        /// <summary>
+        /// A cubic spline through the projected points (16 per base interval) with the same positions.
+        /// </summary>
+        public virtual ICurve2D GetProjectedCurve(Plane p)
+        {
+            GeoPoint[] pnts = SamplePoints(out double[] pos);
+            GeoPoint2D[] p2d = new GeoPoint2D[pnts.Length];
+            for (int i = 0; i < pnts.Length; ++i) p2d[i] = p.Project(pnts[i]);
+            return new BSpline2D(p2d, pos, 3);
+        }
+        /// <summary>
+        /// Positions where a planar curve runs parallel to <paramref name="direction"/> (sign changes of the tangent's
+        /// component across the direction, refined by bisection).
+        /// </summary>
+        public virtual double[] TangentPosition(GeoVector direction)
+        {
+            if (GetPlanarState() != PlanarState.Planar) throw new NotImplementedException();
+            GeoVector across = GetPlane().Normal ^ direction;
+            GeoPoint[] pnts = SamplePoints(out double[] pos);
+            List<double> res = new List<double>();
+            for (int i = 1; i < pos.Length; ++i)
+            {
+                double lo = pos[i - 1], hi = pos[i], flo = DirectionAt(lo) * across, fhi = DirectionAt(hi) * across;
+                if (flo == 0.0) res.Add(lo);
+                if (flo * fhi >= 0.0) continue;
+                for (int k = 0; k < 60; ++k)
+                {
+                    double m = (lo + hi) / 2, fm = DirectionAt(m) * across;
+                    if (fm * flo > 0) { lo = m; flo = fm; } else hi = m;
+                }
+                res.Add((lo + hi) / 2);
+            }
+            return res.ToArray();
+        }
+        public virtual double[] GetSavePositions()
+        {
+            return GetBasePoints();
+        }
+        public virtual double[] GetPlaneIntersection(Plane plane)
+        {
+            GeoPoint[] pnts = SamplePoints(out double[] pos);
+            List<double> res = new List<double>();
+            for (int i = 1; i < pnts.Length; ++i)
+            {
+                double d0 = plane.Distance(pnts[i - 1]), d1 = plane.Distance(pnts[i]);
+                if (d0 == 0.0) res.Add(pos[i - 1]);
+                if (d0 * d1 >= 0.0) continue;
+                double lo = pos[i - 1], hi = pos[i];
+                for (int k = 0; k < 60; ++k)
+                {
+                    double m = (lo + hi) / 2, dm = plane.Distance(PointAt(m));
+                    if (dm * d0 > 0) { lo = m; d0 = dm; } else hi = m;
+                }
+                res.Add((lo + hi) / 2);
+            }
+            if (plane.Distance(pnts[pnts.Length - 1]) == 0.0) res.Add(pos[pos.Length - 1]);
+            return res.ToArray();
+        }
+        public virtual ICurve Approximate(bool linesOnly, double maxError)
+        {
+            Polyline res = Polyline.Construct();
+            res.SetPoints(SamplePoints(out double[] _), false);
+            return res;
+        }
+        public virtual bool SameGeometry(ICurve other, double precision)
+        {
+            for (int i = 0; i <= 16; ++i)
+            {
+                if ((PointAt(i / 16.0) | other.PointAt(i / 16.0)) > precision) return false;
+            }
+            return true;
+        }
+        public virtual bool Extend(double atStart, double atEnd)
+        {
+            return false; // a general curve has no definition outside 0..1
+        }
+
+        public static bool ProjectedVolumeCurveRequiresIteration(ICurve2D curve, int depth)
+        {
+            throw new NotImplementedException();
+        }
+        public static double[] AnalyticProjectedVolumeKnots(ICurve2D curve)
+        {
+            throw new NotImplementedException();
+        }
+        public static bool TryAnalyticProjectedVolumeDirection(ICurve2D curve, double position, out GeoVector2D direction)
+        {
+            throw new NotImplementedException();
+        }
+        public static bool IsPlaneProjectedCurve(ICurve2D curve)
+        {
+            throw new NotImplementedException();
+        }
+    }
+}

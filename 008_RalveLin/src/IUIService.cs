@@ -1,0 +1,26 @@
+using System;
+using System.Collections.Generic;
+using System.Drawing;
+using RalveLin.Substitutes;
+
+namespace RalveLin
+{
+    /// <summary>
+    /// What the kernel needs from the user interface (dialogs, progress, keys); the forms library
+    /// implements it and the frame hands it out as <see cref="IFrame.UIService"/>.
+    /// </summary>
+    public interface IUIService
+    {
+        Substitutes.DialogResult ShowMessageBox(string text, string caption, Substitutes.MessageBoxButtons buttons);
+        Substitutes.DialogResult ShowSaveFileDlg(string id, string title, string filter, ref int filterIndex, ref string fileName);
+        Substitutes.DialogResult ShowOpenFileDlg(string id, string title, string filter, ref int filterIndex, out string fileName);
+        void ShowProgressBar(bool show, double percent, string title);
+        void ShowCancellableProgress(string title, Action cancel);
+        bool ShowPartsListDialog(PartsListDialogData data);
+        bool ShowBlockAttributeValuesDialog(string blockName, IList<BlockAttributePromptValue> values);
+        IPaintTo3D CreatePaintInterface(Bitmap paintToBitmap, double precision);
+        Substitutes.Keys ModifierKeys { get; }
+        System.Drawing.Point CurrentMousePosition { get; }
+        event EventHandler ApplicationIdle;
+    }
+}

@@ -1,0 +1,125 @@
+using System;
+using System.Runtime.Serialization;
+using RalveLin.GeoObject;
+
+namespace RalveLin
+{
+    /// <summary>
+    /// The 2D curve in the parameter space of a surface of a 3D curve that lies on that surface:
+    /// the (u,v) of the curve's points, kept inside the given domain on periodic surfaces.
+    /// </summary>
+    [Serializable]
+    public class ProjectedCurve : GeneralCurve2D, ISerializable
+    {
+        private ICurve curve3D;
+        private ISurface surface;
+        private bool forward;
+        private BoundingRect domain;
+        private double precision;
+
+        public ProjectedCurve(ICurve curve3D, ISurface surface, bool forward, BoundingRect domain, double precision)
+        {
+            this.curve3D = curve3D;
+            this.surface = surface;
+            this.forward = forward;
+            this.domain = domain;
+            this.precision = precision;
+        }
+
+        /// <summary>
+        /// The 3D curve in the direction of this 2D curve.
+        /// </summary>
+        public ICurve Curve3D
+        {
+            get
+            {
+                if (forward) return curve3D;
+                ICurve res = curve3D.Clone();
+                res.Reverse();
+                return res;
+            }
+        }
+        /// <summary>
+        /// The 3D curve as given to the constructor.
+        /// </summary>
+        public ICurve Curve3DFromParams => curve3D;
+
+        private double Position3D(double position) => forward ? position : 1.0 - position;
+        public override GeoPoint2D PointAt(double position)
+        {
+            GeoPoint2D uv = surface.PositionOf(curve3D.PointAt(Position3D(position)));
+            if (!domain.IsEmpty()) SurfaceHelper.AdjustPeriodic(surface, domain, ref uv);
+            return uv;
+        }
+        public override GeoVector2D DirectionAt(double position)
+        {
+            // solve du·Su + dv·Sv = C' in the least squares sense
+            GeoPoint2D uv = PointAt(position);
+            surface.DerivationAt(uv, out GeoPoint _, out GeoVector su, out GeoVector sv);
+            GeoVector c = curve3D.DirectionAt(Position3D(position));
+            if (!forward) c = -c;
+            double a11 = su * su, a12 = su * sv, a22 = sv * sv, b1 = su * c, b2 = sv * c;
+            double det = a11 * a22 - a12 * a12;
+            return new GeoVector2D((b1 * a22 - b2 * a12) / det, (a11 * b2 - a12 * b1) / det);
+        }
+        /// <summary>
+        /// The same curve on <paramref name="reversed"/>, the surface after ReverseOrientation, which gave <paramref name="reverseModOp"/>.
+        /// </summary>
+        public ICurve2D OnReparameterizedSurface(ISurface reversed, ModOp2D reverseModOp)
+        {
+            BoundingRect d = domain.IsEmpty() ? domain : domain.GetModified(reverseModOp);
+            return new ProjectedCurve(curve3D, reversed, forward, d, precision);
+        }
+        /// <summary>
+        /// Binds the curve to <paramref name="surface"/>, which must have the same geometry as its surface.
+        /// </summary>
+        internal bool IxviToTryRebindSurface(ISurface surface)
+        {
+            throw new NotImplementedException();
+        }
+        /// <summary>
+        /// An analytic 2D curve (line, circle ...) with the same points on <paramref name="surface"/>, if there is one.
+        /// </summary>
+        internal bool TryGetExactPCurveOnSurface(ISurface surface, BoundingRect domain, out ICurve2D exactPCurve)
+        {
+            throw new NotImplementedException();
+        }
+
+        public override ICurve2D Clone() => new ProjectedCurve(curve3D, surface, forward, domain, precision);
+        public override void Copy(ICurve2D toCopyFrom)
+        {
+            ProjectedCurve o = (ProjectedCurve)toCopyFrom;
+            curve3D = o.curve3D;
+            surface = o.surface;
+            forward = o.forward;
+            domain = o.domain;
+            precision = o.precision;
+        }
+        public override void Reverse()
+        {
+            forward = !forward;
+        }
+        public override ICurve2D GetModified(ModOp2D m)
+        {
+            return new TransformedCurve2D(Clone(), m);
+        }
+
+        protected ProjectedCurve(SerializationInfo info, StreamingContext context) : base(info, context)
+        {
+            curve3D = (ICurve)info.GetValue("Curve3D", typeof(ICurve));
+            surface = (ISurface)info.GetValue("Surface", typeof(ISurface));
+            forward = info.GetBoolean("Forward");
+            domain = (BoundingRect)info.GetValue("Domain", typeof(BoundingRect));
+            precision = info.GetDouble("Precision");
+        }
+        public override void GetObjectData(SerializationInfo info, StreamingContext context)
+        {
+            base.GetObjectData(info, context);
+            info.AddValue("Curve3D", curve3D);
+            info.AddValue("Surface", surface);
+            info.AddValue("Forward", forward);
+            info.AddValue("Domain", domain);
+            info.AddValue("Precision", precision);
+        }
+    }
+}

@@ -1,0 +1,217 @@
+using System;
+using System.Collections.Generic;
+using System.Drawing;
+using System.Globalization;
+using System.IO;
+using System.Linq;
+using System.Text.Json;
+
+using RalveLin.Attribute;
+using RalveLin.UserInterface;
+
+namespace RalveLin
+{
+    /// <summary>
+    /// Named settings. Settings.GlobalSettings holds the settings of the application; it is read from
+    /// and written to the file that SettingsGlobalFileName gives (never written when
+    /// SettingsGlobalFileName.neverSaveGlobalSettings is set).
+    /// </summary>
+    public class Settings : ISettingChanged, IAttributeListContainer
+    {
+        private static Settings globalSettings;
+        private readonly Dictionary<string, object> entries = new Dictionary<string, object>();
+
+        public event SettingChangedDelegate SettingChangedEvent;
+
+        public static Settings GlobalSettings
+        {
+            get
+            {
+                if (globalSettings == null) globalSettings = Load();
+                return globalSettings;
+            }
+        }
+
+        public LayerList LayerList => GetOrCreate<LayerList>("LayerList");
+        public ColorList ColorList => GetOrCreate<ColorList>("ColorList");
+        public LineWidthList LineWidthList => GetOrCreate<LineWidthList>("LineWidthList");
+        public LinePatternList LinePatternList => GetOrCreate<LinePatternList>("LinePatternList");
+        public HatchStyleList HatchStyleList => GetOrCreate<HatchStyleList>("HatchStyleList");
+        public DimensionStyleList DimensionStyleList => GetOrCreate<DimensionStyleList>("DimensionStyleList");
+        public StyleList StyleList => GetOrCreate<StyleList>("StyleList");
+
+        private T GetOrCreate<T>(string name) where T : class, new()
+        {
+            if (GetValue(name) is T existing) return existing;
+            T created = new T();
+            entries[name] = created;
+            return created;
+        }
+
+        public bool ContainsSetting(string name)
+        {
+            return name != null && entries.ContainsKey(name);
+        }
+
+        public void AddSetting(string name, object value)
+        {
+            entries[name] = value;
+        }
+
+        public void RemoveSetting(string name)
+        {
+            if (name != null) entries.Remove(name);
+        }
+
+        public object GetValue(string name)
+        {
+            if (name != null && entries.TryGetValue(name, out object value)) return value;
+            return null;
+        }
+
+        public void SetValue(string name, object value)
+        {
+            entries[name] = value;
+            SettingChangedEvent?.Invoke(name, value);
+        }
+
+        public bool GetBoolValue(string name, bool defaultValue)
+        {
+            object value = Unwrap(GetValue(name));
+            try
+            {
+                if (value is string s) return bool.TryParse(s, out bool b) ? b : defaultValue;
+                if (value is IConvertible) return Convert.ToBoolean(value, CultureInfo.InvariantCulture);
+            }
+            catch (Exception ex) when (ex is FormatException || ex is InvalidCastException) { }
+            return defaultValue;
+        }
+
+        public int GetIntValue(string name, int defaultValue)
+        {
+            object value = Unwrap(GetValue(name));
+            try
+            {
+                if (value is Enum) return Convert.ToInt32(value, CultureInfo.InvariantCulture);
+                if (value is IConvertible) return Convert.ToInt32(value, CultureInfo.InvariantCulture);
+            }
+            catch (Exception ex) when (ex is FormatException || ex is InvalidCastException || ex is OverflowException) { }
+            return defaultValue;
+        }
+
+        public double GetDoubleValue(string name, double defaultValue)
+        {
+            object value = Unwrap(GetValue(name));
+            try
+            {
+                if (value is IConvertible) return Convert.ToDouble(value, CultureInfo.InvariantCulture);
+            }
+            catch (Exception ex) when (ex is FormatException || ex is InvalidCastException || ex is OverflowException) { }
+            return defaultValue;
+        }
+
+        public string GetStringValue(string name, string defaultValue)
+        {
+            object value = Unwrap(GetValue(name));
+            if (value == null) return defaultValue;
+            return Convert.ToString(value, CultureInfo.InvariantCulture);
+        }
+
+        private static object Unwrap(object value)
+        {
+            if (value is ColorSetting color) return color.Color.ToArgb();
+            return value;
+        }
+
+        /// <summary>
+        /// Writes the global settings to the file that SettingsGlobalFileName gives.
+        /// </summary>
+        public static void SaveGlobalSettings()
+        {
+            if (SettingsGlobalFileName.neverSaveGlobalSettings || globalSettings == null) return;
+            string fileName = SettingsGlobalFileName.GetName();
+            if (string.IsNullOrEmpty(fileName)) return;
+            string directory = System.IO.Path.GetDirectoryName(fileName);
+            if (!string.IsNullOrEmpty(directory)) Directory.CreateDirectory(directory);
+            using (FileStream stream = File.Create(fileName))
+            using (Utf8JsonWriter writer = new Utf8JsonWriter(stream, new JsonWriterOptions { Indented = true }))
+            {
+                writer.WriteStartObject();
+                foreach (KeyValuePair<string, object> entry in globalSettings.entries.OrderBy(e => e.Key, StringComparer.Ordinal))
+                {
+                    object value = entry.Value;
+                    switch (value)
+                    {
+                        case bool b: writer.WriteBoolean(entry.Key, b); break;
+                        case int i: writer.WriteNumber(entry.Key, i); break;
+                        case long l: writer.WriteNumber(entry.Key, l); break;
+                        case double d: writer.WriteNumber(entry.Key, d); break;
+                        case float f: writer.WriteNumber(entry.Key, f); break;
+                        case string s: writer.WriteString(entry.Key, s); break;
+                        case Enum e: writer.WriteNumber(entry.Key, Convert.ToInt64(e, CultureInfo.InvariantCulture)); break;
+                        case ColorSetting c:
+                            writer.WriteStartObject(entry.Key);
+                            writer.WriteNumber("Color", c.Color.ToArgb());
+                            writer.WriteEndObject();
+                            break;
+                        default: break; // values of other kinds are not kept between sessions
+                    }
+                }
+                writer.WriteEndObject();
+            }
+        }
+
+        /// <summary>
+        /// Discards the global settings in memory and reads them again from their file.
+        /// </summary>
+        public static void ReloadGlobalSettings()
+        {
+            Settings reloaded = Load();
+            if (globalSettings == null)
+            {
+                globalSettings = reloaded;
+                return;
+            }
+            globalSettings.entries.Clear();
+            foreach (KeyValuePair<string, object> entry in reloaded.entries) globalSettings.entries[entry.Key] = entry.Value;
+        }
+
+        private static Settings Load()
+        {
+            Settings res = new Settings();
+            if (SettingsGlobalFileName.neverSaveGlobalSettings) return res;
+            string fileName = SettingsGlobalFileName.GetName();
+            if (string.IsNullOrEmpty(fileName) || !File.Exists(fileName)) return res;
+            try
+            {
+                using (JsonDocument document = JsonDocument.Parse(File.ReadAllText(fileName)))
+                {
+                    if (document.RootElement.ValueKind != JsonValueKind.Object) return res;
+                    foreach (JsonProperty property in document.RootElement.EnumerateObject())
+                    {
+                        JsonElement value = property.Value;
+                        switch (value.ValueKind)
+                        {
+                            case JsonValueKind.True: res.entries[property.Name] = true; break;
+                            case JsonValueKind.False: res.entries[property.Name] = false; break;
+                            case JsonValueKind.String: res.entries[property.Name] = value.GetString(); break;
+                            case JsonValueKind.Number:
+                                if (value.TryGetInt32(out int i)) res.entries[property.Name] = i;
+                                else res.entries[property.Name] = value.GetDouble();
+                                break;
+                            case JsonValueKind.Object:
+                                if (value.TryGetProperty("Color", out JsonElement color) && color.TryGetInt32(out int argb))
+                                    res.entries[property.Name] = new ColorSetting(property.Name, Color.FromArgb(argb));
+                                break;
+                        }
+                    }
+                }
+            }
+            catch (Exception ex) when (ex is JsonException || ex is IOException || ex is UnauthorizedAccessException)
+            {
+                throw new SettingsException("Global settings file " + fileName + " could not be read: " + ex.Message);
+            }
+            return res;
+        }
+    }
+}

@@ -1,0 +1,10 @@
+namespace RalveLin.UserInterface
+{
+    /// <summary>
+    /// A setting that tells when its value changes.
+    /// </summary>
+    public interface ISettingChanged
+    {
+        event SettingChangedDelegate SettingChangedEvent;
+    }
+}

@@ -1,0 +1,85 @@
+using RalveLin;
+using RalveLin.Curve2D;
+
+namespace RalveLin.Tests;
+
+public class Curve2DTests
+{
+    [Fact]
+    public void Crossing_lines_meet_once_and_parallel_lines_not_at_all()
+    {
+        Line2D x = new Line2D(new GeoPoint2D(0, 0), new GeoPoint2D(10, 0));
+
+        GeoPoint2DWithParameter[] crossing = x.Intersect(new Line2D(new GeoPoint2D(5, -5), new GeoPoint2D(5, 5)));
+
+        Assert.Single(crossing);
+        Assert.Equal(0.5, crossing[0].par1, 12);
+        Assert.Empty(x.Intersect(new Line2D(new GeoPoint2D(0, 1), new GeoPoint2D(10, 1))));
+    }
+
+    [Fact]
+    public void A_line_cuts_a_circle_twice_touches_it_once_or_misses_it()
+    {
+        Circle2D circle = new Circle2D(GeoPoint2D.Origin, 5);
+
+        Assert.Equal(2, circle.Intersect(new Line2D(new GeoPoint2D(-10, 0), new GeoPoint2D(10, 0))).Length);
+        GeoPoint2DWithParameter[] touch = circle.Intersect(new Line2D(new GeoPoint2D(-10, 5), new GeoPoint2D(10, 5)));
+        Assert.Single(touch);
+        Assert.True((touch[0].p | new GeoPoint2D(0, 5)) < 1e-6);
+        Assert.Empty(circle.Intersect(new Line2D(new GeoPoint2D(-10, 6), new GeoPoint2D(10, 6))));
+    }
+
+    [Fact]
+    public void Two_circles_meet_in_the_points_at_both_radii()
+    {
+        Circle2D a = new Circle2D(GeoPoint2D.Origin, 5), b = new Circle2D(new GeoPoint2D(8, 0), 5);
+
+        GeoPoint2DWithParameter[] ip = a.Intersect(b);
+
+        Assert.Equal(2, ip.Length);
+        Assert.All(ip, i => Assert.True(Math.Abs((i.p | GeoPoint2D.Origin) - 5) < 1e-9 && Math.Abs((i.p | new GeoPoint2D(8, 0)) - 5) < 1e-9));
+    }
+
+    [Fact]
+    public void The_parts_of_a_split_arc_join_and_keep_its_length()
+    {
+        Arc2D arc = Arc2D.From3Points(new GeoPoint2D(1, 0), new GeoPoint2D(0, 1), new GeoPoint2D(-1, 0));
+
+        ICurve2D[] parts = arc.Split(0.25);
+
+        Assert.Equal(2, parts.Length);
+        Assert.True((parts[0].EndPoint | parts[1].StartPoint) < 1e-12);
+        Assert.Equal(Math.PI, parts[0].Length + parts[1].Length, 12);
+    }
+
+    [Fact]
+    public void The_parallel_of_a_counterclockwise_arc_to_the_left_is_smaller()
+    {
+        Arc2D arc = new Arc2D(GeoPoint2D.Origin, 1, new Angle(0.0), new SweepAngle(Math.PI));
+
+        ICurve2D inner = arc.Parallel(0.5, false, 1e-6, 0);
+
+        Assert.Equal(0.5, Assert.IsAssignableFrom<Arc2D>(inner).Radius, 12);
+    }
+
+    [Fact]
+    public void An_interpolating_spline_passes_through_its_points_and_crosses_a_line_on_it()
+    {
+        GeoPoint2D[] points = { new GeoPoint2D(0, 0), new GeoPoint2D(1, 2), new GeoPoint2D(3, 3), new GeoPoint2D(5, 1), new GeoPoint2D(6, 0) };
+        BSpline2D spline = new BSpline2D(points, new[] { 0, 0.2, 0.5, 0.8, 1.0 }, 3);
+
+        Assert.True((spline.PointAt(0.5) | points[2]) < 1e-9 && (spline.PointAt(0.2) | points[1]) < 1e-9);
+        GeoPoint2DWithParameter[] crossings = spline.Intersect(new Line2D(new GeoPoint2D(0, 1), new GeoPoint2D(6, 1)));
+        Assert.Equal(2, crossings.Length);
+        Assert.All(crossings, c => Assert.True(Math.Abs(c.p.y - 1) < 1e-7));
+    }
+
+    [Fact]
+    public void A_line_has_a_signed_distance_positive_on_its_left()
+    {
+        Line2D line = new Line2D(new GeoPoint2D(0, 0), new GeoPoint2D(10, 0));
+
+        Assert.Equal(2, line.Distance(new GeoPoint2D(3, 2)), 12);
+        Assert.Equal(-2, line.Distance(new GeoPoint2D(3, -2)), 12);
+    }
+}
