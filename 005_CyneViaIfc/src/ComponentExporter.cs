@@ -19,13 +19,13 @@ public static class ComponentExporter
 {
  public static ExportResult Write(string path,
   IReadOnlyList<Solid> solids,ComponentDefinition definition,
-  IfcOutput output=IfcOutput.Ifc4Advanced,
+  IfcOutput output=IfcOutput.ExportableIfc4Advanced,
   CancellationToken token=default)
  {
   definition.Validate();
   if(solids.Count==0)
    throw new InvalidOperationException(DialogText.Get("ソリッドがありません。"));
-  bool ifc4=output!=IfcOutput.Ifc2x3Faceted;
+  bool ifc4=output!=IfcOutput.ExportableIfc2x3Faceted;
   List<string> warnings=new();
   using IfcStore m=IfcStore.Create(new XbimEditorCredentials{
    ApplicationDevelopersName="LannoTor",
@@ -80,7 +80,7 @@ public static class ComponentExporter
     "RelatedElements",product);
    object representation=b.New("IfcShapeRepresentation",
     ("ContextOfItems",context),("RepresentationIdentifier","Body"),
-    ("RepresentationType",output==IfcOutput.Ifc4Advanced?"AdvancedBrep":"Brep"));
+    ("RepresentationType",output==IfcOutput.ExportableIfc4Advanced?"AdvancedBrep":"Brep"));
    var origin=new GeoPoint(definition.OriginX,definition.OriginY,definition.OriginZ);
    foreach(Solid solid in solids)
    {
@@ -90,7 +90,7 @@ public static class ComponentExporter
     List<object> shells=new();
     foreach(Shell shell in copy.Shells)
     {
-     if(output==IfcOutput.Ifc4Advanced)
+     if(output==IfcOutput.ExportableIfc4Advanced)
      {
       var geometry=new AdvancedGeometry(b,shell,origin,token);
       shells.Add(geometry.ClosedShell());
@@ -122,7 +122,7 @@ public static class ComponentExporter
      shells.Add(face);faceCount+=mesh.Triangles.Count;
     }
     if(shells.Count==0)throw new InvalidOperationException(DialogText.Get("ソリッドの境界がありません。"));
-    string breps=output==IfcOutput.Ifc4Advanced?"IfcAdvancedBrep":"IfcFacetedBrep";
+    string breps=output==IfcOutput.ExportableIfc4Advanced?"IfcAdvancedBrep":"IfcFacetedBrep";
     // The first shell is always the outer boundary; any further shells become voids, which
     // switches the entity to its WithVoids form.
     var brep=b.New(breps+(shells.Count>1?"WithVoids":""),("Outer",shells[0]));
@@ -183,9 +183,9 @@ public static class ComponentExporter
     }
     // Sets whose name contains "Type" go on the type when one exists; all other sets go on the
     // occurrence.
-    object target=group.Key.Contains("Type")?type??product:product;
-    b.Pset(target,group.Key,native);
-    b.Pset(target,"JDC_"+group.Key,fallback);
+    object owner=group.Key.Contains("Type")?type??product:product;
+    b.Pset(owner,group.Key,native);
+    b.Pset(owner,"JDC_"+group.Key,fallback);
    }
    b.Pset(type??product,"JDC_ProductSpecifications",
     definition.AdditionalProperties.Where(p=>!string.IsNullOrWhiteSpace(p.Key)&&!string.IsNullOrWhiteSpace(p.Value))

@@ -71,7 +71,7 @@ return Convert.ToHexString(SHA256.HashData(Encoding.UTF8.GetBytes(sb.ToString())
   foreach(var f in shell.Faces)
   {
    token.ThrowIfCancellationRequested();
-   f.GetTriangulation(precision,ref pts,ref uv,ref tris,ref extent);
+   f.GetTriangulation(precision,out pts,out uv,out tris,out extent);
    // A face with no triangles or a partial triple would leave a hole, so export stops instead.
    if(tris.Length==0||tris.Length%3!=0)throw new InvalidOperationException(DialogText.Get("面を分割できませんでした。欠落したままIFCは保存しません。"));
    var map=pts.Select(Vertex).ToArray();

@@ -5,7 +5,7 @@ namespace CyneVia.Ifc;
 /// </summary>
 public enum IfcOutput
 {
-    Ifc4Advanced,
-    Ifc4Faceted,
-    Ifc2x3Faceted,
+    ExportableIfc4Advanced,
+    ExportableIfc4Faceted,
+    ExportableIfc2x3Faceted,
 }

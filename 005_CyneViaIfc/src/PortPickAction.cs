@@ -18,7 +18,7 @@ public sealed partial class PortPickAction : RalveLin.Actions.Action
     public string Message{get;private set;}=DialogText.Get("① 接続口の向きの基準となる面をクリックしてください。");
     public PortGeometryResult? Result{get;private set;}
     public event System.Action? Changed,Closed;
-    public PortPickAction(IEnumerable<IGeoObject> selection,Model model){roots=new(selection);this.model=model;}
+    public PortPickAction(IEnumerable<IGeoObject> selection,Model model){roots=new(selection);this.model=model;Source?.Follow(this);}
     public override string GetID()=>"IFC.Port.Pick";
     private bool attached;
     /// <summary>

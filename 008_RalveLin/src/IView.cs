@@ -25,7 +25,7 @@ namespace RalveLin
         void ZoomTotal(double factor);
         void SetCursor(string cursor);
         void ClearPolarTrackingLine();
-        GeoObjectList PickObjects(System.Drawing.Point MousePoint, PickMode pickMode);
+        GeoObjectList PickObjects(System.Drawing.Point MousePoint, PickMode pickMode = PickMode.normal);
         SnapPointFinder.DidSnapModes AdjustPoint(System.Drawing.Point MousePoint, out GeoPoint WorldPoint, GeoObjectList ToIgnore);
         SnapPointFinder.DidSnapModes AdjustPoint(GeoPoint BasePoint, System.Drawing.Point MousePoint, out GeoPoint WorldPoint, GeoObjectList ToIgnore);
         bool IsLayerVisible(Attribute.Layer l);
