@@ -259,12 +259,12 @@ public sealed class ToolCommand(string operation, IToolUi ui) : IAddinCommand
     {
         var doc = await cad.GetDocumentAsync(ct);
         var result = await cad.QueryAsync(new(doc.Id, doc.Revision, "blocks", []), ct);
-        var blocks = result.Data.EnumerateArray().Where(x => x.GetProperty("instances").GetInt32() > 0)
+        var blocks = result.Data.EnumerateArray().Where(x => x.GetProperty("references").GetInt32() > 0)
             .OrderBy(x => x.GetProperty("name").GetString(), StringComparer.Ordinal).ToArray();
         var text = new StringBuilder("モデル空間へ直接挿入した名前付きブロック\r\n入れ子の内部・紙空間・無名ブロックは含みません。\r\n\r\n名前\t個数\r\n");
         foreach (var item in blocks)
-            text.AppendLine(item.GetProperty("name").GetString() + "\t" + item.GetProperty("instances").GetInt32());
-        text.Append($"\r\n種類: {blocks.Length}\u3000合計: {blocks.Sum(x => x.GetProperty("instances").GetInt32())}");
+            text.AppendLine(item.GetProperty("name").GetString() + "\t" + item.GetProperty("references").GetInt32());
+        text.Append($"\r\n種類: {blocks.Length}\u3000合計: {blocks.Sum(x => x.GetProperty("references").GetInt32())}");
         // Reaching 1000 definitions may mean the query was cut off at its limit, so the total is
         // flagged as possibly partial.
         if (result.Data.GetArrayLength() >= 1000)
@@ -295,7 +295,7 @@ public sealed class ToolCommand(string operation, IToolUi ui) : IAddinCommand
                         job.Message ?? "計測を完了できませんでした。");
                 // Only the first page of up to 100 items is read, which matches the 100-entity
                 // limit set above.
-                var page = await cad.GetJobDataAsync(new(job.Id, "items", 0, 100), token);
+                var page = await cad.GetJobDataAsync(new(job.Id, "values", 0, 100), token);
                 return ToolGeometry.MeasureReport(page.Data);
             }
             finally

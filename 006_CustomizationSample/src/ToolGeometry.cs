@@ -81,7 +81,7 @@ public static class ToolGeometry
                 totalLength += l; measured++; closedPlanar = l.ToString("G12");
             }
             else unsupported++;
-            if (e.TryGetProperty("area", out var ar) && ar.ValueKind == JsonValueKind.Number &&
+            if (e.TryGetProperty("sectionArea", out var ar) && ar.ValueKind == JsonValueKind.Number &&
                 ar.TryGetDouble(out var a) && double.IsFinite(a))
             {
                 // The absolute value is taken so that signed areas add up as magnitudes.

@@ -1,6 +1,5 @@
 using System.IO;
 using System.Reflection;
-using System.Runtime.Loader;
 using System.Linq;
 using System.Text.Json;
 using System.Text.RegularExpressions;
@@ -31,7 +30,7 @@ public sealed class AddinCatalog : IDisposable {
     /// </summary>
     public static string[] SearchDirectories => (Environment.GetEnvironmentVariable("CYNEVIA_ADDINS_PATH")
         ?? CyneVia.Api.LocalProtocol.AddinsDirectory)
-        .Split(Path.PathSeparator, StringSplitOptions.RemoveEmptyEntries | StringSplitOptions.TrimEntries);
+        .Split(Path.PathSeparator).Select(entry => entry.Trim()).Where(entry => entry.Length != 0).ToArray();
 
     public void Load(IEnumerable<string> directories) {
         // The full-path set skips a manifest reached twice through overlapping roots. IDs are
@@ -145,7 +144,6 @@ public sealed class AddinCatalog : IDisposable {
         /// copy loaded here would make the IsAssignableFrom check below fail.
         /// </summary>
         protected override Assembly? Load(AssemblyName name) { var host = typeof(ICadAddin).Assembly; if (name.Name == host.GetName().Name) return host; var path = resolver.ResolveAssemblyToPath(name); return path is null ? null : LoadFromAssemblyPath(path); }
-        protected override nint LoadUnmanagedDll(string name) { var path = resolver.ResolveUnmanagedDllToPath(name); return path is null ? 0 : LoadUnmanagedDllFromPath(path); }
     }
     private sealed class BundledSampleLoadContext() : AssemblyLoadContext(isCollectible: true) {
         /// <summary>

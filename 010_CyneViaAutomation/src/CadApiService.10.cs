@@ -2,8 +2,6 @@ using System.IO.Pipes;
 using System.Runtime.CompilerServices;
 using System.Security.AccessControl;
 using System.Security.Principal;
-using IxviTo.ATK;
-using IxviTo.MathGeo;
 using CyneVia.Api;
 using RalveLin;
 using RalveLin.GeoObject;
@@ -27,14 +25,14 @@ public sealed partial class CadApiService : ICadAutomationApi, IDisposable
 				.ConfigureAwait(false);
 			var final = await Dispatch(delegate
 			{
-				IFrame frame = this.ur() ?? throw new CadApiException("cad_closed", "The CAD frame is unavailable.");
+				IFrame frame = this.frameAccessor() ?? throw new CadApiException("cad_closed", "The CAD frame is unavailable.");
 				// Compares by reference so that any swap of the frame's project while loading
 				// aborts the install, even for an identical file.
-				if (!ReferenceEquals(frame.Project, original) || this.us() != hadDocument)
+				if (!ReferenceEquals(frame.Project, original) || this.uiAvailable() != hadDocument)
 					throw new CadApiException("document_changed", "The active drawing changed during loading; it was preserved.");
 				// Checked after loading because a modal dialog may have opened during the
 				// background read.
-				if (!this.ut())
+				if (!this.uiIdle())
 					throw new CadApiException("cad_busy", "A dialog opened during loading; the current drawing was preserved.");
 				if (hadDocument)
 				{

@@ -181,7 +181,7 @@ public sealed partial class CadApiService : ICadApi, ICadModelApi, ICadWorkspace
         var block=objects.GetValueOrDefault(p.EntityId) as GeoObject.BlockRef??throw Invalid("Choose a block reference.");
         // The key must name an existing dynamic parameter, and the value must be accepted by that
         // parameter. Values longer than 32768 characters are refused before they are checked.
-        if(p.Value==null||p.Value.Length>32768||!block.DynamicBlockValues.Any(v=>v.Name==p.Key&&v.IsCorrectValue(p.Value)))throw Invalid("Unknown dynamic parameter or invalid value.");
+        if(p.Value==null||p.Value.Length>32768||!block.DynamicBlockValues.Any(v=>v.Key==p.Key&&v.IsCorrectValue(p.Value)))throw Invalid("Unknown dynamic parameter or invalid value.");
         block.SetDynamicBlockValue(p.Key,p.Value);
         // The modified block reference is returned as the new object, and its own ID is listed for
         // removal.

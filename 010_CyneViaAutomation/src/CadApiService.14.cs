@@ -7,7 +7,6 @@ using CyneVia.Api;
 using RalveLin;
 using RalveLin.Attribute;
 using RalveLin.GeoObject;
-using RalveLin.Widget;
 
 namespace CyneVia.Automation;
 
@@ -102,6 +101,6 @@ public sealed partial class CadApiService :
     public sealed record WorkerOutput(string[] Geometry, string[] Consumed, string? ErrorCode = null,
         string? Message = null, JsonElement? Data = default);
 
-    private sealed record WorkspaceResult(IGeoObject[] Objects, string[] Consumed,
+    private sealed partial record WorkspaceResult(IGeoObject[] Objects, string[] Consumed,
         JsonElement? Data = default);
 }

@@ -206,7 +206,7 @@ public sealed partial class CadApiService : ICadAutomationApi, IDisposable
 		internal bool Commit()
 		{
 			output.deadline.Token.ThrowIfCancellationRequested();
-			output.service.Current(expectedDirty: true, recovery: output.job.Info.Kind == "save");
+			output.service.Current(true, output.job.Info.Kind == "save");
 			output.service.ValidateTarget(output.job.Info.DocumentId, output.job.Info.SourceRevision);
 			// The drawing version and filename are compared with the snapshot taken when output
 			// started. Either changing aborts before the destination is touched.

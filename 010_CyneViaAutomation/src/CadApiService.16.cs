@@ -140,11 +140,11 @@ public sealed partial class CadApiService:IxviToApi.ICadAutomationApi,IxviToApi.
  // the requested type. A face index used as an edge fails here.
  var all=CadApiService.NativeTopology(Source(reference.EntityId),reference.Kind);if(reference.Index<0||reference.Index>=all.Length||all[reference.Index] is not T value)throw CadApiService.Invalid("Invalid subobject reference.");return value;
  }
-  internal RalveLin.Edge[] Edges(string id,IxviToApi.SubobjectRef[] references){
+  internal RalveLin.GeoObject.Edge[] Edges(string id,IxviToApi.SubobjectRef[] references){
  // From 1 to 100 references are allowed. Duplicates are rejected by comparing the distinct count
  // with the total.
  if(references==null||references.Length<1||references.Length>100||references.Distinct().Count()!=references.Length)throw CadApiService.Invalid("Provide 1..100 distinct edges.");
- return references.Select(e=>Subobject<RalveLin.Edge>(e,id)).ToArray();
+ return references.Select(e=>Subobject<RalveLin.GeoObject.Edge>(e,id)).ToArray();
  }
   internal RalveLin.GeoObject.Face[] Faces(string id,IxviToApi.SubobjectRef[] references){
  if(references==null||references.Length<1||references.Length>100||references.Distinct().Count()!=references.Length)throw CadApiService.Invalid("Provide 1..100 distinct faces.");
@@ -159,8 +159,8 @@ public sealed partial class CadApiService:IxviToApi.ICadAutomationApi,IxviToApi.
  sealed class EdgeResolver{
   public string id;
   public OperationSources sources;
-  internal RalveLin.Edge Resolve(IxviToApi.SubobjectRef e){
- return sources.Subobject<RalveLin.Edge>(e,id);
+  internal RalveLin.GeoObject.Edge Resolve(IxviToApi.SubobjectRef e){
+ return sources.Subobject<RalveLin.GeoObject.Edge>(e,id);
  }
  }
  sealed class FaceResolver{
@@ -283,7 +283,7 @@ public sealed partial class CadApiService:IxviToApi.ICadAutomationApi,IxviToApi.
   internal void Run(){
  // A cancelled token ends the work without running it. A closed service or window becomes
  // cad_closed. Every outcome, including exceptions, completes the task source.
- if(ct.IsCancellationRequested){result.TrySetCanceled(ct);return;}try{if(service.disposed||service.uq.IsDisposed)throw new IxviToApi.CadApiException("cad_closed","The CAD window is closed.");result.TrySetResult(work());}catch(Exception ex){result.TrySetException(ex);}
+ if(ct.IsCancellationRequested){result.TrySetCanceled(ct);return;}try{if(service.disposed||service.uiControl.IsDisposed)throw new IxviToApi.CadApiException("cad_closed","The CAD window is closed.");result.TrySetResult(work());}catch(Exception ex){result.TrySetException(ex);}
  }
  }
  sealed class AnimationViewEdit{

@@ -36,9 +36,9 @@ public sealed partial class CadApiService : ICadAutomationApi, ICadModelApi, ICa
         { License = new LicenseCapabilities(CurrentPlanProvider(),
             PermissionEvaluator("customization"), true, "bundled_sample_only"),
           FileFormats = DescribeFileFormats(),
-          InputMethods = new[] { nameof(StartInputAsync), nameof(GetInputAsync), nameof(CancelInputAsync), nameof(UpdateInputPreviewAsync), nameof(SelectRegionAsync), nameof(GetPointAsync), nameof(GetCornerAsync),
-            nameof(GetDistanceAsync), nameof(GetAngleAsync), nameof(GetIntegerAsync), nameof(GetDoubleAsync), nameof(GetStringAsync), nameof(GetKeywordsAsync),
-            nameof(GetEntityAsync), nameof(GetSubentityAsync), nameof(GetSelectionAsync), nameof(DragAsync) } }, cancellationToken);
+          InputMethods = new[] { nameof(StartInputAsync), nameof(GetInputAsync), nameof(CancelInputAsync), nameof(UpdateInputPreviewAsync), nameof(SelectRegionAsync), nameof(CadInputExtensions.GetPointAsync), nameof(CadInputExtensions.GetCornerAsync),
+            nameof(CadInputExtensions.GetDistanceAsync), nameof(CadInputExtensions.GetAngleAsync), nameof(CadInputExtensions.GetIntegerAsync), nameof(CadInputExtensions.GetDoubleAsync), nameof(CadInputExtensions.GetStringAsync), nameof(CadInputExtensions.GetKeywordsAsync),
+            nameof(CadInputExtensions.GetEntityAsync), nameof(CadInputExtensions.GetSubentityAsync), nameof(GetSelectionAsync), nameof(CadInputExtensions.DragAsync) } }, cancellationToken);
 
     private object InspectAnimations() => new
     {
@@ -73,7 +73,7 @@ public sealed partial class CadApiService : ICadAutomationApi, ICadModelApi, ICa
 
     private static WorkspaceResult SolveAnalysis(RalveLin.Analysis.AnalysisProblem problem)
     {
-        var result = RalveLin.Analysis.AnalysisSolver.Solve(problem);
+        var result = RalveLin.Analysis.AnalysisSolver.Solve(problem, CancellationToken.None);
         // Analysis results return no geometry and no ids. Everything is in the JSON payload, which
         // contains summary fields and the per-node, per-element and thermal-frame arrays.
         return new(Array.Empty<RalveLin.GeoObject.IGeoObject>(), Array.Empty<string>(),

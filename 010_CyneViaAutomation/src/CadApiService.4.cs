@@ -6,6 +6,7 @@ using RalveLin.GeoObject;
 using ModelTranslation = RalveLin.Model;
 using ProjectLayer = RalveLin.Attribute.Layer;
 using SheetMetalPart = RalveLin.SheetMetal.SheetMetalPart;
+using Path = System.IO.Path;
 
 namespace CyneVia.Automation;
 
@@ -145,7 +146,7 @@ public sealed partial class CadApiService
         var fullPath=Path.GetFullPath(p.FilePath);
         if(!Directory.Exists(Path.GetDirectoryName(fullPath)))throw Invalid("Output directory does not exist.");
         if(File.Exists(fullPath)&&!p.Overwrite)throw Invalid("Output exists; specify overwrite explicitly.");
-        var frame=ur();
+        var frame=frameAccessor();
         using var bitmap=new Bitmap(p.Width,p.Height,System.Drawing.Imaging.PixelFormat.Format32bppArgb);
         // Without a layout name the active view is preferred when it shows this model; otherwise
         // the first view of this model is used.

@@ -2,18 +2,8 @@ using CyneVia.Api;
 using RalveLin;
 using RalveLin.Actions;
 using RalveLin.Attribute;
-using RalveLin.Files.Dxf2DImpl;
-using RalveLin.Files.Ifc4;
-using RalveLin.Files.Jdc2017;
-using RalveLin.Files.Jdc3d;
-using RalveLin.Files.JwwImpl;
-using RalveLin.Files.Ocdx;
-using RalveLin.Files.Stl;
 using RalveLin.GeoObject;
-using RalveLin.Materials;
-using RalveLin.UndoRedo;
-using RalveLin.Utilities;
-using RalveLin.Utilities.Triangulation;
+using System.Windows.Forms;
 using System.Collections.Concurrent;
 using System.Diagnostics;
 using System.Diagnostics.CodeAnalysis;
@@ -23,7 +13,6 @@ using System.Linq;
 using System.Runtime.CompilerServices;
 using System.Text.Json;
 using Actions = RalveLin.Actions;
-using Dxf = RalveLin.Files.Dxf2DImpl;
 
 namespace CyneVia.Automation
 {
@@ -67,7 +56,7 @@ public sealed partial class CadApiService:  ICadAutomationApi, ICadModelApi, ICa
         // The old handler is removed before a new view is stored. Otherwise a highlight on a
         // previous view would be left attached with no reference to remove it.
         ClearContourHighlight();
-        contourView = ur().ActiveView;
+        contourView = frameAccessor().ActiveView;
         if (contourView is not ModelView) throw new CadApiException("unsupported_view", "Activate model space to highlight a model contour.");
         contourPainter = new PaintView((_, __, paint) => {
             // The paint object is shared with normal drawing. SelectMode is restored in finally so
@@ -87,7 +76,7 @@ public sealed partial class CadApiService:  ICadAutomationApi, ICadModelApi, ICa
     }
 
     public CadApiService(Control dispatcher, Func<IFrame> getFrame, Func<bool> documentAvailable, Func<bool> interactionAllowed) {
-        uq = dispatcher; ur = getFrame; us = documentAvailable; ut = interactionAllowed;
+        uiControl = dispatcher; frameAccessor = getFrame; uiAvailable = documentAvailable; uiIdle = interactionAllowed;
     }
 
     private Task<T> Dispatch<T>(Func<T> work, CancellationToken ct) {
@@ -102,15 +91,15 @@ public sealed partial class CadApiService:  ICadAutomationApi, ICadModelApi, ICa
         }
         // When the window is disposed, has no handle, or this service is disposed, the task fails
         // at once with cad_closed. BeginInvoke would throw or never run in that state.
-        if (disposed || uq.IsDisposed || !uq.IsHandleCreated) result.TrySetException(new CadApiException("cad_closed", "The CAD window is unavailable."));
-        else if (uq.InvokeRequired) { try { uq.BeginInvoke(run); } catch (InvalidOperationException) { result.TrySetException(new CadApiException("cad_closed", "The CAD window is closing.")); } }
+        if (disposed || uiControl.IsDisposed || !uiControl.IsHandleCreated) result.TrySetException(new CadApiException("cad_closed", "The CAD window is unavailable."));
+        else if (uiControl.InvokeRequired) { try { uiControl.BeginInvoke(run); } catch (InvalidOperationException) { result.TrySetException(new CadApiException("cad_closed", "The CAD window is closing.")); } }
         else run();
         return result.Task;
     }
 
     private IFrame Current(bool editing = false, bool allowLayout = false) {
-        var frame = ur();
-        if (!us() || frame?.Project == null || frame.ActiveView?.Model == null) throw new CadApiException("no_document", "Open a drawing first.");
+        var frame = frameAccessor();
+        if (!uiAvailable() || frame?.Project == null || frame.ActiveView?.Model == null) throw new CadApiException("no_document", "Open a drawing first.");
         // Unless a layout view or an animated view of the active model is allowed, only model
         // space of the active model at exactly one millimetre per coordinate unit is accepted.
         // This lets every result report "mm" and "WCS" without converting coordinates.
@@ -127,12 +116,12 @@ public sealed partial class CadApiService:  ICadAutomationApi, ICadModelApi, ICa
             // Jobs are cancelled and their results dropped before the table is cleared, so no job
             // from the previous drawing can later deliver a result against this one.
             foreach(var j in jobs.Values){j.Cancellation.Cancel();j.Result=null;}jobs.Clear();launched.Clear();inputSessions.Clear();
-            handles.Clear();entityHandles.Clear();
+            handles = new();entityHandles.Clear();
             model.GeoObjectAddedEvent += Changed; model.GeoObjectRemovedEvent += Changed;
             model.GeoObjectsAddedEvent += ChangedMany; model.GeoObjectsRemovedEvent += ChangedMany; model.GeoObjectDidChangeEvent += ChangedObject;
             project.LayerList.LayerStateChangedEvent += LayerChanged; project.ProjectModifiedEvent += FileDocumentChanged; project.ProjectSavedEvent += FileDocumentChanged;
         }
-        if (editing) { if (!ut() || frame.ActiveAction is not SelectObjectsAction) throw new CadApiException("cad_busy", "Finish or cancel the current CAD command/dialog first."); }
+        if (editing) { if (!uiIdle() || frame.ActiveAction is not SelectObjectsAction) throw new CadApiException("cad_busy", "Finish or cancel the current CAD command/dialog first."); }
         SyncHistory();
         return frame;
     }

@@ -138,7 +138,7 @@ namespace CyneVia.Automation
         {
             // Checked in order document, view, drawing revision, so the most general change is the
             // reason reported.
-            var frame=ur();if(!us()||frame?.Project!=s.Project)return"document_changed";
+            var frame=frameAccessor();if(!uiAvailable()||frame?.Project!=s.Project)return"document_changed";
             if(frame.ActiveView!=s.View||frame.ActiveView.Model!=model)return"view_changed";
             SyncHistory();if(revision!=s.Request.ExpectedRevision)return"drawing_changed";
             return null;
@@ -180,7 +180,7 @@ namespace CyneVia.Automation
             {
                 // Failing to update the visible selection is only logged, because the input result
                 // has already been stored.
-                try{ur()!.SelectedObjects=new Geo.GeoObjectList(entities!);}
+                try{frameAccessor()!.SelectedObjects=new Geo.GeoObjectList(entities!);}
                 catch(Exception error){AddinCatalog.Log("Input selection: "+error.Message);}
             }
             // Clearing the action marks the session as finished; later cancels through it are not
@@ -250,8 +250,8 @@ namespace CyneVia.Automation
             if(target=="entity")return item.Owner==model?item:null;
             // An edge pick arrives as a curve whose owner is the Edge, so edges are recognised
             // through the owner.
-            if(target=="face"&&item is not Geo.Face||target=="edge"&&item.Owner is not RalveLin.Edge)return null;
-            var current=target=="edge"?((RalveLin.Edge)item.Owner).Owner:item;
+            if(target=="face"&&item is not Geo.Face||target=="edge"&&item.Owner is not RalveLin.GeoObject.Edge)return null;
+            var current=target=="edge"?((RalveLin.GeoObject.Edge)item.Owner).Owner:item;
             while(current?.Owner is Geo.IGeoObject parent)current=parent;
             if(current?.Owner!=model||current is not(Geo.Solid or Geo.Shell or Geo.Face))return null;
             object selected=target=="edge"?item.Owner:item;

@@ -1,6 +1,5 @@
 using CyneVia.Api;
 using RalveLin;
-using RalveLin.Action;
 using RalveLin.Attribute;
 using RalveLin.GeoObject;
 using RalveLin.Shapes;
@@ -11,6 +10,7 @@ using System.Linq;
 using System.Security.Principal;
 using System.Security.Cryptography;
 using System.Text.Json;
+using Path = System.IO.Path;
 
 namespace CyneVia.Automation;
 public sealed partial class CadApiService : ICadAutomationApi, ICadModelApi, ICadApi, IDisposable, ICadFileApi, ICadInteractionApi, ICadWorkspaceApi, ICadJobApi, ICadInputApi
@@ -72,7 +72,7 @@ public sealed partial class CadApiService : ICadAutomationApi, ICadModelApi, ICa
         // The launch runs later on the UI queue. The revision, target and permission checks are
         // repeated, because state may have changed since the call returned "queued". Failures are
         // only logged, since the caller already has its result.
-        uq.BeginInvoke(new Action(() =>
+        uiControl.BeginInvoke(new Action(() =>
         {
             try
             {
@@ -110,81 +110,14 @@ public sealed partial class CadApiService : ICadAutomationApi, ICadModelApi, ICa
     private string? RestrictedFeature(string operation) => operation.StartsWith("sheet.", StringComparison.Ordinal) ? "sheetmetal" : operation.StartsWith("analysis.", StringComparison.Ordinal) ? "analysis" : null;
     private void RequirePermission(string operation) { if (RestrictedFeature(operation) is { } feature && !PermissionEvaluator!(feature)) throw LicenseError(feature, operation); }
     private WorkJob Job(string id) => jobs.TryGetValue(id, out WorkJob? job) ? job : throw new CadApiException("job_not_found", "Unknown or expired job.");
-    public Task<JobInfo> StartOperationAsync(StartOperationRequest request, CancellationToken cancellationToken = default) => Dispatch(() =>
-    {
-        ArgumentNullException.ThrowIfNull(request);
-        Current(true);
-        if (jobs.Count >= 512) throw new CadApiException("job_limit", "Too many active jobs.");
-        if (Replay(request.DocumentId, request.OperationId, $"{request.Operation}:{request.ParametersJson}:job") is not null) throw new CadApiException("operation_conflict", "Operation ID was already used.");
-        if (request.Operation != "solid.boolean") throw Unsupported("Unsupported bounded operation.");
-        RequirePermission(request.Operation);
-        ValidateTarget(request.DocumentId, request.ExpectedRevision);
-        string[] ids = Json<string[]>(request.ParametersJson); Dictionary<string, JsonElement> parameters = JsonSerializer.Deserialize(request.ParametersJson, ApiJsonContext.Default.DictionaryStringJsonElement) ?? throw Invalid("Invalid parameters.");
-        // Parameters must be a JSON object with exactly the keys "operation" and "tolerance". The
-        // two source IDs are read from the same ParametersJson as a string array. The IDs must be
-        // distinct, and their order is kept for the fingerprint and the worker input.
-        if (parameters is null || parameters.Keys.Count != 2 || !parameters.Keys.Order().SequenceEqual(["operation", "tolerance"]) || ids is not [var a, var b] || a == b || ids.Distinct().Count() != 2) throw Invalid("Boolean accepts exactly two distinct ordered IDs.");
-        SurfaceBoolean op = Enum.TryParse(Str(parameters, "operation"), out SurfaceBoolean value) ? value : throw Invalid("IntersectAndSubtract is not supported.");
-        double tolerance = parameters["tolerance"].ValueKind is JsonValueKind.Number ? Number(parameters["tolerance"].GetDouble()) : Number(double.Parse(Str(parameters, "tolerance"), System.Globalization.CultureInfo.InvariantCulture));
-        // Both objects must exist in the current model at top level, with no parent.
-        Dictionary<string, IGeoObject> its = AllObjects(CurrentModel()).ToDictionary(item => item.Id); if (!its.TryGetValue(a, out IGeoObject? source_a) || !its.TryGetValue(b, out IGeoObject? source_b) || source_a.Parent is not null || source_b.Parent is not null) throw new CadApiException("invalid_consumed_object", "Exactly two registered top-level Face objects are required; polymesh surfaces and nested objects are unsupported.");
-        if (System.Linq.Enumerable.Any([source_a, source_b], item => item is not (Face or Volume or IThreeDObject) || item.Clone().Clone() is not Face and not Volume)) throw new CadApiException("unsupported_geometry", "Only decodable solid-capable (Face or Volume) top-level objects are supported.");
-        List<IGeoObject> all = [];
-        // This flattens only one level of GeoObjectList. The sources must be found by reference
-        // among these layer objects.
-        foreach (ILayer layer in CurrentProject().LayerList) for (int index = 0; index < layer.CountObjects(); index++) { IGeoObject item = layer.GetObject(index); if (item is GeoObjectList list) for (int nested = 0; nested < list.GetObjectCount(); nested++) all.Add(list.GetObject(nested)); else all.Add(item); }
-        if (!all.Any(item => ReferenceEquals(item, source_a)) || !all.Any(item => ReferenceEquals(item, source_b))) throw new CadApiException("unsupported_geometry", "Only mesh Face objects, not guides, are supported.");
-        // The snapshot hash covers the revision and every object ID. Both the worker's completion
-        // and the commit compare against it, to detect edits made meanwhile.
-        string doc = ModelJson(), before = Hash(JsonSerializer.Serialize(new { Revision = revision, Objects = all.Select(item => item.Id) }));
-        string fingerprint = $"{request.Operation}:{ids[0]}:{ids[1]}:{op}:{tolerance.ToString("R", System.Globalization.CultureInfo.InvariantCulture)}";
-        string jobId = Guid.NewGuid().ToString("D");
-        WorkJob job = new(jobId, Guid.NewGuid().ToString("D"), revision, doc, [ids[0], ids[1]], request.OperationId, before, fingerprint, new CancellationTokenSource()){Info = new JobInfo(jobId, "queued", "queued", 0, null, null, null, null)};
-        // The worker runs without being awaited. Its progress and errors are reported only through
-        // job.Info.
-        jobs[jobId] = job; _ = RunWorkerAsync(job, new WorkerInput(request.Operation, doc, ids, request.ParametersJson, job.Cancellation.Token), (int)Math.Ceiling(request.TimeoutSeconds));
-        return job.Info;
-    }, cancellationToken);
+    public Task<JobInfo> StartOperationAsync(StartOperationRequest request, CancellationToken cancellationToken = default) => Dispatch(new StartOperationScope { request = request, service = this }.Start, cancellationToken);
     public Task<JobInfo> GetJobAsync(string jobId, CancellationToken cancellationToken = default) => Dispatch(() => Job(jobId).Info, cancellationToken);
     /// <summary>
     /// Only "running" or "ready" jobs can be cancelled. A queued job stays queued, although its
     /// token is not triggered.
     /// </summary>
     public Task<JobInfo> CancelJobAsync(string jobId, CancellationToken cancellationToken = default) => Dispatch(() => { WorkJob job = Job(jobId); if (job.Info.State is "running" or "ready") { job.Cancellation.Cancel(); job.Result = null; job.Info = job.Info with { State = "cancelled", Stage = "cancelled", Message = "Calculation discarded; drawing unchanged." }; } return job.Info; }, cancellationToken);
-    public Task<EditResult> CommitJobAsync(CommitJobRequest request, CancellationToken cancellationToken = default) => Dispatch(() =>
-    {
-        ArgumentNullException.ThrowIfNull(request);
-        WorkJob job = Job(request.JobId);
-        // Cancelled and failed jobs return "job_discarded" rather than throwing, so repeating a
-        // commit after a cancel is harmless.
-        if (job.Info.State is "cancelled" or "failed") return new EditResult("job_discarded", EmptyIds, [], revision, job.Info.State, job.Info.Error); if (job.Info.State != "ready" || job.Result is null) throw new CadApiException("job_not_ready", "Calculation is not finished.");
-        WorkerOutput result = job.Result;
-        // The commit applies only if several checks all hold. The request must equal the one
-        // stored on the job. The revision and the hash of object IDs must match the snapshot taken
-        // at start. Every object in the model must be a source ID. The consumed IDs must match the
-        // worker's set. Otherwise the job is marked discarded and nothing is changed.
-        if (job.Request != request || job.DocumentRevision != revision || job.Before != Hash(JsonSerializer.Serialize(new { Revision = revision, Objects = AllObjects(CurrentModel()).Select(i => i.Id) })) ||
-            AllObjects(CurrentModel()).Any(i => !job.SourceIds.Any(id => id == i.Id)) || new HashSet<string>(request.ConsumedObjectIds).SetEquals(result.Consumed) == false)
-        { job = job with { Info = job.Info with { State = "discarded", Stage = "discarded", CompletedAtUtc = DateTimeOffset.UtcNow, Message = "Drawing changed; calculation discarded." } }; jobs[request.JobId] = job; throw new CadApiException("revision_conflict", "The calculation is stale; drawing unchanged.") { Revision = revision }; }
-        Undoable(() =>
-        {
-            Model current = CurrentModel(); Dictionary<string, IGeoObject> byId = AllObjects(current).ToDictionary(item => item.Id);
-            IGeoObject[] removed = [.. job.SourceIds.Select(id => byId[id])]; IGeoObject[] added = [.. result.Geometry];
-            // A single result object keeps its own layer. Several results all go onto the current
-            // target layer.
-            ILayer layerTarget = current.GetLayerTarget(); Layer layer = added.Length == 1 ? ((ILayer)added[0]).Layer : layerTarget.Layer;
-            // Results are added before the sources are detached, then the layer lists are
-            // resynchronized.
-            foreach (IGeoObject item in added) { ((ILayer)item).Layer = layer; ((dynamic)current).TopLevelObjects.Add(item); }
-            foreach (IGeoObject item in removed) item.Detach();
-            current.SyncLayerObjectList();
-            return true;
-        });
-        // The revision advances only after the undoable change has been applied.
-        revision++;
-        string[] added = [.. result.Geometry.Select(item => item.Id)];
-        return new EditResult("committed", job.SourceIds, added, revision, new CyneVia.Api.FaceProfiles(added[0], [.. result.Profiles[0]], [.. result.Profiles.Skip(1)]));
-    }, cancellationToken);
+    public Task<EditResult> CommitJobAsync(CommitJobRequest request, CancellationToken cancellationToken = default) => Dispatch(new ek { request = request, ahr = this }.Commit, cancellationToken);
     private async Task RunWorkerAsync(WorkJob job, WorkerInput input, int seconds)
     {
         string folder = Path.Combine(Path.GetTempPath(), "CyneVia-API", job.Info.Id); bool entered = false;
@@ -194,10 +127,9 @@ public sealed partial class CadApiService : ICadAutomationApi, ICadModelApi, ICa
             try
             {
                 await WorkerSlot.WaitAsync(job.Cancellation.Token).ConfigureAwait(false); entered = true;
-                // A job moves to "running" only if it is still "queued". A cancel that arrived
-                // while waiting for the worker slot is not overwritten. In that case the run goes
-                // on, but the later "ready" step is refused.
-                await Dispatch(() => { if (jobs.TryGetValue(job.Info.Id, out WorkJob? current) && current.Info.State == "queued") { current.Info = current.Info with { State = "running", Stage = "inspecting", Progress = 0.2, Message = "Checking topology." }; return true; } return false; }, job.Cancellation.Token).ConfigureAwait(false);
+                // A running job moves to the calculating stage; a job cancelled while waiting for
+                // the worker slot keeps its state.
+                JobProgress progress = new() { job = job }; await Dispatch(progress.MarkCalculating, job.Cancellation.Token).ConfigureAwait(false);
                 Directory.CreateDirectory(folder); string inputFile = Path.Combine(folder, "input.json"), outputFile = Path.Combine(folder, "output.json");
                 await File.WriteAllTextAsync(inputFile, JsonSerializer.Serialize(input, LocalProtocol.Json), job.Cancellation.Token).ConfigureAwait(false);
                 string exe = Path.Combine(Path.GetDirectoryName(typeof(CadApiService).Assembly.Location)!, "CyneVia.Automation.Worker.exe"); if (!File.Exists(exe)) throw new CadApiException("worker_unavailable", "Install the automation worker beside CyneVia.Automation.dll.");
@@ -220,18 +152,16 @@ public sealed partial class CadApiService : ICadAutomationApi, ICadModelApi, ICa
                 // sources, are rejected.
                 if (process.ExitCode != 0 || output.Geometry.Length > 1000 || output.Consumed.Except(job.SourceIds).Any()) throw new IOException("Invalid worker result.");
                 IGeoObject[] objects = [.. output.Geometry.Select(g => JsonSerialize.FromString(g) as IGeoObject ?? throw new IOException("Invalid geometry result."))];
-                // The result is stored only while the job is still "running" and the model's ID
-                // hash still equals the start snapshot. A cancel, or an edit made during the
-                // calculation, leaves the job without a result. Geometry is re-serialized from the
-                // parsed objects, so only strings that parsed as IGeoObject are kept.
-                await Dispatch(() => { if (jobs.TryGetValue(job.Info.Id, out WorkJob? current) && current.Info.State == "running" && Hash(JsonSerializer.Serialize(new { Revision = revision, Objects = AllObjects(CurrentModel()).Select(i => i.Id) })) == job.Before) { current.Result = output with { Geometry = [.. objects.Select(JsonSerialize.ToString<IGeoObject>)] }; current.Info = current.Info with { State = "ready", Stage = "ready", Progress = 1, CompletedAtUtc = DateTimeOffset.UtcNow, Message = $"Ready to commit operation {current.Request.OperationId}.", ResultCount = objects.Length }; return true; } return false; }, job.Cancellation.Token).ConfigureAwait(false);
+                // A cancelled job drops the late result. Output with data completes the job;
+                // geometry makes it ready, and the commit checks that the drawing did not change.
+                await Dispatch(new JobCompletion { objects = objects, output = output, owner = new JobProgress { job = job } }.Complete, job.Cancellation.Token).ConfigureAwait(false);
             }
             catch (Exception exception) { error = exception; }
             if (error is not null)
             {
                 // The failure is recorded with CancellationToken.None, so a cancelled job still
                 // reaches "failed". A cancellation maps to "operation_canceled".
-                try { await Dispatch(() => { if (jobs.TryGetValue(job.Info.Id, out WorkJob? current)) current.Info = current.Info with { State = "failed", Stage = "error", CompletedAtUtc = DateTimeOffset.UtcNow, Error = error is CadApiException api ? api.Code : error.GetType().Name == "OperationCanceledException" ? "operation_canceled" : "worker_failed", Message = error.Message }; return true; }, CancellationToken.None).ConfigureAwait(false); } catch (Exception exception) { Trace.WriteLine(exception.Message); }
+                try { await Dispatch(new JobFailure { ex = error, owner = new JobProgress { job = job } }.Fail, CancellationToken.None).ConfigureAwait(false); } catch (Exception exception) { Trace.WriteLine(exception.Message); }
             }
         }
         finally
@@ -247,7 +177,7 @@ public sealed partial class CadApiService : ICadAutomationApi, ICadModelApi, ICa
     private static void CopyAppearance(IGeoObject target, IGeoObject source) { ((ILayer)target).Layer = ((ILayer)source).Layer; if (target is IColorDef color && source is IColorDef sourceColor) color.ColorDef = sourceColor.ColorDef; if (target is ILinePattern pattern && source is ILinePattern sourcePattern) pattern.LinePattern = sourcePattern.LinePattern; if (target is ILineWidth width && source is ILineWidth sourceWidth) width.LineWidth = sourceWidth.LineWidth; }
     private IGeoObject[] CreateLayout(LayoutCreateParameters p)
     {
-        IFrame frame0 = ur!(); if (frame0 is not FrameImpl frame) throw Invalid("Layout creation requires the desktop CAD frame.");
+        IFrame frame0 = frameAccessor!(); if (frame0 is not FrameImpl frame) throw Invalid("Layout creation requires the desktop CAD frame.");
         // The layout name must be non-blank, at most 128 characters, free of control characters
         // and unique among layouts.
         if (string.IsNullOrWhiteSpace(p.Name) || p.Name.Length > 128 || p.Name.Any(char.IsControl) || Enumerable.Range(0, project!.LayoutCount).Any(i => project.GetLayout(i).Name == p.Name)) throw Invalid("Provide a unique printable layout name.");

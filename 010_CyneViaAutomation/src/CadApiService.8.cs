@@ -102,7 +102,7 @@ public sealed partial class CadApiService :
 
     private IGeoObject[] ActivateLayout(LayoutActivateParameters p)
     {
-        IFrame frame = ur();
+        IFrame frame = frameAccessor();
         LayoutView view = frame.AllViews.OfType<LayoutView>()
             .SingleOrDefault(v => v.Layout.Name == p.Name)
             ?? throw Invalid("Layout not found.");
@@ -280,7 +280,7 @@ public sealed partial class CadApiService :
 
     private IGeoObject[] EditLayoutView(LayoutViewEditParameters p)
     {
-        LayoutView view = ur.Invoke().AllViews.OfType<LayoutView>()
+        LayoutView view = frameAccessor.Invoke().AllViews.OfType<LayoutView>()
             .SingleOrDefault(v => v.Layout.Name == p.Name)
             ?? throw Invalid("Layout not found.");
         Layout layout = view.Layout;

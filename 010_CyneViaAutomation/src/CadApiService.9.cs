@@ -5,6 +5,7 @@ using RalveLin.GeoObject;
 using CyneVia.Api;
 using CyneVia.Ifc;
 using TS = System.Threading.Tasks;
+using Path = System.IO.Path;
 
 namespace CyneVia.Automation;
 
@@ -22,7 +23,7 @@ public sealed partial class CadApiService : ICadAutomationApi, ICadModelApi, ICa
 	private static Point3 ToPoint(GeoPoint point) => new(point.x, point.y, point.z);
 	private static Point3 ToPoint(GeoVector vector) => new(vector.x, vector.y, vector.z);
 
-	private IGeoObject[] ResolveEntities(string[] ids, int maximum, bool allowEmpty)
+	private IGeoObject[] ResolveEntities(string[] ids, int maximum = 100, bool allowEmpty = false)
 	{
 		// Duplicate IDs are rejected because a move would otherwise translate the same object
 		// twice. A delete would otherwise try to remove it twice.
@@ -378,7 +379,7 @@ public sealed partial class CadApiService : ICadAutomationApi, ICadModelApi, ICa
 
 	private object InspectViews()
 	{
-		var frame = ur()!;
+		var frame = frameAccessor()!;
 		return frame.AllViews
 			.Where(v => v is ModelView || v is LayoutView || v is AnimatedView)
 			.Select(v => new
@@ -406,7 +407,7 @@ public sealed partial class CadApiService : ICadAutomationApi, ICadModelApi, ICa
 			throw Invalid("Specify a layout name from query kind=views.");
 		}
 
-		var frame = ur()!;
+		var frame = frameAccessor()!;
 		var candidates = frame.AllViews.Where(v => p.Kind == "model"
 			? v is ModelView && ReferenceEquals(v.Model, project!.GetActiveModel())
 			: p.Kind == "layout"
@@ -493,14 +494,14 @@ public sealed partial class CadApiService : ICadAutomationApi, ICadModelApi, ICa
 			throw new CadApiException("file_not_found", "The requested drawing does not exist.");
 		}
 
-		var frame = ur() ?? throw new CadApiException("cad_closed", "The CAD frame is unavailable.");
+		var frame = frameAccessor() ?? throw new CadApiException("cad_closed", "The CAD frame is unavailable.");
 		if (DocumentOpener == null && frame is not FrameImpl)
 		{
 			throw new CadApiException("unsupported_host", "This host cannot replace the current document.");
 		}
 
-		bool hasDocument = us();
-		if (!ut())
+		bool hasDocument = uiAvailable();
+		if (!uiIdle())
 		{
 			throw new CadApiException("cad_busy", "Finish the current dialog first.");
 		}

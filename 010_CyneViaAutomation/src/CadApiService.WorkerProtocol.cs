@@ -9,10 +9,6 @@ using System.Runtime.ExceptionServices;
 using CyneVia.Api;
 using CyneVia;
 using RalveLin;
-using jdiAutomationExchange;
-using RalveLin.Export;
-using ColorTransform=RalveLin.ColorProcess.ColorTransform;
-using RenderInfo=RalveLin.ColorProcess.RenderInfo;
 
 namespace CyneVia.Automation;
 
@@ -72,35 +68,23 @@ public sealed partial class CadApiService
             if(value.ErrorCode is not null)throw new CadApiException(value.ErrorCode,value.Message ?? "Export failed.");
             if(process.ExitCode!=0||!File.Exists(staged)||new FileInfo(staged).Length==0)throw new CadApiException("export_failed","Writer did not produce a nonempty output file.");
             // The size and hash are taken from the staged file before commit.
-            long bytes=new FileInfo(staged).Length;string hash;await using(var byteStream=File.OpenRead(staged)){hash=Convert.ToHexString(await SHA256.HashDataAsync(byteStream,deadline.Token).ConfigureAwait(false));}
+            long bytes=new FileInfo(staged).Length;string hash;using(var byteStream=File.OpenRead(staged)){hash=Convert.ToHexString(await SHA256.HashDataAsync(byteStream,deadline.Token).ConfigureAwait(false));}
             FileOutputArtifact[] additional=Array.Empty<FileOutputArtifact>();
             if(job.Info.Format=="obj")
             {
                 if(!File.Exists(stagedMaterial))throw new CadApiException("export_failed","OBJ material file is missing.");
-                await using var materialFile=File.OpenRead(stagedMaterial);
+                using var materialFile=File.OpenRead(stagedMaterial);
                 additional=new FileOutputArtifact[]{new FileOutputArtifact(material,materialFile.Length,Convert.ToHexString(await SHA256.HashDataAsync(materialFile,deadline.Token).ConfigureAwait(false)))};
             }
             await Dispatch<bool>(()=>
             {
                 // The commit runs on the host thread and is refused if the document changed or the
                 // job left Running during the export.
-                if(doc.Changes!=job.Info.JobVersion ||
-                   !job.Info.State.Equals(jdiAutomationExchange.OperationStates.Running,StringComparison.Ordinal))
-                    throw new CadApiException("document_changed","The source changed while file output was running.");
-                // A locked target is retried up to 29 times, 100 ms apart, for about 2.9 s in all.
-                // The 30th failure propagates.
-                for(int attempt=0;;attempt++)
-                    try{File.Replace(staged,job.Info.FilePath,null);break;}
-                    catch(UnauthorizedAccessException) when(attempt<29){Thread.Sleep(100);}
-                // State is re-checked so that a state set elsewhere in the meantime is not
-                // overwritten.
-                if(job.Info.State.Equals(jdiAutomationExchange.OperationStates.Running,StringComparison.Ordinal))
-                    job.Info.State=jdiAutomationExchange.OperationStates.Committed;
-                if(job.Info.Format=="obj")materialCommitted=true;
-                return true;
+                var scope=new FileOutputScope{service=this,job=job,deadline=deadline,staged=staged,stagedMaterial=stagedMaterial,material=material};
+                try{return new FileCommitScope{additional=additional,result=value,bytes=bytes,hash=hash,output=scope}.Commit();}finally{materialCommitted=scope.materialCommitted;}
             },deadline.Token).ConfigureAwait(false);
         }
-        catch(Exception ex){try{await Dispatch<bool>(()=>{job.Info.State=job.Cancellation.IsCancellationRequested?OperationStates.Cancelled:OperationStates.Failed;return true;},CancellationToken.None).ConfigureAwait(false);}catch(Exception reset){Trace.WriteLine(reset.Message);}}
+        catch(Exception ex){try{await Dispatch<bool>(()=>new FileFailureScope{ex=ex,output=new FileOutputScope{service=this,job=job,deadline=deadline}}.Fail(),CancellationToken.None).ConfigureAwait(false);}catch(Exception reset){Trace.WriteLine(reset.Message);}}
         finally{if(slotHeld)WorkerSlot.Release();if(materialCommitted && job.Info.State!="completed")try{File.Delete(material);}catch(IOException){}foreach(var path in new[]{staged,stagedMaterial,staged+".rewrite",Path.Combine(operation,"snapshot.jdc"),Path.Combine(operation,"request.json"),Path.Combine(operation,"result.json")}){try{File.Delete(path);}catch(Exception ex) when(ex is IOException||ex is UnauthorizedAccessException){Trace.WriteLine(ex.Message);}}try{if(Directory.Exists(operation))Directory.Delete(operation,false);}catch(IOException){}}
     }
 

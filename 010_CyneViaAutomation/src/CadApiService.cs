@@ -24,8 +24,8 @@ public sealed partial class CadApiService : ICadAutomationApi, ICadModelApi, ICa
     private object? undoHead;
     private object? redoHead;
     private bool disposed;
-    private readonly Dictionary<string, (string, EditResult)> completed = new();
-    private readonly ConditionalWeakTable<IGeoObject, Handle> handles = new();
+    private readonly Dictionary<string, (string Signature, EditResult Result)> completed = new();
+    private ConditionalWeakTable<IGeoObject, Handle> handles = new();
     private readonly Dictionary<string, WeakReference<IGeoObject>> entityHandles = new();
     private readonly Dictionary<string, FileWork> fileWork = new();
     private long fileDocumentVersion;
@@ -108,7 +108,7 @@ public sealed partial class CadApiService : ICadAutomationApi, ICadModelApi, ICa
         // The cross product of direction and up is compared against a relative threshold so the
         // parallel test works at any vector length.
         var direction = Vector(p.Direction, true); var up = Vector(p.Up, true); if ((direction ^ up).Length <= 1e-10 * direction.Length * up.Length) throw Invalid("Up must not be parallel to direction.");
-        var repeat = p.RepeatMode switch { "once" => AnimationRepeatMode.RepeatOnce, "infinite" => AnimationRepeatMode.RepeatInfinite, "count" => AnimationRepeatMode.RepeatCount, _ => throw Invalid("Repeat mode must be once, infinite or count.") };
+        var repeat = p.RepeatMode switch { "once" => AnimationRepeatMode.Once, "infinite" => AnimationRepeatMode.Infinite, "count" => AnimationRepeatMode.Count, _ => throw Invalid("Repeat mode must be once, infinite or count.") };
         // The speed is only range-checked here; its value is applied inside the reversible change.
         if (p.RepeatCount is < 1 or > 1000000) throw Invalid("Repeat count must be 1..1000000."); Number(p.Speed, 1e-6, 10000);
         // When no layer list is given, every project layer is visible; duplicate names collapse

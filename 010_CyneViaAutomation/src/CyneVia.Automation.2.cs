@@ -6,7 +6,7 @@ using RalveLin.Actions;
 using RalveLin.Attribute;
 using RalveLin.Curve2D;
 using RalveLin.GeoObject;
-using RalveLin.Model;
+using static RalveLin.Model;
 using RalveLin.SheetMetal;
 
 namespace CyneVia.Automation;
@@ -74,7 +74,7 @@ public sealed partial class CadApiService : ICadAutomationApi
                     // MakeExtrusion receives both the object and its curve view, so each profile
                     // is extruded independently. Any single failure aborts the whole request with
                     // nothing returned.
-                    results=e.EntityIds.Select(id=>Make3D.MakeExtrusion(context.Get(id),context.Curve(id),v,e.Both,(Project)null)??throw Invalid("Extrusion failed.")).ToArray();
+                    results=e.EntityIds.Select(new ExtrudeStep{direction=v,p=e,sources=new OperationSources{objects=context.objects,request=context.request}}.Extrude).ToArray();
                     if(e.DeleteSources) remove=e.EntityIds;
                     break;
                 case "geometry.revolve":
@@ -302,7 +302,7 @@ public sealed partial class CadApiService : ICadAutomationApi
                     break;
                 case "sheet.corner":
                     var corner=Parameters<SheetCornerParameters>(context.request);
-                    results=new[]{SheetMetalCuts.Corner(context.Solid(corner.EntityId),context.Faces(corner.EntityId,corner.Faces),Number(corner.Gap,0,1e9),corner.Kind)};
+                    results=new[]{SheetMetalCuts.Corner(context.Solid(corner.EntityId),context.Faces(corner.EntityId,corner.Faces),Number(corner.Gap,0,1e9),(int)corner.Kind)};
                     remove=new[]{corner.EntityId};
                     break;
                 case "sheet.refold":case "sheet.unfold":

@@ -10,6 +10,7 @@ using RalveLin.GeoObject;
 using RalveLin.Attribute;
 using RalveLin.Substitutes;
 using RalveLin.UserInterface;
+using Point = System.Drawing.Point;
 
 namespace CyneVia.Automation
 {

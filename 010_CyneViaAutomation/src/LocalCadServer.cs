@@ -54,7 +54,7 @@ public sealed class LocalCadServer : IDisposable
     /// CurrentUserOnly limits clients to the same user.
     /// </summary>
     private NamedPipeServerStream NewPipe() => new(Session.PipeName, PipeDirection.InOut, 1,
-        PipeTransmissionMode.Byte, PipeOptions.Asynchronous | PipeOptions.CurrentUserOnly);
+        PipeTransmissionMode.Byte, PipeOptions.Asynchronous | (PipeOptions)0x20000000 /* CurrentUserOnly, absent from net48 */);
 
     /// <summary>
     /// Serves one connection at a time, one request per connection: read, execute, write one
@@ -89,7 +89,7 @@ public sealed class LocalCadServer : IDisposable
                         if (request.ApiVersion is not 1) throw new CadApiException("api_version", "Unsupported API version.");
                         response = new(
                             JsonSerializer.SerializeToElement(await Execute(request, timeout.Token)
-                                .WaitAsync(timeout.Token), LocalProtocol.Json));
+                                .WaitAsync(timeout.Token), LocalProtocol.Json), null);
                     }
                     catch (CadApiException error)
                     {

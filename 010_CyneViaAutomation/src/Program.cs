@@ -5,6 +5,8 @@ using System.Threading;
 using CyneVia.Api;
 using RalveLin;
 using RalveLin.GeoObject;
+using RalveLin.Attribute;
+using Path = System.IO.Path;
 
 namespace CyneVia.Automation;
 
@@ -32,7 +34,7 @@ public sealed partial class CadApiService : ICadAutomationApi, IDisposable
  /// Jobs are cancelled before state is cleared so running work observes cancellation rather than
  /// null model or project references.
  /// </summary>
- public void Dispose(){foreach(var job in fileWork.Values)job.Cancellation.Cancel();foreach(var job in jobs.Values)job.Cancellation.Cancel();disposed=true;Unhook();inputSessions.Clear();activeInput=null;completed.Clear();entityHandles.Clear();handles.Clear();project=null;model=null;}
+ public void Dispose(){foreach(var job in fileWork.Values)job.Cancellation.Cancel();foreach(var job in jobs.Values)job.Cancellation.Cancel();disposed=true;Unhook();inputSessions.Clear();activeInput=null;completed.Clear();entityHandles.Clear();handles = new();project=null;model=null;}
  public Func<string,bool>? FileExportPermissionEvaluator{get;set;}
  void FileDocumentChanged(Project currentProject)=>fileDocumentVersion++;
  public Task<FileFormatInfo[]> GetFileFormatsAsync(CancellationToken cancellationToken=default)=>Dispatch(DescribeFileFormats,cancellationToken);

@@ -48,7 +48,7 @@ public class SampleAddinTests
     [Fact]
     public void The_measure_report_totals_lengths_and_counts_entries_without_one()
     {
-        var data = JsonDocument.Parse("[{\"length\":1500,\"area\":-2000000},{\"length\":500},{\"kind\":\"Text\"}]").RootElement;
+        var data = JsonDocument.Parse("[{\"length\":1500,\"sectionArea\":-2000000},{\"length\":500},{\"kind\":\"Text\"}]").RootElement;
 
         var report = ToolGeometry.MeasureReport(data);
 
