@@ -43,13 +43,13 @@ Partial Public Class fmMain
             Case ModelViewportSingleCommandId
                 layout = ModelViewportLayout.Single
             Case ModelViewportTwoVerticalCommandId
-                layout = ModelViewportLayout.VerticalTwo
+                layout = ModelViewportLayout.TwoVertical
             Case ModelViewportTwoHorizontalCommandId
-                layout = ModelViewportLayout.HorizontalTwo
+                layout = ModelViewportLayout.TwoHorizontal
             Case ModelViewportThreeVerticalCommandId
-                layout = ModelViewportLayout.VerticalThree
+                layout = ModelViewportLayout.ThreeVertical
             Case ModelViewportThreeHorizontalCommandId
-                layout = ModelViewportLayout.HorizontalThree
+                layout = ModelViewportLayout.ThreeHorizontal
             Case ModelViewportThreeLeftCommandId
                 layout = ModelViewportLayout.ThreeLeft
             Case ModelViewportThreeRightCommandId

@@ -167,12 +167,28 @@ namespace RalveLin
 
         internal void combineEdges()
         {
-            throw new NotImplementedException();
+            // intersection edges of different face pairs which are the same curve on a face are used only once
+            foreach (Face face in faceToIntersectionEdges.Keys.ToArray())
+            {
+                List<Edge> unique = new List<Edge>();
+                foreach (Edge edge in faceToIntersectionEdges[face])
+                {
+                    if (unique.Any(u => SameCurveSegment(u.Curve3D, edge.Curve3D, BooleanPrecision * 100.0))) continue;
+                    unique.Add(edge);
+                }
+                faceToIntersectionEdges[face] = new Set<Edge>(unique);
+            }
         }
 
         internal void combineVertices()
         {
-            throw new NotImplementedException();
+            List<Vertex> found = new List<Vertex>();
+            foreach (IntersectionVertex iv in intersectionVertices)
+            {
+                Vertex same = found.FirstOrDefault(v => (v.Position | iv.v.Position) < BooleanPrecision * 100.0);
+                if (same != null) iv.v = same;
+                else found.Add(iv.v);
+            }
         }
 
         internal Dictionary<Face, Wintellect.PowerCollections.Set<Edge>> Common(Face face1, Face face2, ModOp2D inverse)
@@ -217,7 +233,36 @@ namespace RalveLin
 
         internal void createEdgeFaceIntersections()
         {
-            throw new NotImplementedException();
+            foreach (Face face1 in shell1.Faces)
+            {
+                BoundingCube ext1 = face1.GetExtent(0.0);
+                ext1.Expand(BooleanPrecision);
+                foreach (Face face2 in shell2.Faces)
+                {
+                    DoubleFaceKey key = new DoubleFaceKey(face1, face2);
+                    if (overlappingFaces.ContainsKey(key) || oppositeFaces.ContainsKey(key)) continue;
+                    if (!ext1.Interferes(face2.GetExtent(0.0))) continue;
+                    ICurve[] curves = face1.Surface.Intersect(face1.Domain, face2.Surface, face2.Domain);
+                    if (curves == null) continue;
+                    List<ICurve> pieces = new List<ICurve>();
+                    foreach (ICurve curve in curves) pieces.AddRange(ClipToFaces(curve, face1, face2));
+                    if (pieces.Count == 0) continue;
+                    faceIntersectionCurves[key] = pieces;
+                    List<IntersectionVertex> ivs = new List<IntersectionVertex>();
+                    foreach (ICurve piece in pieces)
+                    {
+                        foreach (GeoPoint p in new GeoPoint[] { piece.StartPoint, piece.EndPoint })
+                        {
+                            // the end of an intersection curve lies on the border of one of the faces
+                            bool onBorder1 = face1.Area.GetPosition(PositionOnFace(face1, p), UvPrecision(face1) * 10.0) == Border.Position.OnCurve;
+                            IntersectionVertex iv = new IntersectionVertex { v = new Vertex(p), face = onBorder1 ? face2 : face1, edgeIsOn1 = onBorder1, isOnFaceBorder = true };
+                            ivs.Add(iv);
+                            intersectionVertices.Add(iv);
+                        }
+                    }
+                    facesToIntersectionVertices[key] = ivs;
+                }
+            }
         }
 
         internal static ISurface CreateExactSweptSurface(ICurve sweptPreviewPath)
@@ -232,7 +277,20 @@ namespace RalveLin
 
         internal void createNewEdges()
         {
-            throw new NotImplementedException();
+            foreach (KeyValuePair<DoubleFaceKey, List<ICurve>> item in faceIntersectionCurves)
+            {
+                List<IntersectionVertex> ivs;
+                facesToIntersectionVertices.TryGetValue(item.Key, out ivs);
+                foreach (ICurve curve in item.Value)
+                {
+                    Edge edge = new Edge(null, curve);
+                    Vertex v1 = ivs?.FirstOrDefault(iv => (iv.v.Position | curve.StartPoint) < BooleanPrecision * 100.0)?.v;
+                    Vertex v2 = ivs?.FirstOrDefault(iv => (iv.v.Position | curve.EndPoint) < BooleanPrecision * 100.0)?.v;
+                    if (v1 != null && v2 != null) edge.SetVertices(v1, v2);
+                    AddToSet(faceToIntersectionEdges, item.Key.face1, edge);
+                    AddToSet(faceToIntersectionEdges, item.Key.face2, edge);
+                }
+            }
         }
 
         internal static bool CreateSupportFaceBetweenBoundaries(Face commonFace, IEnumerable<Edge> closedLoopRails, out SimpleShape directShape, out Face directExactBoundaryFace)
@@ -473,7 +531,34 @@ namespace RalveLin
 
         internal void findOverlappingFaces()
         {
-            throw new NotImplementedException();
+            overlappingFaces = new Dictionary<DoubleFaceKey, ModOp2D>();
+            oppositeFaces = new Dictionary<DoubleFaceKey, ModOp2D>();
+            overlappingEdges = new Dictionary<DoubleFaceKey, Set<Edge>>();
+            faceToOverlappingFaces = new Dictionary<Face, Set<Face>>();
+            faceToIntersectionEdges = new Dictionary<Face, Set<Edge>>();
+            faceToCommonFaces = new Dictionary<Face, Set<Face>>();
+            cancelledfaces = new Set<Face>();
+            edgesNotToUse = new Set<Edge>();
+            faceIntersectionCurves = new Dictionary<DoubleFaceKey, List<ICurve>>();
+            foreach (Face face1 in shell1.Faces)
+            {
+                BoundingCube ext1 = face1.GetExtent(0.0);
+                ext1.Expand(BooleanPrecision);
+                foreach (Face face2 in shell2.Faces)
+                {
+                    if (!ext1.Interferes(face2.GetExtent(0.0))) continue;
+                    ModOp2D firstToSecond;
+                    if (!face1.Surface.SameGeometry(face1.Domain, face2.Surface, face2.Domain, BooleanPrecision * 100.0, out firstToSecond)) continue;
+                    // same surface: the normals at a common point tell whether the faces point to the same side
+                    GeoPoint2D uv1 = face1.Area.GetSomeInnerPoint();
+                    GeoPoint2D uv2 = PositionOnFace(face2, face1.Surface.PointAt(uv1));
+                    DoubleFaceKey key = new DoubleFaceKey(face1, face2);
+                    if (face1.Surface.GetNormal(uv1) * face2.Surface.GetNormal(uv2) > 0.0) overlappingFaces[key] = firstToSecond;
+                    else oppositeFaces[key] = firstToSecond;
+                    AddToSet(faceToOverlappingFaces, face1, face2);
+                    AddToSet(faceToOverlappingFaces, face2, face1);
+                }
+            }
         }
 
         private static Face FindRectangularNeighbourFace(Edge edge, Face face)
@@ -956,7 +1041,19 @@ namespace RalveLin
 
         internal void removeIdenticalOppositeFaces()
         {
-            throw new NotImplementedException();
+            // two faces on the same surface with opposite orientation and the same area cancel each other
+            foreach (KeyValuePair<DoubleFaceKey, ModOp2D> item in oppositeFaces)
+            {
+                SimpleShape moved = item.Key.face1.Area.GetModified(item.Value);
+                CompoundShape area1 = new CompoundShape(new SimpleShape(moved.Outline, moved.Holes, true));
+                CompoundShape area2 = new CompoundShape(item.Key.face2.Area);
+                double precision = UvPrecision(item.Key.face2) * 10.0;
+                if (CompoundShape.Difference(area1, area2, precision).SimpleShapes.Length == 0 && CompoundShape.Difference(area2, area1, precision).SimpleShapes.Length == 0)
+                {
+                    cancelledfaces.Add(item.Key.face1);
+                    cancelledfaces.Add(item.Key.face2);
+                }
+            }
         }
 
         internal static bool ReplaceCoveredFaceWithJunction(Face sourceFace, Face planarWorking, IEnumerable<Edge> chain, out Face updated, object p4)
@@ -976,7 +1073,10 @@ namespace RalveLin
 
         internal Shell[] Result()
         {
-            throw new NotImplementedException();
+            if (multipleFaces != null) return SewResultFaces(multipleFaces);
+            prepare();
+            if (operation == Operation.testonly) return null;
+            return BooleanResult();
         }
 
         internal static bool RetireConstructionOnlyEntityForOutput(Face retiredPatch, string p1)
@@ -1046,7 +1146,20 @@ namespace RalveLin
 
         internal void splitEdges()
         {
-            throw new NotImplementedException();
+            // the edges of the shells which must be split at given vertices are replaced by their parts in their faces
+            foreach (KeyValuePair<Edge, List<Vertex>> item in edgesToSplit)
+            {
+                SortedList<double, Vertex> splitVertices = new SortedList<double, Vertex>();
+                foreach (Vertex v in item.Value)
+                {
+                    double u = item.Key.Curve3D.PositionOf(v.Position);
+                    if (u > 1e-9 && u < 1.0 - 1e-9 && !splitVertices.ContainsKey(u)) splitVertices.Add(u, v);
+                }
+                if (splitVertices.Count == 0) continue;
+                Face[] faces = item.Key.Faces;
+                Edge[] parts = item.Key.Split(splitVertices, BooleanPrecision);
+                foreach (Face face in faces) face.ReplaceEdge(item.Key, parts, item.Key.Forward(face));
+            }
         }
 
         internal static List<List<Edge>> SplitPlanarOutputRails(IEnumerable<Edge> activeSupportJunctionRails)

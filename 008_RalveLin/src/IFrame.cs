@@ -8,6 +8,7 @@ namespace RalveLin
     public delegate void ProjectClosedDelegate(Project theProject, IFrame theFrame);
     public delegate void ProjectOpenedDelegate(Project theProject, IFrame theFrame);
     public delegate void ViewsChangedDelegate(IFrame theFrame);
+    public delegate void ActiveViewChangedDelegate(IView activeView);
 
     /// <summary>
     /// The frame of the application: the open project, its views, the running actions, the
@@ -41,7 +42,7 @@ namespace RalveLin
         event ProjectClosedDelegate ProjectClosedEvent;
         event ProjectOpenedDelegate ProjectOpenedEvent;
         event ViewsChangedDelegate ViewsChangedEvent;
-        event ViewsChangedDelegate ActiveViewChangedEvent;
+        event ActiveViewChangedDelegate ActiveViewChangedEvent;
         event ActionStartedDelegate ActionStartedEvent;
         event ActionTerminatedDelegate ActionTerminatedEvent;
         event SettingChangedDelegate SettingChangedEvent;

@@ -106,14 +106,21 @@ namespace RalveLin
         }
 
         /// <summary>A projection that fits the model into <paramref name="bounds"/> (pixels) for a preview or print.</summary>
+        /// <remarks>The model extent is centred in <paramref name="bounds"/>; a positive <paramref name="placementFactor"/> is the
+        /// scale (pixels per world unit), otherwise the extent is fitted with |<paramref name="margin"/>| as enlargement. The offsets
+        /// (pixels) move the result. Null when the model is empty.</remarks>
         public Projection CreatePreviewProjection(Rectangle bounds, double margin, double placementFactor, double placementOffsetX, double placementOffsetY, bool showDrawingPlane)
         {
-            throw new NotImplementedException();
-        }
-
-        public override GeoObjectList PickObjects(System.Drawing.Point MousePoint, PickMode pickMode)
-        {
-            throw new NotImplementedException();
+            BoundingRect extent = GetModelPreviewExtent();
+            if (extent.IsEmpty() || bounds.Width <= 0 || bounds.Height <= 0) return null;
+            Projection res = Projection.Clone();
+            double width = Math.Max(extent.Width, Precision.eps), height = Math.Max(extent.Height, Precision.eps);
+            double f = placementFactor > 0.0 && double.IsFinite(placementFactor) ? placementFactor
+                : Math.Min(bounds.Width / width, bounds.Height / height) / Math.Max(Math.Abs(margin), Precision.eps);
+            double cx = (extent.Left + extent.Right) / 2.0, cy = (extent.Bottom + extent.Top) / 2.0;
+            res.SetPlacement(f, bounds.Left + bounds.Width / 2.0 - f * cx + placementOffsetX, bounds.Top + bounds.Height / 2.0 + f * cy + placementOffsetY);
+            res.ShowDrawingPlane = showDrawingPlane;
+            return res;
         }
     }
 }

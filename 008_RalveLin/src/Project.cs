@@ -2,8 +2,12 @@ using System;
 using System.Collections;
 using System.Collections.Generic;
 using System.Drawing.Text;
+using System.Diagnostics;
 using System.IO;
+using System.IO.Compression;
 using System.Linq;
+using System.Runtime.Serialization;
+using System.Text;
 
 using RalveLin.Attribute;
 
@@ -39,13 +43,18 @@ namespace RalveLin
         private PartsListComponentData partsListComponentDefaults;
         private TextDefaultsSettings textDefaults;
 
+        [field: NonSerialized]
         public event ProjectModifiedDelegate ProjectModifiedEvent;
+        [field: NonSerialized]
         public event ProjectSavedDelegate ProjectSavedEvent;
         /// <summary>
         /// Raised before the project is written to its file.
         /// </summary>
+        [field: NonSerialized]
         public event ProjectSavedDelegate ProjectWritingEvent;
+        [field: NonSerialized]
         public event ModelsChangedDelegate ModelsChangedEvent;
+        [field: NonSerialized]
         public event ViewChangedDelegate ViewChangedEvent;
 
         private Project()
@@ -53,7 +62,7 @@ namespace RalveLin
             Undo = new UndoRedoSystem();
             UserData = new UserData();
             SymbolList = new GeoObjectList();
-            ExternalReferences = new List<Block>();
+            ExternalReferences = new List<ExternalReferenceDefinition>();
         }
 
         /// <summary>
@@ -77,7 +86,19 @@ namespace RalveLin
             return res;
         }
 
-        public UndoRedoSystem Undo { get; }
+        [field: NonSerialized]
+        public UndoRedoSystem Undo { get; private set; }
+
+        /// <summary>
+        /// A project read from a file gets a new undo system; its models and layouts belong to it.
+        /// </summary>
+        [OnDeserialized]
+        private void OnDeserialized(StreamingContext context)
+        {
+            Undo = new UndoRedoSystem();
+            foreach (Model model in models) model.OwnerProject = this;
+            foreach (Layout layout in layouts) layout.project = this;
+        }
 
         public UserData UserData { get; set; }
 
@@ -113,7 +134,7 @@ namespace RalveLin
         /// <summary>
         /// The block definitions that refer to other files.
         /// </summary>
-        public List<Block> ExternalReferences { get; }
+        public List<ExternalReferenceDefinition> ExternalReferences { get; }
 
         /// <summary>
         /// The insertion base point of the drawing when it is inserted as a block into another drawing.
@@ -179,6 +200,41 @@ namespace RalveLin
         public Layout GetLayout(int index)
         {
             return layouts[index];
+        }
+
+        /// <summary>
+        /// Adds the layout to the project (undoable).
+        /// </summary>
+        public void AddLayout(Layout layout)
+        {
+            if (layout == null || layouts.Contains(layout)) return;
+            Undo.AddUndoStep(new ReversibleChange(this, nameof(RemoveLayout), layout));
+            layout.project = this;
+            layouts.Add(layout);
+            IsModified = true;
+        }
+
+        public void RemoveLayout(Layout layout)
+        {
+            if (!layouts.Remove(layout)) return;
+            Undo.AddUndoStep(new ReversibleChange(this, nameof(AddLayout), layout));
+            IsModified = true;
+        }
+
+        /// <summary>
+        /// Adds a model view (a model seen through a projection) that is saved with the project.
+        /// </summary>
+        public void AddProjectedModel(ProjectedModel projectedModel)
+        {
+            if (projectedModel == null || projectedModels.Contains(projectedModel)) return;
+            projectedModels.Add(projectedModel);
+            IsModified = true;
+        }
+
+        public void SetActiveModel(int index)
+        {
+            if (index < 0 || index >= models.Count) throw new ArgumentOutOfRangeException(nameof(index));
+            activeModelIndex = index;
         }
 
         public int ModelViewCount
@@ -330,27 +386,105 @@ namespace RalveLin
         }
 
         /// <summary>
-        /// Asks to save a modified project; false when the user cancelled.
+        /// Asks to save a modified project; false when the user cancelled. Without a user interface
+        /// (workers, no active frame) there is nobody to ask and nothing is written.
         /// </summary>
         public bool SaveModified()
         {
-            throw new NotImplementedException();
+            if (!IsModified) return true;
+            IUIService ui = ActiveFrame.Frame?.UIService;
+            if (ui == null) return true;
+            string title = string.IsNullOrEmpty(FileName) ? UserInterface.DialogText.Get("新規図面") : System.IO.Path.GetFileName(FileName);
+            Substitutes.DialogResult answer = ui.ShowMessageBox(UserInterface.DialogText.Format("{0} は変更されています。保存しますか？", title), title, Substitutes.MessageBoxButtons.YesNoCancel);
+            if (answer == Substitutes.DialogResult.No) return true;
+            if (answer != Substitutes.DialogResult.Yes) return false;
+            string fileName = FileName;
+            if (string.IsNullOrEmpty(fileName) || !IsNativeFileName(fileName))
+            {
+                int filterIndex = 0;
+                fileName = string.IsNullOrEmpty(fileName) ? UserInterface.DialogText.Get("新規図面") + ".jdc" : System.IO.Path.ChangeExtension(fileName, ".jdc");
+                if (ui.ShowSaveFileDlg("MenuId.File.Save.As", UserInterface.StringTable.GetString("MenuId.File.Save.As"),
+                    UserInterface.DialogText.Get("CyneVia図面 (*.jdc)|*.jdc|CyneVia JSON図面 (*.jdc.json)|*.jdc.json"), ref filterIndex, ref fileName) != Substitutes.DialogResult.OK) return false;
+                if (string.IsNullOrWhiteSpace(System.IO.Path.GetExtension(fileName))) fileName += ".jdc";
+            }
+            if (WriteToFile(fileName)) return true;
+            ui.ShowMessageBox(UserInterface.DialogText.Format("ファイル {0} に保存できませんでした。", fileName), title, Substitutes.MessageBoxButtons.OK);
+            return false;
         }
 
         /// <summary>
-        /// A view that shows the active model (or the first layout) for previews and thumbnails.
+        /// A view that shows the active model (or the first layout, when the active model is empty)
+        /// for previews and thumbnails: the first model view of the project, or a view of the active
+        /// model from the top.
         /// </summary>
         public IView CreatePreviewView()
         {
-            throw new NotImplementedException();
+            Model model = GetActiveModel();
+            if ((model == null || model.Count == 0) && layouts.Count > 0) return new LayoutView(layouts[0], this);
+            if (model == null) return null;
+            ProjectedModel projectedModel = projectedModels.FirstOrDefault(p => p.Model == model)
+                ?? new ProjectedModel(model, new Projection(Projection.StandardProjection.FromTop));
+            return new ModelView(this, projectedModel);
         }
 
         /// <summary>
-        /// Writes the project in the program's own format (.jdc, .jdc.json).
+        /// True for the program's own formats: ".jdc" and ".jdc.json" (also ".json").
+        /// </summary>
+        private static bool IsNativeFileName(string fileName)
+        {
+            string format = FormatOf(fileName);
+            return format == "jdc" || format == "jdc.json";
+        }
+
+        /// <summary>
+        /// The format of a file name as the callers name it: "jdc.json" for ".jdc.json" (and ".json"),
+        /// otherwise the extension without its dot in lower case; "jdc" without an extension.
+        /// </summary>
+        private static string FormatOf(string fileName)
+        {
+            if (fileName.EndsWith(".jdc.json", StringComparison.OrdinalIgnoreCase)) return "jdc.json";
+            string extension = System.IO.Path.GetExtension(fileName).TrimStart('.').ToLowerInvariant();
+            if (extension.Length == 0) return "jdc";
+            return extension == "json" ? "jdc.json" : extension;
+        }
+
+        /// <summary>
+        /// Writes the project in the program's own format: ".jdc.json" as JSON text (UTF-8),
+        /// ".jdc" (and any other name) as the same JSON compressed with GZip. Returns false if the
+        /// file could not be written.
         /// </summary>
         public bool WriteToFile(string fileName)
         {
-            throw new NotImplementedException();
+            if (string.IsNullOrWhiteSpace(fileName)) return false;
+            ProjectWritingEvent?.Invoke(this);
+            try
+            {
+                string json = JsonSerialize.ToString(this);
+                byte[] bytes = FormatOf(fileName) == "jdc.json" ? Encoding.UTF8.GetBytes(json) : Compress(json);
+                string directory = System.IO.Path.GetDirectoryName(System.IO.Path.GetFullPath(fileName));
+                if (!string.IsNullOrEmpty(directory)) Directory.CreateDirectory(directory);
+                File.WriteAllBytes(fileName, bytes);
+            }
+            catch (Exception ex) when (ex is IOException || ex is UnauthorizedAccessException || ex is SerializationException || ex is NotSupportedException)
+            {
+                Trace.WriteLine("Project.WriteToFile " + fileName + ": " + ex.Message);
+                return false;
+            }
+            AcceptCompletedFileSave(fileName);
+            return true;
+        }
+
+        private static byte[] Compress(string json)
+        {
+            using (MemoryStream res = new MemoryStream())
+            {
+                using (GZipStream zip = new GZipStream(res, CompressionLevel.Optimal, true))
+                {
+                    byte[] bytes = Encoding.UTF8.GetBytes(json);
+                    zip.Write(bytes, 0, bytes.Length);
+                }
+                return res.ToArray();
+            }
         }
 
         public static Project ReadFromFile(string fileName)
@@ -366,33 +500,102 @@ namespace RalveLin
             return ReadFromFile(fileName, format, true, false);
         }
 
+        /// <summary>
+        /// Reads the program's own files (.jdc, .jdc.json) and, through the exchange-format readers,
+        /// JWW, SXF (.sfc, .p21), SAT, OBJ and SVG files. Other formats are refused with a
+        /// NotSupportedException.
+        /// </summary>
         public static Project ReadFromFile(string fileName, string format, bool useProgress, bool noUserInteraction)
         {
-            throw new NotImplementedException();
+            if (string.IsNullOrWhiteSpace(fileName)) throw new ArgumentNullException(nameof(fileName));
+            if (!File.Exists(fileName)) throw new FileNotFoundException(UserInterface.DialogText.Format("ファイル {0} が見つかりません。", fileName), fileName);
+            format = string.IsNullOrWhiteSpace(format) ? FormatOf(fileName) : NormalizeExportFormat(format);
+            if (format == "json") format = "jdc.json";
+            Project res;
+            switch (format)
+            {
+                case "jdc":
+                case "jdc.json":
+                    using (FileStream stream = File.OpenRead(fileName)) res = ReadFromStream(stream);
+                    break;
+                case "jww":
+                    res = Jww.JwwProjectConverter.Read(fileName);
+                    break;
+                case "sfc":
+                case "p21":
+                    res = Sxf.SxfProjectConverter.ReadAsync(fileName).GetAwaiter().GetResult();
+                    break;
+                case "sat":
+                    res = ProjectWith(new ImportSat().Read(fileName));
+                    break;
+                case "obj":
+                    res = ProjectWith(new GeoObjectList(new ImportOBJ().Read(fileName)));
+                    break;
+                case "svg":
+                    res = CreateSimpleProject();
+                    res.GetActiveModel().Add(SvgCadExchange.Read(fileName, res));
+                    break;
+                default:
+                    throw new NotSupportedException(UserInterface.DialogText.Format("ファイル形式 {0} はまだ読み込めません。", format));
+            }
+            if (res == null) return null;
+            res.FileName = fileName;
+            res.Undo.Clear();
+            res.isModified = false;
+            return res;
+        }
+
+        private static Project ProjectWith(GeoObjectList objects)
+        {
+            Project res = CreateSimpleProject();
+            foreach (IGeoObject go in objects)
+            {
+                if (go.Layer == null) go.Layer = res.LayerList.Current;
+            }
+            res.GetActiveModel().Add(objects);
+            return res;
         }
 
         /// <summary>
-        /// The project in its file format, as bytes (for backups and workers).
+        /// The project in its file format (.jdc), as bytes (for backups and workers).
         /// </summary>
         public byte[] CreateBackupSnapshot()
         {
-            throw new NotImplementedException();
+            return Compress(JsonSerialize.ToString(this));
         }
 
         /// <summary>
-        /// The bytes to write for a save (saving) or an export of the whole project.
+        /// The bytes to write for a save (saving: ProjectWritingEvent is raised first, as for a
+        /// save) or an export of the whole project.
         /// </summary>
         public byte[] CaptureFileOutputSnapshot(bool saving)
         {
-            throw new NotImplementedException();
+            if (saving) ProjectWritingEvent?.Invoke(this);
+            return CreateBackupSnapshot();
         }
 
         /// <summary>
         /// A new project holding copies of the selected objects of the model, moved so that basePoint is the origin.
+        /// The block definitions and layers the copies use come along.
         /// </summary>
         public static Project CreateFileExportSelection(Model model, GeoObjectList selection, GeoPoint basePoint)
         {
-            throw new NotImplementedException();
+            Project res = CreateSimpleProject();
+            ModOp move = ModOp.Translate(GeoPoint.Origin - basePoint);
+            GeoObjectList copies = new GeoObjectList();
+            foreach (IGeoObject go in selection)
+            {
+                IGeoObject copy = go.Clone();
+                copy.Modify(move);
+                copies.Add(copy);
+                if (copy.Layer != null && !res.LayerList.Contains(copy.Layer) && res.LayerList.Find(copy.Layer.Name) == null) res.LayerList.Add(copy.Layer);
+                if (copy is BlockRef reference && reference.ReferencedBlock != null) res.SymbolList.Add(reference.ReferencedBlock);
+            }
+            res.GetActiveModel().Add(copies);
+            if (model != null) res.GetActiveModel().DisplayLengthUnit = model.DisplayLengthUnit;
+            res.Undo.Clear();
+            res.isModified = false;
+            return res;
         }
 
         /// <summary>
@@ -405,9 +608,37 @@ namespace RalveLin
             ProjectSavedEvent?.Invoke(this);
         }
 
+        /// <summary>
+        /// Reads a project written by WriteToFile or CreateBackupSnapshot: GZip compressed or plain JSON.
+        /// </summary>
         public static Project ReadFromStream(Stream stream)
         {
-            throw new NotImplementedException();
+            byte[] bytes;
+            using (MemoryStream buffer = new MemoryStream())
+            {
+                stream.CopyTo(buffer);
+                bytes = buffer.ToArray();
+            }
+            string json;
+            if (bytes.Length >= 2 && bytes[0] == 0x1f && bytes[1] == 0x8b)
+            {
+                using (GZipStream zip = new GZipStream(new MemoryStream(bytes), CompressionMode.Decompress))
+                using (StreamReader reader = new StreamReader(zip, Encoding.UTF8)) json = reader.ReadToEnd();
+            }
+            else json = Encoding.UTF8.GetString(bytes).TrimStart('\uFEFF');
+            if (!json.TrimStart().StartsWith("{", StringComparison.Ordinal)) throw new InvalidDataException(UserInterface.DialogText.Get("CyneVia図面ではありません。"));
+            object read;
+            try
+            {
+                read = JsonSerialize.FromString(json);
+            }
+            catch (SerializationException ex)
+            {
+                throw new InvalidDataException(UserInterface.DialogText.Get("図面データを読み込めませんでした。") + " " + ex.Message, ex);
+            }
+            Project res = read as Project ?? throw new InvalidDataException(UserInterface.DialogText.Get("CyneVia図面ではありません。"));
+            res.isModified = false;
+            return res;
         }
 
         public IEnumerator<Model> GetEnumerator()

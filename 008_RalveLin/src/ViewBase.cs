@@ -110,22 +110,99 @@ namespace RalveLin
 
         public virtual void ClearPolarTrackingLine() { }
 
+        /// <summary>Size in pixels of the square around the mouse that picking and snapping look at (half width).</summary>
+        protected int PickRadius => Canvas?.Frame?.GetIntSetting("Select.PickRadius", 5) ?? 5;
+
+        /// <summary>The visible objects under the mouse (a square of <see cref="PickRadius"/> pixels around it); with a
+        /// single-object mode only the one nearest to the viewer.</summary>
         public virtual GeoObjectList PickObjects(System.Drawing.Point MousePoint, PickMode pickMode)
         {
-            throw new NotImplementedException();
+            GeoObjectList res = new GeoObjectList();
+            if (Model == null) return res;
+            int r = PickRadius;
+            Projection.PickArea area = Projection.GetPickSpace(new Rectangle(MousePoint.X - r, MousePoint.Y - r, 2 * r, 2 * r));
+            PickMode candidates = pickMode == PickMode.singleFace ? PickMode.onlyFaces : pickMode;
+            foreach (IGeoObject go in VisibleObjects(candidates == PickMode.onlyFaces))
+            {
+                if (go.HitTest(area, false)) res.Add(go);
+            }
+            if ((pickMode == PickMode.single || pickMode == PickMode.singleFace || pickMode == PickMode.singleEdge) && res.Count > 1)
+            {
+                // the one nearest to the viewer along the viewing ray through the mouse
+                Axis beam = Projection.PointBeam(MousePoint);
+                IGeoObject nearest = res[0];
+                double best = double.MaxValue;
+                foreach (IGeoObject go in res)
+                {
+                    double pos = go.Position(beam.Location, beam.Direction, Projection.DeviceToWorldFactor * r);
+                    if (pos < best) { best = pos; nearest = go; }
+                }
+                res = new GeoObjectList(nearest);
+            }
+            return res;
         }
 
-        /// <summary>The point in the drawing plane under the mouse (no snapping yet).</summary>
+        /// <summary>The objects of the model that are shown (visible, on a visible layer); with faces the faces of solids and shells.</summary>
+        private System.Collections.Generic.IEnumerable<IGeoObject> VisibleObjects(bool faces)
+        {
+            foreach (IGeoObject go in Model)
+            {
+                if (!go.IsVisible || (go.Layer != null && !IsLayerVisible(go.Layer))) continue;
+                if (faces && go is Solid solid) foreach (Face f in solid.Faces) yield return f;
+                else if (faces && go is Shell shell) foreach (Face f in shell.Faces) yield return f;
+                else yield return go;
+            }
+        }
+
+        /// <summary>The point in the drawing plane under the mouse, snapped as the frame's snap modes say.</summary>
         public virtual SnapPointFinder.DidSnapModes AdjustPoint(System.Drawing.Point MousePoint, out GeoPoint WorldPoint, GeoObjectList ToIgnore)
         {
-            WorldPoint = Projection.DrawingPlanePoint(MousePoint);
-            LastSnapMode = SnapPointFinder.DidSnapModes.DidNotSnap;
-            return LastSnapMode;
+            return Snap(MousePoint, out WorldPoint, ToIgnore, false, GeoPoint.Origin);
         }
 
+        /// <summary>Like the other AdjustPoint; the base point allows drop points (perpendicular feet) from it.</summary>
         public virtual SnapPointFinder.DidSnapModes AdjustPoint(GeoPoint BasePoint, System.Drawing.Point MousePoint, out GeoPoint WorldPoint, GeoObjectList ToIgnore)
         {
-            return AdjustPoint(MousePoint, out WorldPoint, ToIgnore);
+            return Snap(MousePoint, out WorldPoint, ToIgnore, true, BasePoint);
+        }
+
+        /// <summary>Every shown object offers its snap points to a <see cref="SnapPointFinder"/>; the best one within the pick radius
+        /// wins. Without an object point the grid (when switched on) or the plain drawing plane point is taken.</summary>
+        private SnapPointFinder.DidSnapModes Snap(System.Drawing.Point mousePoint, out GeoPoint worldPoint, GeoObjectList toIgnore, bool basePointValid, GeoPoint basePoint)
+        {
+            IFrame frame = Canvas?.Frame;
+            SnapPointFinder.SnapModes modes = frame != null ? frame.SnapMode : SnapPointFinder.SnapModes.SNAP_POINT;
+            SnapPointFinder spf = new SnapPointFinder();
+            spf.Init(mousePoint, Projection, modes, PickRadius);
+            spf.BasePointValid = basePointValid;
+            spf.BasePoint = basePoint;
+            if (Model != null)
+            {
+                foreach (IGeoObject go in VisibleObjects(false))
+                {
+                    if (toIgnore != null && toIgnore.Contains(go)) continue;
+                    go.FindSnapPoint(spf);
+                }
+            }
+            worldPoint = spf.SourcePoint3D;
+            if (spf.DidSnap != SnapPointFinder.DidSnapModes.DidNotSnap)
+            {
+                worldPoint = spf.SnapPoint;
+            }
+            else if ((modes & SnapPointFinder.SnapModes.GRID) != 0)
+            {
+                double grid = frame?.GetDoubleSetting("Grid.Distance", 10.0) ?? 10.0;
+                if (grid > 0.0)
+                {
+                    Plane plane = Projection.DrawingPlane;
+                    GeoPoint2D p = plane.Project(worldPoint);
+                    worldPoint = plane.ToGlobal(new GeoPoint2D(Math.Round(p.x / grid) * grid, Math.Round(p.y / grid) * grid));
+                    LastSnapMode = SnapPointFinder.DidSnapModes.DidSnapToGridPoint;
+                    return LastSnapMode;
+                }
+            }
+            LastSnapMode = spf.DidSnap;
+            return LastSnapMode;
         }
 
         public virtual bool IsLayerVisible(Layer l)
@@ -133,9 +210,38 @@ namespace RalveLin
             return true;
         }
 
+        /// <summary>Paints into the canvas' <see cref="ICanvas.PaintTo3D"/>: the background handlers, the shown objects of the
+        /// model, the selection and the feedback of the running actions, then the other handlers in the order of the aspects.</summary>
         public virtual void OnPaint(System.Windows.Forms.PaintEventArgs e)
         {
-            throw new NotImplementedException();
+            IPaintTo3D paintTo3D = Canvas?.PaintTo3D;
+            if (paintTo3D == null) return;
+            Rectangle extent = e != null ? e.ClipRectangle : DisplayRectangle;
+            PaintHandlers(PaintBuffer.DrawingAspect.Background, extent, paintTo3D);
+            if (Model != null)
+            {
+                foreach (IGeoObject go in VisibleObjects(false)) go.PaintTo3D(paintTo3D);
+            }
+            PaintHandlers(PaintBuffer.DrawingAspect.Drawing, extent, paintTo3D);
+            Actions.Action[] actions = (Canvas.Frame as FrameImpl)?.Actions ?? (Canvas.Frame?.ActiveAction != null ? new[] { Canvas.Frame.ActiveAction } : new Actions.Action[0]);
+            paintTo3D.PushState();
+            paintTo3D.SelectMode = true;
+            foreach (Actions.Action action in actions) foreach (IGeoObject go in action.FeedBack.SelectedObjects) go.PaintTo3D(paintTo3D);
+            paintTo3D.SelectMode = false;
+            paintTo3D.PopState();
+            PaintHandlers(PaintBuffer.DrawingAspect.Select, extent, paintTo3D);
+            foreach (Actions.Action action in actions)
+            {
+                foreach (IGeoObject go in action.FeedBack.NormalObjects) go.PaintTo3D(paintTo3D);
+                paintTo3D.Blending(true);
+                foreach (IGeoObject go in action.FeedBack.TransparentObjects) go.PaintTo3D(paintTo3D);
+                paintTo3D.Blending(false);
+                action.FeedBack.PaintTo(paintTo3D);
+            }
+            PaintHandlers(PaintBuffer.DrawingAspect.Active, extent, paintTo3D);
+            PaintHandlers(PaintBuffer.DrawingAspect.Action, extent, paintTo3D);
+            PaintHandlers(PaintBuffer.DrawingAspect.Special, extent, paintTo3D);
+            PaintHandlers(PaintBuffer.DrawingAspect.UserInterface, extent, paintTo3D);
         }
 
         public virtual void OnSizeChanged(Rectangle oldRectangle) { }

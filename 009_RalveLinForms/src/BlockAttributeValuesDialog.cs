@@ -67,7 +67,7 @@ namespace RalveLin.Forms
             int rowIndex = 1;
             foreach (BlockAttributePromptValue value in promptValues)
             {
-                bool multiline = value.Flags.HasFlag(BlockAttributeFlags.MultipleLines);
+                bool multiline = value.Flags.HasFlag(BlockAttributeFlags.MultiLine);
                 // Multi-line attributes get double-height rows so their editors show several
                 // lines.
                 table.RowStyles.Add(new RowStyle(SizeType.Absolute, multiline ? 68f : 34f));

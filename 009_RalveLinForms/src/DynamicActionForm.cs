@@ -56,8 +56,8 @@ public sealed class DynamicActionForm : Form
                 // flag is shown in the name text only.
                 int rowIndex = parameterTargets.Rows.Add(
                     saved != null, target.Label + " / " + DialogText.Get(target.ChainActions ? "はい" : "いいえ"),
-                    saved != null && saved.Part == DynamicParameterTargetPart.Start ? "始点"
-                        : (saved != null && saved.Part == DynamicParameterTargetPart.End ? "終点" : "全体"));
+                    saved != null && saved.Part == DynamicParameterTargetPart.First ? "始点"
+                        : (saved != null && saved.Part == DynamicParameterTargetPart.Second ? "終点" : "全体"));
                 DataGridViewRow row = parameterTargets.Rows[rowIndex];
                 row.Tag = target;
                 DataGridViewComboBoxCell partCell = (DataGridViewComboBoxCell)row.Cells[2];
@@ -113,8 +113,8 @@ public sealed class DynamicActionForm : Form
                     .Select(r => new DynamicActionParameterTarget
                     {
                         ParameterId = ((DynamicParameterTargetOption)r.Tag).Id,
-                        Part = Convert.ToString(r.Cells[2].Value) == "始点" ? DynamicParameterTargetPart.Start
-                            : (Convert.ToString(r.Cells[2].Value) == "終点" ? DynamicParameterTargetPart.End : DynamicParameterTargetPart.Whole)
+                        Part = Convert.ToString(r.Cells[2].Value) == "始点" ? DynamicParameterTargetPart.First
+                            : (Convert.ToString(r.Cells[2].Value) == "終点" ? DynamicParameterTargetPart.Second : DynamicParameterTargetPart.Whole)
                     }).ToArray();
             value.UseParameterBase = parameterBaseCheck.Checked;
             value.IncludeBasePoint = includeBasePointCheck.Checked;

@@ -121,7 +121,7 @@ public sealed class DynamicBlockEditorForm : Form, ICommandHandler
         Bind(xyButton, () => AddParameter(DynamicParameterKind.XY));
         Bind(polarButton, () => AddParameter(DynamicParameterKind.Polar));
         Bind(lookupButton, () => AddParameter(DynamicParameterKind.Lookup));
-        Bind(baseParameterButton, () => AddParameter(DynamicParameterKind.Base));
+        Bind(baseParameterButton, () => AddParameter(DynamicParameterKind.BasePoint));
         Bind(alignmentButton, () => AddParameter(DynamicParameterKind.Alignment));
         Bind(pointButton, () => AddParameter(DynamicParameterKind.Point));
         Bind(undoButton, () => Undo(false));
@@ -206,7 +206,7 @@ public sealed class DynamicBlockEditorForm : Form, ICommandHandler
         DynamicParameterKind.XY => "XY",
         DynamicParameterKind.Polar => DialogText.Get("極方向"),
         DynamicParameterKind.Lookup => DialogText.Get("ルックアップ"),
-        DynamicParameterKind.Base => DialogText.Get("基点"),
+        DynamicParameterKind.BasePoint => DialogText.Get("基点"),
         DynamicParameterKind.Alignment => DialogText.Get("位置合わせ"),
         DynamicParameterKind.Point => DialogText.Get("位置"),
         _ => DialogText.Get("可視性")
@@ -276,7 +276,7 @@ public sealed class DynamicBlockEditorForm : Form, ICommandHandler
     private void AddParameter(DynamicParameterKind kind)
     {
         // One-click kinds take a single point and use it for both First and Second.
-        var oneClick = kind is DynamicParameterKind.Visibility or DynamicParameterKind.Lookup or DynamicParameterKind.Base or DynamicParameterKind.Point;
+        var oneClick = kind is DynamicParameterKind.Visibility or DynamicParameterKind.Lookup or DynamicParameterKind.BasePoint or DynamicParameterKind.Point;
         PickPoints(oneClick ? 1 : 2, false, oneClick ? DialogText.Get("選択用グリップの位置をクリックしてください。") : DialogText.Get("基準点、次に終点をクリックしてください。Escで取り消します。"), points =>
         {
             var drawingPlane = frame!.ActiveView!.Projection.DrawingPlane;
@@ -319,7 +319,7 @@ public sealed class DynamicBlockEditorForm : Form, ICommandHandler
         var settings = session.GetParameter(Selected.Id);
         // Uses the same one-click rule as AddParameter. For one point, Last() equals points[0], so
         // both ends coincide.
-        var count = settings.Kind is DynamicParameterKind.Visibility or DynamicParameterKind.Lookup or DynamicParameterKind.Base or DynamicParameterKind.Point ? 1 : 2;
+        var count = settings.Kind is DynamicParameterKind.Visibility or DynamicParameterKind.Lookup or DynamicParameterKind.BasePoint or DynamicParameterKind.Point ? 1 : 2;
         PickPoints(count, false, DialogText.Get("新しい基準点と終点を指定してください。"), points => { settings.First = points[0]; settings.Second = points.Last(); Change(() => session.PutParameter(settings), settings.Id); });
     }
     private void SetAction(bool replace)
@@ -334,7 +334,7 @@ public sealed class DynamicBlockEditorForm : Form, ICommandHandler
         var parameter = session.GetParameter(parameterId);
         if (parameter.Kind == DynamicParameterKind.Visibility) throw new ArgumentException(DialogText.Get("可視性は下の「状態を追加」「選択を状態に登録」を使います。"));
         if (parameter.Kind == DynamicParameterKind.Lookup) { EditLookup(); return; }
-        if (parameter.Kind is DynamicParameterKind.Base or DynamicParameterKind.Alignment)
+        if (parameter.Kind is DynamicParameterKind.BasePoint or DynamicParameterKind.Alignment)
             throw new ArgumentException(DialogText.Get("基点と位置合わせは動作の追加が不要です。保存・動作テスト後にグリップでブロック全体を操作します。"));
         // The current selection is snapped before any dialog, so it seeds target picking.
         var initial = frame!.SelectedObjects?.Clone() ?? new GeoObjectList();
@@ -365,7 +365,7 @@ public sealed class DynamicBlockEditorForm : Form, ICommandHandler
     }
     private void BeginActionSelection(int parameterId, DynamicActionKind kind, int replaceId, DynamicActionSettings? actionSettings, GeoObjectList initial)
     {
-        if (kind is DynamicActionKind.Stretch or DynamicActionKind.ScaleFromParameter)
+        if (kind is DynamicActionKind.Stretch or DynamicActionKind.Scale)
         {
             PickPoints(2, true, DialogText.Get("伸縮範囲の対角2点をクリックしてください。その後、動かす図形を選択します。Escで取り消します。"),
                 p => SelectTargets(new BoundingRect(new[] { new GeoPoint2D(p[0].x, p[0].y), new GeoPoint2D(p[1].x, p[1].y) })));
@@ -511,7 +511,7 @@ public sealed class DynamicBlockEditorForm : Form, ICommandHandler
             paint.Polyline(first + size * new GeoVector(-1, -1, 0), first + size * new GeoVector(1, -1, 0),
                 first + size * new GeoVector(1, 1, 0), first + size * new GeoVector(-1, 1, 0), first + size * new GeoVector(-1, -1, 0));
         // A line to Second is drawn only for two-point kinds.
-        if (overlayParameter.Kind is not DynamicParameterKind.Visibility and not DynamicParameterKind.Lookup and not DynamicParameterKind.Base and not DynamicParameterKind.Point) paint.Polyline(first, overlayParameter.Second);
+        if (overlayParameter.Kind is not DynamicParameterKind.Visibility and not DynamicParameterKind.Lookup and not DynamicParameterKind.BasePoint and not DynamicParameterKind.Point) paint.Polyline(first, overlayParameter.Second);
     }
     private void Test()
     {
@@ -673,7 +673,7 @@ public sealed class DynamicBlockEditorForm : Form, ICommandHandler
             : new DynamicFaceActionSettings
             {
                 Origin = parameter.First,
-                Direction = kind == DynamicActionKind.RotateFace
+                Direction = kind == DynamicActionKind.FaceRotate
                     ? parameter.PlaneNormal
                     : (parameter.Second - parameter.First).Normalized
             };
@@ -854,7 +854,7 @@ public sealed class DynamicBlockEditorForm : Form, ICommandHandler
         if (handled || overlayParameter?.Kind != DynamicParameterKind.Lookup || lookupPositionDrag != null) return;
         var marker = view.Projection.ProjectF(overlayParameter!.First);
         // The hit box is 9 pixels at 96 dpi and scales with DPI, for example 13.5 at 144 dpi.
-        var tolerance = 9 * canvas.DeviceDpi / 96.0;
+        var tolerance = 9 * canvas.ScreenDpi / 96.0;
         if (Math.Abs(marker.X - e.X) > tolerance || Math.Abs(marker.Y - e.Y) > tolerance) return;
         // Hovering the marker with no button shows the move cursor and consumes the event.
         if (action == SelectObjectsAction.MouseAction.Move && e.Button == RalveLin.Substitutes.MouseButtons.None) { view.SetCursor("SizeAll"); handled = true; return; }
@@ -941,7 +941,7 @@ public sealed class DynamicBlockEditorForm : Form, ICommandHandler
         WindowState = FormWindowState.Normal;
         // The minimum size shrinks to fit the screen so the bounds always fit the work area.
         MinimumSize = new Size(Math.Min(MinimumSize.Width, screen.Width), Math.Min(MinimumSize.Height, screen.Height));
-        Bounds = GetEditorBounds(parent, screen, MinimumSize, parentForm?.DeviceDpi ?? DeviceDpi);
+        Bounds = GetEditorBounds(parent, screen, MinimumSize, parentForm?.ScreenDpi ?? this.ScreenDpi);
     }
 
     /// <summary>
@@ -977,7 +977,7 @@ public sealed class DynamicBlockEditorForm : Form, ICommandHandler
         PerformLayout();
         // Converts the parent's panel width into this form's DPI. Example: 300 px at 96 dpi
         // becomes 450 px at 144 dpi.
-        var parentWidth = (int)Math.Round(parentFrame.Width * (double)DeviceDpi / parentFrame.DeviceDpi);
+        var parentWidth = (int)Math.Round(parentFrame.Width * (double)this.ScreenDpi / parentFrame.ScreenDpi);
         // Chrome is whatever Panel2 adds around the property grid: borders, tab headers and
         // padding.
         var chrome = split.Panel2.Width - properties.Width;
@@ -993,10 +993,10 @@ public sealed class DynamicBlockEditorForm : Form, ICommandHandler
 
     private (CheckBox Control, SnapModes Mode)[] SnapControls =>
     [
-        (snapPointsCheck, SnapModes.EndPoint), (snapOnObjectCheck, SnapModes.OnCurve),
-        (snapCenterCheck, SnapModes.Center), (snapPerpendicularCheck, SnapModes.NearestOnCurve),
-        (snapTangentCheck, SnapModes.Tangential), (snapIntersectionCheck, SnapModes.Intersection),
-        (snapSurfaceCheck, SnapModes.OnSurface), (snapGridCheck, SnapModes.Grid),
+        (snapPointsCheck, SnapModes.SNAP_POINT), (snapOnObjectCheck, SnapModes.ON_LINE),
+        (snapCenterCheck, SnapModes.CENTER), (snapPerpendicularCheck, SnapModes.OR_POINT),
+        (snapTangentCheck, SnapModes.TANGENT), (snapIntersectionCheck, SnapModes.IN),
+        (snapSurfaceCheck, SnapModes.SURFACE), (snapGridCheck, SnapModes.GRID),
         (snapOrthoCheck, SnapModes.Ortho)
     ];
 

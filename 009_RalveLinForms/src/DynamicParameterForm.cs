@@ -32,28 +32,28 @@ public sealed partial class DynamicParameterForm : Form
         secondaryChoicesText.Text = string.Join("; ", value.SecondaryChoices.Select(n => fo(n)));
         baseStateText.Text = value.BaseStateName; flippedStateText.Text = value.FlippedStateName;
         showCheck.Checked = value.ShowInProperties; gripCheck.Checked = value.ShowGrip;
-        bool magnitude = value.Kind is DynamicParameterKind.Distance or DynamicParameterKind.Angle or DynamicParameterKind.XComponent or DynamicParameterKind.YComponent;
-        bool component = value.Kind is DynamicParameterKind.XComponent or DynamicParameterKind.YComponent;
+        bool magnitude = value.Kind is DynamicParameterKind.Distance or DynamicParameterKind.Rotation or DynamicParameterKind.XY or DynamicParameterKind.Polar;
+        bool component = value.Kind is DynamicParameterKind.XY or DynamicParameterKind.Polar;
         minText.Enabled = maxText.Enabled = incrementText.Enabled = choicesText.Enabled = magnitude;
         secondaryLabelText.Enabled = secondaryMinText.Enabled = secondaryMaxText.Enabled = secondaryIncrementText.Enabled = secondaryChoicesText.Enabled = component;
-        baseStateText.Enabled = flippedStateText.Enabled = value.Kind == DynamicParameterKind.XFlip;
-        secondXText.Enabled = secondYText.Enabled = value.Kind is not (DynamicParameterKind.Lookup or DynamicParameterKind.Visibility or DynamicParameterKind.Common or DynamicParameterKind.Point);
+        baseStateText.Enabled = flippedStateText.Enabled = value.Kind == DynamicParameterKind.Flip;
+        secondXText.Enabled = secondYText.Enabled = value.Kind is not (DynamicParameterKind.Lookup or DynamicParameterKind.Visibility or DynamicParameterKind.BasePoint or DynamicParameterKind.Point);
         // The end-point Z box follows the end-point X and Y boxes, so it must run after the line
         // above has set them.
         secondZText.Enabled = secondXText.Enabled;
         chainChoice.Enabled = magnitude || value.Kind == DynamicParameterKind.Point;
         // Index 1 is the yes entry; the item order in the designer must match.
         chainChoice.SelectedIndex = value.ChainActions ? 1 : 0;
-        alignmentChoice.Enabled = value.Kind == DynamicParameterKind.Perpendicular;
+        alignmentChoice.Enabled = value.Kind == DynamicParameterKind.Alignment;
         // Index 0 is the perpendicular entry in the designer's item list, and OkButton_Click reads
         // the same index back.
         alignmentChoice.SelectedIndex = value.IsPerpendicular ? 0 : 1;
-        if (value.Kind is DynamicParameterKind.Common or DynamicParameterKind.Perpendicular) showCheck.Enabled = false;
-        primaryHeading.Text = value.Kind == DynamicParameterKind.XComponent ? DialogText.Get("X成分")
-            : value.Kind == DynamicParameterKind.Angle ? DialogText.Get("角度（度）")
+        if (value.Kind is DynamicParameterKind.BasePoint or DynamicParameterKind.Alignment) showCheck.Enabled = false;
+        primaryHeading.Text = value.Kind == DynamicParameterKind.XY ? DialogText.Get("X成分")
+            : value.Kind == DynamicParameterKind.Rotation ? DialogText.Get("角度（度）")
             : magnitude ? DialogText.Get("距離") : DialogText.Get("設定");
-        secondaryHeading.Text = value.Kind == DynamicParameterKind.XComponent ? DialogText.Get("Y成分")
-            : value.Kind == DynamicParameterKind.YComponent ? DialogText.Get("角度（度）") : "";
+        secondaryHeading.Text = value.Kind == DynamicParameterKind.XY ? DialogText.Get("Y成分")
+            : value.Kind == DynamicParameterKind.Polar ? DialogText.Get("角度（度）") : "";
     }
 
     /// <summary>

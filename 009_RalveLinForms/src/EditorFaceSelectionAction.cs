@@ -1,4 +1,4 @@
-using System;
+using MouseEventArgs = RalveLin.Substitutes.MouseEventArgs; using MouseButtons = RalveLin.Substitutes.MouseButtons; using System;
 using System.Collections.Generic;
 using System.Drawing;
 using System.Linq;

@@ -1,4 +1,4 @@
-using System;
+using MouseEventArgs = RalveLin.Substitutes.MouseEventArgs; using MouseButtons = RalveLin.Substitutes.MouseButtons; using System;
 using System.Drawing;
 using RalveLin.Actions;
 using RalveLin.GeoObject;
@@ -47,7 +47,7 @@ internal sealed class EditorLookupPositionDrag : Action
     private GeoPoint Position(MouseEventArgs e, IView view)
     {
         SnapPointFinder.DidSnapModes mode = default;
-        GeoPoint p = SnapPoint(e, original, view, ref mode);
+        GeoPoint p = SnapPoint(e, original, view, out mode);
         // Z is forced to 0 so the position lies in the block plane.
         return new GeoPoint(p.x, p.y, 0.0);
     }

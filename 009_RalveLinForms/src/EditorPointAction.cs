@@ -1,4 +1,4 @@
-using System;
+using MouseEventArgs = RalveLin.Substitutes.MouseEventArgs; using System;
 using System.Drawing;
 using RalveLin.Actions;
 using RalveLin.GeoObject;
@@ -110,7 +110,7 @@ internal sealed class EditorPointAction : ConstructAction
         {
             PointF screen = view.Projection.ProjectF(snapPreview.Value);
             int x = (int)Math.Round(screen.X), y = (int)Math.Round(screen.Y);
-            var dpi = ((view.Canvas as System.Windows.Forms.Control)?.DeviceDpi ?? 96);
+            var dpi = ((view.Canvas as System.Windows.Forms.Control)?.ScreenDpi ?? 96);
             // Marker half-size scales with DPI with a floor of 4 px; at 96 DPI it is 5, at 192 DPI
             // it is 10.
             int half = Math.Max(4, (int)Math.Round(5 * dpi / 96.0));

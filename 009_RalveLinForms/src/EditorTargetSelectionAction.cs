@@ -1,10 +1,10 @@
-using System.Drawing;
+using Keys = RalveLin.Substitutes.Keys; using System.Drawing;
 using RalveLin.Actions;
 using RalveLin.GeoObject;
 using RalveLin.Substitutes;
 using Action = RalveLin.Actions.Action;
 using MouseEventArgs = RalveLin.Substitutes.MouseEventArgs;
-using PaintBuffer = RalveLin.Canvas.PaintBuffer;
+using PaintBuffer = RalveLin.PaintBuffer;
 
 namespace RalveLin.Forms
 {
@@ -82,7 +82,7 @@ namespace RalveLin.Forms
         {
             // Only the primary button starts a gesture; the right button is handled on release as
             // accept.
-            if (e.Button != MouseActionButtons.LeftDown) return;
+            if (e.Button != Substitutes.MouseButtons.Left) return;
             start = current = new Point(e.X, e.Y);
             down = true;
         }
@@ -116,8 +116,8 @@ namespace RalveLin.Forms
         public override void OnMouseUp(MouseEventArgs e, IView view)
         {
             // Right-button release accepts the selection, the same as Enter or the Finish command.
-            if (e.Button == MouseActionButtons.RightDown) { OnEnter(null); return; }
-            if (e.Button != MouseActionButtons.LeftDown || !down) return;
+            if (e.Button == Substitutes.MouseButtons.Right) { OnEnter(null); return; }
+            if (e.Button != Substitutes.MouseButtons.Left || !down) return;
             down = false; current = new Point(e.X, e.Y); view.Canvas.ClearRubberBand();
             // With Control held, box picks remove hits and click picks toggle; without it, box
             // picks only add.

@@ -74,7 +74,7 @@ public partial class ExternalReferenceManagerForm : Form
                 return DialogText.Get("ロード解除");
             case ExternalReferenceStatus.Missing:
                 return DialogText.Get("参照先なし");
-            case ExternalReferenceStatus.Modified:
+            case ExternalReferenceStatus.OutOfDate:
                 return DialogText.Get("更新あり");
             // Any status without its own text, including unknown values, shows as an error.
             default:

@@ -1,5 +1,5 @@
 using System.Linq;
-using RalveLin.Geometry;
+using static RalveLin.Geometry;
 
 namespace RalveLin.Forms;
 

@@ -1,4 +1,4 @@
-using System;
+using PartsListGrowthDirection = RalveLin.GeoObject.PartsListGrowthDirection; using System;
 using System.Collections.Generic;
 using System.Globalization;
 using System.IO;

@@ -41,6 +41,16 @@ namespace RalveLin.Actions
 
         /// <summary>Only mouse input from views of this model reaches the action (null: all).</summary>
         public Model OnlyThisModel { get; set; }
+        /// <summary>
+        /// True if the object may be picked in the view: its layer is shown there and the
+        /// project's filter accepts it.
+        /// </summary>
+        protected bool CanSelect(IGeoObject go, IView view)
+        {
+            if (go == null || (go.Layer != null && view != null && !view.IsLayerVisible(go.Layer))) return false;
+            FilterList filter = Frame?.Project?.FilterList;
+            return filter == null ? !FilterList.IsOnLockedLayer(go) : filter.Accept(go);
+        }
 
         /// <summary>Only mouse input from this view reaches the action (null: all).</summary>
         public IView OnlyThisView { get; set; }

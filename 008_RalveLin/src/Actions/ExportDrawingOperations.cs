@@ -9,7 +9,8 @@ namespace RalveLin.Actions
     /// </summary>
     public static class ExportDrawingOperations
     {
-        private static readonly string[] formats = { "dxf", "svg", "pdf" };
+        // the order of the export dialog's filter: 1 native, 2 DWG, 3 DXF, 4 JWW
+        private static readonly string[] formats = { "jdc", "dwg", "dxf", "jww" };
 
         /// <summary>The format of <paramref name="fileName"/>: its extension, else the format of the filter index (1-based).</summary>
         public static string GetFormat(string fileName, int filterIndex)
@@ -28,9 +29,25 @@ namespace RalveLin.Actions
             return fileName + "." + format;
         }
 
+        /// <summary>Writes <paramref name="project"/> in <paramref name="format"/>; false for a format it does not write.
+        /// The project already holds the drawing (the layout is flattened by the caller), so <paramref name="layout"/> and
+        /// <paramref name="background"/> are not needed by these formats.</summary>
         public static bool Write(Project project, string fileName, string format, Layout layout, Color? background)
         {
-            throw new NotImplementedException();
+            if (project == null || string.IsNullOrEmpty(fileName)) return false;
+            switch (format)
+            {
+                case "jdc":
+                    return project.WriteToFile(fileName);
+                case "dxf":
+                case "dwg":
+                    new DXF.Export().WriteFlatPatternFile(project, fileName, project.GetActiveModel()?.DisplayLengthUnit ?? Model.Units.Millimeters);
+                    return true;
+                case "jww":
+                    Jww.JwwFileWriter.Write(fileName, Jww.JwwProjectConverter.ToDocument(project));
+                    return true;
+            }
+            return false;
         }
     }
 }

@@ -51,9 +51,26 @@ namespace RalveLin.Actions
             return center + (sign * ArrowLengthFor(sign)) * direction.Normalized;
         }
 
+        /// <summary>Size of the arrows on the screen, in pixels.</summary>
+        private const double ArrowPixels = 60.0;
+
+        /// <summary>Paints both arrows, each <see cref="ArrowPixels"/> long with a head; remembers their world length.</summary>
         public void PaintTo3D(IPaintTo3D paintTo3D)
         {
-            throw new NotImplementedException();
+            if (!Visible || direction.IsNullVector()) return;
+            double pixel = paintTo3D.PixelToWorld > 0.0 ? paintTo3D.PixelToWorld : (projection != null ? projection.DeviceToWorldFactor : FaceSize * 0.004);
+            ArrowLength = ArrowPixels * pixel;
+            GeoVector axis = direction.Normalized;
+            GeoVector side = projection != null ? projection.Direction ^ axis : GeoVector.NullVector;
+            if (side.IsNullVector() || side.Length < Precision.eps) side = axis ^ (Math.Abs(axis.x) < 0.9 ? GeoVector.XAxis : GeoVector.YAxis);
+            side = side.Normalized;
+            for (int sign = -1; sign <= 1; sign += 2)
+            {
+                GeoPoint tip = ArrowEnd(sign);
+                GeoPoint headBase = tip - (sign * ArrowLength * 0.2) * axis;
+                paintTo3D.Polyline(center, tip);
+                paintTo3D.Polyline(headBase + (ArrowLength * 0.08) * side, tip, headBase - (ArrowLength * 0.08) * side);
+            }
         }
 
         public BoundingCube GetExtent()

@@ -25,9 +25,44 @@ namespace RalveLin.Actions
         public bool CanApply => Original != null && Replacement != null && Original.Owner != null;
 
         /// <summary>Replaces every original by its replacement in one undo step; false (and nothing changed) if one can't be applied.</summary>
+        /// <remarks>A shell of a solid gives a new solid (the sheet-metal or hole result when there is one, else a solid of
+        /// the replacement shell) with the attributes of the old one; a standalone shell is replaced by the replacement shell,
+        /// or by its face when <see cref="AddAsSurface"/>.</remarks>
         public static bool ApplyAll(IFrame frame, IList<FaceEditResult> results)
         {
-            throw new NotImplementedException();
+            if (frame?.Project == null || results == null || results.Count == 0) return false;
+            List<(IGeoObject oldObject, IGeoObject newObject, Model model)> replacements = new List<(IGeoObject, IGeoObject, Model)>();
+            foreach (FaceEditResult result in results)
+            {
+                if (result == null || !result.CanApply) return false;
+                IGeoObject oldObject = result.Original.Owner as Solid ?? (IGeoObject)result.Original;
+                if (!(oldObject.Owner is Model model)) return false;
+                IGeoObject newObject;
+                if (oldObject is Solid)
+                {
+                    newObject = result.SheetMetalResult ?? result.HoleResult ?? Solid.MakeSolid(result.Replacement);
+                }
+                else if (result.AddAsSurface && result.Replacement.Faces.Length == 1)
+                {
+                    newObject = result.Replacement.Faces[0];
+                }
+                else
+                {
+                    newObject = result.Replacement;
+                }
+                if (newObject == null) return false;
+                newObject.CopyAttributes(oldObject);
+                replacements.Add((oldObject, newObject, model));
+            }
+            using (frame.Project.Undo.UndoFrame)
+            {
+                foreach ((IGeoObject oldObject, IGeoObject newObject, Model model) in replacements)
+                {
+                    model.Remove(oldObject);
+                    model.Add(newObject);
+                }
+            }
+            return true;
         }
     }
 }

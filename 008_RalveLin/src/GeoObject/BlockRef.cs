@@ -163,6 +163,12 @@ namespace RalveLin.GeoObject
             DynamicBlockState = System.Text.Json.JsonSerializer.Serialize(state);
         }
 
+        /// <summary>Returns every dynamic parameter to its definition's value (an empty stored state).</summary>
+        public void ResetDynamicBlock()
+        {
+            DynamicBlockState = null;
+        }
+
         public IEnumerable<DynamicPlacementParameter> DynamicPlacementParameters => (IEnumerable<DynamicPlacementParameter>)DynamicDefinition?.PlacementParameters ?? new DynamicPlacementParameter[0];
 
         /// <summary>The reference point of the definition (in block coordinates).</summary>

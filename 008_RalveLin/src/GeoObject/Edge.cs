@@ -508,7 +508,54 @@ namespace RalveLin.GeoObject
         private bool RunsForward(Face face, ICurve2D curve2d)
         {
             GeoPoint start = face.Surface.PointAt(curve2d.StartPoint);
-            return (start | curve3d.StartPoint) <= (start | curve3d.EndPoint);
+            double toStart = start | curve3d.StartPoint, toEnd = start | curve3d.EndPoint;
+            if (Math.Abs(toStart - toEnd) > Precision.eps) return toStart < toEnd;
+            // closed 3D curve (both ends at the same point): compare the directions at the start
+            GeoVector2D d2 = curve2d.StartDirection;
+            GeoVector dir = d2.x * face.Surface.UDirection(curve2d.StartPoint) + d2.y * face.Surface.VDirection(curve2d.StartPoint);
+            return dir * curve3d.StartDirection >= 0.0;
+        }
+
+        /// <summary>
+        /// Reverses the given 2D curve of this edge on the face (for a seam the one of both that is meant)
+        /// and toggles its direction flag.
+        /// </summary>
+        internal void Reverse(Face onThisFace, ICurve2D curve2d)
+        {
+            if (onThisFace == secondaryFace && ReferenceEquals(curve2d, curveOnSecondaryFace) && !ReferenceEquals(curve2d, curveOnPrimaryFace))
+            {
+                curveOnSecondaryFace.Reverse();
+                forwardOnSecondaryFace = !forwardOnSecondaryFace;
+            }
+            else Reverse(onThisFace);
+        }
+
+        /// <summary>
+        /// Puts newCurve with the direction flag in the place of the 2D curve old of this edge on the face.
+        /// </summary>
+        internal void ReplaceCurve2D(Face onThisFace, ICurve2D old, ICurve2D newCurve, bool forward)
+        {
+            if (onThisFace == secondaryFace && ReferenceEquals(old, curveOnSecondaryFace) && !(onThisFace == primaryFace && ReferenceEquals(old, curveOnPrimaryFace)))
+            {
+                curveOnSecondaryFace = newCurve;
+                forwardOnSecondaryFace = forward;
+            }
+            else if (onThisFace == primaryFace)
+            {
+                curveOnPrimaryFace = newCurve;
+                forwardOnPrimaryFace = forward;
+            }
+        }
+
+        /// <summary>
+        /// Sets the direction flag of the given 2D curve on the face from the geometry.
+        /// </summary>
+        internal void OrientOnFace(Face onThisFace, ICurve2D curve2d)
+        {
+            if (curve3d == null || curve2d == null) return;
+            bool fw = RunsForward(onThisFace, curve2d);
+            if (onThisFace == secondaryFace && ReferenceEquals(curve2d, curveOnSecondaryFace)) forwardOnSecondaryFace = fw;
+            else if (onThisFace == primaryFace && ReferenceEquals(curve2d, curveOnPrimaryFace)) forwardOnPrimaryFace = fw;
         }
 
         /// <summary>
@@ -533,25 +580,138 @@ namespace RalveLin.GeoObject
             else if (onThisFace == secondaryFace) curveOnSecondaryFace = ProjectedCurve2D(onThisFace, forwardOnSecondaryFace);
         }
 
+        /// <summary>
+        /// Makes the 2D curves on both faces fit the (changed) 3D curve again.
+        /// </summary>
         public void UpdateInterpolatedDualSurfaceCurve()
         {
-            throw new NotImplementedException();
+            if (curve3d == null) return;
+            if (primaryFace != null && !IsSeam()) RecalcCurve2D(primaryFace);
+            if (secondaryFace != null && !IsSeam()) RecalcCurve2D(secondaryFace);
         }
 
         /// <summary>
         /// Splits the edge at the vertices (keyed by the parameter on the 3D curve); returns the pieces in order.
+        /// The pieces take the place of this edge in the loops of its faces.
         /// </summary>
         public Edge[] Split(SortedList<double, Vertex> splitVertices, double precision)
         {
-            throw new NotImplementedException();
+            if (curve3d == null || splitVertices == null || splitVertices.Count == 0) return new Edge[] { this };
+            List<double> pos = new List<double> { 0.0 };
+            List<Vertex> verts = new List<Vertex> { vertex1 ?? new Vertex(curve3d.StartPoint) };
+            foreach (KeyValuePair<double, Vertex> item in splitVertices)
+            {
+                if (item.Key > pos[pos.Count - 1] + 1e-7 && item.Key < 1.0 - 1e-7)
+                {
+                    pos.Add(item.Key);
+                    verts.Add(item.Value ?? new Vertex(curve3d.PointAt(item.Key)));
+                }
+            }
+            if (pos.Count == 1) return new Edge[] { this };
+            pos.Add(1.0);
+            verts.Add(vertex2 ?? (curve3d.IsClosed ? verts[0] : new Vertex(curve3d.EndPoint)));
+            int n = pos.Count - 1;
+            Edge[] res = new Edge[n];
+            for (int i = 0; i < n; i++)
+            {
+                ICurve c = curve3d.Clone();
+                c.Trim(pos[i], pos[i + 1]);
+                res[i] = new Edge(Owner, c);
+            }
+            for (int side = 0; side < 2; side++)
+            {
+                Face face = side == 0 ? primaryFace : secondaryFace;
+                ICurve2D c2d = side == 0 ? curveOnPrimaryFace : curveOnSecondaryFace;
+                bool fw = side == 0 ? forwardOnPrimaryFace : forwardOnSecondaryFace;
+                if (face == null || c2d == null) continue;
+                double[] q = new double[n + 1];
+                q[0] = fw ? 0.0 : 1.0;
+                q[n] = fw ? 1.0 : 0.0;
+                for (int i = 1; i < n; i++)
+                {
+                    GeoPoint2D uv = face.Surface.PositionOf(verts[i].Position);
+                    if (face.Surface.IsUPeriodic || face.Surface.IsVPeriodic) SurfaceHelper.AdjustPeriodic(face.Surface, c2d.GetExtent(), ref uv);
+                    double p = c2d.PositionOf(uv);
+                    if (double.IsNaN(p) || p < 0.0 || p > 1.0) p = fw ? pos[i] : 1.0 - pos[i];
+                    q[i] = p;
+                }
+                for (int i = 0; i < n; i++)
+                {
+                    ICurve2D piece = c2d.Trim(Math.Min(q[i], q[i + 1]), Math.Max(q[i], q[i + 1]));
+                    if (side == 0) res[i].SetPrimary(face, piece, fw);
+                    else res[i].SetSecondary(face, piece, fw);
+                }
+            }
+            for (int i = 0; i < n; i++) res[i].SetVertices(verts[i], verts[i + 1]);
+            foreach (Face face in Faces)
+            {
+                List<Edge[]> loops = new List<Edge[]> { face.GetOutlineEdgesReference() };
+                for (int h = 0; h < face.HoleCount; h++) loops.Add(face.GetHoleEdgesReference(h));
+                int occurrence = 0;
+                foreach (Edge[] loop in loops)
+                {
+                    if (loop == null || Array.IndexOf(loop, this) < 0) continue;
+                    List<Edge> newLoop = new List<Edge>();
+                    foreach (Edge e in loop)
+                    {
+                        if (e != this)
+                        {
+                            newLoop.Add(e);
+                            continue;
+                        }
+                        bool fw = (IsSeam() && occurrence > 0) ? forwardOnSecondaryFace : Forward(face);
+                        occurrence++;
+                        if (fw) newLoop.AddRange(res);
+                        else newLoop.AddRange(res.Reverse());
+                    }
+                    face.IxviToReplaceLoopReference(loop, newLoop.ToArray());
+                }
+            }
+            DisconnectFromVertices();
+            return res;
         }
 
         /// <summary>
-        /// The 2D points on the face that triangulation uses along this edge.
+        /// The 2D points on the face that triangulation uses along this edge: the points of the 2D curve
+        /// from its start to its end, dense enough that the 3D chords stay within precision.
         /// </summary>
         public IEnumerable<GeoPoint2D> GetTriangulationBasis(Face onThisFace, double precision, ICurve2D curve2d)
         {
-            throw new NotImplementedException();
+            if (curve2d == null) curve2d = Curve2D(onThisFace);
+            List<GeoPoint2D> res = new List<GeoPoint2D> { curve2d.StartPoint };
+            ISurface surface = onThisFace.Surface;
+            bool straight = curve2d is Line2D && (surface is PlaneSurface || curve3d is Line);
+            int minDepth = straight ? 0 : (curve2d.IsClosed || (curve2d.StartPoint | curve2d.EndPoint) < Precision.eps ? 3 : 2);
+            if (precision <= 0.0) precision = Math.Max(curve2d.Length, Precision.eps) * 1e-3;
+            AddTriangulationPoints(surface, curve2d, 0.0, 1.0, surface.PointAt(curve2d.StartPoint), surface.PointAt(curve2d.EndPoint), 0, minDepth, precision, res);
+            return res;
+        }
+
+        private static void AddTriangulationPoints(ISurface surface, ICurve2D curve2d, double a, double b, GeoPoint pa, GeoPoint pb, int depth, int minDepth, double precision, List<GeoPoint2D> res)
+        {
+            double m = (a + b) / 2.0;
+            GeoPoint2D uvm = curve2d.PointAt(m);
+            GeoPoint pm = surface.PointAt(uvm);
+            bool split = depth < minDepth;
+            if (!split && depth < 12)
+            {
+                GeoPoint mid = new GeoPoint(pa, pb);
+                split = (mid | pm) > precision;
+                if (!split)
+                {   // check the quarter points as well (an s-shaped piece has its middle on the chord)
+                    GeoPoint pq = surface.PointAt(curve2d.PointAt((a + m) / 2.0));
+                    split = (pq | new GeoPoint(pa, pm)) > precision;
+                }
+            }
+            if (split)
+            {
+                AddTriangulationPoints(surface, curve2d, a, m, pa, pm, depth + 1, minDepth, precision, res);
+                AddTriangulationPoints(surface, curve2d, m, b, pm, pb, depth + 1, minDepth, precision, res);
+            }
+            else
+            {
+                res.Add(b == 1.0 ? curve2d.EndPoint : curve2d.PointAt(b));
+            }
         }
 
         /// <summary>

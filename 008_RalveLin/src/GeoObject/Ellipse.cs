@@ -297,7 +297,7 @@ namespace RalveLin.GeoObject
         {
             // a parallel projection is affine: the axes project to conjugate semi-diameters, the parameter stays
             GeoVector2D a = p.Project(majorAxis), b = p.Project(minorAxis);
-            if (Math.Abs(a ^ b) < Precision.eps * Math.Max(a.Length, b.Length)) throw new NotImplementedException(); // seen edge-on: degenerates to a segment
+            if (Math.Abs(a ^ b) < Precision.eps * Math.Max(a.Length, b.Length)) return base.GetProjectedCurve(p); // seen edge-on: degenerates to a segment, traced point by point
             return new EllipseArc2D(p.Project(center), a, b, startParameter, sweepParameter, !IsArc);
         }
         public EllipseData2D CalculateProjectionData(Plane plane)

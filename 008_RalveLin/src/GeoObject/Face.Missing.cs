@@ -241,7 +241,12 @@ namespace RalveLin.GeoObject
         }
         public override IGeoObject Clone()
         {
-            throw new NotImplementedException();
+            Face res = Clone(new Dictionary<Edge, Edge>(), new Dictionary<Vertex, Vertex>());
+            foreach (Edge edge in res.AllEdges)
+            {
+                if (edge.PrimaryFace == null && edge.SecondaryFace != null) edge.RemovePrimaryFace();
+            }
+            return res;
         }
         /// <summary>
         /// True if the uv point is inside the face (or on its border, if <paramref name="acceptOnCurve"/>);
@@ -286,11 +291,59 @@ namespace RalveLin.GeoObject
         /// </summary>
         public Face Clone(Dictionary<Edge, Edge> clonedEdges, Dictionary<Vertex, Vertex> clonedVertices)
         {
-            throw new NotImplementedException();
+            Face res = Construct();
+            res.surface = surface?.Clone();
+            res.orientedOutward = orientedOutward;
+            res.name = name;
+            res.CopyAttributes(this);
+            res.colorDef = colorDef;
+            res.transparency = transparency;
+            Vertex MapVertex(Vertex v)
+            {
+                if (v == null) return null;
+                if (!clonedVertices.TryGetValue(v, out Vertex nv)) clonedVertices[v] = nv = new Vertex(v.Position);
+                return nv;
+            }
+            Edge[] CloneLoop(Edge[] loop)
+            {
+                if (loop == null) return null;
+                Edge[] cloned = new Edge[loop.Length];
+                for (int i = 0; i < loop.Length; i++)
+                {
+                    Edge e = loop[i];
+                    if (!clonedEdges.TryGetValue(e, out Edge ce))
+                    {
+                        ce = new Edge(res, e.Curve3D?.Clone());
+                        ce.DrawingId = e.DrawingId;
+                        ce.SetVertices(MapVertex(e.Vertex1), MapVertex(e.Vertex2));
+                        clonedEdges[e] = ce;
+                    }
+                    if (e.PrimaryFace == this && ce.PrimaryFace == null) ce.SetPrimary(res, e.PrimaryCurve2D?.Clone(), e.Forward(this));
+                    if (e.SecondaryFace == this && ce.SecondaryFace == null) ce.SetSecondary(res, e.SecondaryCurve2D?.Clone(), e.Forward(this, e.SecondaryCurve2D));
+                    cloned[i] = ce;
+                }
+                return cloned;
+            }
+            res.outline = CloneLoop(outline);
+            res.holes = holes == null ? new Edge[0][] : holes.Select(h => CloneLoop(h)).ToArray();
+            return res;
         }
         public override void CopyGeometry(IGeoObject toCopyFrom)
         {
-            throw new NotImplementedException();
+            Face copy = (Face)((Face)toCopyFrom).Clone();
+            using (new Changing(this))
+            {
+                surface = copy.surface;
+                outline = copy.outline;
+                holes = copy.holes;
+                orientedOutward = copy.orientedOutward;
+                foreach (Edge edge in AllEdges)
+                {
+                    edge.ReplaceFace(copy, this);
+                    edge.Owner = this;
+                }
+                InvalidateSecondaryData();
+            }
         }
         public void GetObjectData(SerializationInfo info, StreamingContext context)
         {
@@ -311,27 +364,84 @@ namespace RalveLin.GeoObject
         }
         public Face CloneWithVertices()
         {
-            throw new NotImplementedException();
+            return (Face)Clone();
         }
         public override void Modify(ModOp m)
         {
-            throw new NotImplementedException();
+            using (new Changing(this))
+            {
+                foreach (Edge edge in AllEdges) edge.Curve3D?.Modify(m);
+                foreach (Vertex v in Vertices) v.Position = m * v.Position;
+                ModifySurfaceOnly(m);
+            }
         }
         public override BoundingCube GetBoundingCube()
         {
-            throw new NotImplementedException();
+            BoundingCube res = BoundingCube.EmptyBoundingCube;
+            foreach (Edge edge in AllEdges)
+            {
+                if (edge.Curve3D != null) res.MinMax(edge.Curve3D.GetExtent());
+            }
+            if (!(surface is PlaneSurface) && surface != null && outline != null)
+            {   // the inner of a curved face may bulge out of the extent of its edges
+                BoundingRect dom = Domain;
+                for (int i = 0; i <= 8; i++)
+                {
+                    for (int j = 0; j <= 8; j++)
+                    {
+                        GeoPoint2D uv = new GeoPoint2D(dom.Left + i * dom.Width / 8.0, dom.Bottom + j * dom.Height / 8.0);
+                        if (Area.Contains(uv, true)) res.MinMax(surface.PointAt(uv));
+                    }
+                }
+            }
+            return res;
         }
         public bool CheckConsistency()
         {
-            throw new NotImplementedException();
+            return CheckTopologicalConsistency(out string _);
         }
         public bool CheckTopologicalConsistency(out string failure)
         {
-            throw new NotImplementedException();
+            failure = null;
+            if (surface == null || outline == null || outline.Length == 0)
+            {
+                failure = "no surface or no outline";
+                return false;
+            }
+            BoundingRect dom = Domain;
+            double tol = Math.Max(Precision.eps, Math.Max(dom.Width, dom.Height) * 1e-6);
+            foreach (Edge[] loop in new Edge[][] { outline }.Concat(holes ?? new Edge[0][]))
+            {
+                ICurve2D[] c = LoopCurves(loop);
+                for (int i = 0; i < loop.Length; i++)
+                {
+                    if (c[i] == null || Array.IndexOf(loop[i].Faces, this) < 0)
+                    {
+                        failure = "edge " + i + " does not belong to the face";
+                        return false;
+                    }
+                    if ((c[i].EndPoint | c[(i + 1) % c.Length].StartPoint) > tol)
+                    {
+                        failure = "loop is not closed after edge " + i;
+                        return false;
+                    }
+                    Vertex end = loop[i].Forward(this, c[i]) ? loop[i].Vertex2 : loop[i].Vertex1;
+                    Edge next = loop[(i + 1) % loop.Length];
+                    Vertex start = next.Forward(this, c[(i + 1) % c.Length]) ? next.Vertex1 : next.Vertex2;
+                    if (end != null && start != null && end != start)
+                    {
+                        failure = "edges " + i + " and " + (i + 1) % loop.Length + " do not share a vertex";
+                        return false;
+                    }
+                }
+            }
+            return true;
         }
         internal static void CheckOutlineDirection(Face face, Edge[] outline, double uPeriod, double vPeriod, Edge[] holes)
         {
-            throw new NotImplementedException();
+            face.OrientLoop(outline, true);
+            if (holes != null && holes.Length > 0) face.OrientLoop(holes, false);
+            face.InvalidateSecondaryData();
         }
         public void CombineConnectedSameSurfaceEdges()
         {
@@ -343,11 +453,24 @@ namespace RalveLin.GeoObject
         }
         public void DisconnectAllEdges()
         {
-            throw new NotImplementedException();
+            foreach (Edge edge in AllEdges)
+            {
+                edge.RemoveFace(this);
+                if (edge.PrimaryFace == null) edge.DisconnectFromVertices();
+            }
         }
         public List<Edge> FindEdges(GeoPoint2D uv)
         {
-            throw new NotImplementedException();
+            BoundingRect dom = Domain;
+            double tol = Math.Max(Precision.eps, Math.Max(dom.Width, dom.Height) * 1e-6);
+            List<Edge> res = new List<Edge>();
+            foreach (Edge edge in AllEdges)
+            {
+                ICurve2D c = edge.Curve2D(this);
+                if (c != null && c.MinDistance(uv) < tol && !res.Contains(edge)) res.Add(edge);
+                if (edge.IsSeam() && edge.SecondaryCurve2D != null && edge.SecondaryCurve2D.MinDistance(uv) < tol && !res.Contains(edge)) res.Add(edge);
+            }
+            return res;
         }
         /// <summary>
         /// The 2d curves of the edges on this face (in the direction the face uses them).
@@ -375,7 +498,26 @@ namespace RalveLin.GeoObject
         }
         public ICurve[] GetPlaneIntersection(PlaneSurface pl)
         {
-            throw new NotImplementedException();
+            List<ICurve> res = new List<ICurve>();
+            BoundingRect dom = Domain;
+            IDualSurfaceCurve[] dsc = surface.GetPlaneIntersection(pl, dom.Left, dom.Right, dom.Bottom, dom.Top, Precision.eps);
+            if (dsc == null) return res.ToArray();
+            foreach (IDualSurfaceCurve c in dsc)
+            {
+                ICurve2D c2d = c.Curve2D1;
+                if (c2d == null || c.Curve3D == null) continue;
+                double[] parts = Area.Clip(c2d, true);
+                for (int i = 0; i + 1 < parts.Length; i += 2)
+                {
+                    if (parts[i + 1] - parts[i] < 1e-9) continue;
+                    ICurve2D piece = c2d.Trim(parts[i], parts[i + 1]);
+                    ICurve c3 = c.Curve3D.Clone();
+                    double p0 = c3.PositionOf(surface.PointAt(piece.StartPoint)), p1 = c3.PositionOf(surface.PointAt(piece.EndPoint));
+                    if (parts[i] > 0.0 || parts[i + 1] < 1.0) c3.Trim(Math.Min(p0, p1), Math.Max(p0, p1));
+                    res.Add(c3);
+                }
+            }
+            return res.ToArray();
         }
         /// <summary>
         /// The curve projected into the uv system of the surface, reversed if the face uses it backwards.
@@ -402,11 +544,14 @@ namespace RalveLin.GeoObject
         }
         public GeoPoint2D[][] GetUVOutline(double precision)
         {
-            throw new NotImplementedException();
+            List<GeoPoint2D[]> res = new List<GeoPoint2D[]>();
+            foreach (Edge[] loop in new Edge[][] { outline }.Concat(holes ?? new Edge[0][])) res.Add(LoopPolygon(loop, precision).ToArray());
+            return res.ToArray();
         }
         public bool IsFillet()
         {
-            throw new NotImplementedException();
+            if (!(surface is CylindricalSurface || surface is ToroidalSurface || surface is SphericalSurface)) return false;
+            return AllEdges.Count(e => e.IsTangentialEdge()) >= 2;
         }
         internal bool IxviToFindBoundaryEdgeChain(GeoPoint start, GeoPoint end, double tolerance, int minimumEdgeCount, int maximumEdgeCount, out Edge[] edges, out bool isForward)
         {
@@ -422,7 +567,21 @@ namespace RalveLin.GeoObject
         }
         internal bool IxviToReplaceBoundaryEdgeReference(Edge oldEdge, Edge newEdge)
         {
-            throw new NotImplementedException();
+            bool found = false;
+            foreach (Edge[] loop in new Edge[][] { outline }.Concat(holes ?? new Edge[0][]))
+            {
+                if (loop == null) continue;
+                for (int i = 0; i < loop.Length; i++)
+                {
+                    if (loop[i] == oldEdge)
+                    {
+                        loop[i] = newEdge;
+                        found = true;
+                    }
+                }
+            }
+            if (found) InvalidateSecondaryData();
+            return found;
         }
         internal bool IxviToReverseSurfaceNormalKeepingValidatedTopology(out string reason)
         {
@@ -430,7 +589,9 @@ namespace RalveLin.GeoObject
         }
         public static Face MakeFace(ISurface surface, SimpleShape shape)
         {
-            throw new NotImplementedException();
+            List<List<ICurve2D>> loops = new List<List<ICurve2D>> { new List<ICurve2D>(shape.Outline.Segments) };
+            for (int i = 0; i < shape.NumHoles; i++) loops.Add(new List<ICurve2D>(shape.Hole(i).Segments));
+            return MakeFace(surface, loops);
         }
         public static Face MakeFace(ISurface surface, BoundingRect domain)
         {
@@ -441,11 +602,23 @@ namespace RalveLin.GeoObject
         /// </summary>
         public static Face MakeFace(ISurface surface, ICurve[] outline)
         {
-            throw new NotImplementedException();
+            return FromEdges(surface, new ICurve[][] { outline });
         }
         public static Face MakeFace(ISurface surface, List<List<ICurve2D>> loops)
         {
-            throw new NotImplementedException();
+            Face res = Construct();
+            Edge[][] edges = new Edge[loops.Count][];
+            for (int i = 0; i < loops.Count; i++)
+            {
+                edges[i] = new Edge[loops[i].Count];
+                for (int j = 0; j < loops[i].Count; j++)
+                {
+                    ICurve2D c2d = loops[i][j].Clone();
+                    edges[i][j] = new Edge(res, Make3dCurveOn(surface, c2d), res, c2d, true);
+                }
+            }
+            res.Set(surface, edges[0], edges.Skip(1).ToArray(), false, true);
+            return res;
         }
         internal static Face[] MakeFacesFromStepAdvancedFace(ISurface surface, List<List<StepEdgeDescriptor>> loops, bool sameSense, double precision)
         {
@@ -453,35 +626,62 @@ namespace RalveLin.GeoObject
         }
         public static Face FromEdges(ISurface surface, ICurve[][] loops)
         {
-            throw new NotImplementedException();
+            Face res = Construct();
+            Edge[][] edges = new Edge[loops.Length][];
+            BoundingRect reference = BoundingRect.EmptyBoundingRect;
+            for (int i = 0; i < loops.Length; i++)
+            {
+                edges[i] = new Edge[loops[i].Length];
+                for (int j = 0; j < loops[i].Length; j++)
+                {
+                    ICurve2D c2d = surface.GetProjectedCurve(loops[i][j], Precision.eps);
+                    if (surface.IsUPeriodic || surface.IsVPeriodic)
+                    {
+                        if (reference.IsEmpty()) reference = c2d.GetExtent();
+                        else SurfaceHelper.AdjustPeriodic(surface, reference, c2d);
+                    }
+                    edges[i][j] = new Edge(res, loops[i][j].Clone(), res, c2d, true);
+                }
+            }
+            res.Set(surface, edges[0], edges.Skip(1).ToArray(), false, true);
+            return res;
         }
         public void MakeInverseOrientation()
         {
-            throw new NotImplementedException();
+            ModOp2D m = surface.ReverseOrientation();
+            MapCurves2D(m);
+            InvalidateSecondaryData();
         }
         internal void MakeInverseOrientationFromValidatedTopology()
         {
-            throw new NotImplementedException();
+            MakeInverseOrientation();
         }
         internal void MakeTopologicalOrientation()
         {
-            throw new NotImplementedException();
+            OrientLoop(outline, true);
+            if (holes != null) foreach (Edge[] hole in holes) OrientLoop(hole, false);
+            InvalidateSecondaryData();
         }
         public void ReverseOrientation()
         {
-            throw new NotImplementedException();
+            MakeInverseOrientation();
         }
         internal void ReverseOrientationFromValidatedTopology()
         {
-            throw new NotImplementedException();
+            MakeInverseOrientation();
         }
         internal void ModifySurface(ISurface surface, ModOp2D m)
         {
-            throw new NotImplementedException();
+            this.surface = surface;
+            MapCurves2D(m);
+            InvalidateSecondaryData();
         }
         internal void NormalizeAnalyticPlanarLoopWinding(bool outward)
         {
-            throw new NotImplementedException();
+            if (!(surface is PlaneSurface)) return;
+            OrientLoop(outline, true);
+            if (holes != null) foreach (Edge[] hole in holes) OrientLoop(hole, false);
+            InvalidateSecondaryData();
         }
         public void PreCalcTriangulation(double precision)
         {
@@ -489,23 +689,75 @@ namespace RalveLin.GeoObject
         }
         public void RemoveEdge(Edge edge, bool connect)
         {
-            throw new NotImplementedException();
+            foreach (Edge[] loop in new Edge[][] { outline }.Concat(holes ?? new Edge[0][]).ToArray())
+            {
+                if (Array.IndexOf(loop, edge) >= 0) IxviToReplaceLoopReference(loop, loop.Where(e => e != edge).ToArray());
+            }
+            edge.RemoveFace(this);
+            if (connect) MakeTopologicalOrientation();
+            InvalidateSecondaryData();
         }
         public bool ReplaceEdge(Edge toReplace, Edge replaceWith)
         {
-            throw new NotImplementedException();
+            return ReplaceEdge(toReplace, replaceWith, Precision.eps);
         }
         public bool ReplaceEdge(Edge toReplace, Edge replaceWith, double precision)
         {
-            throw new NotImplementedException();
+            if (!UseEdge(toReplace)) return false;
+            bool forward = toReplace.Forward(this);
+            if (replaceWith.Curve3D != null && toReplace.Curve3D != null && (replaceWith.Curve3D.StartPoint | toReplace.Curve3D.StartPoint) > (replaceWith.Curve3D.StartPoint | toReplace.Curve3D.EndPoint) + precision) forward = !forward;
+            return ReplaceEdgeKnownDirection(toReplace, replaceWith, forward, false, precision);
         }
         public void ReplaceEdge(Edge toReplace, Edge[] replaceWith, bool forward)
         {
-            throw new NotImplementedException();
+            foreach (Edge[] loop in new Edge[][] { outline }.Concat(holes ?? new Edge[0][]).ToArray())
+            {
+                int ind = Array.IndexOf(loop, toReplace);
+                if (ind < 0) continue;
+                List<Edge> newLoop = new List<Edge>(loop);
+                newLoop.RemoveAt(ind);
+                newLoop.InsertRange(ind, replaceWith);
+                foreach (Edge e in replaceWith)
+                {
+                    if (Array.IndexOf(e.Faces, this) < 0) e.SetFace(this, GetProjectedCurve(e.Curve3D, forward), forward);
+                }
+                IxviToReplaceLoopReference(loop, newLoop.ToArray());
+            }
+            toReplace.RemoveFace(this);
+            InvalidateSecondaryData();
         }
         internal bool ReplaceEdgeKnownDirection(Edge toReplace, Edge replaceWith, bool forward, bool checkEndpoints, double tolerance, bool adjustCurve = false, ICurve2D pcurve = null, bool keepTopology = false)
         {
-            throw new NotImplementedException();
+            if (!UseEdge(toReplace) || replaceWith?.Curve3D == null) return false;
+            if (checkEndpoints && toReplace.Curve3D != null)
+            {
+                GeoPoint s = forward ? replaceWith.Curve3D.StartPoint : replaceWith.Curve3D.EndPoint;
+                GeoPoint e = forward ? replaceWith.Curve3D.EndPoint : replaceWith.Curve3D.StartPoint;
+                GeoPoint os = toReplace.Forward(this) ? toReplace.Curve3D.StartPoint : toReplace.Curve3D.EndPoint;
+                GeoPoint oe = toReplace.Forward(this) ? toReplace.Curve3D.EndPoint : toReplace.Curve3D.StartPoint;
+                if ((s | os) > tolerance || (e | oe) > tolerance) return false;
+            }
+            ICurve2D c2d = pcurve ?? GetProjectedCurve(replaceWith.Curve3D, forward);
+            ICurve2D old = toReplace.Curve2D(this);
+            if (old != null && (surface.IsUPeriodic || surface.IsVPeriodic)) SurfaceHelper.AdjustPeriodic(surface, old.GetExtent(), c2d);
+            if (Array.IndexOf(replaceWith.Faces, this) < 0) replaceWith.SetFace(this, c2d, forward);
+            foreach (Edge[] loop in new Edge[][] { outline }.Concat(holes ?? new Edge[0][]))
+            {
+                int ind = Array.IndexOf(loop, toReplace);
+                if (ind >= 0) loop[ind] = replaceWith;
+            }
+            toReplace.RemoveFace(this);
+            if (!keepTopology)
+            {
+                Vertex sv = toReplace.StartVertex(this) ?? null;
+                if (replaceWith.Vertex1 == null && replaceWith.Vertex2 == null && toReplace.Vertex1 != null)
+                {
+                    bool same = toReplace.Forward(this) == forward;
+                    replaceWith.SetVertices(same ? toReplace.Vertex1 : toReplace.Vertex2, same ? toReplace.Vertex2 : toReplace.Vertex1);
+                }
+            }
+            InvalidateSecondaryData();
+            return true;
         }
         /// <summary>
         /// True if the other face lies on the same surface (same geometry, not necessarily the same object).
@@ -518,15 +770,42 @@ namespace RalveLin.GeoObject
         }
         public void Set(ISurface surface, Edge[] outline, Edge[][] holes, bool orientedOutward, bool checkOrientation)
         {
-            throw new NotImplementedException();
+            this.surface = surface;
+            this.outline = outline;
+            this.holes = holes ?? new Edge[0][];
+            this.orientedOutward = orientedOutward;
+            foreach (Edge edge in AllEdges)
+            {
+                if (edge.Owner == null) edge.Owner = this;
+            }
+            if (checkOrientation)
+            {
+                OrientLoop(this.outline, true);
+                foreach (Edge[] hole in this.holes) OrientLoop(hole, false);
+            }
+            foreach (Edge[] loop in new Edge[][] { this.outline }.Concat(this.holes)) ConnectLoopVertices(loop);
+            InvalidateSecondaryData();
         }
         public void Set(ISurface surface, Edge[][] loops, bool checkOrientation)
         {
-            throw new NotImplementedException();
+            this.surface = surface;
+            int outer = 0;
+            double maxArea = -1.0;
+            for (int i = 0; i < loops.Length; i++)
+            {
+                OrientLoop(loops[i], true);
+                double a = Math.Abs(Border.SignedArea(LoopCurves(loops[i])));
+                if (a > maxArea)
+                {
+                    maxArea = a;
+                    outer = i;
+                }
+            }
+            Set(surface, loops[outer], loops.Where((l, i) => i != outer).ToArray(), orientedOutward, checkOrientation);
         }
         internal void SetSurfaceAndEdges(ISurface surface, Edge[] edges)
         {
-            throw new NotImplementedException();
+            Set(surface, edges, null, orientedOutward, true);
         }
         public bool Simplify(double precision)
         {
@@ -534,7 +813,7 @@ namespace RalveLin.GeoObject
         }
         public void SubstitudeEdge(Edge toReplace, Edge replaceWith)
         {
-            throw new NotImplementedException();
+            ReplaceEdge(toReplace, replaceWith);
         }
         /// <summary>
         /// The plane of the face, if its surface is a plane or is planar within <paramref name="precision"/>.
@@ -579,23 +858,455 @@ namespace RalveLin.GeoObject
         }
         private void TryAssureTriangles(double precision)
         {
-            throw new NotImplementedException();
+            if (surface == null || outline == null) return;
+            if (precision <= 0.0)
+            {
+                BoundingCube ext = GetBoundingCube();
+                precision = ext.IsEmpty ? 0.01 : Math.Max(ext.Size * 1e-3, Precision.eps * 10);
+            }
+            lock (lockTriangulationRecalc)
+            {
+                lock (lockTriangulationData)
+                {
+                    if (trianglePoint != null && trianglePrecision > 0.0 && trianglePrecision <= precision) return;
+                }
+                Triangulate(precision, out GeoPoint2D[] uv, out GeoPoint[] points, out int[] indices);
+                BoundingCube extent = BoundingCube.EmptyBoundingCube;
+                foreach (GeoPoint p in points) extent.MinMax(p);
+                lock (lockTriangulationData)
+                {
+                    triangleUVPoint = uv;
+                    trianglePoint = points;
+                    triangleIndex = indices;
+                    triangleDisplayIndex = null;
+                    triangleNormal = null;
+                    trianglePrecision = precision;
+                    triangleExtent = extent;
+                }
+            }
         }
         private IStructuredTriangulationEvaluator CreateDisplayNormalEvaluator()
         {
-            throw new NotImplementedException();
+            return (surface as IStructuredTriangulationSurface)?.CreateStructuredTriangulationEvaluator();
         }
         private void AssureDisplayNormalsNoLock(IStructuredTriangulationEvaluator evaluator)
         {
-            throw new NotImplementedException();
+            if (triangleNormal != null && triangleNormal.Length == trianglePoint.Length) return;
+            GeoVector[] normals = new GeoVector[triangleUVPoint.Length];
+            for (int i = 0; i < normals.Length; i++)
+            {
+                GeoVector n = evaluator != null ? evaluator.NormalAt(triangleUVPoint[i]) : surface.GetNormal(triangleUVPoint[i]);
+                normals[i] = n.Length > 0.0 ? n.Normalized : n;
+            }
+            triangleNormal = normals;
         }
         private int[] GetDisplayTriangleIndexNoLock(IStructuredTriangulationEvaluator evaluator)
         {
-            throw new NotImplementedException();
+            if (triangleDisplayIndex == null) triangleDisplayIndex = triangleIndex;
+            return triangleDisplayIndex;
         }
         private void PaintFaceTo3D(IPaintTo3D paintTo3D, bool withLabels)
         {
-            throw new NotImplementedException();
+            if (trianglePoint == null) TryAssureTriangles(DisplayTriangulationPrecision(Math.Max(paintTo3D.PixelToWorld, 0.0)));
+            lock (lockTriangulationData)
+            {
+                if (!HasDrawableTriangulationNoLock()) return;
+                IStructuredTriangulationEvaluator evaluator = CreateDisplayNormalEvaluator();
+                AssureDisplayNormalsNoLock(evaluator);
+                if (colorDef != null && !paintTo3D.SelectMode) paintTo3D.SetColor(colorDef.Color);
+                paintTo3D.Triangle(trianglePoint, triangleNormal, GetDisplayTriangleIndexNoLock(evaluator));
+            }
+        }
+            /// <summary>
+        /// The 2D curves of the loop on this face in the order and direction of the loop (for a seam, which is used
+        /// twice in a loop, each of its two curves once).
+        /// </summary>
+        private ICurve2D[] LoopCurves(Edge[] loop)
+        {
+            ICurve2D[] c = new ICurve2D[loop.Length];
+            for (int i = 0; i < loop.Length; i++)
+            {
+                Edge e = loop[i];
+                if (e.IsSeam() && e.SecondaryCurve2D != null && e.PrimaryCurve2D != null)
+                {
+                    ICurve2D p = e.PrimaryCurve2D, s = e.SecondaryCurve2D;
+                    bool pUsed = false, sUsed = false;
+                    for (int j = 0; j < i; j++)
+                    {
+                        pUsed |= ReferenceEquals(c[j], p);
+                        sUsed |= ReferenceEquals(c[j], s);
+                    }
+                    if (pUsed) c[i] = s;
+                    else if (sUsed) c[i] = p;
+                    else if (i > 0)
+                    {
+                        GeoPoint2D prev = c[i - 1].EndPoint;
+                        double dp = Math.Min(p.StartPoint | prev, p.EndPoint | prev), ds = Math.Min(s.StartPoint | prev, s.EndPoint | prev);
+                        c[i] = ds < dp ? s : p;
+                    }
+                    else c[i] = p;
+                }
+                else c[i] = e.Curve2D(this);
+            }
+            return c;
+        }
+        /// <summary>
+        /// Brings the loop into a chain (each 2D curve starts where the previous one ends), sets the direction flags of
+        /// the edges from the geometry and makes the loop run counterclockwise (or clockwise for holes) in (u,v).
+        /// </summary>
+        internal void OrientLoop(Edge[] loop, bool counterClockwise)
+        {
+            if (loop == null || loop.Length == 0) return;
+            int n = loop.Length;
+            foreach (Edge e in loop)
+            {
+                if (Array.IndexOf(e.Faces, this) < 0 && e.Curve3D != null) e.SetFace(this, GetProjectedCurve(e.Curve3D, true), true);
+            }
+            ICurve2D[] c = LoopCurves(loop);
+            if (c.Any(x => x == null)) return;
+            if (n > 1)
+            {
+                double dEnd = Math.Min(c[0].EndPoint | c[1].StartPoint, c[0].EndPoint | c[1].EndPoint);
+                double dStart = Math.Min(c[0].StartPoint | c[1].StartPoint, c[0].StartPoint | c[1].EndPoint);
+                if (dStart < dEnd) loop[0].Reverse(this, c[0]);
+                for (int i = 1; i < n; i++)
+                {
+                    if ((c[i].EndPoint | c[i - 1].EndPoint) < (c[i].StartPoint | c[i - 1].EndPoint)) loop[i].Reverse(this, c[i]);
+                }
+            }
+            for (int i = 0; i < n; i++) loop[i].OrientOnFace(this, c[i]);
+            double a = Border.SignedArea(c);
+            if (a != 0.0 && (a > 0.0) != counterClockwise)
+            {
+                for (int i = 0; i < n; i++) loop[i].Reverse(this, c[i]);
+                Array.Reverse(loop);
+            }
+        }
+        /// <summary>
+        /// Gives neighbouring edges of the loop a common vertex (creating or merging vertices as needed).
+        /// </summary>
+        private void ConnectLoopVertices(Edge[] loop)
+        {
+            if (loop == null || loop.Length == 0) return;
+            ICurve2D[] c = LoopCurves(loop);
+            int n = loop.Length;
+            for (int i = 0; i < n; i++)
+            {
+                Edge a = loop[i], b = loop[(i + 1) % n];
+                if (a.Curve3D == null || c[i] == null || c[(i + 1) % n] == null) continue;
+                bool fa = a.Forward(this, c[i]), fb = b.Forward(this, c[(i + 1) % n]);
+                Vertex va = fa ? a.Vertex2 : a.Vertex1;
+                Vertex vb = fb ? b.Vertex1 : b.Vertex2;
+                Vertex v = va ?? vb ?? new Vertex(fa ? a.Curve3D.EndPoint : a.Curve3D.StartPoint);
+                if (va != null && vb != null && va != vb) va.MergeWith(vb);
+                if (fa) a.Vertex2 = v;
+                else a.Vertex1 = v;
+                if (fb) b.Vertex1 = v;
+                else b.Vertex2 = v;
+            }
+        }
+        /// <summary>
+        /// Maps all 2D curves of the edges on this face with m (after the surface was changed accordingly); a mirroring
+        /// m reverses the loops so that the outline stays counterclockwise.
+        /// </summary>
+        private void MapCurves2D(ModOp2D m)
+        {
+            bool mirror = m.Determinant < 0.0;
+            foreach (Edge[] loop in new Edge[][] { outline }.Concat(holes ?? new Edge[0][]))
+            {
+                if (loop == null) continue;
+                ICurve2D[] c = LoopCurves(loop);
+                for (int i = 0; i < loop.Length; i++)
+                {
+                    if (c[i] == null) continue;
+                    ICurve2D nc = c[i].GetModified(m);
+                    bool fw = loop[i].Forward(this, c[i]);
+                    if (mirror)
+                    {
+                        nc.Reverse();
+                        fw = !fw;
+                    }
+                    loop[i].ReplaceCurve2D(this, c[i], nc, fw);
+                }
+                if (mirror) Array.Reverse(loop);
+            }
+            foreach (Vertex v in Vertices) v.RemovePositionOnFace(this);
+        }
+        /// <summary>
+        /// Modifies the surface only (the edges and vertices are modified by the caller); a mirroring modification
+        /// turns the face so that its normal keeps pointing to the same side.
+        /// </summary>
+        internal void ModifySurfaceOnly(ModOp m)
+        {
+            surface.Modify(m);
+            if (m.Determinant < 0.0) MakeInverseOrientation();
+            foreach (Vertex v in Vertices) v.RemovePositionOnFace(this);
+            InvalidateSecondaryData();
+        }
+        /// <summary>
+        /// The 3D curve of the 2D curve on the surface: a line, circle or ellipse on an orthonormal plane, otherwise
+        /// the curve the surface makes.
+        /// </summary>
+        internal static ICurve Make3dCurveOn(ISurface surface, ICurve2D c2d)
+        {
+            if (surface is PlaneSurface ps && Math.Abs(ps.DirectionX.Length - 1.0) < 1e-12 && Math.Abs(ps.DirectionY.Length - 1.0) < 1e-12 && Math.Abs(ps.DirectionX * ps.DirectionY) < 1e-12)
+            {
+                if (c2d.MakeGeoObject(new Plane(ps.Location, ps.DirectionX, ps.DirectionY)) is ICurve c) return c;
+            }
+            return surface.Make3dCurve(c2d);
+        }
+        /// <summary>
+        /// The polygon of the loop in (u,v), the points dense enough for the precision.
+        /// </summary>
+        private List<GeoPoint2D> LoopPolygon(Edge[] loop, double precision)
+        {
+            List<GeoPoint2D> res = new List<GeoPoint2D>();
+            if (loop == null) return res;
+            ICurve2D[] c = LoopCurves(loop);
+            for (int i = 0; i < loop.Length; i++)
+            {
+                if (c[i] == null) continue;
+                List<GeoPoint2D> pts = loop[i].GetTriangulationBasis(this, precision, c[i]).ToList();
+                for (int j = 0; j < pts.Count - 1; j++)
+                {
+                    if (res.Count == 0 || (res[res.Count - 1] | pts[j]) > 1e-12) res.Add(pts[j]);
+                }
+            }
+            while (res.Count > 1 && (res[0] | res[res.Count - 1]) <= 1e-12) res.RemoveAt(res.Count - 1);
+            return res;
+        }
+        private static double PolygonArea(List<GeoPoint2D> p)
+        {
+            double a = 0.0;
+            for (int i = 0; i < p.Count; i++)
+            {
+                GeoPoint2D q = p[i], r = p[(i + 1) % p.Count];
+                a += q.x * r.y - r.x * q.y;
+            }
+            return a / 2.0;
+        }
+        private static double Cross(GeoPoint2D a, GeoPoint2D b, GeoPoint2D c)
+        {
+            return (b.x - a.x) * (c.y - a.y) - (b.y - a.y) * (c.x - a.x);
+        }
+        private static bool SegmentsCross(GeoPoint2D a, GeoPoint2D b, GeoPoint2D c, GeoPoint2D d)
+        {
+            double d1 = Cross(a, b, c), d2 = Cross(a, b, d), d3 = Cross(c, d, a), d4 = Cross(c, d, b);
+            return ((d1 > 0 && d2 < 0) || (d1 < 0 && d2 > 0)) && ((d3 > 0 && d4 < 0) || (d3 < 0 && d4 > 0));
+        }
+        /// <summary>
+        /// Joins the (clockwise) holes to the (counterclockwise) outer polygon by bridges to one polygon.
+        /// </summary>
+        private static List<GeoPoint2D> MergeHoles(List<GeoPoint2D> outer, List<List<GeoPoint2D>> holes)
+        {
+            List<GeoPoint2D> poly = new List<GeoPoint2D>(outer);
+            List<List<GeoPoint2D>> pending = holes.OrderByDescending(h => h.Max(p => p.x)).ToList();
+            while (pending.Count > 0)
+            {
+                List<GeoPoint2D> hole = pending[0];
+                pending.RemoveAt(0);
+                int hm = 0;
+                for (int i = 1; i < hole.Count; i++) if (hole[i].x > hole[hm].x) hm = i;
+                GeoPoint2D m = hole[hm];
+                int best = -1;
+                foreach (int pi in Enumerable.Range(0, poly.Count).OrderBy(i => poly[i] | m))
+                {
+                    GeoPoint2D p = poly[pi];
+                    bool blocked = false;
+                    for (int i = 0; i < poly.Count && !blocked; i++) blocked = SegmentsCross(m, p, poly[i], poly[(i + 1) % poly.Count]);
+                    for (int i = 0; i < hole.Count && !blocked; i++) blocked = SegmentsCross(m, p, hole[i], hole[(i + 1) % hole.Count]);
+                    foreach (List<GeoPoint2D> other in pending)
+                    {
+                        for (int i = 0; i < other.Count && !blocked; i++) blocked = SegmentsCross(m, p, other[i], other[(i + 1) % other.Count]);
+                    }
+                    if (!blocked)
+                    {
+                        best = pi;
+                        break;
+                    }
+                }
+                if (best < 0) best = Enumerable.Range(0, poly.Count).OrderBy(i => poly[i] | m).First();
+                List<GeoPoint2D> merged = new List<GeoPoint2D>();
+                merged.AddRange(poly.Take(best + 1));
+                for (int i = 0; i <= hole.Count; i++) merged.Add(hole[(hm + i) % hole.Count]);
+                merged.Add(poly[best]);
+                merged.AddRange(poly.Skip(best + 1));
+                poly = merged;
+            }
+            return poly;
+        }
+        /// <summary>
+        /// Triangulates the simple (counterclockwise) polygon by clipping ears; returns index triples.
+        /// </summary>
+        private static List<int> EarClip(List<GeoPoint2D> pts)
+        {
+            List<int> res = new List<int>();
+            List<int> idx = Enumerable.Range(0, pts.Count).ToList();
+            BoundingRect ext = BoundingRect.EmptyBoundingRect;
+            foreach (GeoPoint2D p in pts) ext.MinMax(p);
+            double eps = Math.Max(ext.Width, ext.Height);
+            eps = eps * eps * 1e-14;
+            int k = 0;
+            int failures = 0;
+            while (idx.Count > 3)
+            {
+                int m = idx.Count;
+                k %= m;
+                int ia = idx[(k + m - 1) % m], ib = idx[k], ic = idx[(k + 1) % m];
+                GeoPoint2D a = pts[ia], b = pts[ib], c = pts[ic];
+                double cr = Cross(a, b, c);
+                bool ear = cr > eps;
+                if (ear)
+                {
+                    foreach (int j in idx)
+                    {
+                        if (j == ia || j == ib || j == ic) continue;
+                        GeoPoint2D p = pts[j];
+                        if ((p | a) < 1e-12 || (p | b) < 1e-12 || (p | c) < 1e-12) continue;
+                        if (Cross(a, b, p) >= -eps && Cross(b, c, p) >= -eps && Cross(c, a, p) >= -eps)
+                        {
+                            ear = false;
+                            break;
+                        }
+                    }
+                }
+                if (ear || (failures > m && Math.Abs(cr) <= eps) || failures > 2 * m)
+                {
+                    if (cr > eps || failures > 2 * m) res.AddRange(new int[] { ia, ib, ic });
+                    idx.RemoveAt(k);
+                    failures = 0;
+                }
+                else
+                {
+                    k++;
+                    failures++;
+                }
+            }
+            if (idx.Count == 3 && Cross(pts[idx[0]], pts[idx[1]], pts[idx[2]]) > eps) res.AddRange(idx);
+            return res;
+        }
+        /// <summary>
+        /// Triangulates the face in (u,v): the polygon of the outline with the holes bridged in is cut into ears, on
+        /// curved surfaces the triangles are then split (conformingly, at edge midpoints) until they follow the surface
+        /// within precision.
+        /// </summary>
+        private void Triangulate(double precision, out GeoPoint2D[] uvPoints, out GeoPoint[] points, out int[] indices)
+        {
+            List<GeoPoint2D> outer = LoopPolygon(outline, precision);
+            if (PolygonArea(outer) < 0.0) outer.Reverse();
+            List<List<GeoPoint2D>> holePolygons = new List<List<GeoPoint2D>>();
+            foreach (Edge[] hole in holes ?? new Edge[0][])
+            {
+                List<GeoPoint2D> h = LoopPolygon(hole, precision);
+                if (h.Count < 3) continue;
+                if (PolygonArea(h) > 0.0) h.Reverse();
+                holePolygons.Add(h);
+            }
+            List<GeoPoint2D> poly = outer.Count >= 3 ? MergeHoles(outer, holePolygons) : outer;
+            List<int> tri = poly.Count >= 3 ? EarClip(poly) : new List<int>();
+            // the bridges duplicate points: use one index per position
+            List<GeoPoint2D> uv = new List<GeoPoint2D>();
+            Dictionary<GeoPoint2D, int> unique = new Dictionary<GeoPoint2D, int>();
+            int[] map = new int[poly.Count];
+            for (int i = 0; i < poly.Count; i++)
+            {
+                if (!unique.TryGetValue(poly[i], out int ind))
+                {
+                    unique[poly[i]] = ind = uv.Count;
+                    uv.Add(poly[i]);
+                }
+                map[i] = ind;
+            }
+            List<int> triangles = tri.Select(i => map[i]).ToList();
+            List<GeoPoint> p3d = uv.Select(x => surface.PointAt(x)).ToList();
+            if (!(surface is PlaneSurface)) RefineTriangles(uv, p3d, triangles, precision);
+            uvPoints = uv.ToArray();
+            points = p3d.ToArray();
+            indices = triangles.ToArray();
+        }
+        /// <summary>
+        /// Splits the triangles at the midpoints of the edges that deviate from the surface by more than precision
+        /// (and at the longest edge of triangles whose center deviates), keeping neighbouring triangles connected.
+        /// </summary>
+        private void RefineTriangles(List<GeoPoint2D> uv, List<GeoPoint> p3d, List<int> triangles, double precision)
+        {
+            for (int pass = 0; pass < 16 && triangles.Count < 600000; pass++)
+            {
+                Dictionary<long, int> midpoints = new Dictionary<long, int>();
+                long Key(int a, int b) => a < b ? ((long)a << 32) | (uint)b : ((long)b << 32) | (uint)a;
+                void Mark(int a, int b)
+                {
+                    long key = Key(a, b);
+                    if (midpoints.ContainsKey(key)) return;
+                    GeoPoint2D m = new GeoPoint2D(uv[a], uv[b]);
+                    midpoints[key] = uv.Count;
+                    uv.Add(m);
+                    p3d.Add(surface.PointAt(m));
+                }
+                for (int t = 0; t < triangles.Count; t += 3)
+                {
+                    int a = triangles[t], b = triangles[t + 1], c = triangles[t + 2];
+                    bool any = false;
+                    foreach (int[] e in new int[][] { new int[] { a, b }, new int[] { b, c }, new int[] { c, a } })
+                    {
+                        if (midpoints.ContainsKey(Key(e[0], e[1])))
+                        {
+                            any = true;
+                            continue;
+                        }
+                        GeoPoint sm = surface.PointAt(new GeoPoint2D(uv[e[0]], uv[e[1]]));
+                        if ((sm | new GeoPoint(p3d[e[0]], p3d[e[1]])) > precision)
+                        {
+                            Mark(e[0], e[1]);
+                            any = true;
+                        }
+                    }
+                    if (!any)
+                    {
+                        GeoPoint2D cuv = new GeoPoint2D((uv[a].x + uv[b].x + uv[c].x) / 3.0, (uv[a].y + uv[b].y + uv[c].y) / 3.0);
+                        GeoPoint cp = new GeoPoint((p3d[a].x + p3d[b].x + p3d[c].x) / 3.0, (p3d[a].y + p3d[b].y + p3d[c].y) / 3.0, (p3d[a].z + p3d[b].z + p3d[c].z) / 3.0);
+                        if ((surface.PointAt(cuv) | cp) > precision)
+                        {
+                            double lab = p3d[a] | p3d[b], lbc = p3d[b] | p3d[c], lca = p3d[c] | p3d[a];
+                            if (lab >= lbc && lab >= lca) Mark(a, b);
+                            else if (lbc >= lca) Mark(b, c);
+                            else Mark(c, a);
+                        }
+                    }
+                }
+                if (midpoints.Count == 0) return;
+                List<int> refined = new List<int>(triangles.Count * 2);
+                for (int t = 0; t < triangles.Count; t += 3)
+                {
+                    int[] v = { triangles[t], triangles[t + 1], triangles[t + 2] };
+                    int[] m = new int[3];
+                    int count = 0;
+                    for (int i = 0; i < 3; i++)
+                    {
+                        m[i] = midpoints.TryGetValue(Key(v[i], v[(i + 1) % 3]), out int mi) ? mi : -1;
+                        if (m[i] >= 0) count++;
+                    }
+                    if (count == 0)
+                    {
+                        refined.AddRange(v);
+                        continue;
+                    }
+                    if (count == 3)
+                    {
+                        refined.AddRange(new int[] { v[0], m[0], m[2], m[0], v[1], m[1], m[2], m[1], v[2], m[0], m[1], m[2] });
+                        continue;
+                    }
+                    int r = 0;
+                    if (count == 1) r = m[0] >= 0 ? 0 : (m[1] >= 0 ? 1 : 2);
+                    else r = ((m[0] < 0 ? 0 : (m[1] < 0 ? 1 : 2)) + 1) % 3;
+                    int v0 = v[r], v1 = v[(r + 1) % 3], v2 = v[(r + 2) % 3];
+                    int m0 = m[r], m1 = m[(r + 1) % 3];
+                    if (count == 1) refined.AddRange(new int[] { v0, m0, v2, m0, v1, v2 });
+                    else refined.AddRange(new int[] { m0, v1, m1, v0, m0, m1, v0, m1, v2 });
+                }
+                triangles.Clear();
+                triangles.AddRange(refined);
+            }
         }
     }
 }

@@ -156,9 +156,29 @@ namespace RalveLin.GeoObject
         {
             return PositionOf(p);
         }
+        /// <summary>
+        /// The position whose point, projected into <paramref name="pl"/>, is nearest to the projection of <paramref name="p"/>.
+        /// </summary>
         public virtual double PositionOf(GeoPoint p, Plane pl)
         {
-            return PositionOf(p);
+            GeoPoint[] pnts = SamplePoints(out double[] pos);
+            GeoPoint2D q = pl.Project(p);
+            Func<double, double> dist = t => pl.Project(PointAt(t)) | q;
+            int best = 0;
+            double bestDist = double.MaxValue;
+            for (int i = 0; i < pnts.Length; ++i)
+            {
+                double d = pl.Project(pnts[i]) | q;
+                if (d < bestDist) { bestDist = d; best = i; }
+            }
+            double lo = pos[Math.Max(0, best - 1)], hi = pos[Math.Min(pos.Length - 1, best + 1)];
+            const double invPhi = 0.3819660112501051;
+            for (int k = 0; k < 60; ++k)
+            {
+                double m1 = lo + (hi - lo) * invPhi, m2 = hi - (hi - lo) * invPhi;
+                if (dist(m1) < dist(m2)) hi = m2; else lo = m1;
+            }
+            return (lo + hi) / 2;
         }
         public virtual double DistanceTo(GeoPoint p)
         {
@@ -168,12 +188,12 @@ namespace RalveLin.GeoObject
         public virtual GeoPoint StartPoint
         {
             get => PointAt(0.0);
-            set => throw new NotImplementedException();
+            set => Trim(PositionOf(value), 1.0); // moves the start along the curve to the point
         }
         public virtual GeoPoint EndPoint
         {
             get => PointAt(1.0);
-            set => throw new NotImplementedException();
+            set => Trim(0.0, PositionOf(value)); // moves the end along the curve to the point
         }
         public virtual GeoVector StartDirection => DirectionAt(0.0);
         public virtual GeoVector EndDirection => DirectionAt(1.0);
@@ -225,7 +245,7 @@ namespace RalveLin.GeoObject
         /// </summary>
         public virtual double[] TangentPosition(GeoVector direction)
         {
-            if (GetPlanarState() != PlanarState.Planar) throw new NotImplementedException();
+            if (GetPlanarState() != PlanarState.Planar) return SpatialTangentPosition(direction);
             GeoVector across = GetPlane().Normal ^ direction;
             GeoPoint[] pnts = SamplePoints(out double[] pos);
             List<double> res = new List<double>();
@@ -240,6 +260,31 @@ namespace RalveLin.GeoObject
                     if (fm * flo > 0) { lo = m; flo = fm; } else hi = m;
                 }
                 res.Add((lo + hi) / 2);
+            }
+            return res.ToArray();
+        }
+        /// <summary>
+        /// Positions where a non-planar curve's tangent is parallel to <paramref name="direction"/>: sampled minima of the
+        /// sine of the angle, refined by golden section, kept where the angle vanishes.
+        /// </summary>
+        private double[] SpatialTangentPosition(GeoVector direction)
+        {
+            GeoVector d = direction.Normalized;
+            Func<double, double> sine = t => { GeoVector v = DirectionAt(t); double l = v.Length; return l == 0.0 ? 1.0 : (v ^ d).Length / l; };
+            SamplePoints(out double[] pos);
+            List<double> res = new List<double>();
+            for (int i = 0; i < pos.Length; ++i)
+            {
+                double f = sine(pos[i]);
+                if ((i > 0 && sine(pos[i - 1]) < f) || (i < pos.Length - 1 && sine(pos[i + 1]) < f)) continue;
+                double lo = pos[Math.Max(0, i - 1)], hi = pos[Math.Min(pos.Length - 1, i + 1)];
+                for (int k = 0; k < 60; ++k)
+                {
+                    double m1 = lo + (hi - lo) * 0.3819660112501051, m2 = hi - (hi - lo) * 0.3819660112501051;
+                    if (sine(m1) < sine(m2)) hi = m2; else lo = m1;
+                }
+                double t = (lo + hi) / 2;
+                if (sine(t) < 1e-8 && (res.Count == 0 || t - res[res.Count - 1] > 1e-9)) res.Add(t);
             }
             return res.ToArray();
         }
@@ -286,21 +331,54 @@ namespace RalveLin.GeoObject
             return false; // a general curve has no definition outside 0..1
         }
 
+        /// <summary>
+        /// True if the points of the 2D curve are found by iteration (curves projected from 3D onto a surface, also inside
+        /// the wrappers of a transformation or a parameter interval).
+        /// </summary>
         public static bool ProjectedVolumeCurveRequiresIteration(ICurve2D curve, int depth)
         {
-            throw new NotImplementedException();
+            if (curve == null || depth > 8) return false;
+            if (curve is TransformedCurve2D transformed) return ProjectedVolumeCurveRequiresIteration(transformed.OriginalCurve, depth + 1);
+            if (curve is Curve2DInterval interval) return ProjectedVolumeCurveRequiresIteration(interval.OriginalCurve, depth + 1);
+            if (curve is ProjectedCurve pc) return !(pc.Surface is PlaneSurface); // on a plane the projection is direct
+            return curve is InterpolatedDualSurfaceCurve.ProjectedCurve;
         }
+        /// <summary>
+        /// The positions where the 2D curve may not be smooth (the base points of its 3D curve), for piecewise integration; null if unknown.
+        /// </summary>
         public static double[] AnalyticProjectedVolumeKnots(ICurve2D curve)
         {
-            throw new NotImplementedException();
+            if (curve is TransformedCurve2D transformed) return AnalyticProjectedVolumeKnots(transformed.OriginalCurve);
+            if (curve is ProjectedCurve pc && pc.Curve3DFromParams != null)
+            {
+                double[] knots = pc.Curve3DFromParams.GetSavePositions();
+                if (knots == null || knots.Length < 2) return null;
+                if (!pc.IsForward)
+                {
+                    knots = Array.ConvertAll(knots, k => 1.0 - k);
+                    Array.Reverse(knots);
+                }
+                return knots;
+            }
+            if (curve is InterpolatedDualSurfaceCurve.ProjectedCurve dual) return dual.Curve3D.GetSavePositions();
+            return null;
         }
+        /// <summary>
+        /// The exact tangent of a projected 2D curve (from the 3D tangent and the surface derivatives); false for other curves.
+        /// </summary>
         public static bool TryAnalyticProjectedVolumeDirection(ICurve2D curve, double position, out GeoVector2D direction)
         {
-            throw new NotImplementedException();
+            direction = GeoVector2D.NullVector;
+            if (!(curve is ProjectedCurve) && !(curve is InterpolatedDualSurfaceCurve.ProjectedCurve)) return false;
+            direction = curve.DirectionAt(position);
+            return double.IsFinite(direction.x) && double.IsFinite(direction.y);
         }
+        /// <summary>
+        /// True for a 2D curve projected onto a plane surface: smooth, evaluated without iteration.
+        /// </summary>
         public static bool IsPlaneProjectedCurve(ICurve2D curve)
         {
-            throw new NotImplementedException();
+            return curve is ProjectedCurve pc && pc.Surface is PlaneSurface;
         }
     }
 }

@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Linq;
 using RalveLin.Attribute;
 using RalveLin.UserInterface;
 
@@ -195,25 +196,187 @@ namespace RalveLin.GeoObject
             return result;
         }
 
+        /// <summary>
+        /// Curves are tested by their polygon, objects made of parts (children or the decomposition) by their parts,
+        /// anything else by its extent.
+        /// </summary>
         public virtual bool HitTest(ref BoundingCube cube, double precision)
         {
-            throw new NotImplementedException();
+            if (this is ICurve curve)
+            {
+                BoundingCube box = cube;
+                box.Expand(precision);
+                GeoPoint[] points = CurvePoints(curve, precision > 0.0 ? precision / 2.0 : DefaultCurveError(curve));
+                if (points.Length == 1) return box.Contains(points[0]);
+                for (int i = 1; i < points.Length; i++) if (SegmentHitsCube(points[i - 1], points[i], box)) return true;
+                return false;
+            }
+            IEnumerable<IGeoObject> parts = Parts();
+            if (parts != null)
+            {
+                foreach (IGeoObject part in parts) if (part.HitTest(ref cube, precision)) return true;
+                return false;
+            }
+            return GetExtent(precision).Interferes(cube);
         }
 
+        /// <summary>
+        /// With <paramref name="onlyInside"/> the whole object must lie in the rectangle (of the unscaled projection
+        /// plane), otherwise touching it is enough.
+        /// </summary>
         public virtual bool HitTest(Projection projection, BoundingRect rect, bool onlyInside)
         {
-            throw new NotImplementedException();
+            if (this is ICurve curve)
+            {
+                double maxError = Math.Min(rect.Width, rect.Height) / 20.0;
+                GeoPoint[] points = CurvePoints(curve, maxError > 0.0 ? maxError : DefaultCurveError(curve));
+                GeoPoint2D[] projected = new GeoPoint2D[points.Length];
+                for (int i = 0; i < points.Length; i++) projected[i] = projection.ProjectUnscaled(points[i]);
+                if (onlyInside) return projected.All(p => rect.Contains(p));
+                if (projected.Length == 1) return rect.Contains(projected[0]);
+                for (int i = 1; i < projected.Length; i++) if (SegmentHitsRect(projected[i - 1], projected[i], rect)) return true;
+                return false;
+            }
+            IEnumerable<IGeoObject> parts = Parts();
+            if (parts != null)
+            {
+                bool any = false;
+                foreach (IGeoObject part in parts)
+                {
+                    bool hit = part.HitTest(projection, rect, onlyInside);
+                    if (onlyInside && !hit) return false;
+                    if (!onlyInside && hit) return true;
+                    any = true;
+                }
+                return onlyInside && any;
+            }
+            BoundingRect extent = GetExtent(projection, ExtentPrecision.Raw);
+            if (extent.IsEmpty()) return false;
+            return onlyInside ? rect.Contains(extent) : rect.Interferes(extent);
         }
 
-        public virtual bool HitTest(Projection.PickArea area, bool onlyInside)
-        {
-            throw new NotImplementedException();
-        }
+        /// <summary>The parallel pick prism is the rectangle of the unscaled projection plane.</summary>
+        public virtual bool HitTest(Projection.PickArea area, bool onlyInside) => HitTest(area.Projection, area.Area, onlyInside);
 
         /// <summary>The position of the object along the ray (fromHere, direction); MaxValue when it is not hit.</summary>
         public virtual double Position(GeoPoint fromHere, GeoVector direction, double precision)
         {
-            throw new NotImplementedException();
+            if (direction.IsNullVector()) return double.MaxValue;
+            GeoVector unit = direction.Normalized;
+            if (this is ICurve curve)
+            {
+                double maxError = precision > 0.0 ? precision / 2.0 : DefaultCurveError(curve);
+                GeoPoint[] points = CurvePoints(curve, maxError);
+                double best = double.MaxValue, bestDistance = double.MaxValue;
+                for (int i = 0; i < points.Length; i++)
+                {
+                    // the point of the segment [i-1, i] (or the single point) closest to the ray
+                    GeoPoint onCurve = points[i];
+                    if (i > 0)
+                    {
+                        GeoVector segment = points[i] - points[i - 1];
+                        if (!segment.IsNullVector())
+                        {
+                            Geometry.DistLL(points[i - 1], segment, fromHere, unit, out double par, out double _);
+                            onCurve = points[i - 1] + Math.Max(0.0, Math.Min(1.0, par)) * segment;
+                        }
+                    }
+                    double along = (onCurve - fromHere) * unit;
+                    double distance = Geometry.DistPL(onCurve, fromHere, unit);
+                    if (distance < bestDistance - Precision.eps || (Math.Abs(distance - bestDistance) <= Precision.eps && along < best))
+                    {
+                        bestDistance = distance;
+                        best = along;
+                    }
+                }
+                if (precision > 0.0 && bestDistance > precision + maxError) return double.MaxValue;
+                return best;
+            }
+            IEnumerable<IGeoObject> parts = Parts();
+            if (parts != null)
+            {
+                double result = double.MaxValue;
+                foreach (IGeoObject part in parts) result = Math.Min(result, part.Position(fromHere, direction, precision));
+                return result;
+            }
+            BoundingCube extent = GetBoundingCube();
+            if (extent.IsEmpty) return double.MaxValue;
+            return (extent.GetCenter() - fromHere) * unit;
+        }
+
+        /// <summary>The children, or else the decomposition; null for an object without parts.</summary>
+        private IEnumerable<IGeoObject> Parts()
+        {
+            if (NumChildren > 0)
+            {
+                IGeoObject[] children = new IGeoObject[NumChildren];
+                for (int i = 0; i < children.Length; i++) children[i] = Child(i);
+                return children;
+            }
+            GeoObjectList decomposed = Decompose();
+            if (decomposed == null || decomposed.Count == 0 || decomposed.Any(part => ReferenceEquals(part, this))) return null;
+            return decomposed;
+        }
+
+        /// <summary>A chord error of a thousandth of the curve's size.</summary>
+        private static double DefaultCurveError(ICurve curve)
+        {
+            double size = curve.GetExtent().Size;
+            return size > 0.0 ? size * 1e-3 : Precision.eps;
+        }
+
+        /// <summary>
+        /// Points along the curve whose chords stay within <paramref name="maxError"/> of it: four equal intervals,
+        /// each halved while its middle point lies further from the chord (at most ten times).
+        /// </summary>
+        internal static GeoPoint[] CurvePoints(ICurve curve, double maxError)
+        {
+            List<GeoPoint> result = new List<GeoPoint> { curve.PointAt(0.0) };
+            if (curve.Length <= Precision.eps) return result.ToArray();
+            const int intervals = 4;
+            for (int i = 0; i < intervals; i++)
+            {
+                double start = (double)i / intervals, end = (double)(i + 1) / intervals;
+                AddCurvePoints(curve, start, result[result.Count - 1], end, curve.PointAt(end), maxError, 10, result);
+            }
+            return result.ToArray();
+        }
+
+        private static void AddCurvePoints(ICurve curve, double start, GeoPoint startPoint, double end, GeoPoint endPoint, double maxError, int depth, List<GeoPoint> result)
+        {
+            double middle = (start + end) / 2.0;
+            GeoPoint middlePoint = curve.PointAt(middle);
+            if (depth > 0 && Geometry.DistPL(middlePoint, startPoint, endPoint) > maxError)
+            {
+                AddCurvePoints(curve, start, startPoint, middle, middlePoint, maxError, depth - 1, result);
+                AddCurvePoints(curve, middle, middlePoint, end, endPoint, maxError, depth - 1, result);
+            }
+            else result.Add(endPoint);
+        }
+
+        /// <summary>Whether the segment touches the box (the segment clipped by the three slabs).</summary>
+        private static bool SegmentHitsCube(GeoPoint a, GeoPoint b, BoundingCube box)
+        {
+            double t0 = 0.0, t1 = 1.0;
+            return Clip(b.x - a.x, a.x, box.Xmin, box.Xmax, ref t0, ref t1) && Clip(b.y - a.y, a.y, box.Ymin, box.Ymax, ref t0, ref t1) && Clip(b.z - a.z, a.z, box.Zmin, box.Zmax, ref t0, ref t1);
+        }
+
+        /// <summary>Whether the segment touches the rectangle.</summary>
+        internal static bool SegmentHitsRect(GeoPoint2D a, GeoPoint2D b, BoundingRect rect)
+        {
+            double t0 = 0.0, t1 = 1.0;
+            return Clip(b.x - a.x, a.x, rect.Left, rect.Right, ref t0, ref t1) && Clip(b.y - a.y, a.y, rect.Bottom, rect.Top, ref t0, ref t1);
+        }
+
+        /// <summary>Narrows [t0, t1] to the part of start + t * delta between min and max; false when nothing is left.</summary>
+        private static bool Clip(double delta, double start, double min, double max, ref double t0, ref double t1)
+        {
+            if (Math.Abs(delta) < 1e-300) return start >= min && start <= max;
+            double ta = (min - start) / delta, tb = (max - start) / delta;
+            if (ta > tb) (ta, tb) = (tb, ta);
+            t0 = Math.Max(t0, ta);
+            t1 = Math.Min(t1, tb);
+            return t0 <= t1;
         }
 
         public virtual bool HasChildren() => NumChildren > 0;
@@ -246,9 +409,35 @@ namespace RalveLin.GeoObject
         {
         }
 
+        /// <summary>
+        /// Curves paint their polygon (to a pixel) in their colour, line width and pattern (by layer resolved),
+        /// objects made of parts paint the parts.
+        /// </summary>
         public virtual void PaintTo3D(IPaintTo3D paintTo3D)
         {
-            throw new NotImplementedException();
+            if (this is ICurve curve)
+            {
+                if (!paintTo3D.PaintEdges) return;
+                SetPaintAttributes(paintTo3D);
+                double maxError = paintTo3D.PixelToWorld > 0.0 ? paintTo3D.PixelToWorld : DefaultCurveError(curve);
+                paintTo3D.Polyline(CurvePoints(curve, maxError));
+                return;
+            }
+            IEnumerable<IGeoObject> parts = Parts();
+            if (parts == null) return;
+            foreach (IGeoObject part in parts) part.PaintTo3D(paintTo3D);
+        }
+
+        /// <summary>Sets the colour, line width and pattern of this object (by layer or by block resolved) for painting.</summary>
+        protected void SetPaintAttributes(IPaintTo3D paintTo3D)
+        {
+            if (this is IColorDef colorDef)
+            {
+                ColorDef color = LayerAttributeResolver.ResolveColor(this, colorDef.ColorDef);
+                if (color != null) paintTo3D.SetColor(color.Color);
+            }
+            if (this is ILineWidth lineWidth && paintTo3D.UseLineWidth) paintTo3D.SetLineWidth(LayerAttributeResolver.ResolveLineWidth(this, lineWidth.LineWidth));
+            if (this is ILinePattern linePattern) paintTo3D.SetLinePattern(LayerAttributeResolver.ResolveLinePattern(this, linePattern.LinePattern));
         }
 
         /// <summary>Adds this object to the display lists of its layer (as a curve).</summary>

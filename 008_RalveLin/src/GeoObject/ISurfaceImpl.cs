@@ -187,11 +187,14 @@ namespace RalveLin.GeoObject
         /// </summary>
         public virtual IDualSurfaceCurve[] GetDualSurfaceCurves(BoundingRect thisBounds, ISurface other, BoundingRect otherBounds, List<GeoPoint> seeds, List<Tuple<double, double, double, double>> extremePositions)
         {
-            throw new NotImplementedException();
+            return Surfaces.Intersect(this, thisBounds, other, otherBounds, seeds, extremePositions, Precision.eps);
         }
+        /// <summary>
+        /// The intersection curves with the (unbounded) plane within the given parameter area of this surface; Surface1 is this surface.
+        /// </summary>
         public virtual IDualSurfaceCurve[] GetPlaneIntersection(PlaneSurface pl, double umin, double umax, double vmin, double vmax, double precision)
         {
-            throw new NotImplementedException();
+            return Surfaces.Intersect(this, new BoundingRect(umin, vmin, umax, vmax), pl, BoundingRect.EmptyBoundingRect, null, null, precision);
         }
         public virtual void Intersect(ICurve curve, BoundingRect uvExtent, out GeoPoint[] ips, out GeoPoint2D[] uvOnFaces, out double[] uOnCurve3Ds)
         {
@@ -224,7 +227,10 @@ namespace RalveLin.GeoObject
         /// </summary>
         public virtual ICurve[] Intersect(BoundingRect thisBounds, ISurface other, BoundingRect otherBounds)
         {
-            throw new NotImplementedException();
+            IDualSurfaceCurve[] dual = Surfaces.Intersect(this, thisBounds, other, otherBounds, null, null, Precision.eps);
+            ICurve[] res = new ICurve[dual.Length];
+            for (int i = 0; i < dual.Length; ++i) res[i] = dual[i].Curve3D;
+            return res;
         }
         public virtual ICurve2D[] GetTangentCurves(GeoVector direction, double umin, double umax, double vmin, double vmax)
         {

@@ -135,15 +135,27 @@ namespace RalveLin.GeoObject
         }
         public void ReplaceFace(Face toReplace, Face[] replaceWith, double precision)
         {
-            throw new NotImplementedException();
+            toReplace.DisconnectAllEdges();
+            SetFaces(faces.Where(f => f != toReplace).Concat(replaceWith).ToArray());
+            ConnectFaces(faces, precision);
+            RecalcEdges();
         }
         public bool AddAndRemoveFaces(IEnumerable<Face> toAdd, IEnumerable<Face> toRemove)
         {
-            throw new NotImplementedException();
+            HashSet<Face> remove = new HashSet<Face>(toRemove ?? new Face[0]);
+            foreach (Face face in remove) face.DisconnectAllEdges();
+            SetFaces(faces.Where(f => !remove.Contains(f)).Concat(toAdd ?? new Face[0]).ToArray());
+            ConnectFaces(faces, Precision.eps);
+            RecalcEdges();
+            return !HasOpenEdgesExceptPoles();
         }
         public bool AddIntegratedFace(Face face, bool connect)
         {
-            throw new NotImplementedException();
+            if (face == null || Array.IndexOf(faces, face) >= 0) return false;
+            SetFaces(faces.Concat(new Face[] { face }).ToArray());
+            if (connect) ConnectFaces(faces, Precision.eps);
+            RecalcEdges();
+            return true;
         }
         /// <summary>
         /// Remembers the faces of this shell in their user data, so that after a modification of a copy the faces
@@ -209,7 +221,7 @@ namespace RalveLin.GeoObject
         }
         public override IGeoObject Clone()
         {
-            throw new NotImplementedException();
+            return Clone(new Dictionary<Edge, Edge>(), new Dictionary<Vertex, Vertex>(), new Dictionary<Face, Face>());
         }
         internal Shell Clone(Dictionary<Edge, Edge> clonedEdges)
         {
@@ -217,11 +229,34 @@ namespace RalveLin.GeoObject
         }
         public Shell Clone(Dictionary<Edge, Edge> clonedEdges, Dictionary<Vertex, Vertex> clonedVertices, Dictionary<Face, Face> clonedFaces)
         {
-            throw new NotImplementedException();
+            Shell res = Construct();
+            Face[] cloned = new Face[faces.Length];
+            for (int i = 0; i < faces.Length; i++)
+            {
+                cloned[i] = faces[i].Clone(clonedEdges, clonedVertices);
+                clonedFaces[faces[i]] = cloned[i];
+            }
+            res.SetFaces(cloned);
+            foreach (Edge edge in res.Edges)
+            {
+                if (edge.PrimaryFace == null && edge.SecondaryFace != null) edge.RemovePrimaryFace();
+            }
+            res.name = name;
+            res.CopyAttributes(this);
+            res.colorDef = colorDef;
+            res.transparency = transparency;
+            res.orientedAndSeamless = orientedAndSeamless;
+            res.State = State;
+            if (featureAxis != null) res.featureAxis = featureAxis.Clone();
+            return res;
         }
         public override void CopyGeometry(IGeoObject toCopyFrom)
         {
-            throw new NotImplementedException();
+            Shell copy = (Shell)((Shell)toCopyFrom).Clone();
+            using (new Changing(this))
+            {
+                SetFaces(copy.faces);
+            }
         }
         public void GetObjectData(SerializationInfo info, StreamingContext context)
         {
@@ -258,11 +293,27 @@ namespace RalveLin.GeoObject
         }
         public Face[] ClonePart(IEnumerable<Face> part)
         {
-            throw new NotImplementedException();
+            Dictionary<Edge, Edge> clonedEdges = new Dictionary<Edge, Edge>();
+            Dictionary<Vertex, Vertex> clonedVertices = new Dictionary<Vertex, Vertex>();
+            Face[] res = part.Select(f => f.Clone(clonedEdges, clonedVertices)).ToArray();
+            foreach (Edge edge in clonedEdges.Values)
+            {
+                if (edge.PrimaryFace == null && edge.SecondaryFace != null) edge.RemovePrimaryFace();
+            }
+            return res;
         }
         public override void Modify(ModOp m)
         {
-            throw new NotImplementedException();
+            using (new Changing(this))
+            {
+                foreach (Edge edge in Edges) edge.Curve3D?.Modify(m);
+                foreach (Vertex vertex in Vertices) vertex.Position = m * vertex.Position;
+                foreach (Face face in faces) face.ModifySurfaceOnly(m);
+                if (featureAxis != null)
+                {
+                    foreach (IGeoObject go in featureAxis) go.Modify(m);
+                }
+            }
         }
         public override BoundingCube GetBoundingCube()
         {
@@ -319,11 +370,54 @@ namespace RalveLin.GeoObject
         }
         public static void ConnectFaces(Face[] faces, double precision, double maxGap = 0.0)
         {
-            throw new NotImplementedException();
+            BoundingCube ext = BoundingCube.EmptyBoundingCube;
+            foreach (Face face in faces) ext.MinMax(face.GetBoundingCube());
+            double tol = Math.Max(Math.Max(precision, maxGap), ext.IsEmpty ? 0.0 : ext.Size * 1e-9);
+            List<Edge> open = faces.SelectMany(f => f.AllEdges).Distinct().Where(e => e.PrimaryFace != null && e.SecondaryFace == null && e.Curve3D != null && !e.IsSingular()).ToList();
+            for (int i = 0; i < open.Count; i++)
+            {
+                Edge a = open[i];
+                if (a.SecondaryFace != null || a.PrimaryFace == null) continue;
+                for (int j = i + 1; j < open.Count; j++)
+                {
+                    Edge b = open[j];
+                    if (b.SecondaryFace != null || b.PrimaryFace == null || b.PrimaryFace == a.PrimaryFace) continue;
+                    if (!SameEdgeGeometry(a.Curve3D, b.Curve3D, tol, out bool sameDirection)) continue;
+                    Face other = b.PrimaryFace;
+                    ICurve2D curve2d = b.PrimaryCurve2D;
+                    bool forward = b.Forward(other);
+                    a.SetSecondary(other, curve2d, sameDirection ? forward : !forward);
+                    other.IxviToReplaceBoundaryEdgeReference(b, a);
+                    Vertex bStart = sameDirection ? b.Vertex1 : b.Vertex2, bEnd = sameDirection ? b.Vertex2 : b.Vertex1;
+                    b.DisconnectFromVertices();
+                    b.RemovePrimaryFace();
+                    if (a.Vertex1 != null && bStart != null && bStart != a.Vertex1) a.Vertex1.MergeWith(bStart);
+                    if (a.Vertex2 != null && bEnd != null && bEnd != a.Vertex2) a.Vertex2.MergeWith(bEnd);
+                    other.ClearVertices();
+                    break;
+                }
+            }
+            foreach (Face face in faces) face.ClearVertices();
+            if (faces.Length > 0 && faces[0].Owner is Shell sh) sh.RecalcEdges();
         }
         public static HashSet<Face> ConnectedSameGeometryFaces(IEnumerable<Face> faces)
         {
-            throw new NotImplementedException();
+            HashSet<Face> res = new HashSet<Face>(faces);
+            Queue<Face> toVisit = new Queue<Face>(res);
+            while (toVisit.Count > 0)
+            {
+                Face face = toVisit.Dequeue();
+                foreach (Edge edge in face.AllEdges)
+                {
+                    Face other = edge.OtherFace(face);
+                    if (other != null && !res.Contains(other) && face.SameSurface(other))
+                    {
+                        res.Add(other);
+                        toVisit.Enqueue(other);
+                    }
+                }
+            }
+            return res;
         }
         public bool FeatureFromFaces(IEnumerable<Face> startWith, out IEnumerable<Face> featureFaces, out List<Face> connection, out bool isGap)
         {
@@ -345,7 +439,9 @@ namespace RalveLin.GeoObject
         }
         public bool Repair()
         {
-            throw new NotImplementedException();
+            TryConnectOpenEdges();
+            if (!HasOpenEdgesExceptPoles()) AssertOutwardOrientation();
+            return !HasOpenEdgesExceptPoles();
         }
         internal void SetFaceSurfaceLabels(Face face, SurfaceLabelSet labels)
         {
@@ -360,7 +456,9 @@ namespace RalveLin.GeoObject
         }
         public bool TryConnectOpenEdges()
         {
-            throw new NotImplementedException();
+            ConnectFaces(faces, Precision.eps);
+            RecalcEdges();
+            return !HasOpenEdgesExceptPoles();
         }
         /// <summary>
         /// The volume enclosed by this (closed, outward oriented) shell: the sum of the divergence theorem
@@ -396,7 +494,20 @@ namespace RalveLin.GeoObject
         /// </summary>
         private static double GeneralFaceVolume(Face face, double precision)
         {
-            throw new NotImplementedException();
+            // divergence theorem: 1/3 of the integral of p·(du×dv) over the (u,v) triangles of the face
+            double sum = 0.0;
+            face.GetTriangulation(precision, out GeoPoint[] _, out GeoPoint2D[] uv, out int[] indices, out BoundingCube _);
+            if (uv == null || indices == null) return 0.0;
+            ISurface surface = face.Surface;
+            for (int t = 0; t + 2 < indices.Length; t += 3)
+            {
+                sum += IntegrateOverUVTriangle(uv[indices[t]], uv[indices[t + 1]], uv[indices[t + 2]], p =>
+                {
+                    surface.DerivationAt(p, out GeoPoint loc, out GeoVector du, out GeoVector dv);
+                    return ((loc - GeoPoint.Origin) * (du ^ dv)) / 3.0;
+                });
+            }
+            return sum;
         }
         private static int GetMaxThickIntersectionEdgeAttempts()
         {
@@ -451,11 +562,32 @@ namespace RalveLin.GeoObject
         }
         private static void OrientFaces(Set<Face> ready, SortedDictionary<Edge, Face> edgeFaces)
         {
-            throw new NotImplementedException();
+            KeyValuePair<Edge, Face> first = edgeFaces.First();
+            edgeFaces.Remove(first.Key);
+            Edge edge = first.Key;
+            Face face = first.Value;
+            if (face == null || ready.Contains(face)) return;
+            Face orientedFace = edge.OtherFace(face);
+            if (orientedFace == null || !ready.Contains(orientedFace)) return;
+            if (edge.Forward(orientedFace) == edge.Forward(face)) face.MakeInverseOrientation();
+            ready.Add(face);
+            foreach (Edge next in face.AllEdges)
+            {
+                if (next.IsPeriodicEdge || next.IsSingular()) continue;
+                Face other = next.OtherFace(face);
+                if (other != null && !ready.Contains(other)) edgeFaces[next] = other;
+            }
         }
         private static ICurve2D TryGetCurve2D(Edge edge, Face face)
         {
-            throw new NotImplementedException();
+            try
+            {
+                return edge?.Curve2D(face);
+            }
+            catch
+            {
+                return null;
+            }
         }
         private static bool TryOrientSharedEdgeOnFace(Edge shared, Face face, Edge original, double precision, string context)
         {
@@ -468,6 +600,40 @@ namespace RalveLin.GeoObject
         private static bool TryValidateSharedEdgeSameParameter(Edge shared, Face face1, Face face2, double precision, string context)
         {
             throw new NotImplementedException();
+        }
+            /// <summary>
+        /// True if the two curves are the same within tol (same or opposite direction, given in sameDirection).
+        /// </summary>
+        internal static bool SameEdgeGeometry(ICurve a, ICurve b, double tol, out bool sameDirection)
+        {
+            sameDirection = true;
+            bool same = (a.StartPoint | b.StartPoint) <= tol && (a.EndPoint | b.EndPoint) <= tol;
+            bool opposite = (a.StartPoint | b.EndPoint) <= tol && (a.EndPoint | b.StartPoint) <= tol;
+            if (!same && !opposite) return false;
+            double midTol = Math.Max(tol * 10.0, a.Length * 1e-6);
+            GeoPoint am = a.PointAt(0.5);
+            if (b.DistanceTo(am) > midTol && (b.PointAt(0.5) | am) > midTol) return false;
+            if (same && opposite)
+            {   // closed curves: the direction decides
+                sameDirection = a.StartDirection * b.StartDirection >= 0.0;
+            }
+            else sameDirection = same;
+            return true;
+        }
+        /// <summary>
+        /// The integral of f over the (u,v) triangle (signed: positive for a counterclockwise triangle), by the 7 point rule of degree 5.
+        /// </summary>
+        internal static double IntegrateOverUVTriangle(GeoPoint2D a, GeoPoint2D b, GeoPoint2D c, Func<GeoPoint2D, double> f)
+        {
+            double area = ((b.x - a.x) * (c.y - a.y) - (b.y - a.y) * (c.x - a.x)) / 2.0;
+            if (area == 0.0) return 0.0;
+            GeoPoint2D At(double l1, double l2, double l3) => new GeoPoint2D(l1 * a.x + l2 * b.x + l3 * c.x, l1 * a.y + l2 * b.y + l3 * c.y);
+            const double a1 = 0.059715871789770, b1 = 0.470142064105115, w1 = 0.132394152788506;
+            const double a2 = 0.797426985353087, b2 = 0.101286507323456, w2 = 0.125939180544827;
+            double sum = 0.225 * f(At(1.0 / 3.0, 1.0 / 3.0, 1.0 / 3.0));
+            sum += w1 * (f(At(a1, b1, b1)) + f(At(b1, a1, b1)) + f(At(b1, b1, a1)));
+            sum += w2 * (f(At(a2, b2, b2)) + f(At(b2, a2, b2)) + f(At(b2, b2, a2)));
+            return area * sum;
         }
     }
 }

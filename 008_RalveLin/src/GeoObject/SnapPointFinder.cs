@@ -23,7 +23,8 @@ namespace RalveLin.GeoObject
             OR_POINT = 0x10,
             IN = 0x20,
             GRID = 0x40,
-            SURFACE = 0x80
+            SURFACE = 0x80,
+            Ortho = 0x100
         }
 
         /// <summary>

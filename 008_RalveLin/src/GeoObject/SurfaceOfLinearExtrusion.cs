@@ -36,11 +36,8 @@ namespace RalveLin.GeoObject
         public override GeoVector VDirection(GeoPoint2D uv) => direction;
         public override GeoPoint2D PositionOf(GeoPoint p)
         {
-            // project along the direction into a plane through the curve start, then find the curve position
-            GeoVector dn = direction.Normalized;
-            GeoPoint s = basisCurve.StartPoint;
-            double v0 = (p - s) * dn;
-            double u = basisCurve.PositionOf(p - v0 * dn);
+            // project the curve and the point along the direction into a plane, find the curve position there
+            double u = basisCurve.PositionOf(p, new Plane(basisCurve.StartPoint, direction));
             GeoPoint onCurve = basisCurve.PointAt(u);
             double v = ((p - onCurve) * direction) / (direction * direction);
             return new GeoPoint2D(u, v);

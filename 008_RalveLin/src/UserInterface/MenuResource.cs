@@ -15,6 +15,16 @@ namespace RalveLin.UserInterface
         };
 
         /// <summary>
+        /// The index of a command's image in the shared button image list, -1 when it has none
+        /// (no command has an image entry: the button image strip is not shipped).
+        /// </summary>
+        public static int FindImageIndex(string menuId)
+        {
+            return imageIndices.TryGetValue(menuId, out int index) ? index : -1;
+        }
+        private static readonly Dictionary<string, int> imageIndices = new Dictionary<string, int>();
+
+        /// <summary>
         /// Adds or replaces the definition of a menu: its item ids ("-" for a separator).
         /// </summary>
         public static void SetMenuDefinition(string menuId, string[] itemIds)

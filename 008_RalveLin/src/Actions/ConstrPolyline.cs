@@ -1,0 +1,110 @@
+using System.Collections.Generic;
+using RalveLin.GeoObject;
+
+namespace RalveLin.Actions
+{
+    /// <summary>
+    /// A chain of points clicked one after the other, finished by Enter (or Escape, or the finish
+    /// command) once it has two points: one polyline, or (for the line command) one line per segment.
+    /// A point on the previous one is refused.
+    /// </summary>
+    internal class ConstrPolyline : ConstructAction
+    {
+        private readonly bool asPolyline;
+        private readonly List<GeoPoint> points = new List<GeoPoint>();
+        private Polyline polyline;
+        private GeoPointInput pointInput;
+        private GeoPoint mousePoint;
+
+        public ConstrPolyline(bool asPolyline)
+        {
+            this.asPolyline = asPolyline;
+        }
+
+        public override string GetID()
+        {
+            return asPolyline ? "Constr.Polyline" : "Constr.Line.RPoint";
+        }
+
+        public override void OnSetAction()
+        {
+            TitleId = GetID();
+            points.Clear();
+            polyline = Polyline.Construct();
+            Frame.Project?.SetDefaults(polyline);
+            pointInput = new GeoPointInput("Polyline.Point");
+            pointInput.SetGeoPointExEvent += OnSetPoint;
+            pointInput.MouseClickEvent += OnMouseClick;
+            SetInput(pointInput);
+            ActiveObject = polyline;
+            ShowActiveObject = false;
+            base.OnSetAction();
+        }
+
+        private bool OnSetPoint(GeoPoint p, SnapPointFinder.DidSnapModes didSnap)
+        {
+            if (points.Count > 0 && Precision.IsEqual(p, points[points.Count - 1])) return false;
+            mousePoint = p;
+            if (points.Count > 0)
+            {
+                List<GeoPoint> shown = new List<GeoPoint>(points) { p };
+                polyline.SetPoints(shown.ToArray(), false);
+                ShowActiveObject = true;
+            }
+            return true;
+        }
+
+        private void OnMouseClick(bool up, GeoPoint p, IView view)
+        {
+            if (!up || !pointInput.Fixed) return;
+            // a click adds the point; the input stays open for the next one
+            points.Add(mousePoint);
+            BasePoint = mousePoint;
+            pointInput.Fixed = false;
+        }
+
+        public override bool OnEnter(object sender)
+        {
+            if (points.Count < 2) return true;
+            pointInput.Fixed = true;
+            return base.OnEnter(sender);
+        }
+
+        public override bool OnEscape()
+        {
+            if (points.Count >= 2) return OnEnter(null);
+            return base.OnEscape();
+        }
+
+        public override bool OnCommand(string MenuId)
+        {
+            if (MenuId == "MenuId.Construct.Finish") return OnEnter(null);
+            return base.OnCommand(MenuId);
+        }
+
+        public override void OnDone()
+        {
+            if (points.Count < 2) return;
+            polyline.SetPoints(points.ToArray(), false);
+            if (asPolyline)
+            {
+                base.OnDone();
+                return;
+            }
+            ActiveObject = null;
+            Model model = (CurrentMouseView ?? Frame.ActiveView)?.Model;
+            if (model == null) return;
+            GeoObjectList lines = new GeoObjectList();
+            for (int i = 1; i < points.Count; i++)
+            {
+                Line line = Line.TwoPoints(points[i - 1], points[i]);
+                line.CopyAttributes(polyline);
+                lines.Add(line);
+            }
+            using (Frame.Project.Undo.UndoFrame)
+            {
+                model.Add(lines);
+            }
+        }
+    }
+}

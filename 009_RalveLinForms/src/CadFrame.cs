@@ -1,0 +1,208 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Windows.Forms;
+using RalveLin.Attribute;
+using RalveLin.UserInterface;
+
+namespace RalveLin.Forms
+{
+	/// <summary>
+	/// The Windows Forms frame: the kernel frame with a canvas that shows the active view, a
+	/// properties explorer as control center, the UI service and the window that owns them. Commands go
+	/// first to the owner (the main window or an editor form), then to the dialogs of this library,
+	/// then to the actions.
+	/// </summary>
+	public class CadFrame : FrameImpl
+	{
+		public delegate void FileNameChangedDelegate(string newProjectName);
+
+		private readonly PropertiesExplorer propertiesExplorer;
+		private readonly CadCanvas canvas;
+		private readonly ICommandHandler owner;
+		private readonly UIService uiService;
+		private readonly List<IView> projectViews = new List<IView>();
+
+		public CadFrame(PropertiesExplorer propertiesExplorer, CadCanvas cadCanvas, ICommandHandler owner)
+		{
+			this.propertiesExplorer = propertiesExplorer;
+			canvas = cadCanvas;
+			this.owner = owner;
+			uiService = new UIService(this);
+			ActionStack = new ActionStack(this);
+			if (propertiesExplorer != null) propertiesExplorer.Frame = this;
+			if (canvas != null) canvas.Frame = this;
+		}
+
+		/// <summary>Raised when the project was read from or saved to another file.</summary>
+		public event FileNameChangedDelegate FileNameChangedEvent;
+
+		/// <summary>Shows the progress of long operations in the owner's status bar instead of a progress window.</summary>
+		public Action<bool, double, string> ProgressAction { get; set; }
+
+		public ActionStack ActionStack { get; }
+
+		/// <summary>The window the dialogs of this frame belong to.</summary>
+		internal IWin32Window OwnerWindow => (owner as IWin32Window) ?? canvas?.FindForm();
+
+		public override IUIService UIService => uiService;
+
+		public override IControlCenter ControlCenter => propertiesExplorer;
+
+		/// <summary>Setting a project makes a model view of each of its projected models and shows the first one in the canvas.</summary>
+		public override Project Project
+		{
+			get { return base.Project; }
+			set
+			{
+				if (ReferenceEquals(base.Project, value)) return;
+				foreach (IView view in projectViews)
+				{
+					if (view.Canvas != null) view.Disconnect(view.Canvas);
+					RemoveView(view);
+				}
+				projectViews.Clear();
+				if (value != null)
+				{
+					// a project without model views gets a view from the top of its active model
+					List<ProjectedModel> projectedModels = Enumerable.Range(0, value.ModelViewCount).Select(value.GetProjectedModel).ToList();
+					if (projectedModels.Count == 0 && value.GetActiveModel() != null)
+						projectedModels.Add(new ProjectedModel(value.GetActiveModel(), new Projection(Projection.StandardProjection.FromTop)));
+					foreach (ProjectedModel projectedModel in projectedModels)
+					{
+						ModelView view = new ModelView(value, projectedModel) { Name = projectedModel.Name };
+						// a view that never had its layers set shows them all (GetVisibleLayers then lists them)
+						if (!projectedModel.LayerVisibilityInitialized) foreach (Layer layer in value.LayerList ?? Enumerable.Empty<Layer>()) projectedModel.AddVisibleLayer(layer);
+						projectViews.Add(view);
+						AddView(view);
+					}
+					if (projectViews.Count > 0)
+					{
+						if (canvas != null) ((ICanvas)canvas).ShowView(projectViews[0]);
+						ActiveView = projectViews[0];
+					}
+				}
+				base.Project = value;
+			}
+		}
+
+		/// <summary>A view that no canvas shows yet is shown in the frame's canvas when it becomes active.</summary>
+		public override IView ActiveView
+		{
+			get { return base.ActiveView; }
+			set
+			{
+				if (value != null && value.Canvas == null && canvas != null) ((ICanvas)canvas).ShowView(value);
+				base.ActiveView = value;
+			}
+		}
+
+		/// <summary>Reads <paramref name="fileName"/> and makes it the project of this frame.</summary>
+		public bool OpenProjectFile(string fileName, bool addToRecentFiles, bool showErrors)
+		{
+			Project read;
+			try
+			{
+				string extension = Path.GetExtension(fileName).ToLowerInvariant();
+				// SXF goes through the converter program, with a cancellable progress window
+				read = extension == ".sfc" || extension == ".p21" ? SxfImportDialog.Read(OwnerWindow, fileName) : Project.ReadFromFile(fileName);
+			}
+			catch (Exception ex) when (ex is IOException or UnauthorizedAccessException or InvalidDataException or FormatException or NotSupportedException or ApplicationException)
+			{
+				if (showErrors) MessageBox.Show(OwnerWindow, ex.Message, Path.GetFileName(fileName), MessageBoxButtons.OK, MessageBoxIcon.Error);
+				return false;
+			}
+			if (read == null)
+			{
+				if (showErrors) MessageBox.Show(OwnerWindow, DialogText.Format("ファイル {0} を開けませんでした。", fileName), Path.GetFileName(fileName), MessageBoxButtons.OK, MessageBoxIcon.Error);
+				return false;
+			}
+			read.FileName = fileName;
+			Project = read;
+			if (addToRecentFiles) MRUFiles.AddPath(fileName, Path.GetExtension(fileName).TrimStart('.'));
+			FileNameChangedEvent?.Invoke(fileName);
+			return true;
+		}
+
+		/// <summary>Adds the view of a viewport pane, which then takes part in the action feedback like the main view.</summary>
+		public void RegisterViewportView(IView view)
+		{
+			AddView(view);
+		}
+
+		public void UnregisterViewportView(IView view)
+		{
+			RemoveView(view);
+		}
+
+		public override bool OnCommand(string MenuId)
+		{
+			if (owner != null && owner.OnCommand(MenuId)) return true;
+			if (OnDialogCommand(MenuId)) return true;
+			return base.OnCommand(MenuId);
+		}
+
+		public override bool OnUpdateCommand(string MenuId, CommandState CommandState)
+		{
+			if (owner != null && owner.OnUpdateCommand(MenuId, CommandState)) return true;
+			return base.OnUpdateCommand(MenuId, CommandState);
+		}
+
+		/// <summary>The commands this library answers with its own dialogs.</summary>
+		private bool OnDialogCommand(string menuId)
+		{
+			switch (menuId)
+			{
+				case "DynamicBlock.Create":
+					DynamicBlockEditorForm.Open(this, true);
+					return true;
+				case "DynamicBlock.EditDefinition":
+					DynamicBlockEditorForm.Open(this, false);
+					return true;
+				case "MenuId.ExternalReference.Manager":
+					if (Project == null) return true;
+					using (ExternalReferenceManagerForm form = new ExternalReferenceManagerForm(Project))
+					{
+						if (form.ShowDialog(OwnerWindow) == DialogResult.OK && form.Result != null) Attach(form.Result);
+					}
+					ActiveView?.InvalidateAll();
+					return true;
+			}
+			return false;
+		}
+
+		/// <summary>Attaches the drawing the external reference manager chose and places it once at the origin of the active model.</summary>
+		private void Attach(ExternalReferenceManagerResult result)
+		{
+			ExternalReferenceDefinition definition = new ExternalReferenceDefinition
+			{
+				Name = Path.GetFileNameWithoutExtension(result.AttachFileName),
+				SourcePath = result.AttachFileName,
+				AttachmentType = result.AttachmentType,
+			};
+			try
+			{
+				ExternalReferenceOperations.Reload(Project, definition);
+			}
+			catch (Exception ex) when (ex is IOException or UnauthorizedAccessException or InvalidDataException or FormatException or NotSupportedException)
+			{
+				MessageBox.Show(OwnerWindow, ex.Message, DialogText.Get("外部参照"), MessageBoxButtons.OK, MessageBoxIcon.Error);
+				return;
+			}
+			using (Project.Undo.UndoFrame)
+			{
+				Project.ExternalReferences.Add(definition);
+				Project.AddBlockDefinition(definition);
+				(ActiveView?.Model ?? Project.GetActiveModel()).Add(GeoObject.BlockRef.Construct(definition));
+			}
+		}
+
+		public override void Dispose(bool disposing)
+		{
+			foreach (IView view in AllViews) if (view.Canvas != null) view.Disconnect(view.Canvas);
+			projectViews.Clear();
+			base.Dispose(disposing);
+		}
+	}
+}

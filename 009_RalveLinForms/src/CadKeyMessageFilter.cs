@@ -1,0 +1,58 @@
+using System;
+using System.Windows.Forms;
+
+namespace RalveLin.Forms
+{
+	/// <summary>
+	/// Sends Delete and Escape to the frame (its active action) while the main window is active, also
+	/// when the focus is not on the canvas (a ribbon button, the properties explorer's tree). Keys typed
+	/// into a text field (or while a property value is edited) stay there.
+	/// </summary>
+	public sealed class CadKeyMessageFilter : IMessageFilter, IDisposable
+	{
+		private const int WM_KEYDOWN = 0x100;
+
+		private readonly Func<Form> getForm;
+		private readonly Func<bool> isActive;
+		private readonly IFrame frame;
+		private readonly PropertiesExplorer propertiesExplorer;
+		private bool installed;
+
+		public CadKeyMessageFilter(Func<Form> getForm, Func<bool> isActive, IFrame frame, PropertiesExplorer propertiesExplorer)
+		{
+			this.getForm = getForm;
+			this.isActive = isActive;
+			this.frame = frame;
+			this.propertiesExplorer = propertiesExplorer;
+		}
+
+		public void Install()
+		{
+			if (installed) return;
+			Application.AddMessageFilter(this);
+			installed = true;
+		}
+
+		public bool PreFilterMessage(ref Message m)
+		{
+			if (m.Msg != WM_KEYDOWN) return false;
+			Keys key = (Keys)(int)(long)m.WParam & Keys.KeyCode;
+			if (key != Keys.Delete && key != Keys.Escape) return false;
+			Form form = getForm?.Invoke();
+			if (form == null || form.IsDisposed || !(isActive?.Invoke() ?? false)) return false;
+			Control focused = Control.FromHandle(m.HWnd);
+			if (focused is TextBoxBase || focused is ComboBox || focused is NumericUpDown || focused is DataGridView || focused?.Parent is DataGridView) return false;
+			if (focused is CadCanvas) return false; // the canvas hands its keys to the frame itself
+			if (propertiesExplorer != null && focused != null && propertiesExplorer.Contains(focused) && key == Keys.Escape) return false;
+			Substitutes.KeyEventArgs e = new Substitutes.KeyEventArgs((Substitutes.Keys)(int)(key | Control.ModifierKeys));
+			return frame != null && frame.PreProcessKeyDown(e);
+		}
+
+		public void Dispose()
+		{
+			if (!installed) return;
+			Application.RemoveMessageFilter(this);
+			installed = false;
+		}
+	}
+}

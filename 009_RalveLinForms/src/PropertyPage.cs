@@ -1,0 +1,181 @@
+using System.Collections.Generic;
+using System.Windows.Forms;
+using RalveLin.UserInterface;
+
+namespace RalveLin.Forms
+{
+	/// <summary>
+	/// A tab of the <see cref="PropertiesExplorer"/>: the entries as a tree ("label: value"), sub
+	/// entries below their parent. The value of the selected entry is edited in the box below the tree
+	/// (Enter accepts, Escape drops), its label by a label edit in the tree.
+	/// </summary>
+	public class PropertyPage : TabPage, IPropertyPage
+	{
+		private readonly PropertiesExplorer explorer;
+		private readonly TreeView tree = new TreeView();
+		private readonly TextBox valueBox = new TextBox();
+		private readonly Dictionary<IPropertyEntry, TreeNode> nodes = new Dictionary<IPropertyEntry, TreeNode>();
+		private IPropertyEntry selected;
+
+		internal PropertyPage(string titleId, PropertiesExplorer explorer)
+		{
+			this.explorer = explorer;
+			TitleId = titleId;
+			Text = StringTable.GetString(titleId);
+			tree.Dock = DockStyle.Fill;
+			tree.HideSelection = false;
+			tree.AfterSelect += (s, e) => Select(e.Node?.Tag as IPropertyEntry);
+			tree.AfterExpand += (s, e) => (e.Node.Tag as IPropertyEntry)?.Opened(true);
+			tree.AfterCollapse += (s, e) => (e.Node.Tag as IPropertyEntry)?.Opened(false);
+			tree.AfterLabelEdit += OnAfterLabelEdit;
+			valueBox.Dock = DockStyle.Bottom;
+			valueBox.KeyDown += OnValueKeyDown;
+			Controls.Add(tree);
+			Controls.Add(valueBox);
+		}
+
+		public string TitleId { get; }
+
+		public IFrame Frame => explorer.Frame;
+
+		public void Add(IPropertyEntry entry, bool showOpen)
+		{
+			if (entry == null || nodes.ContainsKey(entry)) return;
+			TreeNode node = MakeNode(entry);
+			tree.Nodes.Add(node);
+			if (showOpen) node.Expand();
+		}
+
+		private TreeNode MakeNode(IPropertyEntry entry)
+		{
+			TreeNode node = new TreeNode(NodeText(entry)) { Tag = entry };
+			nodes[entry] = node;
+			entry.Added(this);
+			IPropertyEntry[] subItems = entry.SubItems;
+			if (subItems != null)
+				foreach (IPropertyEntry sub in subItems)
+				{
+					if (sub == null) continue;
+					sub.Parent = entry;
+					node.Nodes.Add(MakeNode(sub));
+				}
+			return node;
+		}
+
+		private static string NodeText(IPropertyEntry entry)
+		{
+			string value = entry.Value;
+			return string.IsNullOrEmpty(value) ? entry.Label : entry.Label + ": " + value;
+		}
+
+		public void Remove(IPropertyEntry entry)
+		{
+			if (entry == null || !nodes.TryGetValue(entry, out TreeNode node)) return;
+			Forget(node);
+			node.Remove();
+		}
+
+		private void Forget(TreeNode node)
+		{
+			foreach (TreeNode child in node.Nodes) Forget(child);
+			if (node.Tag is IPropertyEntry entry)
+			{
+				nodes.Remove(entry);
+				if (ReferenceEquals(selected, entry)) selected = null;
+				entry.Removed(this);
+			}
+		}
+
+		public void Clear()
+		{
+			foreach (TreeNode node in tree.Nodes) Forget(node);
+			tree.Nodes.Clear();
+			selected = null;
+			valueBox.Text = string.Empty;
+		}
+
+		/// <summary>Shows the entry's current label, value and sub entries.</summary>
+		public void Refresh(IPropertyEntry entry)
+		{
+			if (entry == null || !nodes.TryGetValue(entry, out TreeNode node)) return;
+			node.Text = NodeText(entry);
+			bool expanded = node.IsExpanded;
+			foreach (TreeNode child in node.Nodes) Forget(child);
+			node.Nodes.Clear();
+			IPropertyEntry[] subItems = entry.SubItems;
+			if (subItems != null)
+				foreach (IPropertyEntry sub in subItems)
+				{
+					if (sub == null) continue;
+					sub.Parent = entry;
+					node.Nodes.Add(MakeNode(sub));
+				}
+			if (expanded) node.Expand();
+			if (ReferenceEquals(entry, selected)) valueBox.Text = entry.Value ?? string.Empty;
+		}
+
+		public void OpenSubEntries(IPropertyEntry entry, bool open)
+		{
+			if (entry == null || !nodes.TryGetValue(entry, out TreeNode node)) return;
+			if (open) node.Expand(); else node.Collapse();
+		}
+
+		public void StartEditLabel(IPropertyEntry entry)
+		{
+			if (entry == null || !nodes.TryGetValue(entry, out TreeNode node)) return;
+			tree.LabelEdit = true;
+			node.Text = entry.Label;
+			entry.StartEdit(false);
+			node.BeginEdit();
+		}
+
+		private void OnAfterLabelEdit(object sender, NodeLabelEditEventArgs e)
+		{
+			tree.LabelEdit = false;
+			if (!(e.Node.Tag is IPropertyEntry entry)) return;
+			e.CancelEdit = true;
+			entry.EndEdit(e.Label == null, e.Label != null && e.Label != entry.Label, e.Label ?? entry.Label);
+			e.Node.Text = NodeText(entry);
+		}
+
+		public void MakeVisible(IPropertyEntry entry)
+		{
+			if (entry != null && nodes.TryGetValue(entry, out TreeNode node)) node.EnsureVisible();
+		}
+
+		public void SelectEntry(IPropertyEntry entry)
+		{
+			if (entry != null && nodes.TryGetValue(entry, out TreeNode node)) tree.SelectedNode = node;
+		}
+
+		public IPropertyEntry GetCurrentSelection() => selected;
+
+		private void Select(IPropertyEntry entry)
+		{
+			if (ReferenceEquals(entry, selected)) return;
+			IPropertyEntry previous = selected;
+			previous?.UnSelected(entry);
+			selected = entry;
+			valueBox.Text = entry?.Value ?? string.Empty;
+			valueBox.ReadOnly = entry == null || entry.ReadOnly;
+			entry?.Selected(previous);
+		}
+
+		private void OnValueKeyDown(object sender, KeyEventArgs e)
+		{
+			if (selected == null || selected.ReadOnly) return;
+			if (e.KeyCode == Keys.Enter)
+			{
+				selected.StartEdit(true);
+				selected.EndEdit(false, valueBox.Text != selected.Value, valueBox.Text);
+				Refresh(selected);
+				e.Handled = e.SuppressKeyPress = true;
+			}
+			else if (e.KeyCode == Keys.Escape)
+			{
+				valueBox.Text = selected.Value ?? string.Empty;
+				e.Handled = e.SuppressKeyPress = true;
+			}
+		}
+	}
+}

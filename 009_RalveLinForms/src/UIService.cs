@@ -1,0 +1,111 @@
+using System;
+using System.Collections.Generic;
+using System.Drawing;
+using System.IO;
+using System.Windows.Forms;
+
+namespace RalveLin.Forms
+{
+	/// <summary>
+	/// What the kernel asks of the user interface, answered with Windows Forms: message boxes, file
+	/// dialogs, the progress window (or the owner's status bar when the frame has a
+	/// <see cref="CadFrame.ProgressAction"/>), the parts list and block attribute dialogs, bitmap
+	/// painters, keys and the mouse.
+	/// </summary>
+	public class UIService : IUIService
+	{
+		private readonly CadFrame frame;
+		private readonly Dictionary<string, string> lastDirectories = new Dictionary<string, string>();
+		private ProgressForm progressForm;
+
+		public UIService(CadFrame frame)
+		{
+			this.frame = frame;
+		}
+
+		private IWin32Window Owner => frame.OwnerWindow;
+
+		public Substitutes.DialogResult ShowMessageBox(string text, string caption, Substitutes.MessageBoxButtons buttons)
+		{
+			return (Substitutes.DialogResult)(int)MessageBox.Show(Owner, text, caption, (MessageBoxButtons)(int)buttons);
+		}
+
+		public Substitutes.DialogResult ShowSaveFileDlg(string id, string title, string filter, ref int filterIndex, ref string fileName)
+		{
+			using (SaveFileDialog dialog = new SaveFileDialog { Title = title, Filter = filter, FilterIndex = filterIndex, FileName = fileName ?? string.Empty })
+			{
+				if (id != null && lastDirectories.TryGetValue(id, out string dir)) dialog.InitialDirectory = dir;
+				DialogResult result = dialog.ShowDialog(Owner);
+				if (result == DialogResult.OK)
+				{
+					filterIndex = dialog.FilterIndex;
+					fileName = dialog.FileName;
+					if (id != null) lastDirectories[id] = Path.GetDirectoryName(fileName);
+				}
+				return (Substitutes.DialogResult)(int)result;
+			}
+		}
+
+		public Substitutes.DialogResult ShowOpenFileDlg(string id, string title, string filter, ref int filterIndex, out string fileName)
+		{
+			fileName = null;
+			using (OpenFileDialog dialog = new OpenFileDialog { Title = title, Filter = filter, FilterIndex = filterIndex })
+			{
+				if (id != null && lastDirectories.TryGetValue(id, out string dir)) dialog.InitialDirectory = dir;
+				DialogResult result = dialog.ShowDialog(Owner);
+				if (result == DialogResult.OK)
+				{
+					filterIndex = dialog.FilterIndex;
+					fileName = dialog.FileName;
+					if (id != null) lastDirectories[id] = Path.GetDirectoryName(fileName);
+				}
+				return (Substitutes.DialogResult)(int)result;
+			}
+		}
+
+		private ProgressForm Progress
+		{
+			get
+			{
+				if (progressForm == null || progressForm.IsDisposed) progressForm = new ProgressForm { Owner = (Owner as Control)?.FindForm() };
+				return progressForm;
+			}
+		}
+
+		public void ShowProgressBar(bool show, double percent, string title)
+		{
+			if (frame.ProgressAction != null) frame.ProgressAction(show, percent, title);
+			else if (show || progressForm != null) Progress.ShowProgressBar(show, percent, title);
+		}
+
+		public void ShowCancellableProgress(string title, Action cancel)
+		{
+			Progress.ShowCancellableProgress(title, cancel);
+		}
+
+		public bool ShowPartsListDialog(PartsListDialogData data)
+		{
+			return PartsListDialog.ShowDialog(Owner, data);
+		}
+
+		public bool ShowBlockAttributeValuesDialog(string blockName, IList<BlockAttributePromptValue> values)
+		{
+			return BlockAttributeValuesDialog.ShowDialog(Owner, blockName, values);
+		}
+
+		public IPaintTo3D CreatePaintInterface(Bitmap paintToBitmap, double precision)
+		{
+			return new PaintToOpenGL(paintToBitmap, precision);
+		}
+
+		public Substitutes.Keys ModifierKeys => (Substitutes.Keys)(int)Control.ModifierKeys;
+
+		public Point CurrentMousePosition => Control.MousePosition;
+
+		public event EventHandler ApplicationIdle
+		{
+			add { Application.Idle += value; }
+			remove { Application.Idle -= value; }
+		}
+	}
+}
