@@ -6,7 +6,7 @@ namespace RalveLin
     /// A direction angle in radians, always normalized to [0, 2*pi). Converts implicitly to and from double.
     /// </summary>
     [Serializable]
-    public struct Angle
+    public partial struct Angle
     {
         private double a;
 

@@ -5,7 +5,7 @@ namespace RalveLin
     /// <summary>
     /// A view that plays the animation of a model (its drives and schedules).
     /// </summary>
-    public class AnimatedView : ViewBase
+    public partial class AnimatedView : ViewBase
     {
         private readonly IFrame frame;
 
@@ -21,8 +21,8 @@ namespace RalveLin
         public AnimationRepeatMode RepeatMode { get; set; }
         public int RepeatCount { get; set; } = 1;
         public double Speed { get; set; } = 1.0;
-        public bool IsRunning { get; private set; }
-        public bool IsPaused { get; private set; }
+        public bool IsRunning { get; set; }
+        public bool IsPaused { get; set; }
 
         /// <summary>Takes over changed drives and schedules of the model.</summary>
         public void RefreshConfiguration()

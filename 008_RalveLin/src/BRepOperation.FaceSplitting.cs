@@ -57,7 +57,12 @@ namespace RalveLin
         /// </summary>
         private static bool IsOnFace(Face face, GeoPoint p)
         {
-            return face.Area.GetPosition(PositionOnFace(face, p), UvPrecision(face)) != Border.Position.Outside;
+            return IsOnFace(face, p, UvPrecision(face));
+        }
+
+        private static bool IsOnFace(Face face, GeoPoint p, double uvPrecision)
+        {
+            return face.Area.GetPosition(PositionOnFace(face, p), uvPrecision) != Border.Position.Outside;
         }
 
         /// <summary>
@@ -96,6 +101,13 @@ namespace RalveLin
                 GeoPoint p = curve.PointAt(t);
                 return IsOnFace(face1, p) && IsOnFace(face2, p);
             };
+            // the ends are found with a much smaller tolerance, so that they lie on the border of the face
+            Func<double, bool> strictlyInside = t =>
+            {
+                GeoPoint p = curve.PointAt(t);
+                return IsOnFace(face1, p, UvPrecision(face1) * 1e-4) && IsOnFace(face2, p, UvPrecision(face2) * 1e-4);
+            };
+            Func<double, double, double> transition = (a, b) => strictlyInside(a) != strictlyInside(b) ? Bisect(strictlyInside, a, b) : Bisect(inside, a, b);
             List<double> splits = new List<double>();
             bool last = inside(0.0);
             double start = last ? 0.0 : double.NaN;
@@ -103,10 +115,10 @@ namespace RalveLin
             {
                 double t = (double)i / intersectionCurveSamples;
                 bool now = inside(t);
-                if (now && !last) start = Bisect(inside, t - 1.0 / intersectionCurveSamples, t);
+                if (now && !last) start = transition(t - 1.0 / intersectionCurveSamples, t);
                 else if (!now && last)
                 {
-                    double end = Bisect(inside, t - 1.0 / intersectionCurveSamples, t);
+                    double end = transition(t - 1.0 / intersectionCurveSamples, t);
                     if ((end - start) * curve.Length > BooleanPrecision) splits.AddRange(new[] { start, end });
                     start = double.NaN;
                 }
@@ -116,8 +128,10 @@ namespace RalveLin
             for (int i = 0; i < splits.Count; i += 2)
             {
                 List<double> pars = new List<double> { splits[i], splits[i + 1] };
-                SeamCrossings(curve, face1.Surface, splits[i], splits[i + 1], pars);
-                SeamCrossings(curve, face2.Surface, splits[i], splits[i + 1], pars);
+                SeamCrossings(curve, face1, splits[i], splits[i + 1], pars);
+                SeamCrossings(curve, face2, splits[i], splits[i + 1], pars);
+                // a closed curve is cut in halves: its ends on a seam could not tell which way round it goes
+                if ((curve.PointAt(splits[i]) | curve.PointAt(splits[i + 1])) < BooleanPrecision * 100.0) pars.Add((splits[i] + splits[i + 1]) / 2.0);
                 pars.Sort();
                 for (int j = 1; j < pars.Count; j++)
                 {
@@ -128,10 +142,11 @@ namespace RalveLin
         }
 
         /// <summary>
-        /// Adds the parameters between start and end where the curve crosses the seam of the periodic surface.
+        /// Adds the parameters between start and end where the curve crosses the seam of the face on a periodic surface.
         /// </summary>
-        private static void SeamCrossings(ICurve curve, ISurface surface, double start, double end, List<double> pars)
+        private static void SeamCrossings(ICurve curve, Face face, double start, double end, List<double> pars)
         {
+            ISurface surface = face.Surface;
             for (int dir = 0; dir < 2; dir++)
             {
                 bool periodic = dir == 0 ? surface.IsUPeriodic : surface.IsVPeriodic;
@@ -139,7 +154,7 @@ namespace RalveLin
                 double period = dir == 0 ? surface.UPeriod : surface.VPeriod;
                 Func<double, double> raw = t =>
                 {
-                    GeoPoint2D uv = surface.PositionOf(curve.PointAt(t));
+                    GeoPoint2D uv = PositionOnFace(face, curve.PointAt(t));
                     return dir == 0 ? uv.x : uv.y;
                 };
                 double step = (end - start) / intersectionCurveSamples;
@@ -164,12 +179,21 @@ namespace RalveLin
         /// </summary>
         private static ICurve2D CurveOnFace(Face face, ICurve curve, double precision)
         {
-            ICurve2D res = face.Surface.GetProjectedCurve(curve, precision);
-            if (res == null) return null;
-            GeoPoint2D have = res.PointAt(0.5);
-            GeoPoint2D want = PositionOnFace(face, face.Surface.PointAt(have));
-            double du = want.x - have.x, dv = want.y - have.y;
-            if (Math.Abs(du) > 1e-9 || Math.Abs(dv) > 1e-9) res.Move(du, dv);
+            ISurface surface = face.Surface;
+            if (surface.IsUPeriodic || surface.IsVPeriodic)
+            {
+                // the curve (which does not cross the face's seam) is projected into one period around its middle
+                GeoPoint2D middle = PositionOnFace(face, curve.PointAt(0.5));
+                BoundingRect domain = face.Domain;
+                double halfWidth = surface.IsUPeriodic ? surface.UPeriod / 2.0 : domain.Width + 1.0;
+                double halfHeight = surface.IsVPeriodic ? surface.VPeriod / 2.0 : domain.Height + 1.0;
+                BoundingRect period = new BoundingRect(middle, halfWidth, halfHeight);
+                ProjectedCurve projected = new ProjectedCurve(curve, surface, true, period, precision);
+                ICurve2D exact;
+                if (projected.TryGetExactPCurveOnSurface(surface, period, out exact)) return exact;
+                return projected;
+            }
+            ICurve2D res = surface.GetProjectedCurve(curve, precision);
             return res;
         }
 
@@ -184,9 +208,120 @@ namespace RalveLin
                 ICurve2D c2d = CurveOnFace(face, edge.Curve3D, BooleanPrecision);
                 if (c2d != null) cutCurves.Add(c2d);
             }
-            if (cutCurves.Count == 0) return new List<SimpleShape> { face.Area };
-            CompoundShape parts = CompoundShape.Split(face.Area, new Border(cutCurves.ToArray()), UvPrecision(face) * 10.0);
-            return parts.SimpleShapes.ToList();
+            double precision = UvPrecision(face) * 10.0;
+            List<SimpleShape> res = new List<SimpleShape> { face.Area };
+            // cuts which reach the border of the face split it; loops of cuts inside the face cut out their region
+            List<List<ICurve2D>> chains = ConnectedCurves(cutCurves, precision * 10.0);
+            List<ICurve2D> splitting = new List<ICurve2D>(), inner = new List<ICurve2D>();
+            foreach (List<ICurve2D> chain in chains)
+            {
+                bool touchesBorder = chain.Any(c => face.Area.GetPosition(c.StartPoint, precision * 10.0) == Border.Position.OnCurve || face.Area.GetPosition(c.EndPoint, precision * 10.0) == Border.Position.OnCurve);
+                (touchesBorder ? splitting : inner).AddRange(chain);
+            }
+            if (splitting.Count > 0) res = SplitArea(face.Area, splitting, precision);
+            if (inner.Count > 0)
+            {
+                foreach (SimpleShape loop in CompoundShape.CreateFromList(inner.ToArray(), precision * 10.0).SimpleShapes)
+                {
+                    CompoundShape region = new CompoundShape(new SimpleShape(loop.Outline, new Border[0], true));
+                    List<SimpleShape> next = new List<SimpleShape>();
+                    foreach (SimpleShape piece in res)
+                    {
+                        next.AddRange(CompoundShape.Intersection(new CompoundShape(piece), region, precision).SimpleShapes);
+                        next.AddRange(CompoundShape.Difference(new CompoundShape(piece), region, precision).SimpleShapes);
+                    }
+                    res = next;
+                }
+            }
+            return res;
+        }
+
+        /// <summary>
+        /// The region cut into pieces by the curves which run through it from border to border.
+        /// </summary>
+        private static List<SimpleShape> SplitArea(SimpleShape shape, List<ICurve2D> cuts, double precision)
+        {
+            SimpleShape oriented = new SimpleShape(shape.Outline.CloneReverse(false), shape.Holes.Select(h => h.CloneReverse(false)).ToArray(), true);
+            List<ICurve2D> borders = new List<ICurve2D>(oriented.Outline.GetClonedSegments());
+            foreach (Border hole in oriented.Holes) borders.AddRange(hole.GetClonedSegments());
+            List<ICurve2D> pieces = CompoundShape.SplitAt(borders, cuts, precision);
+            for (int i = 0; i < cuts.Count; i++)
+            {
+                List<ICurve2D> others = new List<ICurve2D>(borders);
+                for (int j = 0; j < cuts.Count; j++) if (j != i) others.Add(cuts[j]);
+                foreach (ICurve2D piece in CompoundShape.SplitAt(new List<ICurve2D> { cuts[i] }, others, precision))
+                {
+                    if (shape.GetPosition(piece.PointAt(0.5), precision) != Border.Position.Inside) continue;
+                    pieces.Add(piece);
+                    pieces.Add(piece.CloneReverse(true));
+                }
+            }
+            // the loops with the region on the left: at each point the sharpest left turn is taken, but never back along
+            // the same cut. The directions are taken from short chords, so that of two curves leaving in the same
+            // direction (a cut tangential to the border) the one bending to the left is taken.
+            List<ICurve2D> rest = new List<ICurve2D>(pieces);
+            List<Border> loops = new List<Border>();
+            while (rest.Count > 0)
+            {
+                List<ICurve2D> loop = new List<ICurve2D> { rest[0] };
+                rest.RemoveAt(0);
+                GeoPoint2D start = loop[0].StartPoint;
+                while ((loop[loop.Count - 1].EndPoint | start) > precision)
+                {
+                    ICurve2D last = loop[loop.Count - 1];
+                    GeoVector2D din = last.EndPoint - last.PointAt(0.99);
+                    int best = -1;
+                    double bestTurn = double.MinValue;
+                    for (int i = 0; i < rest.Count; i++)
+                    {
+                        if ((rest[i].StartPoint | last.EndPoint) > precision) continue;
+                        bool back = (rest[i].EndPoint | last.StartPoint) <= precision && (rest[i].PointAt(0.5) | last.PointAt(0.5)) <= precision;
+                        GeoVector2D dout = rest[i].PointAt(0.01) - rest[i].StartPoint;
+                        double turn = back ? -Math.PI : Math.Atan2(din ^ dout, din * dout);
+                        if (turn > bestTurn)
+                        {
+                            bestTurn = turn;
+                            best = i;
+                        }
+                    }
+                    if (best < 0) break;
+                    loop.Add(rest[best]);
+                    rest.RemoveAt(best);
+                }
+                if ((loop[loop.Count - 1].EndPoint | start) <= precision && Math.Abs(Border.SignedArea(loop.ToArray())) > precision * precision)
+                {
+                    loops.Add(new Border(loop.ToArray(), true, false));
+                }
+            }
+            return CompoundShape.FromLoops(loops, precision, false).SimpleShapes.ToList();
+        }
+
+        /// <summary>
+        /// The curves grouped by common end points.
+        /// </summary>
+        private static List<List<ICurve2D>> ConnectedCurves(List<ICurve2D> curves, double precision)
+        {
+            List<List<ICurve2D>> res = new List<List<ICurve2D>>();
+            List<ICurve2D> rest = new List<ICurve2D>(curves);
+            while (rest.Count > 0)
+            {
+                List<ICurve2D> group = new List<ICurve2D> { rest[0] };
+                rest.RemoveAt(0);
+                for (int i = 0; i < group.Count; i++)
+                {
+                    GeoPoint2D[] ends = { group[i].StartPoint, group[i].EndPoint };
+                    for (int j = rest.Count - 1; j >= 0; j--)
+                    {
+                        if (ends.Any(e => (e | rest[j].StartPoint) < precision || (e | rest[j].EndPoint) < precision))
+                        {
+                            group.Add(rest[j]);
+                            rest.RemoveAt(j);
+                        }
+                    }
+                }
+                res.Add(group);
+            }
+            return res;
         }
 
         /// <summary>
@@ -232,7 +367,15 @@ namespace RalveLin
         {
             if (faces.Count == 0) return new Shell[0];
             Face[] all = faces.ToArray();
-            Shell.ConnectFaces(all, shell1 == null ? Precision.eps : BooleanPrecision * 100.0, 0.0);
+            double precision;
+            if (booleanPrecision > 0.0 || shell1 != null) precision = BooleanPrecision * 100.0;
+            else
+            {
+                BoundingCube ext = BoundingCube.EmptyBoundingCube;
+                foreach (Face face in all) ext.MinMax(face.GetExtent(0.0));
+                precision = Math.Max(Precision.eps, ext.Size * 1e-6);
+            }
+            Shell.ConnectFaces(all, precision, 0.0);
             List<Shell> res = new List<Shell>();
             HashSet<Face> done = new HashSet<Face>();
             foreach (Face start in all)
@@ -252,7 +395,8 @@ namespace RalveLin
                     }
                 }
                 Shell shell = Shell.MakeShell(component.ToArray());
-                if (allowOpenEdges || shell.OpenEdges.Length == 0) res.Add(shell);
+                if (IxviToTraceBRepOperationEnabled) IxviToTraceBRepOperation("sewn shell faces=" + component.Count + " open edges=" + shell.OpenEdges.Length);
+                if (allowOpenEdges || (operandContract & OperandContract.Shell1MayBeOpenAuxiliary) != 0 || shell.OpenEdges.Length == 0) res.Add(shell);
             }
             return res.ToArray();
         }
@@ -290,7 +434,85 @@ namespace RalveLin
             bool backward = (c1.StartPoint | c2.EndPoint) < precision && (c1.EndPoint | c2.StartPoint) < precision;
             if (!forward && !backward) return false;
             GeoPoint m = c1.PointAt(0.5);
-            return (c2.PointAt(c2.PositionOf(m)) | m) < precision;
+            double t = c2.PositionOf(m);
+            return t > -1e-6 && t < 1.0 + 1e-6 && (c2.PointAt(t) | m) < precision;
+        }
+
+        /// <summary>
+        /// The shell cut by the sheet of faces (which reaches through the shell): the closed pieces on the side the sheet's
+        /// normals point to and the pieces on the other side. The parts of the sheet inside the shell close the pieces.
+        /// </summary>
+        private static (Shell[] positivePieces, Shell[] negativePieces) SplitBySheet(Shell shell, Face[] sheet)
+        {
+            BRepOperation op = new BRepOperation(new Face[0]);
+            op.booleanPrecision = Math.Max(Precision.eps, shell.GetExtent(0.0).Size * 1e-8);
+            Dictionary<Face, List<Edge>> cuts = new Dictionary<Face, List<Edge>>();
+            foreach (Face face in shell.Faces.Concat(sheet)) cuts[face] = new List<Edge>();
+            foreach (Face face in shell.Faces)
+            {
+                BoundingCube ext = face.GetExtent(0.0);
+                ext.Expand(op.booleanPrecision);
+                foreach (Face cutter in sheet)
+                {
+                    if (!ext.Interferes(cutter.GetExtent(0.0))) continue;
+                    ICurve[] curves = face.Surface.Intersect(face.Domain, cutter.Surface, cutter.Domain);
+                    if (curves == null) continue;
+                    foreach (ICurve curve in curves)
+                    {
+                        foreach (ICurve piece in op.ClipToFaces(curve, face, cutter))
+                        {
+                            Edge edge = new Edge(null, piece);
+                            cuts[face].Add(edge);
+                            cuts[cutter].Add(edge);
+                        }
+                    }
+                }
+            }
+            List<Face> positive = new List<Face>(), negative = new List<Face>();
+            foreach (Face face in shell.Faces)
+            {
+                foreach (SimpleShape piece in op.SplitFaceArea(face, cuts[face]))
+                {
+                    GeoPoint p = face.Surface.PointAt(piece.GetSomeInnerPoint());
+                    Face made = MakeResultFace(face, piece, false);
+                    if (made == null) continue;
+                    if (SideOfSheet(sheet, p) > 0.0) positive.Add(made);
+                    else negative.Add(made);
+                }
+            }
+            // the sheet inside the shell closes the pieces: it points out of the negative pieces
+            foreach (Face cutter in sheet)
+            {
+                foreach (SimpleShape piece in op.SplitFaceArea(cutter, cuts[cutter]))
+                {
+                    if (!shell.Contains(cutter.Surface.PointAt(piece.GetSomeInnerPoint()))) continue;
+                    Face negativeCap = MakeResultFace(cutter, piece, false);
+                    Face positiveCap = MakeResultFace(cutter, piece, true);
+                    if (negativeCap != null) negative.Add(negativeCap);
+                    if (positiveCap != null) positive.Add(positiveCap);
+                }
+            }
+            return (op.SewResultFaces(positive), op.SewResultFaces(negative));
+        }
+
+        /// <summary>
+        /// The signed distance of the point from the nearest face of the sheet (positive on the side of its normal).
+        /// </summary>
+        private static double SideOfSheet(Face[] sheet, GeoPoint p)
+        {
+            double best = double.MaxValue, side = 0.0;
+            foreach (Face face in sheet)
+            {
+                GeoPoint2D uv = PositionOnFace(face, p);
+                if (!face.Area.Contains(uv, true)) continue;
+                GeoVector offset = p - face.Surface.PointAt(uv);
+                if (offset.Length < best)
+                {
+                    best = offset.Length;
+                    side = offset * face.Surface.GetNormal(uv);
+                }
+            }
+            return side;
         }
 
         private static GeoPoint SomePointOf(Shell shell)
@@ -339,14 +561,17 @@ namespace RalveLin
         {
             bool anyIntersection = faceToIntersectionEdges.Values.Any(s => s.Count > 0);
             if (!anyIntersection && overlappingFaces.Count == 0 && oppositeFaces.Count == 0) return UnchangedResult();
-            List<Face> kept = new List<Face>();
+            List<Tuple<Face, SimpleShape, bool>> kept = new List<Tuple<Face, SimpleShape, bool>>();
             for (int i = 0; i < 2; i++)
             {
                 Shell shell = i == 0 ? shell1 : shell2;
                 Shell other = i == 0 ? shell2 : shell1;
+                // an open auxiliary first operand (a face to clip) has no inside: only its own pieces are kept
+                if (i == 1 && (operandContract & OperandContract.Shell1MayBeOpenAuxiliary) != 0) continue;
                 foreach (Face face in shell.Faces)
                 {
-                    if (cancelledfaces.Contains(face)) continue;
+                    // faces which cancel each other bound nothing, except that the difference keeps the first one
+                    if (cancelledfaces.Contains(face) && (operation != Operation.difference || i == 1)) continue;
                     Set<Edge> cuts;
                     faceToIntersectionEdges.TryGetValue(face, out cuts);
                     foreach (SimpleShape piece in SplitFaceArea(face, cuts ?? new Set<Edge>()))
@@ -359,19 +584,72 @@ namespace RalveLin
                             // a piece on a face of the other operand: faces to the same side are kept once (from the
                             // first shell) for union and intersection, faces to opposite sides only for the difference
                             bool keepCommon = i == 0 && (common > 0 ? operation != Operation.difference : operation == Operation.difference);
-                            if (keepCommon) kept.Add(MakeResultFace(face, piece, false));
+                            if (keepCommon) kept.Add(Tuple.Create(face, piece, false));
                             continue;
                         }
                         bool insideOther = other.Contains(p);
                         if (KeepPiece(i == 0, insideOther, out bool reverse))
                         {
-                            Face made = MakeResultFace(face, piece, reverse);
-                            if (made != null) kept.Add(made);
+                            kept.Add(Tuple.Create(face, piece, reverse));
                         }
                     }
                 }
             }
-            return SewResultFaces(kept);
+            if (!dontCombineConnectedFaces) kept = CombinePieces(kept);
+            List<Face> made = new List<Face>();
+            foreach (Tuple<Face, SimpleShape, bool> piece in kept)
+            {
+                Face face = MakeResultFace(piece.Item1, piece.Item2, piece.Item3);
+                if (face != null) made.Add(face);
+            }
+            return SewResultFaces(made);
+        }
+
+        /// <summary>
+        /// The kept pieces on the same surface (and with the same orientation in the result) are united, so that
+        /// connected pieces make one face.
+        /// </summary>
+        private List<Tuple<Face, SimpleShape, bool>> CombinePieces(List<Tuple<Face, SimpleShape, bool>> pieces)
+        {
+            List<List<Tuple<Face, SimpleShape, bool>>> groups = new List<List<Tuple<Face, SimpleShape, bool>>>();
+            foreach (Tuple<Face, SimpleShape, bool> piece in pieces)
+            {
+                Tuple<Face, SimpleShape, bool> moved = null;
+                List<Tuple<Face, SimpleShape, bool>> group = null;
+                foreach (List<Tuple<Face, SimpleShape, bool>> g in groups)
+                {
+                    Face first = g[0].Item1;
+                    if (g[0].Item3 != piece.Item3) continue;
+                    if (first == piece.Item1)
+                    {
+                        moved = piece;
+                    }
+                    else
+                    {
+                        ModOp2D toFirst;
+                        if (!piece.Item1.Surface.SameGeometry(piece.Item1.Domain, first.Surface, first.Domain, BooleanPrecision * 100.0, out toFirst)) continue;
+                        SimpleShape shape = piece.Item2.GetModified(toFirst);
+                        moved = Tuple.Create(first, new SimpleShape(shape.Outline, shape.Holes, true), piece.Item3);
+                    }
+                    group = g;
+                    break;
+                }
+                if (group == null) groups.Add(new List<Tuple<Face, SimpleShape, bool>> { piece });
+                else group.Add(moved);
+            }
+            List<Tuple<Face, SimpleShape, bool>> res = new List<Tuple<Face, SimpleShape, bool>>();
+            foreach (List<Tuple<Face, SimpleShape, bool>> g in groups)
+            {
+                if (g.Count == 1)
+                {
+                    res.Add(g[0]);
+                    continue;
+                }
+                CompoundShape united = new CompoundShape(g[0].Item2);
+                for (int i = 1; i < g.Count; i++) united = CompoundShape.Union(united, new CompoundShape(g[i].Item2), UvPrecision(g[0].Item1) * 10.0);
+                foreach (SimpleShape shape in united.SimpleShapes) res.Add(Tuple.Create(g[0].Item1, shape, g[0].Item3));
+            }
+            return res;
         }
     }
 }

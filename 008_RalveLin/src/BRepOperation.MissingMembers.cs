@@ -132,12 +132,35 @@ namespace RalveLin
 
         internal static GeoPoint CenterOfFaceVertices(Face floorFace)
         {
-            throw new NotImplementedException();
+            Vertex[] vertices = floorFace.Vertices;
+            if (vertices.Length == 0) return floorFace.Surface.PointAt(floorFace.Area.GetSomeInnerPoint());
+            double x = 0.0, y = 0.0, z = 0.0;
+            foreach (Vertex v in vertices)
+            {
+                x += v.Position.x;
+                y += v.Position.y;
+                z += v.Position.z;
+            }
+            return new GeoPoint(x / vertices.Length, y / vertices.Length, z / vertices.Length);
         }
 
         internal static double cnq(Face face)
         {
-            throw new NotImplementedException();
+            // the area of the face: exact for planes, else summed over a grid of the uv domain
+            if (face == null) return 0.0;
+            BoundingRect domain = face.Domain;
+            if (face.Surface is PlaneSurface) return face.Area.Area * (face.Surface.UDirection(domain.GetCenter()) ^ face.Surface.VDirection(domain.GetCenter())).Length;
+            const int n = 64;
+            double du = domain.Width / n, dv = domain.Height / n, sum = 0.0;
+            for (int i = 0; i < n; i++)
+            {
+                for (int j = 0; j < n; j++)
+                {
+                    GeoPoint2D uv = new GeoPoint2D(domain.Left + (i + 0.5) * du, domain.Bottom + (j + 0.5) * dv);
+                    if (face.Area.Contains(uv, true)) sum += (face.Surface.UDirection(uv) ^ face.Surface.VDirection(uv)).Length * du * dv;
+                }
+            }
+            return sum;
         }
 
         private static void cny(GeoPoint firstContact, double p1, bool p2, ref aav a)
@@ -198,7 +221,8 @@ namespace RalveLin
 
         internal static Face CommonFace(Edge s, Face a)
         {
-            throw new NotImplementedException();
+            // the face on the other side of the edge
+            return s?.OtherFace(a);
         }
 
         private static int CountSelectedRailSamples(Face firstCandidate, ref RailTrimContext context)
@@ -208,7 +232,15 @@ namespace RalveLin
 
         internal static double cqo(ICurve curve3D, ICurve curve3D2)
         {
-            throw new NotImplementedException();
+            // the greatest distance of sample points of either curve from the other curve
+            double res = 0.0;
+            for (int i = 0; i <= 16; i++)
+            {
+                GeoPoint p = curve3D2.PointAt(i / 16.0), q = curve3D.PointAt(i / 16.0);
+                res = Math.Max(res, curve3D.PointAt(Math.Max(0.0, Math.Min(1.0, curve3D.PositionOf(p)))) | p);
+                res = Math.Max(res, curve3D2.PointAt(Math.Max(0.0, Math.Min(1.0, curve3D2.PositionOf(q)))) | q);
+            }
+            return res;
         }
 
         private static void cqp(Vertex replacementStart, Vertex sharedStart, ref kk best)
@@ -233,6 +265,38 @@ namespace RalveLin
 
         internal void createEdgeFaceIntersections()
         {
+            // known intersections (edges of one operand lying on faces of the other, e.g. where they touch tangentially)
+            // are taken as they are, the surfaces of these face pairs are not intersected
+            HashSet<DoubleFaceKey> knownPairs = new HashSet<DoubleFaceKey>();
+            if (knownIntersections != null)
+            {
+                double tolerance = BooleanPrecision * 1000.0;
+                foreach (KeyValuePair<Edge, Tuple<Face, Face>> known in knownIntersections)
+                {
+                    ICurve curve = known.Key.Curve3D;
+                    if (curve == null) continue;
+                    Func<Face, bool> liesOn = f => Math.Abs(f.Surface.GetDistance(curve.StartPoint)) <= tolerance && Math.Abs(f.Surface.GetDistance(curve.PointAt(0.5))) <= tolerance && Math.Abs(f.Surface.GetDistance(curve.EndPoint)) <= tolerance;
+                    foreach (Face face1 in shell1.Faces.Where(liesOn))
+                    {
+                        foreach (Face face2 in shell2.Faces.Where(liesOn))
+                        {
+                            DoubleFaceKey key = new DoubleFaceKey(face1, face2);
+                            knownPairs.Add(key);
+                            AddIntersectionCurves(key, ClipToFaces(curve, face1, face2));
+                        }
+                    }
+                }
+            }
+            // faces on the same surface cut each other along their borders
+            foreach (DoubleFaceKey key in overlappingFaces.Keys.Concat(oppositeFaces.Keys))
+            {
+                List<ICurve> pieces = new List<ICurve>();
+                foreach (Edge edge in key.face1.AllEdges.Concat(key.face2.AllEdges))
+                {
+                    if (edge.Curve3D != null) pieces.AddRange(ClipToFaces(edge.Curve3D, key.face1, key.face2));
+                }
+                AddIntersectionCurves(key, pieces);
+            }
             foreach (Face face1 in shell1.Faces)
             {
                 BoundingCube ext1 = face1.GetExtent(0.0);
@@ -240,27 +304,37 @@ namespace RalveLin
                 foreach (Face face2 in shell2.Faces)
                 {
                     DoubleFaceKey key = new DoubleFaceKey(face1, face2);
-                    if (overlappingFaces.ContainsKey(key) || oppositeFaces.ContainsKey(key)) continue;
+                    if (knownPairs.Contains(key) || overlappingFaces.ContainsKey(key) || oppositeFaces.ContainsKey(key)) continue;
                     if (!ext1.Interferes(face2.GetExtent(0.0))) continue;
                     ICurve[] curves = face1.Surface.Intersect(face1.Domain, face2.Surface, face2.Domain);
                     if (curves == null) continue;
                     List<ICurve> pieces = new List<ICurve>();
                     foreach (ICurve curve in curves) pieces.AddRange(ClipToFaces(curve, face1, face2));
-                    if (pieces.Count == 0) continue;
-                    faceIntersectionCurves[key] = pieces;
-                    List<IntersectionVertex> ivs = new List<IntersectionVertex>();
-                    foreach (ICurve piece in pieces)
-                    {
-                        foreach (GeoPoint p in new GeoPoint[] { piece.StartPoint, piece.EndPoint })
-                        {
-                            // the end of an intersection curve lies on the border of one of the faces
-                            bool onBorder1 = face1.Area.GetPosition(PositionOnFace(face1, p), UvPrecision(face1) * 10.0) == Border.Position.OnCurve;
-                            IntersectionVertex iv = new IntersectionVertex { v = new Vertex(p), face = onBorder1 ? face2 : face1, edgeIsOn1 = onBorder1, isOnFaceBorder = true };
-                            ivs.Add(iv);
-                            intersectionVertices.Add(iv);
-                        }
-                    }
-                    facesToIntersectionVertices[key] = ivs;
+                    AddIntersectionCurves(key, pieces);
+                }
+            }
+        }
+
+        /// <summary>
+        /// Keeps the intersection curves of the face pair and the vertices at their ends.
+        /// </summary>
+        private void AddIntersectionCurves(DoubleFaceKey key, List<ICurve> pieces)
+        {
+            if (pieces.Count == 0) return;
+            List<ICurve> curves;
+            if (!faceIntersectionCurves.TryGetValue(key, out curves)) faceIntersectionCurves[key] = curves = new List<ICurve>();
+            curves.AddRange(pieces);
+            List<IntersectionVertex> ivs;
+            if (!facesToIntersectionVertices.TryGetValue(key, out ivs)) facesToIntersectionVertices[key] = ivs = new List<IntersectionVertex>();
+            foreach (ICurve piece in pieces)
+            {
+                foreach (GeoPoint p in new GeoPoint[] { piece.StartPoint, piece.EndPoint })
+                {
+                    // the end of an intersection curve lies on the border of one of the faces
+                    bool onBorder1 = key.face1.Area.GetPosition(PositionOnFace(key.face1, p), UvPrecision(key.face1) * 10.0) == Border.Position.OnCurve;
+                    IntersectionVertex iv = new IntersectionVertex { v = new Vertex(p), face = onBorder1 ? key.face2 : key.face1, edgeIsOn1 = onBorder1, isOnFaceBorder = true };
+                    ivs.Add(iv);
+                    intersectionVertices.Add(iv);
                 }
             }
         }
@@ -300,7 +374,10 @@ namespace RalveLin
 
         internal static ICurve crg(ICurve curve, bool reverse)
         {
-          throw new NotImplementedException();
+            // a copy of the curve, reversed if requested
+            ICurve res = curve.Clone();
+            if (reverse) res.Reverse();
+            return res;
         }
 
         internal static double cua(double seed)
@@ -308,9 +385,11 @@ namespace RalveLin
             throw new NotImplementedException();
         }
 
-        internal static double CurveSurfaceResidual(ICurve p0, ISurface surface)
+        internal static double CurveSurfaceResidual(ICurve curve, ISurface surface)
         {
-            throw new NotImplementedException();
+            double res = 0.0;
+            for (int i = 0; i <= 16; i++) res = Math.Max(res, Math.Abs(surface.GetDistance(curve.PointAt(i / 16.0))));
+            return res;
         }
 
         internal static bool CutFaceAlongFilletSeam(Edge selected, Face primaryFace, Edge railPrimary, bool addedPrimary, GeoPoint contactPrimary)
@@ -325,12 +404,13 @@ namespace RalveLin
 
         internal static double cwq(Face face, GeoPoint point)
         {
-            throw new NotImplementedException();
+            // how far the point deviates from the surface of the face
+            return Math.Abs(face.Surface.GetDistance(point));
         }
 
         internal static ICylinder cxk(Face cylinderFace)
         {
-            throw new NotImplementedException();
+            return cylinderFace?.Surface as ICylinder;
         }
 
         internal static bool cxm(ISurface offsetSurface1, ISurface offsetSurface2, ISurface nextOffset, ref GeoPoint pointRef, ref GeoPoint2D wallRef, ref GeoPoint2D nextRef, ref GeoPoint2D otherRef)
@@ -472,31 +552,36 @@ namespace RalveLin
             throw new NotImplementedException();
         }
 
-        internal static Shell ExistingChainTrace(string p0, bool traceExistingChain)
+        internal static Shell ExistingChainTrace(string reason, bool traceExistingChain)
         {
-            throw new NotImplementedException();
+            if (traceExistingChain) Console.Error.WriteLine("[RoundEdges existing chain] " + reason);
+            return null;
         }
 
         public static HashSet<Face> facesToReplace;
 
         internal static Shell Fail(string message)
         {
-            throw new NotImplementedException();
+            IxviToTraceFillet(message);
+            return null;
         }
 
-        internal static Shell Fail(Action<string> trace, string p1)
+        internal static Shell Fail(Action<string> trace, string message)
         {
-            throw new NotImplementedException();
+            trace?.Invoke(message);
+            return null;
         }
 
-        internal static Shell FailExistingOverrun(string p0)
+        internal static Shell FailExistingOverrun(string reason)
         {
-            throw new NotImplementedException();
+            IxviToTraceFillet("existing overrun failed: " + reason);
+            return null;
         }
 
-        internal static Shell FailFilletTrace(bool trace, string p1)
+        internal static Shell FailFilletTrace(bool trace, string reason)
         {
-            throw new NotImplementedException();
+            if (trace) Console.Error.WriteLine("[RoundEdges] " + reason);
+            return null;
         }
 
         internal Face FindEndFace(GeoPoint p0, Shell sourceShell, Edge edgeToRound)
@@ -548,7 +633,15 @@ namespace RalveLin
                 {
                     if (!ext1.Interferes(face2.GetExtent(0.0))) continue;
                     ModOp2D firstToSecond;
-                    if (!face1.Surface.SameGeometry(face1.Domain, face2.Surface, face2.Domain, BooleanPrecision * 100.0, out firstToSecond)) continue;
+                    if (!face1.Surface.SameGeometry(face1.Domain, face2.Surface, face2.Domain, BooleanPrecision * 100.0, out firstToSecond))
+                    {
+                        // the same surface with the opposite orientation
+                        ISurface reversed = face2.Surface.Clone();
+                        ModOp2D reverse = reversed.ReverseOrientation();
+                        ModOp2D firstToReversed;
+                        if (!face1.Surface.SameGeometry(face1.Domain, reversed, face2.Domain.GetModified(reverse), BooleanPrecision * 100.0, out firstToReversed)) continue;
+                        firstToSecond = reverse.GetInverse() * firstToReversed;
+                    }
                     // same surface: the normals at a common point tell whether the faces point to the same side
                     GeoPoint2D uv1 = face1.Area.GetSomeInnerPoint();
                     GeoPoint2D uv2 = PositionOnFace(face2, face1.Surface.PointAt(uv1));
@@ -613,7 +706,7 @@ namespace RalveLin
 
         internal static Face GetOtherFace(Edge edge, Face commonFace)
         {
-            throw new NotImplementedException();
+            return edge?.OtherFace(commonFace);
         }
 
         internal static bool IsBoundaryDesignatedConvexFillet(Face primaryFace, Edge edge)
@@ -653,7 +746,9 @@ namespace RalveLin
 
         internal static bool IsPointInFace(Face f, GeoPoint far)
         {
-            throw new NotImplementedException();
+            // the point lies on the surface of the face and inside (or on the border of) its area
+            double tolerance = Math.Max(Precision.eps * 100.0, f.GetExtent(0.0).Size * 1e-6);
+            return Math.Abs(f.Surface.GetDistance(far)) <= tolerance && IsOnFace(f, far, UvPrecision(f) * 10.0);
         }
 
         internal static bool IsTangentAtEdgeVertex(Face p0, Vertex edgeVertex)
@@ -932,9 +1027,9 @@ namespace RalveLin
 
         public Dictionary<Edge, Dictionary<Face, (ICurve2D curve2D, bool forward)>> knownSupportPCurves;
 
-        internal static void LogRound(string p0)
+        internal static void LogRound(string message)
         {
-            throw new NotImplementedException();
+            IxviToTraceFillet(message);
         }
 
         internal static Face MakeAdaptiveCutCurveReplacementForFace(Face commonFace, Face endFace0, GeoPoint position, GeoPoint common0)
@@ -1024,19 +1119,22 @@ namespace RalveLin
             throw new NotImplementedException();
         }
 
-        internal static Shell Reject(string p0)
+        internal static Shell Reject(string reason)
         {
-            throw new NotImplementedException();
+            IxviToTraceFillet("rejected: " + reason);
+            return null;
         }
 
-        internal static Shell RejectConcaveWall(string p0)
+        internal static Shell RejectConcaveWall(string reason)
         {
-            throw new NotImplementedException();
+            IxviToTraceFillet("concave wall rejected: " + reason);
+            return null;
         }
 
-        internal static Shell RejectConsumedStrip(string p0)
+        internal static Shell RejectConsumedStrip(string reason)
         {
-            throw new NotImplementedException();
+            IxviToTraceFillet("consumed strip rejected: " + reason);
+            return null;
         }
 
         internal void removeIdenticalOppositeFaces()
@@ -1091,12 +1189,29 @@ namespace RalveLin
 
         internal static bool SameEdge(Edge edge, Edge source, double tolerance)
         {
-            throw new NotImplementedException();
+            // both edges run between the same points along the same curve
+            if (edge == null || source == null || edge.Curve3D == null || source.Curve3D == null) return false;
+            if (!SameCurveSegment(edge.Curve3D, source.Curve3D, tolerance)) return false;
+            for (int i = 1; i < 8; i++)
+            {
+                GeoPoint p = edge.Curve3D.PointAt(i / 8.0);
+                double t = source.Curve3D.PositionOf(p);
+                if (t < -1e-6 || t > 1.0 + 1e-6 || (source.Curve3D.PointAt(t) | p) > tolerance) return false;
+            }
+            return true;
         }
 
         internal bool SameOrPartialEdge(Edge open, Edge container, double tolerance)
         {
-            throw new NotImplementedException();
+            // the open edge is the container edge or a part of it
+            if (open == null || container == null || open.Curve3D == null || container.Curve3D == null) return false;
+            for (int i = 0; i <= 8; i++)
+            {
+                GeoPoint p = open.Curve3D.PointAt(i / 8.0);
+                double t = container.Curve3D.PositionOf(p);
+                if (t < -1e-6 || t > 1.0 + 1e-6 || (container.Curve3D.PointAt(t) | p) > tolerance) return false;
+            }
+            return true;
         }
 
         internal static Shell SelectLocalResultShell(IEnumerable<Shell> p0, string p1, out double resultScore)
@@ -1136,12 +1251,18 @@ namespace RalveLin
 
         internal static (Shell[] upperpanel, Shell[] mainpanel) SplitByFaces(Shell shell, IEnumerable<Face> allfaces)
         {
-            throw new NotImplementedException();
+            return SplitBySheet(shell, allfaces.ToArray());
         }
 
         internal static (Shell[] positivePieces, Shell[] negativePieces) SplitByPlane(Shell candidate, Plane cutPlane)
         {
-            throw new NotImplementedException();
+            // a face of the cutting plane which covers the whole shell cuts it
+            BoundingCube extent = candidate.GetExtent(0.0);
+            PlaneSurface planeSurface = new PlaneSurface(cutPlane);
+            BoundingRect bounds = BoundingRect.EmptyBoundingRect;
+            foreach (GeoPoint corner in extent.Points) bounds.MinMax(planeSurface.PositionOf(corner));
+            bounds.Inflate(extent.Size * 0.1 + Precision.eps);
+            return SplitBySheet(candidate, new Face[] { Face.MakeFace(planeSurface, bounds) });
         }
 
         internal void splitEdges()
@@ -1177,24 +1298,25 @@ namespace RalveLin
             throw new NotImplementedException();
         }
 
-        internal static void TraceAssemblyStage(string p0)
+        internal static void TraceAssemblyStage(string message)
         {
-            throw new NotImplementedException();
+            IxviToTraceFillet(message);
         }
 
-        internal static void TraceExistingOverrunStage(string p0)
+        internal static void TraceExistingOverrunStage(string message)
         {
-            throw new NotImplementedException();
+            IxviToTraceFillet(message);
         }
 
-        internal static Shell TraceFallback(string p0)
+        internal static Shell TraceFallback(string reason)
         {
-            throw new NotImplementedException();
+            IxviToTraceFillet("fallback: " + reason);
+            return null;
         }
 
-        internal static void TraceFilletStep(string p0)
+        internal static void TraceFilletStep(string message)
         {
-            throw new NotImplementedException();
+            IxviToTraceFillet(message);
         }
 
         public static bool traceRoundEdges;
@@ -1296,7 +1418,25 @@ namespace RalveLin
 
         internal static bool TryGetInwardDirectionOnFace(Face primaryFace, Edge edge, GeoPoint probe, GeoVector axis, out GeoVector axisToFirst)
         {
-            throw new NotImplementedException();
+            // the direction on the face perpendicular to the edge at the probe point which points into the face
+            axisToFirst = GeoVector.NullVector;
+            if (primaryFace == null || axis.IsNullVector()) return false;
+            GeoVector normal = primaryFace.Surface.GetNormal(PositionOnFace(primaryFace, probe));
+            GeoVector across = normal ^ axis;
+            if (across.IsNullVector()) return false;
+            across.Norm();
+            double step = Math.Max(primaryFace.GetExtent(0.0).Size * 1e-4, Precision.eps * 100.0);
+            for (int sign = 1; sign >= -1; sign -= 2)
+            {
+                GeoPoint test = probe + sign * step * across;
+                GeoPoint onSurface = primaryFace.Surface.PointAt(PositionOnFace(primaryFace, test));
+                if (primaryFace.Area.Contains(PositionOnFace(primaryFace, onSurface), false))
+                {
+                    axisToFirst = sign * across;
+                    return true;
+                }
+            }
+            return false;
         }
 
         private static bool TryGetJointParameter(GeoPoint p0, out double lowerJoint, ref GuideScope guide)
@@ -1311,7 +1451,11 @@ namespace RalveLin
 
         internal static bool TryGetPlane(Face floorFace, out Plane floorPlane)
         {
-            throw new NotImplementedException();
+            floorPlane = default(Plane);
+            PlaneSurface planeSurface = floorFace?.Surface as PlaneSurface;
+            if (planeSurface == null) return false;
+            floorPlane = planeSurface.Plane;
+            return true;
         }
 
         internal static bool TryGetRoundCornerFacesFromShell(Shell toRound, Edge edge, GeoPoint p2, out Face candidateExistingFace, out Face candidateSharedFace, out Face candidateOtherFace, out GeoVector candidateSharedInward, out GeoVector candidateOtherInward, out Edge candidateSharedBoundaryEdge, out Edge candidateExistingBoundaryEdge)
@@ -1411,12 +1555,14 @@ namespace RalveLin
 
         internal static Shell ValidateResult(Shell result)
         {
-            throw new NotImplementedException();
+            // only a closed and consistent shell is a result
+            if (result == null || result.OpenEdges.Length > 0 || !result.CheckConsistency()) return null;
+            return result;
         }
 
         private static void IxviToTrace(string message)
         {
-            throw new NotImplementedException();
+            IxviToTraceBRepOperation(message);
         }
 
         private static bool TryConnectOpenEdgePairsWithTolerance(Shell shell, double tolerance, bool allowSingleOpenEdgeCompletion, string operationName, bool requireConsistentInterval)
@@ -1459,7 +1605,18 @@ namespace RalveLin
         /// </summary>
         internal static Shell RoundEdges(Shell toRound, Edge[] edges, double radius)
         {
-            throw new NotImplementedException();
+            if (toRound == null || edges == null || edges.Length == 0 || radius <= Precision.eps) return null;
+            // the edges are rounded one after the other, each on the result of the previous one
+            Shell current = toRound;
+            foreach (Edge selected in edges)
+            {
+                Edge edge = current == toRound ? selected : current.Edges.FirstOrDefault(e => e.Curve3D != null && selected.Curve3D != null && SameCurveSegment(e.Curve3D, selected.Curve3D, Math.Max(Precision.eps * 1000.0, radius * 1e-6)));
+                if (edge == null) return null;
+                Shell rounded = TryRoundConvexPlanePlaneEdgeByDifference(current, edge, radius);
+                if (rounded == null) return null;
+                current = rounded;
+            }
+            return current;
         }
     }
 }

@@ -6,7 +6,7 @@ namespace RalveLin
     /// <summary>
     /// Conversions between model lengths (millimetres) and the display unit of a model.
     /// </summary>
-    public static class DrawingUnits
+    public static partial class DrawingUnits
     {
         /// <summary>Millimetres of one <paramref name="unit"/>.</summary>
         public static double MillimetersPerUnit(Model.Units unit)

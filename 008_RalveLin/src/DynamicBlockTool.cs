@@ -417,7 +417,7 @@ namespace RalveLin
 		public GeoVector Direction { get; internal set; }
 	}
 
-	public sealed class DynamicBlockValue
+	public sealed partial class DynamicBlockValue
 	{
 		public string Key { get; internal set; }
 		public string Label { get; internal set; }

@@ -25,7 +25,7 @@ namespace RalveLin
         private GeoObjectList selectedObjects = new GeoObjectList();
 
         /// <summary>The actions that menu ids start. Actions that work on the selection get it when they start.</summary>
-        private static readonly Dictionary<string, Func<IFrame, Actions.Action>> commandActions = new Dictionary<string, Func<IFrame, Actions.Action>>
+        private static readonly Dictionary<string, Func<IFrame, Actions.Action>> commandActions = new Dictionary<string, Func<IFrame, Actions.Action>>(StringComparer.OrdinalIgnoreCase)
         {
             { "MenuId.Select", frame => new SelectObjectsAction(frame) },
             // construction (draft) lines
@@ -42,11 +42,128 @@ namespace RalveLin
             // curves
             { "MenuId.Constr.Line.TwoPoints", frame => new ConstrLine2Points() },
             { "MenuId.Constr.Line.RPoint", frame => new ConstrPolyline(false) },
+            { "MenuId.Constr.Line.PointLengthAngle", frame => new ConstrLine(ConstrLine.LineMode.PointLengthAngle) },
+            { "MenuId.Constr.Line.ParallelDist", frame => new ConstrLine(ConstrLine.LineMode.ParallelDist) },
+            { "MenuId.Constr.Line.ParallelPoint", frame => new ConstrLine(ConstrLine.LineMode.ParallelPoint) },
+            { "MenuId.Constr.Line.PointPerp", frame => new ConstrLine(ConstrLine.LineMode.PointPerp) },
+            { "MenuId.Constr.Line.MiddlePerp", frame => new ConstrLine(ConstrLine.LineMode.MiddlePerp) },
+            { "MenuId.Constr.Line.BisectAngle", frame => new ConstrLine(ConstrLine.LineMode.BisectAngle) },
+            { "MenuId.Constr.Line.CenterBetween", frame => new ConstrLine(ConstrLine.LineMode.CenterBetween) },
+            { "MenuId.Constr.Line.PointTangent", frame => new ConstrLine(ConstrLine.LineMode.PointTangent) },
+            { "MenuId.Constr.Line.TwoTangents", frame => new ConstrLine(ConstrLine.LineMode.TwoTangents) },
+            { "MenuId.Constr.Line.TangentAngle", frame => new ConstrLine(ConstrLine.LineMode.TangentAngle) },
+            { "MenuId.Constr.Line.CenterMark", frame => new ConstrLine(ConstrLine.LineMode.CenterMark) },
             { "MenuId.Constr.Polyline", frame => new ConstrPolyline(true) },
+            { "MenuId.Constr.MultiLine", frame => new ConstrMultiLine() },
             { "MenuId.Constr.Point", frame => new ConstrPoint() },
             { "MenuId.Constr.Circle.CenterRadius", frame => new ConstrCircleCenterRadius() },
             { "MenuId.Constr.Circle.CenterPoint", frame => new ConstrCircleCenterRadius() },
             { "MenuId.Constr.Rect.2DiagonalPoints", frame => new ConstrRect2Points() },
+            { "MenuId.Constr.Rect.PointWidthHeightAngle", frame => new ConstrRect(ConstrRect.RectMode.PointWidthHeightAngle) },
+            { "MenuId.Constr.Rect.2PointsHeight", frame => new ConstrRect(ConstrRect.RectMode.TwoPointsHeight) },
+            { "MenuId.Constr.Rect.Parallelogram", frame => new ConstrRect(ConstrRect.RectMode.Parallelogram) },
+            { "MenuId.Constr.Rect.CenterWidthHeight", frame => new ConstrRect(ConstrRect.RectMode.CenterWidthHeight) },
+            { "MenuId.Constr.Polygon", frame => new ConstrPolygon() },
+            { "MenuId.Constr.Circle.2Points", frame => new ConstrCircle(ConstrCircle.CircleMode.TwoPoints) },
+            { "MenuId.Constr.Circle.3Points", frame => new ConstrCircle(ConstrCircle.CircleMode.ThreePoints) },
+            { "MenuId.Constr.Circle.TwoPointsRadius", frame => new ConstrCircle(ConstrCircle.CircleMode.TwoPointsRadius) },
+            { "MenuId.Constr.Arc.CenterStartEnd", frame => new ConstrArc(ConstrArc.ArcMode.CenterStartEnd) },
+            { "MenuId.Constr.Arc.CenterRadius", frame => new ConstrArc(ConstrArc.ArcMode.CenterRadius) },
+            { "MenuId.Constr.Arc.2PointsRadius", frame => new ConstrArc(ConstrArc.ArcMode.TwoPointsRadius) },
+            { "MenuId.Constr.Arc.3Points", frame => new ConstrArc(ConstrArc.ArcMode.ThreePoints) },
+            { "MenuId.Constr.Ellipse.CenterRadius", frame => new ConstrEllipse(false, false) },
+            { "MenuId.Constr.Ellipse.2PointsDirections", frame => new ConstrEllipse(true, false) },
+            { "MenuId.Constr.Ellipsearc.CenterRadius", frame => new ConstrEllipse(false, true) },
+            { "MenuId.Constr.Ellipsearc.2PointsDirections", frame => new ConstrEllipse(true, true) },
+            // solids and surfaces
+            { "MenuId.Constr.Box", frame => new ConstrSolidPrimitive(ConstrSolidPrimitive.PrimitiveKind.Box) },
+            { "MenuId.Constr.Cylinder", frame => new ConstrSolidPrimitive(ConstrSolidPrimitive.PrimitiveKind.Cylinder) },
+            { "MenuId.Constr.Cone", frame => new ConstrSolidPrimitive(ConstrSolidPrimitive.PrimitiveKind.Cone) },
+            { "MenuId.Constr.Sphere", frame => new ConstrSolidPrimitive(ConstrSolidPrimitive.PrimitiveKind.Sphere) },
+            { "MenuId.Constr.Torus", frame => new ConstrSolidPrimitive(ConstrSolidPrimitive.PrimitiveKind.Torus) },
+            { "MenuId.Constr.Solid.FaceExtrude", frame => new ConstrSweepObject(ConstrSweepObject.SweepKind.ExtrudeSolid, frame.SelectedObjects) },
+            { "MenuId.Constr.Solid.FaceRotate", frame => new ConstrSweepObject(ConstrSweepObject.SweepKind.RevolveSolid, frame.SelectedObjects) },
+            { "MenuId.Constr.Face.ObjectRotate", frame => new ConstrSweepObject(ConstrSweepObject.SweepKind.RevolveSurface, frame.SelectedObjects) },
+            { "MenuId.Constr.Face.ObjectExtrude", frame => new ConstrSweepObject(ConstrSweepObject.SweepKind.ExtrudeSurface, frame.SelectedObjects) },
+            { "MenuId.Constr.Solid.RuledSolid", frame => new ConstrRuled(true) },
+            { "MenuId.Constr.Face.RuledFace", frame => new ConstrRuled(false) },
+            { "MenuId.Constr.Solid.Fuse", frame => new ConstrSolidBoolean(ConstrSolidBoolean.BooleanKind.Fuse, frame.SelectedObjects) },
+            { "MenuId.Constr.Solid.Difference", frame => new ConstrSolidBoolean(ConstrSolidBoolean.BooleanKind.Difference, frame.SelectedObjects) },
+            { "MenuId.Constr.Solid.Intersect", frame => new ConstrSolidBoolean(ConstrSolidBoolean.BooleanKind.Intersect, frame.SelectedObjects) },
+            // editing curves and edges
+            { "MenuId.Trim", frame => new ConstrTrimCurve(ConstrTrimCurve.TrimMode.Trim) },
+            { "MenuId.Trim.Split", frame => new ConstrTrimCurve(ConstrTrimCurve.TrimMode.Split) },
+            { "MenuId.Expand", frame => new ConstrTrimCurve(ConstrTrimCurve.TrimMode.Extend) },
+            { "MenuId.Aequidist", frame => new ConstrOffsetCurve() },
+            { "MenuId.Round.Off", frame => new ConstrFilletChamfer2D(false) },
+            { "MenuId.Cut.Off", frame => new ConstrFilletChamfer2D(true) },
+            { "MenuId.RoundMultiple", frame => new ConstrRoundMultiple(false, frame.SelectedObjects) },
+            { "MenuId.CutOffMultiple", frame => new ConstrRoundMultiple(true, frame.SelectedObjects) },
+            { "MenuId.Fillet", frame => new ConstrFillet3D(ConstrFillet3D.FilletKind.Fillet) },
+            { "MenuId.Chamfer", frame => new ConstrFillet3D(ConstrFillet3D.FilletKind.Chamfer) },
+            { "MenuId.Fillet.ChangeRadius", frame => new ConstrFillet3D(ConstrFillet3D.FilletKind.ChangeRadius) },
+            { "MenuId.Constr.Text.1Point", frame => new ConstrText(ConstrText.TextMode.OnePoint) },
+            { "MenuId.Constr.Text.2Points", frame => new ConstrText(ConstrText.TextMode.TwoPoints) },
+            { "MenuId.Constr.Text.MText", frame => new ConstrText(ConstrText.TextMode.MText) },
+            { "MenuId.Constr.Horizontal.Dimension", frame => new ConstrDimension(ConstrDimension.DimensionKind.Horizontal) },
+            { "MenuId.Constr.Vertical.Dimension", frame => new ConstrDimension(ConstrDimension.DimensionKind.Vertical) },
+            { "MenuId.Constr.Sloping.Dimension", frame => new ConstrDimension(ConstrDimension.DimensionKind.Sloping) },
+            { "MenuId.Constr.Distance.Dimension", frame => new ConstrDimension(ConstrDimension.DimensionKind.Distance) },
+            { "MenuId.Constr.Radius.Dimension", frame => new ConstrDimension(ConstrDimension.DimensionKind.Radius) },
+            { "MenuId.Constr.Diameter.Dimension", frame => new ConstrDimension(ConstrDimension.DimensionKind.Diameter) },
+            { "MenuId.Constr.Angle.Dimension.Objects", frame => new ConstrDimension(ConstrDimension.DimensionKind.AngleObjects) },
+            { "MenuId.Constr.Angle.Dimension.3p", frame => new ConstrDimension(ConstrDimension.DimensionKind.Angle3Points) },
+            { "MenuId.Constr.Angle.Dimension.4p", frame => new ConstrDimension(ConstrDimension.DimensionKind.Angle4Points) },
+            { "MenuId.Constr.Hatch.Inside", frame => new ConstrHatchInside(ConstrHatchInside.HatchMode.simple, false) },
+            { "MenuId.Constr.Hatch.WithHoles", frame => new ConstrHatchInside(ConstrHatchInside.HatchMode.includeHoles, false) },
+            { "MenuId.Constr.Boundary", frame => new ConstrHatchInside(ConstrHatchInside.HatchMode.simple, true) },
+            { "MenuId.Constr.BSpline.Points", frame => new ConstrBSplinePoints() },
+            { "MenuId.Constr.Helix", frame => new ConstrHelix() },
+            { "MenuId.Constr.Clothoid", frame => new ConstrClothoid() },
+            { "MenuId.Constr.Clothoid.Basic", frame => new ConstrClothoid() },
+            { "MenuId.SectionPlane.Create", frame => new ConstrSectionPlane(ConstrSectionPlane.SectionMode.Create, frame.SelectedObjects) },
+            { "MenuId.SectionPlane.Settings", frame => new ConstrSectionPlane(ConstrSectionPlane.SectionMode.Settings, frame.SelectedObjects) },
+            { "MenuId.SectionPlane.Generate2D", frame => new ConstrSectionPlane(ConstrSectionPlane.SectionMode.Generate2D, frame.SelectedObjects) },
+            { "MenuId.Constr.Solid.SplitByFace", frame => new ConstrSplitByFace(frame.SelectedObjects) },
+            { "MenuId.Curve.ProjectToFace", frame => new ConstrProjectCurvesToFace(frame.SelectedObjects) },
+            { "MenuId.Constr.Circle.TwoTangentsRadius", frame => new ConstrCircleTangent(ConstrCircleTangent.TangentMode.TwoTangentsRadius, false) },
+            { "MenuId.Constr.Circle.TangentPointRadius", frame => new ConstrCircleTangent(ConstrCircleTangent.TangentMode.TangentPointRadius, false) },
+            { "MenuId.Constr.Circle.TwoTangentsPoint", frame => new ConstrCircleTangent(ConstrCircleTangent.TangentMode.TwoTangentsPoint, false) },
+            { "MenuId.Constr.Circle.ThreeTangents", frame => new ConstrCircleTangent(ConstrCircleTangent.TangentMode.ThreeTangents, false) },
+            { "MenuId.Constr.Circle.TangentCenterCurveRadius", frame => new ConstrCircleTangent(ConstrCircleTangent.TangentMode.TangentCenterCurveRadius, false) },
+            { "MenuId.Constr.Arc.TwoTangentsRadius", frame => new ConstrCircleTangent(ConstrCircleTangent.TangentMode.TwoTangentsRadius, true) },
+            { "MenuId.Constr.Arc.TangentPointRadius", frame => new ConstrCircleTangent(ConstrCircleTangent.TangentMode.TangentPointRadius, true) },
+            { "MenuId.Constr.Arc.TwoTangentsPoint", frame => new ConstrCircleTangent(ConstrCircleTangent.TangentMode.TwoTangentsPoint, true) },
+            { "MenuId.Constr.Arc.ThreeTangents", frame => new ConstrCircleTangent(ConstrCircleTangent.TangentMode.ThreeTangents, true) },
+            { "MenuId.Constr.Picture.RefPointWidthHeight", frame => PictureAction(frame, false) },
+            { "MenuId.Constr.Picture.RefPoint2Directions", frame => PictureAction(frame, true) },
+            { "MenuId.Constr.Labeling.Dimension", frame => new ConstrLeader(false) },
+            { "MenuId.Constr.Point.Dimension", frame => new ConstrLeader(true) },
+            { "MenuId.Constr.SurfaceLabel", frame => new ConstrSurfaceLabel() },
+            // transformations
+            { "MenuId.Object.Rotate", frame => new ConstrTransformObjects(ConstrTransformObjects.TransformKind.Rotate, frame.SelectedObjects) },
+            { "MenuId.Object.Reflect", frame => new ConstrTransformObjects(ConstrTransformObjects.TransformKind.Reflect, frame.SelectedObjects) },
+            { "MenuId.Object.Scale", frame => new ConstrTransformObjects(ConstrTransformObjects.TransformKind.Scale, frame.SelectedObjects) },
+            { "MenuId.Copy.Matrix", frame => new ConstrTransformObjects(ConstrTransformObjects.TransformKind.MatrixCopy, frame.SelectedObjects) },
+            { "MenuId.Copy.Circular", frame => new ConstrTransformObjects(ConstrTransformObjects.TransformKind.CircularCopy, frame.SelectedObjects) },
+            // drawing planes
+            { "MenuId.DrawingPlane.StandardXY.Offset", frame => new ConstrDrawingPlane(ConstrDrawingPlane.PlaneMode.OffsetXY) },
+            { "MenuId.DrawingPlane.StandardXZ.Offset", frame => new ConstrDrawingPlane(ConstrDrawingPlane.PlaneMode.OffsetXZ) },
+            { "MenuId.DrawingPlane.StandardYZ.Offset", frame => new ConstrDrawingPlane(ConstrDrawingPlane.PlaneMode.OffsetYZ) },
+            { "MenuId.DrawingPlane.Current.Offset", frame => new ConstrDrawingPlane(ConstrDrawingPlane.PlaneMode.OffsetCurrent) },
+            { "MenuId.DrawingPlane.Three.Points", frame => new ConstrDrawingPlane(ConstrDrawingPlane.PlaneMode.ThreePoints) },
+            { "MenuId.DrawingPlane.OfCurve", frame => new ConstrDrawingPlane(ConstrDrawingPlane.PlaneMode.OfCurve) },
+            { "MenuId.DrawingPlane.Path.Perpendicular", frame => new ConstrDrawingPlane(ConstrDrawingPlane.PlaneMode.PathPerpendicular) },
+            { "MenuId.DrawingPlane.Tangential", frame => new ConstrDrawingPlane(ConstrDrawingPlane.PlaneMode.Tangential) },
+            { "MenuId.DrawingPlane.AngleToFace", frame => new ConstrDrawingPlane(ConstrDrawingPlane.PlaneMode.AngleToFace) },
+            { "MenuId.DrawingPlane.WcsXAngle", frame => new ConstrDrawingPlane(ConstrDrawingPlane.PlaneMode.WcsXAngle) },
+            { "MenuId.DrawingPlane.WcsYAngle", frame => new ConstrDrawingPlane(ConstrDrawingPlane.PlaneMode.WcsYAngle) },
+            { "MenuId.DrawingPlane.WcsZAngle", frame => new ConstrDrawingPlane(ConstrDrawingPlane.PlaneMode.WcsZAngle) },
+            { "MenuId.DrawingPlane.UcsXAngle", frame => new ConstrDrawingPlane(ConstrDrawingPlane.PlaneMode.UcsXAngle) },
+            { "MenuId.DrawingPlane.UcsYAngle", frame => new ConstrDrawingPlane(ConstrDrawingPlane.PlaneMode.UcsYAngle) },
+            { "MenuId.DrawingPlane.UcsZAngle", frame => new ConstrDrawingPlane(ConstrDrawingPlane.PlaneMode.UcsZAngle) },
+            { "MenuId.DrawingPlane.UcsSetOrigin", frame => new ConstrDrawingPlane(ConstrDrawingPlane.PlaneMode.SetOrigin) },
+            { "MenuId.DrawingPlane.UcsSetXDirection", frame => new ConstrDrawingPlane(ConstrDrawingPlane.PlaneMode.SetXDirection) },
             // measuring
             { "MenuId.Measure.Calculate.Distance3D", frame => new CalculateDistance3D() },
             { "MenuId.Measure.Calculate.UcsAngle", frame => new CalculateUcsAngle() },
@@ -183,6 +300,7 @@ namespace RalveLin
             action.OnSetAction();
             action.OnActivate(old, true);
             ActionStartedEvent?.Invoke(action);
+            (action as ConstructAction)?.FinishIfAllInputsGiven();
         }
 
         public virtual void RemoveActiveAction()
@@ -240,7 +358,8 @@ namespace RalveLin
             {
                 lastCommandId = MenuId;
                 lastCommandAction = create(this);
-                SetAction(lastCommandAction);
+                // a command may end before an action starts (a file dialog cancelled)
+                if (lastCommandAction != null) SetAction(lastCommandAction);
                 return true;
             }
             return false;
@@ -256,7 +375,40 @@ namespace RalveLin
                 case "MenuId.Edit.Redo": CommandState.Enabled = project != null && project.Undo.CanRedo(); return true;
                 case "MenuId.Object.Delete":
                 case "MenuId.SelectedObjects.Decompose":
+                case "MenuId.Edit.Copy":
+                case "MenuId.Edit.Cut":
+                case "MenuId.Constr.Face.FromObject":
+                case "MenuId.CheckClosedContour":
+                case "MenuId.SelectedObjects.TextOutlinePath":
                     CommandState.Enabled = SelectedObjects.Count > 0; return true;
+                case "MenuId.Edit.Paste":
+                    CommandState.Enabled = project != null && clipboard != null && clipboard.Count > 0; return true;
+                case "MenuId.Join":
+                case "MenuId.RemoveOverlappingCurves":
+                    CommandState.Enabled = SelectedObjects.Count > 1; return true;
+                case "MenuId.LayoutView.Export2D":
+                    CommandState.Enabled = ActiveView is LayoutView; return true;
+                case "MenuId.SectionPlane.Live":
+                    {
+                        Block section = SelectedObjects.OfType<Block>().FirstOrDefault(Attribute.SectionPlaneManager.IsMarker);
+                        CommandState.Enabled = section != null;
+                        CommandState.Checked = section != null && Attribute.SectionPlaneManager.IsLive(section);
+                        return true;
+                    }
+                case "MenuId.ZAxisUp":
+                    CommandState.Enabled = project != null;
+                    CommandState.Checked = GetBooleanSetting(ViewPointAction.ZAxisUpSetting, false);
+                    return true;
+                case "MenuId.ViewPoint":
+                case "MenuId.ViewFixPoint":
+                    CommandState.Enabled = project != null && ActiveView is ModelView;
+                    CommandState.Checked = ActiveAction is ViewPointAction && string.Equals(MenuId, "MenuId.ViewPoint", StringComparison.Ordinal) || ActiveAction is ViewFixPointAction && string.Equals(MenuId, "MenuId.ViewFixPoint", StringComparison.Ordinal);
+                    return true;
+                case "MenuId.Layer.ShowAll":
+                case "MenuId.Layer.ShowCurrentOnly":
+                case "MenuId.Constr.Labeling.PartsList":
+                case "MenuId.BlockCount":
+                    CommandState.Enabled = project != null; return true;
             }
             if (commandActions.ContainsKey(MenuId) || IsFrameCommand(MenuId))
             {
@@ -267,8 +419,30 @@ namespace RalveLin
             return false;
         }
 
+        /// <summary>Copies of the objects of the last copy or cut, for paste (within this program).</summary>
+        private static GeoObjectList clipboard;
+
         private string lastCommandId;
         private Actions.Action lastCommandAction;
+
+        /// <summary>The picture action for an image file the user chooses (null when none is chosen or it is no image).</summary>
+        private static Actions.Action PictureAction(IFrame frame, bool twoDirections)
+        {
+            if (frame.UIService == null) return null;
+            int filterIndex = 1;
+            string title = StringTable.GetString("MenuId.Constr.Picture");
+            if (frame.UIService.ShowOpenFileDlg("MenuId.Constr.Picture", title, Filter("File.Image.Filter", "Images (*.png;*.jpg;*.jpeg;*.bmp;*.gif)|*.png;*.jpg;*.jpeg;*.bmp;*.gif"), ref filterIndex, out string fileName) != Substitutes.DialogResult.OK || string.IsNullOrEmpty(fileName)) return null;
+            try
+            {
+                using (new Bitmap(fileName)) { }
+            }
+            catch (Exception ex) when (ex is ArgumentException || ex is System.IO.IOException || ex is OutOfMemoryException)
+            {
+                frame.UIService.ShowMessageBox(ex.Message, title, Substitutes.MessageBoxButtons.OK);
+                return null;
+            }
+            return new ConstrPicture(twoDirections, fileName);
+        }
 
         private static IEnumerable<Face> SelectedFaces(IFrame frame)
         {
@@ -280,11 +454,53 @@ namespace RalveLin
             return frame.ActiveView?.Model ?? frame.Project?.GetActiveModel();
         }
 
+        /// <summary>The commands the frame carries out itself (see <see cref="OnFrameCommand"/>).</summary>
+        private static readonly HashSet<string> frameCommands = new HashSet<string>
+        {
+            "MenuId.PlaneIntersection",
+            "MenuId.Constr.Automatic.Dimension",
+            "MenuId.SectionPlane.Live",
+            "MenuId.BlockCount",
+            "MenuId.CheckClosedContour",
+            "MenuId.Constr.DraftLine.DeleteAll",
+            "MenuId.Constr.DraftLine.ToggleVisible",
+            "MenuId.Constr.Face.FromObject",
+            "MenuId.Constr.Labeling.PartsList",
+            "MenuId.DrawingPlane.StandardXY",
+            "MenuId.DrawingPlane.StandardXZ",
+            "MenuId.DrawingPlane.StandardYZ",
+            "MenuId.DrawingPlane.UcsFlipZ",
+            "MenuId.Edit.Copy",
+            "MenuId.Edit.Cut",
+            "MenuId.Edit.Paste",
+            "MenuId.Edit.Redo",
+            "MenuId.Edit.SelectAll",
+            "MenuId.Edit.Undo",
+            "MenuId.Export.SVG",
+            "MenuId.Export.Selection",
+            "MenuId.ExternalReference.Attach",
+            "MenuId.Import",
+            "MenuId.Import.SVG",
+            "MenuId.Join",
+            "MenuId.Layer.ShowAll",
+            "MenuId.Layer.ShowCurrentOnly",
+            "MenuId.LayoutView.Export2D",
+            "MenuId.Object.Delete",
+            "MenuId.RemoveOverlappingCurves",
+            "MenuId.SelectedObjects.Decompose",
+            "MenuId.SelectedObjects.TextOutlinePath",
+            "MenuId.ViewFixPoint",
+            "MenuId.ViewPoint",
+            "MenuId.ZAxisUp",
+            "MenuId.Zoom.Detail",
+            "MenuId.Zoom.DetailMinus",
+            "MenuId.Zoom.DetailPlus",
+            "MenuId.Zoom.Total",
+        };
+
         private static bool IsFrameCommand(string menuId)
         {
-            return menuId.StartsWith("MenuId.Zoom.", StringComparison.Ordinal) || menuId.StartsWith("MenuId.Projection.Direction.", StringComparison.Ordinal)
-                || menuId == "MenuId.Edit.SelectAll" || menuId == "MenuId.Constr.DraftLine.DeleteAll" || menuId == "MenuId.Constr.DraftLine.ToggleVisible"
-                || menuId == "MenuId.DrawingPlane.StandardXY" || menuId == "MenuId.DrawingPlane.StandardXZ" || menuId == "MenuId.DrawingPlane.StandardYZ";
+            return frameCommands.Contains(menuId) || menuId.StartsWith("MenuId.Projection.Direction.", StringComparison.Ordinal);
         }
 
         /// <summary>The commands the frame carries out itself (undo, selection, zoom, view directions, drawing planes).</summary>
@@ -340,6 +556,134 @@ namespace RalveLin
                         SelectedObjects = result;
                         return true;
                     }
+                case "MenuId.Edit.Copy":
+                case "MenuId.Edit.Cut":
+                    {
+                        GeoObjectList selected = SelectedObjects;
+                        if (selected.Count == 0) return true;
+                        clipboard = new GeoObjectList(selected.Select(go => go.Clone()));
+                        if (menuId == "MenuId.Edit.Cut") OnFrameCommand("MenuId.Object.Delete");
+                        return true;
+                    }
+                case "MenuId.Edit.Paste":
+                    {
+                        Model model = view?.Model ?? project.GetActiveModel();
+                        if (clipboard == null || clipboard.Count == 0 || model == null) return true;
+                        GeoObjectList pasted = new GeoObjectList(clipboard.Select(go => go.Clone()));
+                        foreach (IGeoObject go in pasted) go.UpdateAttributes(project);
+                        using (project.Undo.UndoFrame) model.Add(pasted);
+                        SetAction(new SelectObjectsAction(this));
+                        SelectedObjects = pasted;
+                        return true;
+                    }
+                case "MenuId.SelectedObjects.TextOutlinePath":
+                    {
+                        GeoObjectList outlines = new GeoObjectList();
+                        using (project.Undo.UndoFrame)
+                        {
+                            foreach (IGeoObject go in SelectedObjects)
+                            {
+                                if (!(go is Text text) || !(go.Owner is Model model)) continue;
+                                GeoObjectList outline = text.GetOutline(true);
+                                if (outline == null || outline.Count == 0) continue;
+                                foreach (IGeoObject curve in outline) curve.CopyAttributes(go);
+                                model.Remove(go);
+                                model.Add(outline);
+                                outlines.AddRange(outline);
+                            }
+                        }
+                        SelectedObjects = outlines;
+                        return true;
+                    }
+                case "MenuId.Constr.Face.FromObject":
+                    {
+                        GeoObjectList faces = new GeoObjectList();
+                        using (project.Undo.UndoFrame)
+                        {
+                            foreach (IGeoObject go in SelectedObjects)
+                            {
+                                if (!(go is ICurve) || !(go.Owner is Model model)) continue;
+                                Face face = Make3D.MakeFace(go, project, true);
+                                if (face == null) continue;
+                                face.CopyAttributes(go);
+                                model.Add(face);
+                                faces.Add(face);
+                                Constr3DSketchCleanup.RemoveOriginal(this, go, model, null);
+                            }
+                        }
+                        SelectedObjects = faces;
+                        return true;
+                    }
+                case "MenuId.Import":
+                case "MenuId.Import.SVG":
+                    return ImportDrawing(view, menuId == "MenuId.Import.SVG");
+                case "MenuId.Export.Selection":
+                case "MenuId.Export.SVG":
+                    return ExportDrawing(view, menuId == "MenuId.Export.SVG");
+                case "MenuId.LayoutView.Export2D":
+                    if (!(view is LayoutView layoutView)) return false;
+                    Layout2DExportCommand.Execute(layoutView, this);
+                    return true;
+                case "MenuId.ExternalReference.Attach":
+                    return AttachExternalReference(view);
+                case "MenuId.PlaneIntersection":
+                    {
+                        // the sections of the selected (or all shown) solids, shells and faces with the drawing plane
+                        Model model = view?.Model ?? project.GetActiveModel();
+                        if (model == null) return false;
+                        Plane plane = view?.Projection.DrawingPlane ?? Plane.XYPlane;
+                        GeoObjectList sources = SelectedObjects.Count > 0 ? SelectedObjects : new GeoObjectList(model.Where(go => go.IsVisible && (go.Layer == null || view == null || view.IsLayerVisible(go.Layer))));
+                        GeoObjectList sections = new GeoObjectList();
+                        foreach (IGeoObject go in sources) SectionPlaneIntersection.Collect(go, new PlaneSurface(plane), sections);
+                        foreach (IGeoObject go in sections) project.SetDefaults(go);
+                        if (sections.Count > 0) using (project.Undo.UndoFrame) model.Add(sections);
+                        SetAction(new SelectObjectsAction(this));
+                        SelectedObjects = sections;
+                        return true;
+                    }
+                case "MenuId.SectionPlane.Live":
+                    {
+                        Block[] sections = SelectedObjects.OfType<Block>().Where(Attribute.SectionPlaneManager.IsMarker).ToArray();
+                        if (sections.Length == 0) return true;
+                        bool live = !Attribute.SectionPlaneManager.IsLive(sections[0]);
+                        using (project.Undo.UndoFrame) foreach (Block section in sections) Attribute.SectionPlaneManager.SetLive(section, live);
+                        InvalidateViews();
+                        return true;
+                    }
+                case "MenuId.Constr.Automatic.Dimension":
+                    return AutomaticDimensions(view);
+                case "MenuId.Join":
+                    {
+                        CurveJoinResult joined = CurveJoinOperations.Prepare(view?.Model, SelectedObjects);
+                        ReplaceObjects(view?.Model, joined.Sources, joined.Replacements, joined.SelectedObjects);
+                        return true;
+                    }
+                case "MenuId.RemoveOverlappingCurves":
+                    {
+                        CurveOverlapRemovalResult merged = CurveOverlapRemovalOperations.Prepare(view?.Model, SelectedObjects);
+                        if (merged.HasChanges) ReplaceObjects(view?.Model, merged.ConsumedObjects, merged.ReplacementObjects, merged.ResultSelection);
+                        return true;
+                    }
+                case "MenuId.Layer.ShowAll":
+                case "MenuId.Layer.ShowCurrentOnly":
+                    if (!(view is ModelView modelView) || project.LayerList == null) return false;
+                    foreach (Attribute.Layer layer in project.LayerList) modelView.SetLayerVisibility(layer, menuId == "MenuId.Layer.ShowAll" || ReferenceEquals(layer, project.LayerList.Current));
+                    return true;
+                case "MenuId.Constr.Labeling.PartsList":
+                    PartsListOperations.Execute(this);
+                    return true;
+                case "MenuId.CheckClosedContour":
+                    {
+                        ClosedContourCheckResult checkResult = ClosedContourCheckOperations.Check(SelectedObjects, Precision.eps);
+                        UIService?.ShowMessageBox(ClosedContourCheckOperations.FormatResult(checkResult), StringTable.GetString("MenuId.CheckClosedContour"), Substitutes.MessageBoxButtons.OK);
+                        return true;
+                    }
+                case "MenuId.BlockCount":
+                    {
+                        GeoObjectList counted = SelectedObjects.Count > 0 ? SelectedObjects : view?.Model?.AllObjects;
+                        if (counted != null) BlockReferenceCounting.InsertTable(this, BlockReferenceCounting.Count(counted));
+                        return true;
+                    }
                 case "MenuId.Constr.DraftLine.DeleteAll":
                     return ConstrDraftLine.DeleteAllDraftLines(this) || true;
                 case "MenuId.Constr.DraftLine.ToggleVisible":
@@ -353,12 +697,36 @@ namespace RalveLin
                 case "MenuId.Zoom.DetailMinus":
                     Zoom(view, 0.8);
                     return true;
+                case "MenuId.Zoom.Detail":
+                    SetAction(new ZoomDetailAction());
+                    return true;
+                case "MenuId.ViewPoint":
+                    SetAction(new ViewPointAction());
+                    return true;
+                case "MenuId.ViewFixPoint":
+                    SetAction(new ViewFixPointAction());
+                    return true;
+                case "MenuId.ZAxisUp":
+                    {
+                        bool zUp = !GetBooleanSetting(ViewPointAction.ZAxisUpSetting, false);
+                        SetSetting(ViewPointAction.ZAxisUpSetting, zUp);
+                        if (zUp && view != null && !Precision.SameDirection(view.Projection.Direction, GeoVector.ZAxis, true))
+                        {
+                            view.Projection.SetDirection(view.Projection.Direction, GeoVector.ZAxis);
+                            view.InvalidateAll();
+                        }
+                        return true;
+                    }
                 case "MenuId.DrawingPlane.StandardXY":
                     return SetDrawingPlane(view, new Plane(GeoPoint.Origin, GeoVector.XAxis, GeoVector.YAxis));
                 case "MenuId.DrawingPlane.StandardXZ":
                     return SetDrawingPlane(view, new Plane(GeoPoint.Origin, GeoVector.XAxis, GeoVector.ZAxis));
                 case "MenuId.DrawingPlane.StandardYZ":
                     return SetDrawingPlane(view, new Plane(GeoPoint.Origin, GeoVector.YAxis, GeoVector.ZAxis));
+                case "MenuId.DrawingPlane.UcsFlipZ":
+                    if (view == null) return false;
+                    Plane flipped = view.Projection.DrawingPlane;
+                    return SetDrawingPlane(view, new Plane(flipped.Location, flipped.DirectionX, -flipped.DirectionY));
             }
             const string direction = "MenuId.Projection.Direction.";
             if (menuId.StartsWith(direction, StringComparison.Ordinal) && view != null)
@@ -402,6 +770,156 @@ namespace RalveLin
             view.Projection.DrawingPlane = plane;
             view.InvalidateAll();
             return true;
+        }
+
+        /// <summary>The file dialog filter of a string table entry, <paramref name="fallback"/> when the table has none.</summary>
+        private static string Filter(string id, string fallback)
+        {
+            string filter = StringTable.GetString(id);
+            return filter == id || !filter.Contains("|") ? fallback : filter;
+        }
+
+        private const string DrawingFilterIds = "File.RalveLin.Filter|File.Dwg.Filter|File.Dxf.Filter|File.Jww.Filter";
+
+        private static string DrawingFilter()
+        {
+            string[] fallbacks = { "CyneVia (*.jdc)|*.jdc", "DWG (*.dwg)|*.dwg", "DXF (*.dxf)|*.dxf", "JWW (*.jww)|*.jww" };
+            string[] ids = DrawingFilterIds.Split('|');
+            return string.Join("|", ids.Select((id, i) => Filter(id, fallbacks[i])));
+        }
+
+        /// <summary>Reads a drawing (or an SVG file) the user chooses and starts placing its objects in the active model.</summary>
+        private bool ImportDrawing(IView view, bool svg)
+        {
+            if (UIService == null) return false;
+            int filterIndex = 1;
+            string title = StringTable.GetString(svg ? "MenuId.Import.SVG" : "MenuId.Import");
+            if (UIService.ShowOpenFileDlg(svg ? "MenuId.Import.SVG" : "MenuId.Import", title, svg ? Filter("File.Svg.Filter", "SVG (*.svg)|*.svg") : DrawingFilter(), ref filterIndex, out string fileName) != Substitutes.DialogResult.OK || string.IsNullOrEmpty(fileName)) return true;
+            GeoObjectList objects;
+            try
+            {
+                objects = svg ? SvgCadExchange.Read(fileName, project) : Project.ReadFromFile(fileName)?.GetActiveModel()?.AllObjects;
+            }
+            catch (Exception ex) when (ex is System.IO.IOException || ex is UnauthorizedAccessException || ex is System.IO.InvalidDataException || ex is FormatException || ex is NotSupportedException || ex is ApplicationException)
+            {
+                UIService.ShowMessageBox(ex.Message, title, Substitutes.MessageBoxButtons.OK);
+                return true;
+            }
+            if (objects == null || objects.Count == 0)
+            {
+                UIService.ShowMessageBox(StringTable.GetFormattedString("ImportDrawing.Error.Empty", fileName), title, Substitutes.MessageBoxButtons.OK);
+                return true;
+            }
+            SetAction(new ConstructImportDrawing(DrawingImportOperations.ResolveTargetModel(view, project), objects, fileName));
+            return true;
+        }
+
+        /// <summary>Writes the selected objects (all of the active model when nothing is selected) to a drawing or SVG file the user chooses.</summary>
+        private bool ExportDrawing(IView view, bool svg)
+        {
+            Model model = view?.Model ?? project.GetActiveModel();
+            if (UIService == null || model == null) return false;
+            GeoObjectList objects = SelectedObjects.Count > 0 ? SelectedObjects : model.AllObjects;
+            string title = StringTable.GetString(svg ? "MenuId.Export.SVG" : "MenuId.Export.Selection");
+            int filterIndex = 1;
+            string fileName = string.Empty;
+            if (UIService.ShowSaveFileDlg(svg ? "MenuId.Export.SVG" : "MenuId.Export.Selection", title, svg ? Filter("File.Svg.Filter", "SVG (*.svg)|*.svg") : DrawingFilter(), ref filterIndex, ref fileName) != Substitutes.DialogResult.OK || string.IsNullOrEmpty(fileName)) return true;
+            string format = svg ? "svg" : ExportDrawingOperations.GetFormat(fileName, filterIndex);
+            if (format == null || !Project.CheckExportFormatPermission(format)) return true;
+            fileName = ExportDrawingOperations.EnsureExtension(fileName, format);
+            try
+            {
+                if (svg) SvgCadExchange.Write(fileName, objects, GeoPoint.Origin);
+                else if (!ExportDrawingOperations.Write(Project.CreateFileExportSelection(model, objects, GeoPoint.Origin), fileName, format, null, null))
+                    UIService.ShowMessageBox(StringTable.GetString("ExportDrawing.Error.ExportReturnedFalse"), title, Substitutes.MessageBoxButtons.OK);
+            }
+            catch (Exception ex) when (ex is System.IO.IOException || ex is UnauthorizedAccessException || ex is NotSupportedException || ex is InvalidOperationException)
+            {
+                UIService.ShowMessageBox(StringTable.GetFormattedString("ExportDrawing.Error.WriteFailed", ex.Message), title, Substitutes.MessageBoxButtons.OK);
+            }
+            return true;
+        }
+
+        /// <summary>Attaches a drawing the user chooses as an external reference and places it once at the origin of the active model.</summary>
+        private bool AttachExternalReference(IView view)
+        {
+            if (UIService == null) return false;
+            string title = StringTable.GetString("MenuId.ExternalReference.Attach");
+            int filterIndex = 1;
+            if (UIService.ShowOpenFileDlg("MenuId.ExternalReference.Attach", title, DrawingFilter(), ref filterIndex, out string fileName) != Substitutes.DialogResult.OK || string.IsNullOrEmpty(fileName)) return true;
+            ExternalReferenceDefinition definition = new ExternalReferenceDefinition
+            {
+                Name = System.IO.Path.GetFileNameWithoutExtension(fileName),
+                SourcePath = fileName,
+            };
+            try
+            {
+                ExternalReferenceOperations.Reload(project, definition);
+            }
+            catch (Exception ex) when (ex is System.IO.IOException || ex is UnauthorizedAccessException || ex is System.IO.InvalidDataException || ex is FormatException || ex is NotSupportedException)
+            {
+                UIService.ShowMessageBox(ex.Message, title, Substitutes.MessageBoxButtons.OK);
+                return true;
+            }
+            using (project.Undo.UndoFrame)
+            {
+                project.ExternalReferences.Add(definition);
+                project.AddBlockDefinition(definition);
+                (view?.Model ?? project.GetActiveModel()).Add(BlockRef.Construct(definition));
+            }
+            InvalidateViews();
+            return true;
+        }
+
+        /// <summary>The overall width and height of the selected objects (all shown objects when nothing is selected) in the
+        /// drawing plane as a horizontal dimension below and a vertical one to the left of them, one undo step.</summary>
+        private bool AutomaticDimensions(IView view)
+        {
+            Model model = view?.Model ?? project.GetActiveModel();
+            if (model == null) return false;
+            Plane plane = view?.Projection.DrawingPlane ?? Plane.XYPlane;
+            GeoObjectList objects = SelectedObjects.Count > 0 ? SelectedObjects : new GeoObjectList(model.Where(go => go.IsVisible && (go.Layer == null || view == null || view.IsLayerVisible(go.Layer))));
+            BoundingRect extent = BoundingRect.EmptyBoundingRect;
+            foreach (IGeoObject go in objects)
+            {
+                BoundingCube cube = go.GetBoundingCube();
+                if (!cube.IsEmpty) foreach (GeoPoint p in cube.Points) extent.MinMax(plane.Project(p));
+            }
+            if (extent.IsEmpty() || (extent.Width < Precision.eps && extent.Height < Precision.eps)) return true;
+            double offset = 0.1 * Math.Max(extent.Width, extent.Height);
+            GeoObjectList dimensions = new GeoObjectList();
+            void Add(GeoPoint2D a, GeoPoint2D b, GeoVector direction, GeoPoint2D lineRef)
+            {
+                if ((a | b) < Precision.eps) return;
+                Dimension dimension = Dimension.Construct();
+                project.SetDefaults(dimension);
+                if (project.DimensionStyleList?.Current != null) dimension.DimensionStyle = project.DimensionStyleList.Current;
+                dimension.DimType = Dimension.EDimType.DimLinear;
+                dimension.Normal = plane.Normal;
+                dimension.DimLineDirection = direction;
+                dimension.AddPoint(plane.ToGlobal(a));
+                dimension.AddPoint(plane.ToGlobal(b));
+                dimension.DimLineRef = plane.ToGlobal(lineRef);
+                dimensions.Add(dimension);
+            }
+            Add(new GeoPoint2D(extent.Left, extent.Bottom), new GeoPoint2D(extent.Right, extent.Bottom), plane.DirectionX, new GeoPoint2D(extent.Left, extent.Bottom - offset));
+            Add(new GeoPoint2D(extent.Left, extent.Bottom), new GeoPoint2D(extent.Left, extent.Top), plane.DirectionY, new GeoPoint2D(extent.Left - offset, extent.Bottom));
+            if (dimensions.Count > 0) using (project.Undo.UndoFrame) model.Add(dimensions);
+            return true;
+        }
+
+        /// <summary>Replaces <paramref name="sources"/> by <paramref name="replacements"/> in the model as one undo step and selects <paramref name="selection"/>.</summary>
+        private void ReplaceObjects(Model model, GeoObjectList sources, GeoObjectList replacements, GeoObjectList selection)
+        {
+            if (model == null || replacements == null || replacements.Count == 0) return;
+            SelectedObjects = new GeoObjectList();
+            using (project.Undo.UndoFrame)
+            {
+                model.Remove(sources);
+                model.Add(replacements);
+            }
+            SelectedObjects = selection;
+            InvalidateViews();
         }
 
         private void InvalidateViews()

@@ -36,7 +36,12 @@ namespace RalveLin
             /// </summary>
             internal bool IxviToTryRebindActiveSurface(ISurface surface)
             {
-                throw new NotImplementedException();
+                if (surface == null) return false;
+                if (ReferenceEquals(surface, Surface)) return true;
+                InterpolatedDualSurfaceCurve rebound = (InterpolatedDualSurfaceCurve)curve3D.Clone();
+                if (!rebound.RebindSurface(onSurface1, surface)) return false;
+                curve3D = rebound;
+                return true;
             }
             /// <summary>
             /// A B-spline with the same parametrisation as the 3D curve, within <paramref name="precision"/>.
@@ -70,13 +75,38 @@ namespace RalveLin
             {
                 return ToSameParameterBSpline(precision);
             }
+            /// <summary>
+            /// A coarser B-spline of the trace (1e-6 of its extent) when the exact freeze did not succeed.
+            /// </summary>
             internal ICurve2D FreezeSweptTraceForIntegration()
             {
-                throw new NotImplementedException();
+                BoundingRect ext = new BoundingRect(PointAt(0.0), PointAt(0.5), PointAt(1.0));
+                return ToSameParameterBSpline(Math.Max(Precision.eps, 1e-6 * ext.Size));
             }
+            /// <summary>
+            /// Point and exact derivative on a spherical surface; false on other surfaces.
+            /// </summary>
             internal bool TrySphericalVolumePointDeriv(double position, out GeoPoint2D uv, out GeoVector2D derivative)
             {
-                throw new NotImplementedException();
+                uv = GeoPoint2D.Origin;
+                derivative = GeoVector2D.NullVector;
+                if (!(Surface is SphericalSurface)) return false;
+                return AnalyticDirection(position, out uv, out derivative);
+            }
+            /// <summary>
+            /// The (u,v) at <paramref name="position"/> and its derivative from the 3D tangent and the surface derivatives.
+            /// </summary>
+            private bool AnalyticDirection(double position, out GeoPoint2D uv, out GeoVector2D derivative)
+            {
+                uv = PointAt(position);
+                derivative = GeoVector2D.NullVector;
+                Surface.DerivationAt(uv, out GeoPoint _, out GeoVector su, out GeoVector sv);
+                GeoVector c = curve3D.DirectionAt(position);
+                double a11 = su * su, a12 = su * sv, a22 = sv * sv, b1 = su * c, b2 = sv * c;
+                double det = a11 * a22 - a12 * a12;
+                if (Math.Abs(det) < 1e-300) return false; // at a pole
+                derivative = new GeoVector2D((b1 * a22 - b2 * a12) / det, (a11 * b2 - a12 * b1) / det);
+                return true;
             }
 
             public override GeoPoint2D PointAt(double position)
@@ -85,6 +115,7 @@ namespace RalveLin
             }
             public override GeoVector2D DirectionAt(double position)
             {
+                if (AnalyticDirection(position, out GeoPoint2D _, out GeoVector2D d)) return d;
                 const double h = 1e-6;
                 double p0 = Math.Max(0.0, position - h), p1 = Math.Min(1.0, position + h);
                 return (1.0 / (p1 - p0)) * (PointAt(p1) - PointAt(p0));
@@ -98,7 +129,10 @@ namespace RalveLin
             }
             public override void Reverse()
             {
-                throw new NotImplementedException();
+                // a reversed copy of the 3D curve, the curve may be shared by an edge
+                InterpolatedDualSurfaceCurve reversed = (InterpolatedDualSurfaceCurve)curve3D.Clone();
+                reversed.Reverse();
+                curve3D = reversed;
             }
             public override ICurve2D GetModified(ModOp2D m)
             {

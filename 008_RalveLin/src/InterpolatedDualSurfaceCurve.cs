@@ -194,12 +194,42 @@ namespace RalveLin
         public override GeoPoint StartPoint
         {
             get => basePoints[0];
-            set => throw new NotImplementedException();
+            set => SetEndStation(0, value);
         }
         public override GeoPoint EndPoint
         {
             get => basePoints[basePoints.Length - 1];
-            set => throw new NotImplementedException();
+            set => SetEndStation(basePoints.Length - 1, value);
+        }
+        /// <summary>
+        /// Moves the first or last station to <paramref name="p"/> (e.g. onto a vertex), with its (u,v) next to the old ones.
+        /// </summary>
+        private void SetEndStation(int i, GeoPoint p)
+        {
+            GeoPoint2D uv1 = surface1.PositionOf(p), uv2 = surface2.PositionOf(p);
+            SurfaceHelper.AdjustPeriodicStartPoint(surface1, uvOnSurface1[i], ref uv1);
+            SurfaceHelper.AdjustPeriodicStartPoint(surface2, uvOnSurface2[i], ref uv2);
+            basePoints[i] = p;
+            uvOnSurface1[i] = uv1;
+            uvOnSurface2[i] = uv2;
+            InvalidateSecondaryData();
+        }
+        /// <summary>
+        /// Replaces surface 1 or 2 by <paramref name="surface"/> when all stations lie on it; the (u,v) are found anew and kept continuous.
+        /// </summary>
+        internal bool RebindSurface(bool first, ISurface surface)
+        {
+            GeoPoint2D[] uvs = new GeoPoint2D[basePoints.Length];
+            double tol = Math.Max(1e3 * Precision.eps, 1e-6 * GetBoundingCube().Size);
+            for (int i = 0; i < basePoints.Length; ++i)
+            {
+                uvs[i] = surface.PositionOf(basePoints[i]);
+                if ((surface.PointAt(uvs[i]) | basePoints[i]) > tol) return false;
+                if (i > 0) SurfaceHelper.AdjustPeriodicStartPoint(surface, uvs[i - 1], ref uvs[i]);
+            }
+            if (first) { surface1 = surface; uvOnSurface1 = uvs; }
+            else { surface2 = surface; uvOnSurface2 = uvs; }
+            return true;
         }
         public override void Reverse()
         {

@@ -70,12 +70,17 @@ namespace RalveLin
             });
         }
 
+        [ThreadStatic]
+        private static bool onLargeStack;
+
         private static T OnLargeStack<T>(Func<T> work)
         {
+            if (onLargeStack) return work(); // called while writing or reading (e.g. from SetObjectData)
             T res = default(T);
             Exception failure = null;
             Thread thread = new Thread(() =>
             {
+                onLargeStack = true;
                 try { res = work(); }
                 catch (Exception ex) { failure = ex; }
             }, StackSize);
@@ -101,7 +106,7 @@ namespace RalveLin
         /// <summary>
         /// The type written under the name; searched in the loaded assemblies once and then kept.
         /// </summary>
-        public static Type ResolveType(string name)
+        private static Type ResolveType(string name)
         {
             lock (typeRegistry)
             {
@@ -122,19 +127,22 @@ namespace RalveLin
             }
         }
 
-        /// <summary>
-        /// Registers a type under an additional name (a type that was renamed).
-        /// </summary>
-        public static void RegisterType(string name, Type type)
-        {
-            lock (typeRegistry) typeRegistry[name] = type;
-        }
         #endregion
 
         #region kinds
         private enum Kind { Json, Serializable, Fields }
+        private static readonly Dictionary<Type, Kind> kindCache = new Dictionary<Type, Kind>();
 
         private static Kind KindOf(Type type)
+        {
+            lock (kindCache)
+            {
+                if (!kindCache.TryGetValue(type, out Kind kind)) kindCache[type] = kind = FindKind(type);
+                return kind;
+            }
+        }
+
+        private static Kind FindKind(Type type)
         {
             if (typeof(IJsonSerialize).IsAssignableFrom(type))
             {
@@ -178,6 +186,21 @@ namespace RalveLin
             }
         }
 
+        /// <summary>
+        /// The fields of the serializable base classes that an ISerializable class does not write:
+        /// above the topmost class that implements ISerializable (e.g. the layer and style that
+        /// IGeoObjectImpl holds for a curve).
+        /// </summary>
+        private static FieldInfo[] BaseFieldsOf(Type type)
+        {
+            for (Type t = type.BaseType; t != null && t != typeof(object); t = t.BaseType)
+            {
+                if (typeof(ISerializable).IsAssignableFrom(t)) continue;
+                return t.IsSerializable ? FieldsOf(t) : new FieldInfo[0];
+            }
+            return new FieldInfo[0];
+        }
+
         private static string FieldKey(Type type, FieldInfo fi)
         {
             return fi.DeclaringType == type ? fi.Name : fi.DeclaringType.Name + "." + fi.Name;
@@ -217,6 +240,7 @@ namespace RalveLin
             }
             Type type = value.GetType();
             if (type.IsEnum) { WriteTyped(sb, type, value.ToString()); return; }
+            if (value is float f) { WriteTyped(sb, type, f.ToString("R", CultureInfo.InvariantCulture)); return; }
             if (type.IsPrimitive || type == typeof(decimal)) { WriteTyped(sb, type, Convert.ToString(value, CultureInfo.InvariantCulture)); return; }
             switch (value)
             {
@@ -271,19 +295,25 @@ namespace RalveLin
                         SerializationInfo info = new SerializationInfo(type, new FormatterConverter());
                         ((ISerializable)value).GetObjectData(info, context);
                         foreach (SerializationEntry entry in info) WriteProperty(sb, entry.Name, entry.Value);
+                        WriteFields(sb, value, type, BaseFieldsOf(type));
                         break;
                     default:
-                        foreach (FieldInfo fi in FieldsOf(type))
-                        {
-                            object fieldValue = fi.GetValue(value);
-                            // an owner outside the written graph is not followed
-                            if (fieldValue != null && IsBackReference(fi) && !writtenIds.ContainsKey(fieldValue)) fieldValue = null;
-                            WriteProperty(sb, FieldKey(type, fi), fieldValue);
-                        }
+                        WriteFields(sb, value, type, FieldsOf(type));
                         break;
                 }
             }
             sb.Append('}');
+        }
+
+        private void WriteFields(StringBuilder sb, object value, Type type, FieldInfo[] fields)
+        {
+            foreach (FieldInfo fi in fields)
+            {
+                object fieldValue = fi.GetValue(value);
+                // an owner outside the written graph is not followed
+                if (fieldValue != null && IsBackReference(fi) && !writtenIds.ContainsKey(fieldValue)) fieldValue = null;
+                WriteProperty(sb, FieldKey(type, fi), fieldValue);
+            }
         }
 
         private void WriteItems(StringBuilder sb, IEnumerable items)
@@ -424,13 +454,17 @@ namespace RalveLin
                 case Kind.Serializable:
                     {
                         SerializationInfo info = new SerializationInfo(type, new FormatterConverter());
+                        Dictionary<string, FieldInfo> baseFields = BaseFieldsOf(type).ToDictionary(fi => FieldKey(type, fi));
+                        List<KeyValuePair<FieldInfo, object>> baseValues = new List<KeyValuePair<FieldInfo, object>>();
                         foreach (JsonProperty property in element.EnumerateObject())
                         {
                             if (property.Name.StartsWith("$", StringComparison.Ordinal)) continue;
                             object value = ReadValue(property.Value);
-                            info.AddValue(property.Name, value, value?.GetType() ?? typeof(object));
+                            if (baseFields.TryGetValue(property.Name, out FieldInfo baseField)) baseValues.Add(new KeyValuePair<FieldInfo, object>(baseField, value));
+                            else info.AddValue(property.Name, value, value?.GetType() ?? typeof(object));
                         }
                         SerializationConstructor(type).Invoke(obj, new object[] { info, context });
+                        foreach (KeyValuePair<FieldInfo, object> baseValue in baseValues) baseValue.Key.SetValue(obj, ConvertTo(baseValue.Value, baseValue.Key.FieldType));
                         break;
                     }
                 default:

@@ -12,7 +12,7 @@ namespace RalveLin
     /// patches, each showing a model through a projection inside an area of the paper.
     /// </summary>
     [Serializable]
-    public class Layout
+    public partial class Layout
     {
         internal Project project;
         private readonly List<LayoutPatch> patches = new List<LayoutPatch>();
@@ -53,22 +53,25 @@ namespace RalveLin
         {
             LayoutPatch patch = new LayoutPatch(model, projection, area);
             patches.Add(patch);
+            patch.Connect(this, project, view);
             return patch;
         }
 
         public void AddPatch(Model model, Projection projection, Border area)
         {
-            patches.Add(new LayoutPatch(model, projection, area));
+            AddPatchAndGet(model, projection, area, null);
         }
 
         public void AddExistingPatch(LayoutPatch patch, LayoutView view)
         {
-            if (patch != null && !patches.Contains(patch)) patches.Add(patch);
+            if (patch == null || patches.Contains(patch)) return;
+            patches.Add(patch);
+            patch.Connect(this, project, view);
         }
 
         public void RemovePatch(LayoutPatch patch)
         {
-            patches.Remove(patch);
+            if (patches.Remove(patch)) patch.Disconnect(project);
         }
 
         public bool ContainsPatch(LayoutPatch patch)
@@ -82,7 +85,9 @@ namespace RalveLin
         public void RestorePatches(LayoutPatch[] toRestore, LayoutView view)
         {
             patches.Clear();
-            if (toRestore != null) patches.AddRange(toRestore);
+            if (toRestore == null) return;
+            patches.AddRange(toRestore);
+            foreach (LayoutPatch patch in toRestore) patch.Connect(this, project, view);
         }
 
         public void AddVisibleLayer(int patchIndex, Layer layer)

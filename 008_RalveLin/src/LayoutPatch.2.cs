@@ -14,6 +14,7 @@ namespace RalveLin
     /// an area of the paper, with its own visible layers and drawing-view settings (base,
     /// projected, section or detail view).
     /// </summary>
+    [Serializable]
     public partial class LayoutPatch
     {
         /// <summary>The visible layers (keys; the values are unused).</summary>
@@ -21,6 +22,7 @@ namespace RalveLin
 
         private Layout layout;
         private Project project;
+        [NonSerialized]
         private LayoutView view;
 
         public LayoutPatch(Model model, Projection projection, Border area)
@@ -159,28 +161,64 @@ namespace RalveLin
             view = null;
         }
 
-        /// <summary>True if the edge or curve is hidden (behind faces) in this view.</summary>
+        /// <summary>
+        /// True if the edge or curve is hidden (behind faces) in this view: only a hidden line view
+        /// hides curves; a curve counts as hidden when its middle point lies behind a face of the
+        /// view's model that does not bound it.
+        /// </summary>
         public bool IsDrawingEdgeHidden(IGeoObject edgeObject)
         {
-            throw new NotImplementedException();
+            if (Model == null || Projection == null || Projection.Display != Projection.DisplayMode.HiddenLines || !(edgeObject is ICurve curve)) return false;
+            GeoVector toViewer = -Projection.Direction;
+            GeoPoint middle = curve.PointAt(0.5);
+            Edge edge = edgeObject.Owner as Edge;
+            double tolerance = Math.Max(Precision.eps, Model.Extent.Size * 1e-7);
+            foreach (Face face in ModelFaces())
+            {
+                if (edge != null && (face == edge.PrimaryFace || face == edge.SecondaryFace)) continue;
+                foreach (GeoPoint p in face.GetLineIntersection(middle, toViewer))
+                {
+                    if ((p - middle) * toViewer > tolerance) return true;
+                }
+            }
+            return false;
         }
 
-        /// <summary>The paper line width of a drawing edge of this view.</summary>
+        /// <summary>The visible faces of the view's model (of its solids, shells and faces).</summary>
+        private IEnumerable<Face> ModelFaces()
+        {
+            foreach (IGeoObject go in Model)
+            {
+                if (!go.IsVisible || !IsLayerVisible(go.Layer)) continue;
+                IEnumerable<Face> faces = go is Solid solid ? solid.Faces : go is Shell shell ? shell.Faces : go is Face face ? new[] { face } : new Face[0];
+                foreach (Face f in faces) yield return f;
+            }
+        }
+
+        /// <summary>
+        /// The paper line width of a drawing edge of this view; this view sets no widths of its own
+        /// (0), so every curve keeps its line width.
+        /// </summary>
         public double GetDrawingEdgeWidth(IGeoObject edgeObject)
         {
-            throw new NotImplementedException();
+            return 0.0;
         }
 
         /// <summary>The silhouettes of curved faces in this view's projection.</summary>
         internal IEnumerable<DrawingSilhouetteCurve> GetDrawingSilhouettes()
         {
-            throw new NotImplementedException();
+            return DrawingSilhouetteBuilder.Build(Model, Projection, IsLayerVisible);
         }
 
         /// <summary>The circular contours (of cylinders seen along their axis) that circular dimensions can refer to.</summary>
         internal IEnumerable<DrawingSilhouetteCurve> GetCircularDimensionContours()
         {
-            throw new NotImplementedException();
+            if (Projection == null) yield break;
+            Plane plane = Projection.ProjectionPlane;
+            foreach (DrawingSilhouetteCurve silhouette in GetDrawingSilhouettes())
+            {
+                if (silhouette.Curve?.GetProjectedCurve(plane) is Curve2D.Circle2D) yield return silhouette;
+            }
         }
     }
 }

@@ -2,6 +2,7 @@ using System;
 using System.Collections;
 using System.Collections.Generic;
 using System.Linq;
+using System.Runtime.Serialization;
 
 using RalveLin.Attribute;
 using Wintellect.PowerCollections;
@@ -13,7 +14,7 @@ namespace RalveLin
     /// for added, removed and changed objects.
     /// </summary>
     [Serializable]
-    public class Model : IEnumerable<IGeoObject>, IGeoObjectOwner
+    public partial class Model : IEnumerable<IGeoObject>, IGeoObjectOwner
     {
         /// <summary>
         /// The length unit in which lengths of the model are shown and exported.
@@ -33,11 +34,22 @@ namespace RalveLin
         private readonly List<IGeoObject> geoObjects = new List<IGeoObject>();
         private BoundingCube? extent;
 
+        [field: NonSerialized]
         public event GeoObjectAddedDelegate GeoObjectAddedEvent;
+        [field: NonSerialized]
         public event GeoObjectRemovedDelegate GeoObjectRemovedEvent;
+        [field: NonSerialized]
         public event GeoObjectsAddedDelegate GeoObjectsAddedEvent;
+        [field: NonSerialized]
         public event GeoObjectsRemovedDelegate GeoObjectsRemovedEvent;
+        [field: NonSerialized]
         public event GeoObjectDidChangeDelegate GeoObjectDidChangeEvent;
+        /// <summary>
+        /// Raised when the display of the model must be built again (display lists, block overlaps):
+        /// the views showing the model repaint it.
+        /// </summary>
+        [field: NonSerialized]
+        public event Action<Model> DisplayInvalidatedEvent;
 
         public Model()
         {
@@ -75,7 +87,22 @@ namespace RalveLin
                 return ownUndo;
             }
         }
+        [NonSerialized]
         private UndoRedoSystem ownUndo;
+
+        /// <summary>
+        /// A model read from a file owns its objects again and hears their changes.
+        /// </summary>
+        [OnDeserialized]
+        private void OnDeserialized(StreamingContext context)
+        {
+            foreach (IGeoObject go in geoObjects)
+            {
+                go.Owner = this;
+                go.WillChangeEvent += OnGeoObjectWillChange;
+                go.DidChangeEvent += OnGeoObjectDidChange;
+            }
+        }
 
         public int Count
         {
@@ -118,6 +145,7 @@ namespace RalveLin
             Undo.AddUndoStep(new ReversibleChange(this, nameof(Remove), toAdd));
             geoObjects.Add(toAdd);
             toAdd.Owner = this;
+            toAdd.WillChangeEvent += OnGeoObjectWillChange;
             toAdd.DidChangeEvent += OnGeoObjectDidChange;
             extent = null;
             GeoObjectAddedEvent?.Invoke(toAdd);
@@ -143,6 +171,7 @@ namespace RalveLin
         {
             if (toRemove == null || !geoObjects.Remove(toRemove)) return;
             Undo.AddUndoStep(new ReversibleChange(this, nameof(Add), toRemove));
+            toRemove.WillChangeEvent -= OnGeoObjectWillChange;
             toRemove.DidChangeEvent -= OnGeoObjectDidChange;
             if (ReferenceEquals(toRemove.Owner, this)) toRemove.Owner = null;
             extent = null;
@@ -183,6 +212,14 @@ namespace RalveLin
                 foreach (IGeoObject go in toModify) go.Modify(m);
             }
             extent = null;
+        }
+
+        /// <summary>
+        /// A change of an object of the model is an undo step (the change restores the old state).
+        /// </summary>
+        private void OnGeoObjectWillChange(IGeoObject sender, GeoObjectChange change)
+        {
+            Undo.AddUndoStep(change);
         }
 
         private void OnGeoObjectDidChange(IGeoObject sender, GeoObjectChange change)
@@ -247,7 +284,8 @@ namespace RalveLin
         /// </summary>
         public void InvalidateDisplayLists()
         {
-            throw new NotImplementedException();
+            extent = null;
+            DisplayInvalidatedEvent?.Invoke(this);
         }
 
         /// <summary>
@@ -258,9 +296,12 @@ namespace RalveLin
             InvalidateDisplayLists();
         }
 
+        /// <summary>
+        /// The overlap display of the block references changed: the views repaint the model.
+        /// </summary>
         public void InvalidateBlockOverlapDisplay()
         {
-            throw new NotImplementedException();
+            DisplayInvalidatedEvent?.Invoke(this);
         }
 
         /// <summary>

@@ -9,7 +9,7 @@ namespace RalveLin
     /// The view of a model through a projection, with its own set of visible layers. A viewport
     /// clone shows the same model in another pane with its own projection.
     /// </summary>
-    public class ModelView : ViewBase, Actions.IActionInputView
+    public partial class ModelView : ViewBase, Actions.IActionInputView
     {
         public delegate void LayerVisibilityChangedDelegate(ModelView sender, Layer layer, bool visible);
 

@@ -18,7 +18,7 @@ namespace RalveLin
     /// widths, line patterns, hatch and dimension styles), undo system and user data.
     /// </summary>
     [Serializable]
-    public class Project : IEnumerable<Model>, IAttributeListContainer
+    public partial class Project : IEnumerable<Model>, IAttributeListContainer
     {
         public delegate void ProjectModifiedDelegate(Project sender);
         public delegate void ProjectSavedDelegate(Project sender);
@@ -203,7 +203,8 @@ namespace RalveLin
         }
 
         /// <summary>
-        /// Adds the layout to the project (undoable).
+        /// Adds the layout to the project (undoable). ViewChangedEvent tells of added and removed
+        /// layouts and model views (without a view object).
         /// </summary>
         public void AddLayout(Layout layout)
         {
@@ -212,6 +213,7 @@ namespace RalveLin
             layout.project = this;
             layouts.Add(layout);
             IsModified = true;
+            ViewChangedEvent?.Invoke(this, null);
         }
 
         public void RemoveLayout(Layout layout)
@@ -219,6 +221,7 @@ namespace RalveLin
             if (!layouts.Remove(layout)) return;
             Undo.AddUndoStep(new ReversibleChange(this, nameof(AddLayout), layout));
             IsModified = true;
+            ViewChangedEvent?.Invoke(this, null);
         }
 
         /// <summary>
@@ -229,6 +232,7 @@ namespace RalveLin
             if (projectedModel == null || projectedModels.Contains(projectedModel)) return;
             projectedModels.Add(projectedModel);
             IsModified = true;
+            ViewChangedEvent?.Invoke(this, null);
         }
 
         public void SetActiveModel(int index)
@@ -632,7 +636,8 @@ namespace RalveLin
             {
                 read = JsonSerialize.FromString(json);
             }
-            catch (SerializationException ex)
+            catch (Exception ex) when (ex is SerializationException || ex is InvalidCastException || ex is ArgumentException || ex is FormatException
+                || ex is KeyNotFoundException || ex is MissingMemberException || ex is InvalidOperationException || ex is TypeLoadException)
             {
                 throw new InvalidDataException(UserInterface.DialogText.Get("図面データを読み込めませんでした。") + " " + ex.Message, ex);
             }

@@ -75,14 +75,57 @@ namespace RalveLin
         /// </summary>
         internal bool IxviToTryRebindSurface(ISurface surface)
         {
-            throw new NotImplementedException();
+            if (surface == null) return false;
+            if (ReferenceEquals(surface, this.surface)) return true;
+            double tol = Math.Max(1e3 * Precision.eps, 1e-6 * curve3D.GetExtent().Size);
+            for (int i = 0; i <= 8; ++i)
+            {
+                GeoPoint p = curve3D.PointAt(i / 8.0);
+                if ((surface.PointAt(surface.PositionOf(p)) | p) > tol) return false;
+            }
+            GeoPoint2D s = surface.PositionOf(curve3D.PointAt(0.5));
+            if (!domain.IsEmpty() && !Surfaces.InBounds(surface, domain, s, 1e-6)) domain = BoundingRect.EmptyBoundingRect; // the old domain does not fit the new surface
+            this.surface = surface;
+            return true;
         }
+        /// <summary>
+        /// The surface the (u,v) belong to.
+        /// </summary>
+        internal ISurface Surface => surface;
+        /// <summary>
+        /// False if the 2D curve runs against its 3D curve.
+        /// </summary>
+        internal bool IsForward => forward;
         /// <summary>
         /// An analytic 2D curve (line, circle ...) with the same points on <paramref name="surface"/>, if there is one.
         /// </summary>
         internal bool TryGetExactPCurveOnSurface(ISurface surface, BoundingRect domain, out ICurve2D exactPCurve)
         {
-            throw new NotImplementedException();
+            exactPCurve = null;
+            if (surface == null || curve3D == null) return false;
+            double tol = Math.Max(1e3 * Precision.eps, 1e-7 * curve3D.GetExtent().Size);
+            if (surface is PlaneSurface plane)
+            {
+                // lines and conics project exactly into the plane
+                if (!(curve3D is Line) && !(curve3D is Ellipse)) return false;
+                for (int i = 0; i <= 8; ++i) if (Math.Abs(plane.GetDistance(curve3D.PointAt(i / 8.0))) > tol) return false;
+                exactPCurve = plane.GetProjectedCurve(curve3D, precision);
+                if (exactPCurve != null && !forward) exactPCurve.Reverse();
+                return exactPCurve != null;
+            }
+            // an iso-line whose (u,v) run linearly with the position: a 2D line
+            ProjectedCurve onSurface = new ProjectedCurve(curve3D, surface, forward, domain, precision);
+            GeoPoint2D a = onSurface.PointAt(0.0), b = onSurface.PointAt(1.0);
+            SurfaceHelper.AdjustPeriodicStartPoint(surface, a, ref b);
+            if ((a | b) < 1e-12) return false; // closed on the surface, a line can't say which way round
+            for (int i = 1; i < 8; ++i)
+            {
+                double t = i / 8.0;
+                GeoPoint2D expected = new GeoPoint2D(a.x + t * (b.x - a.x), a.y + t * (b.y - a.y));
+                if ((surface.PointAt(expected) | onSurface.Curve3D.PointAt(t)) > tol) return false;
+            }
+            exactPCurve = new Line2D(a, b);
+            return true;
         }
 
         public override ICurve2D Clone() => new ProjectedCurve(curve3D, surface, forward, domain, precision);

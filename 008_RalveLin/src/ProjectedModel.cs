@@ -7,6 +7,7 @@ namespace RalveLin
     /// A model as seen through one projection: the model, the projection and the layers that
     /// are visible in that view.
     /// </summary>
+    [System.Serializable]
     public class ProjectedModel
     {
         private readonly HashSet<Layer> visibleLayers = new HashSet<Layer>();

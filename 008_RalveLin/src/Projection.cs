@@ -10,7 +10,7 @@ namespace RalveLin
     /// placement (factor, dx, dy) scales and moves these into window pixels (y down).
     /// </summary>
     [Serializable]
-    public class Projection
+    public partial class Projection
     {
         public enum StandardProjection
         {

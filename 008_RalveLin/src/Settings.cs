@@ -120,6 +120,7 @@ namespace RalveLin
         private static object Unwrap(object value)
         {
             if (value is ColorSetting color) return color.Color.ToArgb();
+            if (value is StringProperty text) return text.Value;
             return value;
         }
 
@@ -148,13 +149,25 @@ namespace RalveLin
                         case double d: writer.WriteNumber(entry.Key, d); break;
                         case float f: writer.WriteNumber(entry.Key, f); break;
                         case string s: writer.WriteString(entry.Key, s); break;
+                        case StringProperty sp: writer.WriteString(entry.Key, sp.Value); break;
                         case Enum e: writer.WriteNumber(entry.Key, Convert.ToInt64(e, CultureInfo.InvariantCulture)); break;
                         case ColorSetting c:
                             writer.WriteStartObject(entry.Key);
                             writer.WriteNumber("Color", c.Color.ToArgb());
                             writer.WriteEndObject();
                             break;
-                        default: break; // values of other kinds are not kept between sessions
+                        case string[] lines:
+                            writer.WriteStartArray(entry.Key);
+                            foreach (string line in lines) writer.WriteStringValue(line);
+                            writer.WriteEndArray();
+                            break;
+                        case null: break;
+                        default:
+                            // lists, styles and the settings objects are kept in the kernel's JSON form
+                            writer.WriteStartObject(entry.Key);
+                            writer.WriteString("Json", JsonSerialize.ToString(value));
+                            writer.WriteEndObject();
+                            break;
                     }
                 }
                 writer.WriteEndObject();
@@ -176,7 +189,29 @@ namespace RalveLin
             foreach (KeyValuePair<string, object> entry in reloaded.entries) globalSettings.entries[entry.Key] = entry.Value;
         }
 
+        /// <summary>
+        /// The typed entries that the program looks up by name and changes in place: colours and the
+        /// auto save folder (as an editable property). A value read from the file is kept.
+        /// </summary>
+        private void AddDefaults()
+        {
+            foreach ((string name, Color color) in new[] { ("Select.HandleColor", Color.Blue), ("Colors.Feedback", Color.Red) })
+            {
+                if (!(GetValue(name) is ColorSetting)) entries[name] = new ColorSetting(name, color);
+            }
+            if (!(GetValue("AutoSave.Folder") is StringProperty))
+                entries["AutoSave.Folder"] = new StringProperty(GetValue("AutoSave.Folder") as string ?? string.Empty, "AutoSave.Folder");
+        }
+
         private static Settings Load()
+        {
+            Settings res = LoadFile();
+            res.AddDefaults();
+            if (res.GetValue(StringTable.LanguageSetting) is string language) StringTable.SetLanguage(language);
+            return res;
+        }
+
+        private static Settings LoadFile()
         {
             Settings res = new Settings();
             if (SettingsGlobalFileName.neverSaveGlobalSettings) return res;
@@ -199,15 +234,20 @@ namespace RalveLin
                                 if (value.TryGetInt32(out int i)) res.entries[property.Name] = i;
                                 else res.entries[property.Name] = value.GetDouble();
                                 break;
+                            case JsonValueKind.Array:
+                                res.entries[property.Name] = value.EnumerateArray().Select(e => e.ValueKind == JsonValueKind.String ? e.GetString() : e.GetRawText()).ToArray();
+                                break;
                             case JsonValueKind.Object:
                                 if (value.TryGetProperty("Color", out JsonElement color) && color.TryGetInt32(out int argb))
                                     res.entries[property.Name] = new ColorSetting(property.Name, Color.FromArgb(argb));
+                                else if (value.TryGetProperty("Json", out JsonElement json) && json.ValueKind == JsonValueKind.String)
+                                    res.entries[property.Name] = JsonSerialize.FromString(json.GetString());
                                 break;
                         }
                     }
                 }
             }
-            catch (Exception ex) when (ex is JsonException || ex is IOException || ex is UnauthorizedAccessException)
+            catch (Exception ex) when (ex is JsonException || ex is IOException || ex is UnauthorizedAccessException || ex is System.Runtime.Serialization.SerializationException)
             {
                 throw new SettingsException("Global settings file " + fileName + " could not be read: " + ex.Message);
             }

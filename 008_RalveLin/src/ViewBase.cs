@@ -121,8 +121,9 @@ namespace RalveLin
             if (Model == null) return res;
             int r = PickRadius;
             Projection.PickArea area = Projection.GetPickSpace(new Rectangle(MousePoint.X - r, MousePoint.Y - r, 2 * r, 2 * r));
-            PickMode candidates = pickMode == PickMode.singleFace ? PickMode.onlyFaces : pickMode;
-            foreach (IGeoObject go in VisibleObjects(candidates == PickMode.onlyFaces))
+            bool faces = pickMode == PickMode.onlyFaces || pickMode == PickMode.singleFace;
+            bool edges = pickMode == PickMode.onlyEdges || pickMode == PickMode.singleEdge;
+            foreach (IGeoObject go in edges ? VisibleEdgeCurves() : VisibleObjects(faces))
             {
                 if (go.HitTest(area, false)) res.Add(go);
             }
@@ -151,6 +152,19 @@ namespace RalveLin
                 if (faces && go is Solid solid) foreach (Face f in solid.Faces) yield return f;
                 else if (faces && go is Shell shell) foreach (Face f in shell.Faces) yield return f;
                 else yield return go;
+            }
+        }
+
+        /// <summary>The curves of the edges of the shown solids and shells (their owner is the edge).</summary>
+        private System.Collections.Generic.IEnumerable<IGeoObject> VisibleEdgeCurves()
+        {
+            foreach (IGeoObject go in VisibleObjects(false))
+            {
+                Edge[] edges = go is Solid solid ? solid.Edges : go is Shell shell ? shell.Edges : new Edge[0];
+                foreach (Edge edge in edges)
+                {
+                    if (edge.Curve3D is IGeoObject curve) yield return curve;
+                }
             }
         }
 
@@ -246,24 +260,60 @@ namespace RalveLin
 
         public virtual void OnSizeChanged(Rectangle oldRectangle) { }
 
+        private System.Drawing.Point? panStart;
+
+        /// <summary>The middle button drags (pans) the view; everything goes to the active action too.</summary>
         public virtual void OnMouseDown(Substitutes.MouseEventArgs e)
         {
+            if (e.Button == Substitutes.MouseButtons.Middle) panStart = new System.Drawing.Point(e.X, e.Y);
             Canvas?.Frame?.ActiveAction?.OnMouseDown(e, this);
         }
 
         public virtual void OnMouseMove(Substitutes.MouseEventArgs e)
         {
+            if (panStart.HasValue)
+            {
+                Scroll(e.X - panStart.Value.X, e.Y - panStart.Value.Y);
+                panStart = new System.Drawing.Point(e.X, e.Y);
+            }
             Canvas?.Frame?.ActiveAction?.OnMouseMove(e, this);
         }
 
         public virtual void OnMouseUp(Substitutes.MouseEventArgs e)
         {
+            if (e.Button == Substitutes.MouseButtons.Middle) panStart = null;
             Canvas?.Frame?.ActiveAction?.OnMouseUp(e, this);
         }
 
+        /// <summary>The wheel zooms about the mouse position (one notch: factor 1.2); the active action sees it too.</summary>
         public virtual void OnMouseWheel(Substitutes.MouseEventArgs e)
         {
+            if (e.Delta != 0) ZoomAt(new System.Drawing.Point(e.X, e.Y), Math.Pow(1.2, e.Delta / 120.0));
             Canvas?.Frame?.ActiveAction?.OnMouseWheel(e, this);
+        }
+
+        /// <summary>Moves the picture by (<paramref name="dx"/>, <paramref name="dy"/>) pixels.</summary>
+        public void Scroll(double dx, double dy)
+        {
+            Projection.GetPlacement(out double f, out double x, out double y);
+            Projection.SetPlacement(f, x + dx, y + dy);
+            InvalidateAll();
+        }
+
+        /// <summary>Enlarges the picture by <paramref name="factor"/>, keeping the world point under <paramref name="center"/> in place.</summary>
+        public void ZoomAt(System.Drawing.Point center, double factor)
+        {
+            if (factor <= 0.0 || !double.IsFinite(factor)) return;
+            Projection.GetPlacement(out double f, out double x, out double y);
+            Projection.SetPlacement(f * factor, center.X - (center.X - x) * factor, center.Y - (center.Y - y) * factor);
+            InvalidateAll();
+        }
+
+        /// <summary>Shows the window rectangle <paramref name="rect"/> (pixels) as large as possible.</summary>
+        public void ZoomToWindowRect(Rectangle rect)
+        {
+            if (rect.Width <= 0 || rect.Height <= 0) return;
+            ZoomToRect(Projection.BoundingRectWorld2d(rect.Left, rect.Right, rect.Bottom, rect.Top), 1.0);
         }
 
         public virtual void OnMouseLeave(EventArgs e)

@@ -10,7 +10,7 @@ namespace RalveLin.Actions
     /// Base of everything that handles the mouse in the views: the frame keeps a stack of
     /// actions; the topmost gets the mouse and keyboard input and the menu commands.
     /// </summary>
-    public abstract class Action : ICommandHandler
+    public abstract partial class Action : ICommandHandler
     {
         private readonly ActionFeedBack feedBack = new ActionFeedBack();
         private IFrame frame;

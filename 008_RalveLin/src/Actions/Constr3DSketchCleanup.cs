@@ -15,9 +15,37 @@ namespace RalveLin.Actions
         }
 
         /// <summary>Removes the original curve (or the model curves the path was made from) from its owner.</summary>
+        /// <remarks>Only when <see cref="DeleteAfterSolidCreated"/>. A path assembled from several model curves has no
+        /// original; its pieces are the curves of the active model that run like one of its sub-curves.</remarks>
         public static void RemoveOriginal(IFrame frame, IGeoObject original, IGeoObjectOwner owner, Path createdFromModel)
         {
-            throw new NotImplementedException();
+            if (!DeleteAfterSolidCreated(frame)) return;
+            if (original != null && owner != null)
+            {
+                owner.Remove(original);
+                return;
+            }
+            Model model = frame.ActiveView?.Model ?? frame.Project?.GetActiveModel();
+            if (createdFromModel == null || model == null) return;
+            foreach (ICurve piece in createdFromModel.Curves)
+            {
+                foreach (IGeoObject go in model.AllObjects)
+                {
+                    if (go is ICurve curve && SameCurve(curve, piece))
+                    {
+                        model.Remove(go);
+                        break;
+                    }
+                }
+            }
+        }
+
+        /// <summary>True if both curves have the same ends (in either direction), the same middle point and length.</summary>
+        private static bool SameCurve(ICurve a, ICurve b)
+        {
+            bool sameEnds = Precision.IsEqual(a.StartPoint, b.StartPoint) && Precision.IsEqual(a.EndPoint, b.EndPoint)
+                || Precision.IsEqual(a.StartPoint, b.EndPoint) && Precision.IsEqual(a.EndPoint, b.StartPoint);
+            return sameEnds && Math.Abs(a.Length - b.Length) < Precision.eps * Math.Max(1.0, a.Length) && Precision.IsEqual(a.PointAt(0.5), b.PointAt(0.5));
         }
     }
 }

@@ -69,6 +69,22 @@ namespace RalveLin.Actions
             }
 
             internal override string ValueText => Value.ToString();
+
+            /// <summary>A typed angle fixes the input like a click.</summary>
+            internal override UserInterface.IPropertyEntry GetPropertyEntry()
+            {
+                return new UserInterface.AngleProperty(constructAction?.Frame, resourceId)
+                {
+                    LabelText = LabelText,
+                    ReadOnly = ReadOnly,
+                    OnGetValue = () => Value,
+                    OnSetValue = a =>
+                    {
+                        if (SetAngle(a)) Fixed = true;
+                        constructAction?.KeyboardInputDone(this);
+                    }
+                };
+            }
         }
     }
 }

@@ -37,6 +37,14 @@ namespace RalveLin.Actions
                 SetBooleanEvent?.Invoke(val);
             }
 
+            internal override UserInterface.IPropertyEntry GetPropertyEntry()
+            {
+                UserInterface.BooleanProperty res = new UserInterface.BooleanProperty(resourceId, resourceIdValues) { LabelText = LabelText, ReadOnly = ReadOnly };
+                res.GetBooleanEvent += () => Value;
+                res.SetBooleanEvent += ForceValue;
+                return res;
+            }
+
             internal override string ValueText
             {
                 get

@@ -52,6 +52,16 @@ namespace RalveLin.Actions
             }
 
             internal override string ValueText => Value.ToString(CultureInfo.CurrentCulture);
+
+            /// <summary>A typed number fixes the input like a click.</summary>
+            internal override UserInterface.IPropertyEntry GetPropertyEntry()
+            {
+                return new UserInterface.DoubleProperty(() => Value, d =>
+                {
+                    if (SetValue(d)) Fixed = true;
+                    constructAction?.KeyboardInputDone(this);
+                }, constructAction?.Frame, resourceId) { LabelText = LabelText, ReadOnly = ReadOnly, DecimalDigits = 4 };
+            }
         }
     }
 }

@@ -69,6 +69,22 @@ namespace RalveLin.Actions
             }
 
             internal override string ValueText => Value.ToString();
+
+            /// <summary>Typed coordinates fix the point like a click.</summary>
+            internal override UserInterface.IPropertyEntry GetPropertyEntry()
+            {
+                return new UserInterface.GeoPointProperty(constructAction?.Frame, resourceId)
+                {
+                    LabelText = LabelText,
+                    ReadOnly = ReadOnly,
+                    OnGetValue = () => Value,
+                    OnSetValue = p =>
+                    {
+                        if (SetPoint(p, SnapPointFinder.DidSnapModes.KeyboardInput)) Fixed = true;
+                        constructAction?.KeyboardInputDone(this);
+                    }
+                };
+            }
         }
     }
 }

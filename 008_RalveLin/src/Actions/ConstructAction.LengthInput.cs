@@ -63,6 +63,23 @@ namespace RalveLin.Actions
             }
 
             internal override string ValueText => Value.ToString(CultureInfo.CurrentCulture);
+
+            /// <summary>A typed length fixes the input like a click.</summary>
+            internal override UserInterface.IPropertyEntry GetPropertyEntry()
+            {
+                return new UserInterface.LengthProperty(constructAction?.Frame, resourceId)
+                {
+                    LabelText = LabelText,
+                    ReadOnly = ReadOnly,
+                    DeferUpdate = DeferUpdate,
+                    OnGetValue = () => Value,
+                    OnSetValue = l =>
+                    {
+                        if (SetLength(l)) Fixed = true;
+                        constructAction?.KeyboardInputDone(this);
+                    }
+                };
+            }
         }
     }
 }

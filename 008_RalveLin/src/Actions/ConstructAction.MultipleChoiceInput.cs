@@ -49,6 +49,13 @@ namespace RalveLin.Actions
 
             internal override string ValueText => Value >= 0 && Value < choices.Length ? choices[Value] : string.Empty;
 
+            internal override UserInterface.IPropertyEntry GetPropertyEntry()
+            {
+                UserInterface.MultipleChoiceProperty res = new UserInterface.MultipleChoiceProperty(resourceId, choices, ValueText) { LabelText = LabelText, ReadOnly = ReadOnly };
+                res.ValueChangedEvent += (sender, newValue) => ForceValue(res.ChoiceIndex(newValue as string));
+                return res;
+            }
+
             private static string[] SplitValues(string values)
             {
                 if (string.IsNullOrEmpty(values)) return new string[0];

@@ -38,6 +38,21 @@ namespace RalveLin.Actions
             }
 
             internal override string ValueText => Content ?? string.Empty;
+
+            internal override UserInterface.IPropertyEntry GetPropertyEntry()
+            {
+                return new UserInterface.StringProperty(Content, resourceId)
+                {
+                    LabelText = LabelText,
+                    ReadOnly = ReadOnly,
+                    OnGetValue = () => Content,
+                    OnSetValue = s =>
+                    {
+                        ForceValue(s);
+                        constructAction?.KeyboardInputDone(this);
+                    }
+                };
+            }
         }
     }
 }

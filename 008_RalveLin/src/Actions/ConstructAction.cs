@@ -139,12 +139,70 @@ namespace RalveLin.Actions
         public override void OnSetAction()
         {
             if (showActiveObject && activeObject != null) FeedBack.Add(activeObject);
+            ShowInputs();
             if (currentIndex < 0) SetFocusToNext(0);
         }
 
         public override void OnRemoveAction()
         {
+            HideInputs();
             base.OnRemoveAction();
+            RaiseActionDone();
+        }
+
+        /// <summary>The page of the properties explorer that shows the inputs of the running construct action.</summary>
+        public const string InputPageTitle = "Action";
+
+        private UserInterface.IPropertyPage inputPage;
+        private readonly Dictionary<InputObject, IPropertyEntry> inputEntries = new Dictionary<InputObject, IPropertyEntry>();
+
+        /// <summary>Puts an entry for every input on the action page of the properties explorer (if the frame has one).</summary>
+        private void ShowInputs()
+        {
+            IControlCenter controlCenter = Frame?.ControlCenter;
+            if (controlCenter == null) return;
+            HideInputs();
+            inputPage = controlCenter.AddPropertyPage(InputPageTitle, 0);
+            inputPage.Clear();
+            foreach (InputObject input in inputDefinitions)
+            {
+                IPropertyEntry entry = input.GetPropertyEntry();
+                if (entry == null) continue;
+                inputEntries[input] = entry;
+                inputPage.Add(entry, input is InputContainer container && container.IsOpen);
+            }
+            if (ChangeTabInControlCenter) controlCenter.ShowPropertyPage(InputPageTitle);
+        }
+
+        private void HideInputs()
+        {
+            inputPage?.Clear();
+            inputPage = null;
+            inputEntries.Clear();
+        }
+
+        /// <summary>Shows the value of <paramref name="input"/> again (after the mouse changed it).</summary>
+        private void RefreshInput(InputObject input)
+        {
+            if (input != null && inputEntries.TryGetValue(input, out IPropertyEntry entry)) entry.Refresh();
+        }
+
+        /// <summary>Called by the frame after the action started: when every required input was already given (from the
+        /// selection), nothing is left to ask and the action finishes at once.</summary>
+        internal void FinishIfAllInputsGiven()
+        {
+            bool anyRequired = inputDefinitions.Any(input => !input.Optional && !input.ReadOnly && !(input is InputContainer));
+            if (anyRequired && IsActive && inputDefinitions.All(input => input.Fixed || input.Optional || input.ReadOnly || input is InputContainer)) AdvanceOrFinish();
+        }
+
+        /// <summary>A value was typed into the entry of <paramref name="input"/>: when that fixed it, the action goes on as after a click.</summary>
+        internal void KeyboardInputDone(InputObject input)
+        {
+            RefreshInput(input);
+            if (!input.Fixed || !IsActive) return;
+            int index = Array.IndexOf(inputDefinitions, input);
+            if (index >= 0) SetCurrentIndex(index);
+            AdvanceOrFinish();
         }
 
         /// <summary>Gives the focus to <paramref name="input"/>.</summary>
@@ -221,7 +279,9 @@ namespace RalveLin.Actions
         public override void OnMouseMove(Substitutes.MouseEventArgs e, IView vw)
         {
             if (!RememberMouse(e, vw)) return;
-            MouseInputTarget()?.OnMouse(e, false, vw);
+            InputObject target = MouseInputTarget();
+            target?.OnMouse(e, false, vw);
+            RefreshInput(target);
         }
 
         public override void OnMouseUp(Substitutes.MouseEventArgs e, IView vw)
@@ -231,6 +291,7 @@ namespace RalveLin.Actions
             InputObject target = MouseInputTarget();
             if (target == null) return;
             target.OnMouse(e, true, vw);
+            RefreshInput(target);
             if (target.Fixed) AdvanceOrFinish();
         }
 
@@ -297,19 +358,38 @@ namespace RalveLin.Actions
         /// <summary>True if a neighbour face of <paramref name="face"/> lies in the same plane.</summary>
         protected bool HasCoplanarAdjacentFace(Face face)
         {
-            throw new NotImplementedException();
+            if (face == null || !face.TryGetPlanarPlane(Precision.eps * 100.0, out Plane plane)) return false;
+            foreach (Edge edge in face.AllEdges)
+            {
+                Face other = edge.OtherFace(face);
+                if (other == null || ReferenceEquals(other, face) || !other.TryGetPlanarPlane(Precision.eps * 100.0, out Plane otherPlane)) continue;
+                if (Precision.SameDirection(plane.Normal, otherPlane.Normal, true) && Math.Abs(plane.Distance(otherPlane.Location)) < Precision.eps * 100.0) return true;
+            }
+            return false;
         }
 
         /// <summary>A face in <paramref name="plane"/> with the outline of <paramref name="face"/>, to be extruded.</summary>
         protected bool TryMakePlanarExtrusionFace(Face face, Plane plane, out Face extrusionFace)
         {
-            throw new NotImplementedException();
+            extrusionFace = null;
+            if (face == null) return false;
+            ICurve[] outline = face.OutlineEdges.Select(edge => edge.Curve3D).Where(curve => curve != null).Select(curve => curve.Clone()).ToArray();
+            if (outline.Length == 0) return false;
+            extrusionFace = Face.MakeFace(new PlaneSurface(plane), outline);
+            return extrusionFace != null;
         }
 
         /// <summary>Subtracts <paramref name="tool"/> from <paramref name="solid"/> at the selected face, keeping the given faces.</summary>
+        /// <remarks>The result must be one solid. The faces of <paramref name="keepFaceIndices"/> only touch the tool
+        /// tangentially, so the subtraction leaves them; they need no further work here.</remarks>
         protected bool TryBuildSelectedFaceCavitySubtract(Solid solid, int selectedFaceIndex, Solid tool, int[] keepFaceIndices, out Solid result)
         {
-            throw new NotImplementedException();
+            result = null;
+            if (solid == null || tool == null || selectedFaceIndex < 0 || selectedFaceIndex >= solid.Shells[0].Faces.Length) return false;
+            Solid[] parts = Solid.Subtract(solid, tool);
+            if (parts == null || parts.Length != 1) return false;
+            result = parts[0];
+            return true;
         }
 
         private bool RememberMouse(Substitutes.MouseEventArgs e, IView vw)
@@ -325,12 +405,20 @@ namespace RalveLin.Actions
             return true;
         }
 
+        /// <summary>The input the mouse gives its value to: the current one (or where it forwards the mouse to) if it takes the
+        /// mouse, else the next open input that does (an input that is only typed keeps the focus meanwhile).</summary>
         private InputObject MouseInputTarget()
         {
             InputObject current = CurrentInput as InputObject;
             if (current == null) return null;
             if (current.ForwardMouseInputTo != null) current = current.ForwardMouseInputTo;
-            return current.AcceptsMouseInput ? current : null;
+            if (current.AcceptsMouseInput) return current;
+            for (int i = 0; i < inputDefinitions.Length; i++)
+            {
+                InputObject next = inputDefinitions[(currentIndex + 1 + i) % inputDefinitions.Length];
+                if (!next.Fixed && next.AcceptsMouseInput && !(next is InputContainer)) return next;
+            }
+            return null;
         }
 
         private void SetCurrentIndex(int index)

@@ -69,32 +69,69 @@ namespace RalveLin.Actions
             SetSelectedObjects(new GeoObjectList());
         }
 
+        private System.Drawing.Point? dragStart;
+
+        /// <summary>Dragging with the left button selects by a rectangle (see <see cref="OnMouseUp"/>).</summary>
         public override void OnMouseDown(Substitutes.MouseEventArgs e, IView vw)
         {
-            Filter(MouseAction.Down, e, vw);
+            if (Filter(MouseAction.Down, e, vw)) return;
+            if (e.Button == Substitutes.MouseButtons.Left) dragStart = new System.Drawing.Point(e.X, e.Y);
         }
 
         public override void OnMouseMove(Substitutes.MouseEventArgs e, IView vw)
         {
-            Filter(MouseAction.Move, e, vw);
+            if (Filter(MouseAction.Move, e, vw)) return;
+            if (dragStart.HasValue && IsDrag(e)) vw.Canvas?.SetRubberBand(DragRectangle(e), e.X < dragStart.Value.X);
         }
 
+        private bool IsDrag(Substitutes.MouseEventArgs e) => dragStart.HasValue && (Math.Abs(e.X - dragStart.Value.X) > 3 || Math.Abs(e.Y - dragStart.Value.Y) > 3);
+
+        private Rectangle DragRectangle(Substitutes.MouseEventArgs e)
+        {
+            return Rectangle.FromLTRB(Math.Min(dragStart.Value.X, e.X), Math.Min(dragStart.Value.Y, e.Y), Math.Max(dragStart.Value.X, e.X), Math.Max(dragStart.Value.Y, e.Y));
+        }
+
+        /// <summary>A click selects the object under the mouse; a rectangle dragged to the right selects what lies inside it,
+        /// dragged to the left what it touches. Shift or Control add to (or toggle in) the selection.</summary>
         public override void OnMouseUp(Substitutes.MouseEventArgs e, IView vw)
         {
+            bool drag = IsDrag(e);
+            Rectangle band = drag ? DragRectangle(e) : Rectangle.Empty;
+            bool crossing = drag && e.X < dragStart.Value.X;
+            dragStart = null;
+            if (drag) vw.Canvas?.ClearRubberBand();
             if (Filter(MouseAction.Up, e, vw) || e.Button != Substitutes.MouseButtons.Left) return;
-            GeoObjectList picked = vw.PickObjects(new System.Drawing.Point(e.X, e.Y), PickMode);
+            GeoObjectList picked = drag ? InRectangle(vw, band, crossing) : vw.PickObjects(new System.Drawing.Point(e.X, e.Y), PickMode);
             Substitutes.Keys modifiers = Frame?.UIService != null ? Frame.UIService.ModifierKeys : Substitutes.Keys.None;
+            if (!drag && picked.Count > 1) picked = new GeoObjectList(picked[0]);
             if ((modifiers & (Substitutes.Keys.Shift | Substitutes.Keys.Control)) == 0)
             {
-                SetSelectedObjects(picked.Count > 0 ? new GeoObjectList(picked[0]) : new GeoObjectList());
+                SetSelectedObjects(picked);
                 return;
             }
             if (picked.Count == 0) return;
             GeoObjectList res = new GeoObjectList();
             foreach (IGeoObject go in selectedObjects) res.Add(go);
-            if (res.Contains(picked[0])) res.Remove(picked[0]);
-            else res.Add(picked[0]);
+            foreach (IGeoObject go in picked)
+            {
+                if (res.Contains(go)) res.Remove(go);
+                else res.Add(go);
+            }
             SetSelectedObjects(res);
+        }
+
+        /// <summary>The shown objects of the view's model inside (or, crossing, touching) the window rectangle.</summary>
+        private static GeoObjectList InRectangle(IView vw, Rectangle band, bool crossing)
+        {
+            GeoObjectList res = new GeoObjectList();
+            if (vw.Model == null) return res;
+            Projection.PickArea area = vw.Projection.GetPickSpace(band);
+            foreach (IGeoObject go in vw.Model)
+            {
+                if (!go.IsVisible || (go.Layer != null && !vw.IsLayerVisible(go.Layer))) continue;
+                if (go.HitTest(area, !crossing)) res.Add(go);
+            }
+            return res;
         }
 
         public override void OnMouseLeave(EventArgs e, IView vw)

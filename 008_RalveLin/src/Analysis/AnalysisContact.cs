@@ -3,7 +3,7 @@ namespace RalveLin.Analysis;
 /// <summary>
 /// A contact (joint face) between two bodies of an assembly, found before meshing.
 /// </summary>
-public sealed class AnalysisContact
+public sealed partial class AnalysisContact
 {
     /// <summary>The boundary group of the contact faces.</summary>
     public int Group { get; set; }

@@ -8,7 +8,7 @@ namespace RalveLin.Analysis;
 /// Units: E in N/mm² (MPa), density in kg/m³, conductivity in W/(m·K), specific heat in
 /// J/(kg·K), expansion in 10⁻⁶/K.
 /// </summary>
-public sealed class AnalysisMaterial
+public sealed partial class AnalysisMaterial
 {
     public string Id { get; set; } = "";
     public string Name { get; set; } = "";

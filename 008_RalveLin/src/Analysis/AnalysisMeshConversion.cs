@@ -6,7 +6,7 @@ namespace RalveLin.Analysis;
 /// <summary>
 /// Turns a linear mesh from the mesher into the quadratic mesh the solver uses.
 /// </summary>
-public static class AnalysisMeshConversion
+public static partial class AnalysisMeshConversion
 {
     public static AnalysisMesh Convert(int dimension, double[][] points, int[][] elements, AnalysisBoundary[] boundaries, bool pairRectangles)
     {

@@ -4,7 +4,7 @@ namespace RalveLin.Analysis;
 /// The result of a member analysis: per node the displacements and reactions, per member the end
 /// forces, the relative residual of the equilibrium and a summary line.
 /// </summary>
-public sealed class MemberResult
+public sealed partial class MemberResult
 {
     public double[][] Displacements { get; set; } = [];
     public double[][] Reactions { get; set; } = [];

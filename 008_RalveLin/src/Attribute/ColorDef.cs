@@ -18,6 +18,7 @@ namespace RalveLin.Attribute
             fromLayer,
             fromStyle,
             Invalid,
+            System, ColorNumber,
             FromParent = fromParent,
             ByLayer = fromLayer
         }

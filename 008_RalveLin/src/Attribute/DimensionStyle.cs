@@ -8,7 +8,7 @@ namespace RalveLin.Attribute
     /// dimensions that use it.
     /// </summary>
     [Serializable]
-    public class DimensionStyle : INamedAttribute, ISerializable
+    public partial class DimensionStyle : INamedAttribute, ISerializable
     {
         /// <summary>The terminal symbol at the ends of the dimension line.</summary>
         public enum ESymbol

@@ -32,6 +32,35 @@ namespace RalveLin.GeoObject
         public int PoleCount => poles.Length;
         public bool HasWeights => weights != null;
         public override bool IsClosed => periodic || base.IsClosed;
+        /// <summary>
+        /// A clamped spline starts at its first pole: setting the start point moves that pole; otherwise the curve is trimmed
+        /// (or extended) to the point.
+        /// </summary>
+        public override GeoPoint StartPoint
+        {
+            get => PointAt(0.0);
+            set
+            {
+                if (periodic || startParam != KnotStart || multiplicities[0] != degree + 1) { base.StartPoint = value; return; }
+                GeoPoint[] p = Poles;
+                p[0] = value;
+                SetData(degree, p, weights, knots, multiplicities, false, startParam, endParam);
+            }
+        }
+        /// <summary>
+        /// Like StartPoint with the last pole.
+        /// </summary>
+        public override GeoPoint EndPoint
+        {
+            get => PointAt(1.0);
+            set
+            {
+                if (periodic || endParam != KnotEnd || multiplicities[multiplicities.Length - 1] != degree + 1) { base.EndPoint = value; return; }
+                GeoPoint[] p = Poles;
+                p[p.Length - 1] = value;
+                SetData(degree, p, weights, knots, multiplicities, false, startParam, endParam);
+            }
+        }
 
         public bool SetData(int degree, GeoPoint[] poles, double[] weights, double[] knots, int[] multiplicities, bool periodic)
         {
@@ -274,7 +303,8 @@ namespace RalveLin.GeoObject
             double u = PositionToParameter(position);
             int n = poles.Length;
             int span = degree;
-            while (span < n - 1 && u >= fk[span + 1]) ++span;
+            int lastSpan = periodic ? fk.Length - degree - 2 : n - 1; // a periodic spline has a span for every flat knot interval of its range
+            while (span < lastSpan && u >= fk[span + 1]) ++span;
             double[] x = new double[degree + 1], y = new double[degree + 1], z = new double[degree + 1], w = new double[degree + 1];
             for (int j = 0; j <= degree; ++j)
             {
@@ -322,7 +352,22 @@ namespace RalveLin.GeoObject
         /// </summary>
         private void SplitAtParameter(double u, out double[] leftKnots, out double[][] leftPoles, out double[] rightKnots, out double[][] rightPoles)
         {
-            if (periodic) throw new NotImplementedException();
+            if (periodic)
+            {
+                // the same curve as an open spline: the poles repeated cyclically, one per flat knot interval
+                int count = FlatKnots.Length - degree - 1;
+                GeoPoint[] open = new GeoPoint[count];
+                double[] ow = weights == null ? null : new double[count];
+                for (int i = 0; i < count; ++i)
+                {
+                    open[i] = poles[i % poles.Length];
+                    if (ow != null) ow[i] = weights[i % poles.Length];
+                }
+                BSpline unwrapped = Construct();
+                if (!unwrapped.SetData(degree, open, ow, knots, multiplicities, false, startParam, endParam)) throw new InvalidOperationException("periodic spline without enough knots");
+                unwrapped.SplitAtParameter(u, out leftKnots, out leftPoles, out rightKnots, out rightPoles);
+                return;
+            }
             List<double> knotList = new List<double>(FlatKnots);
             List<double[]> pw = new List<double[]>();
             for (int i = 0; i < poles.Length; ++i)

@@ -11,7 +11,7 @@ namespace RalveLin.GeoObject
     /// definitions and, for dynamic blocks, the state of the dynamic parameters.
     /// </summary>
     [Serializable]
-    public class BlockRef : IGeoObjectImpl, IColorDef, ILineWidth, ILinePattern
+    public partial class BlockRef : IGeoObjectImpl, IColorDef, ILineWidth, ILinePattern
     {
         private Block referencedBlock;
         private ModOp insertion = ModOp.Identity;

@@ -161,7 +161,31 @@ namespace RalveLin.GeoObject
                 res.CopyAttributes(l1);
                 return res;
             }
-            throw new NotImplementedException();
+            if (curve1 is Ellipse e1 && curve2 is Ellipse e2)
+            {
+                // two arcs of the same ellipse, one continuing the other: one arc with both sweeps
+                Ellipse a = (Ellipse)e1.Clone(), b = (Ellipse)e2.Clone();
+                if ((a.EndPoint | b.StartPoint) < precision) { }
+                else if ((a.EndPoint | b.EndPoint) < precision) b.Reverse();
+                else if ((a.StartPoint | b.EndPoint) < precision) { Ellipse t = a; a = b; b = t; }
+                else if ((a.StartPoint | b.StartPoint) < precision) a.Reverse();
+                else return null;
+                if ((a.Center | b.Center) > precision || Math.Abs(a.MajorRadius - b.MajorRadius) > precision || Math.Abs(a.MinorRadius - b.MinorRadius) > precision) return null;
+                Ellipse full = Ellipse.Construct();
+                full.SetEllipseCenterAxis(a.Center, a.MajorAxis, a.MinorAxis);
+                for (int i = 0; i <= 8; ++i) if (full.DistanceTo(b.PointAt(i / 8.0)) > precision) return null;
+                if ((a.DirectionAt(1.0) * b.DirectionAt(0.0)) <= 0.0) return null; // turning back
+                double sweep = Math.Abs(a.SweepParameter) + Math.Abs(b.SweepParameter);
+                if (sweep > 2.0 * Math.PI + 1e-9) return null;
+                a.Trim(0.0, sweep / Math.Abs(a.SweepParameter));
+                a.CopyAttributes(e1);
+                return a;
+            }
+            // other curves: a path of the two
+            Path path = Path.FromSegments(new ICurve[] { curve1, curve2 }, true);
+            if (path == null) return null;
+            path.CopyAttributes(curve1);
+            return path;
         }
         /// <summary>
         /// True if every point of <paramref name="curve"/> lies on <paramref name="other"/> within <paramref name="precision"/>.

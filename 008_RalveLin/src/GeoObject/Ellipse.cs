@@ -198,6 +198,14 @@ namespace RalveLin.GeoObject
             e2.Trim(position, 1.0);
             return new ICurve[] { e1, e2 };
         }
+        /// <summary>
+        /// The snap points of a curve and the center.
+        /// </summary>
+        public override void FindSnapPoint(SnapPointFinder spf)
+        {
+            base.FindSnapPoint(spf);
+            if (spf.Accept(this) && spf.SnapToObjectCenter) spf.Check(center, this, SnapPointFinder.DidSnapModes.DidSnapCenter);
+        }
         public override IGeoObject Clone()
         {
             Ellipse res = Construct();

@@ -1219,7 +1219,22 @@ namespace RalveLin.GeoObject
             }
             List<int> triangles = tri.Select(i => map[i]).ToList();
             List<GeoPoint> p3d = uv.Select(x => surface.PointAt(x)).ToList();
-            if (!(surface is PlaneSurface)) RefineTriangles(uv, p3d, triangles, precision);
+            // the Delaunay flips use the (u,v) system scaled to the mean lengths of the derivatives
+            BoundingRect dom = BoundingRect.EmptyBoundingRect;
+            foreach (GeoPoint2D p in uv) dom.MinMax(p);
+            double su = 0.0, sv = 0.0;
+            for (int i = 0; i < 3; i++)
+            {
+                for (int j = 0; j < 3; j++)
+                {
+                    GeoPoint2D s = new GeoPoint2D(dom.Left + (i + 0.5) * dom.Width / 3.0, dom.Bottom + (j + 0.5) * dom.Height / 3.0);
+                    su += surface.UDirection(s).Length;
+                    sv += surface.VDirection(s).Length;
+                }
+            }
+            if (!(su > 0.0) || !(sv > 0.0) || double.IsInfinity(su) || double.IsInfinity(sv)) su = sv = 1.0;
+            DelaunayFlips(uv, triangles, su, sv);
+            if (!(surface is PlaneSurface)) RefineTriangles(uv, p3d, triangles, precision, su, sv);
             uvPoints = uv.ToArray();
             points = p3d.ToArray();
             indices = triangles.ToArray();
@@ -1228,7 +1243,7 @@ namespace RalveLin.GeoObject
         /// Splits the triangles at the midpoints of the edges that deviate from the surface by more than precision
         /// (and at the longest edge of triangles whose center deviates), keeping neighbouring triangles connected.
         /// </summary>
-        private void RefineTriangles(List<GeoPoint2D> uv, List<GeoPoint> p3d, List<int> triangles, double precision)
+        private void RefineTriangles(List<GeoPoint2D> uv, List<GeoPoint> p3d, List<int> triangles, double precision, double su, double sv)
         {
             for (int pass = 0; pass < 16 && triangles.Count < 600000; pass++)
             {
@@ -1306,6 +1321,90 @@ namespace RalveLin.GeoObject
                 }
                 triangles.Clear();
                 triangles.AddRange(refined);
+                DelaunayFlips(uv, triangles, su, sv);
+            }
+        }
+        /// <summary>
+        /// Flips the inner edges of the triangulation until every pair of neighbouring triangles is Delaunay in the
+        /// (u,v) system scaled by su and sv (removes the long thin triangles that misrepresent curved surfaces).
+        /// </summary>
+        private static void DelaunayFlips(List<GeoPoint2D> uv, List<int> triangles, double su, double sv)
+        {
+            long Key(int a, int b) => a < b ? ((long)a << 32) | (uint)b : ((long)b << 32) | (uint)a;
+            Dictionary<long, List<int>> edgeTriangles = new Dictionary<long, List<int>>();
+            void AddEdge(int a, int b, int t)
+            {
+                long k = Key(a, b);
+                if (!edgeTriangles.TryGetValue(k, out List<int> l)) edgeTriangles[k] = l = new List<int>(2);
+                l.Add(t);
+            }
+            void RemoveEdge(int a, int b, int t)
+            {
+                if (edgeTriangles.TryGetValue(Key(a, b), out List<int> l)) l.Remove(t);
+            }
+            int count = triangles.Count / 3;
+            for (int t = 0; t < count; t++)
+            {
+                AddEdge(triangles[3 * t], triangles[3 * t + 1], t);
+                AddEdge(triangles[3 * t + 1], triangles[3 * t + 2], t);
+                AddEdge(triangles[3 * t + 2], triangles[3 * t], t);
+            }
+            GeoPoint2D S(int i) => new GeoPoint2D(uv[i].x * su, uv[i].y * sv);
+            Queue<long> queue = new Queue<long>(edgeTriangles.Keys);
+            HashSet<long> queued = new HashSet<long>(edgeTriangles.Keys);
+            long guard = Math.Min(20L * count + (long)count * count / 2 + 1000, 20000000L);
+            while (queue.Count > 0 && guard-- > 0)
+            {
+                long k = queue.Dequeue();
+                queued.Remove(k);
+                if (!edgeTriangles.TryGetValue(k, out List<int> l) || l.Count != 2) continue;
+                int t1 = l[0], t2 = l[1];
+                int ea = (int)(k >> 32), eb = (int)(k & 0xffffffff);
+                // orient: t1 = (a,b,c) contains the directed edge a->b
+                int a = -1, b = -1, c = -1;
+                for (int i = 0; i < 3; i++)
+                {
+                    int p = triangles[3 * t1 + i], q = triangles[3 * t1 + (i + 1) % 3];
+                    if ((p == ea && q == eb) || (p == eb && q == ea))
+                    {
+                        a = p;
+                        b = q;
+                        c = triangles[3 * t1 + (i + 2) % 3];
+                    }
+                }
+                int d = -1;
+                for (int i = 0; i < 3; i++)
+                {
+                    int p = triangles[3 * t2 + i];
+                    if (p != a && p != b) d = p;
+                }
+                if (a < 0 || d < 0 || d == c) continue;
+                GeoPoint2D pa = S(a), pb = S(b), pc = S(c), pd = S(d);
+                // d inside the circumcircle of (a,b,c)?
+                double adx = pa.x - pd.x, ady = pa.y - pd.y, bdx = pb.x - pd.x, bdy = pb.y - pd.y, cdx = pc.x - pd.x, cdy = pc.y - pd.y;
+                double det = (adx * adx + ady * ady) * (bdx * cdy - cdx * bdy) - (bdx * bdx + bdy * bdy) * (adx * cdy - cdx * ady) + (cdx * cdx + cdy * cdy) * (adx * bdy - bdx * ady);
+                double scale = (adx * adx + ady * ady + bdx * bdx + bdy * bdy + cdx * cdx + cdy * cdy);
+                if (det <= 1e-12 * scale * scale) continue;
+                if (Cross(uv[a], uv[d], uv[c]) <= 0.0 || Cross(uv[d], uv[b], uv[c]) <= 0.0) continue;
+                RemoveEdge(a, b, t1);
+                RemoveEdge(a, b, t2);
+                RemoveEdge(b, c, t1);
+                RemoveEdge(a, d, t2);
+                edgeTriangles.Remove(Key(a, b));
+                triangles[3 * t1] = a;
+                triangles[3 * t1 + 1] = d;
+                triangles[3 * t1 + 2] = c;
+                triangles[3 * t2] = d;
+                triangles[3 * t2 + 1] = b;
+                triangles[3 * t2 + 2] = c;
+                AddEdge(a, d, t1);
+                AddEdge(b, c, t2);
+                AddEdge(d, c, t1);
+                AddEdge(d, c, t2);
+                foreach (long e in new long[] { Key(a, d), Key(d, b), Key(b, c), Key(c, a) })
+                {
+                    if (queued.Add(e)) queue.Enqueue(e);
+                }
             }
         }
     }

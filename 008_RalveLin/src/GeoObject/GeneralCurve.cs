@@ -288,6 +288,53 @@ namespace RalveLin.GeoObject
             }
             return res.ToArray();
         }
+        /// <summary>
+        /// Positions where the curve runs perpendicular to the line from <paramref name="p"/> (sign changes of
+        /// (C - p)·C' over the sample points, refined by bisection).
+        /// </summary>
+        private double[] FootPositions(GeoPoint p)
+        {
+            SamplePoints(out double[] pos);
+            Func<double, double> f = t => (PointAt(t) - p) * DirectionAt(t);
+            List<double> res = new List<double>();
+            for (int i = 1; i < pos.Length; ++i)
+            {
+                double lo = pos[i - 1], hi = pos[i], flo = f(lo), fhi = f(hi);
+                if (flo == 0.0) res.Add(lo);
+                if (flo * fhi >= 0.0) continue;
+                for (int k = 0; k < 60; ++k)
+                {
+                    double m = (lo + hi) / 2, fm = f(m);
+                    if (fm * flo > 0) { lo = m; flo = fm; } else hi = m;
+                }
+                res.Add((lo + hi) / 2);
+            }
+            return res.ToArray();
+        }
+        /// <summary>
+        /// Snap points of a curve: its ends (and the joints of composed curves), the middle, the point under the mouse and the
+        /// feet of the perpendiculars from the base point.
+        /// </summary>
+        public override void FindSnapPoint(SnapPointFinder spf)
+        {
+            if (!spf.Accept(this)) return;
+            if (spf.SnapToObjectSnapPoint)
+            {
+                spf.Check(StartPoint, this, SnapPointFinder.DidSnapModes.DidSnapToObjectSnapPoint);
+                spf.Check(EndPoint, this, SnapPointFinder.DidSnapModes.DidSnapToObjectSnapPoint);
+                if (IsComposed) foreach (ICurve sub in SubCurves) spf.Check(sub.EndPoint, this, SnapPointFinder.DidSnapModes.DidSnapToObjectSnapPoint);
+            }
+            if (spf.SnapToObjectCenter) spf.Check(PointAt(PositionAtLength(Length / 2)), this, SnapPointFinder.DidSnapModes.DidSnapToObjectCenter);
+            if (spf.SnapToObjectPoint && spf.Projection != null)
+            {
+                double t = Math.Max(0.0, Math.Min(1.0, PositionOf(spf.SourcePoint3D, spf.Projection.ProjectionPlane)));
+                spf.Check(PointAt(t), this, SnapPointFinder.DidSnapModes.DidSnapToObjectPoint);
+            }
+            if (spf.SnapToDropPoint && spf.BasePointValid)
+            {
+                foreach (double t in FootPositions(spf.BasePoint)) spf.Check(PointAt(t), this, SnapPointFinder.DidSnapModes.DidSnapToDropPoint);
+            }
+        }
         public virtual double[] GetSavePositions()
         {
             return GetBasePoints();

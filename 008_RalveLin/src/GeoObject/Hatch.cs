@@ -65,7 +65,7 @@ namespace RalveLin.GeoObject
         }
 
         /// <summary>The direction of a linear gradient, in radians in the hatch plane.</summary>
-        public double GradientAngle
+        public Angle GradientAngle
         {
             get => gradientAngle;
             set
@@ -180,6 +180,37 @@ namespace RalveLin.GeoObject
             result.MinMax(plane.ToGlobal(extent.GetUpperLeft()));
             result.MinMax(plane.ToGlobal(extent.GetUpperRight()));
             return result;
+        }
+
+        /// <summary>The extent and the hit tests are those of the generated content (made first when it is due).</summary>
+        public override BoundingRect GetExtent(Projection projection, ExtentPrecision extentPrecision)
+        {
+            ConditionalRecalc();
+            return base.GetExtent(projection, extentPrecision);
+        }
+
+        public override bool HitTest(ref BoundingCube cube, double precision)
+        {
+            ConditionalRecalc();
+            return base.HitTest(ref cube, precision);
+        }
+
+        public override bool HitTest(Projection projection, BoundingRect rect, bool onlyInside)
+        {
+            ConditionalRecalc();
+            return base.HitTest(projection, rect, onlyInside);
+        }
+
+        public override bool HitTest(Projection.PickArea area, bool onlyInside)
+        {
+            ConditionalRecalc();
+            return base.HitTest(area, onlyInside);
+        }
+
+        public override double Position(GeoPoint fromHere, GeoVector direction, double precision)
+        {
+            ConditionalRecalc();
+            return base.Position(fromHere, direction, precision);
         }
 
         /// <summary>The generated content.</summary>

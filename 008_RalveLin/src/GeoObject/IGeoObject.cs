@@ -7,7 +7,7 @@ namespace RalveLin.GeoObject
     /// <summary>
     /// An object of a model: curves, faces, solids, text, dimensions, hatches, blocks ...
     /// </summary>
-    public interface IGeoObject
+    public partial interface IGeoObject
     {
         IGeoObjectOwner Owner { get; set; }
         Layer Layer { get; set; }

@@ -12,7 +12,7 @@ namespace RalveLin.GeoObject
     /// each object.
     /// </summary>
     [Serializable]
-    public abstract class IGeoObjectImpl : IGeoObject
+    public abstract partial class IGeoObjectImpl : IGeoObject
     {
         /// <summary>
         /// Brackets a change of the object: WillChangeEvent at construction, DidChangeEvent at Dispose.
@@ -326,18 +326,25 @@ namespace RalveLin.GeoObject
         }
 
         /// <summary>
-        /// Points along the curve whose chords stay within <paramref name="maxError"/> of it: four equal intervals,
-        /// each halved while its middle point lies further from the chord (at most ten times).
+        /// Points along the curve whose chords stay within <paramref name="maxError"/> of it: the intervals between the
+        /// curve's save positions (vertices, knots) and the quarters, each halved while its middle point lies further
+        /// from the chord (at most ten times).
         /// </summary>
         internal static GeoPoint[] CurvePoints(ICurve curve, double maxError)
         {
             List<GeoPoint> result = new List<GeoPoint> { curve.PointAt(0.0) };
             if (curve.Length <= Precision.eps) return result.ToArray();
-            const int intervals = 4;
-            for (int i = 0; i < intervals; i++)
+            SortedSet<double> positions = new SortedSet<double> { 0.0, 0.25, 0.5, 0.75, 1.0 };
+            foreach (double position in curve.GetSavePositions() ?? new double[0])
             {
-                double start = (double)i / intervals, end = (double)(i + 1) / intervals;
+                if (position > 0.0 && position < 1.0) positions.Add(position);
+            }
+            double start = 0.0;
+            foreach (double end in positions)
+            {
+                if (end - start <= 1e-12) continue;
                 AddCurvePoints(curve, start, result[result.Count - 1], end, curve.PointAt(end), maxError, 10, result);
+                start = end;
             }
             return result.ToArray();
         }

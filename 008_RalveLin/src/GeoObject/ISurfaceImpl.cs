@@ -232,9 +232,89 @@ namespace RalveLin.GeoObject
             for (int i = 0; i < dual.Length; ++i) res[i] = dual[i].Curve3D;
             return res;
         }
+        /// <summary>
+        /// The curves in (u,v) where the surface runs parallel to <paramref name="direction"/> (normal·direction = 0, the silhouette):
+        /// the zero crossings on the edges of a 32×32 grid (found by bisection), joined cell by cell into polylines.
+        /// </summary>
         public virtual ICurve2D[] GetTangentCurves(GeoVector direction, double umin, double umax, double vmin, double vmax)
         {
-            throw new NotImplementedException();
+            const int n = 32;
+            GeoVector d = direction.Normalized;
+            Func<double, double, double> f = (u, v) =>
+            {
+                GeoVector nn = GetNormal(new GeoPoint2D(u, v));
+                double l = nn.Length;
+                return l == 0.0 ? 0.0 : (nn * d) / l;
+            };
+            double du = (umax - umin) / n, dv = (vmax - vmin) / n;
+            double[,] val = new double[n + 1, n + 1];
+            for (int i = 0; i <= n; ++i) for (int j = 0; j <= n; ++j) val[i, j] = f(umin + i * du, vmin + j * dv);
+            // the crossing on an edge; keys: 2·(i·(n+1)+j) for the edge in u from (i,j), +1 for the edge in v
+            Dictionary<int, GeoPoint2D> crossing = new Dictionary<int, GeoPoint2D>();
+            GeoPoint2D? Crossing(int i, int j, bool alongU)
+            {
+                int key = 2 * (i * (n + 1) + j) + (alongU ? 0 : 1);
+                if (crossing.TryGetValue(key, out GeoPoint2D known)) return known;
+                int i2 = alongU ? i + 1 : i, j2 = alongU ? j : j + 1;
+                double f0 = val[i, j], f1 = val[i2, j2];
+                if ((f0 < 0) == (f1 < 0)) return null;
+                double lo = 0.0, hi = 1.0;
+                for (int k = 0; k < 40; ++k)
+                {
+                    double m = (lo + hi) / 2;
+                    double fm = f(umin + (i + (i2 - i) * m) * du, vmin + (j + (j2 - j) * m) * dv);
+                    if ((fm < 0) == (f0 < 0)) lo = m; else hi = m;
+                }
+                double t = (lo + hi) / 2;
+                GeoPoint2D res = new GeoPoint2D(umin + (i + (i2 - i) * t) * du, vmin + (j + (j2 - j) * t) * dv);
+                crossing[key] = res;
+                return res;
+            }
+            // segments between edge keys inside each cell
+            Dictionary<int, List<int>> links = new Dictionary<int, List<int>>();
+            void Link(int a, int b)
+            {
+                if (!links.TryGetValue(a, out List<int> la)) links[a] = la = new List<int>();
+                if (!links.TryGetValue(b, out List<int> lb)) links[b] = lb = new List<int>();
+                la.Add(b);
+                lb.Add(a);
+            }
+            for (int i = 0; i < n; ++i)
+            {
+                for (int j = 0; j < n; ++j)
+                {
+                    int[] keys = { 2 * (i * (n + 1) + j), 2 * ((i + 1) * (n + 1) + j) + 1, 2 * (i * (n + 1) + j + 1), 2 * (i * (n + 1) + j) + 1 };
+                    GeoPoint2D?[] pts = { Crossing(i, j, true), Crossing(i + 1, j, false), Crossing(i, j + 1, true), Crossing(i, j, false) };
+                    List<int> found = new List<int>();
+                    for (int e = 0; e < 4; ++e) if (pts[e].HasValue) found.Add(keys[e]);
+                    if (found.Count >= 2) Link(found[0], found[1]);
+                    if (found.Count == 4) Link(found[2], found[3]);
+                }
+            }
+            List<ICurve2D> res2 = new List<ICurve2D>();
+            HashSet<int> used = new HashSet<int>();
+            // open chains start at keys with one link, closed ones anywhere
+            foreach (bool openPass in new[] { true, false })
+            {
+                foreach (int startKey in new List<int>(links.Keys))
+                {
+                    if (used.Contains(startKey) || (openPass && links[startKey].Count != 1)) continue;
+                    List<GeoPoint2D> chain = new List<GeoPoint2D>();
+                    int cur = startKey, prev = -1;
+                    while (cur >= 0 && !used.Contains(cur))
+                    {
+                        used.Add(cur);
+                        chain.Add(crossing[cur]);
+                        int next = -1;
+                        foreach (int k in links[cur]) if (k != prev && !used.Contains(k)) { next = k; break; }
+                        if (next < 0 && !openPass && links[cur].Contains(startKey) && chain.Count > 2) chain.Add(crossing[startKey]);
+                        prev = cur;
+                        cur = next;
+                    }
+                    if (chain.Count >= 2) res2.Add(new Polyline2D(chain.ToArray()));
+                }
+            }
+            return res2.ToArray();
         }
         public virtual void GetSafeParameterSteps(double umin, double umax, double vmin, double vmax, out double[] intu, out double[] intv)
         {

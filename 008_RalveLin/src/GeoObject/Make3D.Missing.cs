@@ -1,6 +1,8 @@
 using RalveLin.Curve2D;
+using RalveLin.Shapes;
 using System;
 using System.Collections.Generic;
+using System.Linq;
 
 namespace RalveLin.GeoObject
 {
@@ -14,7 +16,21 @@ namespace RalveLin.GeoObject
         /// </summary>
         public static Solid MakeBox(GeoPoint location, GeoVector directionX, GeoVector directionY, GeoVector directionZ)
         {
-            throw new NotImplementedException();
+            GeoPoint[] p = new GeoPoint[8];
+            for (int i = 0; i < 8; i++)
+            {
+                p[i] = location;
+                if ((i & 1) != 0) p[i] = p[i] + directionX;
+                if ((i & 2) != 0) p[i] = p[i] + directionY;
+                if ((i & 4) != 0) p[i] = p[i] + directionZ;
+            }
+            int[][] quads = { new[] { 0, 2, 3, 1 }, new[] { 4, 5, 7, 6 }, new[] { 0, 1, 5, 4 }, new[] { 2, 6, 7, 3 }, new[] { 0, 4, 6, 2 }, new[] { 1, 3, 7, 5 } };
+            List<Face> faces = new List<Face>();
+            foreach (int[] q in quads)
+            {
+                faces.Add(MakePlanarPolygonFace(q.Select(i => p[i]).ToArray()));
+            }
+            return SolidFromFaces(faces);
         }
         /// <summary>
         /// Makes a cylinder with the center of the base circle at <paramref name="location"/>, the radius vector
@@ -22,7 +38,125 @@ namespace RalveLin.GeoObject
         /// </summary>
         public static Solid MakeCylinder(GeoPoint location, GeoVector directionX, GeoVector directionZ)
         {
-            throw new NotImplementedException();
+            GeoVector axis = directionZ.Normalized;
+            GeoVector x = directionX - (directionX * axis) * axis;
+            x = directionX.Length * x.Normalized;
+            GeoVector y = (axis ^ x).Normalized * x.Length;
+            CylindricalSurface cs = new CylindricalSurface(location, x, y, directionZ);
+            Ellipse bottom = FullCircle(location, x, y), top = FullCircle(location + directionZ, x, y);
+            List<Face> faces = new List<Face>
+            {
+                FaceFromCurves(cs, new[] {
+                    ((ICurve)bottom.Clone(), (ICurve2D)new Line2D(new GeoPoint2D(0, 0), new GeoPoint2D(2 * Math.PI, 0))),
+                    (Line.MakeLine(location + x, location + x + directionZ), new Line2D(new GeoPoint2D(2 * Math.PI, 0), new GeoPoint2D(2 * Math.PI, 1))),
+                    ((ICurve)top.Clone(), new Line2D(new GeoPoint2D(2 * Math.PI, 1), new GeoPoint2D(0, 1))),
+                    (Line.MakeLine(location + x, location + x + directionZ), new Line2D(new GeoPoint2D(0, 1), new GeoPoint2D(0, 0))) }),
+                CircularCap(bottom),
+                CircularCap(top)
+            };
+            return SolidFromFaces(faces);
+        }
+        /// <summary>
+        /// Makes a cone (or frustum) with the base circle of <paramref name="radius1"/> about <paramref name="location"/>, the axis
+        /// (length and direction) <paramref name="directionZ"/> and the radius <paramref name="radius2"/> at the other end (0: apex).
+        /// </summary>
+        public static Solid MakeCone(GeoPoint location, GeoVector directionX, GeoVector directionZ, double radius1, double radius2)
+        {
+            double h = directionZ.Length;
+            if (h < Precision.eps || radius1 < 0 || radius2 < 0 || (radius1 < Precision.eps && radius2 < Precision.eps)) return null;
+            GeoVector axis = directionZ.Normalized;
+            GeoVector xn = (directionX - (directionX * axis) * axis).Normalized;
+            if (Math.Abs(radius1 - radius2) < Precision.eps) return MakeCylinder(location, radius1 * xn, directionZ);
+            GeoVector yn = (axis ^ xn).Normalized;
+            // apex on the side of the smaller circle; the cone's axis runs from the apex to the greater circle
+            double tan = Math.Abs(radius1 - radius2) / h;
+            GeoPoint apex;
+            GeoVector z;
+            if (radius1 > radius2)
+            {
+                apex = location + (radius1 / tan) * axis;
+                z = -axis;
+            }
+            else
+            {
+                apex = location - (radius1 / tan) * axis;
+                z = axis;
+            }
+            ConicalSurface surface = new ConicalSurface(apex, xn, z ^ xn, z, Math.Atan(tan), 0.0);
+            double v1 = radius1 / tan / Math.Cos(0.0), v2 = radius2 / tan;
+            // v runs along the axis from the apex (the surface point is apex + v·(z + tan·radial))
+            GeoPoint b1 = location + radius1 * xn, b2 = location + directionZ + radius2 * xn;
+            ICurve c1 = radius1 < Precision.eps ? (ICurve)Line.MakeLine(location, location) : FullCircle(location, radius1 * xn, radius1 * yn);
+            ICurve c2 = radius2 < Precision.eps ? (ICurve)Line.MakeLine(location + directionZ, location + directionZ) : FullCircle(location + directionZ, radius2 * xn, radius2 * yn);
+            GeoPoint2D uv1 = surface.PositionOf(b1), uv2 = surface.PositionOf(b2);
+            double w1 = uv1.y, w2 = uv2.y;
+            // the circles run counterclockwise about axis; on the cone u runs about z
+            bool uWithAxis = z * axis > 0;
+            ICurve2D Circle2D(double w, bool reverse)
+            {
+                Line2D l = new Line2D(new GeoPoint2D(0, w), new GeoPoint2D(2 * Math.PI, w));
+                if (reverse) l.Reverse();
+                return l;
+            }
+            List<Face> faces = new List<Face>
+            {
+                FaceFromCurves(surface, new[] {
+                    (c1.Clone(), Circle2D(w1, false)),
+                    (Line.MakeLine(b1, b2), (ICurve2D)new Line2D(new GeoPoint2D(2 * Math.PI, w1), new GeoPoint2D(2 * Math.PI, w2))),
+                    (c2.Clone(), Circle2D(w2, true)),
+                    (Line.MakeLine(b1, b2), new Line2D(new GeoPoint2D(0, w2), new GeoPoint2D(0, w1))) })
+            };
+            if (radius1 >= Precision.eps) faces.Add(CircularCap((Ellipse)c1));
+            if (radius2 >= Precision.eps) faces.Add(CircularCap((Ellipse)c2));
+            return SolidFromFaces(faces);
+        }
+        /// <summary>
+        /// Makes a sphere about <paramref name="center"/>.
+        /// </summary>
+        public static Solid MakeSphere(GeoPoint center, double radius)
+        {
+            if (radius < Precision.eps) return null;
+            SphericalSurface surface = new SphericalSurface(center, radius * GeoVector.XAxis, radius * GeoVector.YAxis, radius * GeoVector.ZAxis);
+            GeoPoint south = center - radius * GeoVector.ZAxis, north = center + radius * GeoVector.ZAxis;
+            Ellipse Meridian()
+            {
+                Ellipse e = Ellipse.Construct();
+                e.SetEllipseArcCenterAxis(center, radius * GeoVector.XAxis, radius * GeoVector.ZAxis, -Math.PI / 2, Math.PI);
+                return e;
+            }
+            double h = Math.PI / 2;
+            Face face = FaceFromCurves(surface, new[] {
+                ((ICurve)Line.MakeLine(south, south), (ICurve2D)new Line2D(new GeoPoint2D(0, -h), new GeoPoint2D(2 * Math.PI, -h))),
+                (Meridian(), new Line2D(new GeoPoint2D(2 * Math.PI, -h), new GeoPoint2D(2 * Math.PI, h))),
+                (Line.MakeLine(north, north), new Line2D(new GeoPoint2D(2 * Math.PI, h), new GeoPoint2D(0, h))),
+                (Meridian(), new Line2D(new GeoPoint2D(0, h), new GeoPoint2D(0, -h))) });
+            return SolidFromFaces(new List<Face> { face });
+        }
+        /// <summary>
+        /// Makes a torus about <paramref name="center"/> with the axis <paramref name="axis"/>, the radius of the middle circle
+        /// <paramref name="majorRadius"/> and the radius of the tube <paramref name="minorRadius"/>.
+        /// </summary>
+        public static Solid MakeTorus(GeoPoint center, GeoVector axis, double majorRadius, double minorRadius)
+        {
+            if (minorRadius < Precision.eps || majorRadius <= minorRadius) return null;
+            GeoVector z = axis.Normalized;
+            GeoVector x = Precision.SameDirection(z, GeoVector.XAxis, false) ? (z ^ GeoVector.YAxis).Normalized : (GeoVector.XAxis - (GeoVector.XAxis * z) * z).Normalized;
+            GeoVector y = (z ^ x).Normalized;
+            ToroidalSurface surface = new ToroidalSurface(center, x, y, z, majorRadius, minorRadius);
+            Ellipse Equator() => FullCircle(center, (majorRadius + minorRadius) * x, (majorRadius + minorRadius) * y);
+            Ellipse Meridian()
+            {
+                Ellipse e = Ellipse.Construct();
+                e.SetEllipseArcCenterAxis(center + majorRadius * x, minorRadius * x, minorRadius * z, 0.0, 2 * Math.PI);
+                return e;
+            }
+            double t = 2 * Math.PI;
+            Face face = FaceFromCurves(surface, new[] {
+                ((ICurve)Equator(), (ICurve2D)new Line2D(new GeoPoint2D(0, 0), new GeoPoint2D(t, 0))),
+                (Meridian(), new Line2D(new GeoPoint2D(t, 0), new GeoPoint2D(t, t))),
+                (Equator(), new Line2D(new GeoPoint2D(t, t), new GeoPoint2D(0, t))),
+                (Meridian(), new Line2D(new GeoPoint2D(0, t), new GeoPoint2D(0, 0))) });
+            return SolidFromFaces(new List<Face> { face });
         }
         /// <summary>
         /// Makes a planar face from a closed planar curve or path.
@@ -37,14 +171,38 @@ namespace RalveLin.GeoObject
         /// </summary>
         public static Face MakeFace(IGeoObject faceShape, Project project, bool useOrientation)
         {
-            throw new NotImplementedException();
+            if (faceShape is Face f) return (Face)f.Clone();
+            if (!(faceShape is ICurve curve) || !curve.IsClosed || curve.GetPlanarState() == PlanarState.NonPlanar) return null;
+            ICurve[] curves = curve is Path path ? path.Curves.Select(c => c.Clone()).ToArray() : new ICurve[] { curve.Clone() };
+            Plane plane = curve.GetPlane();
+            if (!curve.IsInPlane(plane)) return null;
+            if (useOrientation)
+            {
+                ICurve2D[] c2d = curves.Select(c => c.GetProjectedCurve(plane)).ToArray();
+                if (Border.SignedArea(c2d) < 0.0) plane.Reverse();
+            }
+            Face res = Face.FromEdges(new PlaneSurface(plane), new ICurve[][] { curves });
+            if (project != null) project.SetDefaults(res);
+            return res;
         }
         /// <summary>
         /// Extrudes the face along <paramref name="extrusion"/> and returns the solid.
         /// </summary>
         public static Solid MakePrism(Face faceShape, GeoVector extrusion, Project project = null, bool makeShell = false)
         {
-            throw new NotImplementedException();
+            if (faceShape == null || extrusion.Length < Precision.eps) return null;
+            Face bottom = (Face)faceShape.Clone();
+            Face top = (Face)faceShape.Clone();
+            top.Modify(ModOp.Translate(extrusion));
+            List<Face> faces = new List<Face> { bottom, top };
+            foreach (Edge edge in bottom.AllEdges)
+            {
+                if (edge.Curve3D == null || edge.IsSingular()) continue;
+                faces.Add(ExtrudeCurveToFace(edge.Curve3D, extrusion));
+            }
+            Solid res = SolidFromFaces(faces);
+            if (res != null && project != null) project.SetDefaults(res);
+            return res;
         }
         /// <summary>
         /// Extrudes a face or a closed curve along <paramref name="extrusion"/>: a solid, or a shell if requested or the curve is open.
@@ -59,14 +217,43 @@ namespace RalveLin.GeoObject
         /// </summary>
         public static Solid MakeRevolution(IGeoObject faceShape, GeoPoint location, GeoVector direction, double sweep, Project project = null)
         {
-            throw new NotImplementedException();
+            Face profile = MakeFace(faceShape, null);
+            if (profile == null || direction.Length < Precision.eps || Math.Abs(sweep) < 1e-9) return null;
+            bool full = Math.Abs(sweep) >= 2 * Math.PI - 1e-9;
+            if (full) sweep = 2 * Math.PI;
+            if (sweep < 0)
+            {
+                direction = -direction;
+                sweep = -sweep;
+            }
+            GeoVector axis = direction.Normalized;
+            List<Face> faces = new List<Face>();
+            foreach (Edge edge in profile.AllEdges)
+            {
+                ICurve c = edge.Curve3D;
+                if (c == null || edge.IsSingular()) continue;
+                if (DistanceToAxis(c.StartPoint, location, axis) < Precision.eps && DistanceToAxis(c.EndPoint, location, axis) < Precision.eps && DistanceToAxis(c.PointAt(0.5), location, axis) < Precision.eps) continue; // lies on the axis
+                faces.Add(RevolveCurveToFace(c, location, axis, sweep));
+            }
+            if (!full)
+            {
+                Face end = (Face)profile.Clone();
+                end.Modify(ModOp.Rotate(location, axis, sweep));
+                faces.Add(profile);
+                faces.Add(end);
+            }
+            Solid res = SolidFromFaces(faces);
+            if (res != null && project != null) project.SetDefaults(res);
+            return res;
         }
         /// <summary>
         /// Rotates a face or curve about the axis, starting at <paramref name="offset"/> over <paramref name="sweep"/>.
         /// </summary>
         public static IGeoObject Rotate(IGeoObject faceShape, Axis rotationAxis, SweepAngle sweep, SweepAngle offset, Project project)
         {
-            throw new NotImplementedException();
+            IGeoObject shape = faceShape.Clone();
+            if (offset.Radian != 0.0) shape.Modify(ModOp.Rotate(rotationAxis.Location, rotationAxis.Direction, offset));
+            return MakeRevolution(shape, rotationAxis.Location, rotationAxis.Direction, sweep.Radian, project);
         }
         /// <summary>
         /// Sweeps the profile face along the path.
@@ -87,14 +274,41 @@ namespace RalveLin.GeoObject
         /// </summary>
         public static Face ExtrudeCurveToFace(ICurve toExtrude, ICurve along)
         {
-            throw new NotImplementedException();
+            if (toExtrude == null || along == null) return null;
+            if (along is Line line) return ExtrudeCurveToFace(toExtrude, line.EndPoint - line.StartPoint);
+            if (along is Ellipse e && e.IsCircle)
+            {   // sweep along an arc: rotate about the arc's axis
+                GeoVector axis = e.Normal;
+                double sweep = e.SweepParameter;
+                if (sweep < 0)
+                {
+                    axis = -axis;
+                    sweep = -sweep;
+                }
+                return RevolveCurveToFace(toExtrude, e.Center, axis, sweep);
+            }
+            return null;
         }
         /// <summary>
         /// Sews faces with common edges (within <paramref name="precision"/>) to shells.
         /// </summary>
         public static Shell[] SewFaces(Face[] faces, double precision, bool connectOpenEdges)
         {
-            throw new NotImplementedException();
+            if (faces == null || faces.Length == 0) return new Shell[0];
+            Shell.ConnectFaces(faces, precision, connectOpenEdges ? precision * 10.0 : 0.0);
+            Wintellect.PowerCollections.Set<Face> toCollect = new Wintellect.PowerCollections.Set<Face>(faces);
+            List<Shell> res = new List<Shell>();
+            while (toCollect.Count > 0)
+            {
+                Shell shell = Shell.CollectConnected(toCollect);
+                OrientConsistently(shell);
+                if (!shell.HasOpenEdgesExceptPoles() && shell.Volume(precision) < 0.0)
+                {
+                    foreach (Face face in shell.Faces) face.MakeInverseOrientation();
+                }
+                res.Add(shell);
+            }
+            return res.ToArray();
         }
         public static Shell[] SewFaces(Face[] faces, bool connectOpenEdges)
         {
@@ -106,11 +320,21 @@ namespace RalveLin.GeoObject
         }
         private static Shell[] SewFacesWithKnownOutwardOrientation(Face[] faces, double precision)
         {
-            throw new NotImplementedException();
+            Shell.ConnectFaces(faces, precision);
+            Wintellect.PowerCollections.Set<Face> toCollect = new Wintellect.PowerCollections.Set<Face>(faces);
+            List<Shell> res = new List<Shell>();
+            while (toCollect.Count > 0) res.Add(Shell.CollectConnected(toCollect));
+            return res.ToArray();
         }
         private static ISurface MakeRuledSurface(ICurve first, ICurve second)
         {
-            throw new NotImplementedException();
+            if (first is Line && second is Line)
+            {
+                GeoVector d1 = first.EndPoint - first.StartPoint, d2 = second.StartPoint - first.StartPoint, d3 = second.EndPoint - first.StartPoint;
+                GeoVector n = d1 ^ d2;
+                if (n.Length > Precision.eps && Math.Abs(n.Normalized * d3) < Precision.eps) return new PlaneSurface(new Plane(first.StartPoint, d1, d2));
+            }
+            return new RuledSurface(first, second);
         }
         /// <summary>
         /// Shifts and reverses <paramref name="section"/> so that its start and direction match <paramref name="previous"/> best.
@@ -150,6 +374,157 @@ namespace RalveLin.GeoObject
         private static Face MakeLoftCap(Edge[] boundary, Plane plane, double tolerance)
         {
             throw new NotImplementedException();
+        }
+            /// <summary>
+        /// A planar face bounded by the polygon through the points.
+        /// </summary>
+        private static Face MakePlanarPolygonFace(GeoPoint[] points)
+        {
+            Plane plane = new Plane(points[0], points[1] - points[0], points[points.Length - 1] - points[0]);
+            ICurve[] lines = new ICurve[points.Length];
+            for (int i = 0; i < points.Length; i++) lines[i] = Line.MakeLine(points[i], points[(i + 1) % points.Length]);
+            return Face.FromEdges(new PlaneSurface(plane), new ICurve[][] { lines });
+        }
+        private static Ellipse FullCircle(GeoPoint center, GeoVector x, GeoVector y)
+        {
+            Ellipse e = Ellipse.Construct();
+            e.SetEllipseArcCenterAxis(center, x, y, 0.0, 2 * Math.PI);
+            return e;
+        }
+        /// <summary>
+        /// The planar face bounded by the (full) circle.
+        /// </summary>
+        private static Face CircularCap(Ellipse circle)
+        {
+            return Face.FromEdges(new PlaneSurface(new Plane(circle.Center, circle.MajorAxis, circle.MinorAxis)), new ICurve[][] { new ICurve[] { (ICurve)circle.Clone() } });
+        }
+        /// <summary>
+        /// A face on the surface bounded by loops of 3D curves with their 2D curves (first loop the outline).
+        /// </summary>
+        private static Face FaceFromCurves(ISurface surface, params (ICurve curve, ICurve2D curve2d)[][] loops)
+        {
+            Face res = Face.Construct();
+            Edge[][] edges = loops.Select(l => l.Select(c => new Edge(res, c.curve, res, c.curve2d, true)).ToArray()).ToArray();
+            res.Set(surface, edges[0], edges.Skip(1).ToArray(), true, true);
+            return res;
+        }
+        private static double DistanceToAxis(GeoPoint p, GeoPoint location, GeoVector axis)
+        {
+            GeoVector d = p - location;
+            return (d - (d * axis) * axis).Length;
+        }
+        /// <summary>
+        /// The arc of the point rotated about the axis by sweep (a degenerate line if the point is on the axis).
+        /// </summary>
+        private static ICurve RotationArc(GeoPoint p, GeoPoint location, GeoVector axis, double sweep)
+        {
+            GeoVector d = p - location;
+            GeoPoint center = location + (d * axis) * axis;
+            GeoVector major = p - center;
+            if (major.Length < Precision.eps) return Line.MakeLine(p, p);
+            Ellipse e = Ellipse.Construct();
+            e.SetEllipseArcCenterAxis(center, major, axis ^ major, 0.0, sweep);
+            return e;
+        }
+        /// <summary>
+        /// The face swept by the curve translated along the vector: a plane for a line, a cylinder for a circle or
+        /// ellipse perpendicular to the vector, else a surface of linear extrusion.
+        /// </summary>
+        private static Face ExtrudeCurveToFace(ICurve curve, GeoVector extrusion)
+        {
+            ISurface surface;
+            double u0 = 0.0, u1 = 1.0;
+            if (curve is Line)
+            {
+                surface = new PlaneSurface(curve.StartPoint, curve.EndPoint - curve.StartPoint, extrusion);
+            }
+            else if (curve is Ellipse e && Precision.SameDirection(e.Normal, extrusion, false))
+            {
+                surface = new CylindricalSurface(e.Center, e.MajorAxis, e.MinorAxis, extrusion);
+                u0 = e.StartParameter;
+                u1 = e.StartParameter + e.SweepParameter;
+            }
+            else
+            {
+                surface = new SurfaceOfLinearExtrusion(curve.Clone(), extrusion, 0.0, 1.0);
+            }
+            ModOp move = ModOp.Translate(extrusion);
+            Face res = FaceFromCurves(surface, new[] {
+                (curve.Clone(), (ICurve2D)new Line2D(new GeoPoint2D(u0, 0), new GeoPoint2D(u1, 0))),
+                (Line.MakeLine(curve.EndPoint, curve.EndPoint + extrusion), new Line2D(new GeoPoint2D(u1, 0), new GeoPoint2D(u1, 1))),
+                (curve.CloneModified(move), new Line2D(new GeoPoint2D(u1, 1), new GeoPoint2D(u0, 1))),
+                (Line.MakeLine(curve.StartPoint, curve.StartPoint + extrusion), new Line2D(new GeoPoint2D(u0, 1), new GeoPoint2D(u0, 0))) });
+            if (curve.IsClosed) Shell.ConnectFaces(new Face[] { res }, Precision.eps);
+            return res;
+        }
+        /// <summary>
+        /// The face swept by the curve rotated about the axis (unit vector) by sweep (positive).
+        /// </summary>
+        private static Face RevolveCurveToFace(ICurve curve, GeoPoint location, GeoVector axis, double sweep)
+        {
+            SurfaceOfRevolution surface = new SurfaceOfRevolution(curve.Clone(), location, axis);
+            Face res = FaceFromCurves(surface, new[] {
+                (RotationArc(curve.StartPoint, location, axis, sweep), (ICurve2D)new Line2D(new GeoPoint2D(0, 0), new GeoPoint2D(sweep, 0))),
+                (curve.CloneModified(ModOp.Rotate(location, axis, sweep)), new Line2D(new GeoPoint2D(sweep, 0), new GeoPoint2D(sweep, 1))),
+                (RotationArc(curve.EndPoint, location, axis, sweep), new Line2D(new GeoPoint2D(sweep, 1), new GeoPoint2D(0, 1))),
+                (curve.Clone(), new Line2D(new GeoPoint2D(0, 1), new GeoPoint2D(0, 0))) });
+            if (sweep >= 2 * Math.PI - 1e-9 || curve.IsClosed) Shell.ConnectFaces(new Face[] { res }, Precision.eps);
+            return res;
+        }
+        /// <summary>
+        /// Turns the faces of the shell so that every inner edge is used in opposite directions by its two faces.
+        /// </summary>
+        private static void OrientConsistently(Shell shell)
+        {
+            HashSet<Face> ready = new HashSet<Face>();
+            foreach (Face start in shell.Faces)
+            {
+                if (!ready.Add(start)) continue;
+                Queue<Face> queue = new Queue<Face>();
+                queue.Enqueue(start);
+                while (queue.Count > 0)
+                {
+                    Face face = queue.Dequeue();
+                    foreach (Edge edge in face.AllEdges)
+                    {
+                        if (edge.IsSeam()) continue;
+                        Face other = edge.OtherFace(face);
+                        if (other == null || ready.Contains(other)) continue;
+                        if (edge.Forward(face) == edge.Forward(other)) other.MakeInverseOrientation();
+                        ready.Add(other);
+                        queue.Enqueue(other);
+                    }
+                }
+            }
+        }
+        /// <summary>
+        /// Sews the faces to a closed shell, turned so that its faces point outward, and makes the solid.
+        /// </summary>
+        private static Solid SolidFromFaces(List<Face> faces)
+        {
+            Shell[] shells = SewFaces(faces.ToArray(), Precision.eps, false);
+            if (shells.Length != 1) return null;
+            return Solid.MakeSolid(shells[0]);
+        }
+        /// <summary>
+        /// Sews the faces and the faces of the shells of the list: closed results become solids, the others shells.
+        /// </summary>
+        public static List<IGeoObject> SewFacesAndShells(GeoObjectList toSew)
+        {
+            List<Face> faces = new List<Face>();
+            foreach (IGeoObject go in toSew)
+            {
+                if (go is Face face) faces.Add((Face)face.Clone());
+                else if (go is Shell shell) faces.AddRange(((Shell)shell.Clone()).Faces);
+                else if (go is Solid solid) faces.AddRange(((Solid)solid.Clone()).Faces);
+            }
+            List<IGeoObject> res = new List<IGeoObject>();
+            foreach (Shell shell in SewFaces(faces.ToArray(), Precision.eps, true))
+            {
+                if (shell.HasOpenEdgesExceptPoles()) res.Add(shell);
+                else res.Add(Solid.MakeSolid(shell));
+            }
+            return res;
         }
     }
 }

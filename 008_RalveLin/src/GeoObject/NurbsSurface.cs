@@ -44,7 +44,15 @@ namespace RalveLin.GeoObject
         /// </summary>
         public NurbsSurface(GeoPoint[,] throughPoints, int uDegree, int vDegree, bool uPeriodic, bool vPeriodic)
         {
-            if (uPeriodic || vPeriodic) throw new NotImplementedException();
+            if (uPeriodic || vPeriodic)
+            {
+                // closed in that direction: the first row (column) is repeated at the end, the surface passes through it again
+                int cu = throughPoints.GetLength(0) + (uPeriodic ? 1 : 0), cv = throughPoints.GetLength(1) + (vPeriodic ? 1 : 0);
+                GeoPoint[,] closedGrid = new GeoPoint[cu, cv];
+                for (int i = 0; i < cu; ++i)
+                    for (int j = 0; j < cv; ++j) closedGrid[i, j] = throughPoints[i % throughPoints.GetLength(0), j % throughPoints.GetLength(1)];
+                throughPoints = closedGrid;
+            }
             int nu = throughPoints.GetLength(0), nv = throughPoints.GetLength(1);
             double[] uPar = AverageChordParameters(throughPoints, true), vPar = AverageChordParameters(throughPoints, false);
             // interpolate the rows in v, then the columns of the resulting poles in u

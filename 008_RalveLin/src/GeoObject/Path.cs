@@ -9,7 +9,7 @@ namespace RalveLin.GeoObject
     /// of the position range 0..1.
     /// </summary>
     [Serializable]
-    public class Path : GeneralCurve, ICurve, ISerializable
+    public partial class Path : GeneralCurve, ICurve, ISerializable
     {
         /// <summary>
         /// How SetPoint moves the neighbouring curves of a vertex.
@@ -82,11 +82,50 @@ namespace RalveLin.GeoObject
             return res.ToArray();
         }
         /// <summary>
-        /// The path of curves of the model that connect to <paramref name="startWith"/>; null if there is none.
+        /// The path of <paramref name="startWith"/> and the accepted curves of the model that connect to it end to end
+        /// (copies, reversed where needed; <paramref name="flatten"/> looks into blocks and paths); null without a start curve.
         /// </summary>
         public static Path CreateFromModel(ICurve startWith, Model model, bool flatten, Func<IGeoObject, bool> accept)
         {
-            throw new NotImplementedException();
+            if (startWith == null) return null;
+            List<ICurve> pool = new List<ICurve>();
+            void Collect(IGeoObject go)
+            {
+                if (ReferenceEquals(go, startWith)) return;
+                if (flatten && go is Block block)
+                {
+                    foreach (IGeoObject child in block.Children) Collect(child);
+                    return;
+                }
+                if (flatten && go is Path path)
+                {
+                    foreach (ICurve sub in path.SubCurves) Collect(sub);
+                    return;
+                }
+                if (go is ICurve curve && (accept == null || accept(go))) pool.Add(curve);
+            }
+            if (model != null) foreach (IGeoObject go in model) Collect(go);
+            List<ICurve> chain = new List<ICurve> { startWith.Clone() };
+            bool found = true;
+            while (found && (chain[0].StartPoint | chain[chain.Count - 1].EndPoint) > Precision.eps)
+            {
+                found = false;
+                GeoPoint start = chain[0].StartPoint, end = chain[chain.Count - 1].EndPoint;
+                for (int i = 0; i < pool.Count; ++i)
+                {
+                    ICurve c = pool[i].Clone();
+                    if ((c.StartPoint | end) < Precision.eps) chain.Add(c);
+                    else if ((c.EndPoint | end) < Precision.eps) { c.Reverse(); chain.Add(c); }
+                    else if ((c.EndPoint | start) < Precision.eps) chain.Insert(0, c);
+                    else if ((c.StartPoint | start) < Precision.eps) { c.Reverse(); chain.Insert(0, c); }
+                    else continue;
+                    pool.RemoveAt(i);
+                    found = true;
+                    break;
+                }
+            }
+            Path res = Construct();
+            return res.Set(chain.ToArray()) ? res : null;
         }
 
         /// <summary>
@@ -340,7 +379,7 @@ namespace RalveLin.GeoObject
             {
                 if (c.GetPlanarState() == PlanarState.Planar) return c.GetPlane();
             }
-            throw new NotImplementedException();
+            return base.GetPlane(); // only lines: the plane fitted through their points
         }
         public override bool IsInPlane(Plane p)
         {

@@ -88,6 +88,13 @@ namespace RalveLin.GeoObject
 
         public override double Position(GeoPoint fromHere, GeoVector direction, double precision) => (location - fromHere) * direction.Normalized;
 
+        /// <summary>The point object is a snap point itself.</summary>
+        public override void FindSnapPoint(SnapPointFinder spf)
+        {
+            if (!spf.Accept(this)) return;
+            if (spf.SnapToObjectSnapPoint || spf.SnapToObjectPoint) spf.Check(location, this, SnapPointFinder.DidSnapModes.DidSnapToObjectSnapPoint);
+        }
+
         public override void PaintTo3D(IPaintTo3D paintTo3D)
         {
             if (colorDef != null) paintTo3D.SetColor(colorDef.Color);

@@ -52,6 +52,22 @@ namespace RalveLin.GeoObject
             }
         }
         public override bool IsClosed => closed;
+        /// <summary>
+        /// The first vertex (for a closed polyline also where it ends).
+        /// </summary>
+        public override GeoPoint StartPoint
+        {
+            get => vertices[0];
+            set => SetPoint(0, value);
+        }
+        /// <summary>
+        /// The last vertex of an open polyline; a closed one ends at its first vertex.
+        /// </summary>
+        public override GeoPoint EndPoint
+        {
+            get => closed ? vertices[0] : vertices[vertices.Length - 1];
+            set => SetPoint(closed ? 0 : vertices.Length - 1, value);
+        }
         private int SegmentCount => closed ? vertices.Length : vertices.Length - 1;
         private GeoPoint Vertex(int i) => vertices[i % vertices.Length];
 
@@ -132,6 +148,15 @@ namespace RalveLin.GeoObject
             p1.Trim(0.0, position);
             p2.Trim(position, 1.0);
             return new ICurve[] { p1, p2 };
+        }
+        /// <summary>
+        /// The snap points of a curve and every vertex.
+        /// </summary>
+        public override void FindSnapPoint(SnapPointFinder spf)
+        {
+            base.FindSnapPoint(spf);
+            if (!spf.Accept(this) || !spf.SnapToObjectSnapPoint) return;
+            foreach (GeoPoint v in vertices) spf.Check(v, this, SnapPointFinder.DidSnapModes.DidSnapToObjectSnapPoint);
         }
         public override IGeoObject Clone()
         {

@@ -247,7 +247,7 @@ namespace RalveLin.GeoObject
             res.transparency = transparency;
             res.orientedAndSeamless = orientedAndSeamless;
             res.State = State;
-            if (featureAxis != null) res.featureAxis = featureAxis.Clone();
+            if (featureAxis != null) res.featureAxis = featureAxis.CloneObjects();
             return res;
         }
         public override void CopyGeometry(IGeoObject toCopyFrom)
@@ -381,7 +381,7 @@ namespace RalveLin.GeoObject
                 for (int j = i + 1; j < open.Count; j++)
                 {
                     Edge b = open[j];
-                    if (b.SecondaryFace != null || b.PrimaryFace == null || b.PrimaryFace == a.PrimaryFace) continue;
+                    if (b.SecondaryFace != null || b.PrimaryFace == null) continue;
                     if (!SameEdgeGeometry(a.Curve3D, b.Curve3D, tol, out bool sameDirection)) continue;
                     Face other = b.PrimaryFace;
                     ICurve2D curve2d = b.PrimaryCurve2D;

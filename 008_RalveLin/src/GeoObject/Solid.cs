@@ -11,7 +11,7 @@ namespace RalveLin.GeoObject
     /// Booleans go through BRepOperation.
     /// </summary>
     [Serializable]
-    public class Solid : IGeoObjectImpl, IGeoObjectOwner, IGetSubShapes, IColorDef
+    public partial class Solid : IGeoObjectImpl, IGeoObjectOwner, IGetSubShapes, IColorDef
     {
         private Shell[] shells = new Shell[0];
         private string name;
@@ -21,7 +21,7 @@ namespace RalveLin.GeoObject
         /// The result of CheckInterferences: the common volumes of the solids that overlap, and
         /// the faces where solids touch.
         /// </summary>
-        public class InterferenceCheckResult
+        public partial class InterferenceCheckResult
         {
             public Solid[] InterferenceSolids { get; set; }
             public Face[] ContactFaces { get; set; }

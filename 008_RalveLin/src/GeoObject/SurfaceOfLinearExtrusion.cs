@@ -65,7 +65,22 @@ namespace RalveLin.GeoObject
         /// </summary>
         internal ICurve2D IxviToTryMakeCanonicalIsoPcurve(ICurve curve, GeoPoint2D startUv, GeoPoint2D endUv, double precision)
         {
-            throw new NotImplementedException();
+            if (curve == null) return null;
+            // a line along the direction (u fixed) or a copy of the basis curve (v fixed)
+            bool uIso = Math.Abs(startUv.x - endUv.x) <= 1e-9 * Math.Max(1.0, Math.Abs(startUv.x));
+            bool vIso = Math.Abs(startUv.y - endUv.y) <= 1e-9 * Math.Max(1.0, Math.Abs(startUv.y));
+            if (uIso == vIso) return null;
+            if (uIso) endUv.x = startUv.x;
+            else endUv.y = startUv.y;
+            bool forward = true, backward = true;
+            for (int i = 0; i <= 8 && (forward || backward); ++i)
+            {
+                double t = i / 8.0;
+                GeoPoint onSurface = PointAt(new GeoPoint2D(startUv.x + t * (endUv.x - startUv.x), startUv.y + t * (endUv.y - startUv.y)));
+                forward &= (onSurface | curve.PointAt(t)) <= precision;
+                backward &= (onSurface | curve.PointAt(1.0 - t)) <= precision;
+            }
+            return forward || backward ? new Line2D(startUv, endUv) : null;
         }
         public override ISurface Clone() => new SurfaceOfLinearExtrusion(basisCurve.Clone(), direction, curveStartParameter, curveEndParameter);
         public override void CopyData(ISurface copyFrom)

@@ -233,7 +233,7 @@ namespace RalveLin.GeoObject
                 GeoVector n1 = p1.Normal.Normalized, n2 = p2.Normal.Normalized, d = dir.Normalized;
                 double h1 = n1 * (p1.Location - GeoPoint.Origin), h2 = n2 * (p2.Location - GeoPoint.Origin);
                 GeoVector v = (h1 * (n2 ^ d) + h2 * (d ^ n1)) * (1.0 / (d * (n1 ^ n2)));
-                return new ICurve[] { LongLine(GeoPoint.Origin + v, d, s1, s2) };
+                return new ICurve[] { LongLine(GeoPoint.Origin + v, d) };
             }
             if (s2 is PlaneSurface && !(s1 is PlaneSurface))
             {
@@ -256,7 +256,7 @@ namespace RalveLin.GeoObject
                         List<ICurve> lines = new List<ICurve>();
                         foreach (double u in delta < 1e-8 ? new double[] { phi } : new double[] { phi - delta, phi + delta })
                         {
-                            lines.Add(LongLine(cyl.PointAt(new GeoPoint2D(u, 0.0)), a.Normalized, s1, s2));
+                            lines.Add(LongLine(cyl.PointAt(new GeoPoint2D(u, 0.0)), a.Normalized));
                         }
                         return lines.ToArray();
                     }
@@ -291,7 +291,7 @@ namespace RalveLin.GeoObject
                 double y = Math.Sqrt(Math.Max(0.0, y2));
                 foreach (double sy in y < 1e-10 * r1 ? new double[] { 0.0 } : new double[] { -y, y })
                 {
-                    lines.Add(LongLine(c1.Location + x * ex + sy * ey, a, s1, s2));
+                    lines.Add(LongLine(c1.Location + x * ex + sy * ey, a));
                 }
                 return lines.ToArray();
             }
@@ -310,12 +310,11 @@ namespace RalveLin.GeoObject
             return e;
         }
         /// <summary>
-        /// A line through <paramref name="p"/> in direction <paramref name="d"/> that covers what the used areas of both surfaces allow.
+        /// A line through <paramref name="p"/> in the unit direction <paramref name="d"/>, 10⁴ to each side (ClipToBounds cuts it to the bounds).
         /// </summary>
-        private static Line LongLine(GeoPoint p, GeoVector d, ISurface s1, ISurface s2)
+        private static Line LongLine(GeoPoint p, GeoVector d)
         {
-            double min = -1e4, max = 1e4;
-            return Line.MakeLine(p + min * d, p + max * d);
+            return Line.MakeLine(p - 1e4 * d, p + 1e4 * d);
         }
         /// <summary>
         /// The pieces of <paramref name="curve"/> whose points lie within both bounds (sampled, the ends found by bisection).

@@ -1,6 +1,12 @@
 using System;
+using System.Collections.Generic;
+using System.Drawing;
+using System.Drawing.Drawing2D;
+using System.Drawing.Text;
+using System.Linq;
 using System.Runtime.Serialization;
 using RalveLin.Attribute;
+using RalveLin.Curve2D;
 using RalveLin.Shapes;
 
 namespace RalveLin.GeoObject
@@ -243,6 +249,7 @@ namespace RalveLin.GeoObject
         /// <summary>Called when the geometry changed: cached data must be recomputed.</summary>
         protected virtual void InvalidateSecondaryData()
         {
+            glyphLoops = null;
         }
 
         public bool IsBlockAttributeDefinition => blockAttributeDefinition != null;
@@ -268,16 +275,131 @@ namespace RalveLin.GeoObject
             return result;
         }
 
-        /// <summary>The glyph outlines as shapes in the text's plane.</summary>
-        public CompoundShape[] GetShapes()
+        [NonSerialized]
+        private List<List<GeoPoint2D[]>> glyphLoops;
+
+        /// <summary>
+        /// The closed outlines of the glyphs, one list per visible character, in the text's frame: x along
+        /// LineDirection and y along GlyphDirection in text sizes (the cap height), the origin at Location.
+        /// </summary>
+        private List<List<GeoPoint2D[]>> GlyphLoops()
         {
-            throw new NotImplementedException();
+            if (glyphLoops != null) return glyphLoops;
+            List<List<GeoPoint2D[]>> result = new List<List<GeoPoint2D[]>>();
+            double size = TextSize > 0.0 ? TextSize : 1.0;
+            double width = Length / size;
+            double dx = lineAlignment == LineAlignMode.Left ? 0.0 : (lineAlignment == LineAlignMode.Center ? width / 2.0 : width);
+            double dy = alignment == AlignMode.Bottom ? -DescentFactor : (alignment == AlignMode.Center ? 0.5 : (alignment == AlignMode.Top ? 1.0 : 0.0));
+            FontStyle style = (bold ? FontStyle.Bold : FontStyle.Regular) | (italic ? FontStyle.Italic : FontStyle.Regular);
+            const float em = 1000.0f;
+            FontFamily family;
+            try { family = string.IsNullOrEmpty(font) ? new FontFamily(GenericFontFamilies.SansSerif) : new FontFamily(font); }
+            catch (ArgumentException) { family = new FontFamily(GenericFontFamilies.SansSerif); }
+            using (family)
+            {
+                if (!family.IsStyleAvailable(style)) style = FontStyle.Regular;
+                // the same scale as FontCache: the cap height (0.7 em) is one text size; y up from the baseline
+                double scale = 1.0 / (0.7 * em);
+                double ascent = em * family.GetCellAscent(style) / (double)family.GetEmHeight(style);
+                double x = 0.0;
+                char previous = '\0';
+                foreach (char c in textString)
+                {
+                    if (previous != '\0') x += FontCache.GlobalFontCache.GetKerning(font, FontAttributes, previous, c);
+                    previous = c;
+                    List<GeoPoint2D[]> loops = new List<GeoPoint2D[]>();
+                    if (!char.IsWhiteSpace(c))
+                    {
+                        using (GraphicsPath path = new GraphicsPath())
+                        {
+                            path.AddString(c.ToString(), family, (int)style, em, PointF.Empty, StringFormat.GenericTypographic);
+                            path.Flatten(null, 0.5f);
+                            if (path.PointCount > 0)
+                            {
+                                PointF[] pathPoints = path.PathPoints;
+                                byte[] types = path.PathTypes;
+                                List<GeoPoint2D> loop = new List<GeoPoint2D>();
+                                for (int i = 0; i < pathPoints.Length; i++)
+                                {
+                                    if ((types[i] & 0x07) == 0 && loop.Count > 0) { AddLoop(loops, loop); loop = new List<GeoPoint2D>(); }
+                                    loop.Add(new GeoPoint2D(x + pathPoints[i].X * scale - dx, (ascent - pathPoints[i].Y) * scale - dy));
+                                    if ((types[i] & 0x80) != 0) { AddLoop(loops, loop); loop = new List<GeoPoint2D>(); }
+                                }
+                                AddLoop(loops, loop);
+                            }
+                        }
+                    }
+                    if (loops.Count > 0) result.Add(loops);
+                    FontCache.GlobalFontCache.Get(font, FontAttributes, c, out double advance);
+                    x += advance;
+                }
+            }
+            return glyphLoops = result;
         }
 
-        /// <summary>The glyph outlines as curves (with <paramref name="curvesOnly"/> as plain curves, not filled shapes).</summary>
+        /// <summary>Adds the loop closed (first point repeated) when it encloses an area.</summary>
+        private static void AddLoop(List<GeoPoint2D[]> loops, List<GeoPoint2D> loop)
+        {
+            if (loop.Count < 3) return;
+            if ((loop[0] | loop[loop.Count - 1]) > 1e-9) loop.Add(loop[0]);
+            GeoPoint2D[] closed = loop.ToArray();
+            if (Math.Abs(GeoPoint2D.Area(closed)) > 1e-9) loops.Add(closed);
+        }
+
+        /// <summary>The point of the text's frame (see GlyphLoops) in the world.</summary>
+        private GeoPoint ToWorld(GeoPoint2D p) => location + p.x * lineDirection + p.y * glyphDirection;
+
+        /// <summary>The glyph outlines as shapes, one per character, in the text's frame (x along LineDirection, y along GlyphDirection, origin at Location).</summary>
+        public CompoundShape[] GetShapes()
+        {
+            List<CompoundShape> result = new List<CompoundShape>();
+            foreach (List<GeoPoint2D[]> loops in GlyphLoops())
+            {
+                ICurve2D[] curves = loops.Select(loop => (ICurve2D)new Polyline2D(loop)).ToArray();
+                CompoundShape shape = CompoundShape.CreateFromList(curves, 1e-6);
+                if (shape != null && !shape.Empty) result.Add(shape);
+            }
+            return result.ToArray();
+        }
+
+        /// <summary>
+        /// The glyph outlines in the world: with <paramref name="curvesOnly"/> as closed polylines, otherwise as solid
+        /// hatches (one per character, in the text's colour and layer).
+        /// </summary>
         public GeoObjectList GetOutline(bool curvesOnly = false)
         {
-            throw new NotImplementedException();
+            GeoObjectList result = new GeoObjectList();
+            if (curvesOnly)
+            {
+                foreach (List<GeoPoint2D[]> loops in GlyphLoops())
+                {
+                    foreach (GeoPoint2D[] loop in loops)
+                    {
+                        Polyline polyline = Polyline.Construct();
+                        polyline.SetPoints(loop.Take(loop.Length - 1).Select(ToWorld).ToArray(), true);
+                        polyline.Layer = Layer;
+                        polyline.ColorDef = colorDef;
+                        result.Add(polyline);
+                    }
+                }
+                return result;
+            }
+            GeoVector along = lineDirection.IsNullVector() ? GeoVector.XAxis : lineDirection;
+            GeoVector up = glyphDirection.IsNullVector() ? GeoVector.YAxis : glyphDirection;
+            Plane plane = new Plane(location, along, up);
+            // the text frame into the plane's (orthonormal) coordinates
+            ModOp2D toPlane = new ModOp2D(along * plane.DirectionX, up * plane.DirectionX, 0.0, along * plane.DirectionY, up * plane.DirectionY, 0.0);
+            foreach (CompoundShape shape in GetShapes())
+            {
+                Hatch hatch = Hatch.Construct();
+                hatch.Plane = plane;
+                hatch.CompoundShape = shape.GetModified(toPlane);
+                hatch.HatchStyle = new HatchStyleSolid();
+                hatch.ColorDef = colorDef;
+                hatch.Layer = Layer;
+                result.Add(hatch);
+            }
+            return result;
         }
 
         protected void CopyTextGeometryFrom(Text other)
@@ -367,9 +489,62 @@ namespace RalveLin.GeoObject
             return (hit - fromHere) * direction.Normalized;
         }
 
+        /// <summary>
+        /// Filled glyphs (triangles) where the target triangulates text, otherwise the glyph outlines; in the
+        /// colour of the text.
+        /// </summary>
         public override void PaintTo3D(IPaintTo3D paintTo3D)
         {
-            throw new NotImplementedException();
+            SetPaintAttributes(paintTo3D);
+            List<List<GeoPoint2D[]>> glyphs = GlyphLoops();
+            if (!paintTo3D.TriangulateText)
+            {
+                foreach (List<GeoPoint2D[]> loops in glyphs)
+                    foreach (GeoPoint2D[] loop in loops) paintTo3D.Polyline(loop.Select(ToWorld).ToArray());
+                return;
+            }
+            GeoVector normal = lineDirection ^ glyphDirection;
+            normal = normal.IsNullVector() ? GeoVector.ZAxis : normal.Normalized;
+            foreach (List<GeoPoint2D[]> loops in glyphs)
+            {
+                // a loop inside an even number of others is an outline, the holes belong to the smallest outline around them
+                int[] depth = new int[loops.Count];
+                for (int i = 0; i < loops.Count; i++)
+                    for (int j = 0; j < loops.Count; j++)
+                        if (i != j && Inside(loops[i][0], loops[j])) depth[i]++;
+                for (int i = 0; i < loops.Count; i++)
+                {
+                    if (depth[i] % 2 != 0) continue;
+                    List<GeoPoint2D[]> region = new List<GeoPoint2D[]> { loops[i] };
+                    for (int j = 0; j < loops.Count; j++)
+                        if (depth[j] == depth[i] + 1 && Inside(loops[j][0], loops[i])) region.Add(loops[j]);
+                    Triangulation triangulation = new Triangulation(region.ToArray(), null, 1e-6, Angle.A45);
+                    triangulation.GetSimpleTriangles(out GeoPoint2D[] uv, out GeoPoint[] _, out int[] indices, true);
+                    if (indices.Length == 0) continue;
+                    GeoVector[] normals = new GeoVector[uv.Length];
+                    for (int k = 0; k < normals.Length; k++) normals[k] = normal;
+                    paintTo3D.Triangle(uv.Select(ToWorld).ToArray(), normals, indices);
+                }
+            }
+        }
+
+        /// <summary>Whether the point lies inside the closed polygon (crossing count).</summary>
+        private static bool Inside(GeoPoint2D p, GeoPoint2D[] polygon)
+        {
+            bool inside = false;
+            for (int i = 0, j = polygon.Length - 1; i < polygon.Length; j = i++)
+            {
+                if ((polygon[i].y > p.y) != (polygon[j].y > p.y) && p.x < (polygon[j].x - polygon[i].x) * (p.y - polygon[i].y) / (polygon[j].y - polygon[i].y) + polygon[i].x) inside = !inside;
+            }
+            return inside;
+        }
+
+        /// <summary>Snaps to the reference point and the corners of the text box.</summary>
+        public override void FindSnapPoint(SnapPointFinder spf)
+        {
+            if (!spf.Accept(this) || !spf.SnapToObjectSnapPoint) return;
+            spf.Check(location, this, SnapPointFinder.DidSnapModes.DidSnapToObjectSnapPoint);
+            foreach (GeoPoint corner in FourPoints) spf.Check(corner, this, SnapPointFinder.DidSnapModes.DidSnapToObjectSnapPoint);
         }
 
         public override void PaintTo3DList(IPaintTo3D paintTo3D, ICategorizedDislayLists lists)

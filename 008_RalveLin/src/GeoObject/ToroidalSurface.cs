@@ -28,9 +28,12 @@ namespace RalveLin.GeoObject
         }
 
         public GeoPoint Location => location;
-        public GeoVector XAxis => xAxis;
-        public GeoVector YAxis => yAxis;
-        public GeoVector ZAxis => zAxis;
+        /// <summary>
+        /// The axes scaled by the major radius (the system in which the torus has major radius 1, see ToUnit).
+        /// </summary>
+        public GeoVector XAxis => majorRadius * xAxis;
+        public GeoVector YAxis => majorRadius * yAxis;
+        public GeoVector ZAxis => majorRadius * zAxis;
         public GeoVector Axis => zAxis;
         public double MajorRadius => majorRadius;
         public double MinorRadius => minorRadius;

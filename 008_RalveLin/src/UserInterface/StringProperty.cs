@@ -5,7 +5,7 @@ namespace RalveLin.UserInterface
     /// <summary>
     /// An editable text entry. Without <see cref="OnGetValue"/> it shows the text it was given.
     /// </summary>
-    public class StringProperty : PropertyEntryImpl
+    public partial class StringProperty : PropertyEntryImpl
     {
         private string text;
 

@@ -28,12 +28,30 @@ namespace RalveLin.UserInterface
         private static string activeLanguage = "japanese";
 
         /// <summary>
-        /// The language whose entries GetString returns ("japanese", "english", ...).
+        /// The setting that keeps the active language between sessions.
+        /// </summary>
+        internal const string LanguageSetting = "StringTable.ActiveLanguage";
+
+        /// <summary>
+        /// The language whose entries GetString returns ("japanese", "english", ...); kept in the
+        /// global settings.
         /// </summary>
         public static string ActiveLanguage
         {
             get { return activeLanguage; }
-            set { activeLanguage = string.IsNullOrEmpty(value) ? "japanese" : value; }
+            set
+            {
+                SetLanguage(value);
+                Settings.GlobalSettings.SetValue(LanguageSetting, activeLanguage);
+            }
+        }
+
+        /// <summary>
+        /// Takes the language read from the global settings.
+        /// </summary>
+        internal static void SetLanguage(string language)
+        {
+            activeLanguage = string.IsNullOrEmpty(language) ? "japanese" : language;
         }
 
         public static void AddString(string language, string id, Category category, string text)

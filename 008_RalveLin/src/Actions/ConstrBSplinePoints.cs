@@ -1,0 +1,81 @@
+using System.Collections.Generic;
+using RalveLin.GeoObject;
+
+namespace RalveLin.Actions
+{
+    /// <summary>
+    /// A spline (cubic, or of lower degree for fewer points) through points clicked one after the other,
+    /// finished by Enter (or Escape, or the finish command) once it has two points. A point on the previous
+    /// one is refused.
+    /// </summary>
+    internal class ConstrBSplinePoints : ConstructAction
+    {
+        private readonly List<GeoPoint> points = new List<GeoPoint>();
+        private GeoPointInput pointInput;
+        private BSpline spline;
+        private GeoPoint mousePoint;
+
+        public override string GetID()
+        {
+            return "Constr.BSpline.Points";
+        }
+
+        public override void OnSetAction()
+        {
+            TitleId = GetID();
+            points.Clear();
+            spline = BSpline.Construct();
+            Frame.Project?.SetDefaults(spline);
+            pointInput = new GeoPointInput("BSpline.Point");
+            pointInput.SetGeoPointExEvent += (p, didSnap) =>
+            {
+                if (points.Count > 0 && Precision.IsEqual(p, points[points.Count - 1])) return false;
+                mousePoint = p;
+                Show(new List<GeoPoint>(points) { p });
+                return true;
+            };
+            pointInput.MouseClickEvent += (up, p, view) =>
+            {
+                if (!up || !pointInput.Fixed) return;
+                points.Add(mousePoint);
+                BasePoint = mousePoint;
+                pointInput.Fixed = false;
+            };
+            SetInput(pointInput);
+            ActiveObject = spline;
+            ShowActiveObject = false;
+            base.OnSetAction();
+        }
+
+        private bool Show(List<GeoPoint> through)
+        {
+            ShowActiveObject = through.Count >= 2 && spline.ThroughPoints(through.ToArray(), System.Math.Min(3, through.Count - 1), false);
+            return ShowActiveObject;
+        }
+
+        public override bool OnEnter(object sender)
+        {
+            if (points.Count < 2) return true;
+            pointInput.Fixed = true;
+            return base.OnEnter(sender);
+        }
+
+        public override bool OnEscape()
+        {
+            if (points.Count >= 2) return OnEnter(null);
+            return base.OnEscape();
+        }
+
+        public override bool OnCommand(string MenuId)
+        {
+            if (MenuId == "MenuId.Construct.Finish") return OnEnter(null);
+            return base.OnCommand(MenuId);
+        }
+
+        public override void OnDone()
+        {
+            if (!Show(points)) return;
+            base.OnDone();
+        }
+    }
+}

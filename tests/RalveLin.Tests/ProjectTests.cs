@@ -1,0 +1,281 @@
+using System.Collections.Generic;
+using System.Drawing;
+using System.IO;
+using Path = System.IO.Path;
+using RalveLin;
+using RalveLin.Attribute;
+using RalveLin.GeoObject;
+using RalveLin.Shapes;
+using RalveLin.UserInterface;
+
+namespace RalveLin.Tests;
+
+[Collection("GlobalSettings")]
+public class ProjectTests
+{
+    private static string TempFile(string name)
+    {
+        string folder = Path.Combine(Path.GetTempPath(), "b11-tests-" + Guid.NewGuid().ToString("N"));
+        Directory.CreateDirectory(folder);
+        return Path.Combine(folder, name);
+    }
+
+    private static Project CreateDrawing()
+    {
+        Project project = Project.CreateSimpleProject();
+        Layer walls = new Layer("壁");
+        project.LayerList.Add(walls);
+        Model model = project.GetActiveModel();
+        Line line = Line.TwoPoints(new GeoPoint(0, 0, 0), new GeoPoint(100, 50, 0));
+        line.Layer = walls;
+        line.ColorDef = new ColorDef("赤", Color.Red);
+        model.Add(line);
+        Ellipse circle = Ellipse.Construct();
+        circle.SetCirclePlaneCenterRadius(Plane.XYPlane, new GeoPoint(20, 20, 0), 10);
+        model.Add(circle);
+        model.Add(Make3D.MakeBox(new GeoPoint(200, 0, 0), 10 * GeoVector.XAxis, 20 * GeoVector.YAxis, 30 * GeoVector.ZAxis));
+        Block block = Block.Construct();
+        block.Name = "窓";
+        block.Add(Line.TwoPoints(new GeoPoint(0, 0, 0), new GeoPoint(5, 5, 0)));
+        project.AddBlockDefinition(block);
+        BlockRef reference = BlockRef.Construct(block);
+        model.Add(reference);
+        Layout layout = new Layout(project) { Name = "A3", PaperWidth = 420, PaperHeight = 297 };
+        layout.AddPatch(model, new Projection(Projection.StandardProjection.FromTop), Border.MakeRectangle(10, 200, 10, 150));
+        layout.PaperModel.Add(Line.TwoPoints(new GeoPoint(0, 0, 0), new GeoPoint(420, 0, 0)));
+        project.AddLayout(layout);
+        return project;
+    }
+
+    private static void AssertSameDrawing(Project expected, Project actual)
+    {
+        Model a = expected.GetActiveModel(), b = actual.GetActiveModel();
+        Assert.Equal(a.Count, b.Count);
+        BoundingCube ea = a.Extent, eb = b.Extent;
+        Assert.Equal(new[] { ea.Xmin, ea.Xmax, ea.Ymin, ea.Ymax, ea.Zmin, ea.Zmax }, new[] { eb.Xmin, eb.Xmax, eb.Ymin, eb.Ymax, eb.Zmin, eb.Zmax });
+        for (int i = 0; i < a.Count; ++i)
+        {
+            Assert.Equal(a[i].GetType(), b[i].GetType());
+            Assert.Same(actual.GetActiveModel(), b[i].Owner);
+        }
+        Line line = Assert.IsType<Line>(b[0]);
+        Assert.Equal("壁", line.Layer.Name);
+        Assert.Contains(line.Layer, actual.LayerList);
+        Assert.Equal(Color.Red.ToArgb(), line.ColorDef.Color.ToArgb());
+        Solid box = Assert.IsType<Solid>(b[2]);
+        Assert.Equal(6, box.Shells[0].Faces.Length);
+        Assert.Equal(6000, box.Volume(1e-6), 3);
+        Block block = actual.FindBlockDefinition("窓");
+        Assert.Same(block, Assert.IsType<BlockRef>(b[3]).ReferencedBlock);
+        Assert.Equal(1, actual.LayoutCount);
+        Layout layout = actual.GetLayout(0);
+        Assert.Equal(("A3", 420.0, 297.0, 1, 1), (layout.Name, layout.PaperWidth, layout.PaperHeight, layout.PatchCount, layout.PaperModel.Count));
+        Assert.Same(b, layout.Patches[0].Model);
+        Assert.False(actual.IsModified);
+    }
+
+    [Fact]
+    public void A_drawing_written_as_jdc_and_as_jdc_json_reads_back_equal()
+    {
+        Project project = CreateDrawing();
+        string jdc = TempFile("図面.jdc"), json = TempFile("図面.jdc.json");
+
+        Assert.True(project.WriteToFile(jdc));
+        Assert.True(project.WriteToFile(json));
+
+        byte[] compressed = File.ReadAllBytes(jdc);
+        Assert.Equal(new byte[] { 0x1f, 0x8b }, compressed.Take(2).ToArray());
+        Assert.StartsWith("{", File.ReadAllText(json));
+        AssertSameDrawing(project, Project.ReadFromFile(jdc));
+        AssertSameDrawing(project, Project.ReadFromFile(json));
+        Assert.Equal(json, project.FileName);
+    }
+
+    [Fact]
+    public void A_backup_snapshot_reads_back_through_the_stream_reader_and_an_unknown_format_is_refused()
+    {
+        Project project = CreateDrawing();
+
+        using (MemoryStream snapshot = new MemoryStream(project.CreateBackupSnapshot()))
+            AssertSameDrawing(project, Project.ReadFromStream(snapshot));
+        string text = TempFile("notes.xyz");
+        File.WriteAllText(text, "hello");
+        Assert.Throws<NotSupportedException>(() => Project.ReadFromFile(text));
+        Assert.Throws<InvalidDataException>(() => Project.ReadFromFile(text, "jdc"));
+    }
+
+    [Fact]
+    public void An_export_selection_holds_moved_copies_and_the_blocks_they_use()
+    {
+        Project project = CreateDrawing();
+        Model model = project.GetActiveModel();
+
+        Project export = Project.CreateFileExportSelection(model, new GeoObjectList(model[0], model[3]), new GeoPoint(100, 50, 0));
+
+        Assert.Equal(2, export.GetActiveModel().Count);
+        Assert.True((((Line)export.GetActiveModel()[0]).EndPoint | GeoPoint.Origin) < 1e-12);
+        Assert.True((((Line)model[0]).EndPoint | new GeoPoint(100, 50, 0)) < 1e-12);
+        Assert.NotNull(export.FindBlockDefinition("窓"));
+    }
+
+    [Fact]
+    public void Undo_and_redo_of_an_add_and_a_modify()
+    {
+        Project project = Project.CreateSimpleProject();
+        Model model = project.GetActiveModel();
+        Line line = Line.TwoPoints(GeoPoint.Origin, new GeoPoint(10, 0, 0));
+
+        model.Add(line);
+        project.Undo.UndoLastStep();
+        Assert.Equal(0, model.Count);
+        project.Undo.RedoLastStep();
+        Assert.Same(line, Assert.Single(model));
+
+        model.Modify(new GeoObjectList(line), ModOp.Translate(0, 5, 0));
+        Assert.Equal(5, line.StartPoint.y, 12);
+        project.Undo.UndoLastStep();
+        Assert.Equal(0, line.StartPoint.y, 12);
+        project.Undo.RedoLastStep();
+        Assert.Equal(5, line.StartPoint.y, 12);
+        Assert.True(project.Undo.CanUndo());
+        Assert.False(project.Undo.CanRedo());
+    }
+
+    [Fact]
+    public void Json_text_keeps_shared_objects_shared_and_types_exact()
+    {
+        Layer shared = new Layer("共有");
+        Line a = Line.TwoPoints(GeoPoint.Origin, new GeoPoint(1, 2, 3)), b = Line.TwoPoints(GeoPoint.Origin, new GeoPoint(1, 0, 0));
+        a.Layer = shared;
+        b.Layer = shared;
+
+        object read = JsonSerialize.FromString(JsonSerialize.ToString(new object[] { a, b, 1, 1.0, Model.Units.Inches, double.NaN }));
+
+        object[] values = Assert.IsType<object[]>(read);
+        Line ra = (Line)values[0], rb = (Line)values[1];
+        Assert.Same(ra.Layer, rb.Layer);
+        Assert.True((ra.EndPoint | new GeoPoint(1, 2, 3)) == 0);
+        Assert.Equal(new object[] { 1, 1.0, Model.Units.Inches, double.NaN }, values.Skip(2).ToArray());
+        Assert.Throws<System.Runtime.Serialization.SerializationException>(() => JsonSerialize.FromString("{\"$Type\":\"No.Such.Type\",\"$Id\":1}"));
+    }
+
+    [Fact]
+    public void An_object_with_its_own_json_protocol_reads_back_through_it()
+    {
+        RalveLin.DXF.ExtendedEntityData data = new RalveLin.DXF.ExtendedEntityData("CYNEVIA");
+        data.Add(1000, "壁");
+        data.Add(1040, 2.5);
+
+        RalveLin.DXF.ExtendedEntityData read = Assert.IsType<RalveLin.DXF.ExtendedEntityData>(JsonSerialize.FromString(JsonSerialize.ToString(data)));
+
+        Assert.Equal("CYNEVIA", read.ApplicationName);
+        Assert.Equal(data.Data, read.Data);
+    }
+
+    /// <summary>Records the polylines painted into it.</summary>
+    private sealed class RecordingPaint : IPaintTo3D
+    {
+        public readonly List<GeoPoint[]> Polylines = new List<GeoPoint[]>();
+        public bool PaintSurfaces => true;
+        public bool PaintEdges => true;
+        public bool PaintSurfaceEdges { get; set; }
+        public bool UseLineWidth { get; set; }
+        public bool SelectMode { get; set; }
+        public Color SelectColor { get; set; }
+        public bool TriangulateText => false;
+        public double PixelToWorld => 1.0;
+        public void SetColor(Color color, int lockColor = 0) { }
+        public void SetLineWidth(LineWidth lineWidth) { }
+        public void SetLinePattern(LinePattern pattern, int lockLinePattern = 0) { }
+        public void Polyline(params GeoPoint[] points) => Polylines.Add(points);
+        public void Line2D(int sx, int sy, int ex, int ey) { }
+        public void Line2D(PointF p1, PointF p2) { }
+        public void Points(GeoPoint[] points, float size, PointSymbol pointSymbol) { }
+        public void Triangle(GeoPoint[] vertex, GeoVector[] normals, int[] indextriples) { }
+        public void PreparePointSymbol(PointSymbol pointSymbol) { }
+        public void PaintFaces(PaintTo3D.PaintMode paintMode) { }
+        public void UseZBuffer(bool use) { }
+        public void WriteToZBuffer(bool write) { }
+        public void Blending(bool on) { }
+        public void PushState() { }
+        public void PopState() { }
+        public void OpenList(string name = null) { }
+        public IPaintTo3DList CloseList() => null;
+        public void List(IPaintTo3DList paintThisList) { }
+    }
+
+    [Fact]
+    public void A_layout_view_paints_model_objects_of_a_patch_through_the_patch_placement_onto_the_paper()
+    {
+        Project project = Project.CreateSimpleProject();
+        Layout layout = new Layout(project);
+        Projection projection = new Projection(Projection.StandardProjection.FromTop);
+        projection.SetPlacement(2, 100, 50);
+        LayoutPatch patch = layout.AddPatchAndGet(project.GetActiveModel(), projection, Border.MakeRectangle(10, 200, 10, 150), null);
+        RecordingPaint paint = new RecordingPaint();
+
+        new LayoutView(layout, project).PaintDrawingEdgeSelection(patch, new IGeoObject[] { Line.TwoPoints(GeoPoint.Origin, new GeoPoint(10, 5, 0)) }, Color.Red, paint);
+
+        GeoPoint[] painted = paint.Polylines.Single();
+        Assert.True((painted[0] | new GeoPoint(100, 50, 0)) < 1e-9 && (painted.Last() | new GeoPoint(120, 60, 0)) < 1e-9);
+    }
+
+    [Fact]
+    public void In_a_hidden_line_view_the_edges_behind_a_face_are_hidden_and_the_front_edges_not()
+    {
+        Project project = Project.CreateSimpleProject();
+        Solid box = Make3D.MakeBox(GeoPoint.Origin, 10 * GeoVector.XAxis, 20 * GeoVector.YAxis, 30 * GeoVector.ZAxis);
+        project.GetActiveModel().Add(box);
+        Projection fromTop = new Projection(Projection.StandardProjection.FromTop) { Display = Projection.DisplayMode.HiddenLines };
+        LayoutPatch patch = new Layout(project).AddPatchAndGet(project.GetActiveModel(), fromTop, Border.MakeRectangle(0, 100, 0, 100), null);
+        Edge[] edges = box.Shells[0].Faces.SelectMany(f => f.AllEdges).Distinct().ToArray();
+        bool HorizontalAt(Edge e, double z) => Math.Abs(e.Curve3D.StartPoint.z - z) < 1e-9 && Math.Abs(e.Curve3D.EndPoint.z - z) < 1e-9;
+
+        Edge[] bottom = edges.Where(e => HorizontalAt(e, 0)).ToArray(), top = edges.Where(e => HorizontalAt(e, 30)).ToArray();
+
+        Assert.Equal((4, 4), (bottom.Length, top.Length));
+        Assert.All(bottom, e => Assert.True(patch.IsDrawingEdgeHidden((IGeoObject)e.Curve3D)));
+        Assert.All(top, e => Assert.False(patch.IsDrawingEdgeHidden((IGeoObject)e.Curve3D)));
+        fromTop.Display = Projection.DisplayMode.Wireframe;
+        Assert.All(edges, e => Assert.False(patch.IsDrawingEdgeHidden((IGeoObject)e.Curve3D)));
+    }
+
+    [Fact]
+    public void Global_settings_go_to_the_given_file_and_nowhere_when_never_saved()
+    {
+        string fileName = TempFile("CyneVia.GlobalSettings.json");
+        SettingsGlobalFileName.GetGlobalSettingsFileNameDelegate name = () => fileName;
+        SettingsGlobalFileName.GetGlobalSettingsFileName += name;
+        try
+        {
+            SettingsGlobalFileName.neverSaveGlobalSettings = false;
+            Settings.ReloadGlobalSettings();
+            MRUFiles.AddPath(@"C:\図面\a.jdc", "jdc");
+            Settings.GlobalSettings.SetValue("BlockManager.Folder", "ブロック");
+            Settings.SaveGlobalSettings();
+            Assert.True(File.Exists(fileName));
+            Settings.GlobalSettings.RemoveSetting("BlockManager.Folder");
+            Settings.ReloadGlobalSettings();
+            Assert.Equal("ブロック", Settings.GlobalSettings.GetStringValue("BlockManager.Folder", null));
+            Assert.Equal(new[] { @"C:\図面\a.jdc;jdc" }, MRUFiles.GetAllMRUFiles());
+
+            File.Delete(fileName);
+            SettingsGlobalFileName.neverSaveGlobalSettings = true;
+            Settings.SaveGlobalSettings();
+            Assert.False(File.Exists(fileName));
+        }
+        finally
+        {
+            SettingsGlobalFileName.neverSaveGlobalSettings = false;
+            SettingsGlobalFileName.GetGlobalSettingsFileName -= name;
+            Settings.ReloadGlobalSettings();
+        }
+    }
+
+    [Fact]
+    public void Dialog_text_formats_its_arguments_and_a_string_id_without_entry_comes_back()
+    {
+        Assert.Equal("ファイル a.jdc を開けませんでした。", DialogText.Format("ファイル {0} を開けませんでした。", "a.jdc"));
+        Assert.Equal("No.Such.Id", StringTable.GetString("No.Such.Id"));
+    }
+}
