@@ -936,8 +936,8 @@ namespace RalveLin
             if (active == null) return false;
             switch (e.KeyCode)
             {
-                case Substitutes.Keys.Escape: e.Handled = active.OnEscape(); break;
-                case Substitutes.Keys.Enter: e.Handled = active.OnEnter(); break;
+                case Substitutes.Keys.Escape: e.Handled = active.OnEscape(this); break;
+                case Substitutes.Keys.Enter: e.Handled = active.OnEnter(this); break;
                 case Substitutes.Keys.Tab: e.Handled = active.OnTab(this); break;
                 case Substitutes.Keys.Delete: e.Handled = active.OnDelete(this); break;
             }

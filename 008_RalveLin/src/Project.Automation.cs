@@ -106,32 +106,10 @@ namespace RalveLin
 
         private static string Num(double d) => d.ToString("R", CultureInfo.InvariantCulture);
 
-        /// <summary>ASCII STL of the tessellated faces.</summary>
+        /// <summary>STL of the tessellated faces (binary for ".stlb").</summary>
         private void WriteStl(string fileName, string name)
         {
-            double precision = OutputPrecision();
-            using (StreamWriter w = new StreamWriter(fileName, false, new UTF8Encoding(false)))
-            {
-                w.WriteLine("solid " + name);
-                foreach (var (face, _) in OutputFaces())
-                {
-                    face.GetTriangulation(precision, out GeoPoint[] points, out _, out int[] index, out _);
-                    if (points == null || index == null) continue;
-                    for (int i = 0; i + 2 < index.Length; i += 3)
-                    {
-                        GeoPoint a = points[index[i]], b = points[index[i + 1]], c = points[index[i + 2]];
-                        GeoVector n = (b - a) ^ (c - a);
-                        if (n.IsNullVector()) continue;
-                        n = n.Normalized;
-                        w.WriteLine("facet normal " + Num(n.x) + " " + Num(n.y) + " " + Num(n.z));
-                        w.WriteLine("outer loop");
-                        foreach (GeoPoint p in new[] { a, b, c }) w.WriteLine("vertex " + Num(p.x) + " " + Num(p.y) + " " + Num(p.z));
-                        w.WriteLine("endloop");
-                        w.WriteLine("endfacet");
-                    }
-                }
-                w.WriteLine("endsolid " + name);
-            }
+            StlExchange.Write(fileName, name, OutputFaces().Select(fc => fc.face), OutputPrecision(), fileName.EndsWith(".stlb", StringComparison.OrdinalIgnoreCase));
         }
 
         /// <summary>OBJ of the tessellated faces, one material per colour (written to <paramref name="materialFile"/>).</summary>

@@ -529,8 +529,21 @@ namespace RalveLin
                 case "p21":
                     res = Sxf.SxfProjectConverter.ReadAsync(fileName).GetAwaiter().GetResult();
                     break;
+                case "dxf":
+                case "dwg":
+                    res = new DXF.Import().Read(fileName);
+                    break;
                 case "sat":
                     res = ProjectWith(new ImportSat().Read(fileName));
+                    break;
+                case "step":
+                case "stp":
+                    res = ProjectWith(new ImportStep().Read(fileName));
+                    break;
+                case "stl":
+                case "stla":
+                case "stlb":
+                    res = ProjectWith(StlExchange.Read(fileName));
                     break;
                 case "obj":
                     res = ProjectWith(new GeoObjectList(new ImportOBJ().Read(fileName)));

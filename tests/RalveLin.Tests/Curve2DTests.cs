@@ -82,4 +82,36 @@ public class Curve2DTests
         Assert.Equal(2, line.Distance(new GeoPoint2D(3, 2)), 12);
         Assert.Equal(-2, line.Distance(new GeoPoint2D(3, -2)), 12);
     }
+
+    [Fact]
+    public void Reducing_merges_overlapping_collinear_lines_and_drops_covered_arcs()
+    {
+        Reduce2D reducer = new Reduce2D { Precision = 1e-6, BreakPolylines = true };
+        reducer.Add(new Line2D(new GeoPoint2D(0, 0), new GeoPoint2D(6, 0)), new Line2D(new GeoPoint2D(10, 0), new GeoPoint2D(4, 0)),
+            new Polyline2D(new[] { new GeoPoint2D(10, 0), new GeoPoint2D(10, 5), new GeoPoint2D(20, 5) }), new Line2D(new GeoPoint2D(10, 1), new GeoPoint2D(10, 2)),
+            new Arc2D(new GeoPoint2D(0, 0), 3, new Angle(0), new SweepAngle(Math.PI)), new Arc2D(new GeoPoint2D(0, 0), 3, new Angle(0.5), new SweepAngle(1)));
+
+        ICurve2D[] reduced = reducer.Reduced;
+
+        Assert.Equal(4, reduced.Length);
+        Assert.Contains(reduced, c => c is Line2D && Math.Abs(c.Length - 10) < 1e-9);
+        Assert.Contains(reduced, c => c is Line2D && Math.Abs(c.Length - 5) < 1e-9);
+        Assert.Single(reduced.OfType<Arc2D>());
+    }
+
+    [Fact]
+    public void Offset_polylines_meet_at_sharp_corners_and_an_outer_corner_of_a_path_is_rounded()
+    {
+        Polyline2D corner = new Polyline2D(new[] { new GeoPoint2D(0, 0), new GeoPoint2D(10, 0), new GeoPoint2D(10, 10) });
+        Polyline2D square = new Polyline2D(new[] { new GeoPoint2D(0, 0), new GeoPoint2D(10, 0), new GeoPoint2D(10, 10), new GeoPoint2D(0, 10), new GeoPoint2D(0, 0) });
+        Path2D path = new Path2D(new ICurve2D[] { new Arc2D(new GeoPoint2D(0, 0), 5, new GeoPoint2D(5, 0), new GeoPoint2D(0, 5), true), new Line2D(new GeoPoint2D(0, 5), new GeoPoint2D(0, 10)) });
+
+        Assert.Equal(18, corner.Parallel(1, false, 1e-6, 0).Length, 9);
+        Assert.Equal(22, corner.Parallel(-1, false, 1e-6, 0).Length, 9);
+        Assert.Equal(64, square.Parallel(1, false, 1e-6, 0).GetArea(), 9);
+        Path2D offset = Assert.IsType<Path2D>(path.Parallel(1, false, 1e-6, 0));
+        Assert.Equal(new[] { typeof(Arc2D), typeof(Arc2D), typeof(Line2D) }, offset.SubCurves.Select(c => c.GetType()));
+        Assert.Equal(2.5 * Math.PI + 5, offset.Length, 9);
+        Assert.True((offset.SubCurves[1].EndPoint | new GeoPoint2D(-1, 5)) < 1e-9);
+    }
 }

@@ -129,4 +129,31 @@ public class ShapeTests
         Assert.NotEmpty(bow.GetSelfIntersection(1e-6));
         Assert.Empty(Border.MakeRectangle(0, 1, 0, 1).GetSelfIntersection(1e-6));
     }
+
+    [Fact]
+    public void The_hatch_boundary_around_a_click_has_the_island_as_hole_and_a_click_in_the_island_finds_the_island()
+    {
+        // the model's curves as the hatch command collects them: four crossing lines and a circle inside
+        RalveLin.GeoObject.GeoObjectList curves = new();
+        curves.Add(RalveLin.GeoObject.Line.TwoPoints(new GeoPoint(-2, 0, 0), new GeoPoint(12, 0, 0)));
+        curves.Add(RalveLin.GeoObject.Line.TwoPoints(new GeoPoint(10, -2, 0), new GeoPoint(10, 12, 0)));
+        curves.Add(RalveLin.GeoObject.Line.TwoPoints(new GeoPoint(12, 10, 0), new GeoPoint(-2, 10, 0)));
+        curves.Add(RalveLin.GeoObject.Line.TwoPoints(new GeoPoint(0, 12, 0), new GeoPoint(0, -2, 0)));
+        RalveLin.GeoObject.Ellipse circle = RalveLin.GeoObject.Ellipse.Construct();
+        circle.SetCirclePlaneCenterRadius(Plane.XYPlane, new GeoPoint(5, 5, 0), 2);
+        curves.Add(circle);
+        Type graphType = typeof(CompoundShape).Assembly.GetType("RalveLin.Shapes.CurveGraph");
+        object graph = graphType.GetMethod("CrackCurves").Invoke(null, new object[] { curves, Plane.XYPlane, Precision.eps * 10, true });
+        CompoundShape Region(double x, double y, RalveLin.Actions.ConstrHatchInside.HatchMode mode) =>
+            (CompoundShape)graphType.GetMethod("CreateCompoundShape").Invoke(graph, new object[] { true, new GeoPoint2D(x, y), mode, false });
+
+        CompoundShape around = Region(1, 1, RalveLin.Actions.ConstrHatchInside.HatchMode.simple);
+        CompoundShape island = Region(5, 5, RalveLin.Actions.ConstrHatchInside.HatchMode.simple);
+        CompoundShape ignoringIslands = Region(1, 1, RalveLin.Actions.ConstrHatchInside.HatchMode.excludeHoles);
+
+        Assert.Equal(1, Assert.Single(around.SimpleShapes).NumHoles);
+        Assert.Equal(100 - 4 * Math.PI, around.Area, 2);
+        Assert.Equal(4 * Math.PI, island.Area, 2);
+        Assert.Equal(100, ignoringIslands.Area, 9);
+    }
 }

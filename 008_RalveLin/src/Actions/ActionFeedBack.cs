@@ -53,6 +53,17 @@ namespace RalveLin.Actions
             }
         }
 
+        /// <summary>An object of the model's kinds (these are feedback objects themselves).</summary>
+        public void Add(IGeoObjectImpl geoObject)
+        {
+            Add((IGeoObject)geoObject);
+        }
+
+        public void Remove(IGeoObjectImpl geoObject)
+        {
+            Remove((IGeoObject)geoObject);
+        }
+
         public void Remove(IGeoObject geoObject)
         {
             if (geoObject is IFeedBack feedBack) Remove(feedBack);

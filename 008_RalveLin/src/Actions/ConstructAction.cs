@@ -134,6 +134,8 @@ namespace RalveLin.Actions
             inputDefinitions = TheInput.OfType<InputObject>().ToArray();
             foreach (InputObject input in inputDefinitions) input.Init(this);
             currentIndex = -1;
+            // inputs set while the action already shows its page replace the shown ones
+            if (inputPage != null) ShowInputs();
         }
 
         public override void OnSetAction()
@@ -305,9 +307,26 @@ namespace RalveLin.Actions
             return true;
         }
 
+        private bool inEscape;
+
+        /// <summary>Escape: what <see cref="Action.OnEscape()"/> does (which removes the action unless a derived action
+        /// overrides it). An action whose two Escape handlers call each other ends here the second time: it is removed.</summary>
         public override bool OnEscape(object sender)
         {
-            return OnEscape();
+            if (inEscape)
+            {
+                RemoveThisAction();
+                return true;
+            }
+            inEscape = true;
+            try
+            {
+                return OnEscape();
+            }
+            finally
+            {
+                inEscape = false;
+            }
         }
 
         public override bool OnTab(object sender)

@@ -126,6 +126,65 @@ namespace RalveLin.Curve2D
             }
             return res.ToArray();
         }
+        /// <summary>
+        /// The parallel path: each sub curve moved by <paramref name="Dist"/> to its left; where neighbours overlap
+        /// (inner corner) both are cut at their crossing, where they part (outer corner) lines are extended to their
+        /// crossing and other curves joined by an arc around the original corner.
+        /// </summary>
+        public override ICurve2D Parallel(double Dist, bool approxSpline, double precision, double roundAngle)
+        {
+            List<ICurve2D> moved = new List<ICurve2D>();
+            List<GeoPoint2D> corners = new List<GeoPoint2D>();
+            foreach (ICurve2D sub in subCurves)
+            {
+                ICurve2D parallel = sub.Length > Precision.eps ? sub.Parallel(Dist, approxSpline, precision, roundAngle) : null;
+                if (parallel == null) continue;
+                moved.Add(parallel);
+                corners.Add(sub.EndPoint);
+            }
+            if (moved.Count == 0) return null;
+            double tolerance = Math.Max(precision, Precision.eps);
+            bool closed = moved.Count > 1 && IsClosed;
+            List<ICurve2D> res = new List<ICurve2D>();
+            int joints = closed ? moved.Count : moved.Count - 1;
+            List<ICurve2D>[] between = new List<ICurve2D>[moved.Count];
+            for (int i = 0; i < joints; i++)
+            {
+                int j = (i + 1) % moved.Count;
+                ICurve2D a = moved[i], b = moved[j];
+                if ((a.EndPoint | b.StartPoint) <= tolerance) continue;
+                if (a is Line2D && b is Line2D)
+                {
+                    if (Geometry.IntersectLL(a.StartPoint, a.EndPoint, b.StartPoint, b.EndPoint, out GeoPoint2D ip))
+                    {
+                        a.EndPoint = ip;
+                        b.StartPoint = ip;
+                    }
+                    else (between[i] = new List<ICurve2D>()).Add(new Line2D(a.EndPoint, b.StartPoint));
+                    continue;
+                }
+                GeoPoint2DWithParameter best = default(GeoPoint2DWithParameter);
+                bool found = false;
+                foreach (GeoPoint2DWithParameter x in a.Intersect(b))
+                {
+                    if (x.par1 < -1e-9 || x.par1 > 1 + 1e-9 || x.par2 < -1e-9 || x.par2 > 1 + 1e-9) continue;
+                    if (!found || (x.p | corners[i]) < (best.p | corners[i])) best = x;
+                    found = true;
+                }
+                if (found)
+                {
+                    moved[i] = a.Trim(0.0, best.par1);
+                    moved[j] = b.Trim(best.par2, 1.0);
+                }
+                else (between[i] = new List<ICurve2D>()).Add(new Arc2D(corners[i], Math.Abs(Dist), a.EndPoint, b.StartPoint, Dist < 0.0));
+            }
+            for (int i = 0; i < moved.Count; i++)
+            {
+                res.Add(moved[i]);
+                if (between[i] != null) res.AddRange(between[i]);
+            }
+            return res.Count == 1 ? res[0] : new Path2D(res.ToArray());
+        }
         public override ICurve2D Clone()
         {
             ICurve2D[] c = new ICurve2D[subCurves.Length];

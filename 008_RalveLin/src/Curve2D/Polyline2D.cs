@@ -153,6 +153,33 @@ namespace RalveLin.Curve2D
             if (rev) res.Reverse();
             return res;
         }
+        /// <summary>
+        /// The parallel polyline: each segment moved by <paramref name="Dist"/> to its left, neighbouring segments
+        /// meeting where their carriers cross (sharp corners, also between the last and first segment of a closed one).
+        /// </summary>
+        public override ICurve2D Parallel(double Dist, bool approxSpline, double precision, double roundAngle)
+        {
+            List<Line2D> moved = new List<Line2D>();
+            for (int i = 0; i + 1 < vertex.Length; i++)
+            {
+                GeoVector2D d = vertex[i + 1] - vertex[i];
+                if (d.Length <= Precision.eps) continue;
+                GeoVector2D n = Dist * d.Normalized.ToLeft();
+                moved.Add(new Line2D(vertex[i] + n, vertex[i + 1] + n));
+            }
+            if (moved.Count == 0) return null;
+            bool closed = moved.Count > 2 && (vertex[0] | vertex[vertex.Length - 1]) <= Precision.eps;
+            List<GeoPoint2D> points = new List<GeoPoint2D> { closed ? Corner(moved[moved.Count - 1], moved[0]) : moved[0].StartPoint };
+            for (int i = 0; i + 1 < moved.Count; i++) points.Add(Corner(moved[i], moved[i + 1]));
+            points.Add(closed ? points[0] : moved[moved.Count - 1].EndPoint);
+            return MakePolyline2D(points.ToArray());
+        }
+        /// <summary>Where the carriers of two consecutive segments cross; the end of the first for parallel ones.</summary>
+        private static GeoPoint2D Corner(Line2D first, Line2D second)
+        {
+            if (Geometry.IntersectLL(first.StartPoint, first.EndPoint, second.StartPoint, second.EndPoint, out GeoPoint2D ip)) return ip;
+            return first.EndPoint;
+        }
         public override IGeoObject MakeGeoObject(Plane p)
         {
             GeoPoint[] pts = new GeoPoint[vertex.Length];

@@ -496,6 +496,14 @@ namespace RalveLin.GeoObject
         public override void PaintTo3D(IPaintTo3D paintTo3D)
         {
             SetPaintAttributes(paintTo3D);
+            if (underline || strikeout)
+            {
+                // from the lower edge of the text box (the descent below the baseline): just under and through the middle of the glyphs
+                GeoPoint[] box = FourPoints;
+                GeoVector up = glyphDirection.IsNullVector() ? GeoVector.YAxis : glyphDirection.Normalized;
+                if (underline) paintTo3D.Polyline(box[0] + 0.1 * TextSize * up, box[1] + 0.1 * TextSize * up);
+                if (strikeout) paintTo3D.Polyline(box[0] + 0.55 * TextSize * up, box[1] + 0.55 * TextSize * up);
+            }
             List<List<GeoPoint2D[]>> glyphs = GlyphLoops();
             if (!paintTo3D.TriangulateText)
             {

@@ -176,8 +176,9 @@ namespace RalveLin.Shapes
                 int best = -1;
                 foreach (int o in outlines)
                 {
-                    if (Math.Abs(area[o]) < Math.Abs(area[i])) continue;
-                    if (loops[o].GetPosition(p, precision) == Border.Position.Outside) continue;
+                    // only a larger loop holds a hole: a loop of the same size is the hole's own outline traced the other way
+                    if (Math.Abs(area[o]) <= Math.Abs(area[i]) + precision * precision) continue;
+                    if (loops[o].GetPosition(p, precision) != Border.Position.Inside) continue;
                     if (best < 0 || Math.Abs(area[o]) < Math.Abs(area[best])) best = o;
                 }
                 if (best >= 0) holesOf[best].Add(loops[i]);

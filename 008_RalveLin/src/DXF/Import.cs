@@ -1,0 +1,479 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using ACadSharp;
+using ACadSharp.IO;
+using ACadSharp.Tables;
+using ACadSharp.XData;
+using CSMath;
+using RalveLin.Attribute;
+using RalveLin.GeoObject;
+using RalveLin.Shapes;
+using Cad = ACadSharp.Entities;
+using Color = ACadSharp.Color;
+using Layer = ACadSharp.Tables.Layer;
+
+namespace RalveLin.DXF
+{
+    /// <summary>
+    /// Reads DXF files into projects (on the ACadSharp document model). DWG files are refused: the DWG reader
+    /// of this build does not read the binary format.
+    /// </summary>
+    public class Import
+    {
+        /// <summary>The colours of the AutoCAD colour indexes 0..9 (7 is the foreground colour).</summary>
+        internal static readonly System.Drawing.Color[] BasicColors =
+        {
+            System.Drawing.Color.Black, System.Drawing.Color.FromArgb(255, 0, 0), System.Drawing.Color.FromArgb(255, 255, 0),
+            System.Drawing.Color.FromArgb(0, 255, 0), System.Drawing.Color.FromArgb(0, 255, 255), System.Drawing.Color.FromArgb(0, 0, 255),
+            System.Drawing.Color.FromArgb(255, 0, 255), System.Drawing.Color.FromArgb(255, 255, 255), System.Drawing.Color.FromArgb(128, 128, 128),
+            System.Drawing.Color.FromArgb(192, 192, 192)
+        };
+
+        private Project project;
+        private CadDocument document;
+        private readonly Dictionary<BlockRecord, Block> blocks = new Dictionary<BlockRecord, Block>();
+        private readonly Dictionary<string, ColorDef> colors = new Dictionary<string, ColorDef>();
+
+        /// <summary>
+        /// Reads the DXF file (or refuses a DWG file with a NotSupportedException). A malformed DXF file is refused
+        /// with an InvalidDataException.
+        /// </summary>
+        public Project Read(string fileName)
+        {
+            if (string.Equals(System.IO.Path.GetExtension(fileName), ".dwg", StringComparison.OrdinalIgnoreCase)) return FromDocument(DwgReader.Read(fileName));
+            return FromDocument(DxfReader.Read(fileName));
+        }
+
+        /// <summary>
+        /// The project of a DXF document: layers, line types, blocks and the model space entities.
+        /// </summary>
+        internal Project FromDocument(CadDocument document)
+        {
+            this.document = document;
+            project = Project.CreateSimpleProject();
+            Model model = project.GetActiveModel();
+            if (document.Header.TryGetValue("$INSUNITS", out object units) && Convert.ToInt32(units) == 1) model.DisplayLengthUnit = Model.Units.Inches;
+            foreach (Layer layer in document.Layers) LayerOf(layer);
+            foreach (BlockRecord record in document.BlockRecords)
+            {
+                if (record.IsLayout || record.Name.StartsWith("*D", StringComparison.OrdinalIgnoreCase)) continue;
+                Block block = Block.Construct();
+                block.Name = record.Name;
+                block.RefPoint = Point(record.BasePoint);
+                blocks[record] = block;
+                project.AddBlockDefinition(block);
+            }
+            foreach (KeyValuePair<BlockRecord, Block> pair in blocks)
+            {
+                Dictionary<ulong, int> entityMap = new Dictionary<ulong, int>();
+                foreach (Cad.Entity entity in pair.Key.Entities)
+                {
+                    IGeoObject go = ToGeoObject(entity);
+                    if (go == null) continue;
+                    entityMap[entity.Handle] = pair.Value.Count;
+                    pair.Value.Add(go);
+                    if (go is Text text && text.IsBlockAttributeDefinition) pair.Value.AddAttributeDefinition(text.CreateBlockAttributeDefinition());
+                }
+                if (pair.Key.EvaluationGraph != null) AcadSharpDynamicBlocks.Attach(pair.Key, pair.Value, entityMap);
+            }
+            foreach (Cad.Entity entity in document.ModelSpace.Entities)
+            {
+                IGeoObject go = ToGeoObject(entity);
+                if (go != null) model.Add(go);
+            }
+            return project;
+        }
+
+        /// <summary>The x and y axes of the object coordinate system of an extrusion direction (DXF's arbitrary axis rule).</summary>
+        internal static void ObjectAxes(GeoVector normal, out GeoVector ax, out GeoVector ay)
+        {
+            GeoVector n = normal.IsNullVector() ? GeoVector.ZAxis : normal.Normalized;
+            ax = Math.Abs(n.x) < 1.0 / 64 && Math.Abs(n.y) < 1.0 / 64 ? (GeoVector.YAxis ^ n).Normalized : (GeoVector.ZAxis ^ n).Normalized;
+            ay = (n ^ ax).Normalized;
+        }
+
+        private static GeoPoint Point(XYZ p) => new GeoPoint(p.X, p.Y, p.Z);
+        private static GeoVector Vector(XYZ p) => new GeoVector(p.X, p.Y, p.Z);
+
+        /// <summary>A point given in the object coordinate system of the normal, in world coordinates.</summary>
+        private static GeoPoint Ocs(XYZ p, XYZ normal)
+        {
+            GeoVector n = Vector(normal);
+            if (n.IsNullVector() || (Math.Abs(n.x) < 1e-12 && Math.Abs(n.y) < 1e-12 && n.z > 0)) return Point(p);
+            ObjectAxes(n, out GeoVector ax, out GeoVector ay);
+            return GeoPoint.Origin + p.X * ax + p.Y * ay + p.Z * n.Normalized;
+        }
+
+        /// <summary>The colour of a DXF colour (null for by layer).</summary>
+        private ColorDef ColorOf(Color color)
+        {
+            if (color.IsByLayer) return null;
+            if (color.IsByBlock) return ColorDef.CDfromParent;
+            if (color.TrueColor < 0 && color.Index == 7) return project.ColorList.GetCadForegroundColor();
+            System.Drawing.Color c = color.TrueColor >= 0
+                ? System.Drawing.Color.FromArgb((color.TrueColor >> 16) & 255, (color.TrueColor >> 8) & 255, color.TrueColor & 255)
+                : IndexColor(color.Index);
+            string key = c.ToArgb().ToString();
+            if (colors.TryGetValue(key, out ColorDef cached)) return cached;
+            cached = project.ColorList.FindColor(c) ?? project.ColorList.CreateOrFind(color.TrueColor >= 0 ? "RGB " + c.R + "," + c.G + "," + c.B : "ACI " + color.Index, c);
+            colors[key] = cached;
+            return cached;
+        }
+
+        /// <summary>The colour of an AutoCAD colour index: the basic colours, the hue wheel 10..249 (24 hues in steps
+        /// of 15 degrees, five shades each, odd indexes paler) and the grey steps 250..255.</summary>
+        private static System.Drawing.Color IndexColor(short index)
+        {
+            if (index >= 0 && index < BasicColors.Length) return BasicColors[index];
+            if (index >= 250 && index <= 255)
+            {
+                int g = 51 + (index - 250) * 41;
+                return System.Drawing.Color.FromArgb(g, g, g);
+            }
+            if (index < 10 || index > 255) return BasicColors[7];
+            double hue = (index / 10 - 1) * 15.0;
+            double[] shade = { 1.0, 0.65, 0.5, 0.3, 0.15 };
+            double v = shade[(index % 10) / 2];
+            double s = index % 2 == 0 ? 1.0 : 0.5;
+            double h = hue / 60.0, f = h - Math.Floor(h);
+            double p = v * (1 - s), q = v * (1 - s * f), t = v * (1 - s * (1 - f));
+            double[] rgb;
+            switch ((int)Math.Floor(h) % 6)
+            {
+                case 0: rgb = new[] { v, t, p }; break;
+                case 1: rgb = new[] { q, v, p }; break;
+                case 2: rgb = new[] { p, v, t }; break;
+                case 3: rgb = new[] { p, q, v }; break;
+                case 4: rgb = new[] { t, p, v }; break;
+                default: rgb = new[] { v, p, q }; break;
+            }
+            return System.Drawing.Color.FromArgb((int)(rgb[0] * 255), (int)(rgb[1] * 255), (int)(rgb[2] * 255));
+        }
+
+        private LinePattern PatternOf(string name)
+        {
+            if (string.IsNullOrEmpty(name) || string.Equals(name, "ByLayer", StringComparison.OrdinalIgnoreCase)) return null;
+            if (string.Equals(name, "Continuous", StringComparison.OrdinalIgnoreCase) || string.Equals(name, "ByBlock", StringComparison.OrdinalIgnoreCase) || !document.LineTypes.Contains(name)) return null;
+            LineType lt = document.LineTypes[name];
+            if (lt.Segments.Count == 0) return null;
+            return project.LinePatternList.CreateOrFind(lt.Name, lt.Segments.Select(s => Math.Abs(s)).ToArray());
+        }
+
+        private LineWidth WidthOf(short weight)
+        {
+            if (weight <= 0) return null;
+            return project.LineWidthList.CreateOrFind(weight / 100.0, LineWidth.Scaling.FixedOnPaper);
+        }
+
+        private Attribute.Layer LayerOf(Layer layer)
+        {
+            if (layer == null) return project.LayerList.EnsureZeroLayer();
+            Attribute.Layer res = project.LayerList.Find(layer.Name);
+            if (res != null) return res;
+            res = project.LayerList.CreateOrFind(layer.Name);
+            res.ColorDef = ColorOf(layer.Color);
+            LinePattern pattern = PatternOf(layer.LineTypeName);
+            if (pattern != null) res.LinePattern = pattern;
+            LineWidth width = WidthOf(layer.LineWeight);
+            if (width != null) res.LineWidth = width;
+            res.Locked = (layer.Flags & 4) != 0;
+            return res;
+        }
+
+        private void Common(Cad.Entity entity, IGeoObject go)
+        {
+            go.Layer = LayerOf(entity.Layer);
+            if (go is IColorDef c) c.ColorDef = ColorOf(entity.Color);
+            if (go is ILinePattern p) { LinePattern pattern = PatternOf(entity.LineTypeName); if (pattern != null) p.LinePattern = pattern; }
+            if (go is ILineWidth w) { LineWidth width = WidthOf(entity.LineWeight); if (width != null) w.LineWidth = width; }
+            foreach (KeyValuePair<AppId, ExtendedData> item in entity.ExtendedData)
+            {
+                ExtendedEntityData data = new ExtendedEntityData(item.Key.Name);
+                foreach (ExtendedDataRecord record in item.Value.Records)
+                {
+                    object value;
+                    switch (record)
+                    {
+                        case ExtendedDataString s: value = s.Value; break;
+                        case ExtendedDataControlString cs: value = cs.IsClosing ? "}" : "{"; break;
+                        case ExtendedDataBinaryChunk b: value = b.Value; break;
+                        case ExtendedDataHandle h: value = h.Value; break;
+                        case ExtendedDataReal r: value = r.Value; break;
+                        case ExtendedDataCoordinate xyz: value = new[] { xyz.Value.X, xyz.Value.Y, xyz.Value.Z }; break;
+                        case ExtendedDataInteger16 i: value = i.Value; break;
+                        case ExtendedDataInteger32 i: value = i.Value; break;
+                        default: continue; // layer names (1003) are not kept
+                    }
+                    try { data.Add(record.Code, value); }
+                    catch (ArgumentException) { }
+                }
+                go.UserData[XDataKey + data.ApplicationName] = data;
+            }
+        }
+
+        /// <summary>The key prefix of the extended data of an object in its UserData (followed by the application name).</summary>
+        internal const string XDataKey = "DXF.XData.";
+
+        private IGeoObject ToGeoObject(Cad.Entity entity)
+        {
+            IGeoObject res = null;
+            switch (entity)
+            {
+                case Cad.Line l:
+                    res = GeoObject.Line.TwoPoints(Point(l.StartPoint), Point(l.EndPoint));
+                    break;
+                case Cad.Point p:
+                    {
+                        GeoObject.Point point = GeoObject.Point.Construct();
+                        point.Location = Point(p.Location);
+                        res = point;
+                        break;
+                    }
+                case Cad.Circle c:
+                    {
+                        if (c.Radius <= Precision.eps) return null;
+                        ObjectAxes(Vector(c.Normal), out GeoVector ax, out GeoVector ay);
+                        GeoObject.Ellipse e = GeoObject.Ellipse.Construct();
+                        GeoPoint center = Ocs(c.Center, c.Normal);
+                        if (c is Cad.Arc a)
+                        {
+                            double sweep = a.EndAngle - a.StartAngle;
+                            while (sweep <= 0) sweep += 2 * Math.PI;
+                            while (sweep > 2 * Math.PI) sweep -= 2 * Math.PI;
+                            e.SetEllipseArcCenterAxis(center, c.Radius * ax, c.Radius * ay, a.StartAngle, sweep);
+                        }
+                        else e.SetEllipseCenterAxis(center, c.Radius * ax, c.Radius * ay);
+                        res = e;
+                        break;
+                    }
+                case Cad.Ellipse el:
+                    {
+                        GeoVector major = Vector(el.MajorAxisEndPoint);
+                        GeoVector n = Vector(el.Normal);
+                        if (major.IsNullVector() || n.IsNullVector()) return null;
+                        GeoVector minor = el.RadiusRatio * major.Length * (n ^ major).Normalized;
+                        GeoObject.Ellipse e = GeoObject.Ellipse.Construct();
+                        double sweep = el.EndParameter - el.StartParameter;
+                        while (sweep <= 0) sweep += 2 * Math.PI;
+                        if (Math.Abs(sweep - 2 * Math.PI) < 1e-9) e.SetEllipseCenterAxis(Point(el.Center), major, minor);
+                        else e.SetEllipseArcCenterAxis(Point(el.Center), major, minor, el.StartParameter, sweep);
+                        res = e;
+                        break;
+                    }
+                case Cad.LwPolyline pl:
+                    res = PolylineOf(pl.Vertices, pl.IsClosed, pl.Elevation, pl.Normal);
+                    break;
+                case Cad.Polyline3D p3:
+                    {
+                        if (p3.Vertices.Count < 2) return null;
+                        GeoObject.Polyline polyline = GeoObject.Polyline.Construct();
+                        if (!polyline.TrySetPoints(p3.Vertices.Select(Point).ToArray(), p3.IsClosed)) return null;
+                        res = polyline;
+                        break;
+                    }
+                case Cad.Spline s:
+                    res = SplineOf(s);
+                    break;
+                case Cad.TextEntity t:
+                    {
+                        if (t is Cad.AttributeEntity && !(t is Cad.AttributeDefinition)) return null;
+                        Text text = TextOf(t.Value, t.HorizontalAlignment == 0 && t.VerticalAlignment == 0 ? t.InsertPoint : t.AlignmentPoint, t.Height, t.Rotation, t.WidthFactor, t.Normal, t.Style);
+                        text.LineAlignment = t.HorizontalAlignment == 1 || t.HorizontalAlignment == 4 ? Text.LineAlignMode.Center : t.HorizontalAlignment == 2 ? Text.LineAlignMode.Right : Text.LineAlignMode.Left;
+                        text.Alignment = t.HorizontalAlignment == 4 ? Text.AlignMode.Center : (Text.AlignMode)Math.Max(0, Math.Min(3, (int)t.VerticalAlignment));
+                        if (t is Cad.AttributeDefinition d) text.SetBlockAttributeDefinition(d.Tag, d.Prompt, d.Value, (BlockAttributeFlags)d.Flags);
+                        res = text;
+                        break;
+                    }
+                case Cad.MText m:
+                    {
+                        Text text = TextOf(PlainText(m.Value), m.InsertPoint, m.Height, m.Rotation, 1.0, m.Normal, m.Style);
+                        int attachment = Math.Max(1, Math.Min(9, (int)m.AttachmentPoint)) - 1;
+                        text.LineAlignment = (Text.LineAlignMode)(attachment % 3);
+                        text.Alignment = attachment / 3 == 0 ? Text.AlignMode.Top : attachment / 3 == 1 ? Text.AlignMode.Center : Text.AlignMode.Bottom;
+                        res = text;
+                        break;
+                    }
+                case Cad.Dimension d:
+                    res = DimensionOf(d);
+                    break;
+                case Cad.Hatch h:
+                    res = HatchOf(h);
+                    break;
+                case Cad.Insert ins:
+                    res = ReferenceOf(ins);
+                    break;
+            }
+            if (res != null) Common(entity, res);
+            return res;
+        }
+
+        private static GeoPoint[] Bulged(IList<Cad.LwPolylineVertex> vertices, bool closed, Func<XY, GeoPoint> map)
+        {
+            // an arc segment (bulge = tan(sweep/4)) goes in as 8 straight pieces
+            List<GeoPoint> points = new List<GeoPoint>();
+            for (int i = 0; i < vertices.Count; i++)
+            {
+                XY a = vertices[i].Location;
+                points.Add(map(a));
+                double bulge = vertices[i].Bulge;
+                if (bulge == 0 || (!closed && i == vertices.Count - 1)) continue;
+                XY b = vertices[(i + 1) % vertices.Count].Location;
+                double sweep = 4 * Math.Atan(bulge), dx = b.X - a.X, dy = b.Y - a.Y, chord = Math.Sqrt(dx * dx + dy * dy);
+                if (chord < 1e-12) continue;
+                double radius = chord / (2 * Math.Sin(Math.Abs(sweep) / 2));
+                double mx = (a.X + b.X) / 2, my = (a.Y + b.Y) / 2, h = radius * Math.Cos(sweep / 2) * Math.Sign(bulge);
+                double cx = mx - dy / chord * h, cy = my + dx / chord * h;
+                double start = Math.Atan2(a.Y - cy, a.X - cx);
+                for (int k = 1; k < 8; k++) points.Add(map(new XY(cx + radius * Math.Cos(start + sweep * k / 8), cy + radius * Math.Sin(start + sweep * k / 8))));
+            }
+            return points.ToArray();
+        }
+
+        private IGeoObject PolylineOf(IList<Cad.LwPolylineVertex> vertices, bool closed, double elevation, XYZ normal)
+        {
+            if (vertices.Count < 2) return null;
+            GeoPoint[] points = Bulged(vertices, closed, v => Ocs(new XYZ(v.X, v.Y, elevation), normal));
+            GeoObject.Polyline polyline = GeoObject.Polyline.Construct();
+            return polyline.TrySetPoints(points, closed) ? polyline : null;
+        }
+
+        private static IGeoObject SplineOf(Cad.Spline s)
+        {
+            if (s.ControlPoints.Count < 2)
+            {
+                if (s.FitPoints.Count < 2) return null;
+                GeoObject.Polyline polyline = GeoObject.Polyline.Construct();
+                return polyline.TrySetPoints(s.FitPoints.Select(Point).ToArray(), false) ? polyline : null;
+            }
+            List<double> knots = new List<double>();
+            List<int> multiplicities = new List<int>();
+            foreach (double k in s.Knots)
+            {
+                if (knots.Count > 0 && Math.Abs(k - knots[knots.Count - 1]) < 1e-12) multiplicities[multiplicities.Count - 1]++;
+                else { knots.Add(k); multiplicities.Add(1); }
+            }
+            BSpline spline = BSpline.Construct();
+            double[] weights = s.Weights.Count == s.ControlPoints.Count ? s.Weights.ToArray() : null;
+            if (!spline.SetData(s.Degree, s.ControlPoints.Select(Point).ToArray(), weights, knots.ToArray(), multiplicities.ToArray(), (s.Flags & 2) != 0)) return null;
+            return spline;
+        }
+
+        private Text TextOf(string value, XYZ location, double height, double rotation, double widthFactor, XYZ normal, string style)
+        {
+            ObjectAxes(Vector(normal), out GeoVector ax, out GeoVector ay);
+            if (height <= 0) height = 1.0;
+            Text text = Text.Construct();
+            TextStyle textStyle = style != null && document.TextStyles.Contains(style) ? document.TextStyles[style] : null;
+            string font = textStyle == null || string.IsNullOrWhiteSpace(textStyle.Filename) ? "Arial" : System.IO.Path.GetFileNameWithoutExtension(textStyle.Filename);
+            GeoVector line = Math.Cos(rotation) * ax + Math.Sin(rotation) * ay, glyph = -Math.Sin(rotation) * ax + Math.Cos(rotation) * ay;
+            line.Length = height * (widthFactor > 0 ? widthFactor : 1.0);
+            glyph.Length = height;
+            text.Set(line, glyph, Ocs(location, normal), font, value ?? string.Empty, System.Drawing.FontStyle.Regular, Text.AlignMode.Baseline, Text.LineAlignMode.Left);
+            return text;
+        }
+
+        /// <summary>The text of an MTEXT without its formatting codes (paragraphs become line breaks).</summary>
+        private static string PlainText(string value)
+        {
+            if (string.IsNullOrEmpty(value)) return string.Empty;
+            string res = value.Replace("\\P", "\n");
+            res = System.Text.RegularExpressions.Regex.Replace(res, @"\\[A-Za-z][^;\\{}]*;", string.Empty);
+            return res.Replace("{", string.Empty).Replace("}", string.Empty);
+        }
+
+        private IGeoObject DimensionOf(Cad.Dimension d)
+        {
+            Dimension dimension = Dimension.Construct();
+            dimension.DimensionStyle = project.DimensionStyleList.Current;
+            switch (d.DimensionType)
+            {
+                case Cad.DimensionType.Linear:
+                case Cad.DimensionType.Aligned:
+                    {
+                        GeoPoint p0 = Point(d.FirstPoint), p1 = Point(d.SecondPoint);
+                        bool aligned = d.DimensionType == Cad.DimensionType.Aligned;
+                        if (aligned && (p1 | p0) < Precision.eps) return null;
+                        dimension.DimType = aligned ? Dimension.EDimType.DimParallel : Dimension.EDimType.DimLinear;
+                        dimension.DimLineDirection = aligned ? (p1 - p0).Normalized : new GeoVector(Math.Cos(d.Rotation), Math.Sin(d.Rotation), 0);
+                        dimension.AddPoint(p0);
+                        dimension.AddPoint(p1);
+                        dimension.DimLineRef = Point(d.DefinitionPoint);
+                        break;
+                    }
+                case Cad.DimensionType.Radius:
+                case Cad.DimensionType.Diameter:
+                    {
+                        GeoPoint a = Point(d.DefinitionPoint), b = Point(d.CurvePoint);
+                        bool radius = d.DimensionType == Cad.DimensionType.Radius;
+                        dimension.DimType = radius ? Dimension.EDimType.DimRadius : Dimension.EDimType.DimDiameter;
+                        dimension.AddPoint(radius ? a : new GeoPoint(a, b));
+                        dimension.Radius = radius ? (b | a) : (b | a) / 2;
+                        dimension.DimLineRef = Point(d.TextMiddlePoint);
+                        break;
+                    }
+                default:
+                    return null; // angular and ordinate dimensions are not read
+            }
+            if (!string.IsNullOrEmpty(d.Text) && d.Text != "<>") dimension.SetDimText(0, d.Text);
+            return dimension;
+        }
+
+        private IGeoObject HatchOf(Cad.Hatch h)
+        {
+            if (h == null || h.Paths.Count == 0) return null;
+            GeoVector n = Vector(h.Normal);
+            if (n.IsNullVector()) n = GeoVector.ZAxis;
+            ObjectAxes(n, out GeoVector ax, out GeoVector ay);
+            Plane plane = new Plane(GeoPoint.Origin + h.Elevation * n.Normalized, ax, ay);
+            List<Border> outer = new List<Border>(), holes = new List<Border>();
+            foreach (Cad.Hatch.BoundaryPath path in h.Paths)
+            {
+                GeoPoint2D[] points = Bulged(path.Vertices, true, v => new GeoPoint(v.X, v.Y, 0)).Select(p => new GeoPoint2D(p.x, p.y)).ToArray();
+                if (points.Length < 3) continue;
+                if ((points[0] | points[points.Length - 1]) > Precision.eps) points = points.Concat(new[] { points[0] }).ToArray();
+                Border border = new Border(points);
+                (path.IsOuter ? outer : holes).Add(border);
+            }
+            if (outer.Count == 0 && holes.Count > 0) { outer.Add(holes[0]); holes.RemoveAt(0); }
+            if (outer.Count == 0) return null;
+            SimpleShape[] shapes = outer.Select((o, i) => new SimpleShape(o, holes.Where(x => i == 0 && outer.Count == 1 || o.GetPosition(x.StartPoint) == Border.Position.Inside).ToArray())).ToArray();
+            Hatch hatch = Hatch.Construct();
+            hatch.Plane = plane;
+            hatch.CompoundShape = new CompoundShape(shapes);
+            hatch.HatchStyle = HatchStyleOf(h);
+            return hatch;
+        }
+
+        private HatchStyle HatchStyleOf(Cad.Hatch h)
+        {
+            HatchStyle found = null;
+            for (int i = 0; i < project.HatchStyleList.Count; i++)
+            {
+                HatchStyle style = project.HatchStyleList[i];
+                if (h.IsSolid ? style is HatchStyleSolid : string.Equals(style.Name, h.PatternName, StringComparison.OrdinalIgnoreCase)) { found = style; break; }
+            }
+            if (found != null) return found;
+            // a pattern the project does not know is drawn solid under its own name
+            HatchStyleSolid res = new HatchStyleSolid { Name = h.IsSolid ? "SOLID" : h.PatternName };
+            project.HatchStyleList.Add(res);
+            return res;
+        }
+
+        private IGeoObject ReferenceOf(Cad.Insert insert)
+        {
+            if (insert.Block == null || !blocks.TryGetValue(insert.Block, out Block block)) return null;
+            BlockRef reference = BlockRef.Construct(block);
+            reference.Insertion = ModOp.Translate(Point(insert.InsertPoint) - GeoPoint.Origin) * ModOp.Rotate(GeoVector.ZAxis, new SweepAngle(insert.Rotation))
+                * ModOp.Scale(insert.XScale, insert.YScale, insert.ZScale);
+            for (int i = 0; i < reference.BlockAttributes.Count; i++)
+            {
+                Cad.AttributeEntity attribute = insert.Attributes.OfType<Cad.AttributeEntity>().FirstOrDefault(a => string.Equals(a.Tag, reference.BlockAttributes[i].Tag, StringComparison.OrdinalIgnoreCase));
+                if (attribute != null) reference.SetAttributeValue(i, attribute.Value);
+            }
+            if (insert.Block.Source.EvaluationGraph != null) AcadSharpDynamicBlocks.RestoreNameOnlyReference(insert, reference);
+            return reference;
+        }
+    }
+}

@@ -1,0 +1,217 @@
+using System.Drawing;
+using Point = System.Drawing.Point;
+using RalveLin;
+using RalveLin.GeoObject;
+using System.Collections.Generic;
+using RalveLin.UserInterface;
+using MouseButtons = RalveLin.Substitutes.MouseButtons;
+using MouseEventArgs = RalveLin.Substitutes.MouseEventArgs;
+
+namespace RalveLin.Tests;
+
+/// <summary>
+/// Drives a frame without a screen: a canvas stand-in that only has a size, a model view from the top
+/// with one world unit per pixel and the origin at pixel (100, 100), mouse input as the canvas passes it on.
+/// </summary>
+public class FrameworkTests
+{
+    sealed class ScreenlessCanvas : ICanvas
+    {
+        public ScreenlessCanvas(IFrame frame) { Frame = frame; }
+        public Rectangle ClientRectangle => new Rectangle(0, 0, 400, 300);
+        public IFrame Frame { get; }
+        public string Cursor { get; set; }
+        public IPaintTo3D PaintTo3D => null;
+        public void ShowView(IView toShow) => toShow.Connect(this);
+        public IView GetView() => null;
+        public Point PointToClient(Point mousePosition) => mousePosition;
+        public void Invalidate() { }
+        public void SetRubberBand(Rectangle rectangle, bool crossing) { }
+        public void ClearRubberBand() { }
+        public void ShowContextMenu(MenuWithHandler[] contextMenu, Point viewPosition, Action<int> collapsed = null) { }
+    }
+
+    /// <summary>A properties explorer without a screen: it keeps the entries of its pages.</summary>
+    sealed class ScreenlessControlCenter : IControlCenter
+    {
+        public readonly Dictionary<string, Page> Pages = new();
+        public IPropertyPage AddPropertyPage(string titleId, int iconId) => Pages.TryGetValue(titleId, out Page p) ? p : Pages[titleId] = new Page();
+        public IPropertyPage GetPropertyPage(string titleId) => Pages.TryGetValue(titleId, out Page p) ? p : null;
+        public IPropertyPage ActivePropertyPage => null;
+        public bool ShowPropertyPage(string titleId) => Pages.ContainsKey(titleId);
+        public void HidePropertyPage(string titleId) { }
+        public void RemovePropertyPage(string titleId) => Pages.Remove(titleId);
+
+        public sealed class Page : IPropertyPage
+        {
+            public readonly List<IPropertyEntry> Entries = new();
+            public IFrame Frame => null;
+            public void Add(IPropertyEntry entry, bool showOpen) { Entries.Add(entry); entry.Added(this); }
+            public void Remove(IPropertyEntry entry) => Entries.Remove(entry);
+            public void Clear() => Entries.Clear();
+            public void Refresh(IPropertyEntry entry) { }
+            public void OpenSubEntries(IPropertyEntry entry, bool open) { }
+            public void StartEditLabel(IPropertyEntry entry) { }
+            public void MakeVisible(IPropertyEntry entry) { }
+            public void SelectEntry(IPropertyEntry entry) { }
+            public IPropertyEntry GetCurrentSelection() => null;
+        }
+    }
+
+    sealed class FrameWithControlCenter : FrameImpl
+    {
+        public readonly ScreenlessControlCenter Explorer = new();
+        public FrameWithControlCenter(Project project) : base(project) { }
+        public override IControlCenter ControlCenter => Explorer;
+    }
+
+    static (FrameImpl frame, ModelView view) Frame(FrameImpl frame = null)
+    {
+        Project project = frame?.Project ?? Project.CreateSimpleProject();
+        frame ??= new FrameImpl(project);
+        Projection projection = new Projection(Projection.StandardProjection.FromTop);
+        projection.SetPlacement(1.0, 100.0, 100.0);
+        ModelView view = new ModelView(project, new ProjectedModel(project.GetActiveModel(), projection));
+        view.Connect(new ScreenlessCanvas(frame));
+        frame.AddView(view);
+        return (frame, view);
+    }
+
+    // world (x, y) is at pixel (100 + x, 100 - y)
+    static void Click(IView view, double x, double y)
+    {
+        MouseEventArgs e = new MouseEventArgs(MouseButtons.Left, 1, (int)Math.Round(100 + x), (int)Math.Round(100 - y), 0);
+        view.OnMouseMove(new MouseEventArgs(MouseButtons.None, 0, e.X, e.Y, 0));
+        view.OnMouseDown(e);
+        view.OnMouseUp(e);
+    }
+
+    [Fact]
+    public void The_line_command_makes_one_line_from_two_clicks_as_one_undo_step()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+
+        Assert.True(frame.OnCommand("MenuId.Constr.Line.TwoPoints"));
+        Click(view, 10, 20);
+        Click(view, 60, 20);
+
+        Line line = Assert.IsType<Line>(Assert.Single(view.Model.AllObjects));
+        Assert.True(Precision.IsEqual(new GeoPoint(10, 20, 0), line.StartPoint));
+        Assert.True(Precision.IsEqual(new GeoPoint(60, 20, 0), line.EndPoint));
+        Assert.IsType<Actions.SelectObjectsAction>(frame.ActiveAction);
+        Assert.True(frame.OnCommand("MenuId.Edit.Undo"));
+        Assert.Empty(view.Model.AllObjects);
+        Assert.False(frame.Project.Undo.CanUndo());
+    }
+
+    [Fact]
+    public void A_second_point_on_the_first_is_refused_and_the_line_waits_for_a_real_end_point()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+
+        frame.OnCommand("MenuId.Constr.Line.TwoPoints");
+        Click(view, 10, 20);
+        Click(view, 10, 20);
+
+        Assert.Empty(view.Model.AllObjects);
+        Assert.Equal("Constr.Line.TwoPoints", frame.ActiveAction.GetID());
+        Click(view, 10, 50);
+        Assert.Single(view.Model.AllObjects);
+    }
+
+    [Fact]
+    public void A_click_near_an_end_point_snaps_onto_it()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        using (frame.Project.Undo.UndoFrame) view.Model.Add(Line.TwoPoints(new GeoPoint(0, 0, 0), new GeoPoint(50, 0, 0)));
+        frame.SnapMode = SnapPointFinder.SnapModes.SNAP_POINT;
+
+        frame.OnCommand("MenuId.Constr.Line.TwoPoints");
+        Click(view, 52, 3);
+        Click(view, 50, 40);
+
+        Line line = view.Model.AllObjects.OfType<Line>().Last();
+        Assert.True(Precision.IsEqual(new GeoPoint(50, 0, 0), line.StartPoint));
+        Assert.Equal(SnapPointFinder.DidSnapModes.DidNotSnap, view.LastSnapMode);
+    }
+
+    [Fact]
+    public void An_unknown_command_is_not_handled_and_an_action_command_replaces_the_running_action()
+    {
+        (FrameImpl frame, _) = Frame();
+
+        Assert.False(frame.OnCommand("MenuId.No.Such.Command"));
+        frame.OnCommand("MenuId.Constr.Line.TwoPoints");
+        frame.OnCommand("MenuId.Constr.Circle.CenterRadius");
+        Assert.Equal(2, frame.Actions.Length);
+        Assert.Equal("Constr.Circle.CenterRadius", frame.ActiveAction.GetID());
+        Assert.True(frame.PreProcessKeyDown(new Substitutes.KeyEventArgs(Substitutes.Keys.Escape)));
+        Assert.IsType<Actions.SelectObjectsAction>(frame.ActiveAction);
+    }
+
+    [Fact]
+    public void Coordinates_typed_into_the_action_page_give_the_points_like_clicks()
+    {
+        FrameWithControlCenter withExplorer = new(Project.CreateSimpleProject());
+        (FrameImpl frame, ModelView view) = Frame(withExplorer);
+
+        frame.OnCommand("MenuId.Constr.Line.TwoPoints");
+        List<IPropertyEntry> entries = withExplorer.Explorer.Pages["Action"].Entries;
+        Assert.Equal(2, entries.Count);
+        entries[0].EndEdit(false, true, "1; 2; 0");
+        entries[1].EndEdit(false, true, "1; 2; 0");
+        Assert.Empty(view.Model.AllObjects);
+        entries[1].EndEdit(false, true, "4; 6; 0");
+
+        Line line = Assert.IsType<Line>(Assert.Single(view.Model.AllObjects));
+        Assert.Equal(5.0, line.Length, 9);
+        Assert.Empty(entries);
+    }
+
+    [Fact]
+    public void Trimming_removes_the_piece_between_the_neighbouring_crossings()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        Line trimmed = Line.TwoPoints(new GeoPoint(0, 0, 0), new GeoPoint(90, 0, 0));
+        using (frame.Project.Undo.UndoFrame)
+        {
+            view.Model.Add(trimmed);
+            view.Model.Add(Line.TwoPoints(new GeoPoint(30, -20, 0), new GeoPoint(30, 20, 0)));
+            view.Model.Add(Line.TwoPoints(new GeoPoint(60, -20, 0), new GeoPoint(60, 20, 0)));
+        }
+        frame.SnapMode = 0;
+
+        frame.OnCommand("MenuId.Trim");
+        Click(view, 45, 0);
+
+        Line[] horizontal = view.Model.AllObjects.OfType<Line>().Where(l => Math.Abs(l.StartPoint.y) < 1e-9 && Math.Abs(l.EndPoint.y) < 1e-9).ToArray();
+        Assert.Equal(2, horizontal.Length);
+        Assert.Equal(60.0, horizontal.Sum(l => l.Length), 6);
+        Assert.DoesNotContain(trimmed, view.Model.AllObjects);
+        Assert.Equal("Trim", frame.ActiveAction.GetID());
+        frame.OnCommand("MenuId.Edit.Undo");
+        Assert.Contains(trimmed, view.Model.AllObjects);
+    }
+
+    [Fact]
+    public void A_rectangle_dragged_to_the_right_selects_what_is_inside_dragged_to_the_left_what_it_touches()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        Line inside = Line.TwoPoints(new GeoPoint(10, 10, 0), new GeoPoint(20, 10, 0));
+        Line across = Line.TwoPoints(new GeoPoint(10, 20, 0), new GeoPoint(80, 20, 0));
+        using (frame.Project.Undo.UndoFrame) { view.Model.Add(inside); view.Model.Add(across); }
+
+        Drag(view, 0, 30, 40, 0);
+        Assert.Equal(new IGeoObject[] { inside }, frame.SelectedObjects.ToArray());
+        Drag(view, 40, 30, 0, 0);
+        Assert.Equal(2, frame.SelectedObjects.Count);
+    }
+
+    static void Drag(IView view, double x0, double y0, double x1, double y1)
+    {
+        MouseEventArgs Args(MouseButtons b, double x, double y) => new MouseEventArgs(b, 1, (int)Math.Round(100 + x), (int)Math.Round(100 - y), 0);
+        view.OnMouseDown(Args(MouseButtons.Left, x0, y0));
+        view.OnMouseMove(Args(MouseButtons.Left, x1, y1));
+        view.OnMouseUp(Args(MouseButtons.Left, x1, y1));
+    }
+}
