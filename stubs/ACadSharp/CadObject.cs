@@ -36,7 +36,7 @@ namespace ACadSharp
         /// <summary>The extended data (XDATA) of this object, by application name.</summary>
         public ExtendedDataDictionary ExtendedData { get; } = new ExtendedDataDictionary();
         /// <summary>The extension dictionary of this object, null if there is none.</summary>
-        public CadDictionary XDictionary { get; private set; }
+        public CadDictionary XDictionary { get; internal set; }
         /// <summary>The DXF object name (group 0).</summary>
         public abstract string ObjectName { get; }
         /// <summary>The DXF subclass marker (group 100) of the most derived class.</summary>
@@ -51,6 +51,7 @@ namespace ACadSharp
             {
                 XDictionary = new CadDictionary();
                 XDictionary.Owner = this;
+                Document?.Register(XDictionary);
             }
             return XDictionary;
         }

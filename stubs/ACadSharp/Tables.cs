@@ -1,10 +1,12 @@
-// Stands in for ACadSharp.Tables (ACadSharp is not served here): the table entries BlockRecord and AppId
+// Stands in for ACadSharp.Tables (ACadSharp is not served here): the table entries BlockRecord, AppId, Layer,
+// LineType and TextStyle
 // and the tables of the document, looked up by name.
 using System;
 using System.Collections;
 using System.Collections.Generic;
 using ACadSharp.Entities;
 using ACadSharp.Objects.Evaluations;
+using CSMath;
 
 namespace ACadSharp.Tables
 {
@@ -86,10 +88,22 @@ namespace ACadSharp.Tables
     {
         private BlockRecord source;
 
+        /// <summary>The name of the model space block record.</summary>
+        public const string ModelSpaceName = "*Model_Space";
+        /// <summary>The name of the paper space block record.</summary>
+        public const string PaperSpaceName = "*Paper_Space";
+
         public BlockRecord(string name)
             : base(name)
         {
             Entities = new CadObjectCollection<Entity>(this);
+        }
+        /// <summary>The base point of the block (group 10 of its BLOCK record).</summary>
+        public XYZ BasePoint { get; set; }
+        /// <summary>True for the model and paper spaces, which are not block definitions.</summary>
+        public bool IsLayout
+        {
+            get { return Name.StartsWith("*Model_Space", StringComparison.OrdinalIgnoreCase) || Name.StartsWith("*Paper_Space", StringComparison.OrdinalIgnoreCase); }
         }
         public override string ObjectName
         {
@@ -112,5 +126,81 @@ namespace ACadSharp.Tables
             get { return source ?? this; }
             set { source = value; }
         }
+    }
+
+    /// <summary>
+    /// A layer: name, colour, line type and line weight of the entities drawn "by layer".
+    /// </summary>
+    public class Layer : TableEntry
+    {
+        public Layer(string name)
+            : base(name)
+        {
+        }
+        public override string ObjectName
+        {
+            get { return "LAYER"; }
+        }
+        public override string SubclassMarker
+        {
+            get { return "AcDbLayerTableRecord"; }
+        }
+        /// <summary>The colour (group 62, 420); a negative index in the file means the layer is off.</summary>
+        public Color Color { get; set; } = new Color(7);
+        /// <summary>Whether the layer is shown.</summary>
+        public bool IsOn { get; set; } = true;
+        /// <summary>Frozen or locked flags (group 70).</summary>
+        public short Flags { get; set; }
+        /// <summary>The line type name (group 6).</summary>
+        public string LineTypeName { get; set; } = "Continuous";
+        /// <summary>The line weight in 1/100 mm (group 370); -3 default.</summary>
+        public short LineWeight { get; set; } = -3;
+    }
+
+    /// <summary>
+    /// A line type: dash lengths (positive drawn, negative gaps, 0 a dot).
+    /// </summary>
+    public class LineType : TableEntry
+    {
+        public LineType(string name)
+            : base(name)
+        {
+        }
+        public override string ObjectName
+        {
+            get { return "LTYPE"; }
+        }
+        public override string SubclassMarker
+        {
+            get { return "AcDbLinetypeTableRecord"; }
+        }
+        public string Description { get; set; } = string.Empty;
+        /// <summary>The dash lengths (group 49).</summary>
+        public List<double> Segments { get; } = new List<double>();
+    }
+
+    /// <summary>
+    /// A text style: the font file or font name.
+    /// </summary>
+    public class TextStyle : TableEntry
+    {
+        public TextStyle(string name)
+            : base(name)
+        {
+        }
+        public override string ObjectName
+        {
+            get { return "STYLE"; }
+        }
+        public override string SubclassMarker
+        {
+            get { return "AcDbTextStyleTableRecord"; }
+        }
+        /// <summary>The font file (group 3), e.g. "txt" or a TrueType name.</summary>
+        public string Filename { get; set; } = "txt";
+        /// <summary>The fixed height, 0 if the texts give their own (group 40).</summary>
+        public double Height { get; set; }
+        /// <summary>The width factor (group 41).</summary>
+        public double Width { get; set; } = 1.0;
     }
 }

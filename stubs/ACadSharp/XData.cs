@@ -72,6 +72,90 @@ namespace ACadSharp.XData
         public int Value { get; set; }
     }
 
+    /// <summary>A control string "{" or "}" (group 1002).</summary>
+    public class ExtendedDataControlString : ExtendedDataRecord
+    {
+        public ExtendedDataControlString(bool closing)
+        {
+            IsClosing = closing;
+        }
+        public override int Code
+        {
+            get { return 1002; }
+        }
+        public bool IsClosing { get; set; }
+    }
+
+    /// <summary>A layer name (group 1003).</summary>
+    public class ExtendedDataLayer : ExtendedDataRecord
+    {
+        public ExtendedDataLayer(string value)
+        {
+            Value = value;
+        }
+        public override int Code
+        {
+            get { return 1003; }
+        }
+        public string Value { get; set; }
+    }
+
+    /// <summary>Binary data (group 1004, hex in the file).</summary>
+    public class ExtendedDataBinaryChunk : ExtendedDataRecord
+    {
+        public ExtendedDataBinaryChunk(byte[] value)
+        {
+            Value = value;
+        }
+        public override int Code
+        {
+            get { return 1004; }
+        }
+        public byte[] Value { get; set; }
+    }
+
+    /// <summary>A number: real (1040), distance (1041) or scale factor (1042).</summary>
+    public class ExtendedDataReal : ExtendedDataRecord
+    {
+        private readonly int code;
+
+        public ExtendedDataReal(double value)
+            : this(1040, value)
+        {
+        }
+        public ExtendedDataReal(int code, double value)
+        {
+            this.code = code;
+            Value = value;
+        }
+        public override int Code
+        {
+            get { return code; }
+        }
+        public double Value { get; set; }
+    }
+
+    /// <summary>A point or vector: coordinate (1010), world position (1011), displacement (1012), direction (1013).</summary>
+    public class ExtendedDataCoordinate : ExtendedDataRecord
+    {
+        private readonly int code;
+
+        public ExtendedDataCoordinate(CSMath.XYZ value)
+            : this(1010, value)
+        {
+        }
+        public ExtendedDataCoordinate(int code, CSMath.XYZ value)
+        {
+            this.code = code;
+            Value = value;
+        }
+        public override int Code
+        {
+            get { return code; }
+        }
+        public CSMath.XYZ Value { get; set; }
+    }
+
     /// <summary>
     /// The extended data of one application: its records in order.
     /// </summary>

@@ -1,5 +1,5 @@
 // Stands in for CSMath.XYZ (part of the ACadSharp package, not served here): a 3D point or vector of a
-// DXF document.
+// DXF document; and CSMath.XY, the 2D point.
 using System;
 
 namespace CSMath
@@ -49,6 +49,24 @@ namespace CSMath
         public override string ToString()
         {
             return X.ToString(System.Globalization.CultureInfo.InvariantCulture) + "," + Y.ToString(System.Globalization.CultureInfo.InvariantCulture) + "," + Z.ToString(System.Globalization.CultureInfo.InvariantCulture);
+        }
+    }
+}
+
+namespace CSMath
+{
+    /// <summary>
+    /// Two coordinates (a 2D point of a polyline vertex).
+    /// </summary>
+    public struct XY
+    {
+        public double X;
+        public double Y;
+
+        public XY(double x, double y)
+        {
+            X = x;
+            Y = y;
         }
     }
 }

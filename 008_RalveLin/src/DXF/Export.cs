@@ -119,10 +119,10 @@ namespace RalveLin.DXF
         private static XYZ P(GeoPoint p) => new XYZ(p.x, p.y, p.z);
         private static XYZ V(GeoVector v) => new XYZ(v.x, v.y, v.z);
 
-        private BlockRecord RecordOf(Block block)
+        private BlockRecord RecordOf(Block block, string anonymousName = null)
         {
             if (blocks.TryGetValue(block, out BlockRecord res)) return res;
-            string name = Clean(string.IsNullOrEmpty(block.Name) ? "Block" : block.Name);
+            string name = anonymousName ?? Clean(string.IsNullOrEmpty(block.Name) ? "Block" : block.Name);
             for (int i = 2; document.BlockRecords.Contains(name); i++) name = Clean(block.Name) + "_" + i;
             res = new BlockRecord(name) { BasePoint = P(block.RefPoint) };
             blocks[block] = res;
@@ -208,6 +208,19 @@ namespace RalveLin.DXF
                 case BSpline spline:
                     e = SplineEntity(spline);
                     break;
+                case Text text when !text.IsBlockAttributeDefinition && text.TextString.Contains('\n'):
+                    {
+                        // texts of more than one line go out as MTEXT (its paragraphs are "\P")
+                        Cad.TextEntity t = new Cad.TextEntity();
+                        SetText(t, text);
+                        int row = text.Alignment == Text.AlignMode.Top ? 0 : text.Alignment == Text.AlignMode.Center ? 1 : 2;
+                        e = new Cad.MText
+                        {
+                            Value = text.TextString.Replace("\r\n", "\n").Replace("\n", "\\P"), InsertPoint = t.InsertPoint, Height = t.Height, Rotation = t.Rotation,
+                            AttachmentPoint = (short)(row * 3 + (int)text.LineAlignment + 1)
+                        };
+                        break;
+                    }
                 case Text text:
                     {
                         Cad.TextEntity t = text.IsBlockAttributeDefinition ? new Cad.AttributeDefinition() : new Cad.TextEntity();
@@ -221,8 +234,21 @@ namespace RalveLin.DXF
                         break;
                     }
                 case Dimension dimension:
-                    foreach (Cad.Dimension d in DimensionEntities(dimension)) { Common(go, d); yield return d; }
-                    yield break;
+                    {
+                        // each DIMENSION gets the anonymous block of its drawn geometry (the first holds the whole dimension)
+                        GeoObjectList drawn = dimension.Decompose();
+                        foreach (Cad.Dimension d in DimensionEntities(dimension))
+                        {
+                            BlockRecord geometry = new BlockRecord("*D" + ++anonymous);
+                            if (drawn != null) foreach (IGeoObject part in drawn) Add(part, geometry);
+                            drawn = null;
+                            document.BlockRecords.Add(geometry);
+                            d.Block = geometry;
+                            Common(go, d);
+                            yield return d;
+                        }
+                        yield break;
+                    }
                 case Hatch hatch:
                     e = HatchEntity(hatch);
                     break;
@@ -402,7 +428,8 @@ namespace RalveLin.DXF
             Block definition = reference.ReferencedBlock;
             if (definition == null) return null;
             AcadSharpDynamicBlockExport dynamic = reference.DynamicSourceDefinition != null ? AcadSharpDynamicBlockExport.TryCreate(reference.DynamicSourceDefinition, out _) : null;
-            BlockRecord record = RecordOf(dynamic != null ? reference.EvaluatedDefinition : definition);
+            // the appearance of a dynamic block reference is an anonymous block ("*U")
+            BlockRecord record = dynamic != null ? RecordOf(reference.EvaluatedDefinition, "*U" + ++anonymous) : RecordOf(definition);
             ModOp m = reference.Insertion;
             GeoVector x = m * GeoVector.XAxis, y = m * GeoVector.YAxis, z = m * GeoVector.ZAxis;
             Cad.Insert res = new Cad.Insert(record)

@@ -548,6 +548,20 @@ namespace RalveLin.GeoObject
         }
 
         /// <summary>
+        /// Exchanges the two 2D curves (and direction flags) of a seam, so that the first use in the loop of the
+        /// face is the primary one.
+        /// </summary>
+        internal void SwapSeamCurves()
+        {
+            ICurve2D c = curveOnPrimaryFace;
+            curveOnPrimaryFace = curveOnSecondaryFace;
+            curveOnSecondaryFace = c;
+            bool f = forwardOnPrimaryFace;
+            forwardOnPrimaryFace = forwardOnSecondaryFace;
+            forwardOnSecondaryFace = f;
+        }
+
+        /// <summary>
         /// Sets the direction flag of the given 2D curve on the face from the geometry.
         /// </summary>
         internal void OrientOnFace(Face onThisFace, ICurve2D curve2d)

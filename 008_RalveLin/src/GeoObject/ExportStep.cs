@@ -302,12 +302,6 @@ namespace RalveLin.GeoObject
                     break;
                 default:
                     {
-                        if (s is IExportStep own && !(s is ConicalSurface))
-                        {
-                            res = own.Export(this, false);
-                            sameSense = true;
-                            return res;
-                        }
                         // other surfaces go as a cubic B-spline surface through a grid of points over the face's domain
                         NurbsSurface approximation = Approximate(s, domain);
                         res = BSplineSurface(approximation);

@@ -622,7 +622,7 @@ namespace RalveLin.GeoObject
         }
         internal static Face[] MakeFacesFromStepAdvancedFace(ISurface surface, List<List<StepEdgeDescriptor>> loops, bool sameSense, double precision)
         {
-            throw new NotImplementedException();
+            return ImportStep.MakeFace(surface, loops, sameSense, precision);
         }
         public static Face FromEdges(ISurface surface, ICurve[][] loops)
         {
@@ -924,31 +924,67 @@ namespace RalveLin.GeoObject
         private ICurve2D[] LoopCurves(Edge[] loop)
         {
             ICurve2D[] c = new ICurve2D[loop.Length];
+            List<Edge> seams = new List<Edge>();
             for (int i = 0; i < loop.Length; i++)
             {
                 Edge e = loop[i];
                 if (e.IsSeam() && e.SecondaryCurve2D != null && e.PrimaryCurve2D != null)
                 {
-                    ICurve2D p = e.PrimaryCurve2D, s = e.SecondaryCurve2D;
-                    bool pUsed = false, sUsed = false;
-                    for (int j = 0; j < i; j++)
-                    {
-                        pUsed |= ReferenceEquals(c[j], p);
-                        sUsed |= ReferenceEquals(c[j], s);
-                    }
-                    if (pUsed) c[i] = s;
-                    else if (sUsed) c[i] = p;
-                    else if (i > 0)
-                    {
-                        GeoPoint2D prev = c[i - 1].EndPoint;
-                        double dp = Math.Min(p.StartPoint | prev, p.EndPoint | prev), ds = Math.Min(s.StartPoint | prev, s.EndPoint | prev);
-                        c[i] = ds < dp ? s : p;
-                    }
-                    else c[i] = p;
+                    if (!seams.Contains(e)) seams.Add(e);
                 }
                 else c[i] = e.Curve2D(this);
             }
-            return c;
+            if (seams.Count == 0) return c;
+            // a seam is used twice: try both assignments of its two curves to its two uses and take the one
+            // that closes the loop best
+            int combinations = 1 << Math.Min(seams.Count, 8);
+            double bestGap = double.MaxValue;
+            ICurve2D[] best = null;
+            for (int mask = 0; mask < combinations; mask++)
+            {
+                ICurve2D[] t = (ICurve2D[])c.Clone();
+                for (int k = 0; k < seams.Count; k++)
+                {
+                    bool swap = k < 8 && (mask & (1 << k)) != 0;
+                    int occurrence = 0;
+                    for (int i = 0; i < loop.Length; i++)
+                    {
+                        if (loop[i] != seams[k]) continue;
+                        t[i] = (occurrence == 0) != swap ? seams[k].PrimaryCurve2D : seams[k].SecondaryCurve2D;
+                        occurrence++;
+                    }
+                }
+                double gap = 0.0;
+                for (int i = 0; i < t.Length; i++)
+                {
+                    ICurve2D a = t[i], b = t[(i + 1) % t.Length];
+                    if (a != null && b != null) gap += a.EndPoint | b.StartPoint;
+                }
+                if (gap < bestGap)
+                {
+                    bestGap = gap;
+                    best = t;
+                }
+            }
+            return best;
+        }
+        /// <summary>
+        /// Makes the first use of each seam in its loop the primary 2D curve of the seam (as the loop walkers expect).
+        /// </summary>
+        internal void NormalizeSeamOrder()
+        {
+            foreach (Edge[] loop in new Edge[][] { outline }.Concat(holes ?? new Edge[0][]))
+            {
+                if (loop == null) continue;
+                ICurve2D[] c = LoopCurves(loop);
+                HashSet<Edge> seen = new HashSet<Edge>();
+                for (int i = 0; i < loop.Length; i++)
+                {
+                    Edge e = loop[i];
+                    if (!e.IsSeam() || !seen.Add(e)) continue;
+                    if (ReferenceEquals(c[i], e.SecondaryCurve2D) && !ReferenceEquals(c[i], e.PrimaryCurve2D)) e.SwapSeamCurves();
+                }
+            }
         }
         /// <summary>
         /// Brings the loop into a chain (each 2D curve starts where the previous one ends), sets the direction flags of
@@ -981,6 +1017,7 @@ namespace RalveLin.GeoObject
                 for (int i = 0; i < n; i++) loop[i].Reverse(this, c[i]);
                 Array.Reverse(loop);
             }
+            if (loop.Any(e => e.IsSeam())) NormalizeSeamOrder();
         }
         /// <summary>
         /// Gives neighbouring edges of the loop a common vertex (creating or merging vertices as needed).
@@ -1030,6 +1067,7 @@ namespace RalveLin.GeoObject
                 }
                 if (mirror) Array.Reverse(loop);
             }
+            NormalizeSeamOrder();
             foreach (Vertex v in Vertices) v.RemovePositionOnFace(this);
         }
         /// <summary>
@@ -1352,7 +1390,7 @@ namespace RalveLin.GeoObject
             GeoPoint2D S(int i) => new GeoPoint2D(uv[i].x * su, uv[i].y * sv);
             Queue<long> queue = new Queue<long>(edgeTriangles.Keys);
             HashSet<long> queued = new HashSet<long>(edgeTriangles.Keys);
-            long guard = Math.Min(20L * count + (long)count * count / 2 + 1000, 20000000L);
+            long guard = Math.Min(20L * count + (long)count * count / 2 + 1000, 2000000L);
             while (queue.Count > 0 && guard-- > 0)
             {
                 long k = queue.Dequeue();

@@ -199,6 +199,11 @@ namespace RalveLin.GeoObject
                 uses.Reverse();
                 for (int i = 0; i < uses.Count; i++) uses[i] = (uses[i].curve, !uses[i].forward);
             }
+            return BuildLoop(face, surface, uses, outer, ref reference, id);
+        }
+
+        private Edge[] BuildLoop(Face face, ISurface surface, List<(ICurve curve, bool forward)> uses, bool outer, ref BoundingRect reference, int id)
+        {
             ICurve2D[] uv = new ICurve2D[uses.Count];
             ICurve2D previous = null;
             for (int i = 0; i < uses.Count; i++)
@@ -258,6 +263,44 @@ namespace RalveLin.GeoObject
             for (int i = 1; i < n && straight; i++) straight = Math.Abs((uv[i] - uv[0]).x * d.y - (uv[i] - uv[0]).y * d.x) / length < 1e-7 * (1 + length);
             if (straight) return new Line2D(uv[0], uv[n]);
             return new Polyline2D(uv);
+        }
+
+        /// <summary>
+        /// The face of a STEP ADVANCED_FACE (or SAT face) from its surface and bounds given as edge descriptors (3d
+        /// curve from vertex1 to vertex2, used forward or backward); the edges made are added to the descriptors'
+        /// createdEdges. Without same sense the face's normal is opposite to the surface's.
+        /// </summary>
+        internal static Face[] MakeFace(ISurface surface, List<List<StepEdgeDescriptor>> loops, bool sameSense, double precision)
+        {
+            ImportStep importer = new ImportStep { precision = precision };
+            if (!sameSense)
+            {
+                surface = surface.Clone();
+                surface.ReverseOrientation();
+            }
+            Face face = Face.Construct();
+            BoundingRect reference = BoundingRect.EmptyBoundingRect;
+            Edge[] outline = null;
+            List<Edge[]> holes = new List<Edge[]>();
+            foreach (List<StepEdgeDescriptor> loop in loops)
+            {
+                List<StepEdgeDescriptor> used = loop.Where(d => d.curve != null).ToList();
+                if (used.Count == 0) continue;
+                bool outer = used[0].declaredOuterBound ?? loops.Count == 1;
+                Edge[] edges = importer.BuildLoop(face, surface, used.Select(d => (d.curve, d.forward)).ToList(), outer, ref reference, 0);
+                foreach (Edge edge in edges)
+                {
+                    StepEdgeDescriptor d = used.FirstOrDefault(u => ReferenceEquals(u.curve, edge.Curve3D) || edge.Curve3D != null && u.curve.StartPoint == edge.Curve3D.StartPoint && u.curve.EndPoint == edge.Curve3D.EndPoint && !u.createdEdges.Contains(edge));
+                    d?.createdEdges.Add(edge);
+                }
+                if (outer && outline == null && used[0].declaredOuterBound == true) outline = edges;
+                else holes.Add(edges);
+            }
+            if (outline == null && holes.Count == 0) return new Face[0];
+            if (outline != null) face.Set(surface, outline, holes.ToArray(), false, true);
+            else if (holes.Count == 1) face.Set(surface, holes[0], new Edge[0][], false, true);
+            else face.Set(surface, holes.ToArray(), true);
+            return new[] { face };
         }
 
         /// <summary>

@@ -503,8 +503,17 @@ namespace RalveLin.GeoObject
         private static Solid SolidFromFaces(List<Face> faces)
         {
             Shell[] shells = SewFaces(faces.ToArray(), Precision.eps, false);
-            if (shells.Length != 1) return null;
-            return Solid.MakeSolid(shells[0]);
+            if (shells.Length == 0 || shells.Any(s => s.HasOpenEdgesExceptPoles())) return null;
+            if (shells.Length == 1) return Solid.MakeSolid(shells[0]);
+            // more closed shells (e.g. a profile with a hole revolved): the greatest is the outer shell, the others
+            // are voids, turned inward
+            Shell outer = shells.OrderByDescending(s => s.Volume(0.0)).First();
+            Shell[] voids = shells.Where(s => s != outer).ToArray();
+            foreach (Shell v in voids)
+            {
+                foreach (Face face in v.Faces) face.MakeInverseOrientation();
+            }
+            return Solid.MakeSolid(outer, voids);
         }
         /// <summary>
         /// Sews the faces and the faces of the shells of the list: closed results become solids, the others shells.

@@ -496,6 +496,9 @@ namespace RalveLin.GeoObject
         {
             // divergence theorem: 1/3 of the integral of p·(du×dv) over the (u,v) triangles of the face
             double sum = 0.0;
+            // the quadrature is exact enough on a coarse triangulation; a finer one only costs time
+            BoundingCube ext = face.GetBoundingCube();
+            if (!ext.IsEmpty) precision = Math.Max(precision, ext.Size * 1e-3);
             face.GetTriangulation(precision, out GeoPoint[] _, out GeoPoint2D[] uv, out int[] indices, out BoundingCube _);
             if (uv == null || indices == null) return 0.0;
             ISurface surface = face.Surface;

@@ -54,7 +54,9 @@ namespace RalveLin.GeoObject
         /// </summary>
         public static Solid Build(Face[] faces, Edge[] edges)
         {
-            throw new NotImplementedException();
+            Shell shell = Shell.MakeShell(faces);
+            shell.TryConnectOpenEdges();
+            return MakeSolid(shell);
         }
 
         public string Name
@@ -209,7 +211,96 @@ namespace RalveLin.GeoObject
         /// </summary>
         public static InterferenceCheckResult CheckInterferences(IList<Solid> solids)
         {
-            throw new NotImplementedException();
+            List<Solid> common = new List<Solid>();
+            List<Face> contacts = new List<Face>();
+            for (int i = 0; i < solids.Count; i++)
+            {
+                for (int j = i + 1; j < solids.Count; j++)
+                {
+                    Solid a = solids[i], b = solids[j];
+                    if (a == null || b == null) continue;
+                    BoundingCube ea = a.GetExtent(Precision.eps), eb = b.GetExtent(Precision.eps);
+                    if (BoundingCube.Disjoint(ea, eb)) continue;
+                    double minVolume = Math.Pow(Math.Min(ea.Size, eb.Size), 3) * 1e-9;
+                    Solid[] inter = null;
+                    try
+                    {
+                        inter = Intersect(a, b);
+                    }
+                    catch (Exception e) when (!(e is System.Threading.ThreadAbortException))
+                    {
+                        inter = null;
+                    }
+                    if (inter != null)
+                    {
+                        common.AddRange(inter.Where(s => Math.Abs(s.Volume(Precision.eps)) > minVolume));
+                    }
+                    else
+                    {   // no common volume available: the faces of each solid that reach into the other show the interference
+                        contacts.AddRange(FacesInside(a, b));
+                        contacts.AddRange(FacesInside(b, a));
+                    }
+                    contacts.AddRange(TouchingFaces(a, b));
+                }
+            }
+            return new InterferenceCheckResult { InterferenceSolids = common.ToArray(), ContactFaces = contacts.ToArray() };
+        }
+
+        /// <summary>
+        /// Copies of the faces of a that have an inner point or an edge point strictly inside b.
+        /// </summary>
+        private static IEnumerable<Face> FacesInside(Solid a, Solid b)
+        {
+            foreach (Face face in a.Faces)
+            {
+                bool inside = false;
+                SimpleShapeProbe(face, p => inside |= b.Contains(p) && !OnBoundary(b, p));
+                if (inside) yield return (Face)face.Clone();
+            }
+        }
+
+        private static void SimpleShapeProbe(Face face, Action<GeoPoint> probe)
+        {
+            GeoPoint2D uv = face.Area.GetSomeInnerPoint();
+            probe(face.Surface.PointAt(uv));
+            foreach (Edge edge in face.AllEdges)
+            {
+                if (edge.Curve3D != null) probe(edge.Curve3D.PointAt(0.5));
+            }
+        }
+
+        private static bool OnBoundary(Solid s, GeoPoint p)
+        {
+            foreach (Face face in s.Faces)
+            {
+                GeoPoint2D uv = face.Surface.PositionOf(p);
+                if ((face.Surface.PointAt(uv) | p) < Precision.eps && face.Contains(ref uv, true)) return true;
+            }
+            return false;
+        }
+
+        /// <summary>
+        /// Copies of the faces of a that lie on a face of b with the opposite normal (where the solids touch).
+        /// </summary>
+        private static IEnumerable<Face> TouchingFaces(Solid a, Solid b)
+        {
+            foreach (Face fa in a.Faces)
+            {
+                GeoPoint2D uva = fa.Area.GetSomeInnerPoint();
+                GeoPoint pa = fa.Surface.PointAt(uva);
+                GeoVector na = fa.Surface.GetNormal(uva);
+                foreach (Face fb in b.Faces)
+                {
+                    if (!fa.SameSurface(fb)) continue;
+                    GeoPoint2D uvb = fb.Surface.PositionOf(pa);
+                    if (!fb.Contains(ref uvb, false)) continue;
+                    if (fb.Surface.GetNormal(uvb) * na < 0.0)
+                    {
+                        yield return (Face)fa.Clone();
+                        break;
+                    }
+                }
+            }
         }
 
         /// <summary>

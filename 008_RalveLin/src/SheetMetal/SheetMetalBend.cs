@@ -260,14 +260,29 @@ namespace RalveLin.SheetMetal
         /// </summary>
         internal Face PanelFace(bool outerSide)
         {
-            throw new NotImplementedException();
+            // The material beside the bend line on each side of the sheet is the bend zone itself: its
+            // outer (radius + thickness) or inner (radius) cylinder, as the developed editing maps it flat.
+            return OuterFace(outerSide);
         }
         /// <summary>
         /// The outer (true) or inner cylindrical material face of this bend.
         /// </summary>
         internal Face OuterFace(bool outer)
         {
-            throw new NotImplementedException();
+            // A plain folded piece of this bend (no flange, reliefs, tapers or trims) has exactly the two
+            // cylinders; the one at the wanted distance from the bend axis (centre one radius along N) is it.
+            var plain = new SheetMetalBend { Start = Start, Along = Along, Outward = Outward, Normal = Normal, Angle = Angle, Length = 0, Radius = Radius, Thickness = Thickness, KFactor = KFactor };
+            GeoPoint center = Origin + Radius * N;
+            GeoVector axis = Axis.Normalized;
+            double wanted = outer ? Radius + Thickness : Radius;
+            foreach (Face face in plain.MakePiece(false).Shells[0].Faces)
+            {
+                if (face.Surface is not CylindricalSurface) continue;
+                GeoPoint point = face.Surface.PointAt(face.Domain.GetCenter());
+                GeoVector radial = (point - center) - ((point - center) * axis) * axis;
+                if (Math.Abs(radial.Length - wanted) < 1e-6 * Math.Max(1, wanted)) return face;
+            }
+            throw SheetMetalOperations.Error("InvalidData");
         }
     }
 }

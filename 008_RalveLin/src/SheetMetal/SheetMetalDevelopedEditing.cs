@@ -641,7 +641,43 @@ namespace RalveLin.SheetMetal
         /// </summary>
         internal static Solid WithRegionEdges(Solid developed, SheetMetalPart part)
         {
-            throw new System.NotImplementedException();
+            PlaneSurface plane = PlaneOf(part); double t = part.Rules.Thickness;
+            GeoVector n = plane.Normal.Normalized;
+            // Each region's area is extruded far beyond both sides of the sheet (forms stand out of
+            // it), and the developed solid is cut into one piece per region with it.
+            double height = Math.Max(1, developed.GetExtent(0).Size) * 2 + t;
+            var areas = Regions(part).Select(r => (region: r, area: RegionArea(r, plane, t))).ToList();
+            var pieces = new List<Solid>();
+            foreach (var (region, area) in areas)
+                foreach (SimpleShape shape in area.SimpleShapes)
+                {
+                    var raised = (PlaneSurface)plane.Clone(); raised.Modify(ModOp.Translate(height * n));
+                    var cutter = (Solid)Make3D.MakePrism(Face.MakeFace(raised, shape.Clone()), -(2 * height + t) * n, null, false);
+                    pieces.AddRange(Solid.Intersect((Solid)developed.Clone(), cutter) ?? Array.Empty<Solid>());
+                }
+            // The pieces must give back the whole developed material, or a region border missed it.
+            double whole = developed.Volume(0);
+            if (pieces.Count == 0 || Math.Abs(pieces.Sum(p => p.Volume(0)) - whole) > Math.Max(1e-5, whole * 1e-6))
+                throw SheetMetalOperations.Error("SheetEditRegion");
+            Solid united = pieces[0]; pieces.RemoveAt(0);
+            while (pieces.Count > 0)
+            {
+                int i = 0; Solid next = null;
+                for (; i < pieces.Count && next == null; i++) next = Solid.Unite(united, pieces[i]);
+                if (next == null) throw SheetMetalOperations.Error("Disconnected");
+                united = next; pieces.RemoveAt(i - 1);
+            }
+            // Unlike Build(flat), the planar faces are not combined, so the region borders stay as edges;
+            // every face is marked with the region (bend index and curved or panel) its inner point lies in.
+            foreach (Face face in united.Shells[0].Faces)
+            {
+                GeoPoint inner = face.Surface.PointAt(face.Area.GetSomeInnerPoint());
+                GeoPoint2D uv = plane.PositionOf(inner);
+                var owner = areas.FirstOrDefault(a => a.area.Contains(uv, true));
+                if (owner.region != null) face.UserData[RegionFaceMarker] = owner.region.Bend + ":" + (owner.region.Curved ? "curved" : "flat");
+            }
+            SheetMetalOperations.ValidateSolid(united);
+            return united;
         }
     }
 }

@@ -1,0 +1,188 @@
+using System;
+using System.Drawing;
+using System.IO;
+using System.Linq;
+using RalveLin;
+using RalveLin.DXF;
+using RalveLin.GeoObject;
+using RalveLin.SheetMetal;
+using RalveLin.Shapes;
+using Xunit;
+
+namespace RalveLin.Tests;
+
+public class DxfTests
+{
+    private static string TempFile(string extension) => System.IO.Path.Combine(System.IO.Path.GetTempPath(), "e17a_" + Guid.NewGuid().ToString("N") + extension);
+
+    private static T[] Of<T>(Project project) => project.GetActiveModel().OfType<T>().ToArray();
+
+    // the drawing of the issue: lines, an arc, a polyline, a text, a dimension, a hatch and a block, written as the
+    // file worker writes it and opened again as the program opens it
+    [Fact]
+    public void DrawingRoundTripsThroughDxf()
+    {
+        Project project = Project.CreateSimpleProject();
+        Model model = project.GetActiveModel();
+        model.Add(GeoObject.Line.TwoPoints(new GeoPoint(0, 0, 0), new GeoPoint(100, 0, 0)));
+        model.Add(GeoObject.Line.TwoPoints(new GeoPoint(100, 0, 0), new GeoPoint(100, 50, 0)));
+        GeoObject.Ellipse arc = GeoObject.Ellipse.Construct();
+        arc.SetEllipseArcCenterAxis(new GeoPoint(50, 50, 0), 20 * GeoVector.XAxis, 20 * GeoVector.YAxis, 0, Math.PI / 2);
+        model.Add(arc);
+        GeoObject.Polyline polyline = GeoObject.Polyline.Construct();
+        polyline.SetPoints(new[] { new GeoPoint(0, 10, 0), new GeoPoint(30, 10, 0), new GeoPoint(30, 40, 0) }, false);
+        model.Add(polyline);
+        Text text = Text.Construct();
+        text.Set(5 * GeoVector.XAxis, 5 * GeoVector.YAxis, new GeoPoint(10, 60, 0), "Arial", "CyneVia", FontStyle.Regular, Text.AlignMode.Baseline, Text.LineAlignMode.Left);
+        model.Add(text);
+        Dimension dimension = Dimension.Construct();
+        dimension.DimensionStyle = project.DimensionStyleList.Current;
+        dimension.DimType = Dimension.EDimType.DimLinear;
+        dimension.DimLineDirection = GeoVector.XAxis;
+        dimension.AddPoint(new GeoPoint(0, 0, 0));
+        dimension.AddPoint(new GeoPoint(100, 0, 0));
+        dimension.DimLineRef = new GeoPoint(0, -10, 0);
+        model.Add(dimension);
+        Hatch hatch = Hatch.Construct();
+        hatch.Plane = Plane.XYPlane;
+        hatch.CompoundShape = new CompoundShape(new SimpleShape(Border.MakeRectangle(60, 90, 10, 40)));
+        hatch.HatchStyle = new Attribute.HatchStyleSolid { Name = "Solid" };
+        model.Add(hatch);
+        Block block = Block.Construct();
+        block.Name = "Mark";
+        block.RefPoint = GeoPoint.Origin;
+        block.Add(GeoObject.Line.TwoPoints(new GeoPoint(-1, 0, 0), new GeoPoint(1, 0, 0)));
+        project.AddBlockDefinition(block);
+        BlockRef reference = BlockRef.Construct(block);
+        reference.Insertion = ModOp.Translate(200, 100, 0);
+        model.Add(reference);
+
+        string file = TempFile(".dxf");
+        try
+        {
+            project.WriteDetachedFileOutput(file, "dxf", file, Color.White);
+            Project read = Project.ReadFromFile(file);
+
+            Assert.Equal(2, Of<GeoObject.Line>(read).Length);
+            GeoObject.Ellipse readArc = Assert.Single(Of<GeoObject.Ellipse>(read));
+            Assert.Equal(20, readArc.Radius, 6);
+            Assert.True((readArc.StartPoint | new GeoPoint(70, 50, 0)) < 1e-6 && (readArc.EndPoint | new GeoPoint(50, 70, 0)) < 1e-6);
+            Assert.Equal(polyline.Vertices, Assert.Single(Of<GeoObject.Polyline>(read)).Vertices);
+            Text readText = Assert.Single(Of<Text>(read));
+            Assert.Equal("CyneVia", readText.TextString);
+            Assert.Equal(5, readText.TextSize, 6);
+            Dimension readDimension = Assert.Single(Of<Dimension>(read));
+            Assert.Equal(Dimension.EDimType.DimLinear, readDimension.DimType);
+            Assert.Equal(new GeoPoint(100, 0, 0), readDimension.GetPoint(1));
+            Assert.Equal(-10, readDimension.DimLineRef.y, 6);
+            Hatch readHatch = Assert.Single(Of<Hatch>(read));
+            Assert.Equal(900, Math.Abs(readHatch.CompoundShape.SimpleShapes.Single().Outline.Area), 6);
+            Assert.IsType<Attribute.HatchStyleSolid>(readHatch.HatchStyle);
+            BlockRef readReference = Assert.Single(Of<BlockRef>(read));
+            Assert.Equal("Mark", readReference.ReferencedBlock.Name);
+            Assert.Equal(new GeoPoint(200, 100, 0), readReference.Insertion * GeoPoint.Origin);
+        }
+        finally
+        {
+            File.Delete(file);
+        }
+    }
+
+    // the sheet-metal flat pattern in inches: coordinates divided by 25.4 and the unit written as the drawing unit
+    [Fact]
+    public void FlatPatternInInchesIsWrittenInInches()
+    {
+        string file = TempFile(".dxf");
+        try
+        {
+            Assert.True(SheetMetalFlatPattern.Export(new IGeoObject[] { GeoObject.Line.TwoPoints(GeoPoint.Origin, new GeoPoint(254, 0, 0)) }, file, "dxf", Model.Units.Inches));
+            Project read = Project.ReadFromFile(file);
+            Assert.Equal(Model.Units.Inches, read.GetActiveModel().DisplayLengthUnit);
+            Assert.Equal(new GeoPoint(10, 0, 0), Assert.IsType<GeoObject.Line>(read.GetActiveModel().Single()).EndPoint);
+        }
+        finally
+        {
+            File.Delete(file);
+        }
+    }
+
+    // extended data of an object (ExtendedEntityData in its UserData) is written as XDATA and read back
+    [Fact]
+    public void ExtendedDataRoundTrips()
+    {
+        Project project = Project.CreateSimpleProject();
+        GeoObject.Line line = GeoObject.Line.TwoPoints(GeoPoint.Origin, new GeoPoint(1, 1, 0));
+        ExtendedEntityData data = new ExtendedEntityData("CYNEVIA_TEST");
+        data.AddString("part 7");
+        data.AddInt32(42);
+        data.AddPoint(new GeoPoint(1, 2, 3));
+        line.UserData["xdata"] = data;
+        project.GetActiveModel().Add(line);
+        string file = TempFile(".dxf");
+        try
+        {
+            new Export().WriteFlatPatternFile(project, file, Model.Units.Millimeters);
+            IGeoObject read = Project.ReadFromFile(file).GetActiveModel().Single();
+            ExtendedEntityData readData = read.UserData["DXF.XData.CYNEVIA_TEST"] as ExtendedEntityData;
+            Assert.NotNull(readData);
+            Assert.Equal(new object[] { "part 7", 42 }, readData.Data.Take(2).Select(p => p.Value).ToArray());
+            Assert.Equal(new[] { 1.0, 2.0, 3.0 }, (double[])readData.Data[2].Value);
+        }
+        finally
+        {
+            File.Delete(file);
+        }
+    }
+
+    // a polyline with a bulge (half circle) is read as its arc, not as the straight chord
+    [Fact]
+    public void BulgedPolylineIsReadAlongItsArc()
+    {
+        string file = TempFile(".dxf");
+        File.WriteAllText(file, "0\nSECTION\n2\nENTITIES\n0\nLWPOLYLINE\n5\n2A\n8\n0\n90\n2\n70\n0\n10\n0\n20\n0\n42\n1\n10\n10\n20\n0\n0\nENDSEC\n0\nEOF\n");
+        try
+        {
+            GeoObject.Polyline read = Assert.IsType<GeoObject.Polyline>(Project.ReadFromFile(file).GetActiveModel().Single());
+            Assert.All(read.Vertices, v => Assert.Equal(5, v | new GeoPoint(5, 0, 0), 6));
+            Assert.Equal(9, read.PointCount);
+        }
+        finally
+        {
+            File.Delete(file);
+        }
+    }
+
+    [Fact]
+    public void MalformedDxfIsRefused()
+    {
+        string file = TempFile(".dxf");
+        File.WriteAllText(file, "0\nSECTION\n2\nENTITIES\nLINE\n8\n");
+        try
+        {
+            InvalidDataException error = Assert.Throws<InvalidDataException>(() => Project.ReadFromFile(file));
+            Assert.Contains("is not a group code", error.Message);
+        }
+        finally
+        {
+            File.Delete(file);
+        }
+    }
+
+    [Fact]
+    public void DwgIsRefusedWithItsMessage()
+    {
+        string file = TempFile(".dwg");
+        File.WriteAllBytes(file, new byte[] { 0x41, 0x43, 0x31, 0x30, 0x31, 0x38 });
+        try
+        {
+            NotSupportedException read = Assert.Throws<NotSupportedException>(() => Project.ReadFromFile(file));
+            Assert.Contains("DWG", read.Message);
+            NotSupportedException write = Assert.Throws<NotSupportedException>(() => Project.CreateSimpleProject().WriteDetachedFileOutput(file, "dwg", file, Color.White));
+            Assert.Equal(read.Message, write.Message);
+        }
+        finally
+        {
+            File.Delete(file);
+        }
+    }
+}
