@@ -68,7 +68,7 @@ public sealed class LocalCadServer : IDisposable
         {
             while (!stopping.IsCancellationRequested)
             {
-                using NamedPipeServerStream pipe = next ?? NewPipe();
+                NamedPipeServerStream pipe = next ?? NewPipe();
                 next = null;
                 try
                 {
@@ -119,6 +119,9 @@ public sealed class LocalCadServer : IDisposable
                     // reader that never drains the pipe cannot stall the listener for long.
                     writeTimeout.CancelAfter(TimeSpan.FromSeconds(2));
                     await LocalProtocol.WriteAsync(pipe, response, writeTimeout.Token);
+                    // The answered instance is kept, disconnected, for the next client: on Mono a pipe is a
+                    // socket, and disposing it resets a client that already connected to it.
+                    pipe.Disconnect(); next = pipe;
                 }
                 catch (OperationCanceledException) when (stopping.IsCancellationRequested) { return; }
                 catch (Exception error) when (error is IOException or OperationCanceledException or CadApiException)
@@ -126,6 +129,7 @@ public sealed class LocalCadServer : IDisposable
                     // A peer may connect and disappear without a message. Rebind the endpoint.
                     continue;
                 }
+                finally { if (next != pipe) pipe.Dispose(); }
             }
         }
         catch (Exception error)
@@ -138,6 +142,7 @@ public sealed class LocalCadServer : IDisposable
             // listed. A missing file is not an error for File.Delete, and an IOException is
             // ignored.
             try { File.Delete(descriptor); } catch (IOException) { }
+            next?.Dispose();
         }
     }
 

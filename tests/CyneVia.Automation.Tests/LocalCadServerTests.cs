@@ -1,0 +1,156 @@
+using System.Text.Json;
+using CyneVia.Api;
+
+namespace CyneVia.Automation.Tests
+{
+    /// <summary>LocalCadClient against the real LocalCadServer and CadApiService, over the session's named pipe.</summary>
+    public class LocalCadServerTests : IClassFixture<UiThread>, IDisposable
+    {
+        private readonly Session cad;
+        private LocalCadClient Client => cad.Client;
+
+        public LocalCadServerTests(UiThread ui) { cad = new Session(ui); }
+        public void Dispose() => cad.Dispose();
+
+        private static string NewId() => Guid.NewGuid().ToString("D");
+
+        private static CreateGeometryRequest OneLine(DocumentInfo document, string operationId, double length) =>
+            new(document.Id, document.Revision, operationId, new[] { new LineDefinition(new Point3(0, 0, 0), new Point3(length, 0, 0)) }, Array.Empty<CircleDefinition>());
+
+        private static async Task<CadApiException> Refused(Func<Task> call) => await Assert.ThrowsAsync<CadApiException>(call);
+
+        [Fact]
+        public async Task ClientReadsTheDocumentAndCreatesALineThroughThePipe()
+        {
+            DocumentInfo document = await Client.GetDocumentAsync();
+            Assert.Equal(2, document.ObjectCount);
+
+            EditResult created = await Client.CreateGeometryAsync(OneLine(document, NewId(), 20));
+
+            Assert.True(created.Changed);
+            Assert.Equal(3, created.Document.ObjectCount);
+            Assert.True(created.Document.Revision > document.Revision);
+            EntityInfo line = Assert.Single(created.Entities);
+            Assert.Equal(20, line.Bounds.Maximum.X - line.Bounds.Minimum.X, 6);
+            Assert.Equal(3, (await Client.GetEntitiesAsync(new EntityQuery(document.Id, created.Document.Revision))).Total);
+        }
+
+        [Fact]
+        public async Task SameOperationIdAndRequestReturnsTheFirstResult()
+        {
+            DocumentInfo document = await Client.GetDocumentAsync();
+            CreateGeometryRequest request = OneLine(document, NewId(), 20);
+            EditResult first = await Client.CreateGeometryAsync(request);
+
+            EditResult again = await Client.CreateGeometryAsync(request);
+
+            Assert.Equal(first.Document.Revision, again.Document.Revision);
+            Assert.Equal(first.Entities.Select(e => e.Id), again.Entities.Select(e => e.Id));
+            Assert.Equal(3, (await Client.GetDocumentAsync()).ObjectCount);
+        }
+
+        [Fact]
+        public async Task SameOperationIdWithAnotherRequestIsAConflict()
+        {
+            DocumentInfo document = await Client.GetDocumentAsync();
+            string id = NewId();
+            await Client.CreateGeometryAsync(OneLine(document, id, 20));
+
+            CadApiException refused = await Refused(() => Client.CreateGeometryAsync(OneLine(document, id, 30)));
+
+            Assert.Equal("operation_conflict", refused.Code);
+            Assert.Equal(3, (await Client.GetDocumentAsync()).ObjectCount);
+        }
+
+        [Fact]
+        public async Task StaleRevisionIsRefused()
+        {
+            DocumentInfo document = await Client.GetDocumentAsync();
+            await Client.CreateGeometryAsync(OneLine(document, NewId(), 20));
+
+            CadApiException refused = await Refused(() => Client.CreateGeometryAsync(OneLine(document, NewId(), 30)));
+
+            Assert.Equal("revision_conflict", refused.Code);
+        }
+
+        [Fact]
+        public async Task SolidBooleanRunsInTheWorkerAndIsCommitted()
+        {
+            DocumentInfo document = await Client.GetDocumentAsync();
+            EntityPage boxes = await Client.GetEntitiesAsync(new EntityQuery(document.Id, document.Revision));
+            var parameters = JsonSerializer.SerializeToElement(new BooleanParameters(boxes.Entities.Select(e => e.Id).ToArray(), "union"), LocalProtocol.Json);
+
+            JobInfo job = await Client.StartOperationAsync(new StartOperationRequest(new OperationRequest(document.Id, document.Revision, NewId(), "solid.boolean", parameters)));
+            for (int i = 0; i < 600 && job.State == "running"; i++)
+            {
+                await Task.Delay(200);
+                job = await Client.GetJobAsync(job.Id);
+            }
+            Assert.True(job.State == "ready", job.State + " " + job.ErrorCode + " " + job.Message);
+            EditResult committed = await Client.CommitJobAsync(new CommitJobRequest(document.Id, document.Revision, NewId(), job.Id));
+
+            Assert.True(committed.Changed);
+            EntityInfo union = Assert.Single((await Client.GetEntitiesAsync(new EntityQuery(document.Id, committed.Document.Revision))).Entities);
+            Assert.Equal(new Point3(0, 0, 0), Round(union.Bounds.Minimum));
+            Assert.Equal(new Point3(15, 15, 15), Round(union.Bounds.Maximum));
+            Assert.Equal("Solid", union.Kind, ignoreCase: true);
+        }
+
+        private static Point3 Round(Point3 p) => new(Math.Round(p.X, 6), Math.Round(p.Y, 6), Math.Round(p.Z, 6));
+
+        private ExportDocumentRequest Export(DocumentInfo document, string path, string format = "jdc", bool overwrite = false) =>
+            new(document.Id, document.Revision, NewId(), path, format, overwrite);
+
+        [Fact]
+        public async Task FileOutputRefusesARelativePath()
+        {
+            DocumentInfo document = await Client.GetDocumentAsync();
+            CadApiException refused = await Refused(() => Client.ExportDocumentAsync(Export(document, "drawing.jdc")));
+            Assert.Equal("invalid_argument", refused.Code);
+        }
+
+        [Fact]
+        public async Task FileOutputRefusesToOverwriteAnExistingFile()
+        {
+            string path = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "t-exists-" + Guid.NewGuid().ToString("N") + ".jdc");
+            File.WriteAllText(path, "keep");
+            try
+            {
+                DocumentInfo document = await Client.GetDocumentAsync();
+                CadApiException refused = await Refused(() => Client.ExportDocumentAsync(Export(document, path)));
+                Assert.Equal("file_exists", refused.Code);
+                Assert.Equal("keep", File.ReadAllText(path));
+            }
+            finally { File.Delete(path); }
+        }
+
+        [Fact]
+        public async Task ExportOntoTheOpenDrawingIsRefused()
+        {
+            string path = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "t-open-" + Guid.NewGuid().ToString("N") + ".jdc");
+            cad.Frame.Project.FileName = path;
+            DocumentInfo document = await Client.GetDocumentAsync();
+
+            CadApiException refused = await Refused(() => Client.ExportDocumentAsync(Export(document, path, overwrite: true)));
+
+            Assert.Equal("active_document_target", refused.Code);
+        }
+
+        [Fact]
+        public async Task FreePlanAnswersLicenseRequiredForSheetMetalAndRestrictedFormats()
+        {
+            DocumentInfo document = await Client.GetDocumentAsync();
+            var plate = JsonSerializer.SerializeToElement(new { }, LocalProtocol.Json);
+
+            CadApiException sheet = await Refused(() => Client.StartOperationAsync(new StartOperationRequest(new OperationRequest(document.Id, document.Revision, NewId(), "sheet.plate", plate))));
+            CadApiException dxf = await Refused(() => Client.ExportDocumentAsync(Export(document, System.IO.Path.Combine(System.IO.Path.GetTempPath(), "t-" + Guid.NewGuid().ToString("N") + ".dxf"), "dxf")));
+
+            Assert.Equal("license_required", sheet.Code);
+            Assert.Equal(new[] { "sheetmetal", "sheet.plate", "Free" }, new[] { sheet.LicenseRestriction.Feature, sheet.LicenseRestriction.Operation, sheet.LicenseRestriction.CurrentPlan });
+            Assert.Equal("license_required", dxf.Code);
+            Assert.Equal(new[] { "exchange", "file.output.dxf", "Free" }, new[] { dxf.LicenseRestriction.Feature, dxf.LicenseRestriction.Operation, dxf.LicenseRestriction.CurrentPlan });
+            Assert.Equal(new[] { "STD", "Pro" }, dxf.LicenseRestriction.RequiredPlans);
+            Assert.Equal(2, (await Client.GetDocumentAsync()).ObjectCount);
+        }
+    }
+}

@@ -1,0 +1,139 @@
+using System.Drawing;
+using System.Windows.Forms;
+using RalveLin;
+using RalveLin.GeoObject;
+using RalveLin.Forms;
+using Line = RalveLin.GeoObject.Line;
+using Point = System.Drawing.Point;
+
+namespace RalveLin.Forms.Tests
+{
+    /// <summary>The Windows Forms thread (with its message loop) on which the frame, canvas and dialogs live.</summary>
+    public sealed class UiThread : IDisposable
+    {
+        private readonly Thread thread;
+        private Control dispatcher;
+
+        public UiThread()
+        {
+            using var ready = new ManualResetEventSlim();
+            thread = new Thread(() =>
+            {
+                dispatcher = new Control();
+                _ = dispatcher.Handle;
+                ready.Set();
+                Application.Run();
+            });
+            thread.SetApartmentState(ApartmentState.STA);
+            thread.IsBackground = true;
+            thread.Start();
+            ready.Wait();
+        }
+
+        public T Invoke<T>(Func<T> work) => (T)dispatcher.Invoke(work);
+
+        public void Dispose()
+        {
+            dispatcher.BeginInvoke(new Action(Application.ExitThread));
+            thread.Join(5000);
+        }
+    }
+
+    /// <summary>
+    /// A form holding a CadCanvas and a PropertiesExplorer, joined by a CadFrame as fmMain joins them, showing a
+    /// project with a line from (0,0) to (100,0) and a 20 mm box standing on (20,20)..(40,40).
+    /// </summary>
+    public class CadFrameTests : IClassFixture<UiThread>, IDisposable
+    {
+        private readonly UiThread ui;
+        private readonly Form form;
+        private readonly CadCanvas canvas;
+        private readonly CadFrame frame;
+
+        public CadFrameTests(UiThread ui)
+        {
+            this.ui = ui;
+            (form, canvas, frame) = ui.Invoke(() =>
+            {
+                var f = new Form { Size = new Size(800, 600) };
+                var explorer = new PropertiesExplorer { Dock = DockStyle.Right };
+                var c = new CadCanvas { Dock = DockStyle.Fill };
+                f.Controls.Add(c);
+                f.Controls.Add(explorer);
+                var cadFrame = new CadFrame(explorer, c, null);
+                Project project = Project.CreateSimpleProject();
+                project.GetActiveModel().Add(Line.MakeLine(GeoPoint.Origin, new GeoPoint(100, 0, 0)));
+                project.GetActiveModel().Add(Make3D.MakeBox(new GeoPoint(20, 20, 0), 20 * GeoVector.XAxis, 20 * GeoVector.YAxis, 20 * GeoVector.ZAxis));
+                cadFrame.Project = project;
+                f.Show();
+                return (f, c, cadFrame);
+            });
+        }
+
+        public void Dispose() => ui.Invoke(() => { form.Dispose(); return 0; });
+
+        [Fact]
+        public void PaintToBitmapOfTheModelViewCoversTheProjectedObjects()
+        {
+            Bitmap bitmap = ui.Invoke(() =>
+            {
+                ModelView view = Assert.IsType<ModelView>(canvas.GetView());
+                return PaintToOpenGL.PaintToBitmap(view, 220, 220, 1.1, 0.0, Color.White, 0.0, 0.0, 0.0, 0.0, false, 0.0, 0.25);
+            });
+            int white = Color.White.ToArgb();
+            var marked = (from x in Enumerable.Range(0, bitmap.Width) from y in Enumerable.Range(0, bitmap.Height)
+                          where bitmap.GetPixel(x, y).ToArgb() != white select (x, y)).ToList();
+            Assert.NotEmpty(marked);
+            // the marked pixels span the drawing's extent, x 0..100 and y 0..40, fitted with the margin: 200 px for 100 mm
+            int left = marked.Min(p => p.x), right = marked.Max(p => p.x), top = marked.Min(p => p.y), bottom = marked.Max(p => p.y);
+            Assert.InRange(right - left, 195, 205);
+            Assert.InRange(bottom - top, 76, 84);
+            Point Pixel(double x, double y) => new Point((int)Math.Round(left + (right - left) * x / 100), (int)Math.Round(bottom - (bottom - top) * y / 40));
+            bool Marked(double x, double y) { Point p = Pixel(x, y); return bitmap.GetPixel(p.X, p.Y).ToArgb() != white; }
+            Assert.True(Marked(50, 0), "the line");
+            Assert.True(Marked(30, 30), "the inside of the box seen from the top");
+            Assert.True(Marked(20, 25) && Marked(40, 35), "the box's edges");
+            Assert.False(Marked(70, 30), "empty space beside the box");
+            Assert.False(Marked(30, 10), "empty space between the line and the box");
+        }
+
+        [Fact]
+        public void CommandIdThroughTheCanvasStartsItsAction()
+        {
+            string started = ui.Invoke(() => canvas.ExecuteRepeatableCommand("MenuId.Constr.Line.TwoPoints") ? frame.ActiveAction.GetID() : null);
+
+            Assert.Equal("Constr.Line.TwoPoints", started);
+            Assert.Equal("MenuId.Constr.Line.TwoPoints", canvas.LastRepeatableCommandId);
+        }
+
+        [Fact]
+        public void UiServiceOpensThePartsListDialogAndKeepsItsDataOnOk()
+        {
+            var original = new PartsListData();
+            var data = new PartsListDialogData(original, new List<PartsListRow>());
+            string opened = null;
+            bool accepted = ui.Invoke(() =>
+            {
+                // closes the dialog from inside its modal loop, as a user pressing OK
+                var timer = new System.Windows.Forms.Timer { Interval = 100 };
+                timer.Tick += (_, _) =>
+                {
+                    Form dialog = Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.Modal);
+                    if (dialog == null) return;
+                    timer.Stop();
+                    opened = dialog.GetType().Name;
+                    ((Button)dialog.AcceptButton).PerformClick();
+                };
+                timer.Start();
+                try { return frame.UIService.ShowPartsListDialog(data); }
+                finally { timer.Dispose(); }
+            });
+
+            Assert.Equal("PartsListDialog", opened);
+            Assert.True(accepted);
+            // OK hands back the dialog's edited copy in place of the caller's data
+            Assert.NotNull(data.Data);
+            Assert.NotSame(original, data.Data);
+        }
+    }
+}
