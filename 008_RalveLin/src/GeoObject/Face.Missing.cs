@@ -360,7 +360,7 @@ namespace RalveLin.GeoObject
         }
         public int Export(ExportStep export, bool topLevel)
         {
-            throw new NotImplementedException();
+            return topLevel ? export.ExportSingleFace(this) : export.ExportFace(this);
         }
         public Face CloneWithVertices()
         {

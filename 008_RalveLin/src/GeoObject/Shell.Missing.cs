@@ -272,7 +272,7 @@ namespace RalveLin.GeoObject
         }
         public int Export(ExportStep export, bool topLevel)
         {
-            throw new NotImplementedException();
+            return export.ExportShell(this, topLevel);
         }
         /// <summary>
         /// Adds a face to this shell (IGeoObjectOwner).
@@ -394,6 +394,7 @@ namespace RalveLin.GeoObject
                     if (a.Vertex1 != null && bStart != null && bStart != a.Vertex1) a.Vertex1.MergeWith(bStart);
                     if (a.Vertex2 != null && bEnd != null && bEnd != a.Vertex2) a.Vertex2.MergeWith(bEnd);
                     other.ClearVertices();
+                    if (other == a.PrimaryFace) other.NormalizeSeamOrder();
                     break;
                 }
             }
