@@ -100,6 +100,8 @@ Partial Public Class fmMain
             .Enabled = True
         }
         AddHandler _btnHOLE.Click, AddressOf HoleButtonClick
+        ' A double click on a placed hole opens the hole window on it (HoleEditing.Pick finds its group).
+        AddHandler CadCanvas1.MouseDoubleClick, Sub(s, e) If e.Button = MouseButtons.Left AndAlso myFrame?.ActiveView IsNot Nothing Then BeginHoleEdit(HoleEditing.Pick(myFrame.ActiveView, e.Location))
         RibbonGroupTriple_GP3_Model2.Items.Add(_btnHOLE)
 
         '断面線作成

@@ -1,5 +1,7 @@
 using System;
 using System.Collections.Generic;
+using System.Linq;
+using RalveLin.GeoObject;
 
 namespace RalveLin
 {
@@ -16,6 +18,9 @@ namespace RalveLin
         private readonly Dictionary<Edge, Edge> edgeDict = new Dictionary<Edge, Edge>();
         private readonly Dictionary<Vertex, Vertex> vertexDict = new Dictionary<Vertex, Vertex>();
         private Shell result;
+        // the modification of each face to be changed: a movement of the face, or an offset surface
+        private readonly Dictionary<Face, ModOp> faceMovements = new Dictionary<Face, ModOp>();
+        private readonly Dictionary<Face, ISurface> offsetSurfaces = new Dictionary<Face, ISurface>();
 
         public Parametric(Shell shell)
         {
@@ -35,21 +40,35 @@ namespace RalveLin
         /// </summary>
         public void MoveFaces(Dictionary<Face, GeoVector> faces, GeoVector mainMovement, bool moveConnected = false)
         {
-            throw new NotImplementedException();
+            foreach (KeyValuePair<Face, GeoVector> move in faces) faceMovements[move.Key] = ModOp.Translate(move.Value);
         }
         /// <summary>
         /// Rotates the faces by their transformations about the axis.
         /// </summary>
         public void RotateFaces(Dictionary<Face, ModOp> faces, Axis axis, bool moveConnected = false)
         {
-            throw new NotImplementedException();
+            foreach (KeyValuePair<Face, ModOp> rotation in faces) faceMovements[rotation.Key] = rotation.Value;
         }
         /// <summary>
         /// Offsets the faces by <paramref name="offset"/> along their outward normals.
         /// </summary>
         public bool OffsetFacesOriented(IEnumerable<Face> faces, double offset)
         {
-            throw new NotImplementedException();
+            bool any = false;
+            foreach (Face face in faces)
+            {
+                if (face?.Surface == null || !ReferenceEquals(face.Owner, original)) return false;
+                // a plane is moved along its (outward) normal, other surfaces get their offset surface
+                if (face.Surface is PlaneSurface plane) faceMovements[face] = ModOp.Translate(offset * plane.Normal.Normalized);
+                else
+                {
+                    ISurface offsetSurface = face.Surface.GetOffsetSurface(offset);
+                    if (offsetSurface == null) return false;
+                    offsetSurfaces[face] = offsetSurface;
+                }
+                any = true;
+            }
+            return any;
         }
         /// <summary>
         /// Sets the radius of the cylindrical, conical or spherical faces.
@@ -77,7 +96,169 @@ namespace RalveLin
         /// </summary>
         public bool Apply()
         {
-            throw new NotImplementedException();
+            result = null;
+            faceDict.Clear();
+            edgeDict.Clear();
+            vertexDict.Clear();
+            if (original == null || faceMovements.Count + offsetSurfaces.Count == 0) return false;
+            double precision = Math.Max(Precision.eps, original.GetExtent(0.0).Size * 1e-8);
+            // the new surfaces
+            Dictionary<Face, ISurface> surfaces = new Dictionary<Face, ISurface>();
+            foreach (Face face in original.Faces)
+            {
+                if (faceMovements.TryGetValue(face, out ModOp m)) surfaces[face] = face.Surface.GetModified(m);
+                else if (offsetSurfaces.TryGetValue(face, out ISurface offset)) surfaces[face] = offset;
+                else surfaces[face] = face.Surface;
+            }
+            bool Changed(Face face) => faceMovements.ContainsKey(face) || offsetSurfaces.ContainsKey(face);
+            // the vertices: where the (new) surfaces of their faces meet
+            Dictionary<Vertex, GeoPoint> positions = new Dictionary<Vertex, GeoPoint>();
+            foreach (Vertex vertex in original.Vertices)
+            {
+                Face[] around = vertex.InvolvedFaces.Where(f => surfaces.ContainsKey(f)).ToArray();
+                if (!around.Any(Changed)) positions[vertex] = vertex.Position;
+                else if (SameMovement(around, out ModOp common)) positions[vertex] = common * vertex.Position;
+                else if (IntersectPlanes(around.Select(f => surfaces[f]).ToArray(), vertex.Position, out GeoPoint p)) positions[vertex] = p;
+                else return false;
+            }
+            // the edges: moved with their faces, or the straight line between the new vertices
+            Dictionary<Edge, ICurve> curves = new Dictionary<Edge, ICurve>();
+            foreach (Edge edge in original.Edges)
+            {
+                ICurve curve = edge.Curve3D;
+                if (curve == null) return false;
+                Face[] faces = new[] { edge.PrimaryFace, edge.SecondaryFace }.Where(f => f != null && surfaces.ContainsKey(f)).ToArray();
+                bool startIsVertex1 = (curve.StartPoint | edge.Vertex1.Position) <= (curve.StartPoint | edge.Vertex2.Position);
+                GeoPoint start = positions[startIsVertex1 ? edge.Vertex1 : edge.Vertex2], end = positions[startIsVertex1 ? edge.Vertex2 : edge.Vertex1];
+                ICurve moved = null;
+                bool verticesMoved = (start | curve.StartPoint) > precision || (end | curve.EndPoint) > precision;
+                if (!faces.Any(Changed) && !verticesMoved) moved = curve.Clone();
+                else if (SameMovement(faces, out ModOp common)) moved = curve.CloneModified(common);
+                else if (curve is Line)
+                {
+                    if ((end - start).Length < precision || (end - start) * (curve.EndPoint - curve.StartPoint) <= 0.0) return false; // the edge collapses or turns over
+                    moved = Line.TwoPoints(start, end);
+                }
+                else
+                {   // a curve moved with one of its faces which still lies on the other (e.g. a circle of a hole in a moved plane)
+                    foreach (Face face in faces.Where(f => faceMovements.ContainsKey(f)))
+                    {
+                        ICurve candidate = curve.CloneModified(faceMovements[face]);
+                        if (faces.All(f => OnSurface(candidate, surfaces[f], precision * 100.0))) moved = candidate;
+                    }
+                    if (moved == null) return false;
+                }
+                if ((moved.StartPoint | start) > precision * 1000.0 || (moved.EndPoint | end) > precision * 1000.0) return false;
+                curves[edge] = moved;
+            }
+            // the faces are made anew from their surfaces and edges and sewn together
+            List<Face> newFaces = new List<Face>();
+            foreach (Face face in original.Faces)
+            {
+                List<ICurve[]> loops = new List<ICurve[]> { Loop(face, face.OutlineEdges, curves) };
+                for (int i = 0; i < face.HoleCount; i++) loops.Add(Loop(face, face.HoleEdges(i), curves));
+                Face made = Face.FromEdges(surfaces[face].Clone(), loops.ToArray());
+                if (made == null) return false;
+                made.CopyAttributes(face);
+                faceDict[face] = made;
+                newFaces.Add(made);
+            }
+            Shell.ConnectFaces(newFaces.ToArray(), precision * 100.0, 0.0);
+            Shell shell = Shell.MakeShell(newFaces.ToArray());
+            if (shell == null || (original.OpenEdges.Length == 0 && shell.OpenEdges.Length != 0)) return false;
+            foreach (Edge edge in original.Edges)
+            {
+                if (edge.PrimaryFace == null || !faceDict.TryGetValue(edge.PrimaryFace, out Face newPrimary)) continue;
+                ICurve curve = curves[edge];
+                Edge found = newPrimary.AllEdges.FirstOrDefault(e => e.Curve3D != null && (((e.Curve3D.StartPoint | curve.StartPoint) < precision * 1000.0 && (e.Curve3D.EndPoint | curve.EndPoint) < precision * 1000.0) ||
+                    ((e.Curve3D.StartPoint | curve.EndPoint) < precision * 1000.0 && (e.Curve3D.EndPoint | curve.StartPoint) < precision * 1000.0)) && (e.Curve3D.PointAt(0.5) | curve.PointAt(0.5)) < precision * 1000.0);
+                if (found != null) edgeDict[edge] = found;
+            }
+            foreach (Vertex vertex in original.Vertices)
+            {
+                Vertex found = shell.Vertices.FirstOrDefault(v => (v.Position | positions[vertex]) < precision * 1000.0);
+                if (found != null) vertexDict[vertex] = found;
+            }
+            result = shell;
+            return true;
+        }
+
+        /// <summary>The 3d curves of the loop in the direction of the loop on the face.</summary>
+        private static ICurve[] Loop(Face face, Edge[] edges, Dictionary<Edge, ICurve> curves)
+        {
+            ICurve[] loop = new ICurve[edges.Length];
+            for (int i = 0; i < edges.Length; i++)
+            {
+                loop[i] = curves[edges[i]].Clone();
+                if (!edges[i].Forward(face)) loop[i].Reverse();
+            }
+            return loop;
+        }
+
+        /// <summary>Whether all faces are moved by the same transformation (which is returned).</summary>
+        private bool SameMovement(Face[] faces, out ModOp common)
+        {
+            common = ModOp.Identity;
+            if (faces.Length == 0 || !faceMovements.TryGetValue(faces[0], out common)) return false;
+            foreach (Face face in faces)
+            {
+                if (!faceMovements.TryGetValue(face, out ModOp m)) return false;
+                for (int i = 0; i < 3; i++)
+                {
+                    for (int j = 0; j < 4; j++)
+                    {
+                        if (Math.Abs(m[i, j] - common[i, j]) > 1e-12) return false;
+                    }
+                }
+            }
+            return true;
+        }
+
+        /// <summary>The point common to the planes (least squares, if there are more than three), near the old position.</summary>
+        private static bool IntersectPlanes(ISurface[] surfaces, GeoPoint oldPosition, out GeoPoint point)
+        {
+            point = oldPosition;
+            if (surfaces.Length < 3 || surfaces.Any(s => !(s is PlaneSurface))) return false;
+            // normal equations: (sum n n^T) x = sum n (n * location)
+            double[,] a = new double[3, 3];
+            double[] b = new double[3];
+            foreach (PlaneSurface plane in surfaces.Cast<PlaneSurface>())
+            {
+                GeoVector n = plane.Normal.Normalized;
+                double[] nv = { n.x, n.y, n.z };
+                double d = n * (plane.Location - GeoPoint.Origin);
+                for (int i = 0; i < 3; i++)
+                {
+                    for (int j = 0; j < 3; j++) a[i, j] += nv[i] * nv[j];
+                    b[i] += nv[i] * d;
+                }
+            }
+            double det = Det(a);
+            if (Math.Abs(det) < 1e-10) return false;
+            double[] x = new double[3];
+            for (int k = 0; k < 3; k++)
+            {
+                double[,] ak = (double[,])a.Clone();
+                for (int i = 0; i < 3; i++) ak[i, k] = b[i];
+                x[k] = Det(ak) / det;
+            }
+            point = new GeoPoint(x[0], x[1], x[2]);
+            return true;
+        }
+
+        private static double Det(double[,] a)
+        {
+            return a[0, 0] * (a[1, 1] * a[2, 2] - a[1, 2] * a[2, 1]) - a[0, 1] * (a[1, 0] * a[2, 2] - a[1, 2] * a[2, 0]) + a[0, 2] * (a[1, 0] * a[2, 1] - a[1, 1] * a[2, 0]);
+        }
+
+        private static bool OnSurface(ICurve curve, ISurface surface, double precision)
+        {
+            for (int i = 0; i <= 4; i++)
+            {
+                GeoPoint p = curve.PointAt(i / 4.0);
+                if ((surface.PointAt(surface.PositionOf(p)) | p) > precision) return false;
+            }
+            return true;
         }
         /// <summary>
         /// The modified shell, null before a successful <see cref="Apply"/>.

@@ -77,6 +77,10 @@ namespace RalveLin
             res.LineWidthList = new LineWidthList();
             res.LinePatternList = new LinePatternList();
             res.HatchStyleList = new HatchStyleList { Owner = res };
+            // The hatch command fills with the current style: a new drawing starts with a solid fill.
+            HatchStyleSolid solid = new HatchStyleSolid();
+            res.HatchStyleList.Add(solid);
+            res.HatchStyleList.Current = solid;
             res.DimensionStyleList = new DimensionStyleList();
             res.StyleList = new StyleList();
             res.FilterList = new FilterList();

@@ -32,57 +32,62 @@ namespace RalveLin.Actions
         ContourFlange,
         BendManager,
 
-        // Settings: thickness, radius, K-factor and relief with the section diagram.
-        Setup = Settings,
-        Create = Settings,
-        Section = Settings,
-        // Recognize (BoxConversion is its RecognitionMode 1).
-        Detect = Recognize,
-        Recognition = Recognize,
-        BendBox = Recognize,
-        Base = BasePlate,
-        // EdgeFlange: flange range, position and length reference.
-        Flange = EdgeFlange,
-        FlangeRange = EdgeFlange,
-        // Bend along a line: has a position, no length reference.
-        LineBend = Bend,
-        HemEdge = Bend,
-        // EditBend: has a length reference, no position.
-        Edit = EditBend,
-        Notch = EditBend,
-        Cut = Rip,
-        Split = Rip,
-        RipCut = Rip,
-        Relief = BendRelief,
-        Flatten = BendRelief,
-        ReliefRange = BendRelief,
-        Emboss = Forming,
-        Form = Forming,
-        FormBase = Forming,
-        FlangeRangeCut = Forming,
-        // Unfold and refold take over direct edits of the part (the direct-edit help page).
-        Adjust = Unfold,
-        Fit = Refold,
-        ReverseBend = Refold,
-        Validate = Check,
-        CreatePattern = FlatPattern,
-        ExportPattern = Export,
-        ExportFlat = Export,
+        // The same commands under the names of the ribbon, the shortcuts and the form (ribbon / form name =
+        // action name): Setup, Create, Section = Settings; Detect, Recognition, BendBox = Recognize;
+        // Base = BasePlate; Flange, FlangeRange = EdgeFlange; LineBend, HemEdge = Bend (a position, no
+        // length reference); Edit, Notch = EditBend (a length reference, no position); Cut, Split, RipCut =
+        // Rip; Relief, Flatten, ReliefRange = BendRelief; Emboss, Form, FormBase, FlangeRangeCut = Forming;
+        // Adjust = Unfold and Fit, ReverseBend = Refold (they take over direct edits); Validate = Check;
+        // CreatePattern = FlatPattern; ExportPattern, ExportFlat = Export; ReliefTable = BendTable; HemBend,
+        // CreateBead = Hem; StepBend, CreateChannel, LoftBase = Jog; Loft, CreateRoll, RollBase,
+        // FlangeRangeCorrect = Roll; FlangeSeries, CreateDelta, BendBase = ContourFlange.
+        // ToString (and so CommandId, the ribbon's texts and the shortcut ids) gives one name of each value:
+        // Mono finds it by a binary search in its name table sorted by value, so the lines below stand in the
+        // order that makes that name the ribbon's (Setup, Detect, Base, Flange, Bend, EditBend, Cut, Relief,
+        // Corner, Emboss, Unfold, Refold, Check, CreatePattern, ExportPattern, ReliefTable, HemBend, StepBend,
+        // Loft, FlangeSeries, BendManager).
         ReliefTable = BendTable,
-        // Hem: a 180° bend with R = gap / 2.
+        RipCut = Rip,
+        ReverseBend = Refold,
+        Recognition = Recognize,
+        Fit = Refold,
+        Adjust = Unfold,
+        BendBase = ContourFlange,
+        Form = Forming,
+        CreatePattern = FlatPattern,
         HemBend = Hem,
-        CreateBead = Hem,
-        // Jog: two bends of height H.
         StepBend = Jog,
-        CreateChannel = Jog,
-        LoftBase = Jog,
-        Loft = Roll,
-        CreateRoll = Roll,
+        ExportFlat = Export,
+        Section = Settings,
+        BendBox = Recognize,
         RollBase = Roll,
-        FlangeRangeCorrect = Roll,
-        // ContourFlange: profile steps of several bends.
+        Flange = EdgeFlange,
+        Create = Settings,
+        Relief = BendRelief,
+        Loft = Roll,
+        FormBase = Forming,
         FlangeSeries = ContourFlange,
-        CreateDelta = ContourFlange,
-        BendBase = ContourFlange
+        FlangeRangeCorrect = Roll,
+        Notch = EditBend,
+        Flatten = BendRelief,
+        Validate = Check,
+        CreateBead = Hem,
+        Base = BasePlate,
+        Cut = Rip,
+        ExportPattern = Export,
+        HemEdge = Bend,
+        LineBend = Bend,
+        Emboss = Forming,
+        CreateRoll = Roll,
+        FlangeRangeCut = Forming,
+        Split = Rip,
+        ReliefRange = BendRelief,
+        Setup = Settings,
+        Edit = EditBend,
+        FlangeRange = EdgeFlange,
+        LoftBase = Jog,
+        Detect = Recognize,
+        CreateChannel = Jog,
+        CreateDelta = ContourFlange
     }
 }

@@ -291,6 +291,8 @@ namespace RalveLin.GeoObject
         /// </summary>
         public Face Clone(Dictionary<Edge, Edge> clonedEdges, Dictionary<Vertex, Vertex> clonedVertices)
         {
+            if (clonedEdges == null) clonedEdges = new Dictionary<Edge, Edge>();
+            if (clonedVertices == null) clonedVertices = new Dictionary<Vertex, Vertex>();
             Face res = Construct();
             res.surface = surface?.Clone();
             res.orientedOutward = orientedOutward;

@@ -43,17 +43,21 @@ namespace RalveLin.GeoObject
             x = directionX.Length * x.Normalized;
             GeoVector y = (axis ^ x).Normalized * x.Length;
             CylindricalSurface cs = new CylindricalSurface(location, x, y, directionZ);
-            Ellipse bottom = FullCircle(location, x, y), top = FullCircle(location + directionZ, x, y);
-            List<Face> faces = new List<Face>
+            // two half cylinders (no face needs a seam), the caps bounded by the two half circles
+            Ellipse[] bottom = HalfCircles(location, x, y), top = HalfCircles(location + directionZ, x, y);
+            List<Face> faces = new List<Face>();
+            for (int k = 0; k < 2; k++)
             {
-                FaceFromCurves(cs, new[] {
-                    ((ICurve)bottom.Clone(), (ICurve2D)new Line2D(new GeoPoint2D(0, 0), new GeoPoint2D(2 * Math.PI, 0))),
-                    (Line.MakeLine(location + x, location + x + directionZ), new Line2D(new GeoPoint2D(2 * Math.PI, 0), new GeoPoint2D(2 * Math.PI, 1))),
-                    ((ICurve)top.Clone(), new Line2D(new GeoPoint2D(2 * Math.PI, 1), new GeoPoint2D(0, 1))),
-                    (Line.MakeLine(location + x, location + x + directionZ), new Line2D(new GeoPoint2D(0, 1), new GeoPoint2D(0, 0))) }),
-                CircularCap(bottom),
-                CircularCap(top)
-            };
+                double u0 = k * Math.PI, u1 = (k + 1) * Math.PI;
+                GeoPoint p0 = location + Math.Cos(u0) * x + Math.Sin(u0) * y, p1 = location + Math.Cos(u1) * x + Math.Sin(u1) * y;
+                faces.Add(FaceFromCurves(cs.Clone(), new[] {
+                    ((ICurve)bottom[k].Clone(), (ICurve2D)new Line2D(new GeoPoint2D(u0, 0), new GeoPoint2D(u1, 0))),
+                    (Line.MakeLine(p1, p1 + directionZ), new Line2D(new GeoPoint2D(u1, 0), new GeoPoint2D(u1, 1))),
+                    ((ICurve)top[k].Clone(), new Line2D(new GeoPoint2D(u1, 1), new GeoPoint2D(u0, 1))),
+                    (Line.MakeLine(p0, p0 + directionZ), new Line2D(new GeoPoint2D(u0, 1), new GeoPoint2D(u0, 0))) }));
+            }
+            faces.Add(CircularCap(bottom));
+            faces.Add(CircularCap(top));
             return SolidFromFaces(faces);
         }
         /// <summary>
@@ -86,28 +90,28 @@ namespace RalveLin.GeoObject
             double v1 = radius1 / tan / Math.Cos(0.0), v2 = radius2 / tan;
             // v runs along the axis from the apex (the surface point is apex + v·(z + tan·radial))
             GeoPoint b1 = location + radius1 * xn, b2 = location + directionZ + radius2 * xn;
-            ICurve c1 = radius1 < Precision.eps ? (ICurve)Line.MakeLine(location, location) : FullCircle(location, radius1 * xn, radius1 * yn);
-            ICurve c2 = radius2 < Precision.eps ? (ICurve)Line.MakeLine(location + directionZ, location + directionZ) : FullCircle(location + directionZ, radius2 * xn, radius2 * yn);
             GeoPoint2D uv1 = surface.PositionOf(b1), uv2 = surface.PositionOf(b2);
             double w1 = uv1.y, w2 = uv2.y;
-            // the circles run counterclockwise about axis; on the cone u runs about z
+            // on the cone u runs about z: with z against the axis the circles run the other way round
             bool uWithAxis = z * axis > 0;
-            ICurve2D Circle2D(double w, bool reverse)
+            Ellipse[] h1 = radius1 < Precision.eps ? null : HalfCircles(location, radius1 * xn, radius1 * yn);
+            Ellipse[] h2 = radius2 < Precision.eps ? null : HalfCircles(location + directionZ, radius2 * xn, radius2 * yn);
+            List<Face> faces = new List<Face>();
+            for (int k = 0; k < 2; k++)
             {
-                Line2D l = new Line2D(new GeoPoint2D(0, w), new GeoPoint2D(2 * Math.PI, w));
-                if (reverse) l.Reverse();
-                return l;
+                double u0 = k * Math.PI, u1 = (k + 1) * Math.PI;
+                double a0 = uWithAxis ? u0 : -u0, a1 = uWithAxis ? u1 : -u1;
+                GeoVector r0 = Math.Cos(a0) * xn + Math.Sin(a0) * yn, r1 = Math.Cos(a1) * xn + Math.Sin(a1) * yn;
+                ICurve e1 = h1 == null ? (ICurve)Line.MakeLine(location, location) : ArcOf(location, radius1 * xn, radius1 * yn, a0, a1 - a0);
+                ICurve e2 = h2 == null ? (ICurve)Line.MakeLine(location + directionZ, location + directionZ) : ArcOf(location + directionZ, radius2 * xn, radius2 * yn, a0, a1 - a0);
+                faces.Add(FaceFromCurves(surface.Clone(), new[] {
+                    (e1, (ICurve2D)new Line2D(new GeoPoint2D(u0, w1), new GeoPoint2D(u1, w1))),
+                    (Line.MakeLine(location + radius1 * r1, location + directionZ + radius2 * r1), new Line2D(new GeoPoint2D(u1, w1), new GeoPoint2D(u1, w2))),
+                    (e2, new Line2D(new GeoPoint2D(u1, w2), new GeoPoint2D(u0, w2))),
+                    (Line.MakeLine(location + radius1 * r0, location + directionZ + radius2 * r0), new Line2D(new GeoPoint2D(u0, w2), new GeoPoint2D(u0, w1))) }));
             }
-            List<Face> faces = new List<Face>
-            {
-                FaceFromCurves(surface, new[] {
-                    (c1.Clone(), Circle2D(w1, false)),
-                    (Line.MakeLine(b1, b2), (ICurve2D)new Line2D(new GeoPoint2D(2 * Math.PI, w1), new GeoPoint2D(2 * Math.PI, w2))),
-                    (c2.Clone(), Circle2D(w2, true)),
-                    (Line.MakeLine(b1, b2), new Line2D(new GeoPoint2D(0, w2), new GeoPoint2D(0, w1))) })
-            };
-            if (radius1 >= Precision.eps) faces.Add(CircularCap((Ellipse)c1));
-            if (radius2 >= Precision.eps) faces.Add(CircularCap((Ellipse)c2));
+            if (h1 != null) faces.Add(CircularCap(h1));
+            if (h2 != null) faces.Add(CircularCap(h2));
             return SolidFromFaces(faces);
         }
         /// <summary>
@@ -118,19 +122,18 @@ namespace RalveLin.GeoObject
             if (radius < Precision.eps) return null;
             SphericalSurface surface = new SphericalSurface(center, radius * GeoVector.XAxis, radius * GeoVector.YAxis, radius * GeoVector.ZAxis);
             GeoPoint south = center - radius * GeoVector.ZAxis, north = center + radius * GeoVector.ZAxis;
-            Ellipse Meridian()
-            {
-                Ellipse e = Ellipse.Construct();
-                e.SetEllipseArcCenterAxis(center, radius * GeoVector.XAxis, radius * GeoVector.ZAxis, -Math.PI / 2, Math.PI);
-                return e;
-            }
             double h = Math.PI / 2;
-            Face face = FaceFromCurves(surface, new[] {
-                ((ICurve)Line.MakeLine(south, south), (ICurve2D)new Line2D(new GeoPoint2D(0, -h), new GeoPoint2D(2 * Math.PI, -h))),
-                (Meridian(), new Line2D(new GeoPoint2D(2 * Math.PI, -h), new GeoPoint2D(2 * Math.PI, h))),
-                (Line.MakeLine(north, north), new Line2D(new GeoPoint2D(2 * Math.PI, h), new GeoPoint2D(0, h))),
-                (Meridian(), new Line2D(new GeoPoint2D(0, h), new GeoPoint2D(0, -h))) });
-            return SolidFromFaces(new List<Face> { face });
+            List<Face> faces = new List<Face>();
+            for (int k = 0; k < 2; k++)
+            {
+                double u0 = k * Math.PI, u1 = (k + 1) * Math.PI;
+                faces.Add(FaceFromCurves(surface.Clone(), new[] {
+                    ((ICurve)Line.MakeLine(south, south), (ICurve2D)new Line2D(new GeoPoint2D(u0, -h), new GeoPoint2D(u1, -h))),
+                    (ArcOf(center, radius * (Math.Cos(u1) * GeoVector.XAxis + Math.Sin(u1) * GeoVector.YAxis), radius * GeoVector.ZAxis, -h, Math.PI), new Line2D(new GeoPoint2D(u1, -h), new GeoPoint2D(u1, h))),
+                    (Line.MakeLine(north, north), new Line2D(new GeoPoint2D(u1, h), new GeoPoint2D(u0, h))),
+                    (ArcOf(center, radius * (Math.Cos(u0) * GeoVector.XAxis + Math.Sin(u0) * GeoVector.YAxis), radius * GeoVector.ZAxis, -h, Math.PI), new Line2D(new GeoPoint2D(u0, h), new GeoPoint2D(u0, -h))) }));
+            }
+            return SolidFromFaces(faces);
         }
         /// <summary>
         /// Makes a torus about <paramref name="center"/> with the axis <paramref name="axis"/>, the radius of the middle circle
@@ -143,20 +146,27 @@ namespace RalveLin.GeoObject
             GeoVector x = Precision.SameDirection(z, GeoVector.XAxis, false) ? (z ^ GeoVector.YAxis).Normalized : (GeoVector.XAxis - (GeoVector.XAxis * z) * z).Normalized;
             GeoVector y = (z ^ x).Normalized;
             ToroidalSurface surface = new ToroidalSurface(center, x, y, z, majorRadius, minorRadius);
-            Ellipse Equator() => FullCircle(center, (majorRadius + minorRadius) * x, (majorRadius + minorRadius) * y);
-            Ellipse Meridian()
+            // four patches of pi by pi (no face needs a seam)
+            ICurve Parallel(double v, double u0, double u1) => ArcOf(center + minorRadius * Math.Sin(v) * z, (majorRadius + minorRadius * Math.Cos(v)) * x, (majorRadius + minorRadius * Math.Cos(v)) * y, u0, u1 - u0);
+            ICurve Meridian(double u, double v0, double v1)
             {
-                Ellipse e = Ellipse.Construct();
-                e.SetEllipseArcCenterAxis(center + majorRadius * x, minorRadius * x, minorRadius * z, 0.0, 2 * Math.PI);
-                return e;
+                GeoVector radial = Math.Cos(u) * x + Math.Sin(u) * y;
+                return ArcOf(center + majorRadius * radial, minorRadius * radial, minorRadius * z, v0, v1 - v0);
             }
-            double t = 2 * Math.PI;
-            Face face = FaceFromCurves(surface, new[] {
-                ((ICurve)Equator(), (ICurve2D)new Line2D(new GeoPoint2D(0, 0), new GeoPoint2D(t, 0))),
-                (Meridian(), new Line2D(new GeoPoint2D(t, 0), new GeoPoint2D(t, t))),
-                (Equator(), new Line2D(new GeoPoint2D(t, t), new GeoPoint2D(0, t))),
-                (Meridian(), new Line2D(new GeoPoint2D(0, t), new GeoPoint2D(0, 0))) });
-            return SolidFromFaces(new List<Face> { face });
+            List<Face> faces = new List<Face>();
+            for (int i = 0; i < 2; i++)
+            {
+                for (int j = 0; j < 2; j++)
+                {
+                    double u0 = i * Math.PI, u1 = (i + 1) * Math.PI, v0 = j * Math.PI, v1 = (j + 1) * Math.PI;
+                    faces.Add(FaceFromCurves(surface.Clone(), new[] {
+                        (Parallel(v0, u0, u1), (ICurve2D)new Line2D(new GeoPoint2D(u0, v0), new GeoPoint2D(u1, v0))),
+                        (Meridian(u1, v0, v1), new Line2D(new GeoPoint2D(u1, v0), new GeoPoint2D(u1, v1))),
+                        (Parallel(v1, u0, u1), new Line2D(new GeoPoint2D(u1, v1), new GeoPoint2D(u0, v1))),
+                        (Meridian(u0, v0, v1), new Line2D(new GeoPoint2D(u0, v1), new GeoPoint2D(u0, v0))) }));
+                }
+            }
+            return SolidFromFaces(faces);
         }
         /// <summary>
         /// Makes a planar face from a closed planar curve or path.
@@ -192,7 +202,8 @@ namespace RalveLin.GeoObject
         {
             if (faceShape == null || extrusion.Length < Precision.eps) return null;
             Face bottom = (Face)faceShape.Clone();
-            Face top = (Face)faceShape.Clone();
+            SplitClosedEdges(bottom);
+            Face top = (Face)bottom.Clone();
             top.Modify(ModOp.Translate(extrusion));
             List<Face> faces = new List<Face> { bottom, top };
             foreach (Edge edge in bottom.AllEdges)
@@ -209,8 +220,18 @@ namespace RalveLin.GeoObject
         /// </summary>
         public static IGeoObject MakePrism(IGeoObject faceShape, GeoVector extrusion, Project project = null, bool makeShell = false)
         {
-            if (faceShape is Face face) return MakePrism(face, extrusion, project, makeShell);
-            throw new NotImplementedException();
+            if (faceShape is Face face && !makeShell) return MakePrism(face, extrusion, project, makeShell);
+            if (!makeShell && MakeFace(faceShape, null) is Face profile) return MakePrism(profile, extrusion, project, makeShell);
+            // open curves (or a shell requested): the faces swept by the curves
+            List<ICurve> curves = new List<ICurve>();
+            if (faceShape is Face f) curves.AddRange(f.AllEdges.Where(e => e.Curve3D != null && !e.IsSingular()).Select(e => e.Curve3D));
+            else if (faceShape is Path path) curves.AddRange(path.Curves);
+            else if (faceShape is ICurve curve) curves.Add(curve);
+            if (curves.Count == 0 || extrusion.Length < Precision.eps) return null;
+            Shell[] shells = SewFaces(curves.Select(c => ExtrudeCurveToFace(c, extrusion)).ToArray(), Precision.eps, false);
+            if (shells.Length != 1) return null;
+            if (project != null) project.SetDefaults(shells[0]);
+            return shells[0];
         }
         /// <summary>
         /// Rotates a face or closed curve about the axis through <paramref name="location"/> with direction <paramref name="direction"/>.
@@ -219,6 +240,7 @@ namespace RalveLin.GeoObject
         {
             Face profile = MakeFace(faceShape, null);
             if (profile == null || direction.Length < Precision.eps || Math.Abs(sweep) < 1e-9) return null;
+            SplitClosedEdges(profile);
             bool full = Math.Abs(sweep) >= 2 * Math.PI - 1e-9;
             if (full) sweep = 2 * Math.PI;
             if (sweep < 0)
@@ -233,7 +255,12 @@ namespace RalveLin.GeoObject
                 ICurve c = edge.Curve3D;
                 if (c == null || edge.IsSingular()) continue;
                 if (DistanceToAxis(c.StartPoint, location, axis) < Precision.eps && DistanceToAxis(c.EndPoint, location, axis) < Precision.eps && DistanceToAxis(c.PointAt(0.5), location, axis) < Precision.eps) continue; // lies on the axis
-                faces.Add(RevolveCurveToFace(c, location, axis, sweep));
+                if (full)
+                {   // two halves, so that no face needs a seam
+                    faces.Add(RevolveCurveToFace(c, location, axis, Math.PI));
+                    faces.Add(RevolveCurveToFace(c.CloneModified(ModOp.Rotate(location, axis, Math.PI)), location, axis, Math.PI));
+                }
+                else faces.Add(RevolveCurveToFace(c, location, axis, sweep));
             }
             if (!full)
             {
@@ -260,14 +287,75 @@ namespace RalveLin.GeoObject
         /// </summary>
         public static Solid MakePipe(Face profile, Path along, Project project)
         {
-            throw new NotImplementedException();
+            if (profile == null || along == null || along.CurveCount == 0) return null;
+            // the profile is moved along the lines and turned along the arcs of the path; its edges sweep the side faces
+            Face current = (Face)profile.Clone();
+            List<Face> faces = new List<Face> { (Face)profile.Clone() };
+            foreach (ICurve part in along.Curves)
+            {
+                ModOp move;
+                if (part is Line)
+                {
+                    GeoVector v = part.EndPoint - part.StartPoint;
+                    foreach (Edge edge in current.AllEdges)
+                    {
+                        if (edge.Curve3D != null && !edge.IsSingular()) faces.Add(ExtrudeCurveToFace(edge.Curve3D, v));
+                    }
+                    move = ModOp.Translate(v);
+                }
+                else if (part is Ellipse e && e.IsCircle)
+                {
+                    GeoVector axis = e.Normal;
+                    double sweep = e.SweepParameter;
+                    if (sweep < 0)
+                    {
+                        axis = -axis;
+                        sweep = -sweep;
+                    }
+                    foreach (Edge edge in current.AllEdges)
+                    {
+                        if (edge.Curve3D != null && !edge.IsSingular()) faces.Add(RevolveCurveToFace(edge.Curve3D, e.Center, axis, sweep));
+                    }
+                    move = ModOp.Rotate(e.Center, axis, sweep);
+                }
+                else return null;
+                current.Modify(move);
+            }
+            faces.Add(current);
+            Solid res = SolidFromFaces(faces);
+            if (res != null && project != null) project.SetDefaults(res);
+            return res;
+        }
+        /// <summary>
+        /// Sweeps the profile (a face or a closed planar curve) along the curve.
+        /// </summary>
+        public static Solid MakePipe(IGeoObject profile, ICurve along, Project project)
+        {
+            Face face = MakeFace(profile, null);
+            Path path = along as Path;
+            if (path == null && along != null)
+            {
+                path = Path.Construct();
+                path.Set(new ICurve[] { along.Clone() });
+            }
+            return face == null || path == null ? null : MakePipe(face, path, project);
         }
         /// <summary>
         /// Rounds the edges (which must belong to one shell) with the radius; <paramref name="filletFaces"/> gets the fillet faces.
         /// </summary>
         public static Shell MakeFillet(Edge[] edges, double radius, out Shell filletFaces)
         {
-            throw new NotImplementedException();
+            filletFaces = null;
+            if (edges == null || edges.Length == 0) return null;
+            Shell shell = edges[0].PrimaryFace?.Owner as Shell;
+            if (shell == null) return null;
+            Shell res = BRepOperation.RoundEdges(shell, edges, radius);
+            if (res == null) return null;
+            // the fillet faces are those of the result that lie on no surface of the original shell
+            Face[] original = shell.Faces;
+            Face[] fillets = res.Faces.Where(f => !original.Any(o => o.SameSurface(f))).ToArray();
+            filletFaces = Shell.MakeShell(fillets.Select(f => (Face)f.Clone()).ToArray());
+            return res;
         }
         /// <summary>
         /// Makes the face swept by <paramref name="toExtrude"/> along <paramref name="along"/>.
@@ -394,9 +482,32 @@ namespace RalveLin.GeoObject
         /// <summary>
         /// The planar face bounded by the (full) circle.
         /// </summary>
-        private static Face CircularCap(Ellipse circle)
+        private static Face CircularCap(Ellipse[] halves)
         {
-            return Face.FromEdges(new PlaneSurface(new Plane(circle.Center, circle.MajorAxis, circle.MinorAxis)), new ICurve[][] { new ICurve[] { (ICurve)circle.Clone() } });
+            return Face.FromEdges(new PlaneSurface(new Plane(halves[0].Center, halves[0].MajorAxis, halves[0].MinorAxis)), new ICurve[][] { halves.Select(h => (ICurve)h.Clone()).ToArray() });
+        }
+        private static Ellipse ArcOf(GeoPoint center, GeoVector x, GeoVector y, double start, double sweep)
+        {
+            Ellipse e = Ellipse.Construct();
+            e.SetEllipseArcCenterAxis(center, x, y, start, sweep);
+            return e;
+        }
+        private static Ellipse[] HalfCircles(GeoPoint center, GeoVector x, GeoVector y)
+        {
+            return new Ellipse[] { ArcOf(center, x, y, 0.0, Math.PI), ArcOf(center, x, y, Math.PI, Math.PI) };
+        }
+        /// <summary>
+        /// Splits the closed edges of the face in two (so that the faces swept by them need no seam).
+        /// </summary>
+        private static void SplitClosedEdges(Face face)
+        {
+            foreach (Edge edge in face.AllEdges)
+            {
+                if (edge.Curve3D != null && edge.Curve3D.IsClosed && !edge.IsSingular())
+                {
+                    edge.Split(new SortedList<double, Vertex> { { 0.5, new Vertex(edge.Curve3D.PointAt(0.5)) } }, Precision.eps);
+                }
+            }
         }
         /// <summary>
         /// A face on the surface bounded by loops of 3D curves with their 2D curves (first loop the outline).
