@@ -100,9 +100,15 @@ namespace RalveLin
             throw new NotImplementedException();
         }
 
-        internal static Shell AcceptOrientedClosedShell(IEnumerable<Shell> sewn, out double p1)
+        internal static Shell AcceptOrientedClosedShell(IEnumerable<Shell> sewn, out double volume)
         {
-            throw new NotImplementedException();
+            // exactly one shell of the sewn faces, closed (poles aside) and oriented outward (positive volume)
+            volume = 0.0;
+            Shell[] shells = sewn?.Where(s => s != null).ToArray() ?? new Shell[0];
+            if (shells.Length != 1 || shells[0].HasOpenEdgesExceptPoles()) return null;
+            double precision = Math.Max(Precision.eps, shells[0].GetExtent(0.0).Size * 1e-6);
+            volume = shells[0].Volume(precision);
+            return volume > 0.0 ? shells[0] : null;
         }
 
         private void AddFacesToIntersectionVertices(Face face1, Face face2, IntersectionVertex iv)
@@ -1039,7 +1045,17 @@ namespace RalveLin
 
         internal static Ellipse MakeArcOnSphere(GeoPoint sphereCenter, GeoPoint arcStart, GeoPoint arcEnd, GeoVector along)
         {
-            throw new NotImplementedException();
+            // the arc of the great circle from start to end (in the plane through the centre across "along"), the shorter way
+            GeoVector x = arcStart - sphereCenter, toEnd = arcEnd - sphereCenter;
+            double radius = x.Length;
+            if (radius < Precision.eps || Math.Abs(toEnd.Length - radius) > Math.Max(Precision.eps * 100.0, radius * 1e-6)) return null;
+            if (Math.Abs(along.Normalized * x.Normalized) > 1e-6 || Math.Abs(along.Normalized * toEnd.Normalized) > 1e-6) return null;
+            GeoVector y = toEnd - (toEnd * x.Normalized) * x.Normalized;
+            if (y.Length < Precision.eps) return null;
+            double sweep = Math.Atan2(toEnd * y.Normalized, toEnd * x.Normalized);
+            Ellipse arc = Ellipse.Construct();
+            arc.SetArcPlaneCenterRadiusAngles(new Plane(sphereCenter, x, y), sphereCenter, radius, 0.0, sweep);
+            return arc;
         }
 
         private static ICurve2D MakeFaceReplacementCurve2DForChamferRoundForIxviTo(Face face, Func<IxviToAdaptiveFilletSection, GeoPoint> tangentOf, GeoPoint start, GeoPoint end, string label)
@@ -1049,7 +1065,37 @@ namespace RalveLin
 
         internal static Face MakeFilletedCornerShereFace(IEnumerable<Ellipse> cornerArcs)
         {
-            throw new NotImplementedException();
+            // the arcs are great circle arcs of one sphere which close a loop: the spherical patch they bound
+            List<ICurve> arcs = cornerArcs.Select(a => (ICurve)a.Clone()).ToList();
+            if (arcs.Count < 2) return null;
+            Ellipse first = (Ellipse)arcs[0];
+            GeoPoint center = first.Center;
+            double radius = first.Radius, tolerance = Math.Max(Precision.eps * 100.0, radius * 1e-6);
+            if (arcs.Any(a => (((Ellipse)a).Center | center) > tolerance || Math.Abs(((Ellipse)a).Radius - radius) > tolerance)) return null;
+            // order the arcs into a chain
+            List<ICurve> loop = new List<ICurve> { arcs[0] };
+            arcs.RemoveAt(0);
+            while (arcs.Count > 0)
+            {
+                GeoPoint end = loop[loop.Count - 1].EndPoint;
+                ICurve next = arcs.FirstOrDefault(a => (a.StartPoint | end) < tolerance || (a.EndPoint | end) < tolerance);
+                if (next == null) return null;
+                arcs.Remove(next);
+                if ((next.StartPoint | end) > tolerance) next.Reverse();
+                loop.Add(next);
+            }
+            if ((loop[loop.Count - 1].EndPoint | loop[0].StartPoint) > tolerance) return null;
+            // the sphere is parametrised with the patch around u = 0, away from the seam (u = ±pi) and the poles
+            GeoVector middle = GeoVector.NullVector;
+            foreach (ICurve arc in loop) middle = middle + (arc.PointAt(0.5) - center).Normalized;
+            if (middle.Length < Precision.eps) return null;
+            GeoVector x = radius * middle.Normalized;
+            GeoVector z = radius * (x ^ (loop[0].StartPoint - center)).Normalized;
+            if (z.Length < Precision.eps) return null;
+            GeoVector y = radius * (z ^ x).Normalized;
+            Face face = Face.FromEdges(new SphericalSurface(center, x, y, z), new[] { loop.ToArray() });
+            if (face == null) return null;
+            return face;
         }
 
         internal static Face MakeParallelCap(IEnumerable<GeoPoint> primaryCut)
@@ -1057,9 +1103,17 @@ namespace RalveLin
             throw new NotImplementedException();
         }
 
-        internal static Face MakeSplinePocketFaceOnPlainSurface(GeoPoint sphereCenter, ICurve p1, GeoVector p2)
+        internal static Face MakeSplinePocketFaceOnPlainSurface(GeoPoint sphereCenter, ICurve arc, GeoVector extrusion)
         {
-            throw new NotImplementedException();
+            // the fillet face swept by the arc along the extrusion; its normal points away from the axis through the centre
+            Face face = Make3D.ExtrudeCurveToFace(arc, Line.TwoPoints(arc.StartPoint, arc.StartPoint + extrusion));
+            if (face == null) return null;
+            GeoPoint onFace = arc.PointAt(0.5) + 0.5 * extrusion;
+            GeoPoint2D uv = face.Surface.PositionOf(onFace);
+            GeoVector fromAxis = onFace - sphereCenter;
+            fromAxis = fromAxis - (fromAxis * extrusion.Normalized) * extrusion.Normalized;
+            if (face.Surface.GetNormal(uv) * fromAxis < 0.0) face.MakeInverseOrientation();
+            return face;
         }
 
         internal static GeoPoint MidPoint(GeoPoint startPoint, GeoPoint endPoint)
@@ -1603,14 +1657,30 @@ namespace RalveLin
         /// <summary>
         /// Rounds the edges of the shell with the radius (the state of the rounding is held by RoundEdgesState).
         /// </summary>
+        /// <summary>Whether the point lies on the curve between its ends.</summary>
+        private static bool OnSegment(ICurve curve, GeoPoint point, double precision)
+        {
+            double t = curve.PositionOf(point);
+            return t > -1e-6 && t < 1.0 + 1e-6 && (curve.PointAt(t) | point) < precision;
+        }
+
         internal static Shell RoundEdges(Shell toRound, Edge[] edges, double radius)
         {
             if (toRound == null || edges == null || edges.Length == 0 || radius <= Precision.eps) return null;
+            // three edges meeting at a corner of three planes: the cylinders and the sphere at the corner are built at once
+            if (edges.Length == 3)
+            {
+                Shell corner = TryRoundOrthogonalThreePlaneCornerLocally(toRound, edges, radius);
+                if (corner != null) return corner;
+            }
             // the edges are rounded one after the other, each on the result of the previous one
             Shell current = toRound;
             foreach (Edge selected in edges)
             {
-                Edge edge = current == toRound ? selected : current.Edges.FirstOrDefault(e => e.Curve3D != null && selected.Curve3D != null && SameCurveSegment(e.Curve3D, selected.Curve3D, Math.Max(Precision.eps * 1000.0, radius * 1e-6)));
+                double precision = Math.Max(Precision.eps * 1000.0, radius * 1e-6);
+                Edge edge = current == toRound ? selected : current.Edges.FirstOrDefault(e => e.Curve3D != null && selected.Curve3D != null && SameCurveSegment(e.Curve3D, selected.Curve3D, precision));
+                // an edge shortened by a previous fillet (both meet at a corner): the remaining straight piece of it
+                if (edge == null && selected.Curve3D is Line) edge = current.Edges.FirstOrDefault(e => e.Curve3D is Line && OnSegment(selected.Curve3D, e.Curve3D.StartPoint, precision) && OnSegment(selected.Curve3D, e.Curve3D.EndPoint, precision));
                 if (edge == null) return null;
                 Shell rounded = TryRoundConvexPlanePlaneEdgeByDifference(current, edge, radius);
                 if (rounded == null) return null;

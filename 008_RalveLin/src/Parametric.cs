@@ -89,7 +89,43 @@ namespace RalveLin
         /// </summary>
         public bool ModifyFilletRadius(IEnumerable<Face> faces, double newRadius)
         {
-            throw new NotImplementedException();
+            bool any = false;
+            foreach (Face face in faces)
+            {
+                // a rounded edge between two planes: a cylinder touching both planes along lines parallel to its axis
+                if (newRadius <= Precision.eps || !(face?.Surface is CylindricalSurface cylinder) || !cylinder.IsRealCylinder || !ReferenceEquals(face.Owner, original)) return false;
+                GeoVector axis = cylinder.Axis.Normalized;
+                PlaneSurface[] supports = face.AllEdges.Where(e => e.Curve3D is Line && Precision.SameDirection(e.Curve3D.StartDirection, axis, false))
+                    .Select(e => e.OtherFace(face)?.Surface as PlaneSurface).ToArray();
+                if (supports.Length != 2 || supports.Any(p => p == null)) return false;
+                double radius = cylinder.Radius;
+                // the new axis keeps the side of both planes at the new distance, in the same cross section
+                List<(GeoVector normal, double distance)> planes = new List<(GeoVector normal, double distance)>();
+                foreach (PlaneSurface support in supports)
+                {
+                    GeoVector n = support.Normal.Normalized;
+                    double side = Math.Sign(n * (cylinder.Location - support.Location));
+                    planes.Add((n, n * (support.Location - GeoPoint.Origin) + side * newRadius));
+                }
+                planes.Add((axis, axis * (cylinder.Location - GeoPoint.Origin)));
+                if (!Solve(planes, out GeoPoint newCenter)) return false;
+                // the fillet and its edges are scaled about the axis across it and moved to the new axis
+                double k = newRadius / radius;
+                double[,] s = new double[3, 3];
+                double[] a = { axis.x, axis.y, axis.z };
+                for (int i = 0; i < 3; i++)
+                {
+                    for (int j = 0; j < 3; j++) s[i, j] = (i == j ? k : 0.0) + (1.0 - k) * a[i] * a[j];
+                }
+                double[] c = { cylinder.Location.x, cylinder.Location.y, cylinder.Location.z }, t = { newCenter.x, newCenter.y, newCenter.z };
+                for (int i = 0; i < 3; i++)
+                {
+                    for (int j = 0; j < 3; j++) t[i] -= s[i, j] * c[j];
+                }
+                faceMovements[face] = new ModOp(s[0, 0], s[0, 1], s[0, 2], t[0], s[1, 0], s[1, 1], s[1, 2], t[1], s[2, 0], s[2, 1], s[2, 2], t[2]);
+                any = true;
+            }
+            return any;
         }
         /// <summary>
         /// Applies the collected modifications; false if the shell could not be closed again.
@@ -118,6 +154,7 @@ namespace RalveLin
                 Face[] around = vertex.InvolvedFaces.Where(f => surfaces.ContainsKey(f)).ToArray();
                 if (!around.Any(Changed)) positions[vertex] = vertex.Position;
                 else if (SameMovement(around, out ModOp common)) positions[vertex] = common * vertex.Position;
+                else if (MovedWithOneFace(around, surfaces, vertex.Position, precision * 100.0, out GeoPoint q)) positions[vertex] = q;
                 else if (IntersectPlanes(around.Select(f => surfaces[f]).ToArray(), vertex.Position, out GeoPoint p)) positions[vertex] = p;
                 else return false;
             }
@@ -172,7 +209,14 @@ namespace RalveLin
                 ICurve curve = curves[edge];
                 Edge found = newPrimary.AllEdges.FirstOrDefault(e => e.Curve3D != null && (((e.Curve3D.StartPoint | curve.StartPoint) < precision * 1000.0 && (e.Curve3D.EndPoint | curve.EndPoint) < precision * 1000.0) ||
                     ((e.Curve3D.StartPoint | curve.EndPoint) < precision * 1000.0 && (e.Curve3D.EndPoint | curve.StartPoint) < precision * 1000.0)) && (e.Curve3D.PointAt(0.5) | curve.PointAt(0.5)) < precision * 1000.0);
-                if (found != null) edgeDict[edge] = found;
+                if (found == null) continue;
+                if (found.Curve3D.StartDirection * curve.StartDirection < 0.0 && found.Vertex1 != found.Vertex2)
+                {   // the edge keeps the direction of the original edge
+                    found.Curve3D.Reverse();
+                    found.SetVertices(found.Vertex2, found.Vertex1);
+                    found.Orient();
+                }
+                edgeDict[edge] = found;
             }
             foreach (Vertex vertex in original.Vertices)
             {
@@ -214,19 +258,37 @@ namespace RalveLin
             return true;
         }
 
-        /// <summary>The point common to the planes (least squares, if there are more than three), near the old position.</summary>
+        /// <summary>The position of the point moved with one of the moved faces, if it then lies on all the (new) surfaces.</summary>
+        private bool MovedWithOneFace(Face[] around, Dictionary<Face, ISurface> surfaces, GeoPoint position, double precision, out GeoPoint point)
+        {
+            foreach (Face face in around)
+            {
+                if (!faceMovements.TryGetValue(face, out ModOp m)) continue;
+                point = m * position;
+                GeoPoint candidate = point;
+                if (around.All(f => (surfaces[f].PointAt(surfaces[f].PositionOf(candidate)) | candidate) < precision)) return true;
+            }
+            point = position;
+            return false;
+        }
+
+        /// <summary>The point common to the planes (least squares, if there are more than three).</summary>
         private static bool IntersectPlanes(ISurface[] surfaces, GeoPoint oldPosition, out GeoPoint point)
         {
             point = oldPosition;
             if (surfaces.Length < 3 || surfaces.Any(s => !(s is PlaneSurface))) return false;
-            // normal equations: (sum n n^T) x = sum n (n * location)
+            return Solve(surfaces.Cast<PlaneSurface>().Select(p => (p.Normal.Normalized, p.Normal.Normalized * (p.Location - GeoPoint.Origin))).ToList(), out point);
+        }
+
+        /// <summary>The point x with normal * x = distance for all planes (least squares: (sum n n^T) x = sum n distance).</summary>
+        private static bool Solve(List<(GeoVector normal, double distance)> planes, out GeoPoint point)
+        {
+            point = GeoPoint.Origin;
             double[,] a = new double[3, 3];
             double[] b = new double[3];
-            foreach (PlaneSurface plane in surfaces.Cast<PlaneSurface>())
+            foreach ((GeoVector n, double d) in planes)
             {
-                GeoVector n = plane.Normal.Normalized;
                 double[] nv = { n.x, n.y, n.z };
-                double d = n * (plane.Location - GeoPoint.Origin);
                 for (int i = 0; i < 3; i++)
                 {
                     for (int j = 0; j < 3; j++) a[i, j] += nv[i] * nv[j];

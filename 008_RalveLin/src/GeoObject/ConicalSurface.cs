@@ -5,7 +5,7 @@ namespace RalveLin.GeoObject
 {
     /// <summary>
     /// Circular cone with apex Location: Location + v·(ZAxis + tan(OpeningAngle)·(cos(u)·XAxis + sin(u)·YAxis)),
-    /// the axes taken as unit vectors, v measured from <c>vOffset</c>. u is periodic with 2π.
+    /// with unit axes inside (the XAxis and YAxis properties give them scaled), v measured from <c>vOffset</c>. u is periodic with 2π.
     /// </summary>
     [Serializable]
     public class ConicalSurface : ISurfaceImpl, ISerializable
@@ -28,8 +28,12 @@ namespace RalveLin.GeoObject
         }
 
         public GeoPoint Location => location;
-        public GeoVector XAxis => xAxis;
-        public GeoVector YAxis => yAxis;
+        /// <summary>
+        /// The radial axes scaled by tan(OpeningAngle), so that a point is Location + v·(cos(u)·XAxis + sin(u)·YAxis + ZAxis),
+        /// the frame that the volume formulas of Shell use.
+        /// </summary>
+        public GeoVector XAxis => Math.Tan(openingAngle) * xAxis;
+        public GeoVector YAxis => Math.Tan(openingAngle) * yAxis;
         public GeoVector ZAxis => zAxis;
         public GeoVector Axis => zAxis;
         /// <summary>

@@ -557,7 +557,38 @@ namespace RalveLin.GeoObject
         }
         internal bool IxviToFindBoundaryEdgeChain(GeoPoint start, GeoPoint end, double tolerance, int minimumEdgeCount, int maximumEdgeCount, out Edge[] edges, out bool isForward)
         {
-            throw new NotImplementedException();
+            edges = null;
+            isForward = true;
+            foreach (Edge[] loop in new Edge[][] { outline }.Concat(holes ?? new Edge[0][]))
+            {
+                if (loop == null || loop.Length == 0) continue;
+                ICurve2D[] c = LoopCurves(loop);
+                int n = loop.Length;
+                GeoPoint LoopStart(int i) => loop[i].Forward(this, c[i]) ? loop[i].Curve3D.StartPoint : loop[i].Curve3D.EndPoint;
+                GeoPoint LoopEnd(int i) => loop[i].Forward(this, c[i]) ? loop[i].Curve3D.EndPoint : loop[i].Curve3D.StartPoint;
+                if (loop.Any(e => e.Curve3D == null)) continue;
+                for (int i = 0; i < n; i++)
+                {
+                    for (int dir = 0; dir < 2; dir++)
+                    {
+                        bool forward = dir == 0;
+                        if (((forward ? LoopStart(i) : LoopEnd(i)) | start) > tolerance) continue;
+                        List<Edge> run = new List<Edge>();
+                        for (int k = 0; k < Math.Min(n, Math.Max(1, maximumEdgeCount)); k++)
+                        {
+                            int ind = forward ? (i + k) % n : (i - k + n) % n;
+                            run.Add(loop[ind]);
+                            if (((forward ? LoopEnd(ind) : LoopStart(ind)) | end) <= tolerance && run.Count >= minimumEdgeCount)
+                            {
+                                edges = run.ToArray();
+                                isForward = forward;
+                                return true;
+                            }
+                        }
+                    }
+                }
+            }
+            return false;
         }
         internal bool IxviToNormalizePeriodicBoundaryPCurves(double tolerance, out string failure)
         {
@@ -565,7 +596,41 @@ namespace RalveLin.GeoObject
         }
         internal bool IxviToReplaceBoundaryEdgeChain(Edge[] chain, Edge replacement)
         {
-            throw new NotImplementedException();
+            if (chain == null || chain.Length == 0 || replacement?.Curve3D == null) return false;
+            foreach (Edge[] loop in new Edge[][] { outline }.Concat(holes ?? new Edge[0][]).ToArray())
+            {
+                if (loop == null || !chain.All(e => Array.IndexOf(loop, e) >= 0)) continue;
+                ICurve2D[] c = LoopCurves(loop);
+                int n = loop.Length;
+                // the chain in the order of the loop
+                int first = -1;
+                for (int i = 0; i < n && first < 0; i++)
+                {
+                    if (Array.IndexOf(chain, loop[i]) >= 0 && Array.IndexOf(chain, loop[(i - 1 + n) % n]) < 0) first = i;
+                }
+                if (first < 0) return false;
+                GeoPoint chainStart = loop[first].Forward(this, c[first]) ? loop[first].Curve3D.StartPoint : loop[first].Curve3D.EndPoint;
+                bool forward = (replacement.Curve3D.StartPoint | chainStart) <= (replacement.Curve3D.EndPoint | chainStart);
+                Vertex startVertex = loop[first].Forward(this, c[first]) ? loop[first].Vertex1 : loop[first].Vertex2;
+                int last = (first + chain.Length - 1) % n;
+                Vertex endVertex = loop[last].Forward(this, c[last]) ? loop[last].Vertex2 : loop[last].Vertex1;
+                List<Edge> newLoop = new List<Edge>();
+                for (int k = 0; k < n; k++)
+                {
+                    int ind = (first + k) % n;
+                    if (k == 0) newLoop.Add(replacement);
+                    else if (k < chain.Length) continue;
+                    else newLoop.Add(loop[ind]);
+                }
+                ICurve2D c2d = GetProjectedCurve(replacement.Curve3D, forward);
+                if (surface.IsUPeriodic || surface.IsVPeriodic) SurfaceHelper.AdjustPeriodic(surface, c[first].GetExtent(), c2d);
+                if (Array.IndexOf(replacement.Faces, this) < 0) replacement.SetFace(this, c2d, forward);
+                if (replacement.Vertex1 == null && replacement.Vertex2 == null) replacement.SetVertices(forward ? startVertex : endVertex, forward ? endVertex : startVertex);
+                foreach (Edge e in chain) e.RemoveFace(this);
+                IxviToReplaceLoopReference(loop, newLoop.ToArray());
+                return true;
+            }
+            return false;
         }
         internal bool IxviToReplaceBoundaryEdgeReference(Edge oldEdge, Edge newEdge)
         {
@@ -1446,6 +1511,80 @@ namespace RalveLin.GeoObject
                     if (queued.Add(e)) queue.Enqueue(e);
                 }
             }
+        }
+            /// <summary>
+        /// True if a triangle of the face touches the cube.
+        /// </summary>
+        public override bool HitTest(ref BoundingCube cube, double precision)
+        {
+            TryAssureTriangles(precision);
+            BoundingCube c = cube;
+            GeoPoint[] corners = c.Points;
+            lock (lockTriangulationData)
+            {
+                if (!HasDrawableTriangulationNoLock() || !triangleExtent.IsEmpty && BoundingCube.Disjoint(triangleExtent, c)) return false;
+                for (int i = 0; i + 2 < triangleIndex.Length; i += 3)
+                {
+                    GeoPoint p0 = trianglePoint[triangleIndex[i]], p1 = trianglePoint[triangleIndex[i + 1]], p2 = trianglePoint[triangleIndex[i + 2]];
+                    BoundingCube tc = BoundingCube.EmptyBoundingCube;
+                    tc.MinMax(p0);
+                    tc.MinMax(p1);
+                    tc.MinMax(p2);
+                    if (BoundingCube.Disjoint(tc, c)) continue;
+                    GeoVector n = (p1 - p0) ^ (p2 - p0);
+                    bool above = false, below = false;
+                    foreach (GeoPoint corner in corners)
+                    {
+                        double d = (corner - p0) * n;
+                        above |= d >= 0.0;
+                        below |= d <= 0.0;
+                    }
+                    if (above && below) return true;
+                }
+            }
+            return false;
+        }
+        /// <summary>
+        /// True if the projected face lies in the rectangle (<paramref name="onlyInside"/>) or touches it.
+        /// </summary>
+        public override bool HitTest(Projection projection, BoundingRect rect, bool onlyInside)
+        {
+            TryAssureTriangles(0.0);
+            lock (lockTriangulationData)
+            {
+                if (!HasDrawableTriangulationNoLock()) return false;
+                GeoPoint2D[] p = trianglePoint.Select(x => projection.ProjectUnscaled(x)).ToArray();
+                if (onlyInside) return p.All(x => rect.Contains(x));
+                GeoPoint2D[] rc = { new GeoPoint2D(rect.Left, rect.Bottom), new GeoPoint2D(rect.Right, rect.Bottom), new GeoPoint2D(rect.Right, rect.Top), new GeoPoint2D(rect.Left, rect.Top) };
+                for (int i = 0; i + 2 < triangleIndex.Length; i += 3)
+                {
+                    GeoPoint2D a = p[triangleIndex[i]], b = p[triangleIndex[i + 1]], c = p[triangleIndex[i + 2]];
+                    if (rect.Contains(a) || rect.Contains(b) || rect.Contains(c)) return true;
+                    double s = Math.Sign(Cross(a, b, c));
+                    if (s != 0.0 && rc.Any(q => Cross(a, b, q) * s >= 0 && Cross(b, c, q) * s >= 0 && Cross(c, a, q) * s >= 0)) return true;
+                    for (int k = 0; k < 4; k++)
+                    {
+                        GeoPoint2D q0 = rc[k], q1 = rc[(k + 1) % 4];
+                        if (SegmentsCross(a, b, q0, q1) || SegmentsCross(b, c, q0, q1) || SegmentsCross(c, a, q0, q1)) return true;
+                    }
+                }
+            }
+            return false;
+        }
+        public override bool HitTest(Projection.PickArea area, bool onlyInside)
+        {
+            return HitTest(area.Projection, area.Area, onlyInside);
+        }
+        /// <summary>
+        /// The ray parameter of the nearest point where the ray meets the face, double.MaxValue if it misses.
+        /// </summary>
+        public override double Position(GeoPoint fromHere, GeoVector direction, double precision)
+        {
+            double res = double.MaxValue;
+            double l2 = direction * direction;
+            if (l2 == 0.0) return res;
+            foreach (GeoPoint p in GetLineIntersection(fromHere, direction)) res = Math.Min(res, ((p - fromHere) * direction) / l2);
+            return res;
         }
     }
 }

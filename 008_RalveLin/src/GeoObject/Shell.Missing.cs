@@ -332,7 +332,24 @@ namespace RalveLin.GeoObject
         }
         public bool CloseOpenEdges(Edge[] toClose)
         {
-            throw new NotImplementedException();
+            if (toClose == null || toClose.Length == 0) return false;
+            List<Face> added = new List<Face>();
+            foreach (Path path in Path.FromSegments(toClose.Where(e => e.Curve3D != null).Select(e => e.Curve3D.Clone())))
+            {
+                Face face = path.IsClosed ? Make3D.MakeFace(path, null) : null;
+                if (face == null) return false;
+                added.Add(face);
+            }
+            SetFaces(faces.Concat(added).ToArray());
+            ConnectFaces(faces, Precision.eps);
+            RecalcEdges();
+            // the new faces take the orientation of their neighbours
+            foreach (Face face in added)
+            {
+                Edge shared = face.AllEdges.FirstOrDefault(e => e.OtherFace(face) != null && !added.Contains(e.OtherFace(face)));
+                if (shared != null && shared.Forward(face) == shared.Forward(shared.OtherFace(face))) face.MakeInverseOrientation();
+            }
+            return !HasOpenEdgesExceptPoles();
         }
         /// <summary>
         /// Takes one face of the set and all faces of the set connected to it (over common edges) out of
@@ -638,6 +655,29 @@ namespace RalveLin.GeoObject
             sum += w1 * (f(At(a1, b1, b1)) + f(At(b1, a1, b1)) + f(At(b1, b1, a1)));
             sum += w2 * (f(At(a2, b2, b2)) + f(At(b2, a2, b2)) + f(At(b2, b2, a2)));
             return area * sum;
+        }
+            public override bool HitTest(ref BoundingCube cube, double precision)
+        {
+            foreach (Face face in faces)
+            {
+                if (face.HitTest(ref cube, precision)) return true;
+            }
+            return false;
+        }
+        public override bool HitTest(Projection projection, BoundingRect rect, bool onlyInside)
+        {
+            if (onlyInside) return faces.All(f => f.HitTest(projection, rect, true));
+            return faces.Any(f => f.HitTest(projection, rect, false));
+        }
+        public override bool HitTest(Projection.PickArea area, bool onlyInside)
+        {
+            return HitTest(area.Projection, area.Area, onlyInside);
+        }
+        public override double Position(GeoPoint fromHere, GeoVector direction, double precision)
+        {
+            double res = double.MaxValue;
+            foreach (Face face in faces) res = Math.Min(res, face.Position(fromHere, direction, precision));
+            return res;
         }
     }
 }

@@ -431,5 +431,32 @@ namespace RalveLin.GeoObject
         {
             if (toRemove is Shell shell) SetShells(shells.Where(s => s != shell).ToArray());
         }
+
+        public override bool HitTest(ref BoundingCube cube, double precision)
+        {
+            foreach (Shell shell in shells)
+            {
+                if (shell.HitTest(ref cube, precision)) return true;
+            }
+            return false;
+        }
+
+        public override bool HitTest(Projection projection, BoundingRect rect, bool onlyInside)
+        {
+            if (onlyInside) return shells.All(s => s.HitTest(projection, rect, true));
+            return shells.Any(s => s.HitTest(projection, rect, false));
+        }
+
+        public override bool HitTest(Projection.PickArea area, bool onlyInside)
+        {
+            return HitTest(area.Projection, area.Area, onlyInside);
+        }
+
+        public override double Position(GeoPoint fromHere, GeoVector direction, double precision)
+        {
+            double res = double.MaxValue;
+            foreach (Shell shell in shells) res = Math.Min(res, shell.Position(fromHere, direction, precision));
+            return res;
+        }
     }
 }
