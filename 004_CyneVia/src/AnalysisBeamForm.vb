@@ -299,13 +299,13 @@ Public Class AnalysisBeamForm
             Dim angle = section.Angle + If(study.Dimension = 3 OrElse study.Beam.MajorAxis, 0, Math.PI / 2)
             Dim length As Single = Math.Min(SectionPicture.Width, SectionPicture.Height) / 2 - 5
             Using axis As New Pen(Color.Red, 1.5F) With {.DashStyle = Drawing2D.DashStyle.Dash}
-                .DrawLine(axis, origin.X - length * Math.Cos(angle), origin.Y + length * Math.Sin(angle), origin.X + length * Math.Cos(angle), origin.Y - length * Math.Sin(angle))
+                .DrawLine(axis, CSng(origin.X - length * Math.Cos(angle)), CSng(origin.Y + length * Math.Sin(angle)), CSng(origin.X + length * Math.Cos(angle)), CSng(origin.Y - length * Math.Sin(angle)))
             End Using
             .FillEllipse(Brushes.Red, origin.X - 3, origin.Y - 3, 6, 6)
             If study.Dimension = 3 Then
                 Using axis As New Pen(Color.Green, 1.5F) With {.DashStyle = Drawing2D.DashStyle.Dash}
                     ' The green line is perpendicular to the red one.
-                    .DrawLine(axis, origin.X - length * Math.Sin(angle), origin.Y - length * Math.Cos(angle), origin.X + length * Math.Sin(angle), origin.Y + length * Math.Cos(angle))
+                    .DrawLine(axis, CSng(origin.X - length * Math.Sin(angle)), CSng(origin.Y - length * Math.Cos(angle)), CSng(origin.X + length * Math.Sin(angle)), CSng(origin.Y + length * Math.Cos(angle)))
                 End Using
             End If
             .DrawString(If(study.Dimension = 3, DialogText.Get("赤：局所z（強軸）　緑：局所y　点：重心"), DialogText.Get("赤線：曲げ軸　赤点：重心")), Font, Brushes.DarkRed, 4, 2)

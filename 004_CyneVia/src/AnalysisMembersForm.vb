@@ -78,10 +78,10 @@ Public Class AnalysisMembersForm
         End If
         ' A truss section needs only the area. Frames add Iz, and 3D frames also add Iy,
         ' torsion and rotation.
-        Dim properties As New List(Of String) From {NameOf(SectionProperties.Area)}
-        If Not study.Truss Then properties.Add(NameOf(SectionProperties.Iz))
-        If Not study.Truss AndAlso study.Dimension = 3 Then properties.AddRange({NameOf(SectionProperties.Iy), NameOf(SectionProperties.Torsion), NameOf(SectionProperties.RotationDegrees)})
-        If study.SimpleBeam Then properties.AddRange({NameOf(SectionProperties.Length), NameOf(SectionProperties.PointLoad), NameOf(SectionProperties.UniformLoad)})
+        Dim properties As New List(Of String) From {NameOf(MemberSection.Area)}
+        If Not study.Truss Then properties.Add(NameOf(MemberSection.Iz))
+        If Not study.Truss AndAlso study.Dimension = 3 Then properties.AddRange({NameOf(MemberSection.Iy), NameOf(MemberSection.Torsion), NameOf(MemberSection.RotationDegrees)})
+        If study.SimpleBeam Then properties.AddRange({NameOf(MemberSection.Length), NameOf(MemberSection.PointLoad), NameOf(MemberSection.UniformLoad)})
         SectionGrid.SelectedObject = New AnalysisPropertyView(study.Section, properties)
         ImportButton.Text = If(study.SimpleBeam, DialogText.Get("梁を表示・更新"), DialogText.Get("CADの選択線分を取り込む"))
         NotesLabel.Text = If(study.SimpleBeam, DialogText.Get("両端支持・中央集中荷重と等分布荷重。長さ・荷重は左欄で入力します。下向きが正です。断面は全長共通です。"), DialogText.Get("CADの線分・直線のみのポリラインを選択して取り込みます。端点が一致した位置だけ接続します。交差する部材は接続位置で先に分割してください。")) & vbCrLf &
@@ -138,7 +138,7 @@ Public Class AnalysisMembersForm
     End Sub
 
     Private Sub SectionGrid_PropertyValueChanged(sender As Object, e As PropertyValueChangedEventArgs) Handles SectionGrid.PropertyValueChanged
-        If study.SimpleBeam AndAlso New String() {NameOf(SectionProperties.Length), NameOf(SectionProperties.PointLoad), NameOf(SectionProperties.UniformLoad)}.Contains(e.ChangedItem.PropertyDescriptor.Name) Then
+        If study.SimpleBeam AndAlso New String() {NameOf(MemberSection.Length), NameOf(MemberSection.PointLoad), NameOf(MemberSection.UniformLoad)}.Contains(e.ChangedItem.PropertyDescriptor.Name) Then
             Try
                 Dim points = study.Points
                 MemberSolver.MakeSimpleBeam(study)

@@ -46,7 +46,7 @@ Partial Public Class AnalysisPreviewControl
         For index = 0 To faces.Count - 1
             Dim face = faces(index)
             Dim p1 = meshData.Points(face.Nodes(0)), p2 = meshData.Points(face.Nodes(1)), p3 = meshData.Points(face.Nodes(2))
-            Dim normal = New GeoVector(p2(0) - p1(0), p2(1) - p1(1), p2(2) - p1(2)) ^ New GeoVector(p3(0) - p1(0), p3(1) - p1(1), p3(2) - p1(2))
+            Dim normal = New GeoVector(p2(0) - p1(0), p2(1) - p1(1), p2(2) - p1(2)) Xor New GeoVector(p3(0) - p1(0), p3(1) - p1(1), p3(2) - p1(2))
             Dim element = meshData.Elements(face.Owner)
             Dim centroid(2) As Double
             ' Only the first 4 nodes (tetrahedra) or the first 8 (otherwise) are averaged for the

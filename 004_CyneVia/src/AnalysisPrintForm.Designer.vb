@@ -36,7 +36,7 @@ Partial Class AnalysisPrintForm
     'Windows フォーム デザイナを使用して変更できます。  
     'コード エディタを使って変更しないでください。
     Private Sub InitializeComponent()
-        Dim resources As ComponentModel.ComponentResourceManager = New ComponentModel.ComponentResourceManager(GetType(AnalysisPrintForm))
+        Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(AnalysisPrintForm))
         PrintJob = New PrintDocument()
         PagePreview = New PrintPreviewControl()
         PageSettingsButton = New Button()

@@ -82,7 +82,7 @@ Friend Class AnalysisViewCamera
                 rot = -rot
             End If
 
-            newtop *= ModOp.Rotate(yaxis ^ xaxis, CType(rot, SweepAngle))
+            newtop *= ModOp.Rotate(yaxis Xor xaxis, CType(rot, SweepAngle))
         End If
 
         Transform = newtop

@@ -68,7 +68,7 @@ Partial Public Class fmMain
                 If ColorDef.Source = RalveLin.Attribute.ColorDef.ColorSource.FromLayer Then
                     Return 256
                 End If
-                If ColorDef.Source = RalveLin.Attribute.ColorDef.ColorSource.FromBlock Then
+                If ColorDef.Source = RalveLin.Attribute.ColorDef.ColorSource.fromParent Then
                     Return 0
                 End If
                 Return GetColorNumber(ColorDef.Name, ColorDef.Color)
@@ -79,7 +79,7 @@ Partial Public Class fmMain
             Get
                 If ColorDef Is Nothing Then Return ""
                 If ColorDef.Source = RalveLin.Attribute.ColorDef.ColorSource.FromLayer Then Return "ByLayer"
-                If ColorDef.Source = RalveLin.Attribute.ColorDef.ColorSource.FromBlock Then
+                If ColorDef.Source = RalveLin.Attribute.ColorDef.ColorSource.fromParent Then
                     Return "ByBlock"
                 End If
                 Dim number As Integer = Me.ColorNumber

@@ -141,6 +141,7 @@ Public Class LicenseManager
             Using rk As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Cryptography")
                 If Not rk Is Nothing Then machineGuid = rk.GetValue("MachineGuid", "").ToString()
             End Using
+            If machineGuid = "" AndAlso File.Exists("/etc/machine-id") Then machineGuid = File.ReadAllText("/etc/machine-id").Trim() ' no registry MachineGuid off Windows
             Dim combinedKey = machineGuid & "_" & Environment.MachineName
             Using sha = SHA256.Create()
                 Return BitConverter.ToString(sha.ComputeHash(Encoding.UTF8.GetBytes(combinedKey))).Replace("-", "")

@@ -22,6 +22,7 @@ Class cIniFile
     ' iniファイルから設定を読み込む
     Public Shared Function GetINIString(ByVal Section As String, ByVal Key As String, ByVal iniName As String, Optional ByVal strRetFalse As String = "") As String
 
+        If Not IniFileText.IsWindows Then Return IniFileText.ReadString(Section, Key, iniName, strRetFalse)
         Dim buff As String
         Dim l As Int32
         ' Buffer of 255 ANSI characters: longer values come back truncated.
@@ -40,6 +41,7 @@ Class cIniFile
     ' iniファイルに設定を書き込む
     Friend Shared Function SetINIString(ByVal Section As String, ByVal Key As String, ByVal str As String, ByVal iniName As String) As Boolean
 
+        If Not IniFileText.IsWindows Then Return IniFileText.Write(Section, Key, str, iniName)
         ' A nonzero API result means the write succeeded.
         SetINIString = CBool(WritePrivateProfileString(Section, Key, str, iniName))
 
@@ -49,6 +51,7 @@ Class cIniFile
 
         Dim Def As Integer
         Def = 0
+        If Not IniFileText.IsWindows Then Return IniFileText.ReadInt(Section, Key, strPath, Def)
         ' A missing key yields 0.
         GetINIInt = GetPrivateProfileInt(Section, Key, Def, strPath)
 
@@ -56,6 +59,7 @@ Class cIniFile
 
     Friend Shared Function GetINIInt(ByVal Section As String, ByVal Key As String, ByVal strPath As String, ByVal Def As Long) As Integer
 
+        If Not IniFileText.IsWindows Then Return IniFileText.ReadInt(Section, Key, strPath, CInt(Def))
         ' CInt throws OverflowException when Def is outside the Int32 range.
         GetINIInt = GetPrivateProfileInt(Section, Key, CInt(Def), strPath)
 

@@ -7,6 +7,7 @@ Imports RalveLin.Analysis
 Imports RalveLin.Forms
 Imports RalveLin.GeoObject
 Imports RalveLin.UserInterface
+Imports Path = System.IO.Path
 Partial Public Class fmMain
     Inherits KryptonForm
     Implements RalveLin.IHoleEditorHost, RalveLin.UserInterface.ICommandHandler
@@ -195,7 +196,7 @@ Partial Public Class fmMain
             ' Block references, solids, and faces that are not plane faces owned directly by the
             ' model are rejected, because only objects in the model itself can be removed and
             ' replaced.
-            If sources.Any(Function(item As IGeoObject) TypeOf item Is BlockReference OrElse
+            If sources.Any(Function(item As IGeoObject) TypeOf item Is BlockRef OrElse
                                                       TypeOf item Is Solid OrElse
                                                       TypeOf item Is Face AndAlso
                                                       Not (TypeOf CType(item, Face).Owner Is Model AndAlso

@@ -252,7 +252,8 @@ Partial Public Class fmMain
         ' "0".
         Dim widthRatio As Double = 1 / (Me.Width / panelWidth)
         Dim widthRatioText As String = widthRatio.ToString("0.##")
-        cIniFile.SetINIString("SYSTEM", "PROWIDTH", widthRatioText, G_INIFILE)
+        ' Mono lays out no hidden SplitContainer: closed from the file screen, its Panel2 reads 0 wide, and the stored ratio stays.
+        If panelWidth > 0 Then cIniFile.SetINIString("SYSTEM", "PROWIDTH", widthRatioText, G_INIFILE)
     End Sub
 
     Private Sub ShowBlockManager()
@@ -477,31 +478,31 @@ Partial Public Class fmMain
     End Sub
 
     Private Sub tbtn_or_Click(sender As Object, e As EventArgs) Handles tbtn_or.Click
-        ToggleSnapButton(tbtn_or, SnapModes.Origin)
+        ToggleSnapButton(tbtn_or, SnapModes.OR_POINT)
     End Sub
 
     Private Sub tbtn_sp_Click(sender As Object, e As EventArgs) Handles tbtn_sp.Click
-        ToggleSnapButton(tbtn_sp, SnapModes.EndPoints)
+        ToggleSnapButton(tbtn_sp, SnapModes.SNAP_POINT)
     End Sub
 
     Private Sub tbtn_on_Click(sender As Object, e As EventArgs) Handles tbtn_on.Click
-        ToggleSnapButton(tbtn_on, SnapModes.PointOnLine)
+        ToggleSnapButton(tbtn_on, SnapModes.ON_LINE)
     End Sub
 
     Private Sub tbtn_cen_Click(sender As Object, e As EventArgs) Handles tbtn_cen.Click
-        ToggleSnapButton(tbtn_cen, SnapModes.CircleCenter)
+        ToggleSnapButton(tbtn_cen, SnapModes.CENTER)
     End Sub
 
     Private Sub tbtn_tan_Click(sender As Object, e As EventArgs) Handles tbtn_tan.Click
-        ToggleSnapButton(tbtn_tan, SnapModes.CircleTangent)
+        ToggleSnapButton(tbtn_tan, SnapModes.TANGENT)
     End Sub
 
     Private Sub tbtn_in_Click(sender As Object, e As EventArgs) Handles tbtn_in.Click
-        ToggleSnapButton(tbtn_in, SnapModes.AutoGrip)
+        ToggleSnapButton(tbtn_in, SnapModes.IN)
     End Sub
 
     Private Sub tbtn_surf_Click(ByVal sender As Object, ByVal e As EventArgs) Handles tbtn_surf.Click
-        ToggleSnapButton(tbtn_surf, SnapModes.FaceOnSolid)
+        ToggleSnapButton(tbtn_surf, SnapModes.SURFACE)
     End Sub
 
     Private Sub ToolStripButton4_Click(sender As Object, e As EventArgs) Handles ToolStripButton4.Click

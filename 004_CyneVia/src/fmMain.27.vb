@@ -87,4 +87,18 @@ Partial Public Class fmMain
         End Try
     End Sub
 
+    ''' <summary>
+    ''' After a successful IFC library export: the exported definition is kept on the selected source
+    ''' objects (one undo step), so the next export of the same part starts from it.
+    ''' </summary>
+    Private Sub ApplyParentSelections(definition As Ifc.ComponentDefinition)
+        Dim sources As RalveLin.GeoObject.GeoObjectList = GetCurrentSelectedObjects()
+        If definition Is Nothing OrElse sources Is Nothing OrElse myFrame?.Project Is Nothing Then Return
+        Using myFrame.Project.Undo.UndoFrame
+            For Each source As RalveLin.GeoObject.IGeoObject In sources
+                definition.Save(source)
+            Next
+        End Using
+    End Sub
+
 End Class

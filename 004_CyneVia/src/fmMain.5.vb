@@ -15,6 +15,7 @@ Imports RalveLin.UserInterface
 Imports Krypton.Ribbon
 Imports Krypton.Toolkit
 Imports Action = RalveLin.Actions.Action
+Imports Path = System.IO.Path
 Imports Button = System.Windows.Forms.Button
 Imports CheckBox = System.Windows.Forms.CheckBox
 Imports KeyEventArgs = System.Windows.Forms.KeyEventArgs

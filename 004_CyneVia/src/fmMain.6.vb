@@ -261,9 +261,9 @@ Partial Public Class fmMain
         If Me.selectedAttributeMode Then
             ApplyColorToSelectedObjects(item.ColorDef)
         Else
-            If item.ColorDef.Source = RalveLin.Attribute.ColorDef.ColorSource.Layer Then
+            If item.ColorDef.Source = RalveLin.Attribute.ColorDef.ColorSource.fromLayer Then
                 Me.hookedColorList.CurrentByLayer = True
-            ElseIf item.ColorDef.Source = RalveLin.Attribute.ColorDef.ColorSource.Block Then
+            ElseIf item.ColorDef.Source = RalveLin.Attribute.ColorDef.ColorSource.fromParent Then
                 Me.hookedColorList.CurrentByBlock = True
             Else
                 ' Subtracting 2 undoes the offset of the two fixed entries added in
@@ -306,7 +306,7 @@ Partial Public Class fmMain
         Dim colorDef As RalveLin.Attribute.ColorDef = If(item Is Nothing, Nothing, item.ColorDef)
         If colorDef Is Nothing Then Exit Sub
 
-        If colorDef.Source = RalveLin.Attribute.ColorDef.ColorSource.Layer Then
+        If colorDef.Source = RalveLin.Attribute.ColorDef.ColorSource.fromLayer Then
             Dim textColor As Color = If((e.State And DrawItemState.Selected) = DrawItemState.Selected, SystemColors.HighlightText, CB2.ForeColor)
             Dim textBounds As New Rectangle(e.Bounds.Left + 2, e.Bounds.Top, 58, e.Bounds.Height)
             TextRenderer.DrawText(e.Graphics, "ByLayer", e.Font, textBounds, textColor, TextFormatFlags.VerticalCenter Or TextFormatFlags.Left)
@@ -324,7 +324,7 @@ Partial Public Class fmMain
             Exit Sub
         End If
 
-        If colorDef.Source = RalveLin.Attribute.ColorDef.ColorSource.Block Then
+        If colorDef.Source = RalveLin.Attribute.ColorDef.ColorSource.fromParent Then
             Dim textColor As Color = If((e.State And DrawItemState.Selected) = DrawItemState.Selected, SystemColors.HighlightText, CB2.ForeColor)
             TextRenderer.DrawText(e.Graphics, "ByBlock 0", e.Font, e.Bounds, textColor, TextFormatFlags.VerticalCenter Or TextFormatFlags.Left)
             e.DrawFocusRectangle()

@@ -387,18 +387,18 @@ Partial Public Class fmMain
             ElseIf Not Object.ReferenceEquals(commonColor, colorItem.ColorDef) Then
                 ' Separate ColorDef instances still count as common when both come from the layer
                 ' or both are fixed. Every fixed colour maps to index 1 whatever its actual value.
-                Dim sameFixed As Boolean = commonColor.Source = Attribute.ColorDef.ColorSource.Fix AndAlso colorItem.ColorDef.Source = Attribute.ColorDef.ColorSource.Fix
-                Dim sameLayer As Boolean = commonColor.Source = Attribute.ColorDef.ColorSource.Layer AndAlso colorItem.ColorDef.Source = Attribute.ColorDef.ColorSource.Layer
+                Dim sameFixed As Boolean = commonColor.Source = Attribute.ColorDef.ColorSource.fromObject AndAlso colorItem.ColorDef.Source = Attribute.ColorDef.ColorSource.fromObject
+                Dim sameLayer As Boolean = commonColor.Source = Attribute.ColorDef.ColorSource.fromLayer AndAlso colorItem.ColorDef.Source = Attribute.ColorDef.ColorSource.fromLayer
                 If Not sameFixed AndAlso Not sameLayer Then Return False
             End If
         Next
 
         If Not hasColor Then Return False
-        If commonColor.Source = Attribute.ColorDef.ColorSource.Layer Then
+        If commonColor.Source = Attribute.ColorDef.ColorSource.fromLayer Then
             commonIndex = 0
             Return True
         End If
-        If commonColor.Source = Attribute.ColorDef.ColorSource.Fix Then
+        If commonColor.Source = Attribute.ColorDef.ColorSource.fromObject Then
             commonIndex = 1
             Return True
         End If

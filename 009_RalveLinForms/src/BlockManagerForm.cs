@@ -16,7 +16,7 @@ namespace RalveLin.Forms
 	/// options. A double click (or Insert) asks the owner to place the drawing as a block
 	/// (<see cref="InsertRequested"/>). Tabs and the window state are kept in the global settings.
 	/// </summary>
-	public class BlockManagerForm : Form
+	public partial class BlockManagerForm : Form
 	{
 		private const string HomeTabName = "HOME";
 		private static readonly string[] drawingPatterns = { "*.jdc", "*.jdc.json", "*.dxf", "*.dwg", "*.jww" };

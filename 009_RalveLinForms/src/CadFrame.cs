@@ -30,6 +30,8 @@ namespace RalveLin.Forms
 			canvas = cadCanvas;
 			this.owner = owner;
 			uiService = new UIService(this);
+			// The project asks through the active frame whether to save changes.
+			ActiveFrame.Frame = this;
 			ActionStack = new ActionStack(this);
 			if (propertiesExplorer != null) propertiesExplorer.Frame = this;
 			if (canvas != null) canvas.Frame = this;
@@ -150,6 +152,9 @@ namespace RalveLin.Forms
 		}
 
 		/// <summary>The commands this library answers with its own dialogs.</summary>
+		/// <summary>The formats the open command reads.</summary>
+		private static string DocumentFilter => DialogText.Get("対応図面 (*.jdc;*.jdc.json;*.dxf;*.dwg;*.jww;*.p21;*.sfc;*.step;*.stp;*.sat;*.stl)|*.jdc;*.jdc.json;*.dxf;*.dwg;*.jww;*.p21;*.sfc;*.step;*.stp;*.sat;*.stl");
+
 		private bool OnDialogCommand(string menuId)
 		{
 			switch (menuId)
@@ -160,6 +165,40 @@ namespace RalveLin.Forms
 				case "DynamicBlock.EditDefinition":
 					DynamicBlockEditorForm.Open(this, false);
 					return true;
+				case "MenuId.File.New":
+					if (Project != null && !Project.SaveModified()) return true;
+					Project = Project.CreateSimpleProject();
+					FileNameChangedEvent?.Invoke(null);
+					return true;
+				case "MenuId.File.Open":
+				{
+					if (Project != null && !Project.SaveModified()) return true;
+					int filterIndex = 1;
+					if (UIService.ShowOpenFileDlg("MenuId.File.Open", null, DocumentFilter, ref filterIndex, out string fileName) == Substitutes.DialogResult.OK) OpenProjectFile(fileName, true, true);
+					return true;
+				}
+				case "MenuId.File.Save":
+				case "MenuId.File.Save.As":
+				{
+					if (Project == null) return true;
+					string fileName = Project.FileName;
+					// Only the program's own format is written in place; another format is saved anew.
+					bool own = fileName != null && (fileName.EndsWith(".jdc", StringComparison.OrdinalIgnoreCase) || fileName.EndsWith(".jdc.json", StringComparison.OrdinalIgnoreCase));
+					if (menuId == "MenuId.File.Save.As" || !own)
+					{
+						int filterIndex = 1;
+						fileName = own ? fileName : null;
+						if (UIService.ShowSaveFileDlg("MenuId.File.Save", null, DialogText.Get("図面 (*.jdc)|*.jdc|JSON 図面 (*.jdc.json)|*.jdc.json"), ref filterIndex, ref fileName) != Substitutes.DialogResult.OK) return true;
+					}
+					if (!Project.WriteToFile(fileName))
+					{
+						MessageBox.Show(OwnerWindow, DialogText.Format("ファイル {0} を保存できませんでした。", fileName), Path.GetFileName(fileName), MessageBoxButtons.OK, MessageBoxIcon.Error);
+						return true;
+					}
+					MRUFiles.AddPath(fileName, Path.GetExtension(fileName).TrimStart('.'));
+					FileNameChangedEvent?.Invoke(fileName);
+					return true;
+				}
 				case "MenuId.ExternalReference.Manager":
 					if (Project == null) return true;
 					using (ExternalReferenceManagerForm form = new ExternalReferenceManagerForm(Project))

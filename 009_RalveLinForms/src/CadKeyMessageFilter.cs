@@ -8,7 +8,7 @@ namespace RalveLin.Forms
 	/// when the focus is not on the canvas (a ribbon button, the properties explorer's tree). Keys typed
 	/// into a text field (or while a property value is edited) stay there.
 	/// </summary>
-	public sealed class CadKeyMessageFilter : IMessageFilter, IDisposable
+	public sealed partial class CadKeyMessageFilter : IMessageFilter, IDisposable
 	{
 		private const int WM_KEYDOWN = 0x100;
 
@@ -37,7 +37,7 @@ namespace RalveLin.Forms
 		{
 			if (m.Msg != WM_KEYDOWN) return false;
 			Keys key = (Keys)(int)(long)m.WParam & Keys.KeyCode;
-			if (key != Keys.Delete && key != Keys.Escape) return false;
+			if (key != Keys.Delete && key != Keys.Escape) return PreFilterShortcut(ref m, key);
 			Form form = getForm?.Invoke();
 			if (form == null || form.IsDisposed || !(isActive?.Invoke() ?? false)) return false;
 			Control focused = Control.FromHandle(m.HWnd);

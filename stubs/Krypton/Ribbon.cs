@@ -123,7 +123,7 @@ namespace Krypton.Ribbon
         public bool Enabled
         {
             get => enabled;
-            set { enabled = value; NotifyChanged(); }
+            set { if (enabled == value) return; enabled = value; NotifyChanged(); }
         }
 
         public event EventHandler Click;
@@ -195,7 +195,7 @@ namespace Krypton.Ribbon
         private void ScheduleLayout()
         {
             if (initializing || layoutPending) return;
-            if (!IsHandleCreated) { LayoutRibbon(); return; }
+            if (!IsHandleCreated) return; // OnHandleCreated lays the ribbon out
             layoutPending = true;
             BeginInvoke((Action)(() => { layoutPending = false; LayoutRibbon(); }));
         }

@@ -1,0 +1,51 @@
+Imports System.Threading
+Imports CyneVia
+
+''' <summary>The main window under a display (Xvfb): it starts on the file screen and writes its size when it closes.</summary>
+Public Class MainWindowTests
+
+    Public Sub New()
+        Dim unused = TestProfile.Folder
+    End Sub
+
+    <Fact>
+    Public Sub The_main_window_starts_on_the_file_screen_and_closing_writes_its_size()
+        Dim window = UiThread.Run(
+            Function()
+                Dim created As New fmMain()
+                created.Show()
+                Return created
+            End Function)
+        Dim fileScreenShown = False
+        Dim deadline = Date.UtcNow.AddSeconds(90)
+        Do Until fileScreenShown OrElse Date.UtcNow > deadline
+            Thread.Sleep(200)
+            fileScreenShown = UiThread.Run(
+                Function()
+                    ' The window reads the process command line: under the test runner its first argument is the
+                    ' test assembly, which it tries to open as a drawing and reports that it can't.
+                    For Each other In Application.OpenForms.Cast(Of Form)().Where(Function(f) f IsNot window).ToList()
+                        other.Close()
+                    Next
+                    ' The file screen is shown at the end of loading (ShowFileScreen: MENU_TYPE 1, drawing hidden).
+                    Return window.Visible AndAlso window.FIlePanel.Visible AndAlso Not window.DrawPanel.Visible AndAlso
+                           MdGlobal.MENU_TYPE = 1 AndAlso MdGlobal.myFrame IsNot Nothing
+                End Function)
+        Loop
+        Dim closed As New ManualResetEventSlim()
+        UiThread.Run(
+            Sub()
+                AddHandler window.FormClosed, Sub() closed.Set()
+                window.Bounds = New Drawing.Rectangle(30, 40, 1010, 710)
+                window.Close()
+            End Sub)
+        Assert.True(fileScreenShown)
+        Assert.True(closed.Wait(TimeSpan.FromSeconds(60)))
+        ' The program's own ini path (under the test profile's roaming folder).
+        Dim ini = MdGlobal.G_INIFILE
+        Assert.StartsWith(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), ini)
+        Assert.Equal(1010, cIniFile.GetINIInt("SYSTEM", "WIDTH", ini))
+        Assert.Equal(710, cIniFile.GetINIInt("SYSTEM", "HEIGHT", ini))
+    End Sub
+
+End Class
