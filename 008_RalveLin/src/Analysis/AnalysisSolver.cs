@@ -68,7 +68,7 @@ public static class AnalysisSolver
             for (int k = 0; k < connectivity.Length; k++)
             {
                 double sum = 0;
-                for (int a = 0; a < dimension; a++) sum += inverse[a, axis] * local[a, k];
+                for (int a = 0; a < dimension; a++) sum += inverse[axis, a] * local[a, k];
                 derivatives[axis, k] = sum;
             }
         return det;
