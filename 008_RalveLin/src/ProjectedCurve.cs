@@ -16,6 +16,10 @@ namespace RalveLin
         private bool forward;
         private BoundingRect domain;
         private double precision;
+        /// <summary>
+        /// A small affine change of the (u,v) points, set when an end point is moved (Border.Connect closes gaps so).
+        /// </summary>
+        private ModOp2D? uvModification;
 
         public ProjectedCurve(ICurve curve3D, ISurface surface, bool forward, BoundingRect domain, double precision)
         {
@@ -49,7 +53,7 @@ namespace RalveLin
         {
             GeoPoint2D uv = surface.PositionOf(curve3D.PointAt(Position3D(position)));
             if (!domain.IsEmpty()) SurfaceHelper.AdjustPeriodic(surface, domain, ref uv);
-            return uv;
+            return uvModification.HasValue ? uvModification.Value * uv : uv;
         }
         public override GeoVector2D DirectionAt(double position)
         {
@@ -60,7 +64,8 @@ namespace RalveLin
             if (!forward) c = -c;
             double a11 = su * su, a12 = su * sv, a22 = sv * sv, b1 = su * c, b2 = sv * c;
             double det = a11 * a22 - a12 * a12;
-            return new GeoVector2D((b1 * a22 - b2 * a12) / det, (a11 * b2 - a12 * b1) / det);
+            GeoVector2D res = new GeoVector2D((b1 * a22 - b2 * a12) / det, (a11 * b2 - a12 * b1) / det);
+            return uvModification.HasValue ? uvModification.Value * res : res;
         }
         /// <summary>
         /// The same curve on <paramref name="reversed"/>, the surface after ReverseOrientation, which gave <paramref name="reverseModOp"/>.
@@ -128,10 +133,18 @@ namespace RalveLin
             return true;
         }
 
-        public override ICurve2D Clone() => new ProjectedCurve(curve3D, surface, forward, domain, precision);
+        public override ICurve2D Clone() => new ProjectedCurve(curve3D, surface, forward, domain, precision) { uvModification = uvModification };
         public override void Copy(ICurve2D toCopyFrom)
         {
+            // a moved end point comes as this curve, transformed (GeneralCurve2D.ChangeEndpoint)
+            ModOp2D? modification = null;
+            if (toCopyFrom is TransformedCurve2D transformed && transformed.OriginalCurve is ProjectedCurve original)
+            {
+                modification = original.uvModification.HasValue ? transformed.Transform * original.uvModification.Value : transformed.Transform;
+                toCopyFrom = original;
+            }
             ProjectedCurve o = (ProjectedCurve)toCopyFrom;
+            uvModification = modification ?? o.uvModification;
             curve3D = o.curve3D;
             surface = o.surface;
             forward = o.forward;

@@ -17,6 +17,7 @@ namespace RalveLin.Curve2D
             this.transform = transform;
         }
         public ICurve2D OriginalCurve => curve;
+        public ModOp2D Transform => transform;
         public override GeoPoint2D PointAt(double Position)
         {
             return transform * curve.PointAt(Position);
