@@ -1657,13 +1657,6 @@ namespace RalveLin
         /// <summary>
         /// Rounds the edges of the shell with the radius (the state of the rounding is held by RoundEdgesState).
         /// </summary>
-        /// <summary>Whether the point lies on the curve between its ends.</summary>
-        private static bool OnSegment(ICurve curve, GeoPoint point, double precision)
-        {
-            double t = curve.PositionOf(point);
-            return t > -1e-6 && t < 1.0 + 1e-6 && (curve.PointAt(t) | point) < precision;
-        }
-
         internal static Shell RoundEdges(Shell toRound, Edge[] edges, double radius)
         {
             if (toRound == null || edges == null || edges.Length == 0 || radius <= Precision.eps) return null;
@@ -1677,10 +1670,7 @@ namespace RalveLin
             Shell current = toRound;
             foreach (Edge selected in edges)
             {
-                double precision = Math.Max(Precision.eps * 1000.0, radius * 1e-6);
-                Edge edge = current == toRound ? selected : current.Edges.FirstOrDefault(e => e.Curve3D != null && selected.Curve3D != null && SameCurveSegment(e.Curve3D, selected.Curve3D, precision));
-                // an edge shortened by a previous fillet (both meet at a corner): the remaining straight piece of it
-                if (edge == null && selected.Curve3D is Line) edge = current.Edges.FirstOrDefault(e => e.Curve3D is Line && OnSegment(selected.Curve3D, e.Curve3D.StartPoint, precision) && OnSegment(selected.Curve3D, e.Curve3D.EndPoint, precision));
+                Edge edge = current == toRound ? selected : current.Edges.FirstOrDefault(e => e.Curve3D != null && selected.Curve3D != null && SameCurveSegment(e.Curve3D, selected.Curve3D, Math.Max(Precision.eps * 1000.0, radius * 1e-6)));
                 if (edge == null) return null;
                 Shell rounded = TryRoundConvexPlanePlaneEdgeByDifference(current, edge, radius);
                 if (rounded == null) return null;

@@ -32,7 +32,18 @@ namespace RalveLin
         /// </summary>
         public static List<Face> ExpandPeriodicOffsetFaces(IEnumerable<Face> faces)
         {
-            throw new NotImplementedException();
+            List<Face> res = new List<Face>();
+            foreach (Face face in faces)
+            {
+                if (face == null || res.Contains(face)) continue;
+                res.Add(face);
+                if (!(face.Surface.IsUPeriodic || face.Surface.IsVPeriodic) || !(face.Owner is Shell shell)) continue;
+                foreach (Face other in shell.Faces)
+                {
+                    if (!res.Contains(other) && other.Surface.SameGeometry(other.Domain, face.Surface, face.Domain, Precision.eps, out _)) res.Add(other);
+                }
+            }
+            return res;
         }
         /// <summary>
         /// Moves the faces by their vectors; <paramref name="moveConnected"/> also moves connected faces

@@ -135,5 +135,26 @@ namespace RalveLin.Forms.Tests
             Assert.NotNull(data.Data);
             Assert.NotSame(original, data.Data);
         }
+
+        [Fact]
+        public void SaveWritesTheDrawingThatOpenReadsBackAndNewStartsAnEmptyOne()
+        {
+            string file = System.IO.Path.Combine(System.IO.Path.GetTempPath(), System.IO.Path.GetRandomFileName() + ".jdc");
+            try
+            {
+                int count = ui.Invoke(() =>
+                {
+                    frame.Project.FileName = file;
+                    Assert.True(frame.OnCommand("MenuId.File.Save"));
+                    Assert.False(frame.Project.IsModified);
+                    Assert.True(frame.OnCommand("MenuId.File.New"));
+                    Assert.Empty(frame.Project.GetActiveModel());
+                    Assert.True(frame.OpenProjectFile(file, false, false));
+                    return frame.Project.GetActiveModel().Count;
+                });
+                Assert.Equal(2, count);
+            }
+            finally { System.IO.File.Delete(file); }
+        }
     }
 }

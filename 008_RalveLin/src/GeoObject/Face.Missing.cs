@@ -813,16 +813,16 @@ namespace RalveLin.GeoObject
                 int ind = Array.IndexOf(loop, toReplace);
                 if (ind >= 0) loop[ind] = replaceWith;
             }
-            toReplace.RemoveFace(this);
             if (!keepTopology)
             {
-                Vertex sv = toReplace.StartVertex(this) ?? null;
                 if (replaceWith.Vertex1 == null && replaceWith.Vertex2 == null && toReplace.Vertex1 != null)
                 {
                     bool same = toReplace.Forward(this) == forward;
                     replaceWith.SetVertices(same ? toReplace.Vertex1 : toReplace.Vertex2, same ? toReplace.Vertex2 : toReplace.Vertex1);
                 }
             }
+            // the old edge's direction on this face is read above, so it leaves the face only now
+            toReplace.RemoveFace(this);
             InvalidateSecondaryData();
             return true;
         }

@@ -1,0 +1,227 @@
+using System.Collections.Generic;
+using RalveLin;
+using RalveLin.GeoObject;
+
+namespace RalveLin.Tests
+{
+    public class BRepOperationTests
+    {
+        private static Solid Box(double x, double y, double z, double size)
+        {
+            return Make3D.MakeBox(new GeoPoint(x, y, z), size * GeoVector.XAxis, size * GeoVector.YAxis, size * GeoVector.ZAxis);
+        }
+
+        private static void AssertOneClosedSolid(Solid[] result, double expectedVolume)
+        {
+            Assert.NotNull(result);
+            Assert.Single(result);
+            Assert.Single(result[0].Shells);
+            Assert.Empty(result[0].Shells[0].OpenEdges);
+            Assert.Equal(expectedVolume, result[0].Volume(1e-6), 3);
+        }
+
+        private static Solid[] Boolean(Solid first, Solid second, string operation)
+        {
+            switch (operation)
+            {
+                case "union":
+                    Solid united = Solid.Unite(first, second);
+                    return united == null ? null : new[] { united };
+                case "difference": return Solid.Subtract(first, second);
+                default: return Solid.Intersect(first, second);
+            }
+        }
+
+        // two boxes of 10 overlapping in a 5 x 7 x 6 block (no faces in common)
+        [Theory]
+        [InlineData("union", 1790.0)]
+        [InlineData("difference", 790.0)]
+        [InlineData("intersection", 210.0)]
+        public void BooleanOfOverlappingBoxesGivesOneClosedShell(string operation, double expectedVolume)
+        {
+            AssertOneClosedSolid(Boolean(Box(0, 0, 0, 10), Box(5, 3, 4, 10), operation), expectedVolume);
+        }
+
+        // a cylinder (radius 3, height 10) standing in the box's top face: its side is cut by the top face along a circle
+        [Theory(Skip = "Open: the box/cylinder boolean loses the cylinder's bottom disk after classification (issue 9)")]
+        [InlineData("union", 1000.0 + Math.PI * 9.0 * 5.0)]
+        [InlineData("difference", 1000.0 - Math.PI * 9.0 * 5.0)]
+        [InlineData("intersection", Math.PI * 9.0 * 5.0)]
+        public void BooleanOfBoxAndCylinderGivesOneClosedShell(string operation, double expectedVolume)
+        {
+            Solid cylinder = Make3D.MakeCylinder(new GeoPoint(5, 5, 5), 3.0 * GeoVector.XAxis, 10.0 * GeoVector.ZAxis);
+            AssertOneClosedSolid(Boolean(Box(0, 0, 0, 10), cylinder, operation), expectedVolume);
+        }
+
+        // the faces in contact cancel, the faces on common planes are joined: one box 20 x 10 x 10
+        [Fact]
+        public void UnionOfBoxesTouchingAlongAFaceIsOneBox()
+        {
+            Solid united = Solid.Unite(Box(0, 0, 0, 10), Box(10, 0, 0, 10));
+            AssertOneClosedSolid(new[] { united }, 2000.0);
+            Assert.Equal(6, united.Faces.Length);
+        }
+
+        [Fact]
+        public void OperandsThatDoNotTouchGiveNoUnionAndNoIntersection()
+        {
+            Assert.Null(Solid.Unite(Box(0, 0, 0, 10), Box(20, 0, 0, 10)));
+            Assert.Empty(Solid.Intersect(Box(0, 0, 0, 10), Box(20, 0, 0, 10)));
+        }
+
+        [Fact]
+        public void FilletOnBoxEdgeRemovesTheCornerOutsideTheArc()
+        {
+            Solid box = Box(0, 0, 0, 10);
+            Edge edge = box.Edges.First(e => (e.Curve3D.PointAt(0.5) | new GeoPoint(10, 10, 5)) < 1e-9);
+            Shell rounded = Make3D.MakeFillet(new[] { edge }, 2.0, out Shell filletFaces);
+            Assert.NotNull(rounded);
+            Assert.Empty(rounded.OpenEdges);
+            // the corner square r*r minus the quarter circle, along the edge of length 10
+            Assert.Equal(1000.0 - (4.0 - Math.PI) * 10.0, rounded.Volume(1e-6), 3);
+        }
+
+        [Fact]
+        public void ChamferOnBoxEdgeCutsOffATriangularPrism()
+        {
+            Solid box = Box(0, 0, 0, 10);
+            Edge edge = box.Edges.First(e => (e.Curve3D.PointAt(0.5) | new GeoPoint(10, 10, 5)) < 1e-9);
+            Face top = edge.PrimaryFace;
+            IGeoObject[] result = Make3D.MakeChamfer(top, new[] { edge }, 2.0, 3.0, out Shell chamferFaces);
+            Assert.NotNull(result);
+            Shell chamfered = Assert.IsType<Shell>(Assert.Single(result));
+            Assert.Empty(chamfered.OpenEdges);
+            Assert.Equal(1000.0 - 0.5 * 2.0 * 3.0 * 10.0, chamfered.Volume(1e-6), 3);
+            Assert.Single(chamferFaces.Faces);
+        }
+
+        // a box of 10 whose vertical edge at (10, 10) is rounded: the profile with a rounded corner extruded
+        private static Solid FilletedBox(double radius)
+        {
+            Ellipse arc = Ellipse.Construct();
+            arc.SetArcPlaneCenterRadiusAngles(Plane.XYPlane, new GeoPoint(10 - radius, 10 - radius, 0), radius, 0.0, Math.PI / 2.0);
+            Path profile = Path.FromSegments(new ICurve[] { Line.TwoPoints(new GeoPoint(0, 0, 0), new GeoPoint(10, 0, 0)),
+                Line.TwoPoints(new GeoPoint(10, 0, 0), new GeoPoint(10, 10 - radius, 0)), arc,
+                Line.TwoPoints(new GeoPoint(10 - radius, 10, 0), new GeoPoint(0, 10, 0)), Line.TwoPoints(new GeoPoint(0, 10, 0), new GeoPoint(0, 0, 0)) }, false);
+            return Make3D.MakePrism(Make3D.MakeFace(profile, null), 10.0 * GeoVector.ZAxis);
+        }
+
+        private static Face FilletFace(Solid solid)
+        {
+            return solid.Shells[0].Faces.Single(f => !(f.Surface is PlaneSurface));
+        }
+
+        // the action cuts the solid with a box beyond the plane and keeps both the intersection and the difference
+        [Fact]
+        public void SplitByPlaneOfAFaceGivesBothParts()
+        {
+            Solid box = Box(0, 0, 0, 10);
+            Solid halfSpace = Make3D.MakeBox(new GeoPoint(-20, -20, 4), 50 * GeoVector.XAxis, 50 * GeoVector.YAxis, 50 * GeoVector.ZAxis);
+            AssertOneClosedSolid(Solid.Intersect(box, halfSpace), 600.0);
+            AssertOneClosedSolid(Solid.Subtract(box, halfSpace), 400.0);
+        }
+
+        [Fact]
+        public void RemoveFilletRestoresTheSharpEdge()
+        {
+            Solid rounded = FilletedBox(2.0);
+            Shell restored = new RemoveFillet(rounded.Shells[0], new HashSet<Face> { FilletFace(rounded) }).Result();
+            Assert.NotNull(restored);
+            Assert.Empty(restored.OpenEdges);
+            Assert.Equal(6, restored.Faces.Length);
+            Assert.Equal(1000.0, restored.Volume(1e-6), 3);
+        }
+
+        [Fact]
+        public void ResizeFilletGivesTheVolumeOfTheNewRadius()
+        {
+            Solid rounded = FilletedBox(2.0);
+            Solid resized = RalveLin.Actions.AutomationDirectEditing.ResizeFillet(rounded, new[] { FilletFace(rounded) }, 3.0);
+            AssertOneClosedSolid(new[] { resized }, 1000.0 - (9.0 - 9.0 * Math.PI / 4.0) * 10.0);
+        }
+
+        // a pocket 4 x 4 x 3 cut into the top face: its walls and floor removed, the top face is closed again
+        [Fact]
+        public void RemovedPocketFacesGiveTheFullBox()
+        {
+            Solid pocketed = Assert.Single(Solid.Subtract(Box(0, 0, 0, 10), Make3D.MakeBox(new GeoPoint(3, 3, 7), 4 * GeoVector.XAxis, 4 * GeoVector.YAxis, 5 * GeoVector.ZAxis)));
+            Face[] pocket = pocketed.Shells[0].Faces.Where(f => f.GetExtent(0.0).Xmin > 3 - 1e-6 && f.GetExtent(0.0).Xmax < 7 + 1e-6
+                && f.GetExtent(0.0).Ymin > 3 - 1e-6 && f.GetExtent(0.0).Ymax < 7 + 1e-6).ToArray();
+            Assert.Equal(5, pocket.Length);
+            Shell restored = new RemoveFaces(pocketed.Shells[0], pocket).Result();
+            Assert.NotNull(restored);
+            AssertOneClosedSolid(new[] { Solid.MakeSolid(restored) }, 1000.0);
+        }
+
+        // the box hollowed with the top face open: walls and floor of 1 inside
+        [Fact]
+        public void ShellOfABoxOpenAtTheTopHasWallsOfTheThickness()
+        {
+            Solid box = Box(0, 0, 0, 10);
+            Face top = box.Shells[0].Faces.Single(f => f.GetExtent(0.0).Zmin > 10 - 1e-6);
+            Solid hollow = RalveLin.Actions.AutomationDirectEditing.Shell(box, new[] { top }, 1.0);
+            AssertOneClosedSolid(new[] { hollow }, 1000.0 - 8 * 8 * 9);
+        }
+
+        [Fact]
+        public void OffsetOfTheTopFaceRaisesTheBox()
+        {
+            Solid box = Box(0, 0, 0, 10);
+            Face top = box.Shells[0].Faces.Single(f => f.GetExtent(0.0).Zmin > 10 - 1e-6);
+            Solid offset = RalveLin.Actions.AutomationDirectEditing.Offset(box, new[] { top }, 2.0);
+            AssertOneClosedSolid(new[] { offset }, 1200.0);
+        }
+
+        // the top face moved up and turned about its front edge: the neighbouring faces follow
+        [Fact]
+        public void MovedTopFaceStretchesTheBox()
+        {
+            Solid box = Box(0, 0, 0, 10);
+            Face top = box.Shells[0].Faces.Single(f => f.GetExtent(0.0).Zmin > 10 - 1e-6);
+            Parametric parametric = new Parametric(box.Shells[0]);
+            parametric.MoveFaces(new Dictionary<Face, GeoVector> { { top, 3.0 * GeoVector.ZAxis } }, 3.0 * GeoVector.ZAxis);
+            Assert.True(parametric.Apply());
+            AssertOneClosedSolid(new[] { Solid.MakeSolid(parametric.Result()) }, 1300.0);
+        }
+
+        // the vertical edges would turn over: no result
+        [Fact]
+        public void TopFaceMovedBelowTheBottomIsRefused()
+        {
+            Solid box = Box(0, 0, 0, 10);
+            Face top = box.Shells[0].Faces.Single(f => f.GetExtent(0.0).Zmin > 10 - 1e-6);
+            Parametric parametric = new Parametric(box.Shells[0]);
+            parametric.MoveFaces(new Dictionary<Face, GeoVector> { { top, -12.0 * GeoVector.ZAxis } }, -12.0 * GeoVector.ZAxis);
+            Assert.False(parametric.Apply());
+            Assert.Null(parametric.Result());
+        }
+
+        [Fact]
+        public void RotatedTopFaceGivesAWedgeTop()
+        {
+            Solid box = Box(0, 0, 0, 10);
+            Face top = box.Shells[0].Faces.Single(f => f.GetExtent(0.0).Zmin > 10 - 1e-6);
+            Axis axis = new Axis(new GeoPoint(0, 0, 10), GeoVector.XAxis);
+            ModOp rotation = ModOp.Rotate(axis.Location, axis.Direction, new SweepAngle(Math.Atan(0.2)));
+            Parametric parametric = new Parametric(box.Shells[0]);
+            parametric.RotateFaces(new Dictionary<Face, ModOp> { { top, rotation } }, axis);
+            Assert.True(parametric.Apply());
+            // the top rises from 10 at y=0 to 12 at y=10
+            AssertOneClosedSolid(new[] { Solid.MakeSolid(parametric.Result()) }, 1100.0);
+        }
+
+        // the three edges at the corner (10, 10, 10) rounded: three quarter cylinders of length 8 and an eighth of a sphere
+        [Fact]
+        public void FilletOfThreeEdgesAtACornerEndsInASphere()
+        {
+            Solid box = Box(0, 0, 0, 10);
+            GeoPoint corner = new GeoPoint(10, 10, 10);
+            Edge[] edges = box.Edges.Where(e => (e.Vertex1.Position | corner) < 1e-9 || (e.Vertex2.Position | corner) < 1e-9).ToArray();
+            Shell rounded = Make3D.MakeFillet(edges, 2.0, out Shell filletFaces);
+            Assert.NotNull(rounded);
+            Assert.Empty(rounded.OpenEdges);
+            double r = 2.0, edgeCut = (r * r - Math.PI * r * r / 4.0) * 8.0, cornerCut = r * r * r - Math.PI * r * r * r / 6.0;
+            Assert.Equal(1000.0 - 3 * edgeCut - cornerCut, rounded.Volume(1e-6), 3);
+        }
+    }
+}

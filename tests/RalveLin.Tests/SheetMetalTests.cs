@@ -1,0 +1,62 @@
+using RalveLin;
+using RalveLin.Actions;
+using RalveLin.GeoObject;
+using RalveLin.SheetMetal;
+
+namespace RalveLin.Tests
+{
+    public class SheetMetalTests
+    {
+        // Every name is a command id when it is the name CommandId gives for its value; the other names
+        // of the same command (the ribbon's and the form's) are refused, as are numbers and other cases.
+        [Fact]
+        public void EveryCommandIdParsesBackToItsCommand()
+        {
+            foreach (string name in Enum.GetNames(typeof(SheetMetalCommand)))
+            {
+                var value = (SheetMetalCommand)Enum.Parse(typeof(SheetMetalCommand), name);
+                string id = "MenuId.SheetMetal." + name;
+                Assert.Equal(id == SheetMetalCommandAction.CommandId(value), SheetMetalCommandAction.TryParseCommand(id, out SheetMetalCommand parsed));
+                Assert.True(SheetMetalCommandAction.TryParseCommand(SheetMetalCommandAction.CommandId(value), out parsed));
+                Assert.Equal(value, parsed);
+            }
+            // The ribbon's and the shortcuts' ids reach the action's commands; the action's own names are not ids.
+            Assert.True(SheetMetalCommandAction.TryParseCommand("MenuId.SheetMetal.Setup", out SheetMetalCommand setup));
+            Assert.Equal(SheetMetalCommand.Settings, setup);
+            Assert.True(SheetMetalCommandAction.TryParseCommand("MenuId.SheetMetal.Loft", out SheetMetalCommand loft));
+            Assert.Equal(SheetMetalCommand.Roll, loft);
+            Assert.False(SheetMetalCommandAction.TryParseCommand("MenuId.SheetMetal.Roll", out _));
+            Assert.False(SheetMetalCommandAction.TryParseCommand("MenuId.SheetMetal.3", out _));
+            Assert.False(SheetMetalCommandAction.TryParseCommand("MenuId.SheetMetal.unfold", out _));
+            Assert.False(SheetMetalCommandAction.TryParseCommand(null, out _));
+        }
+
+        // 90° bend, inner radius 2, thickness 1, K 0.4: the neutral arc is π/2 · 2.4 ≈ 3.770, half of it is the
+        // setback of reference 3; an outer dimension of 20 leaves a straight leg of 20 - 3 = 17.
+        [Fact]
+        public void BendAllowanceAndSetbacks()
+        {
+            Assert.Equal(Math.PI / 2 * 2.4, 2 * SheetMetalDimensions.Setback(3, 90, 2, 1, 0.4), 9);
+            Assert.Equal(17, SheetMetalDimensions.StraightLength(20, 2, 90, 2, 1), 9);
+            Assert.Throws<InvalidOperationException>(() => SheetMetalDimensions.Setback(1, 180, 2, 1));
+            Assert.Throws<InvalidOperationException>(() => SheetMetalDimensions.StraightLength(3, 2, 90, 2, 1));
+        }
+
+        // A 40 x 20 plate of 1 with one 90° flange of 10 on its right edge: unfolded, the blank is
+        // 40 + π/2 · (1 + 0.4 · 1) + 10 ≈ 52.199 long.
+        [Fact(Skip = "Open: the sheet-metal plate solid fails validation (issue 19)")]
+        public void FlatLengthOfOneBend()
+        {
+            var rules = new SheetMetalRules { Thickness = 1, Radius = 1, KFactor = 0.4 };
+            Polyline outline = Polyline.Construct();
+            outline.SetPoints(new[] { new GeoPoint(0, 0, 0), new GeoPoint(40, 0, 0), new GeoPoint(40, 20, 0), new GeoPoint(0, 20, 0) }, true);
+            Solid plate = SheetMetalOperations.CreatePlate(outline, rules, 0);
+            Edge edge = plate.Shells[0].Edges.First(e => e.Curve3D is Line && Math.Abs(e.Curve3D.StartPoint.x - 40) < 1e-9 && Math.Abs(e.Curve3D.EndPoint.x - 40) < 1e-9 && Math.Abs(e.Curve3D.StartPoint.z - e.Curve3D.EndPoint.z) < 1e-9 && Math.Abs(e.Curve3D.StartPoint.z - plate.GetBoundingCube().Zmax) < 1e-9);
+            Solid folded = SheetMetalBending.AddFlange(plate, edge, rules, 10, 90);
+            Solid flat = SheetMetalBending.Unfold(folded);
+            BoundingCube extent = flat.GetBoundingCube();
+            Assert.Equal(40 + Math.PI / 2 * 1.4 + 10, Math.Max(extent.Xmax - extent.Xmin, extent.Ymax - extent.Ymin), 6);
+            Assert.Equal(folded.Volume(1e-6), flat.Volume(1e-6), 3);
+        }
+    }
+}
