@@ -134,6 +134,39 @@ public class BRepTests
     }
 
     [Fact]
+    public void Revolving_straight_lines_gives_plane_cylinder_and_cone_faces_that_a_box_can_be_cut_by()
+    {
+        GeoPoint[] p = { new GeoPoint(20, 20, 25), new GeoPoint(22, 20, 25), new GeoPoint(22, 20, -4), new GeoPoint(21, 20, -5), new GeoPoint(20, 20, -5) };
+        Path profile = Path.FromSegments(Enumerable.Range(0, p.Length).Select(i => (ICurve)Line.MakeLine(p[i], p[(i + 1) % p.Length])).ToArray(), false);
+
+        Solid tool = Assert.IsType<Solid>(Make3D.Rotate(profile, new Axis(p[0], -GeoVector.ZAxis), SweepAngle.Deg(360), SweepAngle.Deg(0), null));
+        // the plain bore (no chamfer): the two half cylinders share one frame, so the box is cut by it
+        GeoPoint[] q = { p[0], p[1], new GeoPoint(22, 20, -5), new GeoPoint(20, 20, -5) };
+        Path bore = Path.FromSegments(Enumerable.Range(0, q.Length).Select(i => (ICurve)Line.MakeLine(q[i], q[(i + 1) % q.Length])).ToArray(), false);
+        Solid[] cut = Solid.Subtract(Make3D.MakeBox(GeoPoint.Origin, 40 * GeoVector.XAxis, 40 * GeoVector.YAxis, 20 * GeoVector.ZAxis), (Solid)Make3D.Rotate(bore, new Axis(p[0], -GeoVector.ZAxis), SweepAngle.Deg(360), SweepAngle.Deg(0), null));
+
+        Assert.True(BRepDiagnostics.ValidateSolidStrict(tool, 1e-6, out string reason), reason);
+        Assert.Equal(new[] { "ConicalSurface", "CylindricalSurface", "PlaneSurface" }, tool.Faces.Select(f => f.Surface.GetType().Name).Distinct().OrderBy(n => n));
+        // a cylinder of radius 2 and height 29 on a frustum from radius 2 to 1 of height 1 (below the box)
+        AssertNear(Math.PI * (4 * 29 + 7.0 / 3), tool.Volume(1e-6), 1e-9);
+        AssertNear(40 * 40 * 20 - Math.PI * 4 * 20, Assert.Single(cut).Volume(1e-6), 1e-9);
+    }
+
+    [Fact]
+    public void A_closed_polyline_is_extruded_to_a_valid_prism_with_one_side_per_segment()
+    {
+        Polyline outline = Polyline.Construct();
+        outline.SetPoints(new[] { GeoPoint.Origin, new GeoPoint(4, 0, 0), new GeoPoint(4, 2, 0), new GeoPoint(0, 2, 0) }, true);
+
+        Solid prism = Assert.IsType<Solid>(Make3D.MakePrism((IGeoObject)outline, GeoVector.ZAxis));
+
+        Assert.True(BRepDiagnostics.ValidateSolidStrict(prism, 1e-6, out string reason), reason);
+        Assert.Equal(6, prism.Faces.Length);
+        Assert.All(prism.Faces, f => Assert.IsType<PlaneSurface>(f.Surface));
+        AssertNear(8, prism.Volume(1e-6), 1e-9);
+    }
+
+    [Fact]
     public void Six_separate_faces_of_a_cube_are_sewn_to_one_closed_outward_shell()
     {
         Solid source = Make3D.MakeBox(GeoPoint.Origin, 2 * GeoVector.XAxis, 2 * GeoVector.YAxis, 2 * GeoVector.ZAxis);

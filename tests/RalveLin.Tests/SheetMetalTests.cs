@@ -44,7 +44,7 @@ namespace RalveLin.Tests
 
         // A 40 x 20 plate of 1 with one 90° flange of 10 on its right edge: unfolded, the blank is
         // 40 + π/2 · (1 + 0.4 · 1) + 10 ≈ 52.199 long.
-        [Fact(Skip = "Open: the sheet-metal plate solid fails validation (issue 19)")]
+        [Fact(Skip = "Open: the plate is valid now, but AddFlange's union of plate and bend piece fails validation (issue 19)")]
         public void FlatLengthOfOneBend()
         {
             var rules = new SheetMetalRules { Thickness = 1, Radius = 1, KFactor = 0.4 };

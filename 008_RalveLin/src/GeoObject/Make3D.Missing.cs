@@ -184,6 +184,11 @@ namespace RalveLin.GeoObject
             if (faceShape is Face f) return (Face)f.Clone();
             if (!(faceShape is ICurve curve) || !curve.IsClosed || curve.GetPlanarState() == PlanarState.NonPlanar) return null;
             ICurve[] curves = curve is Path path ? path.Curves.Select(c => c.Clone()).ToArray() : new ICurve[] { curve.Clone() };
+            if (curve is Polyline polyline)
+            {   // one edge per segment: a polyline as a single edge gives a single (non-planar) side face
+                GeoPoint[] v = polyline.Vertices;
+                curves = Enumerable.Range(0, v.Length).Where(i => (v[(i + 1) % v.Length] - v[i]).Length > Precision.eps).Select(i => (ICurve)Line.MakeLine(v[i], v[(i + 1) % v.Length])).ToArray();
+            }
             Plane plane = curve.GetPlane();
             if (!curve.IsInPlane(plane)) return null;
             if (useOrientation)
@@ -258,7 +263,7 @@ namespace RalveLin.GeoObject
                 if (full)
                 {   // two halves, so that no face needs a seam
                     faces.Add(RevolveCurveToFace(c, location, axis, Math.PI));
-                    faces.Add(RevolveCurveToFace(c.CloneModified(ModOp.Rotate(location, axis, Math.PI)), location, axis, Math.PI));
+                    faces.Add(RevolveCurveToFace(c.CloneModified(ModOp.Rotate(location, axis, Math.PI)), location, axis, Math.PI, Math.PI));
                 }
                 else faces.Add(RevolveCurveToFace(c, location, axis, sweep));
             }
@@ -569,16 +574,43 @@ namespace RalveLin.GeoObject
             return res;
         }
         /// <summary>
-        /// The face swept by the curve rotated about the axis (unit vector) by sweep (positive).
+        /// The face swept by the curve rotated about the axis (unit vector) by sweep (positive); start: the angle at which the
+        /// curve already lies (a line's analytic surface is parametrised from there).
         /// </summary>
-        private static Face RevolveCurveToFace(ICurve curve, GeoPoint location, GeoVector axis, double sweep)
+        private static Face RevolveCurveToFace(ICurve curve, GeoPoint location, GeoVector axis, double sweep, double start = 0.0)
         {
-            SurfaceOfRevolution surface = new SurfaceOfRevolution(curve.Clone(), location, axis);
+            ISurface surface = new SurfaceOfRevolution(curve.Clone(), location, axis);
+            double v0 = 0.0, v1 = 1.0, u0 = 0.0;
+            if (curve is Line && (DistanceToAxis(curve.StartPoint, location, axis) > Precision.eps || DistanceToAxis(curve.EndPoint, location, axis) > Precision.eps))
+            {   // a line gives a plane (perpendicular to the axis), a cylinder (parallel) or a cone (inclined)
+                double r0 = DistanceToAxis(curve.StartPoint, location, axis), r1 = DistanceToAxis(curve.EndPoint, location, axis);
+                double h0 = (curve.StartPoint - location) * axis, h1 = (curve.EndPoint - location) * axis;
+                GeoPoint c0 = location + h0 * axis;
+                GeoVector radial = r0 > Precision.eps ? (curve.StartPoint - c0).Normalized : (curve.EndPoint - (location + h1 * axis)).Normalized;
+                u0 = start; // the second half of a full revolution shares the frame of the first
+                radial = Math.Cos(start) * radial - Math.Sin(start) * (axis ^ radial);
+                if (Math.Abs(h1 - h0) < Precision.eps)
+                {
+                    ICurve[] loop = new ICurve[] { RotationArc(curve.StartPoint, location, axis, sweep), curve.CloneModified(ModOp.Rotate(location, axis, sweep)), RotationArc(curve.EndPoint, location, axis, sweep), curve.Clone() };
+                    loop[2].Reverse();
+                    loop[3].Reverse();
+                    return Face.FromEdges(new PlaneSurface(new Plane(c0, radial, axis ^ radial)), new ICurve[][] { loop.Where(c => c.Length > Precision.eps).ToArray() });
+                }
+                if (Math.Abs(r1 - r0) < Precision.eps) surface = new CylindricalSurface(c0, r0 * radial, r0 * (axis ^ radial), curve.EndPoint - curve.StartPoint);
+                else
+                {
+                    double hApex = h0 - r0 * (h1 - h0) / (r1 - r0);
+                    GeoVector z = (r1 - r0) / (h1 - h0) > 0 ? axis : -axis;
+                    surface = new ConicalSurface(location + hApex * axis, radial, axis ^ radial, z, Math.Atan(Math.Abs((r1 - r0) / (h1 - h0))), 0.0);
+                    v0 = Math.Abs(h0 - hApex);
+                    v1 = Math.Abs(h1 - hApex);
+                }
+            }
             Face res = FaceFromCurves(surface, new[] {
-                (RotationArc(curve.StartPoint, location, axis, sweep), (ICurve2D)new Line2D(new GeoPoint2D(0, 0), new GeoPoint2D(sweep, 0))),
-                (curve.CloneModified(ModOp.Rotate(location, axis, sweep)), new Line2D(new GeoPoint2D(sweep, 0), new GeoPoint2D(sweep, 1))),
-                (RotationArc(curve.EndPoint, location, axis, sweep), new Line2D(new GeoPoint2D(sweep, 1), new GeoPoint2D(0, 1))),
-                (curve.Clone(), new Line2D(new GeoPoint2D(0, 1), new GeoPoint2D(0, 0))) });
+                (RotationArc(curve.StartPoint, location, axis, sweep), (ICurve2D)new Line2D(new GeoPoint2D(u0, v0), new GeoPoint2D(u0 + sweep, v0))),
+                (curve.CloneModified(ModOp.Rotate(location, axis, sweep)), new Line2D(new GeoPoint2D(u0 + sweep, v0), new GeoPoint2D(u0 + sweep, v1))),
+                (RotationArc(curve.EndPoint, location, axis, sweep), new Line2D(new GeoPoint2D(u0 + sweep, v1), new GeoPoint2D(u0, v1))),
+                (curve.Clone(), new Line2D(new GeoPoint2D(u0, v1), new GeoPoint2D(u0, v0))) });
             if (sweep >= 2 * Math.PI - 1e-9 || curve.IsClosed) Shell.ConnectFaces(new Face[] { res }, Precision.eps);
             return res;
         }
