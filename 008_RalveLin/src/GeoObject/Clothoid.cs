@@ -316,7 +316,13 @@ namespace RalveLin.GeoObject
         /// </summary>
         internal UserInterface.IPropertyEntry[] GetAttributeProperties(IFrame frame)
         {
-            throw new NotImplementedException();
+            Project project = frame?.Project;
+            if (project == null) return new UserInterface.IPropertyEntry[0];
+            var width = new Advanced.LineWidthSelectionProperty("Clothoid.LineWidth", project.LineWidthList, LineWidth);
+            width.LineWidthChangedEvent += selected => LineWidth = selected;
+            var pattern = new Advanced.LinePatternSelectionProperty("Clothoid.LinePattern", project.LinePatternList, LinePattern);
+            pattern.LinePatternChangedEvent += selected => LinePattern = selected;
+            return new UserInterface.IPropertyEntry[] { width, pattern };
         }
         private sealed class ClothoidProperties : UserInterface.PropertyEntryImpl
         {
