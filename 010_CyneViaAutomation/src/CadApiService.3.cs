@@ -78,7 +78,7 @@ public sealed partial class CadApiService : ICadAutomationApi, ICadModelApi, ICa
     static CadColor ColorInfo(ColorDef? color)
     {
         // A missing or invalid color is reported as byLayer.
-        if (color is null || color.Source == ColorDef.ColorSource.Invalid) return new("byLayer");
+        if (color is null || color.Source == ColorDef.ColorSource.Invalid || color.Source == ColorDef.ColorSource.fromLayer) return new("byLayer");
         if (color.Source == ColorDef.ColorSource.FromParent) return new("byBlock");
         return color.IsCadForegroundColor
             ? new("foreground")
