@@ -612,6 +612,7 @@ namespace RalveLin
         private List<Tuple<Face, SimpleShape, bool>> CombinePieces(List<Tuple<Face, SimpleShape, bool>> pieces)
         {
             List<List<Tuple<Face, SimpleShape, bool>>> groups = new List<List<Tuple<Face, SimpleShape, bool>>>();
+            Dictionary<Tuple<Face, SimpleShape, bool>, Tuple<Face, SimpleShape, bool>> original = new Dictionary<Tuple<Face, SimpleShape, bool>, Tuple<Face, SimpleShape, bool>>();
             foreach (Tuple<Face, SimpleShape, bool> piece in pieces)
             {
                 Tuple<Face, SimpleShape, bool> moved = null;
@@ -636,6 +637,7 @@ namespace RalveLin
                 }
                 if (group == null) groups.Add(new List<Tuple<Face, SimpleShape, bool>> { piece });
                 else group.Add(moved);
+                if (group != null) original[moved] = piece;
             }
             List<Tuple<Face, SimpleShape, bool>> res = new List<Tuple<Face, SimpleShape, bool>>();
             foreach (List<Tuple<Face, SimpleShape, bool>> g in groups)
@@ -647,9 +649,21 @@ namespace RalveLin
                 }
                 CompoundShape united = new CompoundShape(g[0].Item2);
                 for (int i = 1; i < g.Count; i++) united = CompoundShape.Union(united, new CompoundShape(g[i].Item2), UvPrecision(g[0].Item1) * 10.0);
+                // pieces which together go once round a periodic surface stay apart: a face closing on itself has a seam
+                if (ClosesOnItself(g[0].Item1.Surface, united))
+                {
+                    res.AddRange(g.Select(t => original.TryGetValue(t, out Tuple<Face, SimpleShape, bool> o) ? o : t));
+                    continue;
+                }
                 foreach (SimpleShape shape in united.SimpleShapes) res.Add(Tuple.Create(g[0].Item1, shape, g[0].Item3));
             }
             return res;
+        }
+
+        private static bool ClosesOnItself(ISurface surface, CompoundShape shape)
+        {
+            BoundingRect ext = shape.GetExtent();
+            return (surface.IsUPeriodic && ext.Width >= surface.UPeriod * (1.0 - 1e-6)) || (surface.IsVPeriodic && ext.Height >= surface.VPeriod * (1.0 - 1e-6));
         }
     }
 }

@@ -43,7 +43,7 @@ namespace RalveLin.Tests
         }
 
         // a cylinder (radius 3, height 10) standing in the box's top face: its side is cut by the top face along a circle
-        [Theory(Skip = "Open: the box/cylinder boolean loses the cylinder's bottom disk after classification (issue 9)")]
+        [Theory]
         [InlineData("union", 1000.0 + Math.PI * 9.0 * 5.0)]
         [InlineData("difference", 1000.0 - Math.PI * 9.0 * 5.0)]
         [InlineData("intersection", Math.PI * 9.0 * 5.0)]

@@ -68,7 +68,7 @@ namespace RalveLin.Tests
         }
 
         // A counterbored through hole: bore 6.6 through 20 and a counterbore 11 x 6.5 (the M6 preset).
-        [Fact(Skip = "Open: the revolved tool is valid (plane/cylinder faces), but the boolean engine returns nothing when a tool step lies inside the body (issues 9, 19)")]
+        [Fact]
         public void CounterboredThroughHoleRemovesItsVolume()
         {
             var preset = BoltHolePreset.All.First(p => p.Size == "M6");

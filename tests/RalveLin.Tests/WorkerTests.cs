@@ -46,7 +46,7 @@ namespace RalveLin.Tests
             Assert.Equal(64, Run("IxviToKernelWorker.exe", "holes-v1", "a", "b", "unite"));
         }
 
-        [Fact(Skip = "Open: the cut has the right volume, but the trimmed hole wall fails validation (same with MakeCylinder) (issues 9, 18)")]
+        [Fact]
         public void HolesModeCutsTheHoleOutOfTheSolid()
         {
             string folder = Folder(), input = Path.Combine(folder, "input.jdc"), output = Path.Combine(folder, "output.jdc");

@@ -633,7 +633,8 @@ namespace RalveLin.GeoObject
             if (!same && !opposite) return false;
             double midTol = Math.Max(tol * 10.0, a.Length * 1e-6);
             GeoPoint am = a.PointAt(0.5);
-            if (b.DistanceTo(am) > midTol && (b.PointAt(0.5) | am) > midTol) return false;
+            // the nearest point within the curve: two arcs of one circle with the same ends are different edges
+            if ((b.PointAt(Math.Max(0.0, Math.Min(1.0, b.PositionOf(am)))) | am) > midTol && (b.PointAt(0.5) | am) > midTol) return false;
             if (same && opposite)
             {   // closed curves: the direction decides
                 sameDirection = a.StartDirection * b.StartDirection >= 0.0;
