@@ -119,12 +119,12 @@ namespace RalveLin
                 else if (!now && last)
                 {
                     double end = transition(t - 1.0 / intersectionCurveSamples, t);
-                    if ((end - start) * curve.Length > BooleanPrecision) splits.AddRange(new[] { start, end });
+                    if ((end - start) * curve.Length > BooleanPrecision * 100.0) splits.AddRange(new[] { start, end }); // shorter: a grazing touch (a curve tangent to the face) that the tolerance makes look like a piece
                     start = double.NaN;
                 }
                 last = now;
             }
-            if (last && (1.0 - start) * curve.Length > BooleanPrecision) splits.AddRange(new[] { start, 1.0 });
+            if (last && (1.0 - start) * curve.Length > BooleanPrecision * 100.0) splits.AddRange(new[] { start, 1.0 });
             for (int i = 0; i < splits.Count; i += 2)
             {
                 List<double> pars = new List<double> { splits[i], splits[i + 1] };

@@ -44,7 +44,19 @@ namespace RalveLin.Tests
 
         // A 40 x 20 plate of 1 with one 90° flange of 10 on its right edge: unfolded, the blank is
         // 40 + π/2 · (1 + 0.4 · 1) + 10 ≈ 52.199 long.
-        [Fact(Skip = "Open: the plate is valid now, but AddFlange's union of plate and bend piece fails validation (issue 19)")]
+        [Fact]
+        public void FlangeOnPlateWhoseBendGrazesThePlateFaces()
+        {
+            // the bend cylinders touch the plate's top and bottom planes along the edge: the union must stay valid (AddFlange validates it)
+            var rules = new SheetMetalRules { Thickness = 1, Radius = 1, KFactor = 0.4 };
+            Polyline outline = Polyline.Construct();
+            outline.SetPoints(new[] { new GeoPoint(0, 0, 0), new GeoPoint(40, 0, 0), new GeoPoint(40, 20, 0), new GeoPoint(0, 20, 0) }, true);
+            Solid plate = SheetMetalOperations.CreatePlate(outline, rules, 0);
+            Edge edge = plate.Shells[0].Edges.First(e => e.Curve3D is Line && Math.Abs(e.Curve3D.StartPoint.x - 40) < 1e-9 && Math.Abs(e.Curve3D.EndPoint.x - 40) < 1e-9 && Math.Abs(e.Curve3D.StartPoint.z - 1) < 1e-9 && Math.Abs(e.Curve3D.EndPoint.z - 1) < 1e-9);
+            Solid folded = SheetMetalBending.AddFlange(plate, edge, rules, 10, 90);
+            Assert.Equal(800 + 20 * (Math.PI / 4 * (4 - 1) + 10), folded.Volume(1e-6), 3);
+        }
+        [Fact(Skip = "Open: AddFlange is valid now (grazing slivers dropped in BRepOperation.ClipToFaces), but Unfold reaches SheetMetalDevelopedEditing.AcceptFolded, which still throws NotImplementedException (issue 19)")]
         public void FlatLengthOfOneBend()
         {
             var rules = new SheetMetalRules { Thickness = 1, Radius = 1, KFactor = 0.4 };
