@@ -18,6 +18,8 @@ namespace RalveLin
         void ShowCancellableProgress(string title, Action cancel);
         bool ShowPartsListDialog(PartsListDialogData data);
         bool ShowBlockAttributeValuesDialog(string blockName, IList<BlockAttributePromptValue> values);
+        bool ShowGeometricToleranceDialog(GeoObject.GeometricToleranceData data);
+        bool ShowSurfaceFinishDialog(GeoObject.SurfaceFinishData data);
         IPaintTo3D CreatePaintInterface(Bitmap paintToBitmap, double precision);
         Substitutes.Keys ModifierKeys { get; }
         System.Drawing.Point CurrentMousePosition { get; }

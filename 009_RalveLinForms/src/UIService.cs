@@ -93,6 +93,16 @@ namespace RalveLin.Forms
 			return BlockAttributeValuesDialog.ShowDialog(Owner, blockName, values);
 		}
 
+		public bool ShowGeometricToleranceDialog(RalveLin.GeoObject.GeometricToleranceData data)
+		{
+			return GeometricToleranceDialog.ShowDialog(Owner, data);
+		}
+
+		public bool ShowSurfaceFinishDialog(RalveLin.GeoObject.SurfaceFinishData data)
+		{
+			return SurfaceFinishDialog.ShowDialog(Owner, data);
+		}
+
 		public IPaintTo3D CreatePaintInterface(Bitmap paintToBitmap, double precision)
 		{
 			return new PaintToOpenGL(paintToBitmap, precision);

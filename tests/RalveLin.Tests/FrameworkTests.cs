@@ -214,4 +214,61 @@ public class FrameworkTests
         view.OnMouseMove(Args(MouseButtons.Left, x1, y1));
         view.OnMouseUp(Args(MouseButtons.Left, x1, y1));
     }
+
+    [Fact]
+    public void Clothoid_lines_put_cross_sections_every_interval_along_the_picked_clothoid()
+    {
+        FrameWithControlCenter withExplorer = new(Project.CreateSimpleProject());
+        (FrameImpl frame, ModelView view) = Frame(withExplorer);
+        Clothoid clothoid = Clothoid.Construct();
+        clothoid.SetData(new GeoPoint(0, 0, 0), GeoVector.XAxis, GeoVector.YAxis, 60, 0, 50);
+        using (frame.Project.Undo.UndoFrame) view.Model.Add(clothoid);
+        frame.SnapMode = 0;
+
+        frame.OnCommand("MenuId.Constr.Clothoid.Lines");
+        List<IPropertyEntry> entries = withExplorer.Explorer.Pages["Action"].Entries;
+        entries[2].EndEdit(false, true, "10");
+        entries[3].EndEdit(false, true, "10");
+        entries[4].EndEdit(false, true, "10");
+        Click(view, 0, 0);
+
+        Line[] lines = view.Model.AllObjects.OfType<Line>().ToArray();
+        Assert.Equal(6, lines.Length);
+        Assert.True(Precision.IsEqual(new GeoPoint(0, -10, 0), lines[0].StartPoint));
+        Assert.True(Precision.IsEqual(new GeoPoint(0, 10, 0), lines[0].EndPoint));
+        Assert.True(Precision.IsEqual(clothoid.EndPoint, lines[5].PointAt(0.5)));
+    }
+
+    [Fact]
+    public void A_geometric_tolerance_frame_hangs_on_a_leader_from_the_picked_feature_as_one_block()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        frame.SnapMode = 0;
+
+        Assert.True(frame.OnCommand("MenuId.Constr.GeometricTolerance"));
+        Click(view, 10, 10);
+        Click(view, 40, 30);
+
+        Block symbol = Assert.IsType<Block>(Assert.Single(view.Model.AllObjects));
+        Line leader = symbol.Children.OfType<Line>().First();
+        Assert.True(Precision.IsEqual(new GeoPoint(10, 10, 0), leader.EndPoint));
+        Assert.Contains(symbol.Children.OfType<Text>(), t => t.TextString == "⌖");
+        frame.OnCommand("MenuId.Edit.Undo");
+        Assert.Empty(view.Model.AllObjects);
+    }
+
+    [Fact]
+    public void A_surface_finish_symbol_stands_with_its_vertex_on_the_picked_point()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        frame.SnapMode = 0;
+
+        Assert.True(frame.OnCommand("MenuId.Constr.SurfaceFinish"));
+        Click(view, 20, 0);
+
+        Block symbol = Assert.IsType<Block>(Assert.Single(view.Model.AllObjects));
+        Line[] legs = symbol.Children.OfType<Line>().Where(l => Precision.IsEqual(l.EndPoint, new GeoPoint(20, 0, 0)) || Precision.IsEqual(l.StartPoint, new GeoPoint(20, 0, 0))).ToArray();
+        Assert.Equal(2, legs.Length);
+        Assert.Equal(3, symbol.Children.Count);
+    }
 }
