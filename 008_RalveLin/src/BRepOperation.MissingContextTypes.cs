@@ -36,7 +36,10 @@ namespace RalveLin
         {
             internal double AngleOf(GeoPoint endPoint)
             {
-                throw new NotImplementedException();
+                // the angle of the point about the circle centre from cx towards cy, in [0, 2π)
+                GeoVector d = endPoint - circleCenter;
+                double angle = Math.Atan2(d * cy, d * cx);
+                return angle < 0.0 ? angle + 2.0 * Math.PI : angle;
             }
 
             public Ellipse candidate;
@@ -49,7 +52,9 @@ namespace RalveLin
 
             internal bool MatchesAt(int index)
             {
-                throw new NotImplementedException();
+                // the sample index/32 of the edge lies on the rebuilt arc
+                GeoPoint p = outer.edge.Curve3D.PointAt(index / 32.0);
+                return (candidate.PointAt(candidate.PositionOf(p)) | p) <= Math.Max(Precision.eps * 1000.0, outer.cylinder.Radius * 1E-06);
             }
 
             public CylinderCornerScope outer;
@@ -72,7 +77,39 @@ namespace RalveLin
 
             internal bool buildPCurves(int faceIndex, int offset, int loopLength, bool p3, bool p4)
             {
-                throw new NotImplementedException();
+                // the pcurves of the loop faceLoops[faceIndex][offset .. offset + loopLength) on the result surface, in the direction of
+                // the loop and joined across the period of the surface; an outline runs counterclockwise, a hole (p3) clockwise,
+                // a loop running the other way is reversed if p4 allows it
+                ISurface surface = resultSurfaces[faceIndex];
+                List<(string Label, bool Forward)> loop = faceLoops[faceIndex];
+                ICurve2D[] curves = new ICurve2D[loopLength];
+                for (int i = 0; i < loopLength; i++)
+                {
+                    ICurve2D curve = surface.GetProjectedCurve(boundaryCurves[loop[offset + i].Label], 0.0);
+                    if (curve == null) return false;
+                    if (!loop[offset + i].Forward) curve.Reverse();
+                    if (i > 0)
+                    {
+                        GeoVector2D gap = curves[i - 1].EndPoint - curve.StartPoint;
+                        double du = surface.IsUPeriodic ? Math.Round(gap.x / surface.UPeriod) * surface.UPeriod : 0.0;
+                        double dv = surface.IsVPeriodic ? Math.Round(gap.y / surface.VPeriod) * surface.VPeriod : 0.0;
+                        if (du != 0.0 || dv != 0.0) curve.Move(du, dv);
+                    }
+                    curves[i] = curve;
+                }
+                double area = Border.SignedArea(curves);
+                if (area == 0.0 || !double.IsFinite(area)) return false;
+                if ((area > 0.0) == p3)
+                {
+                    if (!p4) return false;
+                    // the loop is walked the other way round
+                    List<(string Label, bool Forward)> reversed = loop.GetRange(offset, loopLength);
+                    reversed.Reverse();
+                    for (int i = 0; i < loopLength; i++) loop[offset + i] = (reversed[i].Label, !reversed[i].Forward);
+                    return buildPCurves(faceIndex, offset, loopLength, p3, false);
+                }
+                Array.Copy(curves, 0, facePCurves[faceIndex], offset, loopLength);
+                return true;
             }
 
             public Face[] cylinderFaces;
@@ -83,46 +120,86 @@ namespace RalveLin
 
             internal HashSet<Face> facesUsingVertex(Vertex vertex1)
             {
-                throw new NotImplementedException();
+                // the faces of the source shell that have the vertex
+                return new HashSet<Face>(sourceFaces.Where(face => face.Vertices.Contains(vertex1)));
             }
 
             public Face[] incidentCylinders;
 
             internal bool isBottomFace(Face face)
             {
-              throw new NotImplementedException();
+                // a plane other than the two sides, across the selected edge
+                return face.Surface is PlaneSurface plane && !selectedFaces.Contains(face) && Precision.SameDirection(plane.Normal, up, false);
             }
 
             internal bool isBottomRailForSide(Edge edge, int index)
             {
-                throw new NotImplementedException();
+                // the edge between the side and the bottom face that starts at the bottom vertex
+                return edge != selected && (edge.Vertex1 == bottomVertex || edge.Vertex2 == bottomVertex) && new[] { edge.PrimaryFace, edge.SecondaryFace }.Contains(sideFaces[index]) && edge.OtherFace(sideFaces[index]) == bottomFace;
             }
 
             internal bool isExistingCylinderCylinderCorner(Edge edge)
             {
-              throw new NotImplementedException();
+                // the edge between the two fillet cylinders at the top vertex
+                return (edge.Vertex1 == topVertex || edge.Vertex2 == topVertex) && edge.PrimaryFace != edge.SecondaryFace && incidentCylinders.Contains(edge.PrimaryFace) && incidentCylinders.Contains(edge.SecondaryFace);
             }
 
             internal bool isOnSurface(ICurve topArc, ISurface surface)
             {
-                throw new NotImplementedException();
+                // 17 samples of the curve lie on the surface
+                for (int i = 0; i <= 16; i++)
+                {
+                    GeoPoint p = topArc.PointAt(i / 16.0);
+                    if ((surface.PointAt(surface.PositionOf(p)) | p) > pointTolerance * 10.0) return false;
+                }
+                return true;
             }
 
             internal bool isVerticalRailForSide(Edge edge, int index)
             {
-                throw new NotImplementedException();
+                // the edge between the side and its top fillet cylinder that starts at the top vertex
+                return edge != selected && (edge.Vertex1 == topVertex || edge.Vertex2 == topVertex) && new[] { edge.PrimaryFace, edge.SecondaryFace }.Contains(sideFaces[index]) && incidentCylinders.Contains(edge.OtherFace(sideFaces[index]));
             }
 
             internal Ellipse makeCornerArc(GeoPoint bottomCenter, GeoPoint p1, GeoPoint p2, out GeoVector bottomAxis, out double bottomStartParam)
             {
-                throw new NotImplementedException();
+                // the arc about the centre from p1 to p2 in the plane across up; bottomAxis is the direction of the arc at p1 with the
+                // length of the radius, bottomStartParam the angle of p1 in the frame of the plane across up (equal for parallel arcs)
+                GeoVector x = p1 - bottomCenter, toSecond = p2 - bottomCenter;
+                double r = x.Length;
+                bottomAxis = GeoVector.NullVector;
+                bottomStartParam = 0.0;
+                if (r <= pointTolerance || Math.Abs(toSecond.Length - r) > pointTolerance * 10.0 || Math.Abs(x * up) > pointTolerance * 10.0) return null;
+                GeoVector y = toSecond - (toSecond * x) / (r * r) * x;
+                if (y.Length <= pointTolerance) return null;
+                y.Length = r;
+                bottomAxis = y;
+                Plane across = new Plane(bottomCenter, up);
+                bottomStartParam = Math.Atan2(x * across.DirectionY, x * across.DirectionX);
+                Ellipse arc = Ellipse.Construct();
+                arc.SetArcPlaneCenterRadiusAngles(new Plane(bottomCenter, x, y), bottomCenter, r, 0.0, Math.Atan2(toSecond * y, toSecond * x));
+                return arc;
             }
 
             public Edge oldCorner;
 
             internal List<(string Label, bool Forward)> orderedBoundaryLoop(string[] keys)
             {
-              throw new NotImplementedException();
+                // the boundaries in the order in which they join, starting with the first one forward; null if they don't close
+                List<(string Label, bool Forward)> loop = new List<(string Label, bool Forward)> { (keys[0], true) };
+                List<string> remaining = keys.Skip(1).ToList();
+                GeoPoint start = boundaryCurves[keys[0]].StartPoint, end = boundaryCurves[keys[0]].EndPoint;
+                while (remaining.Count > 0)
+                {
+                    string next = remaining.OrderBy(key => Math.Min(boundaryCurves[key].StartPoint | end, boundaryCurves[key].EndPoint | end)).First();
+                    ICurve curve = boundaryCurves[next];
+                    bool forward = (curve.StartPoint | end) <= (curve.EndPoint | end);
+                    if (Math.Min(curve.StartPoint | end, curve.EndPoint | end) > pointTolerance * 10.0) return null;
+                    loop.Add((next, forward));
+                    end = forward ? curve.EndPoint : curve.StartPoint;
+                    remaining.Remove(next);
+                }
+                return (end | start) <= pointTolerance * 10.0 ? loop : null;
             }
 
             public double pointTolerance;
@@ -143,7 +220,8 @@ namespace RalveLin
 
             internal Face sourceFaceForResult(int index)
             {
-              throw new NotImplementedException();
+                // result faces before the new ones keep the index of their source face
+                return index < sourceFaces.Length ? sourceFaces[index] : null;
             }
 
             public Face[] sourceFaces;
@@ -156,7 +234,7 @@ namespace RalveLin
 
             internal void writeTrace(string p0)
             {
-                throw new NotImplementedException();
+                if (trace) Console.Error.WriteLine("[RoundEdges vertical-corner] " + p0);
             }
         }
 
@@ -166,7 +244,9 @@ namespace RalveLin
 
             internal bool OnContactSurfaceAt(int index)
             {
-                throw new NotImplementedException();
+                // the sample index/16 of the boundary lies on the contact surface
+                GeoPoint p = boundary.Curve3D.PointAt(index / 16.0);
+                return (outer.contactSurface.PointAt(outer.contactSurface.PositionOf(p)) | p) <= Math.Max(Precision.eps * 1000.0, outer.owner.radius * 1E-06);
             }
 
             public CylinderCornerScope outer;
@@ -240,7 +320,22 @@ namespace RalveLin
 
             internal GeoPoint[] Intersect(GeoVector commonPlaneInward, GeoPoint corner, GeoPoint origin)
             {
-                throw new NotImplementedException();
+                // the points of the circle on the plane through corner with normal commonPlaneInward, on the half of the
+                // circle towards startDirection, the one nearest to origin first
+                GeoVector a = axis.Normalized, n = commonPlaneInward.Normalized;
+                GeoVector u = startDirection - (startDirection * a) * a;
+                if (u.IsNullVector() || n.IsNullVector()) return new GeoPoint[0];
+                u.Norm();
+                GeoVector v = a ^ u;
+                double nu = n * u, nv = n * v, d = n * (center - corner), amplitude = radius * Math.Sqrt(nu * nu + nv * nv);
+                if (amplitude < Precision.eps || Math.Abs(d) > amplitude + Precision.eps) return new GeoPoint[0];
+                double phase = Math.Atan2(nv, nu), delta = Math.Acos(Math.Max(-1.0, Math.Min(1.0, -d / amplitude)));
+                List<GeoPoint> points = new List<GeoPoint>();
+                foreach (double angle in delta < 1e-12 ? new[] { phase } : new[] { phase + delta, phase - delta })
+                {
+                    if (Math.Cos(angle) >= -Precision.eps) points.Add(center + radius * Math.Cos(angle) * u + radius * Math.Sin(angle) * v);
+                }
+                return points.OrderBy(p => p | origin).ToArray();
             }
         }
 
@@ -275,7 +370,11 @@ namespace RalveLin
 
             internal GeoPoint CornerPoint(Vertex vertex1, ref JointScope joint)
             {
-                throw new NotImplementedException();
+                // the point of the ball at the joint centre in the radial direction of the cylinder at the vertex
+                GeoVector radial = vertex1.Position - Geometry.DropPL(vertex1.Position, cylinder.Axis.Location, cylinder.Axis.Direction);
+                if (radial.IsNullVector()) return joint.jointCenter;
+                radial.Length = owner.radius;
+                return joint.jointCenter + radial;
             }
 
             public ICylinder cylinder;
@@ -286,14 +385,15 @@ namespace RalveLin
 
             internal bool IsCornerVertex(Vertex vertex1)
             {
-                throw new NotImplementedException();
+                // another edge to be rounded ends at the vertex, so the rounded edges meet in a corner there
+                return vertex1 != null && owner.edges.Any(e => e != edge && (e.Vertex1 == vertex1 || e.Vertex2 == vertex1));
             }
 
             public EdgeRoundingContext owner;
 
             internal bool TouchesContact(Vertex vertex)
             {
-                throw new NotImplementedException();
+                return (contactSurface.PointAt(contactSurface.PositionOf(vertex.Position)) | vertex.Position) <= Math.Max(Precision.eps * 1000.0, owner.radius * 1E-06);
             }
         }
 
@@ -346,7 +446,9 @@ namespace RalveLin
 
             internal bool DeviatesAt(int index)
             {
-                throw new NotImplementedException();
+                // the sample index/32 of the edge is farther than 1e-7 from the circle
+                GeoPoint p = outer.edge.Curve3D.PointAt(index / 32.0);
+                return (candidate.PointAt(candidate.PositionOf(p)) | p) > 1E-07;
             }
 
             public CylinderCornerScope outer;
@@ -589,7 +691,9 @@ namespace RalveLin
 
             public void AddUnique(List<Edge> outline, Face face)
             {
-                throw new NotImplementedException();
+                // the outline with its curves on the face, keyed by their signed area
+                ICurve2D[] curves = face.Get2DCurves(outline);
+                AddUnique(Border.SignedArea(curves), new Pair<List<Edge>, ICurve2D[]>(outline, curves));
             }
 
             public IEnumerator<KeyValuePair<double, Pair<List<Edge>, ICurve2D[]>>> GetEnumerator()
@@ -942,7 +1046,49 @@ namespace RalveLin
         {
             internal bool CompleteStations(ref StationSet stations)
             {
-                throw new NotImplementedException();
+                // fewer than 9 of the 17 stations were found: stations at the quarters of the cells are added
+                // (seeded from the nearest found station) until there are 9
+                for (int i = 0; i < 17 && stations.centers.Count > 0 && stations.centers.Count < 9; i++)
+                {
+                    foreach (double parameter in new[] { (i + 0.25) / 17.0, (i + 0.75) / 17.0 })
+                    {
+                        GeoVector direction = sourceEdge.Curve3D.DirectionAt(parameter);
+                        if (stations.centers.Count >= 9 || direction.IsNullVector()) continue;
+                        GeoPoint point = sourceEdge.Curve3D.PointAt(parameter);
+                        List<double> parameters = stations.centerParameters;
+                        int nearest = Enumerable.Range(0, parameters.Count).OrderBy(j => Math.Abs(parameters[j] - parameter)).First();
+                        GeoPoint seed = stations.centers[nearest] + (point - sourceEdge.Curve3D.PointAt(parameters[nearest]));
+                        if (!SolveStation(new Plane(point, direction), seed, ref stations, out GeoPoint center, out GeoPoint2D uvFirst, out GeoPoint2D uvSecond)) continue;
+                        int at = parameters.Count(t => t < parameter);
+                        stations.centers.Insert(at, center);
+                        stations.uvOnFirst.Insert(at, uvFirst);
+                        stations.uvOnSecond.Insert(at, uvSecond);
+                        parameters.Insert(at, parameter);
+                    }
+                }
+                return stations.centers.Count >= 9;
+            }
+
+            /// <summary>
+            /// The point of both offset surfaces in the station plane, found from the seed; false if it is not within the
+            /// residual tolerance.
+            /// </summary>
+            private bool SolveStation(Plane plane, GeoPoint seed, ref StationSet stations, out GeoPoint center, out GeoPoint2D uvFirst, out GeoPoint2D uvSecond)
+            {
+                PlaneSurface stationPlane = new PlaneSurface(plane);
+                center = seed;
+                uvFirst = offsetSurface1.PositionOf(seed);
+                uvSecond = offsetSurface2.PositionOf(seed);
+                GeoPoint2D uvPlane = stationPlane.PositionOf(seed);
+                double extent = Math.Max(Math.Abs(signedOffset) * 4.0, 1.0);
+                bool found = BRepOperation.RefineStationIntersection(offsetSurface1, offsetSurface2, stationPlane, ref center, ref uvFirst, ref uvSecond, ref uvPlane);
+                if (!found)
+                {
+                    center = seed;
+                    found = RalveLin.GeoObject.Surfaces.NewtonIntersect(offsetSurface1, stations.searchBounds1, offsetSurface2, stations.searchBounds2, stationPlane, new BoundingRect(GeoPoint2D.Origin, extent, extent), ref center, out uvFirst, out uvSecond, out uvPlane);
+                }
+                double residual = found ? Math.Max(Math.Max(offsetSurface1.PointAt(uvFirst) | center, offsetSurface2.PointAt(uvSecond) | center), stationPlane.PointAt(uvPlane) | center) : double.MaxValue;
+                return found && double.IsFinite(residual) && residual <= stations.residualTolerance;
             }
 
             public ISurface offsetSurface1;
@@ -955,7 +1101,19 @@ namespace RalveLin
 
             internal bool SolveStationEndpoint(bool p0, ref StationSet stations)
             {
-                throw new NotImplementedException();
+                // at the start (p0) or end vertex of the edge, where the next rounded edge joins smoothly: the station in
+                // the plane of the joint is added before the first or after the last station
+                Vertex vertex = (sourceEdge.Curve3D.StartPoint | sourceEdge.Vertex1.Position) <= (sourceEdge.Curve3D.StartPoint | sourceEdge.Vertex2.Position) == p0 ? sourceEdge.Vertex1 : sourceEdge.Vertex2;
+                if (stations.centers.Count == 0 || !owner.TryGetStationPlane(sourceEdge, vertex, out Plane jointPlane)) return false;
+                int nearest = p0 ? 0 : stations.centers.Count - 1;
+                GeoPoint seed = stations.centers[nearest] + (vertex.Position - sourceEdge.Curve3D.PointAt(stations.centerParameters[nearest]));
+                if (!SolveStation(jointPlane, seed, ref stations, out GeoPoint center, out GeoPoint2D uvFirst, out GeoPoint2D uvSecond)) return false;
+                int at = p0 ? 0 : stations.centers.Count;
+                stations.centers.Insert(at, center);
+                stations.uvOnFirst.Insert(at, uvFirst);
+                stations.uvOnSecond.Insert(at, uvSecond);
+                stations.centerParameters.Insert(at, p0 ? 0.0 : 1.0);
+                return true;
             }
 
             public Edge sourceEdge;
@@ -1087,8 +1245,13 @@ namespace RalveLin
         {
             internal bool Contains(Edge edge, double precision)
             {
-                throw new NotImplementedException();
+                // the edge connects two vertex positions that are connected in this set (in either direction)
+                if (edge?.Vertex1 == null || edge.Vertex2 == null) return false;
+                GeoPoint p1 = edge.Vertex1.Position, p2 = edge.Vertex2.Position;
+                return connections.Any(c => ((c.Item1 | p1) <= precision && (c.Item2 | p2) <= precision) || ((c.Item1 | p2) <= precision && (c.Item2 | p1) <= precision));
             }
+
+            public List<Tuple<GeoPoint, GeoPoint>> connections = new List<Tuple<GeoPoint, GeoPoint>>();
         }
     }
 }

@@ -99,7 +99,11 @@ namespace RalveLin
         {
             internal void Add(IxviToChainEndpoint s)
             {
-                throw new NotImplementedException();
+                // the cluster lies at the mean of its endpoints
+                if (Endpoints == null) Endpoints = new List<IxviToChainEndpoint>();
+                Endpoints.Add(s);
+                double n = Endpoints.Count;
+                Point = new GeoPoint(Point.x + (s.Point.x - Point.x) / n, Point.y + (s.Point.y - Point.y) / n, Point.z + (s.Point.z - Point.z) / n);
             }
 
             public List<IxviToChainEndpoint> Endpoints;

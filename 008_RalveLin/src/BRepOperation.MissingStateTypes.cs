@@ -149,7 +149,17 @@ namespace RalveLin
 
             internal void guj()
             {
-                throw new NotImplementedException();
+                // puts back the snapshot taken before the lobe was removed: the lobe edges on the owner with their
+                // pcurves, directions and vertices, then the saved outline and holes
+                if (savedCurves == null || savedOutline == null) return;
+                for (int i = 0; i < component.Length; i++)
+                {
+                    component[i].SetVertices(savedVertex1[i], savedVertex2[i]);
+                    component[i].SetPrimary(owner, savedCurves[i], savedForward[i]);
+                }
+                owner.Set(originalSurface, savedOutline, savedHoles, false, true);
+                owner.ClearVertices();
+                owner.ForceAreaRecalc();
             }
 
             public ISurface originalSurface;
@@ -177,7 +187,31 @@ namespace RalveLin
 
             internal bool gvg(Edge edge, out double originalResidual)
             {
-                throw new NotImplementedException();
+                // a generated boundary pcurve that left its 3d curve is replaced by the projection of the 3d curve
+                // (in the same direction), if that lies closer; originalResidual is the deviation of the old pcurve
+                originalResidual = 0.0;
+                ICurve2D old = edge?.Curve2D(face);
+                if (old == null || edge.Curve3D == null || face?.Surface == null) return false;
+                double Residual(ICurve2D curve)
+                {
+                    double max = 0.0;
+                    for (int i = 0; i <= 8; i++)
+                    {
+                        GeoPoint p = face.Surface.PointAt(curve.PointAt(i / 8.0));
+                        max = Math.Max(max, edge.Curve3D.PointAt(edge.Curve3D.PositionOf(p)) | p);
+                    }
+                    return max;
+                }
+                originalResidual = Residual(old);
+                if (!double.IsFinite(originalResidual) || originalResidual <= gvf.pairTolerance) return false;
+                ICurve2D projected = face.Surface.GetProjectedCurve(edge.Curve3D, 0.0);
+                if (projected == null) return false;
+                if ((projected.StartPoint | old.EndPoint) + (projected.EndPoint | old.StartPoint) < (projected.StartPoint | old.StartPoint) + (projected.EndPoint | old.EndPoint)) projected.Reverse();
+                if (!(Residual(projected) < originalResidual)) return false;
+                bool forward = edge.Forward(face);
+                if (ReferenceEquals(edge.PrimaryFace, face)) edge.SetPrimary(face, projected, forward);
+                else edge.SetSecondary(face, projected, forward);
+                return true;
             }
         }
 

@@ -86,14 +86,63 @@ namespace RalveLin
         /// </summary>
         public bool ModifyRadius(IEnumerable<Face> faces, double newRadius)
         {
-            throw new NotImplementedException();
+            // the scaling by k across the axis a through c: p -> c + k (p - c) + (1 - k) ((p - c) * a) a
+            ModOp ScaleAcrossAxis(GeoPoint c, GeoVector a, double k) => ModOp.Translate(c - GeoPoint.Origin) * new ModOp(k + (1 - k) * a.x * a.x, (1 - k) * a.x * a.y, (1 - k) * a.x * a.z, 0.0,
+                (1 - k) * a.y * a.x, k + (1 - k) * a.y * a.y, (1 - k) * a.y * a.z, 0.0, (1 - k) * a.z * a.x, (1 - k) * a.z * a.y, k + (1 - k) * a.z * a.z, 0.0) * ModOp.Translate(GeoPoint.Origin - c);
+            bool any = false;
+            foreach (Face face in faces)
+            {
+                if (newRadius <= Precision.eps || face?.Surface == null || !ReferenceEquals(face.Owner, original)) return false;
+                // a cylinder is scaled across its axis, a sphere about its centre (the neighbouring planes across the axis keep the rims)
+                if (face.Surface is CylindricalSurface cylinder && cylinder.IsRealCylinder) faceMovements[face] = ScaleAcrossAxis(cylinder.Location, cylinder.Axis.Normalized, newRadius / cylinder.Radius);
+                else if (face.Surface is SphericalSurface sphere && Math.Abs(sphere.RadiusX - sphere.RadiusY) < Precision.eps && Math.Abs(sphere.RadiusX - sphere.RadiusZ) < Precision.eps)
+                    faceMovements[face] = ModOp.Scale(sphere.Location, newRadius / sphere.RadiusX);
+                else return false;
+                any = true;
+            }
+            return any;
         }
         /// <summary>
         /// Sets the radius of the rounded edges.
         /// </summary>
         public bool ModifyEdgeRadius(IEnumerable<Edge> edges, double newRadius)
         {
-            throw new NotImplementedException();
+            // each circular edge gets the new radius: the plane it lies in is scaled across the circle's axis,
+            // the cylinder along it becomes the cone through its other rim and the new circle
+            List<Face> cones = new List<Face>();
+            // the scaling by k across the axis a through c: p -> c + k (p - c) + (1 - k) ((p - c) * a) a
+            ModOp ScaleAcrossAxis(GeoPoint c, GeoVector a, double k) => ModOp.Translate(c - GeoPoint.Origin) * new ModOp(k + (1 - k) * a.x * a.x, (1 - k) * a.x * a.y, (1 - k) * a.x * a.z, 0.0,
+                (1 - k) * a.y * a.x, k + (1 - k) * a.y * a.y, (1 - k) * a.y * a.z, 0.0, (1 - k) * a.z * a.x, (1 - k) * a.z * a.y, k + (1 - k) * a.z * a.z, 0.0) * ModOp.Translate(GeoPoint.Origin - c);
+            foreach (Edge edge in edges)
+            {
+                if (newRadius <= Precision.eps || !(edge?.Curve3D is Ellipse circle) || !circle.IsCircle || edge.PrimaryFace == null || edge.SecondaryFace == null) return false;
+                Face cap = new[] { edge.PrimaryFace, edge.SecondaryFace }.FirstOrDefault(f => f.Surface is PlaneSurface plane && Precision.SameDirection(plane.Normal, circle.Normal, false));
+                Face side = edge.OtherFace(cap);
+                if (cap == null || !(side?.Surface is CylindricalSurface cylinder) || !cylinder.IsRealCylinder || !ReferenceEquals(cap.Owner, original)) return false;
+                GeoVector axis = cylinder.Axis.Normalized;
+                if (Geometry.DistPL(circle.Center, cylinder.Location, axis) > Precision.eps * 100.0 || Math.Abs(circle.Radius - cylinder.Radius) > Precision.eps * 100.0) return false;
+                faceMovements[cap] = ScaleAcrossAxis(circle.Center, axis, newRadius / circle.Radius);
+                if (cones.Contains(side)) continue;
+                // the other rim: the end of the face farthest along the axis from the new circle
+                double h1 = axis * (circle.Center - cylinder.Location);
+                double h0 = side.Vertices.Select(v => axis * (v.Position - cylinder.Location)).OrderByDescending(h => Math.Abs(h - h1)).First();
+                double slope = (newRadius - cylinder.Radius) / (h1 - h0);
+                if (Math.Abs(h1 - h0) < Precision.eps || Math.Abs(slope) < 1e-12) return false;
+                GeoVector z = slope > 0 ? axis : -axis;
+                GeoPoint apex = cylinder.Location + (h0 - cylinder.Radius / slope) * axis;
+                ConicalSurface cone = new ConicalSurface(apex, cylinder.XAxis, cylinder.YAxis, z, Math.Atan(Math.Abs(slope)), 0.0);
+                // the cone keeps the side of the cylinder's normal
+                GeoPoint p = cylinder.Location + h0 * axis + cylinder.XAxis;
+                if (cone.GetNormal(cone.PositionOf(p)) * cylinder.GetNormal(cylinder.PositionOf(p)) < 0.0) cone.ReverseOrientation();
+                offsetSurfaces[side] = cone;
+                cones.Add(side);
+            }
+            // the other neighbours of the cones stay where they are and keep the fixed rims
+            foreach (Face neighbour in cones.SelectMany(f => f.AllEdges.Select(e => e.OtherFace(f))).ToArray())
+            {
+                if (neighbour != null && !faceMovements.ContainsKey(neighbour) && !offsetSurfaces.ContainsKey(neighbour)) faceMovements[neighbour] = ModOp.Identity;
+            }
+            return cones.Count > 0;
         }
         /// <summary>
         /// Sets the radius of the fillet faces.

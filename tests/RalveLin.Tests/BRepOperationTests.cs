@@ -223,5 +223,53 @@ namespace RalveLin.Tests
             double r = 2.0, edgeCut = (r * r - Math.PI * r * r / 4.0) * 8.0, cornerCut = r * r * r - Math.PI * r * r * r / 6.0;
             Assert.Equal(1000.0 - 3 * edgeCut - cornerCut, rounded.Volume(1e-6), 3);
         }
+
+        // a hole of radius 2 through the box widened to radius 3: the cylinder is scaled across its axis
+        [Fact]
+        public void ChangedHoleRadiusGivesTheVolumeOfTheNewHole()
+        {
+            Solid holed = Assert.Single(Solid.Subtract(Box(0, 0, 0, 10), Make3D.MakeCylinder(new GeoPoint(5, 5, -1), 2.0 * GeoVector.XAxis, 12.0 * GeoVector.ZAxis)));
+            Face[] hole = holed.Shells[0].Faces.Where(f => f.Surface is CylindricalSurface).ToArray();
+            Parametric parametric = new Parametric(holed.Shells[0]);
+            Assert.True(parametric.ModifyRadius(Parametric.ExpandPeriodicOffsetFaces(hole), 3.0));
+            Assert.True(parametric.Apply());
+            AssertOneClosedSolid(new[] { Solid.MakeSolid(parametric.Result()) }, 1000.0 - Math.PI * 9.0 * 10.0);
+        }
+
+        [Fact]
+        public void PlaneFaceHasNoRadiusToChange()
+        {
+            Solid box = Box(0, 0, 0, 10);
+            Assert.False(new Parametric(box.Shells[0]).ModifyRadius(new[] { box.Shells[0].Faces[0] }, 3.0));
+        }
+
+        // the top rim of a cylinder (radius 3, height 10) set to radius 2: the side becomes a cone, a frustum remains
+        [Fact]
+        public void NewRimRadiusTurnsTheCylinderIntoAFrustum()
+        {
+            Solid cylinder = Make3D.MakeCylinder(GeoPoint.Origin, 3.0 * GeoVector.XAxis, 10.0 * GeoVector.ZAxis);
+            Edge[] rim = cylinder.Shells[0].Edges.Where(e => e.Curve3D is Ellipse && e.Curve3D.StartPoint.z > 9).ToArray();
+            Parametric parametric = new Parametric(cylinder.Shells[0]);
+            Assert.True(parametric.ModifyEdgeRadius(rim, 2.0));
+            Assert.True(parametric.Apply());
+            Assert.All(parametric.Result().Faces.Where(f => !(f.Surface is PlaneSurface)), f => Assert.IsType<ConicalSurface>(f.Surface));
+            AssertOneClosedSolid(new[] { Solid.MakeSolid(parametric.Result()) }, Math.PI * 10.0 * (9.0 + 6.0 + 4.0) / 3.0);
+        }
+
+        // the two top edges at the corner (10, 10, 10) rounded, the vertical edge there stays sharp: the two quarter
+        // cylinders of length 10 meet in a mitre, where the corner cube of side r is cut only once
+        [Fact(Skip = "Open: RoundEdges (BRepOperation.MissingMembers.B.cs) rounds the second edge on the result of the first and no longer finds it; it must try TryRoundQuadrilateralPrismFaceEdgesLocally for 2-4 edges of one face, which still reaches TrySetExactBoundaryPCurves (NotImplementedException)")]
+        public void FilletOfTwoEdgesAtACornerMeetsInAMitre()
+        {
+            Solid box = Box(0, 0, 0, 10);
+            GeoPoint corner = new GeoPoint(10, 10, 10);
+            Edge[] edges = box.Edges.Where(e => ((e.Vertex1.Position | corner) < 1e-9 || (e.Vertex2.Position | corner) < 1e-9) && Math.Abs(e.Curve3D.StartDirection.z) < 0.5).ToArray();
+            Shell rounded = Make3D.MakeFillet(edges, 2.0, out Shell filletFaces);
+            Assert.NotNull(rounded);
+            Assert.Empty(rounded.OpenEdges);
+            // in the corner cube (u, v, w in [0, r]) the part outside both cylinders is removed twice: integral of (r - sqrt(r² - w²))²
+            double r = 2.0, edgeCut = (r * r - Math.PI * r * r / 4.0) * 10.0, twice = 2.0 * r * r * r - r * r * r / 3.0 - Math.PI * r * r * r / 2.0;
+            Assert.Equal(1000.0 - 2 * edgeCut + twice, rounded.Volume(1e-6), 3);
+        }
     }
 }
