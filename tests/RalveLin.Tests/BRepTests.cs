@@ -309,4 +309,90 @@ public class BRepTests
         Assert.Equal(6, shell.Faces.Length);
         Assert.Equal(8, shell.Volume(1e-6), 9);
     }
+
+    private static Path CircleSection(GeoPoint center, double r)
+    {
+        Ellipse circle = Ellipse.Construct();
+        circle.SetCirclePlaneCenterRadius(new Plane(center, GeoVector.XAxis, GeoVector.YAxis), center, r);
+        return Path.FromSegments(new ICurve[] { circle }, false);
+    }
+
+    private static Path SquareSection(double z, double side)
+    {
+        GeoPoint[] p = { new GeoPoint(0, 0, z), new GeoPoint(side, 0, z), new GeoPoint(side, side, z), new GeoPoint(0, side, z) };
+        return Path.FromSegments(Enumerable.Range(0, 4).Select(i => (ICurve)Line.MakeLine(p[i], p[(i + 1) % 4])).ToArray(), false);
+    }
+
+    [Fact]
+    public void A_loft_from_a_circle_to_a_smaller_one_is_a_valid_frustum()
+    {
+        Solid loft = Make3D.MakeLoftSolid(new List<Path> { CircleSection(GeoPoint.Origin, 2), CircleSection(new GeoPoint(0, 0, 10), 1) }, null);
+
+        AssertClosed(loft);
+        Assert.True(BRepDiagnostics.ValidateSolidStrict(loft, 1e-6, out string reason), reason);
+        AssertNear(Math.PI * 10 / 3 * (4 + 2 + 1), loft.Volume(1e-6), 1e-8);
+    }
+
+    [Fact]
+    public void A_loft_between_two_squares_has_the_prism_volume_and_a_square_to_a_circle_is_a_valid_solid()
+    {
+        Solid prism = Make3D.MakeLoftSolid(new List<Path> { SquareSection(0, 4), SquareSection(10, 4) }, null);
+        Solid transition = Make3D.MakeLoftSolid(new List<Path> { SquareSection(0, 4), CircleSection(new GeoPoint(2, 2, 10), 2) }, null);
+
+        AssertClosed(prism);
+        Assert.Equal(160, prism.Volume(1e-6), 6);
+        AssertClosed(transition);
+        Assert.True(BRepDiagnostics.ValidateSolidStrict(transition, 1e-6, out string reason), reason);
+        Assert.InRange(transition.Volume(1e-6), 10 * 4 * Math.PI, 160);
+    }
+
+    [Fact]
+    public void Offsetting_a_cylindrical_sheet_gives_the_sheet_on_the_greater_radius()
+    {
+        Ellipse arc = Ellipse.Construct();
+        arc.SetEllipseArcCenterAxis(GeoPoint.Origin, 2 * GeoVector.XAxis, 2 * GeoVector.YAxis, 0, Math.PI / 2);
+        Shell sheet = Assert.IsType<Shell>(Make3D.MakePrism((IGeoObject)Path.FromSegments(new ICurve[] { arc }, false), 5 * GeoVector.ZAxis));
+
+        Assert.True(SurfaceFaceOffsetOperation.TryCreate(sheet.Faces[0], 1.0, out Shell offset, out string reason), reason);
+
+        Face face = Assert.Single(offset.Faces);
+        Assert.Equal(3, Assert.IsType<CylindricalSurface>(face.Surface).Radius, 9);
+        Assert.Equal(4, face.AllEdges.Length);
+        Assert.All(face.Vertices, v => Assert.Equal(3, Math.Sqrt(v.Position.x * v.Position.x + v.Position.y * v.Position.y), 9));
+    }
+
+    [Fact]
+    public void Simplify_turns_an_extruded_line_into_a_plane_and_leaves_a_plane_alone()
+    {
+        SurfaceOfLinearExtrusion extrusion = new SurfaceOfLinearExtrusion(Line.MakeLine(GeoPoint.Origin, new GeoPoint(3, 0, 0)), 2 * GeoVector.ZAxis, 0, 1);
+        Face face = Face.MakeFace(extrusion, new RalveLin.Shapes.SimpleShape(RalveLin.Shapes.Border.MakeRectangle(0, 1, 0, 1)));
+        GeoVector normal = extrusion.GetNormal(new GeoPoint2D(0.5, 0.5));
+        GeoPoint[] corners = face.Vertices.Select(v => v.Position).ToArray();
+
+        Assert.True(face.Simplify(1e-6));
+
+        Assert.IsType<PlaneSurface>(face.Surface);
+        Assert.True(face.CheckTopologicalConsistency(out string reason), reason);
+        Assert.True(face.Surface.GetNormal(face.Area.GetSomeInnerPoint()) * normal > 0);
+        Assert.Equal(corners, face.Vertices.Select(v => v.Position));
+        Assert.False(face.Simplify(1e-6));
+    }
+
+    [Fact]
+    public void The_two_halves_of_a_split_box_edge_are_combined_again()
+    {
+        Solid box = Make3D.MakeBox(GeoPoint.Origin, GeoVector.XAxis, GeoVector.YAxis, GeoVector.ZAxis);
+        Edge edge = box.Edges.First(e => e.Curve3D is Line);
+        Face[] faces = edge.Faces;
+        edge.Split(new SortedList<double, Vertex> { { 0.5, new Vertex(edge.Curve3D.PointAt(0.5)) } }, 1e-6);
+
+        faces[0].CombineConnectedSameSurfaceEdges();
+        box.Shells[0].RecalcEdges();
+
+        Assert.All(faces, f => Assert.Equal(4, f.AllEdges.Length));
+        Assert.All(faces, f => Assert.True(f.CheckTopologicalConsistency(out string _)));
+        Assert.Equal(12, box.Edges.Length);
+        Assert.Equal(8, box.Shells[0].Vertices.Length);
+        Assert.Equal(1, box.Volume(1e-6), 9);
+    }
 }

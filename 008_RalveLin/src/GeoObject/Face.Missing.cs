@@ -349,7 +349,13 @@ namespace RalveLin.GeoObject
         }
         public void GetObjectData(SerializationInfo info, StreamingContext context)
         {
-            throw new NotImplementedException();
+            info.AddValue("Surface", surface);
+            info.AddValue("Outline", outline);
+            info.AddValue("Holes", holes);
+            info.AddValue("OrientedOutward", orientedOutward);
+            info.AddValue("Name", name);
+            info.AddValue("ColorDef", colorDef);
+            info.AddValue("Transparency", transparency);
         }
         public void OnDeserialization(object sender)
         {
@@ -445,13 +451,61 @@ namespace RalveLin.GeoObject
             if (holes != null && holes.Length > 0) face.OrientLoop(holes, false);
             face.InvalidateSecondaryData();
         }
+        /// <summary>
+        /// Joins the consecutive edges of the loops that continue each other between this face and the same other face
+        /// (collinear lines, arcs of one circle), where no other edge meets them.
+        /// </summary>
         public void CombineConnectedSameSurfaceEdges()
         {
-            throw new NotImplementedException();
+            while (JoinFirstContinuingEdges(Precision.eps, false)) { }
         }
+        /// <summary>
+        /// On a planar face: joins the first two consecutive collinear line edges (within <paramref name="tolerance"/>) that
+        /// no other edge meets; true if two edges were joined.
+        /// </summary>
         internal bool IxviToCombineAdjacentCollinearPlanarEdges(double tolerance)
         {
-            throw new NotImplementedException();
+            return surface is PlaneSurface && JoinFirstContinuingEdges(tolerance, true);
+        }
+        /// <summary>
+        /// Joins the first two consecutive edges of a loop which meet at a vertex used by no other edge, lie between this
+        /// face and the same other face and continue each other (only lines, if <paramref name="linesOnly"/>). The first
+        /// edge keeps its direction and takes the far vertex of the second one, which leaves both faces.
+        /// </summary>
+        private bool JoinFirstContinuingEdges(double precision, bool linesOnly)
+        {
+            foreach (Edge[] loop in new Edge[][] { outline }.Concat(holes ?? new Edge[0][]))
+            {
+                for (int i = 0; loop != null && i < loop.Length && loop.Length > 2; i++)
+                {
+                    Edge a = loop[i], b = loop[(i + 1) % loop.Length];
+                    Vertex v = a.EndVertex(this);
+                    Face other = a.OtherFace(this);
+                    if (a == b || a.IsSeam() || b.IsSeam() || a.Curve3D == null || b.Curve3D == null || v == null || b.StartVertex(this) != v || v.AllEdges.Length != 2 || b.OtherFace(this) != other) continue;
+                    if (linesOnly && !(a.Curve3D is Line && b.Curve3D is Line)) continue;
+                    ICurve ca = a.Curve3D.Clone(), cb = b.Curve3D.Clone();
+                    if (!a.Forward(this)) ca.Reverse();
+                    if (!b.Forward(this)) cb.Reverse();
+                    ICurve joined = Curves.Combine(ca, cb, precision);
+                    if (joined == null || joined is Path) continue;
+                    if (!a.Forward(this)) joined.Reverse();
+                    Vertex far = b.EndVertex(this);
+                    foreach (Face f in a.Faces)
+                    {
+                        ICurve2D old = a.Curve2D(f);
+                        ICurve2D c2d = f.GetProjectedCurve(joined, a.Forward(f));
+                        if (f.surface.IsUPeriodic || f.surface.IsVPeriodic) SurfaceHelper.AdjustPeriodicStartPoint(f.surface, old.StartPoint, c2d);
+                        a.RemapFacePreservingCurve3D(f, f, c2d, a.Forward(f));
+                    }
+                    a.Curve3D = joined;
+                    a.ReplaceVertex(v, far);
+                    RemoveEdge(b, false);
+                    other?.RemoveEdge(b, false);
+                    b.DisconnectFromVertices();
+                    return true;
+                }
+            }
+            return false;
         }
         public void DisconnectAllEdges()
         {
@@ -494,9 +548,57 @@ namespace RalveLin.GeoObject
             }
             return res.ToArray();
         }
+        /// <summary>
+        /// The face on the surface offset by <paramref name="dist"/> (along the surface normal) with the same (u,v) loops:
+        /// edge for edge in the same order, the new edges between the new vertices of the map (vertices not in the map
+        /// are moved along the normal).
+        /// </summary>
         public Face GetOffset(double dist, IReadOnlyDictionary<Vertex, Vertex> vertices)
         {
-            throw new NotImplementedException();
+            ISurface offsetSurface = surface?.GetOffsetSurface(dist);
+            if (offsetSurface == null || outline == null) return null;
+            Face res = Construct();
+            res.surface = offsetSurface;
+            res.orientedOutward = orientedOutward;
+            res.name = name;
+            res.CopyAttributes(this);
+            res.colorDef = colorDef;
+            res.transparency = transparency;
+            Dictionary<Vertex, Vertex> moved = new Dictionary<Vertex, Vertex>();
+            Dictionary<Edge, Edge> offsetEdges = new Dictionary<Edge, Edge>();
+            Vertex MapVertex(Vertex v)
+            {
+                if (v == null) return null;
+                if (vertices != null && vertices.TryGetValue(v, out Vertex nv)) return nv;
+                if (!moved.TryGetValue(v, out nv)) moved[v] = nv = new Vertex(offsetSurface.PointAt(surface.PositionOf(v.Position)));
+                return nv;
+            }
+            Edge[] OffsetLoop(Edge[] loop)
+            {
+                Edge[] offsetLoop = new Edge[loop.Length];
+                for (int i = 0; i < loop.Length; i++)
+                {
+                    Edge e = loop[i];
+                    if (!offsetEdges.TryGetValue(e, out Edge oe))
+                    {
+                        // the 3D curve on the offset surface follows the 2D curve in the direction of the old 3D curve
+                        bool onPrimary = e.PrimaryFace == this;
+                        ICurve2D c2d = onPrimary ? e.PrimaryCurve2D : e.SecondaryCurve2D;
+                        ICurve2D along = c2d?.Clone();
+                        if (along != null && !e.Forward(this, c2d)) along.Reverse();
+                        oe = new Edge(res, e.Curve3D == null || along == null ? null : Make3dCurveOn(offsetSurface, along));
+                        if (e.PrimaryFace == this) oe.SetFace(res, e.PrimaryCurve2D?.Clone(), e.Forward(this, e.PrimaryCurve2D));
+                        if (e.SecondaryFace == this) oe.SetFace(res, e.SecondaryCurve2D?.Clone(), e.Forward(this, e.SecondaryCurve2D));
+                        oe.SetVertices(MapVertex(e.Vertex1), MapVertex(e.Vertex2));
+                        offsetEdges[e] = oe;
+                    }
+                    offsetLoop[i] = oe;
+                }
+                return offsetLoop;
+            }
+            res.outline = OffsetLoop(outline);
+            res.holes = holes == null ? new Edge[0][] : holes.Select(h => OffsetLoop(h)).ToArray();
+            return res;
         }
         public ICurve[] GetPlaneIntersection(PlaneSurface pl)
         {
@@ -590,9 +692,50 @@ namespace RalveLin.GeoObject
             }
             return false;
         }
+        /// <summary>
+        /// On a periodic surface: moves the 2D curves of each loop by whole periods so that each one starts where the one
+        /// before ends, and each hole into the periods of the outline. False (with the reason) if a curve is missing or a
+        /// loop runs round a period instead of closing.
+        /// </summary>
         internal bool IxviToNormalizePeriodicBoundaryPCurves(double tolerance, out string failure)
         {
-            throw new NotImplementedException();
+            failure = null;
+            if (surface == null || outline == null)
+            {
+                failure = "no surface or no outline";
+                return false;
+            }
+            if (!surface.IsUPeriodic && !surface.IsVPeriodic) return true;
+            BoundingRect outlineExtent = BoundingRect.EmptyBoundingRect;
+            foreach (Edge[] loop in new Edge[][] { outline }.Concat(holes ?? new Edge[0][]))
+            {
+                if (loop == null || loop.Length == 0) continue;
+                ICurve2D[] c = LoopCurves(loop);
+                if (c.Any(x => x == null))
+                {
+                    failure = "an edge has no 2d curve on the face";
+                    return false;
+                }
+                for (int i = 1; i < c.Length; i++) SurfaceHelper.AdjustPeriodicStartPoint(surface, c[i - 1].EndPoint, c[i]);
+                GeoVector2D gap = c[c.Length - 1].EndPoint - c[0].StartPoint;
+                if ((surface.IsUPeriodic && Math.Abs(gap.x) > surface.UPeriod / 2.0) || (surface.IsVPeriodic && Math.Abs(gap.y) > surface.VPeriod / 2.0))
+                {
+                    failure = "loop of " + c.Length + " curves runs round the period (gap " + gap.x + ", " + gap.y + ")";
+                    return false;
+                }
+                BoundingRect ext = BoundingRect.EmptyBoundingRect;
+                foreach (ICurve2D curve in c) ext.MinMax(curve.GetExtent());
+                if (outlineExtent.IsEmpty()) outlineExtent = ext;
+                else
+                {
+                    GeoPoint2D center = ext.GetCenter(), target = center;
+                    SurfaceHelper.AdjustPeriodicStartPoint(surface, outlineExtent.GetCenter(), ref target);
+                    if (target != center) foreach (ICurve2D curve in c) curve.Move(target.x - center.x, target.y - center.y);
+                }
+            }
+            foreach (Vertex v in Vertices) v.RemovePositionOnFace(this);
+            InvalidateSecondaryData();
+            return true;
         }
         internal bool IxviToReplaceBoundaryEdgeChain(Edge[] chain, Edge replacement)
         {
@@ -650,9 +793,20 @@ namespace RalveLin.GeoObject
             if (found) InvalidateSecondaryData();
             return found;
         }
+        /// <summary>
+        /// Reverses the normal of the surface: edges, vertices and loops stay, their 2D curves are mapped into the new (u,v)
+        /// system. False (with the reason) if the face is not consistent afterwards.
+        /// </summary>
         internal bool IxviToReverseSurfaceNormalKeepingValidatedTopology(out string reason)
         {
-            throw new NotImplementedException();
+            reason = null;
+            if (surface == null)
+            {
+                reason = "no surface";
+                return false;
+            }
+            MakeInverseOrientation();
+            return CheckTopologicalConsistency(out reason);
         }
         public static Face MakeFace(ISurface surface, SimpleShape shape)
         {
@@ -874,9 +1028,41 @@ namespace RalveLin.GeoObject
         {
             Set(surface, edges, null, orientedOutward, true);
         }
+        /// <summary>
+        /// Replaces the surface by its simpler (canonical) form, if it has one within <paramref name="precision"/>, turned
+        /// to the same side; the 2D curves of the edges are projected onto it. True if the face was changed.
+        /// </summary>
         public bool Simplify(double precision)
         {
-            throw new NotImplementedException();
+            if (surface == null || outline == null) return false;
+            ISurface canonical = surface.GetCanonicalForm(precision, Domain);
+            if (canonical == null || canonical.GetType() == surface.GetType()) return false;
+            GeoPoint2D inner = Area.GetSomeInnerPoint();
+            GeoPoint p = surface.PointAt(inner);
+            if (surface.GetNormal(inner) * canonical.GetNormal(canonical.PositionOf(p)) < 0.0) canonical.ReverseOrientation();
+            // all new 2D curves first, so that a failure leaves the face as it is
+            List<(Edge edge, ICurve2D old, ICurve2D c2d, bool forward)> replace = new List<(Edge, ICurve2D, ICurve2D, bool)>();
+            foreach (Edge[] loop in new Edge[][] { outline }.Concat(holes ?? new Edge[0][]))
+            {
+                ICurve2D[] c = LoopCurves(loop);
+                ICurve2D previous = null;
+                for (int i = 0; i < loop.Length; i++)
+                {
+                    if (loop[i].Curve3D == null || c[i] == null) return false;
+                    bool forward = loop[i].Forward(this, c[i]);
+                    ICurve2D c2d = canonical.GetProjectedCurve(loop[i].Curve3D, precision);
+                    if (c2d == null) return false;
+                    if (!forward) c2d.Reverse();
+                    if (previous != null && (canonical.IsUPeriodic || canonical.IsVPeriodic)) SurfaceHelper.AdjustPeriodicStartPoint(canonical, previous.EndPoint, c2d);
+                    replace.Add((loop[i], c[i], c2d, forward));
+                    previous = c2d;
+                }
+            }
+            foreach ((Edge edge, ICurve2D old, ICurve2D c2d, bool forward) in replace) edge.ReplaceCurve2D(this, old, c2d, forward);
+            surface = canonical;
+            foreach (Vertex v in Vertices) v.RemovePositionOnFace(this);
+            InvalidateSecondaryData();
+            return true;
         }
         public void SubstitudeEdge(Edge toReplace, Edge replaceWith)
         {
@@ -892,9 +1078,30 @@ namespace RalveLin.GeoObject
             plane = ps != null ? ps.Plane : default(Plane);
             return ps != null;
         }
+        /// <summary>
+        /// Takes over the display data of <paramref name="source"/> (captured in <paramref name="cache"/>), if this face has
+        /// the same geometry (the same surface with the same (u,v) system and the same edges) and the data are as fine as
+        /// <paramref name="precision"/> asks.
+        /// </summary>
         internal bool TryReuseShadedDisplayCache(Face source, ShadedDisplayCache cache, double precision)
         {
-            throw new NotImplementedException();
+            if (cache?.Points == null || source?.surface == null || surface == null || outline == null) return false;
+            if (precision > 0.0 && cache.Precision > precision) return false;
+            BoundingRect dom = Domain;
+            if (!surface.SameGeometry(dom, source.surface, source.Domain, Precision.eps, out ModOp2D toSource)) return false;
+            double tol = Math.Max(Precision.eps, Math.Max(dom.Width, dom.Height) * 1e-9);
+            foreach (GeoPoint2D corner in new GeoPoint2D[] { new GeoPoint2D(dom.Left, dom.Bottom), new GeoPoint2D(dom.Right, dom.Bottom), new GeoPoint2D(dom.Left, dom.Top) })
+            {
+                if ((toSource * corner | corner) > tol) return false;
+            }
+            Edge[] mine = AllEdges, theirs = source.AllEdges;
+            if (mine.Length != theirs.Length) return false;
+            foreach (Edge e in mine)
+            {
+                if (e.Curve3D == null ? !theirs.Any(t => t.Curve3D == null) : !theirs.Any(t => t.Curve3D != null && Shell.SameEdgeGeometry(e.Curve3D, t.Curve3D, Precision.eps, out bool _))) return false;
+            }
+            ApplyShadedDisplayCache(cache);
+            return true;
         }
         public ColorDef ColorDef
         {

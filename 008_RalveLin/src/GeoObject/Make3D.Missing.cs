@@ -434,39 +434,267 @@ namespace RalveLin.GeoObject
         /// </summary>
         private static void AlignLoftSection(LoftSection previous, LoftSection section)
         {
-            throw new NotImplementedException();
+            const int samples = 32;
+            GeoPoint[] target = new GeoPoint[samples + 1];
+            for (int i = 0; i <= samples; ++i) target[i] = LoftSectionPoint(previous, (double)i / samples);
+            if (!section.Path.IsClosed)
+            {   // an open section starts at its start or, turned round, at its end
+                double straight = 0.0, reversed = 0.0;
+                for (int i = 0; i <= samples; ++i)
+                {
+                    straight += target[i] | section.Path.PointAt((double)i / samples);
+                    reversed += target[i] | section.Path.PointAt(1.0 - (double)i / samples);
+                }
+                if (reversed < straight) (section.Path as ICurve).Reverse();
+                return;
+            }
+            // a closed section: the starts of its segments (first, so that they win a tie) and a fine grid are tried in
+            // both directions, the least sum of squared distances to the previous section wins
+            int n = section.Path.CurveCount;
+            IEnumerable<double> shifts = Enumerable.Range(0, n).Select(i => (double)i / n).Concat(Enumerable.Range(0, 64).Select(i => i / 64.0));
+            double best = double.MaxValue;
+            LoftSection candidate = new LoftSection { Path = section.Path };
+            foreach (bool reverse in new bool[] { false, true })
+            {
+                foreach (double shift in shifts)
+                {
+                    candidate.Reverse = reverse;
+                    candidate.Shift = shift;
+                    double sum = 0.0;
+                    for (int i = 0; i < samples; ++i)
+                    {
+                        double d = target[i] | candidate.PointAt((double)i / samples);
+                        sum += d * d;
+                    }
+                    if (sum < best)
+                    {
+                        best = sum;
+                        section.Reverse = reverse;
+                        section.Shift = shift;
+                    }
+                }
+            }
+        }
+        /// <summary>
+        /// The point of the section at the loft parameter <paramref name="u"/>; an open section is used as it is (its end at u = 1).
+        /// </summary>
+        private static GeoPoint LoftSectionPoint(LoftSection section, double u)
+        {
+            return section.Path.IsClosed ? section.PointAt(u) : section.Path.PointAt(u);
         }
         private static bool LoftSectionsCoincide(LoftSection first, LoftSection second, double scale)
         {
-            throw new NotImplementedException();
+            double tolerance = Math.Max(Precision.eps * 100.0, scale * 1e-8);
+            for (int i = 0; i <= 32; ++i)
+            {
+                if ((LoftSectionPoint(first, i / 32.0) | LoftSectionPoint(second, i / 32.0)) > tolerance) return false;
+            }
+            return true;
         }
+        /// <summary>
+        /// The parameters (0..1) of the sections across the loft: the mean distances of corresponding points of neighbouring
+        /// sections, summed up and normalized; null if two neighbours do not stand apart.
+        /// </summary>
         private static double[] GetLoftSectionParameters(List<LoftSection> sections, double scale)
         {
-            throw new NotImplementedException();
+            double tolerance = Math.Max(Precision.eps * 100.0, scale * 1e-8);
+            double[] res = new double[sections.Count];
+            for (int i = 1; i < sections.Count; ++i)
+            {
+                double d = 0.0;
+                for (int k = 0; k < 16; ++k) d += LoftSectionPoint(sections[i - 1], (k + 0.5) / 16) | LoftSectionPoint(sections[i], (k + 0.5) / 16);
+                if (d / 16 <= tolerance) return null;
+                res[i] = res[i - 1] + d / 16;
+            }
+            double total = res[res.Length - 1];
+            for (int i = 1; i < res.Length; ++i) res[i] /= total;
+            return res;
         }
+        /// <summary>
+        /// The loft parameters where patches meet: the segment starts of all sections, 0 and 1. A patch on which a section
+        /// has an arc of more than a quarter turn is halved (its profile stays a rational quadratic), and a closed loft gets
+        /// two patches at least (no patch closes on itself).
+        /// </summary>
         private static List<double> GetLoftPatchBreaks(List<LoftSection> sections, bool closed)
         {
-            throw new NotImplementedException();
+            List<double> res = new List<double> { 0.0, 1.0 };
+            foreach (LoftSection section in sections)
+            {
+                int n = section.Path.CurveCount;
+                for (int i = 0; i < n; ++i)
+                {
+                    double u = section.Reverse ? section.Shift - (double)i / n : (double)i / n - section.Shift;
+                    u -= Math.Floor(u);
+                    if (res.All(b => Math.Abs(b - u) > 1e-9)) res.Add(u);
+                }
+            }
+            res.Sort();
+            for (int i = 0; i + 1 < res.Count;)
+            {
+                bool split = closed && res.Count < 3;
+                foreach (LoftSection section in sections) split |= LoftSectionPiece(section, res[i], res[i + 1]) is Ellipse e && Math.Abs(e.SweepParameter) > Math.PI / 2 + 1e-9;
+                if (split) res.Insert(i + 1, (res[i] + res[i + 1]) / 2.0);
+                else ++i;
+            }
+            return res;
         }
+        /// <summary>
+        /// The part of the section between the loft parameters (in the direction of the loft), null if they lie on different
+        /// segments of the section.
+        /// </summary>
+        private static ICurve LoftSectionPiece(LoftSection section, double startParameter, double endParameter)
+        {
+            int n = section.Path.CurveCount;
+            double s0 = section.Reverse ? section.Shift - startParameter : section.Shift + startParameter;
+            double s1 = section.Reverse ? section.Shift - endParameter : section.Shift + endParameter;
+            double k = Math.Floor((s0 + s1) / 2.0);
+            int i = Math.Max(0, Math.Min(n - 1, (int)Math.Floor(((s0 + s1) / 2.0 - k) * n)));
+            double t0 = (s0 - k) * n - i, t1 = (s1 - k) * n - i;
+            if (Math.Min(t0, t1) < -1e-8 || Math.Max(t0, t1) > 1.0 + 1e-8) return null;
+            ICurve res = section.Path.Curve(i).Clone();
+            res.Trim(Math.Max(0.0, Math.Min(t0, t1)), Math.Min(1.0, Math.Max(t0, t1)));
+            if (t0 > t1) res.Reverse();
+            return res;
+        }
+        /// <summary>
+        /// The surface of the patch between the loft parameters: the profiles of the sections (exact, if they are lines and
+        /// arcs, else interpolated through samples) interpolated across the sections. With a guide, rows between the sections
+        /// blend the two neighbours in the sweep frame of the guide and are moved along it.
+        /// </summary>
         private static NurbsSurface MakeLoftPatchSurface(List<LoftSection> sections, double[] sectionParameters, double startParameter, double endParameter, LoftGuide guide)
         {
-            throw new NotImplementedException();
+            GeoPoint[][] rows;
+            double[] weights, uKnots;
+            int[] uMults;
+            int uDegree;
+            if (TryMakeAnalyticLoftProfileBasis(sections, startParameter, endParameter, out rows, out weights))
+            {
+                uDegree = weights.Length - 1;
+                uKnots = new double[] { 0.0, 1.0 };
+                uMults = new int[] { uDegree + 1, uDegree + 1 };
+            }
+            else
+            {
+                weights = null;
+                double[] par = Enumerable.Range(0, 9).Select(j => j / 8.0).ToArray();
+                GeoPoint[][] points = sections.Select(s => par.Select(t => LoftSectionPoint(s, startParameter + t * (endParameter - startParameter))).ToArray()).ToArray();
+                if (!BSpline.InterpolateSharedNonPeriodicBasis(points, 3, par, out rows, out uKnots, out uMults, out uDegree)) return null;
+            }
+            List<GeoPoint[]> vRows = new List<GeoPoint[]>();
+            List<double> vPar = new List<double>();
+            for (int i = 0; i < sections.Count; ++i)
+            {
+                vRows.Add(rows[i]);
+                vPar.Add(sectionParameters[i]);
+                if (guide == null || i + 1 == sections.Count) continue;
+                double Station(double v) => guide.StartParameter + v * (guide.EndParameter - guide.StartParameter);
+                ModOp from0 = guide.Frame.GetSweepTransformation(Station(sectionParameters[i])).GetInverse();
+                ModOp from1 = guide.Frame.GetSweepTransformation(Station(sectionParameters[i + 1])).GetInverse();
+                for (int k = 1; k < 4; ++k)
+                {
+                    double f = k / 4.0, v = sectionParameters[i] + f * (sectionParameters[i + 1] - sectionParameters[i]);
+                    ModOp to = guide.Frame.GetSweepTransformation(Station(v));
+                    GeoPoint[] row = new GeoPoint[rows[i].Length];
+                    for (int j = 0; j < row.Length; ++j)
+                    {
+                        GeoPoint a = from0 * rows[i][j], b = from1 * rows[i + 1][j];
+                        row[j] = to * (a + f * (b - a));
+                    }
+                    vRows.Add(row);
+                    vPar.Add(v);
+                }
+            }
+            int nu = rows[0].Length, nv = vRows.Count;
+            GeoPoint[][] columns = Enumerable.Range(0, nu).Select(j => vRows.Select(r => r[j]).ToArray()).ToArray();
+            if (!BSpline.InterpolateSharedNonPeriodicBasis(columns, 3, vPar.ToArray(), out GeoPoint[][] q, out double[] vKnots, out int[] vMults, out int vDegree)) return null;
+            GeoPoint[,] poles = new GeoPoint[nu, nv];
+            double[,] w = weights == null ? null : new double[nu, nv];
+            for (int i = 0; i < nu; ++i)
+            {
+                for (int j = 0; j < nv; ++j)
+                {
+                    poles[i, j] = q[i][j];
+                    if (w != null) w[i, j] = weights[i];
+                }
+            }
+            return new NurbsSurface(poles, w, uKnots, vKnots, uMults, vMults, uDegree, vDegree, false, false);
         }
+        /// <summary>
+        /// The exact profiles of the patch, if every section is a line or an arc there: per section the poles of a line
+        /// (degree 1) or, if there is an arc, of a rational quadratic (a line gets its middle pole halfway), with the weights
+        /// that all sections share (so arcs must have the same sweep).
+        /// </summary>
         private static bool TryMakeAnalyticLoftProfileBasis(List<LoftSection> sections, double startParameter, double endParameter, out GeoPoint[][] poles, out double[] weights)
         {
-            throw new NotImplementedException();
+            poles = null;
+            weights = null;
+            ICurve[] pieces = sections.Select(s => LoftSectionPiece(s, startParameter, endParameter)).ToArray();
+            if (pieces.Any(c => !(c is Line) && !(c is Ellipse))) return false;
+            double middle = 1.0;
+            bool rational = false;
+            foreach (Ellipse e in pieces.OfType<Ellipse>())
+            {
+                double we = Math.Cos(Math.Abs(e.SweepParameter) / 2.0);
+                if (we < 1e-3 || (rational && Math.Abs(we - middle) > 1e-9)) return false;
+                middle = we;
+                rational = true;
+            }
+            weights = rational ? new double[] { 1.0, middle, 1.0 } : new double[] { 1.0, 1.0 };
+            poles = new GeoPoint[pieces.Length][];
+            for (int i = 0; i < pieces.Length; ++i)
+            {
+                ICurve c = pieces[i];
+                if (!rational) poles[i] = new GeoPoint[] { c.StartPoint, c.EndPoint };
+                else if (c is Ellipse e) poles[i] = new GeoPoint[] { c.StartPoint, e.Center + (1.0 / middle) * (c.PointAt(0.5) - e.Center), c.EndPoint };
+                else poles[i] = new GeoPoint[] { c.StartPoint, new GeoPoint(c.StartPoint, c.EndPoint), c.EndPoint };
+            }
+            return true;
         }
+        /// <summary>
+        /// Gives the edge the exact curve of the section between the loft parameters (in the direction of the edge).
+        /// </summary>
         private static void PreserveAnalyticLoftBoundary(Edge edge, LoftSection section, double startParameter, double endParameter)
         {
-            throw new NotImplementedException();
+            ICurve piece = LoftSectionPiece(section, startParameter, endParameter);
+            if (piece == null || edge.Curve3D == null) return;
+            if ((piece.StartPoint | edge.Curve3D.StartPoint) > (piece.StartPoint | edge.Curve3D.EndPoint)) piece.Reverse();
+            edge.Curve3D = piece;
         }
+        /// <summary>
+        /// Makes the edge of the first patch the common edge of both patches (the edge of the second one is dropped and its
+        /// vertices merged), if the two edges have the same curve.
+        /// </summary>
         private static bool ConnectLoftPatchEdges(Face first, int firstEdgeIndex, Face second, int secondEdgeIndex, double tolerance)
         {
-            throw new NotImplementedException();
+            Edge a = first.OutlineEdges[firstEdgeIndex], b = second.OutlineEdges[secondEdgeIndex];
+            if (a == b) return true;
+            if (a.SecondaryFace != null || b.SecondaryFace != null || a.Curve3D == null || b.Curve3D == null) return false;
+            if (!Shell.SameEdgeGeometry(a.Curve3D, b.Curve3D, tolerance, out bool sameDirection)) return false;
+            bool forward = b.Forward(second);
+            a.SetSecondary(second, b.PrimaryCurve2D, sameDirection ? forward : !forward);
+            second.IxviToReplaceBoundaryEdgeReference(b, a);
+            Vertex bStart = sameDirection ? b.Vertex1 : b.Vertex2, bEnd = sameDirection ? b.Vertex2 : b.Vertex1;
+            b.DisconnectFromVertices();
+            b.RemovePrimaryFace();
+            if (a.Vertex1 != null && bStart != null && bStart != a.Vertex1) a.Vertex1.MergeWith(bStart);
+            if (a.Vertex2 != null && bEnd != null && bEnd != a.Vertex2) a.Vertex2.MergeWith(bEnd);
+            first.ClearVertices();
+            second.ClearVertices();
+            return true;
         }
+        /// <summary>
+        /// The planar face on the plane bounded by the given (chained) edges of the patches; null if they leave the plane.
+        /// </summary>
         private static Face MakeLoftCap(Edge[] boundary, Plane plane, double tolerance)
         {
-            throw new NotImplementedException();
+            if (boundary == null || boundary.Length == 0 || boundary.Any(e => e.Curve3D == null)) return null;
+            foreach (Edge e in boundary)
+            {
+                if (Math.Abs(plane.Distance(e.Curve3D.StartPoint)) > tolerance || Math.Abs(plane.Distance(e.Curve3D.PointAt(0.5))) > tolerance) return null;
+            }
+            Face cap = Face.Construct();
+            cap.Set(new PlaneSurface(plane), (Edge[])boundary.Clone(), null, true, true);
+            return cap;
         }
             /// <summary>
         /// A planar face bounded by the polygon through the points.

@@ -366,7 +366,7 @@ namespace RalveLin.GeoObject
                     else if (!c.IsInPlane(common.Value)) return PlanarState.NonPlanar;
                 }
             }
-            if (common == null) return PlanarState.UnderDetermined; // only lines, maybe in many planes
+            if (common == null) return base.GetPlanarState(); // only lines: planar if their points lie in one plane
             foreach (ICurve c in subCurves)
             {
                 if (!c.IsInPlane(common.Value)) return PlanarState.NonPlanar;
