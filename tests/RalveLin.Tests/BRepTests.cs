@@ -336,7 +336,9 @@ public class BRepTests
     [Fact]
     public void A_loft_between_two_squares_has_the_prism_volume_and_a_square_to_a_circle_is_a_valid_solid()
     {
-        Solid prism = Make3D.MakeLoftSolid(new List<Path> { SquareSection(0, 4), SquareSection(10, 4) }, null);
+        // the loft action hands a picked closed polyline on as a path holding it
+        Path polyline = Path.FromSegments(new ICurve[] { Polyline.FromPoints(SquareSection(10, 4).SubCurves.Select(c => c.StartPoint).ToArray(), true) }, false);
+        Solid prism = Make3D.MakeLoftSolid(new List<Path> { SquareSection(0, 4), polyline }, null);
         Solid transition = Make3D.MakeLoftSolid(new List<Path> { SquareSection(0, 4), CircleSection(new GeoPoint(2, 2, 10), 2) }, null);
 
         AssertClosed(prism);

@@ -8,6 +8,9 @@ using RalveLin.GeoObject;
 using RalveLin.Shapes;
 using RalveLin.UserInterface;
 
+// the kernel's global settings are one per process: test classes must not run side by side
+[assembly: CollectionBehavior(DisableTestParallelization = true)]
+
 namespace RalveLin.Tests;
 
 [Collection("GlobalSettings")]

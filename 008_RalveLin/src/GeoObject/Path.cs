@@ -204,7 +204,7 @@ namespace RalveLin.GeoObject
             }
         }
         /// <summary>
-        /// Replaces sub-paths by their curves.
+        /// Replaces sub-paths by their curves and polylines by their lines.
         /// </summary>
         public void Flatten()
         {
@@ -215,6 +215,14 @@ namespace RalveLin.GeoObject
                 {
                     p.Flatten();
                     res.AddRange(p.subCurves);
+                }
+                else if (c is Polyline polyline)
+                {
+                    GeoPoint[] v = polyline.Vertices;
+                    for (int i = 0; i < (polyline.IsClosed ? v.Length : v.Length - 1); ++i)
+                    {
+                        if ((v[i] | v[(i + 1) % v.Length]) > Precision.eps) res.Add(Line.TwoPoints(v[i], v[(i + 1) % v.Length]));
+                    }
                 }
                 else res.Add(c);
             }
