@@ -16,169 +16,244 @@ namespace RalveLin
         {
             internal bool cwc(double u0, ISurface surface, ref qo context)
             {
-                throw new NotImplementedException();
+                // The constant-u boundary of the rolling-ball fillet lies on the surface when nine samples from v0 to
+                // v1 are within a radius-relative tolerance of it.
+                double tolerance = Math.Max(Precision.eps * 100.0, Math.Abs(radius) * 1e-6);
+                for (int i = 0; i <= 8; i++)
+                {
+                    double distance = surface.GetDistance(context.rolling.PointAt(new GeoPoint2D(u0, context.v0 + (context.v1 - context.v0) * i / 8.0)));
+                    if (!(distance <= tolerance)) return false;
+                }
+                return true;
             }
 
             internal bool cwe(ICurve2D uStart, ICurve2D uEnd, out double uScore, out bool uPrimaryFirst, ref qo context)
             {
-                throw new NotImplementedException();
+                // Both assignments of the two opposite boundaries to the primary and secondary face are scored by the
+                // summed largest sample distances; the better one is found when it lies within twice the tolerance.
+                Face fillet = context.fillet;
+                double Deviation(ICurve2D boundary, ISurface surface)
+                {
+                    double maximum = 0.0;
+                    for (int i = 0; i <= 8; i++) maximum = Math.Max(maximum, surface.GetDistance(fillet.Surface.PointAt(boundary.PointAt(i / 8.0))));
+                    return double.IsFinite(maximum) ? maximum : double.MaxValue;
+                }
+                double direct = Deviation(uStart, context.primaryFace.Surface) + Deviation(uEnd, context.secondaryFace.Surface);
+                double swapped = Deviation(uStart, context.secondaryFace.Surface) + Deviation(uEnd, context.primaryFace.Surface);
+                uPrimaryFirst = direct <= swapped;
+                uScore = Math.Min(direct, swapped);
+                return uScore <= 2.0 * Math.Max(Precision.eps * 100.0, Math.Abs(radius) * 1e-6);
             }
 
             internal bool cxc(string inputReason, string reason)
             {
-                throw new NotImplementedException();
+                return RepairReducesAllFailures(inputReason, reason);
             }
 
             internal bool cxe(IEnumerable<ICurve> roundEdgesConstructionRails, ICurve curve)
             {
-                throw new NotImplementedException();
+                return roundEdgesConstructionRails != null && ContainsCurveReference(roundEdgesConstructionRails as List<ICurve> ?? roundEdgesConstructionRails.ToList(), curve);
             }
 
             internal BoundingRect cxg(ISurface surface, BoundingRect p1, double localSurfaceRadius)
             {
-                throw new NotImplementedException();
+                return InflateUvBoundsByWorldDistance(surface, p1, localSurfaceRadius);
             }
 
             internal GeoPoint2D cxl(GeoPoint2D p0, GeoPoint2D startPoint)
             {
-                throw new NotImplementedException();
+                return AlignPeriodicU(p0, startPoint);
             }
 
             internal ICurve2D cxo(Edge movingRail, Face linkSupport)
             {
-                throw new NotImplementedException();
+                return RailPCurveOnSupport(movingRail, linkSupport);
             }
 
             internal bool cxq(double contactPosition, out GeoPoint contactPoint, out GeoPoint2D contactUv, out double contactLineResidual, out double contactSupportResidual, ref tm cornerState, ref tu stripeState)
             {
-                throw new NotImplementedException();
+                return TryEvaluateStripeSupportResidual(contactPosition, out contactPoint, out contactUv, out contactLineResidual, out contactSupportResidual, ref cornerState, ref stripeState);
             }
 
             internal bool cxr(out double intersectionPosition, out GeoPoint mixedIntersectionPoint, out GeoPoint2D mixedIntersectionUv, out double mixedLineResidual, out double mixedSupportResidual, ref tm cornerState, ref tu stripeState)
             {
-                throw new NotImplementedException();
+                return TryFindRailCrossing(out intersectionPosition, out mixedIntersectionPoint, out mixedIntersectionUv, out mixedLineResidual, out mixedSupportResidual, ref cornerState, ref stripeState);
             }
 
             internal double cxt(Edge sectionEdge1)
             {
-                throw new NotImplementedException();
+                tx scope = new tx { currentSection = currentSection };
+                return SectionDistance(sectionEdge1, ref scope);
             }
 
             internal double cxu(Edge sectionEdge1)
             {
-                throw new NotImplementedException();
+                ub scope = CoonsScope();
+                return JointCurveDistance(sectionEdge1, ref scope);
             }
 
             internal bool cxv(Edge rail1, out GeoPoint originalJointStart, out GeoPoint originalJointEnd)
             {
-                throw new NotImplementedException();
+                ub scope = CoonsScope();
+                return TryOrderRailEndpoints(rail1, out originalJointStart, out originalJointEnd, ref scope);
             }
 
             internal ICurve cxw(ICurve curve3D, GeoPoint originalJointEnd, GeoPoint originalRail2End)
             {
-                throw new NotImplementedException();
+                ub scope = CoonsScope();
+                return OrientCurveBetween(curve3D, originalJointEnd, originalRail2End, ref scope);
             }
 
             internal Edge cxx(GeoPoint originalJointEnd, GeoPoint originalRail2End)
             {
-                throw new NotImplementedException();
+                ub scope = CoonsScope();
+                return FindProvisionalEdge(originalJointEnd, originalRail2End, ref scope);
             }
 
             internal bool cxy(Edge otherSectionEdge, Edge newJointBottom)
             {
-                throw new NotImplementedException();
+                ub scope = CoonsScope();
+                return OrientationDiffers(otherSectionEdge, newJointBottom, ref scope);
             }
 
             internal bool cxz(Edge otherSectionEdge, Edge newJointBottom)
             {
-                throw new NotImplementedException();
+                ub scope = CoonsScope();
+                return TryReplaceProvisionalEdge(otherSectionEdge, newJointBottom, ref scope);
             }
 
             internal void cyd(IxviToFilletStripeData firstStripe, Edge firstJoint, Edge firstStripeBoundaryEdge)
             {
-                throw new NotImplementedException();
+                ReplaceStripeSection(firstStripe, firstJoint, firstStripeBoundaryEdge);
             }
 
             internal ICurve cye(ICurve firstJointCurve, GeoPoint p1, GeoPoint p2)
             {
-                throw new NotImplementedException();
+                return CloneOriented(firstJointCurve, p1, p2);
             }
 
             internal bool cyf(Face firstSupport, GeoPoint bottomFirst, GeoPoint topFirst, out ICurve2D firstConnectorPCurve, out ICurve firstConnector, ref ue context)
             {
-                throw new NotImplementedException();
+                return TryCreateSupportLine(firstSupport, bottomFirst, topFirst, out firstConnectorPCurve, out firstConnector, ref context);
             }
 
             internal Edge cyg(Face completedPatch, GeoPoint bottomFirst, GeoPoint bottomSecond, ref ue corner)
             {
-                throw new NotImplementedException();
+                return FindEdgeByEndpoints(completedPatch, bottomFirst, bottomSecond, ref corner);
             }
 
             internal Edge cyh(Face support, Edge exact, ref ue context)
             {
-                throw new NotImplementedException();
+                return FindMatchingEdge(support, exact, ref context);
             }
 
             internal bool cyi(Face stripeFace, Edge firstJoint, Edge firstStripeBoundaryEdge, ref ue corner)
             {
-                throw new NotImplementedException();
+                return ReplaceWithExactEdge(stripeFace, firstJoint, firstStripeBoundaryEdge, ref corner);
             }
 
             internal string cyk(GeoPoint firstExactLiveContact)
             {
-                throw new NotImplementedException();
+                return FormatPoint(firstExactLiveContact);
             }
 
             internal string cyl(ICurve2D p0)
             {
-                throw new NotImplementedException();
+                return FormatPCurve(p0);
             }
 
             internal string cym(Edge p0)
             {
-                throw new NotImplementedException();
+                return DescribeEdge(p0);
             }
 
             internal double cyn(ICurve first, ICurve second)
             {
-              throw new NotImplementedException();
+                return JoinTangentCosine(first, second);
             }
 
             internal bool cyo(Face p0, GeoPoint p1, Edge composedFirstEdge, Face p3, GeoPoint p4, Edge composedSecondEdge, Edge p6, double firstLiveParameter, GeoPoint p8, double secondLiveParameter, GeoPoint p10, out ICurve2D p11, out ICurve firstConnectorCurve, out ICurve2D p13, out ICurve secondConnectorCurve, ref ue corner)
             {
-                throw new NotImplementedException();
+                return TryCreateTangentBlendCurves(p0, p1, composedFirstEdge, p3, p4, composedSecondEdge, p6, firstLiveParameter, p8, secondLiveParameter, p10, out p11, out firstConnectorCurve, out p13, out secondConnectorCurve, ref corner);
             }
 
             internal bool cyy(Face middleFace, Edge middleFirstLiveEdge, Edge firstPatchLiveEdge, ref ue context)
             {
-                throw new NotImplementedException();
+                return ReplaceWithSharedEdge(middleFace, middleFirstLiveEdge, firstPatchLiveEdge, ref context);
             }
 
             internal double dar(GeoPoint position, ref wx trimState)
             {
-                throw new NotImplementedException();
+                return DistanceToEdge(trimState.oldSection, position);
             }
 
             public Func<(Edge, RalveLin.Vertex), bool> fyi;
 
             internal void fyo(string message)
             {
-                throw new NotImplementedException();
+                Trace(message);
             }
 
             internal bool fyq(Edge provisional, Face generated, Face support, ICurve2D supportPCurve, double tolerance, out Edge exact, out string failure)
             {
-                throw new NotImplementedException();
+                return fyq(provisional, generated, support, supportPCurve, tolerance, out exact, out failure, false, null);
             }
 
             internal bool fyq(Edge edge, Face sphericalFillet, Face cylinderFace, ICurve2D cylinderPCurve, double tolerance, out Edge nativeRail, out string replacementReason, bool preservePatchBoundary, ICurve authoritativeBoundary3D)
             {
-                throw new NotImplementedException();
+                // The exact edge runs where the provisional one does, between its vertices, and lies on the support:
+                // its curve is the authoritative boundary if given, else the provisional's own curve (kept patch
+                // boundary) or the support's curve along the pcurve. It carries the support side only; the generated
+                // face takes it over by replacing the provisional edge.
+                nativeRail = null;
+                replacementReason = null;
+                if (edge?.Curve3D == null || edge.Vertex1 == null || edge.Vertex2 == null || sphericalFillet?.Surface == null || cylinderFace?.Surface == null)
+                {
+                    replacementReason = "exact edge input incomplete";
+                    return false;
+                }
+                try
+                {
+                    ICurve curve = authoritativeBoundary3D?.Clone() ?? (preservePatchBoundary || cylinderPCurve == null ? edge.Curve3D.Clone() : new SurfaceCurve(cylinderFace.Surface, cylinderPCurve.Clone()));
+                    if ((curve.StartPoint | edge.Vertex2.Position) + (curve.EndPoint | edge.Vertex1.Position) < (curve.StartPoint | edge.Vertex1.Position) + (curve.EndPoint | edge.Vertex2.Position)) curve.Reverse();
+                    double residual = Math.Max(curve.StartPoint | edge.Vertex1.Position, curve.EndPoint | edge.Vertex2.Position);
+                    for (int i = 1; i < 8; i++) residual = Math.Max(residual, edge.Curve3D.DistanceTo(curve.PointAt(i / 8.0)));
+                    if (!(residual <= tolerance))
+                    {
+                        replacementReason = "exact edge deviates from provisional residual=" + residual.ToString("G17");
+                        return false;
+                    }
+                    IxviToUnmarkConstructionOnlyRail(curve);
+                    IxviToUnmarkCalculationRail(curve);
+                    ICurve2D onSupport = cylinderPCurve?.Clone();
+                    if (onSupport == null)
+                    {
+                        onSupport = cylinderFace.Surface.GetProjectedCurve(curve, 0.0);
+                        if (onSupport == null)
+                        {
+                            replacementReason = "support pcurve construction failed";
+                            return false;
+                        }
+                        SurfaceHelper.AdjustPeriodic(cylinderFace.Surface, cylinderFace.Area.GetExtent(), onSupport);
+                    }
+                    // The pcurve is stored in the direction of the 3D curve.
+                    GeoPoint supportStart = cylinderFace.Surface.PointAt(onSupport.StartPoint);
+                    if ((supportStart | curve.EndPoint) < (supportStart | curve.StartPoint)) onSupport.Reverse();
+                    nativeRail = new Edge(cylinderFace, curve, cylinderFace, onSupport, true);
+                    nativeRail.SetVertices(edge.Vertex1, edge.Vertex2);
+                    return true;
+                }
+                catch (Exception ex)
+                {
+                    replacementReason = "exact edge construction threw " + ex.GetType().Name + ": " + ex.Message;
+                    nativeRail = null;
+                    return false;
+                }
             }
 
             internal bool fyr(Face primaryFace, Face secondaryFace, ICurve trimmed, double filletRadius, out Ellipse arc, object p5, object p6)
             {
-                throw new NotImplementedException();
+                return new RoundEdgesState().TryMakeSupportBasedSection(primaryFace, secondaryFace, trimmed, filletRadius, out arc, p5, p6);
             }
 
             internal Shell fys(Shell sourceShell, Edge edgeToRound, ICurve bestArc, double filletRadius)
@@ -188,42 +263,142 @@ namespace RalveLin
 
             internal void fzr(Edge provisional)
             {
-                throw new NotImplementedException();
+                IxviToDeleteCalculationEdge(provisional);
             }
 
             internal void fzs(ICurve curve3D, string p1)
             {
-                throw new NotImplementedException();
+                RetireConstructionRail(curve3D, p1);
             }
 
             internal bool fzu(Edge provisional, Edge boundary, IEnumerable<Face> p2, string p3)
             {
-                throw new NotImplementedException();
+                return IxviToAssertCalculationEdgeDeleted(provisional, boundary, p2, p3);
             }
 
             internal bool fzv(Face f, out ICurve type)
             {
-                throw new NotImplementedException();
+                return TryFindHelperCurve(f, out type);
             }
 
             internal bool gai(Edge sourceEdge, Vertex jointVertex, out Plane endpointPlane)
             {
-                throw new NotImplementedException();
+                // The plane in which the rounded edge meets the next selected edge at a smooth joint (fzx): fitted
+                // through the boundaries of both source faces towards their neighbours, which must be planar and
+                // perpendicular to the edge, each face meeting its neighbour tangentially at the vertex.
+                endpointPlane = Plane.XYPlane;
+                Edge next = edges.FirstOrDefault(e => e != sourceEdge && (e.Vertex1 == jointVertex || e.Vertex2 == jointVertex));
+                if (next == null || sourceEdge?.Curve3D == null || !fzx(sourceEdge, jointVertex)) return false;
+                Face[] sourceFaces = new[] { sourceEdge.PrimaryFace, sourceEdge.SecondaryFace };
+                Face[] nextFaces = new[] { next.PrimaryFace, next.SecondaryFace };
+                if (sourceFaces.Any(f => f == null || nextFaces.Contains(f))) return false;
+                GeoVector direction = sourceEdge.Curve3D.DirectionAt(sourceEdge.Vertex1 == jointVertex ? 0.0 : 1.0);
+                if (direction.IsNullVector()) return false;
+                direction.Norm();
+                List<GeoPoint> points = new List<GeoPoint>();
+                foreach (Face face in sourceFaces)
+                {
+                    Edge boundary = face.Edges.FirstOrDefault(e => (e.Vertex1 == jointVertex || e.Vertex2 == jointVertex) && (nextFaces.Contains(e.PrimaryFace) || nextFaces.Contains(e.SecondaryFace)));
+                    if (boundary?.Curve3D == null) return false;
+                    Face neighbour = boundary.PrimaryFace == face ? boundary.SecondaryFace : boundary.PrimaryFace;
+                    GeoVector normal = face.Surface.GetNormal(face.Surface.PositionOf(jointVertex.Position));
+                    GeoVector neighbourNormal = neighbour.Surface.GetNormal(neighbour.Surface.PositionOf(jointVertex.Position));
+                    if (normal.IsNullVector() || neighbourNormal.IsNullVector() || normal.Normalized * neighbourNormal.Normalized < 0.9999999) return false;
+                    for (int i = 0; i <= 8; i++) points.Add(boundary.Curve3D.PointAt(i / 8.0));
+                }
+                endpointPlane = Plane.FromPoints(points.ToArray(), out double maxDistance, out bool isLinear);
+                return !isLinear && maxDistance <= Precision.eps * 10.0 && Math.Abs(endpointPlane.Normal * direction) >= 0.999999;
             }
 
             internal bool gav(Face support, Edge source, IxviToFilletStripeData stripe, ICurve section, GeoPoint sectionStart, GeoPoint firstContact, Edge tangentRail, out IxviToFilletStripeData rebuiltStripe, out ICurve rebuiltSection, out GeoPoint rebuiltCenter, out string failure, GeoPoint? firstAnchor, GeoPoint? secondAnchor, Face terminal)
             {
-              throw new NotImplementedException();
+                return TryRebuildTruncatedStripe(support, source, stripe, section, sectionStart, firstContact, tangentRail, out rebuiltStripe, out rebuiltSection, out rebuiltCenter, out failure, firstAnchor, secondAnchor, terminal);
             }
 
             internal bool gbj(IxviToFilletStripeData firstStripe, Face p1, Face p2, Edge p3, GeoPoint p4, out Edge? composedFirstEdge, out GeoPoint firstExactLiveContact, out double firstLiveParameter, out ICurve2D liveFirstContactUv, out ICurve liveFirstContact3D, out string failureLiveFirst, ref ue corner)
             {
-                throw new NotImplementedException();
+                // The exact live contact: where the stripe's tangent rail on the support, continued beyond the stripe,
+                // reaches the live edge while staying on the stripe surface and on the opposite support. The connector
+                // is that continued rail from the stripe contact to the live contact.
+                composedFirstEdge = TangentRailForSupport(firstStripe, p1);
+                firstExactLiveContact = GeoPoint.Origin;
+                firstLiveParameter = double.NaN;
+                liveFirstContactUv = null;
+                liveFirstContact3D = null;
+                failureLiveFirst = null;
+                if (composedFirstEdge?.Curve3D == null || firstStripe.StripeFace?.Surface == null || p1?.Surface == null || p2?.Surface == null || p3?.Curve3D == null)
+                {
+                    failureLiveFirst = "stripe rail or live edge missing";
+                    return false;
+                }
+                ICurve working = composedFirstEdge.Curve3D.Clone();
+                double reach = 2.0 * (p3.Curve3D.DistanceTo(p4) + Math.Abs(radius));
+                working.Extend(reach, reach);
+                uo railScope = new uo { authoritativeWorkingRail = working, bestAuthoritativeWorkingParameter = double.NaN, liveEdge = p3, oppositeSupport = p2, stripe = firstStripe };
+                uq liveScope = new uq { bestAuthoritativeScore = double.MaxValue, liveCurve3D = p3.Curve3D, uvCandidateContact = p4 };
+                foreach (double parameter in LocalMinima(t => LiveProjectionGap(t, out _, ref railScope, ref liveScope)))
+                {
+                    LiveProjectionGap(parameter, out double liveParameter, ref railScope, ref liveScope);
+                    ConsiderAuthoritativeCandidate(parameter, liveParameter, ref corner, ref railScope, ref liveScope);
+                }
+                if (!double.IsFinite(railScope.bestAuthoritativeWorkingParameter))
+                {
+                    failureLiveFirst = "continued stripe rail does not reach the live edge";
+                    return false;
+                }
+                firstExactLiveContact = liveScope.refinedContact;
+                firstLiveParameter = liveScope.refinedLiveParameter;
+                double from = working.PositionOf(p4), to = railScope.bestAuthoritativeWorkingParameter;
+                if (!double.IsFinite(from) || Math.Abs(to - from) <= 1e-12)
+                {
+                    failureLiveFirst = "exact live contact coincides with the stripe contact";
+                    return false;
+                }
+                liveFirstContact3D = TrimmedCopy(working, Math.Min(from, to), Math.Max(from, to));
+                if (from > to) liveFirstContact3D.Reverse();
+                liveFirstContactUv = p1.Surface.GetProjectedCurve(liveFirstContact3D, 0.0);
+                if (liveFirstContactUv == null)
+                {
+                    failureLiveFirst = "exact live connector has no pcurve on the support";
+                    liveFirstContact3D = null;
+                    return false;
+                }
+                SurfaceHelper.AdjustPeriodic(p1.Surface, p1.Area.GetExtent(), liveFirstContactUv);
+                if ((p1.Surface.PointAt(liveFirstContactUv.StartPoint) | p4) > (p1.Surface.PointAt(liveFirstContactUv.EndPoint) | p4)) liveFirstContactUv.Reverse();
+                return true;
             }
 
             internal bool gbl(IxviToFilletStripeData firstStripe, Face p1, Face p2, Edge p3, GeoPoint p4, out Edge composedFirstEdge, out GeoPoint firstExactLiveContact, out double firstLiveParameter, out string failureLiveFirst, ref ue corner)
             {
-                throw new NotImplementedException();
+                // The parallel projection: the live-edge point nearest to the line through the stripe contact along
+                // the stripe's tangent rail there.
+                composedFirstEdge = TangentRailForSupport(firstStripe, p1);
+                firstExactLiveContact = GeoPoint.Origin;
+                firstLiveParameter = double.NaN;
+                failureLiveFirst = null;
+                if (composedFirstEdge?.Curve3D == null || p3?.Curve3D == null)
+                {
+                    failureLiveFirst = "stripe rail or live edge missing";
+                    return false;
+                }
+                if (!TryRailTangent(composedFirstEdge, p4, p3.Curve3D.PointAt(0.5) - p4, out GeoVector direction))
+                {
+                    failureLiveFirst = "stripe rail has no tangent at the contact";
+                    return false;
+                }
+                ICurve live = p3.Curve3D;
+                double LineDistance(double t) => ((live.PointAt(t) - p4) ^ direction).Length;
+                double best = double.NaN;
+                foreach (double parameter in LocalMinima(LineDistance))
+                    if (parameter >= 0.0 && parameter <= 1.0 && (double.IsNaN(best) || LineDistance(parameter) < LineDistance(best))) best = parameter;
+                if (double.IsNaN(best) || (live.PointAt(best) - p4) * direction <= corner.endpointTolerance)
+                {
+                    failureLiveFirst = "stripe contact does not project onto the live edge";
+                    return false;
+                }
+                firstLiveParameter = best;
+                firstExactLiveContact = live.PointAt(best);
+                return true;
             }
 
             internal bool gbm(out Face? symmetricPatch, out string? symmetricFailure, ref ue corner, ref um state)
@@ -233,117 +408,192 @@ namespace RalveLin
 
             internal bool gcz(Edge source, GeoPoint top, GeoVector selectedWallShift, out Face supportFace, out GeoPoint basePoint, ref wq scope)
             {
-                throw new NotImplementedException();
+                return TryFindCollapsedWallContact(source, top, selectedWallShift, out supportFace, out basePoint, ref scope);
             }
 
             internal GeoPoint2D ggt(GeoPoint exactAnchorContact)
             {
-                throw new NotImplementedException();
+                return TruncationScope().ggt(exactAnchorContact);
             }
 
             internal double ggu(ICurve2D oldRail1PCurve, GeoPoint2D jointStart)
             {
-                throw new NotImplementedException();
+                return TruncationScope().ggu(oldRail1PCurve, jointStart);
             }
 
             internal bool ggv(ICurve2D oldRail2PCurve, double alongValue, out GeoPoint2D rail2Uv)
             {
-                throw new NotImplementedException();
+                return TruncationScope().ggv(oldRail2PCurve, alongValue, out rail2Uv);
             }
 
             internal bool ggw(ICurve2D oldRail1PCurve, GeoPoint2D rail1Uv, out GeoPoint2D rail1Uv2, out double stored1T, out double stored1Residual)
             {
-                throw new NotImplementedException();
+                return TruncationScope().ggw(oldRail1PCurve, rail1Uv, out rail1Uv2, out stored1T, out stored1Residual);
             }
 
             internal void ggx(string p0, ICurve2D oldRail1PCurve, GeoPoint2D rail1Uv)
             {
-                throw new NotImplementedException();
+                TruncationScope().ggx(p0, oldRail1PCurve, rail1Uv);
             }
 
             internal ICurve2D ggy(ICurve2D oldRail1PCurve, GeoPoint p1, GeoPoint2D rail1Uv)
             {
-                throw new NotImplementedException();
+                return TruncationScope().ggy(oldRail1PCurve, p1, rail1Uv);
             }
 
             internal Edge ggz(GeoPoint anchorOnRail1, GeoPoint anchorOnRail2)
             {
-                throw new NotImplementedException();
+                return TruncationScope().ggz(anchorOnRail1, anchorOnRail2);
             }
 
             internal Edge ggz(GeoPoint startPoint, GeoPoint endPoint, Edge newJointSection)
             {
-                throw new NotImplementedException();
+                return TruncationScope().ggz(startPoint, endPoint, newJointSection);
             }
 
             internal Edge ggz(GeoPoint anchorOnRail1, GeoPoint anchorOnRail2, Edge newJointSection, Edge newOtherSection)
             {
-                throw new NotImplementedException();
+                return TruncationScope().ggz(anchorOnRail1, anchorOnRail2, newJointSection, newOtherSection);
             }
 
             internal Edge ggz(GeoPoint startPoint, GeoPoint endPoint, Edge newJointSection, Edge newOtherSection, Edge provisionalRail1)
             {
-                throw new NotImplementedException();
+                return TruncationScope().ggz(startPoint, endPoint, newJointSection, newOtherSection, provisionalRail1);
             }
 
             internal bool gha(Edge candidate)
             {
-                throw new NotImplementedException();
+                return TruncationScope().gha(candidate);
             }
 
             internal Edge ghb(Edge tangentRailOnSupport1, Edge provisionalRail1, Face support1, GeoPoint oldRail1Start, GeoPoint anchorOnRail1)
             {
-                throw new NotImplementedException();
+                ty scope = TruncationScope();
+                Edge exact = scope.ghb(tangentRailOnSupport1, provisionalRail1, support1, oldRail1Start, anchorOnRail1);
+                exactRailFailure = scope.exactRailFailure;
+                return exact;
             }
 
             internal bool ghc(Edge candidate)
             {
-                throw new NotImplementedException();
+                return TruncationScope().ghc(candidate);
             }
 
             internal bool IxviToAssertCalculationEdgeDeleted(Edge sectionEdge, Edge stripeEdge, IEnumerable<Face> p2, string p3)
             {
-                throw new NotImplementedException();
+                // A tracked calculation edge is deleted for good here, its registrations passing to the replacement;
+                // an untracked one only has to be gone from the audited faces.
+                if (sectionEdge != null && roundEdgesCalculationEdges.Contains(sectionEdge)) return DeleteCalculationEdge(sectionEdge, stripeEdge, p2, p3);
+                bool survived = sectionEdge != null && p2 != null && p2.Any(face => face != null && face.AllEdges.Any(edge => ReferenceEquals(edge, sectionEdge)));
+                if (survived) fyo("calculation edge survived face replacement stage=" + (p3 ?? "unknown") + " edge=" + sectionEdge.GetHashCode());
+                return !survived;
             }
 
             internal void IxviToDeleteCalculationEdge(Edge sectionEdge)
             {
-                throw new NotImplementedException();
+                // The edge is cut from every face whose loops no longer hold it, and from its vertices when no face is left.
+                if (sectionEdge == null) return;
+                foreach (Face face in new[] { sectionEdge.PrimaryFace, sectionEdge.SecondaryFace })
+                    if (face != null && !face.AllEdges.Any(edge => ReferenceEquals(edge, sectionEdge))) sectionEdge.DisconnectFromFace(face);
+                if (sectionEdge.PrimaryFace == null && sectionEdge.SecondaryFace == null) sectionEdge.DisconnectFromVertices();
             }
 
             internal void IxviToDeleteReplacedCalculationCurve(ICurve authoritativeBoundary, string p1)
             {
-                throw new NotImplementedException();
+                RetireConstructionRail(authoritativeBoundary, p1);
             }
 
             internal Edge IxviToFindCollapsedWallSectionEdge(GeoPoint startPoint, GeoPoint endPoint, ICurve sectionCurve, ref uy a, ref vu c)
             {
-                throw new NotImplementedException();
+                // The edge of the collapsed wall whose vertices lie on the two ends (within 20 corner tolerances) and
+                // whose middle lies closest to the section curve.
+                Edge best = null;
+                double bestCost = double.MaxValue;
+                foreach (Edge candidate in c.collapsedWallFace?.AllEdges ?? new Edge[0])
+                {
+                    if (candidate?.Curve3D == null || candidate.Vertex1 == null || candidate.Vertex2 == null) continue;
+                    double ends = Math.Min(Math.Max(candidate.Vertex1.Position | startPoint, candidate.Vertex2.Position | endPoint),
+                        Math.Max(candidate.Vertex1.Position | endPoint, candidate.Vertex2.Position | startPoint));
+                    if (ends > a.cornerTolerance * 20.0) continue;
+                    double cost = ends + (sectionCurve == null ? 0.0 : sectionCurve.DistanceTo(candidate.Curve3D.PointAt(0.5)));
+                    if (cost < bestCost)
+                    {
+                        bestCost = cost;
+                        best = candidate;
+                    }
+                }
+                return best;
             }
 
             internal Edge IxviToFindEdgeOnCurve(Face pointCornerFace, ICurve synchronizedSectionCurve, out bool stripeSameAsLens, out double sectionDeviation)
             {
-                throw new NotImplementedException();
+                return FindFaceEdgeAlong(pointCornerFace, synchronizedSectionCurve, out stripeSameAsLens, out sectionDeviation);
             }
 
             internal Edge IxviToFindPatchBoundaryEdge(Face patchFace, GeoPoint startPoint, GeoPoint endPoint, ref uy a)
             {
-                throw new NotImplementedException();
+                vf scope = new vf { planarPerimeterTransition = patchFace };
+                return patchFace == null ? null : FindTransitionEdge(startPoint, endPoint, ref a, ref scope);
             }
 
             internal Edge IxviToFindSetbackBoundaryEdge(Face setbackFace, GeoPoint wallStart, GeoPoint wallEnd, ref uy a)
             {
-                throw new NotImplementedException();
+                vf scope = new vf { planarPerimeterTransition = setbackFace };
+                return setbackFace == null ? null : FindTransitionEdge(wallStart, wallEnd, ref a, ref scope);
             }
 
             internal bool IxviToReplaceEdgeLikePointCorner(Edge requestedBoundary, Face patchFace, Face curvedWallSupport, ICurve2D sectionPCurve, double cornerTolerance, out Edge sharedBoundary, out string shareReason, bool p7, ICurve replacementCurve)
             {
-                throw new NotImplementedException();
+                return fyq(requestedBoundary, patchFace, curvedWallSupport, sectionPCurve, cornerTolerance, out sharedBoundary, out shareReason, p7, replacementCurve);
             }
 
             internal void gay(Edge rail)
             {
-                throw new NotImplementedException();
+                ub scope = CoonsScope();
+                gay(rail, ref scope);
+            }
+
+            /// <summary>
+            /// The parameters in [0,1] where the function has a local minimum: 64 samples, each lowest sample
+            /// refined by golden-section search between its neighbours.
+            /// </summary>
+            private static List<double> LocalMinima(Func<double, double> f)
+            {
+                const int samples = 64;
+                double[] values = new double[samples + 1];
+                for (int i = 0; i <= samples; i++) values[i] = f(i / (double)samples);
+                List<double> minima = new List<double>();
+                double ratio = (Math.Sqrt(5.0) - 1.0) / 2.0;
+                for (int i = 0; i <= samples; i++)
+                {
+                    if (!double.IsFinite(values[i]) || (i > 0 && values[i - 1] < values[i]) || (i < samples && values[i + 1] < values[i])) continue;
+                    double low = Math.Max(0, i - 1) / (double)samples, high = Math.Min(samples, i + 1) / (double)samples;
+                    for (int iteration = 0; iteration < 60; iteration++)
+                    {
+                        double first = high - ratio * (high - low), second = low + ratio * (high - low);
+                        if (f(first) <= f(second)) high = second;
+                        else low = first;
+                    }
+                    minima.Add((low + high) / 2.0);
+                }
+                return minima;
+            }
+
+            /// <summary>The scope of the exact Coons promotion (TryPromoteExactCoonsStripe) over this state's fields.</summary>
+            private ub CoonsScope()
+            {
+                return new ub { boundaryTolerance = boundaryTolerance, exactJointCurve = exactJointCurve, newFace = newFace, oldFace = oldFace };
+            }
+
+            /// <summary>The scope of the truncated stripe rebuild (TryRebuildTruncatedStripe) over this state's fields.</summary>
+            private ty TruncationScope()
+            {
+                return new ty
+                {
+                    oldJointSectionPCurve = oldJointSectionPCurve, oldFace = oldFace, newFace = newFace, newJointSection = newJointSection,
+                    provisionalRail1 = provisionalRail1, provisionalRail2 = provisionalRail2, exactRail1 = exactRail1, exactRail2 = exactRail2,
+                    tolerance = tolerance, sectionAtConstantU = sectionAtConstantU, exactRailFailure = exactRailFailure, ggs = this
+                };
             }
         }
 
@@ -351,7 +601,7 @@ namespace RalveLin
         {
             internal GeoPoint DropPL(GeoPoint position, GeoPoint location, GeoVector direction)
             {
-                throw new NotImplementedException();
+                return Geometry.DropPL(position, location, direction);
             }
         }
 
@@ -359,7 +609,7 @@ namespace RalveLin
         {
             internal bool cxm(ISurface offsetSurface1, ISurface offsetSurface2, ISurface cornerPlaneSurface, ref GeoPoint cornerPlanePoint, ref GeoPoint2D sourceFirstAxis, ref GeoPoint2D sourceSecondAxis, ref GeoPoint2D cornerPlaneUv)
             {
-                throw new NotImplementedException();
+                return TryProjectToThreeSurfaces(offsetSurface1, offsetSurface2, cornerPlaneSurface, ref cornerPlanePoint, ref sourceFirstAxis, ref sourceSecondAxis, ref cornerPlaneUv);
             }
         }
 
@@ -377,17 +627,32 @@ namespace RalveLin
 
             internal bool cnm(ICurve2D previousCurve, double nextParameter, double previousParameter, out ICurve2D trimmedPrevious)
             {
-                throw new NotImplementedException();
+                return TryTrimCurve2D(previousCurve, nextParameter, previousParameter, out trimmedPrevious);
             }
 
             internal string coe(Face key, IEnumerable<Edge> p1)
             {
-                throw new NotImplementedException();
+                return BRepOperation.coe(key, p1).ToString();
             }
 
             internal bool cog(ICurve2D existingRollingReceivingSeam, out ICurve2D rollingReceiverCurve, out double rollingResidual, Edge roundedRollingBoundary, Face receivingFace, double roundedCurveTolerance)
             {
-                throw new NotImplementedException();
+                // The receiving pcurve fits when, in one of its two directions, 17 samples on the receiving surface stay
+                // on the rounded boundary's curve; the smaller of the two largest deviations is reported.
+                rollingReceiverCurve = null;
+                rollingResidual = double.MaxValue;
+                if (existingRollingReceivingSeam == null || roundedRollingBoundary?.Curve3D == null || receivingFace?.Surface == null) return false;
+                double direct = 0.0, reverse = 0.0;
+                for (int i = 0; i <= 16; i++)
+                {
+                    GeoPoint spatial = roundedRollingBoundary.Curve3D.PointAt(i / 16.0);
+                    direct = Math.Max(direct, spatial | receivingFace.Surface.PointAt(existingRollingReceivingSeam.PointAt(i / 16.0)));
+                    reverse = Math.Max(reverse, spatial | receivingFace.Surface.PointAt(existingRollingReceivingSeam.PointAt(1.0 - i / 16.0)));
+                }
+                rollingResidual = Math.Min(direct, reverse);
+                if (!double.IsFinite(rollingResidual)) return false;
+                rollingReceiverCurve = existingRollingReceivingSeam;
+                return rollingResidual <= roundedCurveTolerance;
             }
 
             public Face committedTrimmedReplacement;
@@ -406,82 +671,93 @@ namespace RalveLin
 
             internal void gml(string p0)
             {
-                throw new NotImplementedException();
+                UnionScope().LogStage(p0);
             }
 
             internal bool gmp(Edge p0)
             {
-                throw new NotImplementedException();
+                return UnionScope().ValidRail(p0);
             }
 
             internal bool gmq(Edge key)
             {
-                throw new NotImplementedException();
+                // A live physical curved junction rail: marked physical and still a valid rail.
+                return gmw(key) && gmp(key);
             }
 
             internal bool gmr(Edge rail)
             {
-                throw new NotImplementedException();
+                // Flagged: the rail's curve carries the calculation or the construction-only mark.
+                return rail?.Curve3D != null && (IsCalculationRail(rail) || IxviToIsConstructionOnlyRail(rail.Curve3D));
             }
 
             internal void gms(Edge edge2)
             {
-                throw new NotImplementedException();
+                UnionScope().CaptureRailIfRequested(edge2);
             }
 
             internal bool gmu(Edge rail)
             {
-                throw new NotImplementedException();
+                return UnionScope().IsDeletedOrMarkedEdge(rail);
             }
 
             internal bool gmv(Edge rail)
             {
-                throw new NotImplementedException();
+                // Calculation only: flagged and not marked as a physical curved junction rail.
+                return gmr(rail) && !gmw(rail);
             }
 
             internal bool gmw(Edge rail)
             {
-                throw new NotImplementedException();
+                return rail?.Curve3D != null && IxviToIsPhysicalCurvedJunctionRail(rail.Curve3D);
             }
 
             internal bool gnc(Edge calculationRail)
             {
-                throw new NotImplementedException();
+                return !UnionScope().IsRemovedEdge(calculationRail);
             }
 
             internal void gnd(Edge edge2, string p1)
             {
-                throw new NotImplementedException();
+                // The discarded rail leaves every registration: intersections, support rail lists and tangent rail slots.
+                if (edge2 == null) return;
+                knownIntersections.Remove(edge2);
+                foreach (List<Edge> rails in curvedJunctionRailsBySupport.Values) rails?.Remove(edge2);
+                foreach (Edge[] rails in tangentRailsBySelectedEdge.Values)
+                    if (rails != null)
+                        for (int i = 0; i < rails.Length; i++)
+                            if (ReferenceEquals(rails[i], edge2)) rails[i] = null;
+                trace?.Invoke("construction rail retired stage=" + (p1 ?? "unknown") + " rail=" + edge2.GetHashCode());
             }
 
             internal Edge gni(Edge edge4)
             {
-                throw new NotImplementedException();
+                return UnionScope().CommitTrimmedCalculationEdge(edge4);
             }
 
             internal bool gnj(Edge calculationRail, Face item14, Edge item12, bool item13, IEnumerable<Face> p4, string p5)
             {
-                throw new NotImplementedException();
+                return UnionScope().CommitSelectedPhysicalEdge(calculationRail, item14, item12, item13, p4, p5);
             }
 
             internal bool gnn(Edge candidateEdge, Face item2, Face supportFace, out GeoPoint exactTangentPointValue)
             {
-                throw new NotImplementedException();
+                return new CurvedJunctionContext { endpointTolerance = endpointTolerance }.TryGetSingleTangentPoint(candidateEdge, item2, supportFace, out exactTangentPointValue);
             }
 
             internal bool gny(Vertex vertex1, Vertex vertex12)
             {
-                throw new NotImplementedException();
+                return VerticesCoincide(vertex1, vertex12);
             }
 
             internal bool gnz(List<Edge> remaining, out List<Tuple<Edge, bool>> ordered)
             {
-                throw new NotImplementedException();
+                return TryOrderRailChain(remaining, out ordered);
             }
 
             internal bool goc(Face sourceSupport, Face currentReplacement, Edge p2, out Face trimmedReplacement, IReadOnlyList<Edge> railsWhichMustRemain)
             {
-                throw new NotImplementedException();
+                return UnionScope().TrimSupportFaceByRailPatch(sourceSupport, currentReplacement, p2, out trimmedReplacement, railsWhichMustRemain);
             }
 
             internal int gqm(Vertex vertex1)
@@ -523,107 +799,107 @@ namespace RalveLin
 
             internal void gsx(string p0)
             {
-                throw new NotImplementedException();
+                SewingScope().gsx(p0);
             }
 
             internal List<Tuple<Face, Edge>> gsy()
             {
-                throw new NotImplementedException();
+                return SewingScope().gsy();
             }
 
             internal bool gtc(Edge item2, Edge item22)
             {
-                throw new NotImplementedException();
+                return SewingScope().gtc(item2, item22);
             }
 
             internal bool gtd(ICurve curve3D, ICurve curve3D2, bool p2)
             {
-                throw new NotImplementedException();
+                return SewingScope().gtd(curve3D, curve3D2, p2);
             }
 
             internal bool gte(ICurve curve3D, GeoPoint position, out double param, out GeoPoint projected)
             {
-                throw new NotImplementedException();
+                return SewingScope().gte(curve3D, position, out param, out projected);
             }
 
             internal bool gtf(Edge p0, Edge p1, bool p2)
             {
-                throw new NotImplementedException();
+                return SewingScope().gtf(p0, p1, p2);
             }
 
             internal bool gtg(Edge candidate, Edge other, out double endpointOnlyDeviation)
             {
-                throw new NotImplementedException();
+                return SewingScope().gtg(candidate, other, out endpointOnlyDeviation);
             }
 
             internal bool gth(int boundaryIndex)
             {
-                throw new NotImplementedException();
+                return SewingScope().gth(boundaryIndex);
             }
 
             internal bool gtj(Face key, IEnumerable<Edge> p1, IEnumerable<Edge> value)
             {
-                throw new NotImplementedException();
+                return SewingScope().TryRemovePlanarPointLobe(key, p1?.ToArray(), value?.ToList());
             }
 
             internal bool gtk(int boundaryIndex)
             {
-                throw new NotImplementedException();
+                return SewingScope().HasMatchingOpenEdge(boundaryIndex);
             }
 
             internal bool gtl(int currentIndex, int otherIndex)
             {
-                throw new NotImplementedException();
+                return SewingScope().EdgesTouch(open[currentIndex].Item2, open[otherIndex].Item2);
             }
 
             internal bool gtm(IEnumerable<int> ownerComponent, out List<int> pairedBoundaries, out List<bool> reversed)
             {
-                throw new NotImplementedException();
+                return SewingScope().TryOrderChain(ownerComponent?.ToList(), out pairedBoundaries, out reversed);
             }
 
             internal Face gtn(int index)
             {
-              throw new NotImplementedException();
+                return SewingScope().OwnerOf(index);
             }
 
             internal IEnumerable<GeoPoint> gto(int index)
             {
-              throw new NotImplementedException();
+                return SewingScope().EndpointsOf(index);
             }
 
             internal Face gtp(int index)
             {
-              throw new NotImplementedException();
+                return SewingScope().OpenEdgeFace(index);
             }
 
             internal IEnumerable<GeoPoint> gtr(int index)
             {
-              throw new NotImplementedException();
+                return SewingScope().OpenEdgeEndpoints(index);
             }
 
             internal bool gts(ICurve curve3D, Edge coonsEdge, Face coonsOwner, out double ownerCoonsResidual)
             {
-                throw new NotImplementedException();
+                return SewingScope().CurveMatchesBoundary(curve3D, coonsEdge, coonsOwner, out ownerCoonsResidual);
             }
 
             internal void gtt(Face sewFace, IEnumerable<Edge> p1)
             {
-                throw new NotImplementedException();
+                SewingScope().MergeLoopVertices(sewFace, p1?.ToArray());
             }
 
             internal void gtu(Face sewFace, IEnumerable<Edge> outlineEdges)
             {
-                throw new NotImplementedException();
+                SewingScope().NormalizeLoopPCurveDirections(sewFace, outlineEdges?.ToArray());
             }
 
             internal bool gtv(Face sewFace, int faceIndex, out Face[] splitFaces)
             {
-                throw new NotImplementedException();
+                return SewingScope().TrySplitCylinderFace(sewFace, faceIndex, out splitFaces);
             }
 
             internal void gty(Face sewFace)
             {
-                throw new NotImplementedException();
+                SewingScope().RepairProjectedPCurves(sewFace);
             }
 
             public List<Face> junctionFaces;
@@ -650,9 +926,31 @@ namespace RalveLin
 
             public Dictionary<Face, Face> transactionFaces;
 
+            /// <summary>The support trim scope (CompleteBRepUnion) over this state's fields.</summary>
+            private CompleteBRepUnion UnionScope()
+            {
+                return new CompleteBRepUnion
+                {
+                    allowClosedSmoothLoop = allowClosedSmoothLoop, allowCurvedCommonSupport = allowCurvedCommonSupport, allowDistributedJunctionPatches = allowDistributedJunctionPatches,
+                    allowMixedOpenSmoothChain = allowMixedOpenSmoothChain, directClosedCommonSupport = directClosedCommonSupport, endpointTolerance = endpointTolerance,
+                    localPrecision = localPrecision, trace = trace, knownIntersections = knownIntersections
+                };
+            }
+
+            /// <summary>The scope of the known closed-face sewing (gpc) over this state's fields.</summary>
+            private abc SewingScope()
+            {
+                return new abc
+                {
+                    watchedJunctionRails = watchedJunctionRails, faces = faces, faceSet = faceSet, boundarySearchBounds = boundarySearchBounds, pairTolerance = pairTolerance,
+                    preflightPoints = preflightPoints, preflightParameters = preflightParameters, open = open, gss = this
+                };
+            }
+
             internal bool gpd(Face face, Edge[] loop, double tolerance)
             {
-                throw new NotImplementedException();
+                abe scope = default;
+                return gpd(face, loop, ref scope);
             }
         }
     }

@@ -260,7 +260,12 @@ namespace RalveLin.GeoObject
         }
         public void GetObjectData(SerializationInfo info, StreamingContext context)
         {
-            throw new NotImplementedException();
+            info.AddValue("Faces", faces);
+            info.AddValue("Name", name);
+            info.AddValue("ColorDef", colorDef);
+            info.AddValue("Transparency", transparency);
+            info.AddValue("FeatureAxis", featureAxis);
+            info.AddValue("OrientedAndSeamless", orientedAndSeamless);
         }
         public void OnDeserialization(object sender)
         {
@@ -379,11 +384,176 @@ namespace RalveLin.GeoObject
         }
         public int CombineConnectedFaces(Func<Face, bool> canCombine = null)
         {
-            throw new NotImplementedException();
+            return CombineConnectedFaces(null, canCombine, Precision.eps);
         }
+        /// <summary>
+        /// Merges neighbouring faces on the same surface (with the same orientation) into one face across their
+        /// common edges; only faces accepted by <paramref name="canCombine"/> (all, if null) take part. The first
+        /// face of each group (in the order of the shell) is kept and takes over the boundary of the others.
+        /// <paramref name="mapping"/> (if given) is updated so that its values are the faces that are left.
+        /// Unless <paramref name="keepEdges"/>, consecutive edges of a merged face that continue each other
+        /// between the same two faces are joined. Returns the number of faces removed.
+        /// </summary>
         public int CombineConnectedFaces(Dictionary<Face, Face> mapping, Func<Face, bool> canCombine, double precision, bool keepEdges = false)
         {
-            throw new NotImplementedException();
+            HashSet<Face> visited = new HashSet<Face>();
+            Dictionary<Face, Face> mergedInto = new Dictionary<Face, Face>();
+            List<Face> merged = new List<Face>();
+            foreach (Face first in faces)
+            {
+                if (visited.Contains(first) || (canCombine != null && !canCombine(first)) || first.AllEdges.Any(e => e.IsSeam())) continue;
+                visited.Add(first);
+                ISurface surface = first.Surface;
+                double uvTol = Math.Max(precision, first.Domain.Size * 1e-6);
+                // each face of the group with the map of its (u,v) system into the one of the first face
+                Dictionary<Face, ModOp2D> toFirst = new Dictionary<Face, ModOp2D> { { first, ModOp2D.Identity } };
+                Queue<Face> toVisit = new Queue<Face>();
+                toVisit.Enqueue(first);
+                while (toVisit.Count > 0)
+                {
+                    Face face = toVisit.Dequeue();
+                    foreach (Edge edge in face.AllEdges)
+                    {
+                        Face other = edge.OtherFace(face);
+                        if (other == null || visited.Contains(other) || (canCombine != null && !canCombine(other)) || other.AllEdges.Any(e => e.IsSeam())) continue;
+                        if (!other.Surface.SameGeometry(other.Domain, surface, first.Domain, precision, out ModOp2D m) || !(m.Determinant > 0.0)) continue;
+                        ICurve2D onFace = edge.Curve2D(face), onOther = edge.Curve2D(other);
+                        if (onFace == null || onOther == null) continue;
+                        // the common edge must lie on itself in the (u,v) system of the first face (periodic surfaces: up to whole periods)
+                        GeoVector2D offset = toFirst[face] * onFace.StartPoint - m * onOther.EndPoint;
+                        if (surface.IsUPeriodic && surface.UPeriod > 0.0) offset.x -= Math.Round(offset.x / surface.UPeriod) * surface.UPeriod;
+                        if (surface.IsVPeriodic && surface.VPeriod > 0.0) offset.y -= Math.Round(offset.y / surface.VPeriod) * surface.VPeriod;
+                        m = ModOp2D.Translate(toFirst[face] * onFace.StartPoint - m * onOther.EndPoint - offset) * m;
+                        if (offset.Length > uvTol || ((toFirst[face] * onFace.EndPoint) | (m * onOther.StartPoint)) > uvTol) continue;
+                        visited.Add(other);
+                        toFirst[other] = m;
+                        toVisit.Enqueue(other);
+                    }
+                }
+                if (toFirst.Count < 2) continue;
+                // the edges between two faces of the group vanish, the others make the loops of the merged face
+                List<Edge> inner = new List<Edge>();
+                List<Tuple<Edge, Face, ICurve2D>> uses = new List<Tuple<Edge, Face, ICurve2D>>();
+                foreach (Face face in toFirst.Keys)
+                {
+                    foreach (Edge edge in face.AllEdges)
+                    {
+                        Face other = edge.OtherFace(face);
+                        if (other != null && toFirst.ContainsKey(other))
+                        {
+                            if (!inner.Contains(edge)) inner.Add(edge);
+                        }
+                        else uses.Add(Tuple.Create(edge, face, edge.Curve2D(face)?.GetModified(toFirst[face])));
+                    }
+                }
+                List<Edge[]> loops = new List<Edge[]>();
+                List<double> areas = new List<double>();
+                bool ok = uses.All(u => u.Item3 != null);
+                while (ok && uses.Count > 0)
+                {
+                    List<Tuple<Edge, Face, ICurve2D>> loop = new List<Tuple<Edge, Face, ICurve2D>> { uses[0] };
+                    uses.RemoveAt(0);
+                    while (true)
+                    {
+                        Tuple<Edge, Face, ICurve2D> last = loop[loop.Count - 1];
+                        Vertex end = last.Item1.EndVertex(last.Item2);
+                        Tuple<Edge, Face, ICurve2D> next = null;
+                        double best = uvTol;
+                        foreach (Tuple<Edge, Face, ICurve2D> use in uses.Concat(new[] { loop[0] }))
+                        {
+                            if (end != null && use.Item1.StartVertex(use.Item2) != end) continue;
+                            double d = last.Item3.EndPoint | use.Item3.StartPoint;
+                            if (d <= best)
+                            {
+                                best = d;
+                                next = use;
+                            }
+                        }
+                        if (next == null) ok = false;
+                        if (next == null || next == loop[0]) break;
+                        loop.Add(next);
+                        uses.Remove(next);
+                    }
+                    loops.Add(loop.Select(t => t.Item1).ToArray());
+                    areas.Add(Shapes.Border.SignedArea(loop.Select(t => t.Item3).ToArray()));
+                }
+                // one outline (counterclockwise), the others are holes
+                if (!ok || areas.Count(a => a > 0.0) != 1) continue;
+                int outer = areas.FindIndex(a => a > 0.0);
+                foreach (Edge edge in inner)
+                {
+                    edge.DisconnectFromVertices();
+                    edge.RemoveSecondaryFace();
+                    edge.RemovePrimaryFace();
+                }
+                foreach (KeyValuePair<Face, ModOp2D> item in toFirst)
+                {
+                    if (item.Key == first) continue;
+                    foreach (Edge edge in item.Key.AllEdges) edge.ReplaceFace(item.Key, first, item.Value);
+                    mergedInto[item.Key] = first;
+                }
+                first.Set(surface, loops[outer], loops.Where((l, i) => i != outer).ToArray(), first.OrientedOutward, false);
+                merged.Add(first);
+            }
+            if (mergedInto.Count == 0) return 0;
+            SetFaces(faces.Where(f => !mergedInto.ContainsKey(f)).ToArray());
+            if (!keepEdges)
+            {
+                foreach (Face face in merged)
+                {
+                    while (JoinFirstContinuingEdges(face, precision)) { }
+                }
+            }
+            RecalcEdges();
+            RecalcVertices();
+            if (mapping != null)
+            {
+                foreach (Face key in mapping.Keys.ToArray())
+                {
+                    if (mapping[key] != null && mergedInto.TryGetValue(mapping[key], out Face into)) mapping[key] = into;
+                }
+            }
+            return mergedInto.Count;
+        }
+        /// <summary>
+        /// Joins the first two consecutive edges of a loop of the face which meet at a vertex used by nobody else, lie
+        /// between the same two faces and continue each other (collinear lines, arcs of one circle).
+        /// </summary>
+        private static bool JoinFirstContinuingEdges(Face face, double precision)
+        {
+            foreach (Edge[] loop in new Edge[][] { face.OutlineEdges }.Concat(Enumerable.Range(0, face.HoleCount).Select(i => face.HoleEdges(i))))
+            {
+                for (int i = 0; i < loop.Length && loop.Length > 2; i++)
+                {
+                    Edge a = loop[i], b = loop[(i + 1) % loop.Length];
+                    Vertex v = a.EndVertex(face);
+                    Face other = a.OtherFace(face);
+                    if (a == b || a.IsSeam() || b.IsSeam() || v == null || b.StartVertex(face) != v || v.AllEdges.Length != 2 || b.OtherFace(face) != other) continue;
+                    if (other != null && other.AllEdges.Count(e => e == a || e == b) != 2) continue;
+                    ICurve ca = a.Curve3D.Clone(), cb = b.Curve3D.Clone();
+                    if (!a.Forward(face)) ca.Reverse();
+                    if (!b.Forward(face)) cb.Reverse();
+                    ICurve joined = Curves.Combine(ca, cb, precision);
+                    if (joined == null || joined is Path) continue;
+                    // a keeps its direction and takes the far vertex of b
+                    if (!a.Forward(face)) joined.Reverse();
+                    Vertex far = b.EndVertex(face);
+                    foreach (Face f in a.Faces)
+                    {
+                        ICurve2D old = a.Curve2D(f);
+                        ICurve2D c2d = f.GetProjectedCurve(joined, a.Forward(f));
+                        if (f.Surface.IsUPeriodic || f.Surface.IsVPeriodic) SurfaceHelper.AdjustPeriodicStartPoint(f.Surface, old.StartPoint, c2d);
+                        a.RemapFacePreservingCurve3D(f, f, c2d, a.Forward(f));
+                    }
+                    a.Curve3D = joined;
+                    a.ReplaceVertex(v, far);
+                    face.RemoveEdge(b, false);
+                    other?.RemoveEdge(b, false);
+                    b.DisconnectFromVertices();
+                    return true;
+                }
+            }
+            return false;
         }
         public static void ConnectFaces(Face[] faces, double precision, double maxGap = 0.0)
         {
@@ -437,9 +607,54 @@ namespace RalveLin.GeoObject
             }
             return res;
         }
+        /// <summary>
+        /// Splits the given faces (a hole, pocket or boss) off this shell: <paramref name="featureFaces"/> are the faces of
+        /// the feature, <paramref name="connection"/> new faces on the surfaces of the neighbouring faces which close each
+        /// boundary loop of the feature (oriented like the neighbouring face), <paramref name="isGap"/> is true if the feature
+        /// lies on the inner side of them (material removed). False if the boundary does not make such closed loops.
+        /// </summary>
         public bool FeatureFromFaces(IEnumerable<Face> startWith, out IEnumerable<Face> featureFaces, out List<Face> connection, out bool isGap)
         {
-            throw new NotImplementedException();
+            HashSet<Face> feature = new HashSet<Face>(startWith.Where(f => f != null && Array.IndexOf(faces, f) >= 0));
+            featureFaces = feature.ToArray();
+            connection = new List<Face>();
+            isGap = false;
+            if (feature.Count == 0 || feature.Count == faces.Length) return false;
+            // the boundary edges of the feature, grouped by the surface of the face beside them
+            List<Tuple<Face, List<ICurve>>> groups = new List<Tuple<Face, List<ICurve>>>();
+            foreach (Edge edge in feature.SelectMany(f => f.AllEdges).Distinct())
+            {
+                Face outside = feature.Contains(edge.PrimaryFace) ? edge.SecondaryFace : edge.PrimaryFace;
+                if (outside == null && (!feature.Contains(edge.PrimaryFace) || !feature.Contains(edge.SecondaryFace))) return false;
+                if (outside == null || feature.Contains(outside) || edge.Curve3D == null) continue;
+                Tuple<Face, List<ICurve>> group = groups.FirstOrDefault(g => g.Item1 == outside || g.Item1.SameSurface(outside));
+                if (group == null) groups.Add(group = Tuple.Create(outside, new List<ICurve>()));
+                group.Item2.Add(edge.Curve3D.Clone());
+            }
+            if (groups.Count == 0) return false;
+            foreach (Tuple<Face, List<ICurve>> group in groups)
+            {
+                foreach (Path loop in Path.FromSegments(group.Item2))
+                {
+                    if (!loop.IsClosed) return false;
+                    Face cap = Face.MakeFace(group.Item1.Surface.Clone(), loop.Curves);
+                    cap.OrientedOutward = group.Item1.OrientedOutward;
+                    connection.Add(cap);
+                }
+            }
+            // the feature point farthest from the first cap decides on which side of it the feature lies
+            Face first = connection[0];
+            GeoPoint2D capUv = first.Area.GetSomeInnerPoint();
+            GeoPoint capPoint = first.Surface.PointAt(capUv);
+            GeoVector normal = first.Surface.GetNormal(capUv).Normalized;
+            double side = 0.0;
+            foreach (Face face in feature)
+            {
+                double d = (face.Surface.PointAt(face.Area.GetSomeInnerPoint()) - capPoint) * normal;
+                if (Math.Abs(d) > Math.Abs(side)) side = d;
+            }
+            isGap = side < 0.0;
+            return side != 0.0;
         }
         /// <summary>
         /// The points where the line meets the faces of this shell.
@@ -468,9 +683,122 @@ namespace RalveLin.GeoObject
                 face.SetSurfaceLabelsCore(labels);
             }
         }
+        /// <summary>
+        /// Splits each face that closes round a periodic surface (it uses a seam edge on both sides) at half the period
+        /// into two faces, which share the former seam and a new edge along the split line.
+        /// </summary>
         public void SplitPeriodicFaces()
         {
-            throw new NotImplementedException();
+            bool splitAny = true;
+            while (splitAny)
+            {
+                splitAny = false;
+                foreach (Face face in faces)
+                {
+                    if (!face.AllEdges.Any(e => e.IsSeam())) continue;
+                    Face[] halves = SplitAtHalfPeriod(face);
+                    if (halves == null) continue;
+                    SetFaces(faces.Where(f => f != face).Concat(halves).ToArray());
+                    splitAny = true;
+                    break;
+                }
+            }
+        }
+        /// <summary>
+        /// The two halves of a face that closes round its periodic surface, split along u (or v) = start + period / 2;
+        /// null if the face does not go round or the split line crosses a pole.
+        /// </summary>
+        private static Face[] SplitAtHalfPeriod(Face face)
+        {
+            ISurface surface = face.Surface;
+            BoundingRect dom = face.Domain;
+            bool inU = surface.IsUPeriodic && dom.Width >= surface.UPeriod * (1.0 - 1e-6);
+            if (!inU && !(surface.IsVPeriodic && dom.Height >= surface.VPeriod * (1.0 - 1e-6))) return null;
+            double at = inU ? dom.Left + surface.UPeriod / 2.0 : dom.Bottom + surface.VPeriod / 2.0;
+            double tol = Math.Max(1e-9, dom.Size * 1e-7);
+            double Across(GeoPoint2D p) => inU ? p.x : p.y;
+            double Along(GeoPoint2D p) => inU ? p.y : p.x;
+            GeoPoint2D OnLine(double t) => inU ? new GeoPoint2D(at, t) : new GeoPoint2D(t, at);
+            Line2D line = new Line2D(OnLine((inU ? dom.Bottom : dom.Left) - dom.Size), OnLine((inU ? dom.Top : dom.Right) + dom.Size));
+            // the edges crossing the split line are split there (in this face and in their other face)
+            foreach (Edge edge in face.AllEdges.Distinct().ToArray())
+            {
+                if (edge.IsSeam()) continue;
+                ICurve2D c2d = edge.Curve2D(face);
+                SortedList<double, Vertex> splitAt = new SortedList<double, Vertex>();
+                foreach (GeoPoint2DWithParameter ip in c2d.Intersect(line))
+                {
+                    if (ip.par1 <= 1e-7 || ip.par1 >= 1.0 - 1e-7 || (c2d.PointAt(ip.par1) | c2d.StartPoint) < tol || (c2d.PointAt(ip.par1) | c2d.EndPoint) < tol) continue;
+                    if (edge.IsSingular()) return null;
+                    double pos = edge.Curve3D.PositionOf(surface.PointAt(ip.p));
+                    if (pos > 1e-7 && pos < 1.0 - 1e-7 && !splitAt.ContainsKey(pos)) splitAt.Add(pos, new Vertex(edge.Curve3D.PointAt(pos)));
+                }
+                if (splitAt.Count > 0) edge.Split(splitAt, Precision.eps);
+            }
+            // the uses of the edges (with their 2d curves) on either side of the line
+            List<Tuple<Edge, ICurve2D, bool>> low = new List<Tuple<Edge, ICurve2D, bool>>(), high = new List<Tuple<Edge, ICurve2D, bool>>();
+            List<Tuple<double, Vertex>> onLine = new List<Tuple<double, Vertex>>();
+            foreach (Edge[] loop in new Edge[][] { face.OutlineEdges }.Concat(Enumerable.Range(0, face.HoleCount).Select(i => face.HoleEdges(i))))
+            {
+                List<ICurve2D> used = new List<ICurve2D>();
+                foreach (Edge edge in loop)
+                {
+                    ICurve2D c2d = edge.Curve2D(face, used.ToArray());
+                    used.Add(c2d);
+                    Tuple<Edge, ICurve2D, bool> use = Tuple.Create(edge, c2d, edge.Forward(face, c2d));
+                    if (Across(c2d.PointAt(0.5)) < at) low.Add(use);
+                    else high.Add(use);
+                    if (Math.Abs(Across(c2d.StartPoint) - at) < tol) onLine.Add(Tuple.Create(Along(c2d.StartPoint), use.Item3 ? edge.Vertex1 : edge.Vertex2));
+                }
+            }
+            onLine.Sort((a, b) => a.Item1.CompareTo(b.Item1));
+            if (onLine.Count < 2 || onLine.Count % 2 != 0) return null;
+            // new edges along the line between the points where it enters and leaves the face
+            for (int i = 0; i + 1 < onLine.Count; i += 2)
+            {
+                Line2D up = new Line2D(OnLine(onLine[i].Item1), OnLine(onLine[i + 1].Item1));
+                Edge edge = new Edge(surface.Make3dCurve(up), onLine[i].Item2, onLine[i + 1].Item2);
+                Line2D down = (Line2D)up.Clone();
+                down.Reverse();
+                // the lower side has the line on its right (u split) or left (v split) when running counterclockwise
+                low.Add(Tuple.Create(edge, inU ? (ICurve2D)up : down, inU));
+                high.Add(Tuple.Create(edge, inU ? (ICurve2D)down : up, !inU));
+            }
+            foreach (Edge edge in face.AllEdges.Distinct())
+            {
+                edge.RemoveFace(face);
+                edge.RemoveFace(face);
+            }
+            Face[] res = new Face[2];
+            for (int side = 0; side < 2; side++)
+            {
+                List<Tuple<Edge, ICurve2D, bool>> uses = side == 0 ? low : high;
+                Face half = Face.Construct();
+                half.CopyAttributes(face);
+                half.ColorDef = face.ColorDef;
+                foreach (Tuple<Edge, ICurve2D, bool> use in uses) use.Item1.SetFace(half, use.Item2, use.Item3);
+                // chain the uses to loops in (u,v): the counterclockwise one is the outline
+                List<Edge[]> loops = new List<Edge[]>();
+                List<double> areas = new List<double>();
+                while (uses.Count > 0)
+                {
+                    List<Tuple<Edge, ICurve2D, bool>> loop = new List<Tuple<Edge, ICurve2D, bool>> { uses[0] };
+                    uses.RemoveAt(0);
+                    while (true)
+                    {
+                        Tuple<Edge, ICurve2D, bool> next = uses.OrderBy(u => u.Item2.StartPoint | loop[loop.Count - 1].Item2.EndPoint).FirstOrDefault();
+                        if (next == null || (next.Item2.StartPoint | loop[loop.Count - 1].Item2.EndPoint) > (loop[0].Item2.StartPoint | loop[loop.Count - 1].Item2.EndPoint)) break;
+                        loop.Add(next);
+                        uses.Remove(next);
+                    }
+                    loops.Add(loop.Select(t => t.Item1).ToArray());
+                    areas.Add(Shapes.Border.SignedArea(loop.Select(t => t.Item2).ToArray()));
+                }
+                int outer = areas.IndexOf(areas.Max());
+                half.Set(side == 0 ? surface : surface.Clone(), loops[outer], loops.Where((l, i) => i != outer).ToArray(), face.OrientedOutward, false);
+                res[side] = half;
+            }
+            return res;
         }
         public bool TryConnectOpenEdges()
         {
@@ -540,13 +868,46 @@ namespace RalveLin.GeoObject
             thickIntersectionEdgeAttempts = 0;
             thickIntersectionRejectedPairs = null;
         }
+        /// <summary>
+        /// Each face offset on its own by dist (along its normal); the offset faces are then connected along the offsets of
+        /// their common source edges (see <see cref="IxviToConnectRawOffsetOpenEdgesByHistory"/>). edgeMap gets for each
+        /// source edge the offset edge made from it (for an edge between two faces the one of the first face).
+        /// </summary>
         private Shell GetRawOffset(double dist, Dictionary<Edge, Edge> edgeMap)
         {
-            throw new NotImplementedException();
+            IxviToRawOffsetEdgeHistory history = new IxviToRawOffsetEdgeHistory();
+            List<Face> offsetFaces = new List<Face>();
+            foreach (Face face in faces)
+            {
+                Face offset = face.GetOffset(dist, new Dictionary<Vertex, Vertex>());
+                if (offset == null) continue;
+                Edge[] sourceEdges = face.AllEdges, offsetEdges = offset.AllEdges;
+                // GetOffset keeps the edges of the face in their order
+                for (int i = 0; i < sourceEdges.Length && sourceEdges.Length == offsetEdges.Length; i++)
+                {
+                    if (!history.BySourceEdge.TryGetValue(sourceEdges[i], out List<IxviToRawOffsetEdgeHistoryEntry> entries)) history.BySourceEdge[sourceEdges[i]] = entries = new List<IxviToRawOffsetEdgeHistoryEntry>();
+                    if (entries.Any(e => e.OffsetEdge == offsetEdges[i])) continue;
+                    entries.Add(new IxviToRawOffsetEdgeHistoryEntry { OffsetEdge = offsetEdges[i], OffsetFace = offset });
+                    if (!edgeMap.ContainsKey(sourceEdges[i])) edgeMap[sourceEdges[i]] = offsetEdges[i];
+                }
+                offsetFaces.Add(offset);
+            }
+            Shell res = MakeShell(offsetFaces.ToArray());
+            TraceRawOffsetEdgeHistory(history, "GetRawOffset", Precision.eps);
+            IxviToConnectRawOffsetOpenEdgesByHistory(history, Precision.eps);
+            res.RecalcEdges();
+            return res;
         }
         private static bool IxviToNurbsHasUniformWeights(NurbsSurface surface)
         {
-            throw new NotImplementedException();
+            double[,] weights = surface.Weights;
+            if (weights == null) return true;
+            double first = weights[0, 0];
+            foreach (double w in weights)
+            {
+                if (Math.Abs(w - first) > 1e-12 * Math.Abs(first)) return false;
+            }
+            return true;
         }
         /// <summary>
         /// The integration breaks in [low, high]: both ends and the distinct knots strictly between them, ascending.
@@ -561,25 +922,132 @@ namespace RalveLin.GeoObject
             }
             return res.ToArray();
         }
+        /// <summary>
+        /// True if every outline edge of the face runs (in uv) along one side of the bounds rectangle.
+        /// </summary>
         private static bool IxviToNurbsOutlineIsRectangle(Face face, BoundingRect bounds)
         {
-            throw new NotImplementedException();
+            double tol = Math.Max(1e-12, (bounds.Width + bounds.Height) * 1e-9);
+            foreach (Edge edge in face.OutlineEdges)
+            {
+                ICurve2D c2d = edge.Curve2D(face);
+                if (c2d == null) return false;
+                GeoPoint2D[] p = { c2d.StartPoint, c2d.PointAt(0.5), c2d.EndPoint };
+                if (!p.All(q => Math.Abs(q.x - bounds.Left) <= tol) && !p.All(q => Math.Abs(q.x - bounds.Right) <= tol)
+                    && !p.All(q => Math.Abs(q.y - bounds.Bottom) <= tol) && !p.All(q => Math.Abs(q.y - bounds.Top) <= tol)) return false;
+            }
+            return true;
         }
+        /// <summary>
+        /// The tolerance for checking a replaced shared edge between the two faces: precision, or a millionth of the size
+        /// of the larger face, if that is more.
+        /// </summary>
         private static double IxviToReplacementValidationTolerance(Face face1, Face face2, double precision)
         {
-            throw new NotImplementedException();
+            double size = 0.0;
+            foreach (Face face in new[] { face1, face2 })
+            {
+                BoundingCube ext = face == null ? BoundingCube.EmptyBoundingCube : face.GetBoundingCube();
+                if (!ext.IsEmpty) size = Math.Max(size, ext.Size);
+            }
+            return Math.Max(precision, size * 1e-6);
         }
+        /// <summary>
+        /// The volume integral P·(dU×dV)/3 over the bounds, by Gauss-Legendre with the given nodes and weights on
+        /// order × order equal cells.
+        /// </summary>
         private static double IxviToTryEvaluateRectangularEllipseRevolutionVolume(SurfaceOfRevolution revolution, BoundingRect bounds, int order, double[] nodes, double[] weights)
         {
-            throw new NotImplementedException();
+            double sum = 0.0;
+            double du = bounds.Width / order, dv = bounds.Height / order;
+            for (int cu = 0; cu < order; cu++)
+            {
+                for (int cv = 0; cv < order; cv++)
+                {
+                    double uMid = bounds.Left + (cu + 0.5) * du, vMid = bounds.Bottom + (cv + 0.5) * dv;
+                    for (int i = 0; i < nodes.Length; i++)
+                    {
+                        for (int j = 0; j < nodes.Length; j++)
+                        {
+                            revolution.DerivationAt(new GeoPoint2D(uMid + du / 2.0 * nodes[i], vMid + dv / 2.0 * nodes[j]), out GeoPoint point, out GeoVector dU, out GeoVector dV);
+                            sum += (point - GeoPoint.Origin) * (dU ^ dV) * weights[i] * weights[j] * du * dv / 12.0;
+                        }
+                    }
+                }
+            }
+            return sum;
         }
+        /// <summary>
+        /// The side face of a thickened shell between an open edge of the outer and the corresponding one of the inner
+        /// offset: planar if both edges lie in a plane, else ruled. The lines between their ends are shared with the
+        /// neighbouring side faces through connectingEdges (keyed by the two vertices).
+        /// </summary>
         private Face MakeThickConnectingFace(Edge outer, Edge inner, Dictionary<string, Edge> connectingEdges)
         {
-            throw new NotImplementedException();
+            if (outer?.Curve3D == null || inner?.Curve3D == null || outer.PrimaryFace == null || inner.PrimaryFace == null) return null;
+            // both edges are used opposite to their faces in the offsets
+            bool outerForward = !outer.Forward(outer.PrimaryFace);
+            ICurve outerCurve = outer.Curve3D.Clone();
+            if (!outerForward) outerCurve.Reverse();
+            Vertex outerStart = outerForward ? outer.Vertex1 : outer.Vertex2, outerEnd = outerForward ? outer.Vertex2 : outer.Vertex1;
+            // the inner edge runs back from the end of the outer one to its start
+            bool innerForward = (inner.Curve3D.StartPoint | outerCurve.EndPoint) + (inner.Curve3D.EndPoint | outerCurve.StartPoint)
+                <= (inner.Curve3D.EndPoint | outerCurve.EndPoint) + (inner.Curve3D.StartPoint | outerCurve.StartPoint);
+            ICurve innerCurve = inner.Curve3D.Clone();
+            if (!innerForward) innerCurve.Reverse();
+            Vertex innerStart = innerForward ? inner.Vertex1 : inner.Vertex2, innerEnd = innerForward ? inner.Vertex2 : inner.Vertex1;
+            if (outerStart == null || outerEnd == null || innerStart == null || innerEnd == null) return null;
+            Face res = Face.Construct();
+            ISurface surface;
+            ICurve2D[] c2d;
+            if (Curves.GetCommonPlane(outerCurve, innerCurve, out Plane plane))
+            {
+                surface = new PlaneSurface(plane);
+                c2d = new ICurve2D[] { surface.GetProjectedCurve(outerCurve, 0.0), null, surface.GetProjectedCurve(innerCurve, 0.0), null };
+                c2d[1] = new Line2D(c2d[0].EndPoint, c2d[2].StartPoint);
+                c2d[3] = new Line2D(c2d[2].EndPoint, c2d[0].StartPoint);
+                if (Shapes.Border.SignedArea(c2d) < 0.0)
+                {
+                    ModOp2D reverse = ((PlaneSurface)surface).ReverseOrientation();
+                    for (int i = 0; i < 4; i++) c2d[i] = c2d[i].GetModified(reverse);
+                }
+            }
+            else
+            {
+                ICurve back = innerCurve.Clone();
+                back.Reverse();
+                // v = 0 along the outer curve, v = 1 along the inner one (both from the start of the outer edge)
+                surface = new RuledSurface(outerCurve, back);
+                c2d = new ICurve2D[] { new Line2D(new GeoPoint2D(0.0, 0.0), new GeoPoint2D(1.0, 0.0)), new Line2D(new GeoPoint2D(1.0, 0.0), new GeoPoint2D(1.0, 1.0)),
+                    new Line2D(new GeoPoint2D(1.0, 1.0), new GeoPoint2D(0.0, 1.0)), new Line2D(new GeoPoint2D(0.0, 1.0), new GeoPoint2D(0.0, 0.0)) };
+            }
+            Edge Connecting(Vertex from, Vertex to, ICurve2D curve)
+            {
+                string key = Math.Min(from.GetHashCode(), to.GetHashCode()) + "/" + Math.Max(from.GetHashCode(), to.GetHashCode());
+                if (connectingEdges.TryGetValue(key, out Edge existing) && existing.SecondaryFace == null && existing.Vertex1 != null && (existing.Vertex1 == from || existing.Vertex1 == to))
+                {
+                    existing.SetSecondary(res, curve, existing.Vertex1 == from);
+                    return existing;
+                }
+                Edge edge = new Edge(res, Line.MakeLine(from.Position, to.Position), res, curve, true);
+                edge.SetVertices(from, to);
+                connectingEdges[key] = edge;
+                return edge;
+            }
+            outer.SetSecondary(res, c2d[0], outerForward);
+            inner.SetSecondary(res, c2d[2], innerForward);
+            Edge[] loop = { outer, Connecting(outerEnd, innerStart, c2d[1]), inner, Connecting(innerEnd, outerStart, c2d[3]) };
+            res.Set(surface, loop, null, false, false);
+            return res;
         }
+        /// <summary>
+        /// The planar side face at a corner opening (see <see cref="MakeThickConnectingFace"/>); null if the two edges do
+        /// not lie in a common plane.
+        /// </summary>
         private Face TryMakePlanarCornerThickRim(Edge outer, Edge inner, Dictionary<string, Edge> connectingEdges)
         {
-            throw new NotImplementedException();
+            if (outer?.Curve3D == null || inner?.Curve3D == null || !Curves.GetCommonPlane(outer.Curve3D, inner.Curve3D, out Plane _)) return null;
+            return MakeThickConnectingFace(outer, inner, connectingEdges);
         }
         private static void OrientFaces(Set<Face> ready, SortedDictionary<Edge, Face> edgeFaces)
         {
@@ -610,17 +1078,86 @@ namespace RalveLin.GeoObject
                 return null;
             }
         }
+        /// <summary>
+        /// Makes the shared edge run on the face in the direction in which the original (open) edge that it replaces runs
+        /// there; false if their ends do not match.
+        /// </summary>
         private static bool TryOrientSharedEdgeOnFace(Edge shared, Face face, Edge original, double precision, string context)
         {
-            throw new NotImplementedException();
+            if (shared?.Curve3D == null || original?.Curve3D == null || face == null || shared.Curve2D(face) == null || Array.IndexOf(original.Faces, face) < 0)
+            {
+                TraceThick(context + " rejected: shared or original edge not on the face");
+                return false;
+            }
+            ICurve a = shared.Curve3D, b = original.Curve3D;
+            bool fa = shared.Forward(face), fb = original.Forward(face);
+            GeoPoint aStart = fa ? a.StartPoint : a.EndPoint, aEnd = fa ? a.EndPoint : a.StartPoint;
+            GeoPoint bStart = fb ? b.StartPoint : b.EndPoint, bEnd = fb ? b.EndPoint : b.StartPoint;
+            // closed curves: the directions decide
+            double direction = (fa ? a.StartDirection : -a.EndDirection) * (fb ? b.StartDirection : -b.EndDirection);
+            bool closed = (aStart | aEnd) <= precision;
+            if ((aStart | bStart) <= precision && (aEnd | bEnd) <= precision && (!closed || direction > 0.0)) return true;
+            if ((aStart | bEnd) <= precision && (aEnd | bStart) <= precision && (!closed || direction < 0.0))
+            {
+                shared.Reverse(face);
+                return true;
+            }
+            TraceThick(context + " rejected: shared edge ends do not match the original edge");
+            return false;
         }
+        /// <summary>
+        /// After the shared edge went into both faces: both faces are consistent and every edge between them runs in
+        /// opposite directions on the two faces.
+        /// </summary>
         private static bool TryValidateSharedEdgeReplacement(Face face1, Face face2, double precision, string context)
         {
-            throw new NotImplementedException();
+            if (face1 == null || face2 == null)
+            {
+                TraceThick(context + " rejected: missing face");
+                return false;
+            }
+            foreach (Face face in new[] { face1, face2 })
+            {
+                if (!face.CheckTopologicalConsistency(out string failure))
+                {
+                    TraceThick(context + " rejected: " + failure);
+                    return false;
+                }
+            }
+            Edge[] shared = face1.AllEdges.Where(e => e.OtherFace(face1) == face2).ToArray();
+            if (shared.Length == 0 || shared.Any(e => e.Forward(face1) == e.Forward(face2)))
+            {
+                TraceThick(context + " rejected: no oppositely oriented shared edge");
+                return false;
+            }
+            return true;
         }
+        /// <summary>
+        /// The 2d curves of the shared edge on both faces lie on its 3d curve and start at the end of the 3d curve at which
+        /// their direction says they start.
+        /// </summary>
         private static bool TryValidateSharedEdgeSameParameter(Edge shared, Face face1, Face face2, double precision, string context)
         {
-            throw new NotImplementedException();
+            double tol = IxviToReplacementValidationTolerance(face1, face2, precision);
+            foreach (Face face in new[] { face1, face2 })
+            {
+                ICurve2D c2d = shared?.Curve2D(face);
+                if (c2d == null || shared.Curve3D == null)
+                {
+                    TraceThick(context + " rejected: missing curve on face");
+                    return false;
+                }
+                bool forward = shared.Forward(face);
+                double gap = Math.Max(face.Surface.PointAt(c2d.StartPoint) | (forward ? shared.Curve3D.StartPoint : shared.Curve3D.EndPoint),
+                    face.Surface.PointAt(c2d.EndPoint) | (forward ? shared.Curve3D.EndPoint : shared.Curve3D.StartPoint));
+                for (int i = 1; i < 8; i++) gap = Math.Max(gap, shared.Curve3D.DistanceTo(face.Surface.PointAt(c2d.PointAt(i / 8.0))));
+                if (gap > tol)
+                {
+                    TraceThick(context + " rejected: curve on face deviates by " + gap.ToString("R") + " tolerance=" + tol.ToString("R"));
+                    return false;
+                }
+            }
+            return true;
         }
             /// <summary>
         /// True if the two curves are the same within tol (same or opposite direction, given in sameDirection).
