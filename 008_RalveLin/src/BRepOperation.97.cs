@@ -298,7 +298,7 @@ namespace RalveLin
 				// This checks the commit afterwards. The new edge must be live and present in both
 				// faces, and the rail must be gone from both faces and removed.
 				if (!trimmedReplacement.AllEdges.Contains(committedEdge) || !owner.AllEdges.Contains(committedEdge) || IsDeletedOrMarkedEdge(committedEdge)
-					|| trimmedReplacement.AllEdges.Contains(junctionRail) || owner.AllEdges.Contains(junctionRail) || IsRemovedEdge(junctionRail))
+					|| trimmedReplacement.AllEdges.Contains(junctionRail) || owner.AllEdges.Contains(junctionRail) || !IsRemovedEdge(junctionRail))
 				{
 					trace?.Invoke("direct curved junction physical terminal boundary commit audit failed helper=" + junctionRail.GetHashCode());
 					return false;
