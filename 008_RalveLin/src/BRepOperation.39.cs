@@ -596,6 +596,30 @@ namespace RalveLin
             }
 
             return Fail("no top fillet candidate");
+
+            // One candidate: the cap and the side walls rebuilt with the fillet rolling toward
+            // candidateInward; its score is the area of the new cap. Each candidate works on a
+            // copy of the shell without the cap and the side walls, so the edges they leave on
+            // the remaining faces are open for the rebuilt faces and toRound stays unchanged.
+            Shell TryRoundBossConvexRidgeWallDirection(GeoVector candidateInward, out double score)
+            {
+                Dictionary<Face, Face> faceMap = new Dictionary<Face, Face>();
+                Shell remaining = toRound.Clone(new Dictionary<Edge, Edge>(), new Dictionary<Vertex, Vertex>(), faceMap);
+                foreach (Face replaced in sideFaces.Concat(new Face[] { planeFace }))
+                {
+                    faceMap[replaced].DisconnectAllEdges();
+                    remaining.RemoveFace(faceMap[replaced]);
+                }
+                PendingCapFilletContext pending = new PendingCapFilletContext
+                {
+                    toRound = remaining, planeFace = planeFace, planeSurface = planeSurface, capPlane = capPlane, path = path,
+                    sideFaces = sideFaces.ToArray(), wallDirection = wallDirection, wallHeight = wallHeight, wallEndCurves = wallEndCurves,
+                    wallEndTolerance = wallEndTolerance, radius = radius, geometryTolerance = geometryTolerance, originalCapArea = originalCapArea
+                };
+                (Shell shell, double area) candidate = TryMakeCylindricalFilletCapShell(candidateInward, ref pending);
+                score = candidate.area;
+                return candidate.shell;
+            }
         }
 
         /// <summary>

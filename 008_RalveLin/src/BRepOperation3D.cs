@@ -243,6 +243,8 @@ namespace RalveLin
                 bool tupleReversed = reversed < aligned;
                 double pairScore = tupleReversed ? reversed : aligned;
                 if (pairScore > tolerance) continue;
+                // The two halves of a circle share both endpoints; only the midpoint tells them apart.
+                if ((pathCurve.PointAt(0.5) | tuple.Item1.PointAt(0.5)) > tolerance) continue;
                 // On a near tie within Precision.eps, an aligned tuple replaces a reversed one, so
                 // no reversal is preferred.
                 if (pairScore < bestPairScore - Precision.eps || (Math.Abs(pairScore - bestPairScore) <= Precision.eps && bestReversed && !tupleReversed))

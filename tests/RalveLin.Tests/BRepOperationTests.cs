@@ -95,6 +95,24 @@ namespace RalveLin.Tests
             Assert.Single(chamferFaces.Faces);
         }
 
+        // the edges at the corner (10, 10, 10) chamfered by 2: prisms of 2 * 2 / 2 * 10 = 20, two of them overlap at the corner
+        // in d³/3, all three in d³/4
+        [Theory]
+        [InlineData(2, 1000.0 - 2 * 20.0 + 8.0 / 3.0)]
+        [InlineData(3, 1000.0 - 3 * 20.0 + 3 * 8.0 / 3.0 - 8.0 / 4.0)]
+        public void ChamferOfTheEdgesAtACornerCutsOffOverlappingPrisms(int edgeCount, double expectedVolume)
+        {
+            Solid box = Box(0, 0, 0, 10);
+            GeoPoint corner = new GeoPoint(10, 10, 10);
+            Edge[] edges = box.Edges.Where(e => (e.Vertex1.Position | corner) < 1e-9 || (e.Vertex2.Position | corner) < 1e-9)
+                .OrderBy(e => Math.Abs(e.Curve3D.StartDirection.z)).Take(edgeCount).ToArray();
+            Face top = box.Shells[0].Faces.Single(f => f.GetExtent(0.0).Zmin > 10 - 1e-6);
+            IGeoObject[] result = Make3D.MakeChamfer(top, edges, 2.0, 2.0, out Shell chamferFaces);
+            Assert.NotNull(result);
+            AssertOneClosedSolid(new[] { Solid.MakeSolid(Assert.IsType<Shell>(Assert.Single(result))) }, expectedVolume);
+            Assert.Equal(edgeCount, chamferFaces.Faces.Length);
+        }
+
         // a box of 10 whose vertical edge at (10, 10) is rounded: the profile with a rounded corner extruded
         private static Solid FilletedBox(double radius)
         {

@@ -18,6 +18,8 @@ namespace RalveLin.GeoObject
         {
             this.firstCurve = firstCurve;
             this.secondCurve = secondCurve;
+            // no used area yet: PositionOf searches the natural bounds 0..1
+            usedArea = BoundingRect.EmptyBoundingRect;
         }
 
         /// <summary>
