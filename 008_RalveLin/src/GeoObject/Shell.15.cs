@@ -654,7 +654,7 @@ namespace RalveLin.GeoObject
         /// </summary>
         private static bool EdgesUseSameEndVertices(Edge edge1, Edge edge2, double tolerance)
         {
-            if (edge1 == null || edge2 == null)
+            if (edge1?.Vertex1 == null || edge1.Vertex2 == null || edge2?.Vertex1 == null || edge2.Vertex2 == null)
             {
                 return false;
             }

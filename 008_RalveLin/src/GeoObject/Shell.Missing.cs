@@ -1107,7 +1107,8 @@ namespace RalveLin.GeoObject
         }
         /// <summary>
         /// After the shared edge went into both faces: both faces are consistent and every edge between them runs in
-        /// opposite directions on the two faces.
+        /// opposite directions on the two faces. A section that each face split at its own crossings (face-local splits)
+        /// leaves each face its own pieces on the same curves instead of a shared edge: these pieces must run opposite.
         /// </summary>
         private static bool TryValidateSharedEdgeReplacement(Face face1, Face face2, double precision, string context)
         {
@@ -1125,6 +1126,15 @@ namespace RalveLin.GeoObject
                 }
             }
             Edge[] shared = face1.AllEdges.Where(e => e.OtherFace(face1) == face2).ToArray();
+            bool? piecesOpposite = null;
+            if (shared.Length == 0)
+            {
+                foreach (Edge e in face1.AllEdges)
+                    foreach (Edge o in face2.AllEdges)
+                        if (e.Curve3D != null && o.Curve3D != null && SameEdgeGeometry(e.Curve3D, o.Curve3D, precision, out bool sameDirection))
+                            piecesOpposite = (piecesOpposite ?? true) && sameDirection != (e.Forward(face1) == o.Forward(face2));
+            }
+            if (piecesOpposite == true) return true;
             if (shared.Length == 0 || shared.Any(e => e.Forward(face1) == e.Forward(face2)))
             {
                 TraceThick(context + " rejected: no oppositely oriented shared edge");
