@@ -92,6 +92,7 @@ namespace RalveLin.Actions
                     model.Add(line);
                 }
             }
+            (CurrentMouseView ?? Frame.ActiveView)?.InvalidateAll();
         }
 
         public override bool AutoRepeat()

@@ -1,11 +1,11 @@
 namespace RalveLin.GeoObject
 {
     /// <summary>
-    /// How a surface finish symbol is placed: on the surface or with a leader.
+    /// How a surface finish symbol is placed: with a leader or on the surface (the order of the dialog's list).
     /// </summary>
     public enum SurfaceFinishPlacementMode
     {
-        Direct,
-        Leader
+        Leader,
+        Direct
     }
 }
