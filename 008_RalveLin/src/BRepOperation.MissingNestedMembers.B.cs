@@ -403,7 +403,96 @@ namespace RalveLin
 
             internal bool gbm(out Face? symmetricPatch, out string? symmetricFailure, ref ue corner, ref um state)
             {
-                throw new NotImplementedException();
+                // One Coons patch between the two stripe sections whose sides are the composite paths of gbi (first
+                // connector, live-edge piece, second connector). Each side of the unit square is cut at both live
+                // contacts, giving eight edges: the sections are made exact on the stripes and the connectors on their
+                // supports (as the split builder gbp does with three patches); the live-edge pieces stay as built.
+                symmetricPatch = null;
+                symmetricFailure = null;
+                state.bottom = cye(state.firstJointCurve, state.firstContacts[0], state.firstContacts[1]);
+                state.top = cye(state.secondJointCurve, state.secondContacts[0], state.secondContacts[1]);
+                if (state.bottom == null || state.top == null)
+                {
+                    symmetricFailure = "stripe boundary orientation failed";
+                    return false;
+                }
+                ICurve[] sides = new ICurve[2];
+                double[] firstSplits = new double[2], secondSplits = new double[2];
+                for (int i = 0; i < 2; i++)
+                {
+                    sides[i] = Path.FromSegments(new[] { state.firstConnectorCurves[i], state.middleConnectorCurves[i], state.secondConnectorCurves[i] }, true);
+                    firstSplits[i] = sides[i]?.PositionOf(state.firstLiveContacts[i]) ?? double.NaN;
+                    secondSplits[i] = sides[i]?.PositionOf(state.secondLiveContacts[i]) ?? double.NaN;
+                    if (!double.IsFinite(firstSplits[i]) || !double.IsFinite(secondSplits[i]) || firstSplits[i] <= 1.0e-8 || secondSplits[i] <= firstSplits[i] + 1.0e-8 || secondSplits[i] >= 1.0 - 1.0e-8)
+                    {
+                        symmetricFailure = "composite side split parameters are degenerate";
+                        return false;
+                    }
+                }
+                // Bottom, index-1 side at u=1, top, index-0 side at u=0, as in gbi's six-edge patch.
+                CoonsBoundarySurface surface = new CoonsBoundarySurface(state.bottom, sides[1], state.top, sides[0]);
+                GeoPoint2D[] corners = { new GeoPoint2D(0, 0), new GeoPoint2D(1, 0), new GeoPoint2D(1, firstSplits[1]), new GeoPoint2D(1, secondSplits[1]), new GeoPoint2D(1, 1), new GeoPoint2D(0, 1), new GeoPoint2D(0, secondSplits[0]), new GeoPoint2D(0, firstSplits[0]) };
+                ICurve2D[] uvBorder = new ICurve2D[8];
+                for (int i = 0; i < 8; i++) uvBorder[i] = new Line2D(corners[i], corners[(i + 1) % 8]);
+                Border border = Border.FromUnorientedList(uvBorder, true);
+                state.completedPatch = border == null ? null : Face.MakeFace(surface, new SimpleShape(border));
+                if (state.completedPatch == null || state.completedPatch.Edges.Count() != 8)
+                {
+                    symmetricFailure = "eight-boundary corner patch construction failed";
+                    return false;
+                }
+                state.completedPatch.CopyAttributes(state.firstStripe.StripeFace);
+                Edge firstSection = cyg(state.completedPatch, state.firstContacts[0], state.firstContacts[1], ref corner);
+                Edge secondSection = cyg(state.completedPatch, state.secondContacts[0], state.secondContacts[1], ref corner);
+                Edge[] firstConnectors = new Edge[2], secondConnectors = new Edge[2];
+                for (int i = 0; i < 2; i++)
+                {
+                    firstConnectors[i] = cyg(state.completedPatch, state.firstContacts[i], state.firstLiveContacts[i], ref corner);
+                    secondConnectors[i] = cyg(state.completedPatch, state.secondLiveContacts[i], state.secondContacts[i], ref corner);
+                }
+                if (firstSection == null || secondSection == null || firstConnectors.Any(edge => edge == null) || secondConnectors.Any(edge => edge == null))
+                {
+                    symmetricFailure = "eight corner boundaries could not be identified";
+                    return false;
+                }
+                state.exactFailure = null;
+                Edge[] exactFirst = new Edge[2], exactSecond = new Edge[2];
+                if (!gbr(firstSection, state.firstStripe.StripeFace, state.firstJoint.Curve2D(state.firstStripe.StripeFace), out Edge exactFirstSection, ref corner, ref state) ||
+                    !gbr(secondSection, state.secondStripe.StripeFace, state.secondJoint.Curve2D(state.secondStripe.StripeFace), out Edge exactSecondSection, ref corner, ref state) ||
+                    !gbr(firstConnectors[0], state.firstSupports[0], state.firstConnectorPCurves[0], out exactFirst[0], ref corner, ref state) ||
+                    !gbr(firstConnectors[1], state.firstSupports[1], state.firstConnectorPCurves[1], out exactFirst[1], ref corner, ref state) ||
+                    !gbr(secondConnectors[0], state.secondSupports[0], state.secondConnectorPCurves[0], out exactSecond[0], ref corner, ref state) ||
+                    !gbr(secondConnectors[1], state.secondSupports[1], state.secondConnectorPCurves[1], out exactSecond[1], ref corner, ref state))
+                {
+                    symmetricFailure = "exact corner boundary failed: " + state.exactFailure;
+                    return false;
+                }
+                // The stripes take the exact sections only now; a failed second swap undoes the first.
+                if (!cyi(state.firstStripe.StripeFace, state.firstJoint, exactFirstSection, ref corner))
+                {
+                    symmetricFailure = "first stripe section replacement failed";
+                    return false;
+                }
+                if (!cyi(state.secondStripe.StripeFace, state.secondJoint, exactSecondSection, ref corner))
+                {
+                    cyi(state.firstStripe.StripeFace, exactFirstSection, state.firstJoint, ref corner);
+                    symmetricFailure = "second stripe section replacement failed";
+                    return false;
+                }
+                cyd(state.firstStripe, state.firstJoint, exactFirstSection);
+                cyd(state.secondStripe, state.secondJoint, exactSecondSection);
+                filletStripes[corner.firstSourceEdge] = state.firstStripe;
+                filletStripes[corner.secondSourceEdge] = state.secondStripe;
+                if (rawFillets.TryGetValue(corner.firstSourceEdge, out Tuple<ICurve, Face> firstRaw)) rawFillets[corner.firstSourceEdge] = new Tuple<ICurve, Face>(firstRaw.Item1, state.firstStripe.StripeFace);
+                if (rawFillets.TryGetValue(corner.secondSourceEdge, out Tuple<ICurve, Face> secondRaw)) rawFillets[corner.secondSourceEdge] = new Tuple<ICurve, Face>(secondRaw.Item1, state.secondStripe.StripeFace);
+                for (int i = 0; i < 2; i++)
+                {
+                    tangentialIntersectionEdges[exactFirst[i]] = new Tuple<Face, Face>(state.firstSupports[i], state.completedPatch);
+                    tangentialIntersectionEdges[exactSecond[i]] = new Tuple<Face, Face>(state.secondSupports[i], state.completedPatch);
+                }
+                symmetricPatch = state.completedPatch;
+                fyo("more-three symmetric eight-edge corner committed patch=" + symmetricPatch.GetHashCode() + " edges=" + symmetricPatch.AllEdges.Length);
+                return true;
             }
 
             internal bool gcz(Edge source, GeoPoint top, GeoVector selectedWallShift, out Face supportFace, out GeoPoint basePoint, ref wq scope)
@@ -760,42 +849,52 @@ namespace RalveLin
                 return UnionScope().TrimSupportFaceByRailPatch(sourceSupport, currentReplacement, p2, out trimmedReplacement, railsWhichMustRemain);
             }
 
+            // TryOrderRailChain and TryTrimSupportByRailChain (BRepOperation.96.cs) store their chain state in these
+            // scopes; the members below work on that state.
+            private aab railChainScope;
+
+            private aac supportTrimScope;
+
             internal int gqm(Vertex vertex1)
             {
-                throw new NotImplementedException();
+                return railChainScope.gqm(vertex1);
             }
 
             internal bool gqt(GeoPoint2D startPoint, GeoPoint position, out double sideMultiplier, out double gap)
             {
-                throw new NotImplementedException();
+                return supportTrimScope.gqt(startPoint, position, out sideMultiplier, out gap);
             }
 
             internal void gqu(string p0, GeoPoint position)
             {
-                throw new NotImplementedException();
+                supportTrimScope.gqu(p0, position);
             }
 
             internal void gqv(bool p0, out Edge edge2, out List<Edge> consumedChainRails)
             {
-                throw new NotImplementedException();
+                supportTrimScope.gqv(p0, out edge2, out consumedChainRails);
             }
 
-            internal object gqw(double sideMultiplier, double sideMultiplier2)
+            internal List<ICurve2D> gqw(double sideMultiplier, double sideMultiplier2)
             {
-                throw new NotImplementedException();
+                return supportTrimScope.gqw(sideMultiplier, sideMultiplier2);
             }
 
             internal Face gqx(Edge item2)
             {
-                throw new NotImplementedException();
+                return supportTrimScope.gqx(item2);
             }
 
-            internal Face gqy(object p0)
+            internal Face gqy(List<ICurve2D> p0)
             {
-                throw new NotImplementedException();
+                return supportTrimScope.gqy(p0);
             }
 
-            public Func<(Edge, Edge, Edge, bool, Face), bool> gqz;
+            internal bool gqz((Edge, Edge, Edge, bool, Face) replacement)
+            {
+                supportTrimScope.committedTrimmedReplacement = committedTrimmedReplacement;
+                return supportTrimScope.gqz(replacement);
+            }
 
             internal void gsx(string p0)
             {
