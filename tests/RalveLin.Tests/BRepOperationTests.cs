@@ -113,6 +113,19 @@ namespace RalveLin.Tests
             Assert.Equal(edgeCount, chamferFaces.Faces.Length);
         }
 
+        // the top rim of a cylinder (radius 3, height 10) rounded with radius 1: the section r² - πr²/4 outside the arc
+        // swept about the axis at the distance of its centroid (Pappus)
+        [Fact]
+        public void FilletOfACylinderRimRemovesTheRingOutsideTheTorus()
+        {
+            Solid cylinder = Make3D.MakeCylinder(GeoPoint.Origin, 3.0 * GeoVector.XAxis, 10.0 * GeoVector.ZAxis);
+            Edge[] rim = cylinder.Shells[0].Edges.Where(e => e.Curve3D is Ellipse && e.Curve3D.StartPoint.z > 9).ToArray();
+            Shell rounded = Make3D.MakeFillet(rim, 1.0, out Shell filletFaces);
+            Assert.NotNull(rounded);
+            double r = 1.0, section = r * r - Math.PI * r * r / 4.0, centroid = 3.0 - r + r / 6.0 / (1.0 - Math.PI / 4.0);
+            AssertOneClosedSolid(new[] { Solid.MakeSolid(rounded) }, Math.PI * 9.0 * 10.0 - section * 2.0 * Math.PI * centroid);
+        }
+
         // a box of 10 whose vertical edge at (10, 10) is rounded: the profile with a rounded corner extruded
         private static Solid FilletedBox(double radius)
         {
@@ -276,7 +289,7 @@ namespace RalveLin.Tests
 
         // the two top edges at the corner (10, 10, 10) rounded, the vertical edge there stays sharp: the two quarter
         // cylinders of length 10 meet in a mitre, where the corner cube of side r is cut only once
-        [Fact(Skip = "Open: RoundEdges (BRepOperation.MissingMembers.B.cs) rounds the second edge on the result of the first and no longer finds it; it must try TryRoundQuadrilateralPrismFaceEdgesLocally for 2-4 edges of one face, which still reaches TrySetExactBoundaryPCurves (NotImplementedException)")]
+        [Fact]
         public void FilletOfTwoEdgesAtACornerMeetsInAMitre()
         {
             Solid box = Box(0, 0, 0, 10);
@@ -288,6 +301,18 @@ namespace RalveLin.Tests
             // in the corner cube (u, v, w in [0, r]) the part outside both cylinders is removed twice: integral of (r - sqrt(r² - w²))²
             double r = 2.0, edgeCut = (r * r - Math.PI * r * r / 4.0) * 10.0, twice = 2.0 * r * r * r - r * r * r / 3.0 - Math.PI * r * r * r / 2.0;
             Assert.Equal(1000.0 - 2 * edgeCut + twice, rounded.Volume(1e-6), 3);
+        }
+
+        // two opposite edges of the top face are no mitred pair: they are rounded one after the other, each along its full length
+        [Fact]
+        public void FilletOfTwoOppositeEdgesRoundsEachAlongItsLength()
+        {
+            Solid box = Box(0, 0, 0, 10);
+            Edge[] edges = box.Edges.Where(e => (e.Curve3D.PointAt(0.5) | new GeoPoint(5, 0, 10)) < 1e-9 || (e.Curve3D.PointAt(0.5) | new GeoPoint(5, 10, 10)) < 1e-9).ToArray();
+            Shell rounded = Make3D.MakeFillet(edges, 2.0, out Shell filletFaces);
+            Assert.NotNull(rounded);
+            Assert.Empty(rounded.OpenEdges);
+            Assert.Equal(1000.0 - 2 * (4.0 - Math.PI) * 10.0, rounded.Volume(1e-6), 3);
         }
     }
 }
