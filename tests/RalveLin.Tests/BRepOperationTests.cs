@@ -314,5 +314,15 @@ namespace RalveLin.Tests
             Assert.Empty(rounded.OpenEdges);
             Assert.Equal(1000.0 - 2 * (4.0 - Math.PI) * 10.0, rounded.Volume(1e-6), 3);
         }
+
+        // the tangent points of both fillets would pass each other on the top face
+        [Fact]
+        public void FilletRadiusThatConsumesTheFaceGivesNoResult()
+        {
+            Solid box = Box(0, 0, 0, 10);
+            GeoPoint corner = new GeoPoint(10, 10, 10);
+            Edge[] edges = box.Edges.Where(e => ((e.Vertex1.Position | corner) < 1e-9 || (e.Vertex2.Position | corner) < 1e-9) && Math.Abs(e.Curve3D.StartDirection.z) < 0.5).ToArray();
+            Assert.Null(Make3D.MakeFillet(edges, 11.0, out Shell filletFaces));
+        }
     }
 }
