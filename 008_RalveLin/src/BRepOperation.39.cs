@@ -919,7 +919,7 @@ namespace RalveLin
 
                 if (!ReferenceEquals(face, planeFace) && !isBoreWall)
                 {
-                    newFaces.Add(face);
+                    newFaces.Add((Face)face.Clone());
                 }
             }
 

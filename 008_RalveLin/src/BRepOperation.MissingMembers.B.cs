@@ -647,7 +647,21 @@ namespace RalveLin
 
         internal static int PathCurveFilletIntervalCountForIxviTo(ICurve curve, ref GeoVector bossDirection, ref GeoVector floorNormal, double radius, double orientationSign)
         {
-            throw new NotImplementedException();
+            // the number of section arcs along the curve: the two end sections of a straight curve, one more
+            // section for every π/32 the tangent turns on a curved one (at most 65); both directions stay unit vectors
+            bossDirection.Norm();
+            floorNormal.Norm();
+            if (curve is Line) return 2;
+            double turning = 0.0;
+            GeoVector previous = curve.DirectionAt(0.0);
+            for (int i = 1; i <= 64; i++)
+            {
+                GeoVector next = curve.DirectionAt(i / 64.0);
+                if (!previous.IsNullVector() && !next.IsNullVector())
+                    turning += Math.Acos(Math.Max(-1.0, Math.Min(1.0, previous.Normalized * next.Normalized)));
+                previous = next;
+            }
+            return Math.Max(2, Math.Min(65, (int)Math.Ceiling(turning / (Math.PI / 32.0)) + 1));
         }
 
         internal static double PCurveEndpointError(Face filletFace, ICurve2D filletPCurve, Edge provisionalEdge)
@@ -1739,6 +1753,43 @@ namespace RalveLin
             {
                 Shell boss = TryRoundBossConvexExtrudedEdgeChain(toRound, edges, radius);
                 if (boss != null) return boss;
+            }
+            // a closed circle where a cylinder boss stands on a plane: the fillet adds the ring at the root
+            if (edges.Length >= 2)
+            {
+                Shell root = TryRoundBossConcaveCircularEdgeChain(toRound, edges, radius);
+                if (root != null) return root;
+            }
+            // one concave edge between two planes: the fillet adds material
+            if (edges.Length == 1)
+            {
+                Shell concave = new RoundEdgesState { toRound = toRound, edges = edges, radius = radius }.IxviToTryRoundSingleConcavePlanePlaneEdge();
+                if (concave != null) return concave;
+            }
+            // edges apart from each other that make loops (both rims of a cylinder): loop after loop, each on the result of the previous one
+            List<List<Edge>> loops = new List<List<Edge>>();
+            foreach (Edge edge in edges)
+            {
+                List<List<Edge>> touching = loops.Where(loop => loop.Any(e => e.Vertex1 == edge.Vertex1 || e.Vertex1 == edge.Vertex2 || e.Vertex2 == edge.Vertex1 || e.Vertex2 == edge.Vertex2)).ToList();
+                List<Edge> joined = new List<Edge> { edge };
+                foreach (List<Edge> loop in touching)
+                {
+                    joined.AddRange(loop);
+                    loops.Remove(loop);
+                }
+                loops.Add(joined);
+            }
+            if (loops.Count > 1 && loops.Count < edges.Length)
+            {
+                Shell result = toRound;
+                foreach (List<Edge> loop in loops)
+                {
+                    Edge[] found = loop.Select(selected => result.Edges.FirstOrDefault(e => e.Curve3D != null && selected.Curve3D != null && SameCurveSegment(e.Curve3D, selected.Curve3D, Math.Max(Precision.eps * 1000.0, radius * 1e-6)))).ToArray();
+                    if (found.Contains(null)) return null;
+                    result = RoundEdges(result, found, radius);
+                    if (result == null) return null;
+                }
+                return result;
             }
             // the edges are rounded one after the other, each on the result of the previous one
             Shell current = toRound;

@@ -324,5 +324,45 @@ namespace RalveLin.Tests
             Edge[] edges = box.Edges.Where(e => ((e.Vertex1.Position | corner) < 1e-9 || (e.Vertex2.Position | corner) < 1e-9) && Math.Abs(e.Curve3D.StartDirection.z) < 0.5).ToArray();
             Assert.Null(Make3D.MakeFillet(edges, 11.0, out Shell filletFaces));
         }
+
+        // the inner edge of an L (a 10 x 10 square without its 5 x 5 quarter, extruded 10) rounded with radius 1: the corner
+        // square r² outside the quarter circle is added along the edge
+        [Fact]
+        public void FilletOfTheInnerEdgeOfAnLAddsTheCornerOutsideTheArc()
+        {
+            Path profile = Path.FromSegments(new ICurve[] { Line.TwoPoints(new GeoPoint(0, 0, 0), new GeoPoint(10, 0, 0)), Line.TwoPoints(new GeoPoint(10, 0, 0), new GeoPoint(10, 5, 0)),
+                Line.TwoPoints(new GeoPoint(10, 5, 0), new GeoPoint(5, 5, 0)), Line.TwoPoints(new GeoPoint(5, 5, 0), new GeoPoint(5, 10, 0)),
+                Line.TwoPoints(new GeoPoint(5, 10, 0), new GeoPoint(0, 10, 0)), Line.TwoPoints(new GeoPoint(0, 10, 0), new GeoPoint(0, 0, 0)) }, false);
+            Solid block = Make3D.MakePrism(Make3D.MakeFace(profile, null), 10.0 * GeoVector.ZAxis);
+            Edge inner = block.Edges.Single(e => (e.Curve3D.PointAt(0.5) | new GeoPoint(5, 5, 5)) < 1e-9);
+            Shell rounded = Make3D.MakeFillet(new[] { inner }, 1.0, out Shell filletFaces);
+            Assert.NotNull(rounded);
+            AssertOneClosedSolid(new[] { Solid.MakeSolid(rounded) }, 750.0 + (1.0 - Math.PI / 4.0) * 10.0);
+        }
+
+        // a cylinder boss (radius 2) standing 5 high on the box, its root rounded with radius 1: the section r² - πr²/4
+        // outside the arc is added round the boss at the distance of its centroid (Pappus)
+        [Fact]
+        public void FilletAtTheRootOfACylinderBossAddsTheRingOutsideTheTorus()
+        {
+            Solid bossed = Solid.Unite(Box(0, 0, 0, 10), Make3D.MakeCylinder(new GeoPoint(5, 5, 5), 2.0 * GeoVector.XAxis, 10.0 * GeoVector.ZAxis));
+            Edge[] root = bossed.Shells[0].Edges.Where(e => e.Curve3D is Ellipse && Math.Abs(e.Curve3D.PointAt(0.5).z - 10.0) < 1e-9).ToArray();
+            Shell rounded = Make3D.MakeFillet(root, 1.0, out Shell filletFaces);
+            Assert.NotNull(rounded);
+            double r = 1.0, section = r * r - Math.PI * r * r / 4.0, centroid = 2.0 + r - r / 6.0 / (1.0 - Math.PI / 4.0);
+            AssertOneClosedSolid(new[] { Solid.MakeSolid(rounded) }, 1000.0 + Math.PI * 4.0 * 5.0 + section * 2.0 * Math.PI * centroid);
+        }
+
+        // both rims of a cylinder (radius 3, height 10) rounded with radius 1 at once: two rings of section r² - πr²/4 go
+        [Fact]
+        public void FilletOfBothRimsOfACylinderRemovesTwoRings()
+        {
+            Solid cylinder = Make3D.MakeCylinder(GeoPoint.Origin, 3.0 * GeoVector.XAxis, 10.0 * GeoVector.ZAxis);
+            Edge[] rims = cylinder.Shells[0].Edges.Where(e => e.Curve3D is Ellipse).ToArray();
+            Shell rounded = Make3D.MakeFillet(rims, 1.0, out Shell filletFaces);
+            Assert.NotNull(rounded);
+            double r = 1.0, section = r * r - Math.PI * r * r / 4.0, centroid = 3.0 - r + r / 6.0 / (1.0 - Math.PI / 4.0);
+            AssertOneClosedSolid(new[] { Solid.MakeSolid(rounded) }, Math.PI * 9.0 * 10.0 - 2.0 * section * 2.0 * Math.PI * centroid);
+        }
     }
 }
