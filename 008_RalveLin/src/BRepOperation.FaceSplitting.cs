@@ -396,7 +396,7 @@ namespace RalveLin
                 }
                 Shell shell = Shell.MakeShell(component.ToArray());
                 if (IxviToTraceBRepOperationEnabled) IxviToTraceBRepOperation("sewn shell faces=" + component.Count + " open edges=" + shell.OpenEdges.Length);
-                if (allowOpenEdges || (operandContract & OperandContract.Shell1MayBeOpenAuxiliary) != 0 || shell.OpenEdges.Length == 0) res.Add(shell);
+                if (allowOpenEdges || (operandContract & OperandContract.Shell1MayBeOpenAuxiliary) != 0 || !shell.HasOpenEdgesExceptPoles()) res.Add(shell);
             }
             return res.ToArray();
         }

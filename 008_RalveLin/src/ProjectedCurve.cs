@@ -52,6 +52,8 @@ namespace RalveLin
         public override GeoPoint2D PointAt(double position)
         {
             GeoPoint2D uv = surface.PositionOf(curve3D.PointAt(Position3D(position)));
+            // at a pole u is undefined: the u of the curve just beside it
+            foreach (double v in surface.GetVSingularities()) if (Math.Abs(uv.y - v) < 1e-6) uv.x = surface.PositionOf(curve3D.PointAt(Position3D(position < 0.5 ? position + 1e-3 : position - 1e-3))).x;
             if (!domain.IsEmpty()) SurfaceHelper.AdjustPeriodic(surface, domain, ref uv);
             return uvModification.HasValue ? uvModification.Value * uv : uv;
         }

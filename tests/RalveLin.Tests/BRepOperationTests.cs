@@ -53,6 +53,21 @@ namespace RalveLin.Tests
             AssertOneClosedSolid(Boolean(Box(0, 0, 0, 10), cylinder, operation), expectedVolume);
         }
 
+        // a sphere (radius 4) about the box's corner: its seam lies in a box face, its south pole on a box edge;
+        // an eighth of it is inside the box. The sphere's poles are the only open edges.
+        [Theory]
+        [InlineData("union", 1000.0 + 7.0 / 8.0 * 4.0 / 3.0 * Math.PI * 64.0)]
+        [InlineData("difference", 1000.0 - Math.PI * 64.0 / 6.0)]
+        [InlineData("intersection", Math.PI * 64.0 / 6.0)]
+        public void BooleanOfBoxAndSphereAboutItsCornerCutsAnOctant(string operation, double expectedVolume)
+        {
+            Solid[] result = Boolean(Box(0, 0, 0, 10), Make3D.MakeSphere(new GeoPoint(10, 10, 10), 4.0), operation);
+            Assert.Single(Assert.Single(result).Shells);
+            Assert.Empty(result[0].Shells[0].OpenEdgesExceptPoles);
+            Assert.True(BRepDiagnostics.ValidateSolidStrict(result[0], 1e-6, out string reason), reason);
+            Assert.Equal(expectedVolume, result[0].Volume(1e-6), 3);
+        }
+
         // the faces in contact cancel, the faces on common planes are joined: one box 20 x 10 x 10
         [Fact]
         public void UnionOfBoxesTouchingAlongAFaceIsOneBox()

@@ -1724,11 +1724,13 @@ namespace RalveLin.GeoObject
         /// </summary>
         public override bool HitTest(ref BoundingCube cube, double precision)
         {
-            TryAssureTriangles(precision);
+            // triangles within a thousandth of the face's size, the cube widened by their deviation (an octree's tiny precision would split a curved face into millions)
+            TryAssureTriangles(Math.Max(precision, GetBoundingCube().Size * 1e-3));
             BoundingCube c = cube;
-            GeoPoint[] corners = c.Points;
             lock (lockTriangulationData)
             {
+                c.Expand(trianglePrecision);
+                GeoPoint[] corners = c.Points;
                 if (!HasDrawableTriangulationNoLock() || !triangleExtent.IsEmpty && BoundingCube.Disjoint(triangleExtent, c)) return false;
                 for (int i = 0; i + 2 < triangleIndex.Length; i += 3)
                 {

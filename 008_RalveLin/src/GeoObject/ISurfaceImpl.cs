@@ -130,7 +130,7 @@ namespace RalveLin.GeoObject
         /// </summary>
         private void SearchArea(out double umin, out double umax, out double vmin, out double vmax)
         {
-            if (!usedArea.IsEmpty() && !usedArea.IsInfinite && !usedArea.IsInvalid())
+            if (!usedArea.IsEmpty() && !usedArea.IsInfinite && !usedArea.IsInvalid() && usedArea.Width + usedArea.Height > 0.0) // none set: a zero rect
             {
                 umin = usedArea.Left; umax = usedArea.Right; vmin = usedArea.Bottom; vmax = usedArea.Top;
                 return;

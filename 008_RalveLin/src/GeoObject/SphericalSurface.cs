@@ -105,6 +105,7 @@ namespace RalveLin.GeoObject
             vmin = -Math.PI / 2.0;
             vmax = Math.PI / 2.0;
         }
+        public override double[] GetVSingularities() => new double[] { -Math.PI / 2.0, Math.PI / 2.0 };
         public override bool IsUPeriodic => true;
         public override bool IsVPeriodic => false;
         public override double UPeriod => 2.0 * Math.PI;
