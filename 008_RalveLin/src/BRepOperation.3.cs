@@ -1150,6 +1150,14 @@ namespace RalveLin
                 foreach (Edge cut in curvedJunctionRailsConsumedByStripeOnSupport)
                     if (!TrySplitSharedCurveAtSplitterEndpoints(cut, out _))
                         return Fail("rolling stripe tangent edge split failed");
+
+                bool TrySplitSharedCurveAtSplitterEndpoints(Edge physicalRail, out GeoObject.Face splitStripe)
+                {
+                    zm scope = AssemblyScope();
+                    scope.assembledFaces = assembledFaces;
+                    aas splitScope = new aas { rollingStripeFaces = rollingStripeFaces.ToList(), containingRailTolerance = containingRailTolerance };
+                    return scope.gos(physicalRail, out splitStripe, ref splitScope);
+                }
             }
             if (curvedJunctionRailsBySupport.Count > 0)
             {
@@ -1218,6 +1226,12 @@ namespace RalveLin
                             stripeFace = item.Value.Item2;
                             stripeBestParameter0 = candidateParameter0;
                             stripeBestParameter1 = candidateParameter1;
+                        }
+
+                        bool TryFindExactRailParameterOnSupport(Edge junctionRail, out double parameter, out double residual)
+                        {
+                            aax stripeRailScope = new aax { item = item };
+                            return AssemblyScope().gox(junctionRail, out parameter, out residual, ref stripeRailScope);
                         }
                     }
                     if (stripeRail == null || stripeFace == null)
@@ -1800,6 +1814,22 @@ namespace RalveLin
                         " parameters=" + orderedParameters[0].ToString("G17") + "/" + orderedParameters[1].ToString("G17") +
                         " support=" + junctionBoundaries[0] + "->" + junctionBoundaries[1] +
                         " common=" + commonBoundaries[0] + "->" + commonBoundaries[1]);
+
+                    // The edge of the rebuilt stripe that runs along the section, where the
+                    // junction patch meets the stripe; null when no stripe edge has its ends.
+                    Edge RebuildJunctionSectionOnSharedSurface(GeoObject.ICurve section)
+                    {
+                        Edge shared = null;
+                        double sharedError = endpointTolerance * 20.0;
+                        foreach (Edge edge in trimmedStripe.AllEdges)
+                        {
+                            double error = BoundaryEndpointError(edge?.Curve3D, section.StartPoint, section.EndPoint);
+                            if (error > sharedError) continue;
+                            shared = edge;
+                            sharedError = error;
+                        }
+                        return shared;
+                    }
                 }
             }
             // Calculation-only junction patches are retired before the final provenance step; a
@@ -1976,6 +2006,27 @@ namespace RalveLin
                         " final=" + finalStripeFace.GetHashCode() +
                         " error=" + finalCurveError.ToString("G17") + " residual=" +
                         exactFinalResidual.ToString("G17"));
+
+                    // The pcurve on the final stripe is turned to run with the exact curve and
+                    // measured against it; it is usable when its ends and samples lie within
+                    // exactFinalTolerance.
+                    bool TryAlignOwnedCollapsedPCurve(ICurve2D pcurve)
+                    {
+                        if (pcurve == null) return false;
+                        GeoPoint start = finalStripeFace.Surface.PointAt(pcurve.StartPoint);
+                        GeoPoint end = finalStripeFace.Surface.PointAt(pcurve.EndPoint);
+                        double forwardError = Math.Max(start | exactFinalCurve.StartPoint, end | exactFinalCurve.EndPoint);
+                        double reversedError = Math.Max(start | exactFinalCurve.EndPoint, end | exactFinalCurve.StartPoint);
+                        exactFinalForward = forwardError <= reversedError;
+                        if (!exactFinalForward) pcurve.Reverse();
+                        exactFinalEndpointResidual = Math.Min(forwardError, reversedError);
+                        exactFinalResidual = 0.0;
+                        for (int sample = 0; sample <= 16; sample++)
+                            exactFinalResidual = Math.Max(exactFinalResidual, exactFinalCurve.DistanceTo(
+                                finalStripeFace.Surface.PointAt(pcurve.PointAt(sample / 16.0))));
+                        return exactFinalEndpointResidual <= exactFinalTolerance &&
+                            exactFinalResidual <= exactFinalTolerance;
+                    }
                 }
             }
 
@@ -2387,6 +2438,159 @@ namespace RalveLin
                 double forwardError = (curve.StartPoint | start) + (curve.EndPoint | end);
                 double reversedError = (curve.StartPoint | end) + (curve.EndPoint | start);
                 if (reversedError < forwardError) curve.Reverse();
+            }
+
+            // The strip of the support between the selected edge and its tangent rail (or the
+            // degenerate tangent point) becomes a cut of the support.
+            bool CutFaceAlongFilletSeam(Edge selected, GeoObject.Face support, Edge rail, bool degenerateTangent, GeoPoint tangentPoint)
+            {
+                return UnionScope().TryBuildCutForSurfaceFace(selected, support, rail, degenerateTangent, tangentPoint);
+            }
+
+            void RegisterCurvedJunctionSupportRails()
+            {
+                JunctionRailScope().RefreshCurvedJunctionRails();
+            }
+
+            // A support carries a selected rail when the selected edge has a tangent rail bound to it.
+            bool SupportNeedsDirectJunctionReplacement(Edge selected, GeoObject.Face support)
+            {
+                return AssemblyScope().gnq(selected, support) != null;
+            }
+
+            bool TryReplaceRollingChainSupportWithExactBoundary(GeoObject.Face support, out GeoObject.Face replacementFace)
+            {
+                return AssemblyScope().gnr(support, out replacementFace);
+            }
+
+            bool TryReplaceDirectCurvedJunctionSupport(GeoObject.Face support, out GeoObject.Face replacementFace)
+            {
+                return AssemblyScope().gnp(support, out replacementFace);
+            }
+
+            bool ReplaceCoveredFaceWithJunction(GeoObject.Face sourceFace, GeoObject.Face working, IReadOnlyList<Edge> chain, out GeoObject.Face updated, IReadOnlyList<Edge> railsWhichMustRemain)
+            {
+                return AssemblyScope().TryTrimSupportByRailChain(sourceFace, working, chain, out updated, railsWhichMustRemain);
+            }
+
+            bool ReplacePlanarEndpointBoundary(GeoObject.Face endFace, GeoPoint corner, GeoObject.ICurve section, out GeoObject.Face cutFace, bool exactNurbsCap)
+            {
+                return AssemblyScope().gol(endFace, corner, section, out cutFace, exactNurbsCap);
+            }
+
+            void RetirePublicWatermarkOnlyEdgeTransaction(string stage)
+            {
+                RailLifecycleScope().RemoveConstructionOnlyRails(stage);
+            }
+
+            // Curves replaced on the way may have lost their marks: every rail that was ever
+            // construction-only carries the construction-only mark again.
+            void ReapplyEveryConstructionOnlyRailWatermark(string stage)
+            {
+                FilletAssemblyScope scope = RailLifecycleScope();
+                Edge[] rails = everConstructionOnlyRails.ToArray();
+                foreach (Edge rail in rails) scope.MarkConstructionOnlyRail(rail);
+                trace?.Invoke("construction-only rail marks reapplied stage=" + stage + " count=" + rails.Length);
+            }
+
+            bool TryDeleteCalculationRail(Edge calculationRail, Edge physicalReplacement, IEnumerable<GeoObject.Face> facesToAudit, string stage)
+            {
+                return CalculationJunctionScope().TryConsumeCalculationRailNoGeometryEffect(calculationRail, physicalReplacement, facesToAudit, stage);
+            }
+
+            bool ShouldRetireEntirePatchForFinalProvenance(GeoObject.Face patch)
+            {
+                return AssemblyScope().goz(patch);
+            }
+
+            bool RetireConstructionOnlyEntityForOutput(GeoObject.Face patch, string stage)
+            {
+                return CalculationJunctionScope().TryRetireCalculationOnlyJunctionFace(patch, stage);
+            }
+
+            // A calculation rail gives its place in the final faces to the existing physical
+            // boundary along it; a rail of truncated lineage that carries no calculation mark is
+            // its own physical boundary.
+            bool TryReplaceCalculationRailAndPromote(Edge rail, IEnumerable<GeoObject.Face> finalFaces, string stage, out Edge physicalReplacement)
+            {
+                physicalReplacement = null;
+                if (rail?.Curve3D == null) return false;
+                if (IsCalculationRail(rail))
+                    return new CalculationRailResolver { endpointTolerance = endpointTolerance, trace = trace }
+                        .TryReplaceCalculationRail(rail, finalFaces, stage, out physicalReplacement);
+                physicalReplacement = rail;
+                return true;
+            }
+
+            // The scopes of the assembly's helpers over the state of this method.
+            zm AssemblyScope()
+            {
+                return new zm
+                {
+                    allowClosedSmoothLoop = allowClosedSmoothLoop, allowCurvedCommonSupport = allowCurvedCommonSupport,
+                    allowDistributedJunctionPatches = allowDistributedJunctionPatches, allowMixedOpenSmoothChain = allowMixedOpenSmoothChain,
+                    curvedJunctionRailsBySupport = curvedJunctionRailsBySupport,
+                    curvedJunctionRailsConsumedByStripeOnSupport = curvedJunctionRailsConsumedByStripeOnSupport,
+                    directClosedCommonSupport = directClosedCommonSupport, endpointTolerance = endpointTolerance,
+                    exactStripeSupportBoundariesProtectedFromPaving = exactStripeSupportBoundariesProtectedFromPaving,
+                    junctionFaces = junctionFaces, knownIntersections = knownIntersections, localPrecision = localPrecision,
+                    radius = radius, rawFillets = rawFillets, selectedEdges = selectedEdges,
+                    tangentRailsBySelectedEdge = tangentRailsBySelectedEdge, trace = trace,
+                    transactionEdges = transactionEdges, transactionFaces = transactionFaces
+                };
+            }
+
+            CompleteBRepUnion UnionScope()
+            {
+                return new CompleteBRepUnion
+                {
+                    allowClosedSmoothLoop = allowClosedSmoothLoop, allowCurvedCommonSupport = allowCurvedCommonSupport,
+                    allowDistributedJunctionPatches = allowDistributedJunctionPatches, allowMixedOpenSmoothChain = allowMixedOpenSmoothChain,
+                    cutsByFace = cutsByFace, directClosedCommonSupport = directClosedCommonSupport,
+                    directReplacementFacesByFace = directReplacementFacesByFace, endpointTolerance = endpointTolerance,
+                    localPrecision = localPrecision, trace = trace, knownIntersections = knownIntersections
+                };
+            }
+
+            CurvedJunctionContext JunctionRailScope()
+            {
+                return new CurvedJunctionContext
+                {
+                    allowCurvedCommonSupport = allowCurvedCommonSupport, allowDistributedJunctionPatches = allowDistributedJunctionPatches,
+                    calculationOnlyJunctionFaces = calculationOnlyJunctionFaces, curvedJunctionRailsBySupport = curvedJunctionRailsBySupport,
+                    endpointTolerance = endpointTolerance, exactCurvedTopologyMode = exactCurvedTopologyMode,
+                    consumedCalculationRailTombstones = consumedCalculationRailTombstones, junctionFaces = junctionFaces,
+                    localPrecision = localPrecision, pendingJunctionCalculationRails = pendingJunctionCalculationRails, radius = radius,
+                    rawFillets = rawFillets, rollingSetbackPoints = rollingSetbackPoints, selectedEdges = selectedEdges,
+                    tangentRailsBySelectedEdge = tangentRailsBySelectedEdge, trace = trace,
+                    unregisteredJunctionRailOwnersBySupport = unregisteredJunctionRailOwnersBySupport, knownIntersections = knownIntersections
+                };
+            }
+
+            FilletJunctionContext CalculationJunctionScope()
+            {
+                return new FilletJunctionContext
+                {
+                    calculationOnlyJunctionFaces = calculationOnlyJunctionFaces, consumedCalculationRailTombstones = consumedCalculationRailTombstones,
+                    endpointTolerance = endpointTolerance, junctionFaces = junctionFaces,
+                    pendingJunctionCalculationRails = pendingJunctionCalculationRails, rawFillets = rawFillets, trace = trace
+                };
+            }
+
+            FilletAssemblyScope RailLifecycleScope()
+            {
+                return new FilletAssemblyScope
+                {
+                    trace = trace, junctionFaces = junctionFaces, knownIntersections = knownIntersections,
+                    endpointTolerance = endpointTolerance, radius = radius, localPrecision = localPrecision,
+                    everConstructionOnlyRails = everConstructionOnlyRails, retiredConstructionRails = retiredConstructionRails,
+                    consumedCalculationRailTombstones = consumedCalculationRailTombstones,
+                    pendingJunctionCalculationRails = pendingJunctionCalculationRails,
+                    curvedJunctionRailsBySupport = curvedJunctionRailsBySupport,
+                    unregisteredJunctionRailOwnersBySupport = unregisteredJunctionRailOwnersBySupport,
+                    tangentRailsBySelectedEdge = tangentRailsBySelectedEdge, finalFilletStripes = finalFilletStripes,
+                    calculationOnlyJunctionFaces = calculationOnlyJunctionFaces, rawFillets = rawFillets, selectedEdges = selectedEdges
+                };
             }
         }
     }

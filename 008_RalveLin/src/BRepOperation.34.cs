@@ -261,6 +261,16 @@ namespace RalveLin
                             exactSweptFillet = fullFillet != null;
                             if (traceLocal && exactSweptFillet)
                                 System.Console.Error.WriteLine($"{traceLocalPrefix} use exact swept arc surface");
+
+                            // The section arc swept along the (extended) guide: a linear extrusion
+                            // along a straight guide between two planes, else a sweep keeping the
+                            // common face's normal fixed.
+                            ISurface CreateExactSweptSurface(ICurve profile)
+                            {
+                                SweepNormalState normalState = new SweepNormalState { fixedNormal = fixedNormal };
+                                SweepGuideState guideState = new SweepGuideState { sweepGuide = sweepGuide };
+                                return new SweepSurfaceScope { extendedScope = ExtendedScope(), selectedCurve = selectedCurve }.CreateSweepSurface(profile, ref normalState, ref guideState);
+                            }
                         }
                     }
                 }
@@ -1161,6 +1171,62 @@ namespace RalveLin
                 // face-local validation, strict validation and, when volumes were computed, the
                 // extent and volume guards for curved edges plus the overall volume bounds.
                 return newShell;
+
+                // The closures of the end-face builders over this method's locals (the section
+                // finders called before localPrecision is set read no precision).
+                PlaneLinearExtendedScope ExtendedScope() => new PlaneLinearExtendedScope
+                {
+                    traceLocal = traceLocal, planePlaneSupportPair = planePlaneSupportPair, toRound = toRound,
+                    radius = radius, edge = edge, commonFace = commonFace, otherFace = otherFace
+                };
+                oi EndpointScope(double precision) => new oi
+                {
+                    fxh = ExtendedScope(), selectedCurve = selectedCurve, edgeSections = edgeSections, exactSweptFillet = exactSweptFillet,
+                    fullFillet = fullFillet, endFace0 = endFace0, endFace1 = endFace1, localPrecision = precision
+                };
+
+                // The planar face through the edge's end point that the edge pierces most steeply.
+                Face FindEndFaceForFaceFillet(GeoPoint corner) => ExtendedScope().FindEndPlaneFace(corner);
+
+                // Where the extended fillet crosses the end face: the contacts on both supports,
+                // the section between them and its pcurve on the fillet.
+                bool TryGetFaceFilletBoundarySection(Face endFace, GeoPoint corner, out GeoPoint common, out GeoPoint other, out ICurve section, out ICurve2D sectionOnFillet)
+                    => EndpointScope(Precision.eps).fxj(endFace, corner, out common, out other, out section, out sectionOnFillet);
+
+                // Along a straight edge the fillet is the same at both ends, so one end's section
+                // moved along the edge may stand in for the other.
+                bool PreferOtherSupportForEndSections() => EndpointScope(Precision.eps).IsSelectedCurveStraight();
+
+                // The section found at the other end, moved along the edge onto this end face.
+                bool TryGetCommonEndFaceFilletBoundarySection(Face targetEndFace, GeoVector translation, GeoPoint sourceCommon, GeoPoint sourceOther, ICurve sourceSection,
+                    out GeoPoint common, out GeoPoint other, out ICurve section, out ICurve2D sectionOnFillet)
+                    => EndpointScope(Precision.eps).fxo(targetEndFace, translation, sourceCommon, sourceOther, sourceSection, out common, out other, out section, out sectionOnFillet);
+
+                // Distance of the fillet's u-boundary (at mid length) from the common face.
+                double GetIntersectionParameterForIxviTo(double u) => EndpointScope(Precision.eps).fxp(u);
+
+                // The fillet's contact curve on a support face, from the start end face to the end one.
+                ICurve2D MakeFaceReplacementCurve2DForChamferRoundForIxviTo(Face face, Func<IxviToAdaptiveFilletSection, GeoPoint> tangentOf, GeoPoint start, GeoPoint end, string label)
+                    => EndpointScope(localPrecision).fxq(face, tangentOf, start, end, label);
+
+                // A support face's contact curve as a pcurve on the fillet, ends at the given uv points.
+                ICurve2D ProjectFaceChamferTransitionCurveToFillet(ICurve boundary3D, GeoPoint start, GeoPoint end, GeoPoint2D startUv, GeoPoint2D endUv, string label)
+                    => EndpointScope(localPrecision).fxs(boundary3D, start, end, startUv, endUv, label);
+
+                // The edge between the support face and the end face through the corner and the
+                // contact point (null when there is none).
+                Edge MakeAdaptiveCutCurveReplacementForFace(Face supportFace, Face endFace, GeoPoint corner, GeoPoint tangentPoint)
+                    => ExtendedScope().FindSupportBoundaryEdge(supportFace, endFace, corner, tangentPoint);
+
+                // The end face with both boundary edges trimmed back to the contacts and the
+                // section put in between.
+                Face CreateAssociatedEndFaceBySplittingForIxviTo(Face endFace, Edge commonBoundary, Edge otherBoundary, GeoPoint corner, GeoPoint common, GeoPoint other, ICurve section, string label)
+                    => EndpointScope(localPrecision).RebuildEndpointFaceWithSection(endFace, commonBoundary, otherBoundary, corner, common, other, section, label);
+
+                // The rebuilt start face extruded to the other end face: the whole result when
+                // the solid is a straight prism along the edge.
+                Shell TryCreateAssociatedEndFacesAcrossFaceCrossingsForIxviTo(Face baseEndpoint, Face oppositeEndpoint, GeoVector extrusion, string label)
+                    => EndpointScope(localPrecision).MakeEndpointPrism(baseEndpoint, oppositeEndpoint, extrusion, label);
             }
             catch (Exception ex)
             {

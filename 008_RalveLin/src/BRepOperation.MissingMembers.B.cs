@@ -562,11 +562,6 @@ namespace RalveLin
             IxviToTraceFillet(message);
         }
 
-        internal static Face MakeAdaptiveCutCurveReplacementForFace(Face commonFace, Face endFace0, GeoPoint position, GeoPoint common0)
-        {
-            throw new NotImplementedException();
-        }
-
         internal static Ellipse MakeArcOnSphere(GeoPoint sphereCenter, GeoPoint arcStart, GeoPoint arcEnd, GeoVector along)
         {
             // the arc of the great circle from start to end (in the plane through the centre across "along"), the shorter way
@@ -580,11 +575,6 @@ namespace RalveLin
             Ellipse arc = Ellipse.Construct();
             arc.SetArcPlaneCenterRadiusAngles(new Plane(sphereCenter, x, y), sphereCenter, radius, 0.0, sweep);
             return arc;
-        }
-
-        private static ICurve2D MakeFaceReplacementCurve2DForChamferRoundForIxviTo(Face face, Func<IxviToAdaptiveFilletSection, GeoPoint> tangentOf, GeoPoint start, GeoPoint end, string label)
-        {
-          throw new NotImplementedException();
         }
 
         internal static Face MakeFilletedCornerShereFace(IEnumerable<Ellipse> cornerArcs)
@@ -696,26 +686,6 @@ namespace RalveLin
             catch { return double.PositiveInfinity; }
         }
 
-        internal static bool PreferOtherSupportForEndSections()
-        {
-            throw new NotImplementedException();
-        }
-
-        internal static ICurve2D ProjectFaceChamferTransitionCurveToFillet(ICurve commonReplacementCurve3d, GeoPoint common0, GeoPoint common1, GeoPoint2D uvCommon0, GeoPoint2D uvCommon1, string p5)
-        {
-            throw new NotImplementedException();
-        }
-
-        internal static void ReapplyEveryConstructionOnlyRailWatermark(string p0)
-        {
-            throw new NotImplementedException();
-        }
-
-        internal static Edge RebuildJunctionSectionOnSharedSurface(ICurve sectionA)
-        {
-            throw new NotImplementedException();
-        }
-
         public static Shell rebuilt;
 
         internal static bool RefineStationIntersection(ISurface offsetSurface1, ISurface offsetSurface2, ISurface stationPlane, ref GeoPoint center, ref GeoPoint2D uvFirst, ref GeoPoint2D uvSecond, ref GeoPoint2D uvPlane)
@@ -763,11 +733,6 @@ namespace RalveLin
             return false;
         }
 
-        internal static void RegisterCurvedJunctionSupportRails()
-        {
-            throw new NotImplementedException();
-        }
-
         internal static Shell Reject(string reason)
         {
             IxviToTraceFillet("rejected: " + reason);
@@ -801,11 +766,6 @@ namespace RalveLin
                     cancelledfaces.Add(item.Key.face2);
                 }
             }
-        }
-
-        internal static bool ReplaceCoveredFaceWithJunction(Face sourceFace, Face planarWorking, IEnumerable<Edge> chain, out Face updated, object p4)
-        {
-            throw new NotImplementedException();
         }
 
         internal bool ReplaceEndCap(Face endFace, GeoPoint point, GeoPoint arcStart, GeoPoint arcEnd, ICurve sectionArc, out Face startCap, out string reason)
@@ -856,27 +816,12 @@ namespace RalveLin
             }
         }
 
-        internal static bool ReplacePlanarEndpointBoundary(Face clone, GeoPoint item1, ICurve item2, out Face endpointCutFace, bool p4)
-        {
-            throw new NotImplementedException();
-        }
-
         internal Shell[] Result()
         {
             if (multipleFaces != null) return SewResultFaces(multipleFaces);
             prepare();
             if (operation == Operation.testonly) return null;
             return BooleanResult();
-        }
-
-        internal static bool RetireConstructionOnlyEntityForOutput(Face retiredPatch, string p1)
-        {
-            throw new NotImplementedException();
-        }
-
-        internal static void RetirePublicWatermarkOnlyEdgeTransaction(string p0)
-        {
-            throw new NotImplementedException();
         }
 
         internal static bool SameEdge(Edge edge, Edge source, double tolerance)
@@ -1008,11 +953,6 @@ namespace RalveLin
             return edge?.Curve3D != null && !IsCalculationOnlyFilletRail(edge);
         }
 
-        private static bool ShouldRetireEntirePatchForFinalProvenance(Face face)
-        {
-            throw new NotImplementedException();
-        }
-
         internal static (Shell[] upperpanel, Shell[] mainpanel) SplitByFaces(Shell shell, IEnumerable<Face> allfaces)
         {
             return SplitBySheet(shell, allfaces.ToArray());
@@ -1077,11 +1017,6 @@ namespace RalveLin
                 chains.Add(chain);
             }
             return chains;
-        }
-
-        internal static bool SupportNeedsDirectJunctionReplacement(Edge selected, Face support)
-        {
-            throw new NotImplementedException();
         }
 
         private static void Trace(string p0, ref LocalRoundContext context)
@@ -1172,27 +1107,12 @@ namespace RalveLin
             return directPatchFaces.Count > 0;
         }
 
-        internal static bool TryAlignOwnedCollapsedPCurve(ICurve2D exactOwnedReplacementPCurve)
-        {
-            throw new NotImplementedException();
-        }
-
         internal static bool TryApproximateSurfaceSupportedCurveWithProjectedBoundary(GeoPoint sharedContactPoint, Face sharedFace, string p2, out GeoPoint sharedCylinderPoint, bool traceExistingEndpoint)
         {
             throw new NotImplementedException();
         }
 
-        internal static Shell TryCreateAssociatedEndFacesAcrossFaceCrossingsForIxviTo(Face startAssociatedFace, Face endAssociatedFace, GeoVector p2, string p3)
-        {
-            throw new NotImplementedException();
-        }
-
         private static bool TryCutEdgeEndpointWithTrimTransitionsForIxviTo(IxviToAdaptiveFilletSection p0, ICurve topEndpointCurve, double localMoveTolerance, Dictionary<Face, List<SimpleShape>> endpointCuts, Dictionary<Face, List<SimpleShape>> endpointExtensions)
-        {
-            throw new NotImplementedException();
-        }
-
-        internal static bool TryDeleteCalculationRail(Edge calculationRail, object p1, IEnumerable<Face> p2, string p3)
         {
             throw new NotImplementedException();
         }
@@ -1203,11 +1123,6 @@ namespace RalveLin
         }
 
         internal static bool TryFindCompleteExistingCylinderEnd(Shell toRound, Edge edge, GeoPoint p2, out Face p3, out Edge p4, out Edge p5, out Edge p6, out Face p7)
-        {
-            throw new NotImplementedException();
-        }
-
-        internal static bool TryFindExactRailParameterOnSupport(Edge rail0, out double candidateParameter0, out double candidateContact0)
         {
             throw new NotImplementedException();
         }
@@ -1223,16 +1138,6 @@ namespace RalveLin
         }
 
         internal static bool TryGetBossFloorDirection(ICurve curve, out GeoVector floorDirection)
-        {
-            throw new NotImplementedException();
-        }
-
-        internal static bool TryGetCommonEndFaceFilletBoundarySection(Face endFace1, GeoVector edgeV12, GeoPoint common0, GeoPoint other0, ICurve commonEdge0, out GeoPoint common1, out GeoPoint other1, out ICurve commonEdge1, out ICurve2D commonCurve1)
-        {
-            throw new NotImplementedException();
-        }
-
-        internal static bool TryGetFaceFilletBoundarySection(Face endFace0, GeoPoint position, out GeoPoint common0, out GeoPoint other0, out ICurve commonEdge0, out ICurve2D commonCurve0)
         {
             throw new NotImplementedException();
         }
@@ -1458,21 +1363,6 @@ namespace RalveLin
             return true;
         }
 
-        internal static bool TryReplaceCalculationRailAndPromote(Edge rail, IEnumerable<Face> finalCandidateFaces, string p2, out Edge physicalReplacement)
-        {
-            throw new NotImplementedException();
-        }
-
-        internal static bool TryReplaceDirectCurvedJunctionSupport(Face support, out Face replacementFace)
-        {
-            throw new NotImplementedException();
-        }
-
-        internal static bool TryReplaceRollingChainSupportWithExactBoundary(Face support, out Face replacementFace)
-        {
-            throw new NotImplementedException();
-        }
-
         internal static bool TryReplaceUnchangedBoundaryEdgeForOperation(Edge oldRetained, Face primaryCopy, IEnumerable<Face> primaryRetained, double unchangedBoundaryTolerance, HashSet<Edge> usedReplacementEdges)
         {
             // the edge of the retained parts of the face copy which lies on the unchanged edge is replaced by it, so that the
@@ -1583,11 +1473,6 @@ namespace RalveLin
                 return true;
             }
             catch { return false; }
-        }
-
-        internal static bool TrySplitSharedCurveAtSplitterEndpoints(Edge cut, out object _)
-        {
-            throw new NotImplementedException();
         }
 
         private static bool TryUseCurrentPlanarBasePointForExistingFilletEndpoint(IxviToAdaptiveFilletSection p0, string p1, double radius, double localMoveTolerance, string p4, bool traceExistingChain, Dictionary<IxviToAdaptiveFilletSection, Face> planarEndpointFaces)

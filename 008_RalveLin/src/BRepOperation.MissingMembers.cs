@@ -497,27 +497,6 @@ namespace RalveLin
             return null;
         }
 
-        internal static Face CreateAssociatedEndFaceBySplittingForIxviTo(Face endFace0, Face startCut0, Face startCut1, GeoPoint position, GeoPoint common0, GeoPoint other0, ICurve commonEdge0, string p7)
-        {
-            // the end face without the corner the fillet takes away: bounded by the cut along the first replacement
-            // face (from the edge's end to the common contact), the section and the cut along the second replacement
-            // face (from the other contact back to the edge's end); null when the end face is not split into one piece
-            if (endFace0 == null || startCut0?.Surface == null || startCut1?.Surface == null || commonEdge0 == null) return null;
-            ICurve commonCut = CreateAdaptiveCutCurveFromEndFace(startCut0, endFace0, position, common0, p7 + " common");
-            ICurve otherCut = CreateAdaptiveCutCurveFromEndFace(startCut1, endFace0, position, other0, p7 + " other");
-            if (commonCut == null || otherCut == null) return null;
-            ICurve section = commonEdge0.Clone();
-            if ((section.StartPoint | common0) > (section.EndPoint | common0)) section.Reverse();
-            otherCut.Reverse();
-            SimpleShape corner = MakeProjectedCutShape(endFace0, commonCut, section, otherCut);
-            if (corner == null) return null;
-            CompoundShape remaining = CompoundShape.Difference(new CompoundShape(endFace0.Area.Clone()), new CompoundShape(corner), UvPrecision(endFace0));
-            if (remaining == null || remaining.SimpleShapes.Length != 1) return null;
-            Face res = Face.MakeFace(endFace0.Surface.Clone(), remaining.SimpleShapes[0]);
-            res?.CopyAttributes(endFace0);
-            return res;
-        }
-
         internal void createEdgeFaceIntersections()
         {
             // known intersections (edges of one operand lying on faces of the other, e.g. where they touch tangentially)
@@ -592,11 +571,6 @@ namespace RalveLin
                     intersectionVertices.Add(iv);
                 }
             }
-        }
-
-        internal static ISurface CreateExactSweptSurface(ICurve sweptPreviewPath)
-        {
-            throw new NotImplementedException();
         }
 
         internal void createInnerFaceIntersections()
@@ -701,11 +675,6 @@ namespace RalveLin
             double res = 0.0;
             for (int i = 0; i <= 16; i++) res = Math.Max(res, Math.Abs(surface.GetDistance(curve.PointAt(i / 16.0))));
             return res;
-        }
-
-        internal static bool CutFaceAlongFilletSeam(Edge selected, Face primaryFace, Edge railPrimary, bool addedPrimary, GeoPoint contactPrimary)
-        {
-            throw new NotImplementedException();
         }
 
         private static bool cwp(Vertex vertex1, Vertex endVertex, ref us state)
@@ -1066,11 +1035,6 @@ namespace RalveLin
             return vertex.Faces.FirstOrDefault(f => f != edgeToRound.PrimaryFace && f != edgeToRound.SecondaryFace && sourceShell.Faces.Contains(f));
         }
 
-        internal static Face FindEndFaceForFaceFillet(GeoPoint position)
-        {
-            throw new NotImplementedException();
-        }
-
         internal static ICurve FindExactCurveOnFaceBetweenBoundaryEndpoints(Face stripeCommonReplacement, Edge stripeRail, GeoPoint p2, GeoPoint p3)
         {
             // the rail's exact curve between the two boundary points, which must lie on the rail and on the face
@@ -1327,11 +1291,6 @@ namespace RalveLin
                 if (cycle != null) res.Add(cycle);
             }
             return res;
-        }
-
-        internal static double GetIntersectionParameterForIxviTo(double p0)
-        {
-            throw new NotImplementedException();
         }
 
         internal static Face GetOtherFace(Edge edge, Face commonFace)
