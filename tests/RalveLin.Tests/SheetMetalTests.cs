@@ -56,7 +56,7 @@ namespace RalveLin.Tests
             Solid folded = SheetMetalBending.AddFlange(plate, edge, rules, 10, 90);
             Assert.Equal(800 + 20 * (Math.PI / 4 * (4 - 1) + 10), folded.Volume(1e-6), 3);
         }
-        [Fact(Skip = "Open: AddFlange is valid now (grazing slivers dropped in BRepOperation.ClipToFaces), but Unfold reaches SheetMetalDevelopedEditing.AcceptFolded, which still throws NotImplementedException (issue 19)")]
+        [Fact(Skip = "Open (issue 19): Unfold takes the fresh flange for an edited one (SheetMetalBending.Same) because SurfaceOfLinearExtrusion, the bend faces' surface, has no SameGeometry; past that, WithRegionEdges' Solid.Intersect gives no piece where a region cutter's side runs through the developed solid's split edge vertices")]
         public void FlatLengthOfOneBend()
         {
             var rules = new SheetMetalRules { Thickness = 1, Radius = 1, KFactor = 0.4 };

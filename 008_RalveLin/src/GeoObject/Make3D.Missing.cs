@@ -395,9 +395,11 @@ namespace RalveLin.GeoObject
             {
                 Shell shell = Shell.CollectConnected(toCollect);
                 OrientConsistently(shell);
-                if (!shell.HasOpenEdgesExceptPoles() && shell.Volume(precision) < 0.0)
+                if (!shell.HasOpenEdgesExceptPoles())
                 {
-                    foreach (Face face in shell.Faces) face.MakeInverseOrientation();
+                    if (shell.Volume(precision) < 0.0) foreach (Face face in shell.Faces) face.MakeInverseOrientation();
+                    // closed with a positive volume: every face's normal points out of the solid
+                    foreach (Face face in shell.Faces) face.OrientedOutward = true;
                 }
                 res.Add(shell);
             }

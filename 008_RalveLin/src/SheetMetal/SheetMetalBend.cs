@@ -270,14 +270,14 @@ namespace RalveLin.SheetMetal
         internal Face OuterFace(bool outer)
         {
             // A plain folded piece of this bend (no flange, reliefs, tapers or trims) has exactly the two
-            // cylinders; the one at the wanted distance from the bend axis (centre one radius along N) is it.
+            // cylindrical faces (extruded arcs); the one at the wanted distance from the bend axis (centre one radius along N) is it.
             var plain = new SheetMetalBend { Start = Start, Along = Along, Outward = Outward, Normal = Normal, Angle = Angle, Length = 0, Radius = Radius, Thickness = Thickness, KFactor = KFactor };
             GeoPoint center = Origin + Radius * N;
             GeoVector axis = Axis.Normalized;
             double wanted = outer ? Radius + Thickness : Radius;
             foreach (Face face in plain.MakePiece(false).Shells[0].Faces)
             {
-                if (face.Surface is not CylindricalSurface) continue;
+                if (face.Surface is PlaneSurface) continue;
                 GeoPoint point = face.Surface.PointAt(face.Domain.GetCenter());
                 GeoVector radial = (point - center) - ((point - center) * axis) * axis;
                 if (Math.Abs(radial.Length - wanted) < 1e-6 * Math.Max(1, wanted)) return face;
