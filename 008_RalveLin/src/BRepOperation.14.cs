@@ -339,6 +339,69 @@ namespace RalveLin
         }
         reason = "fixed=" + fixedValue.ToString("G17") + " spread=" + fixedSpread.ToString("G17") + " supportResidual=" + boundaryResidual.ToString("G17") + " pcurveResidual=" + maximumResidual.ToString("G17");
         return true;
+
+        // On a plane the trim is searched the same way as on any support: the isoparameter line
+        // of the torus that lies in the plane.
+        bool TryPlaneIsoparameter(bool fixedU, out double start, out double end, out double low, out double high, out double residual, out string description)
+        {
+          return TryFixedIsoparameter(fixedU, out start, out end, out low, out high, out residual, out description);
+        }
+
+        // The trim is the isoparameter line (u fixed when fixedU, else v) over the first section's
+        // range whose largest distance from the support is smallest; it is searched between the
+        // first section and beyond the approximate support section by golden section. start is
+        // the first section's fixed value, end the trim's; low/high the range along the line.
+        bool TryFixedIsoparameter(bool fixedU, out double start, out double end, out double low, out double high, out double residual, out string description)
+        {
+          GeoPoint2D approximate = supportPCurve.PointAt(0.5);
+          IxviToAlignPeriodicToReference((RalveLin.GeoObject.ISurface) torus, firstPCurve.PointAt(0.5), ref approximate);
+          start = fixedU ? 0.5 * (firstPCurve.StartPoint.x + firstPCurve.EndPoint.x) : 0.5 * (firstPCurve.StartPoint.y + firstPCurve.EndPoint.y);
+          low = fixedU ? Math.Min(firstPCurve.StartPoint.y, firstPCurve.EndPoint.y) : Math.Min(firstPCurve.StartPoint.x, firstPCurve.EndPoint.x);
+          high = fixedU ? Math.Max(firstPCurve.StartPoint.y, firstPCurve.EndPoint.y) : Math.Max(firstPCurve.StartPoint.x, firstPCurve.EndPoint.x);
+          double guess = fixedU ? approximate.x : approximate.y;
+          double tolerance = Math.Max(Math.Abs(precision) * 50.0, 1E-07);
+          double width = 0.5 * Math.Abs(guess - start);
+          end = guess;
+          residual = double.MaxValue;
+          description = (fixedU ? "u" : "v") + " isoparameter";
+          if (high - low <= 1E-07 || width <= 1E-07)
+          {
+            description += " degenerate";
+            return false;
+          }
+          double from = low, to = high;
+          double a = guess - width, b = guess + width, ratio = (Math.Sqrt(5.0) - 1.0) / 2.0;
+          double c = b - ratio * (b - a), d = a + ratio * (b - a), fc = Residual(c), fd = Residual(d);
+          for (int iteration = 0; iteration < 200 && b - a > 1E-14; ++iteration)
+          {
+            if (fc <= fd)
+            {
+              b = d; d = c; fd = fc; c = b - ratio * (b - a); fc = Residual(c);
+            }
+            else
+            {
+              a = c; c = d; fc = fd; d = a + ratio * (b - a); fd = Residual(d);
+            }
+          }
+          end = fc <= fd ? c : d;
+          residual = Math.Min(fc, fd);
+          description += "=" + end.ToString("G17");
+          return residual <= tolerance;
+
+          double Residual(double fixedValue)
+          {
+            double largest = 0.0;
+            for (int index = 0; index <= 32; ++index)
+            {
+              double parameter = from + (to - from) * index / 32.0;
+              double distance = Math.Abs(supportFace.Surface.GetDistance(torus.PointAt(fixedU ? new GeoPoint2D(fixedValue, parameter) : new GeoPoint2D(parameter, fixedValue))));
+              if (!double.IsFinite(distance))
+                return double.MaxValue;
+              largest = Math.Max(largest, distance);
+            }
+            return largest;
+          }
+        }
       }
       catch (Exception ex)
       {

@@ -722,6 +722,18 @@ public partial class BRepOperation : OctTree<BRepItem>
             System.Math.Abs((commonContact - corner) * outwardNormal) <= tolerance &&
             Math.Abs((center | commonContact) - radius) <= tolerance &&
             Math.Abs((center | extrusionContact) - radius) <= tolerance;
+
+        // The signed residual of one candidate is how far the extrusion contact lies off the
+        // circle of the radius about the centre (negative inside); alignment is the cosine
+        // between the centre-to-contact direction and the section spine, zero for a contact in
+        // the section plane.
+        void TryExtractSectionDistanceResidual(GeoPoint sectionCenter, ICurve spine, GeoPoint contact, out double alignment, out double residual)
+        {
+            GeoVector toContact = contact - sectionCenter;
+            GeoVector spineDirection = spine.StartDirection;
+            alignment = toContact.IsNullVector() || spineDirection.IsNullVector() ? 0.0 : toContact.Normalized * spineDirection.Normalized;
+            residual = toContact.Length - radius;
+        }
     }
 
     // Build the shared trim situation between an incoming fillet and an

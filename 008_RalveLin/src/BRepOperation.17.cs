@@ -612,6 +612,69 @@ namespace RalveLin
                 }
             IxviToDumpOperationFaces(shell.Faces, "after dual-face validation");
             Trace("accepted faces=" + shell.Faces.Length); return shell;
+
+            // The existing cylinder fillet at one end of the edge: the cylinder at that vertex
+            // with its boundary edges there on the plane face (first) and on the extrusion face
+            // (second). The second boundary is also the support boundary of the transition, and
+            // the face across it is the old support on that side.
+            bool TryFindCompleteExistingCylinderEnd(Shell shell, Edge selected, GeoPoint corner, out Face cylinder, out Edge first, out Edge second, out Edge secondSupport, out Face oldSupport)
+            {
+                first = second = secondSupport = null; oldSupport = null;
+                Vertex vertex = (selected.Vertex1.Position | corner) <= (selected.Vertex2.Position | corner) ? selected.Vertex1 : selected.Vertex2;
+                HashSet<Face> shellFaces = new HashSet<Face>(shell.Faces);
+                cylinder = vertex.Faces.FirstOrDefault(f => f != selected.PrimaryFace && f != selected.SecondaryFace && shellFaces.Contains(f) && f.Surface is ICylinder);
+                if (cylinder == null) return false;
+                foreach (Edge boundary in vertex.AllEdges)
+                {
+                    if (boundary == selected || boundary.Curve3D == null) continue;
+                    Face across = boundary.OtherFace(cylinder);
+                    if (across == null || !(boundary.PrimaryFace == cylinder || boundary.SecondaryFace == cylinder)) continue;
+                    if (across == planeFace) first = boundary;
+                    else if (across == extrusionFace) second = boundary;
+                }
+                if (first == null || second == null) return false;
+                secondSupport = second;
+                oldSupport = second.OtherFace(cylinder);
+                return oldSupport != null;
+            }
+
+            // Where the tangent line of the new fillet on a support (through the tangent point of
+            // the middle section, along the edge toward this end) meets the existing cylinder's
+            // boundary on that support: the boundary point nearest to the line ahead of it. On
+            // request the line is intersected with the cylinder surface instead.
+            bool TryFindExistingCylinderOldSupportHit(int index, GeoPoint tangentPoint, Face support, Edge boundary, bool alternate, out GeoPoint hit)
+            {
+                hit = GeoPoint.Invalid;
+                GeoVector along = corners[index] - referenceCorner;
+                if (boundary?.Curve3D == null || along.IsNullVector()) return false;
+                along.Norm();
+                double tolerance = Math.Max(precision * 10, Precision.eps * 1000);
+                if (alternate)
+                {
+                    double best = double.MaxValue;
+                    foreach (GeoPoint2D uv in endCylinder[index].Surface.GetLineIntersection(tangentPoint, along))
+                    {
+                        GeoPoint candidate = endCylinder[index].Surface.PointAt(uv);
+                        double ahead = (candidate - tangentPoint) * along;
+                        if (ahead > tolerance && ahead < best && boundary.Curve3D.DistanceTo(candidate) <= tolerance) { best = ahead; hit = candidate; }
+                    }
+                    return best < double.MaxValue;
+                }
+                ICurve curve = boundary.Curve3D;
+                double LineDistance(double t) { GeoVector offset = curve.PointAt(t) - tangentPoint; return (offset - (offset * along) * along).Length; }
+                int bestSample = 0;
+                for (int sample = 1; sample <= 64; ++sample) if (LineDistance(sample / 64.0) < LineDistance(bestSample / 64.0)) bestSample = sample;
+                double low = Math.Max(0, bestSample - 1) / 64.0, high = Math.Min(64, bestSample + 1) / 64.0;
+                for (int iteration = 0; iteration < 100 && high - low > 1e-15; ++iteration)
+                {
+                    double third = (high - low) / 3.0;
+                    if (LineDistance(low + third) <= LineDistance(high - third)) high -= third; else low += third;
+                }
+                double parameter = 0.5 * (low + high);
+                if (LineDistance(parameter) > tolerance || (curve.PointAt(parameter) - tangentPoint) * along <= tolerance) return false;
+                hit = curve.PointAt(parameter);
+                return true;
+            }
         }
     }
 }

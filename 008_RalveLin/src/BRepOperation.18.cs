@@ -1764,6 +1764,51 @@ namespace RalveLin
 			if (resultShell != null)
 				return resultShell;
 			return null;
+
+			// The planar end face caps the edge end without the cylinder: a plane at that vertex,
+			// other than the two edge faces and the existing cylinder, whose normal lies within
+			// about 25.8 degrees of the edge.
+			bool TryGetPlanarEndFace(int endIndex, Face excludedFace, out Face endFace)
+			{
+				endFace = null;
+				Vertex endVertex = endIndex == 0 ? edge.Vertex1 : edge.Vertex2;
+				foreach (Face candidate in endVertex.Faces)
+				{
+					if (candidate == edge.PrimaryFace || candidate == edge.SecondaryFace || candidate == excludedFace ||
+						!(candidate.Surface is PlaneSurface))
+						continue;
+					GeoVector normal = candidate.Surface.GetNormal(candidate.Surface.PositionOf(corners[endIndex]));
+					if (normal.IsNullVector() || Math.Abs(normal.Normalized * selectedDirection) < 0.9)
+						continue;
+					endFace = candidate;
+					return true;
+				}
+				return false;
+			}
+
+			// The support face's boundary line runs from the contact point along the edge toward
+			// the cylinder; it lies on the plane (or on the extrusion, whose rulings are parallel to
+			// the edge). Its nearest hit on the existing cylinder ahead of the contact point is the
+			// end of the transition on that support.
+			bool TryApproximateSurfaceSupportedCurveWithProjectedBoundary(GeoPoint contactPoint, Face supportFace, string label,
+				out GeoPoint cylinderPoint, bool trace)
+			{
+				cylinderPoint = GeoPoint.Invalid;
+				double bestDistance = double.MaxValue;
+				foreach (GeoPoint2D hitUv in existingCylinderFace.Surface.GetLineIntersection(contactPoint, fromPlaneToCylinderDirection))
+				{
+					GeoPoint hit = existingCylinderFace.Surface.PointAt(hitUv);
+					double along = (hit - contactPoint) * fromPlaneToCylinderDirection;
+					if (along <= precision || along > edgeLength + candidateExtension || along >= bestDistance)
+						continue;
+					bestDistance = along;
+					cylinderPoint = hit;
+				}
+				if (trace)
+					TraceFilletStep(label + " cylinder point=" + (bestDistance == double.MaxValue ? "none" : cylinderPoint.ToString()) +
+						" support=" + supportFace.Surface.GetType().Name);
+				return bestDistance != double.MaxValue;
+			}
 		}
 	}
 }

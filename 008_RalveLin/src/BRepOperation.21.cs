@@ -154,6 +154,17 @@ namespace RalveLin {
             if (analyticCylinders < selected.Length) return RejectConcaveWall("requested analytic fillet cylinders are missing");
             trace?.Invoke("constant-section rounded-wall: accepted edges=" + selected.Length + " consumed=" + consumed + " mappedFaces=" + mapped + " faces=" + result.Faces.Length);
             return result;
+            // The cap at one end of the prism is the planar source face normal to the axis that
+            // contains all the edge end points of that end.
+            GeoObject.Face MakeParallelCap(IEnumerable<GeoPoint> cut) {
+                foreach (GeoObject.Face face in source.Faces) {
+                    if (!(face.Surface is GeoObject.PlaneSurface plane)) continue;
+                    GeoVector normal = plane.Plane.Normal;
+                    if (normal.IsNullVector() || Math.Abs(normal.Normalized * axis) < 1 - 1e-8) continue;
+                    if (cut.All(point => FaceContainsPoint3D(face, point, tolerance * 10d))) return face;
+                }
+                return null;
+            }
         }
 
         /// <summary>

@@ -291,6 +291,9 @@ namespace RalveLin
             if (Math.Abs(before - after - removed) > tolerance) return Fail(trace, "analytic removed volume mismatch");
             trace?.Invoke("full rectangular end: accepted exact half-cylinder");
             return result;
+
+            // An end point at one of the moving front vertices moves with them by the shift.
+            GeoPoint Shifted(GeoPoint point) => oldPositions.Values.Any(position => (position | point) < tol) ? point + shift : point;
         }
     }
 }

@@ -836,6 +836,35 @@ namespace RalveLin
             {
                 return null;
             }
+
+            // The cut faces of a clone of toRound are replaced by their remaining pieces and the
+            // fillet face is added (the end faces exactly where that can be built).
+            Shell? TryRebuildBySplittingCutFaces()
+            {
+                IxviToPlanePlaneLocalFilletCandidate candidate = LocalFilletCandidate();
+                return IxviToTryBuildLocalPlanePlaneFilletShell(ref candidate);
+            }
+
+            // Fresh copies of the faces with the cuts applied, joined with the fillet face; with
+            // connectOpenEdges the unchanged faces keep their shared edges and open edges are
+            // connected, otherwise all faces are sewn by tolerance.
+            Shell? TryRebuildBySewing(bool connectOpenEdges)
+            {
+                IxviToPlanePlaneLocalFilletCandidate candidate = LocalFilletCandidate();
+                return IxviToBuildLocalPlanePlaneReplaceMergeShell(connectOpenEdges, ref candidate);
+            }
+
+            IxviToPlanePlaneLocalFilletCandidate LocalFilletCandidate()
+            {
+                return new IxviToPlanePlaneLocalFilletCandidate
+                {
+                    toRound = toRound, edge = edge, radius = radius, precision = precision, trace = trace,
+                    p0 = p0, p1 = p1, primary0 = primaryPoint0, primary1 = primaryPoint1, secondary0 = secondaryPoint0, secondary1 = secondaryPoint1,
+                    primaryTangentLine = primaryTangentLine, secondaryTangentLine = secondaryTangentLine,
+                    sectionArc = sectionArc, sectionArcAtEnd = sectionArcAtEdgeEnd, originalFaces = originalFaces,
+                    cutsByFace = cutsByFace, additiveEndFaces = additiveEndFaces.ToList(), startEndFace = startEndFace!, finishEndFace = finishEndFace!
+                };
+            }
         }
     }
 }

@@ -1005,6 +1005,79 @@ namespace RalveLin
                 );
             }
             return rounded;
+
+            // The endpoint section is moved to where the fillet ends on a planar termination
+            // face (unchanged when it already lies there); that face is recorded for the end cuts.
+            bool TryUseCurrentPlanarBasePointForExistingFilletEndpoint(
+                IxviToAdaptiveFilletSection endpointSection,
+                string label,
+                double filletRadius,
+                double precision,
+                string diagnosticLabel,
+                bool trace,
+                Dictionary<IxviToAdaptiveFilletSection, Face> endpointFaces
+            )
+            {
+                if (
+                    endpointSection?.Edge == null
+                    || !sectionsByEdge.TryGetValue(
+                        endpointSection.Edge,
+                        out List<IxviToAdaptiveFilletSection> edgeSections
+                    )
+                    || !TryAdjustExistingFilletEndpointToPlanarTerminationForIxviTo(
+                        toRound,
+                        commonFace,
+                        edgeSections,
+                        endpointSection,
+                        filletRadius,
+                        precision,
+                        trace,
+                        diagnosticLabel + " " + label,
+                        out Face endpointFace,
+                        out _
+                    )
+                )
+                    return false;
+                if (endpointFace != null)
+                    endpointFaces[endpointSection] = endpointFace;
+                return true;
+            }
+
+            // The face at the chain end loses (or, for a planar termination, gains) the region
+            // bounded by the strip's end curve; the cut goes through the context of this rebuild.
+            bool TryCutEdgeEndpointWithTrimTransitionsForIxviTo(
+                IxviToAdaptiveFilletSection endpointSection,
+                ICurve boundaryCurve,
+                double precision,
+                Dictionary<Face, List<SimpleShape>> cuts,
+                Dictionary<Face, List<SimpleShape>> extensions
+            )
+            {
+                ExistingFilletChainContext context = new ExistingFilletChainContext
+                {
+                    toRound = toRound,
+                    commonFace = commonFace,
+                    radius = radius,
+                    localPrecision = precision,
+                    traceExistingChain = traceExistingChain,
+                    sectionsByEdge = sectionsByEdge,
+                    planarEndpointFaces = planarEndpointFaces,
+                    facesToReplace = facesToReplace,
+                    endpointCuts = cuts,
+                    endpointExtensions = extensions,
+                    exactCurvedEndpointFaces = exactCurvedEndpointFaces,
+                    endpointCapFaces = endpointCapFaces,
+                    boundarySplitRequests = boundarySplitRequests,
+                    rebuiltReplacementFaces = rebuiltReplacementFaces,
+                    transitionConnectorDistance = transitionConnectorDistance,
+                };
+                return TryApplyExistingFilletEndpointCutForIxviTo(
+                    endpointSection,
+                    boundaryCurve,
+                    endpointSection == sections[0] ? "start" : "end",
+                    ref context
+                );
+            }
         }
 
         private static bool IsCandidateExtentInsideSourceForIxviTo(

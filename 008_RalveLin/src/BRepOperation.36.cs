@@ -713,6 +713,27 @@ int finalOpenEdgeCount=int.MaxValue;
 try{finalOpenEdgeCount=candidate.OpenEdges.Length;}catch{}
 if(finalOpenEdgeCount!=0||!candidate.IsClosed)return null;
 return candidate;
+// The walls rise from the floor along the wall direction: it is turned round when the wall vertices
+// lie on the other side of the floor, and fails when they lie on neither side.
+bool EnsurePocketWallVoidDirectionSideForIxviTo(ref GeoVector direction)
+{
+double above=0d,below=0d;
+foreach(Edge edge in orderedEdges)
+{
+Face wall=edge.OtherFace(floorFace);
+if(wall==null)continue;
+foreach(Vertex v in wall.Vertices)
+{
+double z=(v.Position-path.StartPoint)*direction;
+above=System.Math.Max(above,z);
+below=System.Math.Max(below,-z);
+}
+}
+double sideTolerance=System.Math.Max(Precision.eps*1000d,radius*1e-06);
+if(above<=sideTolerance&&below<=sideTolerance)return false;
+if(below>above)direction=-direction;
+return true;
+}
         }
     }
 }

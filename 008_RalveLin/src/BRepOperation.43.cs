@@ -198,6 +198,10 @@ public partial class BRepOperation : OctTree<BRepItem>
                 result.CopyAttributes(source);
                 trace?.Invoke("opposite full-thickness fillet completed faces=" + result.Faces.Length);
                 return result;
+                // A corner or end patch of the band (ruled or Coons) that borders a consumed wall
+                // goes with that wall: neither it nor its reflection is kept.
+                bool IsConsumedTouchingEndPatch(Face face) => (face.Surface is RuledSurface || face.Surface is CoonsBoundarySurface) &&
+                    face.AllEdges.Any(edge => edge != null && consumed.Contains(edge.OtherFace(face)));
             }
             catch (Exception exception) { return Fail(exception.GetType().Name + ": " + exception.Message); }
             bool OnPlane(Edge edge, double expected)

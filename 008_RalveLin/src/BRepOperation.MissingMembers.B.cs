@@ -612,11 +612,6 @@ namespace RalveLin
             return face;
         }
 
-        internal static Face MakeParallelCap(IEnumerable<GeoPoint> primaryCut)
-        {
-            throw new NotImplementedException();
-        }
-
         internal static Face MakeSplinePocketFaceOnPlainSurface(GeoPoint sphereCenter, ICurve arc, GeoVector extrusion)
         {
             // the fillet face swept by the arc along the extrusion; its normal points away from the axis through the centre
@@ -942,11 +937,6 @@ namespace RalveLin
             return true;
         }
 
-        internal static GeoPoint Shifted(GeoPoint startPoint)
-        {
-            throw new NotImplementedException();
-        }
-
         internal static bool ShouldEmitOnOutput(Edge edge)
         {
             // calculation and construction rails are helpers which do not become edges of the result
@@ -1107,36 +1097,6 @@ namespace RalveLin
             return directPatchFaces.Count > 0;
         }
 
-        internal static bool TryApproximateSurfaceSupportedCurveWithProjectedBoundary(GeoPoint sharedContactPoint, Face sharedFace, string p2, out GeoPoint sharedCylinderPoint, bool traceExistingEndpoint)
-        {
-            throw new NotImplementedException();
-        }
-
-        private static bool TryCutEdgeEndpointWithTrimTransitionsForIxviTo(IxviToAdaptiveFilletSection p0, ICurve topEndpointCurve, double localMoveTolerance, Dictionary<Face, List<SimpleShape>> endpointCuts, Dictionary<Face, List<SimpleShape>> endpointExtensions)
-        {
-            throw new NotImplementedException();
-        }
-
-        internal static void TryExtractSectionDistanceResidual(GeoPoint candidateCenter, ICurve sectionSpine, GeoPoint candidateExtrusionPoint, out double alignment, out double residual)
-        {
-            throw new NotImplementedException();
-        }
-
-        internal static bool TryFindCompleteExistingCylinderEnd(Shell toRound, Edge edge, GeoPoint p2, out Face p3, out Edge p4, out Edge p5, out Edge p6, out Face p7)
-        {
-            throw new NotImplementedException();
-        }
-
-        internal static bool TryFindExistingCylinderOldSupportHit(int index, GeoPoint pP, Face planeFace, Edge p3, bool alternateBoundaryHitRequested, out GeoPoint p5)
-        {
-            throw new NotImplementedException();
-        }
-
-        internal static bool TryFixedIsoparameter(bool preferUseRow, out double preferredStart, out double preferredEnd, out double preferredLow, out double preferredHigh, out double preferredResidual, out string preferred)
-        {
-            throw new NotImplementedException();
-        }
-
         internal static bool TryGetBossFloorDirection(ICurve curve, out GeoVector floorDirection)
         {
             throw new NotImplementedException();
@@ -1217,11 +1177,6 @@ namespace RalveLin
             if (!double.IsFinite(parameter) || (guide.originalGuide.PointAt(parameter) | p0) > guide.jointTolerance) return false;
             lowerJoint = parameter;
             return true;
-        }
-
-        internal static bool TryGetPlanarEndFace(int planarEndIndex, Face existingCylinderFace, out Face planarEndFace)
-        {
-            throw new NotImplementedException();
         }
 
         internal static bool TryGetPlane(Face floorFace, out Plane floorPlane)
@@ -1316,21 +1271,6 @@ namespace RalveLin
                 analyticReplacementFace = null;
                 return false;
             }
-        }
-
-        internal static bool TryPlaneIsoparameter(bool preferUseRow, out double preferredStart, out double preferredEnd, out double preferredLow, out double preferredHigh, out double preferredResidual, out string preferred)
-        {
-            throw new NotImplementedException();
-        }
-
-        internal static Shell TryRebuildBySewing(bool connectOpenEdges)
-        {
-            throw new NotImplementedException();
-        }
-
-        internal static Shell TryRebuildBySplittingCutFaces()
-        {
-            throw new NotImplementedException();
         }
 
         internal static Shell TryRebuildPocketFilletClosedShellFromSeedAndPatchFacesIxviTo(IEnumerable<Face> seedFaces, IEnumerable<Face> patchFaces, double patchMeshTolerance, Shell patchShell)
@@ -1473,11 +1413,6 @@ namespace RalveLin
                 return true;
             }
             catch { return false; }
-        }
-
-        private static bool TryUseCurrentPlanarBasePointForExistingFilletEndpoint(IxviToAdaptiveFilletSection p0, string p1, double radius, double localMoveTolerance, string p4, bool traceExistingChain, Dictionary<IxviToAdaptiveFilletSection, Face> planarEndpointFaces)
-        {
-            throw new NotImplementedException();
         }
 
         internal static Shell ValidateResult(Shell result)

@@ -971,11 +971,6 @@ namespace RalveLin
 
         public static Dictionary<Face, List<SimpleShape>> endpointCuts;
 
-        internal static bool EnsurePocketWallVoidDirectionSideForIxviTo(ref GeoVector wallVoidDirection)
-        {
-            throw new NotImplementedException();
-        }
-
         internal static ICurve ExactBoundaryCurve(Edge provisionalEdge, ICurve authoritativeCurve3D, double pairTolerance, ref string curveIntervalFailure)
         {
             // the part of the authoritative curve between the ends of the provisional edge, in the edge's direction
@@ -1324,11 +1319,6 @@ namespace RalveLin
         internal static string IsConstructionOnlyRail(Edge rail)
         {
             return (rail?.Curve3D != null && IxviToIsConstructionOnlyRail(rail.Curve3D)).ToString();
-        }
-
-        private static bool IsConsumedTouchingEndPatch(Face face)
-        {
-            throw new NotImplementedException();
         }
 
         internal static bool IsExactConvexFilletCylinder(Face face, double radius, double tolerance)

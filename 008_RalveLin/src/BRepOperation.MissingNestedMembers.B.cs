@@ -258,7 +258,52 @@ namespace RalveLin
 
             internal Shell fys(Shell sourceShell, Edge edgeToRound, ICurve bestArc, double filletRadius)
             {
-                throw new NotImplementedException();
+                // the exact local rebuild of the concave plane-cylinder edge: both faces lose the strip between the edge
+                // and the tangent line of the section arc (which starts on the primary face), the end faces gain the
+                // section, the fillet is the arc swept along the edge; the faces are joined keeping the shared edges of
+                // the unchanged faces first, sewn by tolerance second, and each result is validated
+                us state = new us
+                {
+                    p0 = edgeToRound.Vertex1.Position, p1 = edgeToRound.Vertex2.Position, selectedLine = edgeToRound.Curve3D,
+                    localPrecision = Math.Max(filletRadius * 1e-5, Precision.eps * 1000.0), sourceVolume = Math.Abs(sourceShell.Volume(Precision.eps))
+                };
+                state.volumeTolerance = Math.Max(state.sourceVolume * 1E-10, Precision.eps * 10000.0);
+                GeoVector extrusion = state.p1 - state.p0;
+                ICurve arcAtEnd = bestArc.CloneModified(ModOp.Translate(extrusion));
+                Face primary = edgeToRound.PrimaryFace, secondary = edgeToRound.SecondaryFace;
+                Dictionary<Face, List<SimpleShape>> cuts = new Dictionary<Face, List<SimpleShape>>();
+                List<Face> additive = new List<Face>();
+                foreach (Face side in new[] { primary, secondary })
+                {
+                    GeoPoint tangent0 = side == primary ? bestArc.StartPoint : bestArc.EndPoint;
+                    SimpleShape strip = MakeProjectedCutShape(side, state.selectedLine, Line.TwoPoints(state.p1, tangent0 + extrusion),
+                        Line.TwoPoints(tangent0, tangent0 + extrusion), Line.TwoPoints(tangent0, state.p0));
+                    if (strip == null) return RejectAdditive("exact local strip cut failed");
+                    AddCutShape(cuts, side, strip);
+                }
+                for (int end = 0; end < 2; end++)
+                {
+                    Vertex vertex = end == 0 ? edgeToRound.Vertex1 : edgeToRound.Vertex2;
+                    ICurve arc = end == 0 ? bestArc : arcAtEnd;
+                    Face endFace = vertex.Faces.FirstOrDefault(f => f != primary && f != secondary && CurveSurfaceResidual(arc, f.Surface) <= state.localPrecision);
+                    SimpleShape section = endFace == null ? null : MakeProjectedCutShape(endFace, Line.TwoPoints(vertex.Position, arc.StartPoint), arc, Line.TwoPoints(arc.EndPoint, vertex.Position));
+                    if (section == null) return RejectAdditive("exact local end section " + end + " failed");
+                    AddCutShape(cuts, endFace, section);
+                    if (!additive.Contains(endFace)) additive.Add(endFace);
+                    if (end == 0) state.endFace0 = endFace; else state.endFace1 = endFace;
+                }
+                IxviToPlanePlaneLocalFilletCandidate candidate = new IxviToPlanePlaneLocalFilletCandidate
+                {
+                    toRound = sourceShell, edge = edgeToRound, radius = filletRadius, precision = state.localPrecision, trace = fyo,
+                    p0 = state.p0, p1 = state.p1, sectionArc = bestArc, sectionArcAtEnd = arcAtEnd, originalFaces = sourceShell.Faces,
+                    cutsByFace = cuts, additiveEndFaces = additive, startEndFace = state.endFace0, finishEndFace = state.endFace1
+                };
+                foreach (bool preserve in new[] { true, false })
+                {
+                    Shell rebuilt = ValidateLocalRebuild(IxviToBuildLocalPlanePlaneReplaceMergeShell(preserve, ref candidate), preserve ? "replace" : "sew", ref state);
+                    if (rebuilt != null) return rebuilt;
+                }
+                return null;
             }
 
             internal void fzr(Edge provisional)

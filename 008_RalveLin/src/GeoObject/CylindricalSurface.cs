@@ -61,10 +61,8 @@ namespace RalveLin.GeoObject
         }
         public override double GetDistance(GeoPoint p)
         {
-            // signed: positive in direction of the normal
             GeoPoint onAxis = location + ((p - location) * zAxis / (zAxis * zAxis)) * zAxis;
-            double d = (p | onAxis) - Radius;
-            return OutwardOriented ? d : -d;
+            return Math.Abs((p | onAxis) - Radius);
         }
         public override ICurve FixedU(double u, double vmin, double vmax)
         {

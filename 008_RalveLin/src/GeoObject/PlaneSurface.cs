@@ -53,7 +53,7 @@ namespace RalveLin.GeoObject
         public override GeoVector UDirection(GeoPoint2D uv) => uDirection;
         public override GeoVector VDirection(GeoPoint2D uv) => vDirection;
         public override GeoVector GetNormal(GeoPoint2D uv) => normal;
-        public override double GetDistance(GeoPoint p) => (p - location) * normal.Normalized;
+        public override double GetDistance(GeoPoint p) => Math.Abs((p - location) * normal.Normalized);
         public override ICurve FixedU(double u, double vmin, double vmax)
         {
             return Line.MakeLine(PointAt(new GeoPoint2D(u, vmin)), PointAt(new GeoPoint2D(u, vmax)));
