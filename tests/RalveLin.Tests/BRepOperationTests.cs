@@ -379,5 +379,18 @@ namespace RalveLin.Tests
             double r = 1.0, section = r * r - Math.PI * r * r / 4.0, centroid = 3.0 - r + r / 6.0 / (1.0 - Math.PI / 4.0);
             AssertOneClosedSolid(new[] { Solid.MakeSolid(rounded) }, Math.PI * 9.0 * 10.0 - 2.0 * section * 2.0 * Math.PI * centroid);
         }
+
+        // a sphere wholly inside the box (no face cut) subtracted: one solid, the box with the sphere turned inward as its void
+        [Fact]
+        public void DifferenceOfASphereInsideTheBoxLeavesAVoid()
+        {
+            Solid[] result = Solid.Subtract(Box(0, 0, 0, 10), Make3D.MakeSphere(new GeoPoint(5, 5, 5), 3.0));
+            Assert.Single(result);
+            Assert.Equal(2, result[0].Shells.Length);
+            Assert.Equal(1000.0 - 36.0 * Math.PI, result[0].Volume(1e-6), 3);
+            Assert.True(BRepDiagnostics.ValidateSolidStrict(result[0], Precision.eps, out string reason), reason);
+            Assert.False(result[0].Contains(new GeoPoint(5, 5, 5)));
+            Assert.True(result[0].Contains(new GeoPoint(1, 1, 1)));
+        }
     }
 }

@@ -138,7 +138,8 @@ namespace RalveLin.GeoObject
             if (shells.Length == 0 || !shells[0].Contains(toTest)) return false;
             for (int i = 1; i < shells.Length; ++i)
             {
-                if (shells[i].Contains(toTest)) return false;
+                // the voids are turned inward: a point in a void is outside of its shell
+                if (!shells[i].Contains(toTest)) return false;
             }
             return true;
         }
@@ -348,13 +349,24 @@ namespace RalveLin.GeoObject
             BRepOperation op = new BRepOperation(first.shells[0], second.shells[0], operation);
             Shell[] shells = op.Result();
             if (shells == null) return null;
-            Solid[] res = new Solid[shells.Length];
-            for (int i = 0; i < shells.Length; ++i)
+            // a shell lying inside another result shell is a void of it (e.g. an operand wholly inside the other one,
+            // subtracted and turned inward)
+            List<Solid> res = new List<Solid>();
+            foreach (Shell shell in shells)
             {
-                res[i] = MakeSolid(shells[i]);
-                res[i].CopyAttributes(first);
+                if (shells.Any(outer => Encloses(outer, shell))) continue;
+                Solid solid = MakeSolid(shell, shells.Where(inner => Encloses(shell, inner)).ToArray());
+                solid.CopyAttributes(first);
+                res.Add(solid);
             }
-            return res;
+            return res.ToArray();
+        }
+
+        private static bool Encloses(Shell outer, Shell inner)
+        {
+            if (outer == inner || !outer.GetExtent(0.0).Contains(inner.GetExtent(0.0))) return false;
+            Face face = inner.Faces[0];
+            return outer.Contains(face.Surface.PointAt(face.Area.GetSomeInnerPoint()));
         }
 
         public override IGeoObject Clone()
