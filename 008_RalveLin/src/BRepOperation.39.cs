@@ -416,6 +416,64 @@ namespace RalveLin
             }
 
             return Fail("no outward fillet candidate");
+
+            // The floor direction at the start of a curve: across the curve in the support plane,
+            // turned so that a point one probe distance along it lies on the support face, not in
+            // the boss. Both or neither side on the face (a thin floor) gives no direction.
+            bool TryGetBossFloorDirection(ICurve curve, out GeoVector direction)
+            {
+                direction = GeoVector.NullVector;
+                GeoVector tangent = curve.StartDirection;
+                if (tangent.IsNullVector()) return false;
+                GeoVector across = planeNormal ^ tangent;
+                if (across.IsNullVector()) return false;
+                across.Norm();
+                bool positiveOnFloor = planeFace.Area.Contains(planeSurface.PositionOf(curve.StartPoint + probeDistance * across), false);
+                bool negativeOnFloor = planeFace.Area.Contains(planeSurface.PositionOf(curve.StartPoint - probeDistance * across), false);
+                if (positiveOnFloor == negativeOnFloor) return false;
+                direction = positiveOnFloor ? across : -across;
+                return true;
+            }
+
+            // One candidate with the boss walls kept as straight sections: the support face and the
+            // side walls rebuilt with the fillet rolling toward candidateFloorOutward. As in the
+            // convex sibling, the builder works on a copy of the shell without the faces it rebuilds.
+            Shell TryRoundBossConcaveRetainedDirection(GeoVector candidateFloorOutward)
+            {
+                return TryRoundBossConcaveDirection(candidateFloorOutward, false).shell;
+            }
+
+            // One candidate with variable sections: the boss end is rebuilt too when there is one.
+            // The error is 0 for a closed result and infinite when no shell could be built.
+            Shell TryRoundBossConcaveVariableSectionDirection(GeoVector candidateFloorOutward, out double error)
+            {
+                Shell shell = TryRoundBossConcaveDirection(candidateFloorOutward, true).shell;
+                error = shell != null ? 0.0 : double.PositiveInfinity;
+                return shell;
+            }
+
+            (Shell shell, double area) TryRoundBossConcaveDirection(GeoVector candidateFloorOutward, bool variableSections)
+            {
+                List<Face> rebuilt = sideFaces.Concat(new Face[] { planeFace }).ToList();
+                if (variableSections && bossEndFaces.Count == 1) rebuilt.AddRange(bossEndFaces);
+                Dictionary<Face, Face> faceMap = new Dictionary<Face, Face>();
+                Shell remaining = toRound.Clone(new Dictionary<Edge, Edge>(), new Dictionary<Vertex, Vertex>(), faceMap);
+                foreach (Face replaced in rebuilt)
+                {
+                    faceMap[replaced].DisconnectAllEdges();
+                    remaining.RemoveFace(faceMap[replaced]);
+                }
+                PendingCylindricalBossFilletContext pending = new PendingCylindricalBossFilletContext
+                {
+                    toRound = remaining, planeFace = planeFace, planeSurface = planeSurface, basePlane = basePlane, path = path,
+                    sideFaces = sideFaces.ToArray(), bossDirection = bossDirection, bossHeight = bossHeight, bossEndCurves = bossEndCurves,
+                    bossEndFaces = bossEndFaces.ToList(), bossEndTolerance = bossEndTolerance, bossHoleIndex = bossHoleIndex,
+                    originalHoles = originalHoles, needsVariableBossSections = variableSections, radius = radius, geometryTolerance = geometryTolerance
+                };
+                (Shell shell, double area) candidate = TryMakeConcaveCylindricalFilletBossShell(candidateFloorOutward, ref pending);
+                // the faces swept along lines and along arcs come with different orientations: turned to agree, outward
+                return (TryReverseFacesForSharedOrientation(candidate.shell, true), candidate.area);
+            }
         }
 
         /// <summary>

@@ -339,6 +339,8 @@ namespace RalveLin
             }
             Face res = Face.MakeFace(surface, shape);
             if (res != null) res.CopyAttributes(source);
+            // a reversed tool face points out of the result as the source pointed out of its operand
+            if (res != null) res.OrientedOutward = source.OrientedOutward;
             return res;
         }
 

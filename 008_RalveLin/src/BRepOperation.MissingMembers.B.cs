@@ -143,7 +143,42 @@ namespace RalveLin
 
         private static bool IxviToTransitionSectionAndResidual(double parameter, out GeoPoint[] section, out double residual, ref VertexChamferSupport_d a)
         {
-            throw new NotImplementedException();
+            // the four cross poles of the transition at the parameter of the upper boundary: [3] on the upper boundary, [2] a third of
+            // the transition length back along the cylinder (the outward direction flattened onto the cylinder, turned into the
+            // endpoint tangents at the two ends), [0] the transition length back along outward and [1] a third of it forward again;
+            // the residual is the distance of the upper boundary from the cylinder at the pcurve's point
+            section = null;
+            residual = double.MaxValue;
+            if (a.sourceUpper == null || a.upperPCurve == null || a.existingCylinderFace?.Surface == null || a.endpointTangents == null || a.endpointTangents.Length != 2) return false;
+            ISurface cylinder = a.existingCylinderFace.Surface;
+            ICurve2D upperPCurve = a.upperPCurve;
+            GeoVector outward = a.outward;
+            GeoVector Flattened(double t)
+            {
+                GeoVector normal = cylinder.GetNormal(upperPCurve.PointAt(t));
+                if (normal.IsNullVector()) return GeoVector.NullVector;
+                normal.Norm();
+                GeoVector along = outward - (outward * normal) * normal;
+                if (along.IsNullVector()) return GeoVector.NullVector;
+                along.Norm();
+                return along;
+            }
+            GeoVector atStart = Flattened(0.0), atEnd = Flattened(1.0), here = Flattened(parameter);
+            if (atStart.IsNullVector() || atEnd.IsNullVector() || here.IsNullVector()) return false;
+            GeoVector direction = here + (1.0 - parameter) * (a.endpointTangents[0] - atStart) + parameter * (a.endpointTangents[1] - atEnd);
+            GeoVector hereNormal = cylinder.GetNormal(a.upperPCurve.PointAt(parameter));
+            hereNormal.Norm();
+            direction = direction - (direction * hereNormal) * hereNormal;
+            if (direction.IsNullVector()) return false;
+            direction.Norm();
+            GeoPoint upper = a.sourceUpper.PointAt(parameter);
+            section = new GeoPoint[4];
+            section[3] = upper;
+            section[2] = upper - (a.transitionLength / 3.0) * direction;
+            section[0] = upper - a.transitionLength * a.outward;
+            section[1] = section[0] + (a.transitionLength / 3.0) * a.outward;
+            residual = cylinder.PointAt(a.upperPCurve.PointAt(parameter)) | upper;
+            return double.IsFinite(residual);
         }
 
         public static string IxviToTruncatedRailLineageOrigin;
@@ -1097,11 +1132,6 @@ namespace RalveLin
             return directPatchFaces.Count > 0;
         }
 
-        internal static bool TryGetBossFloorDirection(ICurve curve, out GeoVector floorDirection)
-        {
-            throw new NotImplementedException();
-        }
-
         internal static bool TryGetFinalPrimaryPCurveInterval(Edge edge, Face primaryFace, ICurve2D p2, bool p3, double bestStart, double bestEnd, ICurve bestExactCurve, out ICurve2D trimmedPrimary, out double primaryPCurveResidual)
         {
             // the part of the 2D curve between the ends of the trimmed exact curve, in the direction of the face's loop;
@@ -1355,16 +1385,6 @@ namespace RalveLin
             return reoriented.CheckConsistency() && reoriented.Edges.All(edge => edge.IsSeam() || edge.IsOrientedConnection) ? reoriented : null;
         }
 
-        internal static Shell TryRoundBossConcaveRetainedDirection(GeoVector floorDirection)
-        {
-            throw new NotImplementedException();
-        }
-
-        internal static Shell TryRoundBossConcaveVariableSectionDirection(GeoVector floorDirection, out double variableError)
-        {
-            throw new NotImplementedException();
-        }
-
         internal static bool TrySetExactBoundaryPCurves(ISurface p0, IEnumerable<(string Name, bool Forward)> p1, Dictionary<string, ICurve> boundaryCurves, out ICurve2D[] p3)
         {
             // the named boundary curves projected onto the surface, each in the direction of the loop and (on a periodic
@@ -1578,6 +1598,12 @@ namespace RalveLin
             if (edges.Length >= 2)
             {
                 Shell root = TryRoundBossConcaveCircularEdgeChain(toRound, edges, radius);
+                if (root != null) return root;
+            }
+            // a closed smooth loop where an extruded boss of any outline stands on a plane: the fillet adds material at the root
+            if (edges.Length >= 2)
+            {
+                Shell root = TryRoundBossConcaveExtrudedEdgeChain(toRound, edges, radius);
                 if (root != null) return root;
             }
             // one concave edge between two planes: the fillet adds material

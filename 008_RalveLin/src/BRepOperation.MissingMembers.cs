@@ -1446,12 +1446,26 @@ namespace RalveLin
 
         internal static NurbsSurface IxviToBuildExistingCylinderPiecewiseTransition(int intervals, Face existingCylinderFace, Face firstSupport, Face secondSupport, ICurve sourceUpper, ICurve2D upperPCurve, IEnumerable<GeoVector> endpointTangents, GeoVector outward, double transitionLength, double tolerance, Action<string> trace)
         {
-            throw new NotImplementedException();
+            // the support data of the transition from the upper boundary on the existing cylinder down to the fillet
+            VertexChamferSupport_d a = new VertexChamferSupport_d
+            {
+                existingCylinderFace = existingCylinderFace, firstSupport = firstSupport, secondSupport = secondSupport, sourceUpper = sourceUpper,
+                upperPCurve = upperPCurve, endpointTangents = endpointTangents?.ToArray(), outward = outward, transitionLength = transitionLength,
+                tolerance = tolerance, trace = trace
+            };
+            return IxviToPiecewiseTransition(intervals, ref a);
         }
 
         internal static NurbsSurface IxviToBuildExistingCylinderSmoothTransition(int samples, Face existingCylinderFace, Face firstSupport, Face secondSupport, ICurve sourceUpper, ICurve2D upperPCurve, IEnumerable<GeoVector> endpointTangents, GeoVector outward, double transitionLength, double tolerance, Action<string> trace)
         {
-            throw new NotImplementedException();
+            // the support data of the transition from the upper boundary on the existing cylinder down to the fillet
+            VertexChamferSupport_d a = new VertexChamferSupport_d
+            {
+                existingCylinderFace = existingCylinderFace, firstSupport = firstSupport, secondSupport = secondSupport, sourceUpper = sourceUpper,
+                upperPCurve = upperPCurve, endpointTangents = endpointTangents?.ToArray(), outward = outward, transitionLength = transitionLength,
+                tolerance = tolerance, trace = trace
+            };
+            return IxviToSmoothTransition(samples, ref a);
         }
 
         public static string IxviToCalculationOnlyRailOrigin;

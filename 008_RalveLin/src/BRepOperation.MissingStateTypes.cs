@@ -64,17 +64,25 @@ namespace RalveLin
 
         private struct VertexChamferSupport_d
         {
+            public GeoVector[] endpointTangents;
+
+            public Face existingCylinderFace;
+
             public Face firstSupport;
 
             public GeoVector outward;
 
             public Face secondSupport;
 
+            public ICurve sourceUpper;
+
             public double tolerance;
 
             public Action<string> trace;
 
             public double transitionLength;
+
+            public ICurve2D upperPCurve;
         }
 
         private struct VertexChamfer_d

@@ -392,5 +392,38 @@ namespace RalveLin.Tests
             Assert.False(result[0].Contains(new GeoPoint(5, 5, 5)));
             Assert.True(result[0].Contains(new GeoPoint(1, 1, 1)));
         }
+
+        // a rounded slot (4 x 8, its ends half circles of radius 2) standing 5 high on a 20 x 20 x 10 box, and the four edges of its root
+        private static Edge[] SlotBossRoot()
+        {
+            Plane top = new Plane(new GeoPoint(0, 0, 10), GeoVector.XAxis, GeoVector.YAxis);
+            Ellipse right = Ellipse.Construct(), left = Ellipse.Construct();
+            right.SetArcPlaneCenterRadiusAngles(top, new GeoPoint(12, 10, 10), 2.0, -Math.PI / 2.0, Math.PI);
+            left.SetArcPlaneCenterRadiusAngles(top, new GeoPoint(8, 10, 10), 2.0, Math.PI / 2.0, Math.PI);
+            Path slot = Path.FromSegments(new ICurve[] { Line.TwoPoints(new GeoPoint(8, 8, 10), new GeoPoint(12, 8, 10)), right,
+                Line.TwoPoints(new GeoPoint(12, 12, 10), new GeoPoint(8, 12, 10)), left }, false);
+            Solid bossed = Solid.Unite(Make3D.MakeBox(GeoPoint.Origin, 20.0 * GeoVector.XAxis, 20.0 * GeoVector.YAxis, 10.0 * GeoVector.ZAxis),
+                Make3D.MakePrism(Make3D.MakeFace(slot, null), 5.0 * GeoVector.ZAxis));
+            return bossed.Shells[0].Edges.Where(e => Math.Abs(e.Curve3D.PointAt(0.5).z - 10.0) < 1e-9 && (e.Curve3D.PointAt(0.5) | new GeoPoint(10, 10, 10)) < 5.0).ToArray();
+        }
+
+        // the slot boss's root rounded with radius 1: the section r² - πr²/4 outside the arc is added along the two straight
+        // sides and round the two ends (Pappus)
+        [Fact]
+        public void FilletAtTheRootOfASlotBossAddsTheSectionAlongItsOutline()
+        {
+            Shell rounded = Make3D.MakeFillet(SlotBossRoot(), 1.0, out Shell filletFaces);
+            Assert.NotNull(rounded);
+            double r = 1.0, section = r * r - Math.PI * r * r / 4.0, centroid = 2.0 + r - r / 6.0 / (1.0 - Math.PI / 4.0);
+            AssertOneClosedSolid(new[] { Solid.MakeSolid(rounded) }, 4000.0 + 5.0 * (16.0 + 4.0 * Math.PI) + section * (8.0 + 2.0 * Math.PI * centroid));
+            Assert.True(BRepDiagnostics.ValidateSolidStrict(Solid.MakeSolid(rounded), Precision.eps, out string reason), reason);
+        }
+
+        // a fillet radius (6) above the boss's height (5) does not fit below the boss's top: no result
+        [Fact]
+        public void FilletAtTheRootOfABossHigherThanTheBossIsRefused()
+        {
+            Assert.Null(Make3D.MakeFillet(SlotBossRoot(), 6.0, out Shell filletFaces));
+        }
     }
 }
