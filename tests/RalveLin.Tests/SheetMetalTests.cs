@@ -56,7 +56,9 @@ namespace RalveLin.Tests
             Solid folded = SheetMetalBending.AddFlange(plate, edge, rules, 10, 90);
             Assert.Equal(800 + 20 * (Math.PI / 4 * (4 - 1) + 10), folded.Volume(1e-6), 3);
         }
-        [Fact(Skip = "Open (issue 19): Unfold takes the fresh flange for an edited one (SheetMetalBending.Same) because SurfaceOfLinearExtrusion, the bend faces' surface, has no SameGeometry; past that, WithRegionEdges' Solid.Intersect gives no piece where a region cutter's side runs through the developed solid's split edge vertices")]
+        // Unfolded, the same part lies flat as one blank of 40 + π/2 · 1.4 + 10 by 20 by 1; with K 0.4 the neutral fibre lies
+        // nearer the inside than the middle of the sheet, so the blank holds less than the folded part (π/4 · 3 per unit width in the bend).
+        [Fact]
         public void FlatLengthOfOneBend()
         {
             var rules = new SheetMetalRules { Thickness = 1, Radius = 1, KFactor = 0.4 };
@@ -68,7 +70,23 @@ namespace RalveLin.Tests
             Solid flat = SheetMetalBending.Unfold(folded);
             BoundingCube extent = flat.GetBoundingCube();
             Assert.Equal(40 + Math.PI / 2 * 1.4 + 10, Math.Max(extent.Xmax - extent.Xmin, extent.Ymax - extent.Ymin), 6);
-            Assert.Equal(folded.Volume(1e-6), flat.Volume(1e-6), 3);
+            Assert.Equal(20 * (40 + Math.PI / 2 * 1.4 + 10), flat.Volume(1e-6), 3);
+        }
+        // The bend is picked by its cylindrical face and opened to 45°: the flange keeps its 10, the bend holds π/8 · 3 per unit
+        // width, and the blank shortens to 40 + π/4 · 1.4 + 10. A plane face is no bend.
+        [Fact]
+        public void BendAngleEditedThroughItsFace()
+        {
+            var rules = new SheetMetalRules { Thickness = 1, Radius = 1, KFactor = 0.4 };
+            Polyline outline = Polyline.Construct();
+            outline.SetPoints(new[] { new GeoPoint(0, 0, 0), new GeoPoint(40, 0, 0), new GeoPoint(40, 20, 0), new GeoPoint(0, 20, 0) }, true);
+            Solid plate = SheetMetalOperations.CreatePlate(outline, rules, 0);
+            Edge edge = plate.Shells[0].Edges.First(e => e.Curve3D is Line && Math.Abs(e.Curve3D.StartPoint.x - 40) < 1e-9 && Math.Abs(e.Curve3D.EndPoint.x - 40) < 1e-9 && Math.Abs(e.Curve3D.StartPoint.z - e.Curve3D.EndPoint.z) < 1e-9 && Math.Abs(e.Curve3D.StartPoint.z - plate.GetBoundingCube().Zmax) < 1e-9);
+            Solid folded = SheetMetalBending.AddFlange(plate, edge, rules, 10, 90);
+            Assert.Throws<InvalidOperationException>(() => SheetMetalBending.FindBend(folded, folded.Shells[0].Faces.First(f => f.Surface is PlaneSurface)));
+            Solid edited = SheetMetalBending.Edit(folded, folded.Shells[0].Faces.First(f => f.Surface is CylindricalSurface), 45, 1, 10);
+            Assert.Equal(800 + 20 * (Math.PI / 8 * 3 + 10), edited.Volume(1e-6), 3);
+            Assert.Equal(40 + Math.PI / 4 * 1.4 + 10, SheetMetalBending.Unfold(edited).GetBoundingCube().Xmax, 6);
         }
     }
 }

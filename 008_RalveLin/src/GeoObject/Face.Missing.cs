@@ -1365,6 +1365,7 @@ namespace RalveLin.GeoObject
             {
                 if (c2d.MakeGeoObject(new Plane(ps.Location, ps.DirectionX, ps.DirectionY)) is ICurve c) return c;
             }
+            if (surface is PlaneSurface && c2d is Line2D) return Line.TwoPoints(surface.PointAt(c2d.StartPoint), surface.PointAt(c2d.EndPoint)); // a plane maps lines to lines, whatever its axes
             return surface.Make3dCurve(c2d);
         }
         /// <summary>

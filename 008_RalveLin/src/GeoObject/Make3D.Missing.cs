@@ -784,7 +784,7 @@ namespace RalveLin.GeoObject
             {
                 surface = new PlaneSurface(curve.StartPoint, curve.EndPoint - curve.StartPoint, extrusion);
             }
-            else if (curve is Ellipse e && Precision.SameDirection(e.Normal, extrusion, false))
+            else if (curve is Ellipse e && Precision.SameDirection(e.Normal, extrusion, true))
             {
                 surface = new CylindricalSurface(e.Center, e.MajorAxis, e.MinorAxis, extrusion);
                 u0 = e.StartParameter;
