@@ -176,11 +176,11 @@ namespace RalveLin
         /// <summary>The point of the unscaled projection plane under a window point.</summary>
         public GeoPoint2D WindowToProjection(PointF p) => new GeoPoint2D((p.X - placementX) / placementFactor, (placementY - p.Y) / placementFactor);
 
-        /// <summary>The viewing ray through a window point.</summary>
+        /// <summary>The viewing ray through a window point, from the eye (as far in front as <see cref="PerspectiveCenter"/>) into the scene.</summary>
         public Axis PointBeam(System.Drawing.Point p)
         {
             GeoPoint2D q = WindowToProjection(p);
-            return new Axis(inverseProjection * new GeoPoint(q.x, q.y, 0.0), Direction);
+            return new Axis(inverseProjection * new GeoPoint(q.x, q.y, 1e6), Direction);
         }
 
         /// <summary>The point of the drawing plane under a window point.</summary>

@@ -83,71 +83,113 @@ Public Class HoleWindowTests
                      End Sub)
     End Sub
 
-    <Fact>
-    Public Sub The_hole_window_places_a_counterbored_hole_that_undo_takes_back_and_lays_out_a_circle_of_six()
+    ''' <summary>The hole window of the ribbon's hole button, or of a double click on the canvas at a model point.</summary>
+    Private Shared Function OpenHoleWindow(window As fmMain, Optional doubleClick As GeoPoint? = Nothing) As (Form As HoleForm, Action As HolePlacementAction)
+        Return UiThread.Run(Function()
+                                If doubleClick Is Nothing Then
+                                    Member(window, "HoleButtonClick", window, EventArgs.Empty)
+                                Else
+                                    Dim screen = MdGlobal.myFrame.ActiveView.Projection.WorldToWindow(doubleClick.Value)
+                                    Dim canvas = Member(window, "_CadCanvas1")
+                                    canvas.GetType().GetMethod("OnMouseDoubleClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(canvas, {New MouseEventArgs(MouseButtons.Left, 2, CInt(Math.Round(screen.x)), CInt(Math.Round(screen.y)), 0)})
+                                End If
+                                Return (DirectCast(Member(window, "holeWindow"), HoleForm), DirectCast(MdGlobal.myFrame.ActiveAction, HolePlacementAction))
+                            End Function)
+    End Function
+
+    ''' <summary>A through counterbore (the window's sizes: 11 x 6.5 deep) of bore d in the box's height of 20.</summary>
+    Private Shared Function Counterbore(d As Double) As Double
+        Return Math.PI / 4 * (11 * 11 * 6.5 + d * d * (20 - 6.5))
+    End Function
+
+    ''' <summary>
+    ''' The main window on a new drawing with a 60 x 60 x 20 box (from z = 0 up) seen from above, and the hole window of the
+    ''' ribbon's hole button set to a counterbore, one click on the top face at (30, 30) (or two in a circle of six), applied.
+    ''' </summary>
+    Private Shared Function PlaceCounterbores(ByRef window As fmMain, ByRef box As Solid, circle As Boolean) As HoleForm
         Dim workerBeside = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "IxviToKernelWorker.exe")
         If Not File.Exists(workerBeside) Then
             ' The worker is started from beside the program: in the tests, from beside the test assembly.
             File.Copy(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "out", "IxviToKernelWorker.exe"), workerBeside)
         End If
-        Dim window = StartOnNewDrawing()
-        Try
-            ' A 60 x 60 x 20 box in the new drawing, seen from above. The box lies below
-            ' the world origin: the view's pick beam starts on the projection plane through the origin (Projection.PointBeam)
-            ' and the hole window takes the nearest face in front of it.
-            Dim box = UiThread.Run(
-                Function()
-                    Dim solid = Make3D.MakeBox(New GeoPoint(0, 0, -30), 60 * GeoVector.XAxis, 60 * GeoVector.YAxis, 20 * GeoVector.ZAxis)
-                    ' Make3D.MakeBox leaves its faces' OrientedOutward flags unset; the kernel's own orientation pass sets them
-                    ' (the hole window takes the hole direction from the picked face's outward normal).
-                    solid.Shells(0).AssertOutwardOrientation()
-                    MdGlobal.myFrame.Project.GetActiveModel().Add(solid)
-                    MdGlobal.myFrame.ActiveView.Projection.SetDirection(-GeoVector.ZAxis, GeoVector.YAxis, solid.GetBoundingCube(), True)
-                    Return solid
-                End Function)
-            Dim full = box.Volume(0.000001)
+        window = StartOnNewDrawing()
+        box = UiThread.Run(
+            Function()
+                Dim solid = Make3D.MakeBox(GeoPoint.Origin, 60 * GeoVector.XAxis, 60 * GeoVector.YAxis, 20 * GeoVector.ZAxis)
+                MdGlobal.myFrame.Project.GetActiveModel().Add(solid)
+                MdGlobal.myFrame.ActiveView.Projection.SetDirection(-GeoVector.ZAxis, GeoVector.YAxis, solid.GetBoundingCube(), True)
+                Return solid
+            End Function)
+        Dim full = box.Volume(0.000001)
+        Dim hole = OpenHoleWindow(window)
+        UiThread.Run(Sub()
+                         Find(Of ComboBox)(hole.Form, "EntryCombo").SelectedIndex = 1
+                         If circle Then
+                             ' Six on a pitch circle of 30: the first click fixes the face, the second the centre.
+                             Find(Of ComboBox)(hole.Form, "ModeCombo").SelectedIndex = 1
+                             Find(Of NumericUpDown)(hole.Form, "CircleCountInput").Value = 6
+                             Find(Of NumericUpDown)(hole.Form, "PcdInput").Value = 30
+                             Click(hole.Action, New GeoPoint(30, 30, 20))
+                         End If
+                         Click(hole.Action, New GeoPoint(30, 30, 20))
+                     End Sub)
+        Dim count = If(circle, 6, 1)
+        Assert.Equal(count, UiThread.Run(Function() hole.Action.PlacementCount))
+        If circle Then Assert.Contains("4: (15, 30, 20)", UiThread.Run(Function() hole.Action.Descriptions))
+        Dim message = Apply(hole.Form, hole.Action)
+        Assert.True(Math.Abs(full - count * Counterbore(6) - TheSolid().Volume(0.000001)) < 0.001, message)
+        Return hole.Form
+    End Function
 
-            ' The ribbon's hole button: the window with its action; a counterbore (the window's sizes: bore 6, counterbore
-            ' 11 x 6.5, through) at the centre of the top face.
-            Dim form = UiThread.Run(Function()
-                                        Member(window, "HoleButtonClick", window, EventArgs.Empty)
-                                        Return DirectCast(Member(window, "holeWindow"), HoleForm)
-                                    End Function)
-            Dim action = UiThread.Run(Function() DirectCast(MdGlobal.myFrame.ActiveAction, HolePlacementAction))
-            UiThread.Run(Sub()
-                             Find(Of ComboBox)(form, "EntryCombo").SelectedIndex = 1
-                             Click(action, New GeoPoint(30, 30, -10))
-                         End Sub)
-            Assert.Equal(1, UiThread.Run(Function() action.PlacementCount))
-            Dim counterbore = Math.PI / 4 * (11 * 11 * 6.5 + 6 * 6 * (20 - 6.5))
-            Dim message = Apply(form, action)
-            Dim holed = TheSolid()
-            Assert.True(Math.Abs(full - counterbore - holed.Volume(0.000001)) < 0.001, message)
+    <Fact>
+    Public Sub The_hole_window_places_a_counterbored_hole_and_a_circle_of_six_that_undo_takes_back()
+        Dim window As fmMain = Nothing, box As Solid = Nothing
+        Try
+            Dim form = PlaceCounterbores(window, box, False)
             ' Undo (which ends the hole action and closes its window) gives back the box.
             UiThread.Run(Sub() MdGlobal.myFrame.OnCommand("MenuId.Edit.Undo"))
             Assert.True(UiThread.Run(Function() form.IsDisposed))
             Assert.Same(box, TheSolid())
+            CloseAll()
+            PlaceCounterbores(window, box, True)
+            UiThread.Run(Sub() MdGlobal.myFrame.OnCommand("MenuId.Edit.Undo"))
+            Assert.Same(box, TheSolid())
+        Finally
+            CloseAll()
+        End Try
+    End Sub
 
-            ' Six on a pitch circle of 30 round the centre: the first click fixes the face, the second the centre. (Not
-            ' applied here: each further cut of the same solid takes the boolean about a minute more, past the worker's limit.)
-            form = UiThread.Run(Function()
-                                    Member(window, "HoleButtonClick", window, EventArgs.Empty)
-                                    Return DirectCast(Member(window, "holeWindow"), HoleForm)
-                                End Function)
-            action = UiThread.Run(Function() DirectCast(MdGlobal.myFrame.ActiveAction, HolePlacementAction))
+    <Fact>
+    Public Sub A_double_click_on_a_placed_hole_edits_its_diameter_and_the_remove_faces_command_takes_it_away()
+        Dim window As fmMain = Nothing, box As Solid = Nothing
+        Try
+            Dim form = PlaceCounterbores(window, box, False)
+            Dim full = box.Volume(0.000001)
+            Dim holed = TheSolid()
+            UiThread.Run(Sub() Find(Of Button)(form, "CloseButton").PerformClick())
+
+            ' A double click on the counterbore's floor opens the window on that hole: bore 8.
+            Dim edit = OpenHoleWindow(window, New GeoPoint(34, 30, 13.5))
+            Assert.True(UiThread.Run(Function() edit.Action.IsEditing))
+            UiThread.Run(Sub() Find(Of NumericUpDown)(edit.Form, "DiameterInput").Value = 8)
+            Dim message = Apply(edit.Form, edit.Action)
+            Assert.True(Math.Abs(full - Counterbore(8) - TheSolid().Volume(0.000001)) < 0.001, message)
+            UiThread.Run(Sub() Find(Of Button)(edit.Form, "CloseButton").PerformClick())
+
+            ' The hole's faces (those within x 20..40) selected and removed (the command's Enter): the box's volume again.
             UiThread.Run(Sub()
-                             Find(Of ComboBox)(form, "ModeCombo").SelectedIndex = 1
-                             Find(Of NumericUpDown)(form, "CircleCountInput").Value = 6
-                             Find(Of NumericUpDown)(form, "PcdInput").Value = 30
-                             Click(action, New GeoPoint(30, 30, -10))
-                             Click(action, New GeoPoint(30, 30, -10))
+                             MdGlobal.myFrame.SelectedObjects = New GeoObjectList(TheSolid().Shells(0).Faces.Where(Function(f) f.GetBoundingCube().Xmin > 20 AndAlso f.GetBoundingCube().Xmax < 40).ToArray())
+                             MdGlobal.myFrame.OnCommand("MenuId.Face.Remove")
+                             MdGlobal.myFrame.ActiveAction.OnEnter(Nothing)
                          End Sub)
-            Assert.Equal(6, UiThread.Run(Function() action.PlacementCount))
-            Assert.Contains("1: (45, 30, -10)", UiThread.Run(Function() action.Descriptions))
-            Assert.Contains("4: (15, 30, -10)", UiThread.Run(Function() action.Descriptions))
-            ' Remove takes the centre away again.
-            UiThread.Run(Sub() Find(Of Button)(form, "RemoveButton").PerformClick())
-            Assert.Equal(0, UiThread.Run(Function() action.PlacementCount))
+            Assert.True(Math.Abs(full - TheSolid().Volume(0.000001)) < 0.001)
+            ' Undo takes back the removal, the edit (the bore of 6) and the hole.
+            UiThread.Run(Sub() MdGlobal.myFrame.OnCommand("MenuId.Edit.Undo"))
+            Assert.True(Math.Abs(full - Counterbore(8) - TheSolid().Volume(0.000001)) < 0.001)
+            UiThread.Run(Sub() MdGlobal.myFrame.OnCommand("MenuId.Edit.Undo"))
+            Assert.Same(holed, TheSolid())
+            UiThread.Run(Sub() MdGlobal.myFrame.OnCommand("MenuId.Edit.Undo"))
+            Assert.Same(box, TheSolid())
         Finally
             CloseAll()
         End Try

@@ -176,6 +176,7 @@ namespace RalveLin.GeoObject
             if (this is ILinePattern linePattern && toCopyFrom is ILinePattern otherLinePattern) linePattern.LinePattern = otherLinePattern.LinePattern;
             if (this is ITransparency transparency && toCopyFrom is ITransparency otherTransparency) transparency.Transparency = otherTransparency.Transparency;
             if (toCopyFrom is IGeoObjectImpl other) blockOverlapTreatment = other.blockOverlapTreatment;
+            if (toCopyFrom is IGeoObjectImpl source && source != this && source.userData != null) UserData.CloneFrom(source.userData);
         }
 
         /// <summary>The extent in 3D, enlarged by precision.</summary>
