@@ -425,5 +425,38 @@ namespace RalveLin.Tests
         {
             Assert.Null(Make3D.MakeFillet(SlotBossRoot(), 6.0, out Shell filletFaces));
         }
+
+        // a cylinder boss (radius 2, 5 high) on the box, its root rounded with radius 1, and the two torus halves of that fillet
+        private static Solid BossWithRootFillet(out Face[] torus)
+        {
+            Solid bossed = Solid.Unite(Box(0, 0, 0, 10), Make3D.MakeCylinder(new GeoPoint(5, 5, 5), 2.0 * GeoVector.XAxis, 10.0 * GeoVector.ZAxis));
+            Edge[] root = bossed.Shells[0].Edges.Where(e => e.Curve3D is Ellipse && Math.Abs(e.Curve3D.PointAt(0.5).z - 10.0) < 1e-9).ToArray();
+            Solid rounded = Solid.MakeSolid(Make3D.MakeFillet(root, 1.0, out Shell filletFaces));
+            torus = rounded.Shells[0].Faces.Where(f => f.Surface is ToroidalSurface).ToArray();
+            Assert.Equal(2, torus.Length);
+            return rounded;
+        }
+
+        // the root fillet removed as the remove-fillet action does: the box with the plain boss comes back
+        [Fact]
+        public void RemovedRootFilletOfACylinderBossGivesTheBoxAndThePlainBoss()
+        {
+            Solid rounded = BossWithRootFillet(out Face[] torus);
+            Shell restored = new RemoveFillet(rounded.Shells[0], new HashSet<Face>(torus)).Result();
+            Assert.NotNull(restored);
+            Assert.DoesNotContain(restored.Faces, f => f.Surface is ToroidalSurface);
+            AssertOneClosedSolid(new[] { Solid.MakeSolid(restored) }, 1000.0 + Math.PI * 4.0 * 5.0);
+        }
+
+        // the root fillet's radius changed from 1 to 1.5 (one torus half picked, its whole ring follows): the ring of the new
+        // section r² - πr²/4 at its centroid (Pappus)
+        [Fact]
+        public void ResizedRootFilletOfACylinderBossGivesTheRingOfTheNewRadius()
+        {
+            Solid rounded = BossWithRootFillet(out Face[] torus);
+            Solid resized = RalveLin.Actions.AutomationDirectEditing.ResizeFillet(rounded, new[] { torus[0] }, 1.5);
+            double r = 1.5, section = r * r - Math.PI * r * r / 4.0, centroid = 2.0 + r - r / 6.0 / (1.0 - Math.PI / 4.0);
+            AssertOneClosedSolid(new[] { resized }, 1000.0 + Math.PI * 4.0 * 5.0 + section * 2.0 * Math.PI * centroid);
+        }
     }
 }

@@ -429,6 +429,13 @@ namespace RalveLin.GeoObject
                 GeoVector n = d1 ^ d2;
                 if (n.Length > Precision.eps && Math.Abs(n.Normalized * d3) < Precision.eps) return new PlaneSurface(new Plane(first.StartPoint, d1, d2));
             }
+            if (first is Ellipse e1 && second is Ellipse e2 && e1.IsCircle && e2.IsCircle && Math.Abs(e1.Radius - e2.Radius) < Precision.eps)
+            {   // two circles of one radius, the second moved along their normal: a cylinder, u along the first arc from its middle
+                // (no jump at ±π), v from the first to the second
+                GeoVector height = e2.Center - e1.Center;
+                if (height.Length > Precision.eps && Precision.SameDirection(height, e1.Normal, false) && Precision.SameDirection(e1.Normal, e2.Normal, false))
+                    return new CylindricalSurface(e1.Center, e1.Radius * (e1.PointAt(0.5) - e1.Center).Normalized, e1.Radius * e1.DirectionAt(0.5).Normalized, height);
+            }
             return new RuledSurface(first, second);
         }
         /// <summary>
@@ -835,6 +842,26 @@ namespace RalveLin.GeoObject
                     v0 = Math.Abs(h0 - hApex);
                     v1 = Math.Abs(h1 - hApex);
                 }
+            }
+            else if (curve is Ellipse arc && arc.IsCircle && Math.Abs(arc.Normal * axis) < Precision.eps && DistanceToAxis(arc.Center, location, axis) > arc.Radius
+                && Math.Abs(arc.Normal * (arc.Center - location)) < Precision.eps)
+            {   // a circular arc in a plane through the axis gives a torus; the arc lies at u = start, v is its angle about its centre
+                GeoPoint center = location + ((arc.Center - location) * axis) * axis;
+                GeoVector radial = (arc.Center - center).Normalized;
+                radial = Math.Cos(start) * radial - Math.Sin(start) * (axis ^ radial);
+                ToroidalSurface torus = new ToroidalSurface(center, radial, axis ^ radial, axis, arc.Center | center, arc.Radius);
+                double vm = torus.PositionOf(arc.PointAt(0.5)).y;
+                v0 = torus.PositionOf(arc.StartPoint).y;
+                vm = Math.IEEERemainder(vm - v0, 2.0 * Math.PI);
+                v1 = v0 + 2.0 * vm;
+                if (v1 < v0)
+                {   // v must grow along the curve, as on the surface of revolution: the mirrored frame runs v the other way
+                    torus = new ToroidalSurface(center, radial, axis ^ radial, -axis, arc.Center | center, arc.Radius);
+                    v0 = -v0;
+                    v1 = -v1;
+                }
+                u0 = start;
+                surface = torus;
             }
             Face res = FaceFromCurves(surface, new[] {
                 (RotationArc(curve.StartPoint, location, axis, sweep), (ICurve2D)new Line2D(new GeoPoint2D(u0, v0), new GeoPoint2D(u0 + sweep, v0))),

@@ -231,6 +231,7 @@ namespace RalveLin.GeoObject
         {
             Shell res = Construct();
             Face[] cloned = new Face[faces.Length];
+            if (clonedVertices == null) clonedVertices = new Dictionary<Vertex, Vertex>(); // one map for all faces: their clones share the vertices
             for (int i = 0; i < faces.Length; i++)
             {
                 cloned[i] = faces[i].Clone(clonedEdges, clonedVertices);

@@ -8,7 +8,7 @@ namespace RalveLin.GeoObject
     /// with unit axes; u and v periodic with 2π.
     /// </summary>
     [Serializable]
-    public class ToroidalSurface : ISurfaceImpl, ISerializable
+    public class ToroidalSurface : ISurfaceImpl, ISerializable, ISurfaceOfArcExtrusion
     {
         private GeoPoint location;
         private GeoVector xAxis;
@@ -37,6 +37,9 @@ namespace RalveLin.GeoObject
         public GeoVector Axis => zAxis;
         public double MajorRadius => majorRadius;
         public double MinorRadius => minorRadius;
+        // a fillet round an axis: the minor circle (v) moved about the axis (u)
+        double ISurfaceOfArcExtrusion.Radius => minorRadius;
+        bool ISurfaceOfArcExtrusion.ExtrusionDirectionIsV => false;
         /// <summary>
         /// Maps the torus into its own system where the major radius is 1 and the axis is the z-axis.
         /// </summary>
