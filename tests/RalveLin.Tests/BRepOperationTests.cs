@@ -458,5 +458,18 @@ namespace RalveLin.Tests
             double r = 1.5, section = r * r - Math.PI * r * r / 4.0, centroid = 2.0 + r - r / 6.0 / (1.0 - Math.PI / 4.0);
             AssertOneClosedSolid(new[] { resized }, 1000.0 + Math.PI * 4.0 * 5.0 + section * 2.0 * Math.PI * centroid);
         }
+
+        // the top rim of a hole (radius 2) through the box rounded with radius 0.5: the section r² - πr²/4 goes from the
+        // material outside the hole wall, its centroid at R + r - r/(6(1 - π/4)) from the axis (Pappus)
+        [Fact]
+        public void FilletOfAHoleRimRemovesTheRingOutsideTheHoleWall()
+        {
+            Solid holed = Assert.Single(Solid.Subtract(Box(0, 0, 0, 10), Make3D.MakeCylinder(new GeoPoint(5, 5, -1), 2.0 * GeoVector.XAxis, 12.0 * GeoVector.ZAxis)));
+            Edge[] rim = holed.Shells[0].Edges.Where(e => e.Curve3D is Ellipse && Math.Abs(e.Curve3D.PointAt(0.5).z - 10.0) < 1e-9).ToArray();
+            Shell rounded = Make3D.MakeFillet(rim, 0.5, out Shell filletFaces);
+            Assert.NotNull(rounded);
+            double r = 0.5, section = r * r - Math.PI * r * r / 4.0, centroid = 2.0 + r - r / 6.0 / (1.0 - Math.PI / 4.0);
+            AssertOneClosedSolid(new[] { Solid.MakeSolid(rounded) }, 1000.0 - Math.PI * 4.0 * 10.0 - section * 2.0 * Math.PI * centroid);
+        }
     }
 }
