@@ -1356,26 +1356,7 @@ namespace RalveLin
             // starting from the first face, each neighbour which uses a common edge in the same direction is reversed;
             // with p1 the whole shell is turned outward afterwards
             if (candidateShell == null || candidateShell.Faces.Length == 0) return null;
-            HashSet<Face> ready = new HashSet<Face>();
-            foreach (Face start in candidateShell.Faces)
-            {
-                if (!ready.Add(start)) continue;
-                Queue<Face> queue = new Queue<Face>();
-                queue.Enqueue(start);
-                while (queue.Count > 0)
-                {
-                    Face face = queue.Dequeue();
-                    foreach (Edge edge in face.AllEdges)
-                    {
-                        if (edge.IsSeam()) continue;
-                        Face other = edge.OtherFace(face);
-                        if (other == null || ready.Contains(other)) continue;
-                        if (edge.Forward(face) == edge.Forward(other)) other.ReverseOrientation();
-                        ready.Add(other);
-                        queue.Enqueue(other);
-                    }
-                }
-            }
+            Make3D.OrientConsistently(candidateShell);
             Shell reoriented = Shell.MakeShell(candidateShell.Faces, false);
             if (reoriented == null || reoriented.OpenEdges.Length != 0) return null;
             if (p1 && reoriented.Volume(Precision.eps * 1000.0) < 0.0)

@@ -539,16 +539,7 @@ namespace RalveLin
             {
                 // The stripe's records that named the replaced edge name the exact edge.
                 if (firstRebuiltStripe == null || middleFirstSource == null || middleFirstExactEdge == null) return;
-                if (ReferenceEquals(firstRebuiltStripe.SectionEdge1, middleFirstSource))
-                {
-                    firstRebuiltStripe.SectionEdge1 = middleFirstExactEdge;
-                    firstRebuiltStripe.SectionPCurve1 = middleFirstExactEdge.Curve2D(firstRebuiltStripe.StripeFace) ?? firstRebuiltStripe.SectionPCurve1;
-                }
-                if (ReferenceEquals(firstRebuiltStripe.SectionEdge2, middleFirstSource))
-                {
-                    firstRebuiltStripe.SectionEdge2 = middleFirstExactEdge;
-                    firstRebuiltStripe.SectionPCurve2 = middleFirstExactEdge.Curve2D(firstRebuiltStripe.StripeFace) ?? firstRebuiltStripe.SectionPCurve2;
-                }
+                FilletCornerBuilder.IxviToAssignSharedSectionEdge(firstRebuiltStripe, middleFirstSource, middleFirstExactEdge);
                 if (ReferenceEquals(firstRebuiltStripe.TangentRailOnSupport1, middleFirstSource)) firstRebuiltStripe.TangentRailOnSupport1 = middleFirstExactEdge;
                 if (ReferenceEquals(firstRebuiltStripe.TangentRailOnSupport2, middleFirstSource)) firstRebuiltStripe.TangentRailOnSupport2 = middleFirstExactEdge;
             }
@@ -766,7 +757,7 @@ namespace RalveLin
 
             public Dictionary<Edge, IxviToFilletStripeData> filletStripes;
 
-            internal void IxviToAssignSharedSectionEdge(IxviToFilletStripeData firstExactStripe, Edge firstSharedSection, Edge exactSharedEdge)
+            internal static void IxviToAssignSharedSectionEdge(IxviToFilletStripeData firstExactStripe, Edge firstSharedSection, Edge exactSharedEdge)
             {
                 // The stripe's section record that named the provisional section names the shared exact edge.
                 if (firstExactStripe == null || firstSharedSection == null || exactSharedEdge == null) return;
@@ -819,17 +810,26 @@ namespace RalveLin
                     TraceFilletStructure(p4 + " wall boundary not found");
                     return false;
                 }
+                return ShareBoundaryWithWall(provisional, mixedPointCornerFace, firstNeighbor, mixedFirstWallPCurve, p4, " wall boundary rejected: ");
+            }
+
+            /// <summary>
+            /// Replaces <paramref name="provisional"/> on <paramref name="face"/> by an edge it shares with <paramref name="wall"/>
+            /// on <paramref name="wallPCurve"/>, in the provisional edge's direction, and registers it as their physical seam.
+            /// </summary>
+            private bool ShareBoundaryWithWall(Edge provisional, Face face, Face wall, ICurve2D wallPCurve, string p4, string rejected)
+            {
                 double tolerance = Math.Max(Math.Abs(radius) * 1e-5, Precision.eps * 1000.0);
-                if (!IxviToFilletReplaceEdgeToBoundary(provisional, mixedPointCornerFace, firstNeighbor, mixedFirstWallPCurve, tolerance, out Edge shared, out string failure, false, null))
+                if (!IxviToFilletReplaceEdgeToBoundary(provisional, face, wall, wallPCurve, tolerance, out Edge shared, out string failure, false, null))
                 {
-                    TraceFilletStructure(p4 + " wall boundary rejected: " + failure);
+                    TraceFilletStructure(p4 + rejected + failure);
                     return false;
                 }
                 double direct = (provisional.Vertex1.Position | shared.Vertex1.Position) + (provisional.Vertex2.Position | shared.Vertex2.Position);
                 double swapped = (provisional.Vertex1.Position | shared.Vertex2.Position) + (provisional.Vertex2.Position | shared.Vertex1.Position);
-                if (!mixedPointCornerFace.ReplaceEdgeKnownDirection(provisional, shared, provisional.Forward(mixedPointCornerFace) == (direct <= swapped), true, tolerance * 20.0, true, null, true)) return false;
+                if (!face.ReplaceEdgeKnownDirection(provisional, shared, provisional.Forward(face) == (direct <= swapped), true, tolerance * 20.0, true, null, true)) return false;
                 IxviToMarkPhysicalCurvedJunctionRail(shared.Curve3D, p4);
-                tangentialIntersectionEdges[shared] = new Tuple<Face, Face>(firstNeighbor, mixedPointCornerFace);
+                tangentialIntersectionEdges[shared] = new Tuple<Face, Face>(wall, face);
                 return true;
             }
 
@@ -1229,18 +1229,7 @@ namespace RalveLin
                     TraceFilletStructure(p4 + " setback wall boundary not found");
                     return false;
                 }
-                double tolerance = Math.Max(Math.Abs(radius) * 1e-5, Precision.eps * 1000.0);
-                if (!IxviToFilletReplaceEdgeToBoundary(provisional, wallSetbackFace, firstNeighbor, p3, tolerance, out Edge shared, out string failure, false, null))
-                {
-                    TraceFilletStructure(p4 + " setback wall boundary rejected: " + failure);
-                    return false;
-                }
-                double direct = (provisional.Vertex1.Position | shared.Vertex1.Position) + (provisional.Vertex2.Position | shared.Vertex2.Position);
-                double swapped = (provisional.Vertex1.Position | shared.Vertex2.Position) + (provisional.Vertex2.Position | shared.Vertex1.Position);
-                if (!wallSetbackFace.ReplaceEdgeKnownDirection(provisional, shared, provisional.Forward(wallSetbackFace) == (direct <= swapped), true, tolerance * 20.0, true, null, true)) return false;
-                IxviToMarkPhysicalCurvedJunctionRail(shared.Curve3D, p4);
-                tangentialIntersectionEdges[shared] = new Tuple<Face, Face>(firstNeighbor, wallSetbackFace);
-                return true;
+                return ShareBoundaryWithWall(provisional, wallSetbackFace, firstNeighbor, p3, p4, " setback wall boundary rejected: ");
             }
 
             internal void IxviToRetireConstructionRail(ICurve pointWall, string p1)

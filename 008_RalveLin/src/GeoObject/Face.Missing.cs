@@ -472,7 +472,7 @@ namespace RalveLin.GeoObject
         /// face and the same other face and continue each other (only lines, if <paramref name="linesOnly"/>). The first
         /// edge keeps its direction and takes the far vertex of the second one, which leaves both faces.
         /// </summary>
-        private bool JoinFirstContinuingEdges(double precision, bool linesOnly)
+        internal bool JoinFirstContinuingEdges(double precision, bool linesOnly)
         {
             foreach (Edge[] loop in new Edge[][] { outline }.Concat(holes ?? new Edge[0][]))
             {

@@ -874,7 +874,7 @@ namespace RalveLin.GeoObject
         /// <summary>
         /// Turns the faces of the shell so that every inner edge is used in opposite directions by its two faces.
         /// </summary>
-        private static void OrientConsistently(Shell shell)
+        internal static void OrientConsistently(Shell shell)
         {
             HashSet<Face> ready = new HashSet<Face>();
             foreach (Face start in shell.Faces)

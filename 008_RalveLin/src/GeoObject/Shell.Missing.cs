@@ -502,7 +502,7 @@ namespace RalveLin.GeoObject
             {
                 foreach (Face face in merged)
                 {
-                    while (JoinFirstContinuingEdges(face, precision)) { }
+                    while (face.JoinFirstContinuingEdges(precision, false)) { }
                 }
             }
             RecalcEdges();
@@ -515,46 +515,6 @@ namespace RalveLin.GeoObject
                 }
             }
             return mergedInto.Count;
-        }
-        /// <summary>
-        /// Joins the first two consecutive edges of a loop of the face which meet at a vertex used by nobody else, lie
-        /// between the same two faces and continue each other (collinear lines, arcs of one circle).
-        /// </summary>
-        private static bool JoinFirstContinuingEdges(Face face, double precision)
-        {
-            foreach (Edge[] loop in new Edge[][] { face.OutlineEdges }.Concat(Enumerable.Range(0, face.HoleCount).Select(i => face.HoleEdges(i))))
-            {
-                for (int i = 0; i < loop.Length && loop.Length > 2; i++)
-                {
-                    Edge a = loop[i], b = loop[(i + 1) % loop.Length];
-                    Vertex v = a.EndVertex(face);
-                    Face other = a.OtherFace(face);
-                    if (a == b || a.IsSeam() || b.IsSeam() || v == null || b.StartVertex(face) != v || v.AllEdges.Length != 2 || b.OtherFace(face) != other) continue;
-                    if (other != null && other.AllEdges.Count(e => e == a || e == b) != 2) continue;
-                    ICurve ca = a.Curve3D.Clone(), cb = b.Curve3D.Clone();
-                    if (!a.Forward(face)) ca.Reverse();
-                    if (!b.Forward(face)) cb.Reverse();
-                    ICurve joined = Curves.Combine(ca, cb, precision);
-                    if (joined == null || joined is Path) continue;
-                    // a keeps its direction and takes the far vertex of b
-                    if (!a.Forward(face)) joined.Reverse();
-                    Vertex far = b.EndVertex(face);
-                    foreach (Face f in a.Faces)
-                    {
-                        ICurve2D old = a.Curve2D(f);
-                        ICurve2D c2d = f.GetProjectedCurve(joined, a.Forward(f));
-                        if (f.Surface.IsUPeriodic || f.Surface.IsVPeriodic) SurfaceHelper.AdjustPeriodicStartPoint(f.Surface, old.StartPoint, c2d);
-                        a.RemapFacePreservingCurve3D(f, f, c2d, a.Forward(f));
-                    }
-                    a.Curve3D = joined;
-                    a.ReplaceVertex(v, far);
-                    face.RemoveEdge(b, false);
-                    other?.RemoveEdge(b, false);
-                    b.DisconnectFromVertices();
-                    return true;
-                }
-            }
-            return false;
         }
         public static void ConnectFaces(Face[] faces, double precision, double maxGap = 0.0)
         {
