@@ -15,31 +15,6 @@ Public Class AnnotationCommandTests
         Dim unused = TestProfile.Folder
     End Sub
 
-    ''' <summary>A main window with a new drawing (the file screen's first button).</summary>
-    Private Shared Function NewDrawing() As fmMain
-        Dim window = UiThread.Run(
-            Function()
-                Dim created As New fmMain()
-                created.Show()
-                Return created
-            End Function)
-        Dim ready = False
-        Dim deadline = Date.UtcNow.AddSeconds(90)
-        Do Until ready OrElse Date.UtcNow > deadline
-            Thread.Sleep(200)
-            ready = UiThread.Run(
-                Function()
-                    For Each other In Application.OpenForms.Cast(Of Form)().Where(Function(f) f IsNot window).ToList()
-                        other.Close()
-                    Next
-                    Return window.FIlePanel.Visible AndAlso MdGlobal.myFrame IsNot Nothing
-                End Function)
-        Loop
-        Assert.True(ready)
-        UiThread.Run(Sub() Handler(window, "Button1_Click"))
-        Return window
-    End Function
-
     Private Shared Sub Handler(window As fmMain, name As String)
         GetType(fmMain).GetMethod(name, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(window, {window, EventArgs.Empty})
     End Sub
@@ -86,20 +61,10 @@ Public Class AnnotationCommandTests
         UiThread.Run(Sub() MdGlobal.myFrame.OnCommand("MenuId.Edit.Undo"))
     End Sub
 
-    Private Shared Sub CloseAll()
-        UiThread.Run(
-            Sub()
-                ' The drawing is left unsaved: closing does not ask.
-                If MdGlobal.myFrame?.Project IsNot Nothing Then MdGlobal.myFrame.Project.IsModified = False
-                For Each open In Application.OpenForms.Cast(Of Form)().ToList()
-                    open.Close()
-                Next
-            End Sub)
-    End Sub
 
     <Fact>
     Public Sub A_geometric_tolerance_from_its_dialog_hangs_on_a_leader_from_the_first_click_and_is_undone()
-        Dim window = NewDrawing()
+        Dim window = UiThread.StartOnNewDrawing()
         Try
             RunWithDialog(window, "LD5_Click", "GeometricToleranceDialog", True, "tolerance1TextBox", "0.05", "datum11TextBox", "A")
             Click(New GeoPoint(10, 10, 0))
@@ -111,13 +76,13 @@ Public Class AnnotationCommandTests
             Undo()
             Assert.Empty(Objects())
         Finally
-            CloseAll()
+            UiThread.CloseAll()
         End Try
     End Sub
 
     <Fact>
     Public Sub A_cancelled_geometric_tolerance_dialog_starts_no_action()
-        Dim window = NewDrawing()
+        Dim window = UiThread.StartOnNewDrawing()
         Try
             RunWithDialog(window, "LD5_Click", "GeometricToleranceDialog", False)
             Click(New GeoPoint(10, 10, 0))
@@ -125,13 +90,13 @@ Public Class AnnotationCommandTests
             Assert.IsType(Of RalveLin.Actions.SelectObjectsAction)(UiThread.Run(Function() MdGlobal.myFrame.ActiveAction))
             Assert.Empty(Objects())
         Finally
-            CloseAll()
+            UiThread.CloseAll()
         End Try
     End Sub
 
     <Fact>
     Public Sub A_surface_finish_symbol_from_its_dialog_stands_on_the_clicked_point_and_is_undone()
-        Dim window = NewDrawing()
+        Dim window = UiThread.StartOnNewDrawing()
         Try
             RunWithDialog(window, "LD7_Click", "SurfaceFinishDialog", True, "parameterATextBox", "Ra 1.6")
             Click(New GeoPoint(20, 10, 0))
@@ -143,13 +108,13 @@ Public Class AnnotationCommandTests
             Undo()
             Assert.Empty(Objects())
         Finally
-            CloseAll()
+            UiThread.CloseAll()
         End Try
     End Sub
 
     <Fact>
     Public Sub Clothoid_lines_put_the_normal_at_the_start_of_the_clicked_clothoid_and_are_undone()
-        Dim window = NewDrawing()
+        Dim window = UiThread.StartOnNewDrawing()
         Try
             Dim clothoid = UiThread.Run(
                 Function()
@@ -169,7 +134,7 @@ Public Class AnnotationCommandTests
             Undo()
             Assert.Equal({clothoid}, Objects())
         Finally
-            CloseAll()
+            UiThread.CloseAll()
         End Try
     End Sub
 

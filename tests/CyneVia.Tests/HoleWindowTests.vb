@@ -48,40 +48,6 @@ Public Class HoleWindowTests
         Return UiThread.Run(Function() MdGlobal.myFrame.Project.GetActiveModel().OfType(Of Solid)().Single())
     End Function
 
-    ''' <summary>The main window on a new drawing (the file screen's first button).</summary>
-    Private Shared Function StartOnNewDrawing() As fmMain
-        Dim window = UiThread.Run(
-            Function()
-                Dim created As New fmMain()
-                created.Show()
-                Return created
-            End Function)
-        Dim ready = False
-        Dim deadline = Date.UtcNow.AddSeconds(90)
-        Do Until ready OrElse Date.UtcNow > deadline
-            Thread.Sleep(200)
-            ready = UiThread.Run(
-                Function()
-                    For Each other In Application.OpenForms.Cast(Of Form)().Where(Function(f) f IsNot window).ToList()
-                        other.Close()
-                    Next
-                    Return window.FIlePanel.Visible AndAlso MdGlobal.myFrame IsNot Nothing
-                End Function)
-        Loop
-        Assert.True(ready)
-        UiThread.Run(Sub() Member(window, "Button1_Click", window, EventArgs.Empty))
-        Return window
-    End Function
-
-    Private Shared Sub CloseAll()
-        UiThread.Run(Sub()
-                         ' The drawing is left unsaved: closing does not ask.
-                         If MdGlobal.myFrame?.Project IsNot Nothing Then MdGlobal.myFrame.Project.IsModified = False
-                         For Each open In Application.OpenForms.Cast(Of Form)().ToList()
-                             open.Close()
-                         Next
-                     End Sub)
-    End Sub
 
     ''' <summary>The hole window of the ribbon's hole button, or of a double click on the canvas at a model point.</summary>
     Private Shared Function OpenHoleWindow(window As fmMain, Optional doubleClick As GeoPoint? = Nothing) As (Form As HoleForm, Action As HolePlacementAction)
@@ -112,7 +78,7 @@ Public Class HoleWindowTests
             ' The worker is started from beside the program: in the tests, from beside the test assembly.
             File.Copy(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "out", "IxviToKernelWorker.exe"), workerBeside)
         End If
-        window = StartOnNewDrawing()
+        window = UiThread.StartOnNewDrawing()
         box = UiThread.Run(
             Function()
                 Dim solid = Make3D.MakeBox(GeoPoint.Origin, 60 * GeoVector.XAxis, 60 * GeoVector.YAxis, 20 * GeoVector.ZAxis)
@@ -150,12 +116,12 @@ Public Class HoleWindowTests
             UiThread.Run(Sub() MdGlobal.myFrame.OnCommand("MenuId.Edit.Undo"))
             Assert.True(UiThread.Run(Function() form.IsDisposed))
             Assert.Same(box, TheSolid())
-            CloseAll()
+            UiThread.CloseAll()
             PlaceCounterbores(window, box, True)
             UiThread.Run(Sub() MdGlobal.myFrame.OnCommand("MenuId.Edit.Undo"))
             Assert.Same(box, TheSolid())
         Finally
-            CloseAll()
+            UiThread.CloseAll()
         End Try
     End Sub
 
@@ -191,7 +157,7 @@ Public Class HoleWindowTests
             UiThread.Run(Sub() MdGlobal.myFrame.OnCommand("MenuId.Edit.Undo"))
             Assert.Same(box, TheSolid())
         Finally
-            CloseAll()
+            UiThread.CloseAll()
         End Try
     End Sub
 
@@ -199,7 +165,7 @@ Public Class HoleWindowTests
     ' disabled, and its commands, reached by id, refuse with the licence message and start no action.
     <Fact>
     Public Sub On_the_Free_plan_the_sheet_metal_tab_is_disabled_and_its_commands_refuse_with_the_licence_message()
-        Dim window = StartOnNewDrawing()
+        Dim window = UiThread.StartOnNewDrawing()
         Try
             Assert.Equal(AppLicensePlan.Free, LicenseManager.CurrentSession.Plan)
             Dim buttons = UiThread.Run(Function() DirectCast(Member(window, "sheetMetalButtons"), List(Of Krypton.Ribbon.KryptonRibbonGroupButton)).ToList())
@@ -221,7 +187,7 @@ Public Class HoleWindowTests
                 Assert.Null(UiThread.Run(Function() Member(window, "sheetMetalWindow")))
             Next
         Finally
-            CloseAll()
+            UiThread.CloseAll()
         End Try
     End Sub
 

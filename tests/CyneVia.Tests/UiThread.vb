@@ -40,4 +40,40 @@ Friend Module UiThread
         marshal.Invoke(work)
     End Sub
 
+    ''' <summary>The main window on a new drawing (the file screen's first button).</summary>
+    Public Function StartOnNewDrawing() As CyneVia.fmMain
+        Dim window = Run(
+            Function()
+                Dim created As New CyneVia.fmMain()
+                created.Show()
+                Return created
+            End Function)
+        Dim ready = False
+        Dim deadline = Date.UtcNow.AddSeconds(90)
+        Do Until ready OrElse Date.UtcNow > deadline
+            Thread.Sleep(200)
+            ready = Run(
+                Function()
+                    For Each other In Application.OpenForms.Cast(Of Form)().Where(Function(f) f IsNot window).ToList()
+                        other.Close()
+                    Next
+                    Return window.FIlePanel.Visible AndAlso CyneVia.MdGlobal.myFrame IsNot Nothing
+                End Function)
+        Loop
+        Assert.True(ready)
+        Run(Sub() GetType(CyneVia.fmMain).GetMethod("Button1_Click", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(window, {window, EventArgs.Empty}))
+        Return window
+    End Function
+
+    ''' <summary>Closes every window; the drawing is left unsaved, so closing does not ask.</summary>
+    Public Sub CloseAll()
+        Run(
+            Sub()
+                If CyneVia.MdGlobal.myFrame?.Project IsNot Nothing Then CyneVia.MdGlobal.myFrame.Project.IsModified = False
+                For Each open In Application.OpenForms.Cast(Of Form)().ToList()
+                    open.Close()
+                Next
+            End Sub)
+    End Sub
+
 End Module

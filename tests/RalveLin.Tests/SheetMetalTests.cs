@@ -42,18 +42,23 @@ namespace RalveLin.Tests
             Assert.Throws<InvalidOperationException>(() => SheetMetalDimensions.StraightLength(3, 2, 90, 2, 1));
         }
 
+        // A 40 x 20 plate of 1 (thickness 1, radius 1, K 0.4) with a 90° flange of 10 on its top edge at x = 40.
+        private static Solid FlangedPlate()
+        {
+            var rules = new SheetMetalRules { Thickness = 1, Radius = 1, KFactor = 0.4 };
+            Polyline outline = Polyline.Construct();
+            outline.SetPoints(new[] { new GeoPoint(0, 0, 0), new GeoPoint(40, 0, 0), new GeoPoint(40, 20, 0), new GeoPoint(0, 20, 0) }, true);
+            Solid plate = SheetMetalOperations.CreatePlate(outline, rules, 0);
+            Edge edge = plate.Shells[0].Edges.First(e => e.Curve3D is Line && Math.Abs(e.Curve3D.StartPoint.x - 40) < 1e-9 && Math.Abs(e.Curve3D.EndPoint.x - 40) < 1e-9 && Math.Abs(e.Curve3D.StartPoint.z - 1) < 1e-9 && Math.Abs(e.Curve3D.EndPoint.z - 1) < 1e-9);
+            return SheetMetalBending.AddFlange(plate, edge, rules, 10, 90);
+        }
         // A 40 x 20 plate of 1 with one 90° flange of 10 on its right edge: unfolded, the blank is
         // 40 + π/2 · (1 + 0.4 · 1) + 10 ≈ 52.199 long.
         [Fact]
         public void FlangeOnPlateWhoseBendGrazesThePlateFaces()
         {
             // the bend cylinders touch the plate's top and bottom planes along the edge: the union must stay valid (AddFlange validates it)
-            var rules = new SheetMetalRules { Thickness = 1, Radius = 1, KFactor = 0.4 };
-            Polyline outline = Polyline.Construct();
-            outline.SetPoints(new[] { new GeoPoint(0, 0, 0), new GeoPoint(40, 0, 0), new GeoPoint(40, 20, 0), new GeoPoint(0, 20, 0) }, true);
-            Solid plate = SheetMetalOperations.CreatePlate(outline, rules, 0);
-            Edge edge = plate.Shells[0].Edges.First(e => e.Curve3D is Line && Math.Abs(e.Curve3D.StartPoint.x - 40) < 1e-9 && Math.Abs(e.Curve3D.EndPoint.x - 40) < 1e-9 && Math.Abs(e.Curve3D.StartPoint.z - 1) < 1e-9 && Math.Abs(e.Curve3D.EndPoint.z - 1) < 1e-9);
-            Solid folded = SheetMetalBending.AddFlange(plate, edge, rules, 10, 90);
+            Solid folded = FlangedPlate();
             Assert.Equal(800 + 20 * (Math.PI / 4 * (4 - 1) + 10), folded.Volume(1e-6), 3);
         }
         // Unfolded, the same part lies flat as one blank of 40 + π/2 · 1.4 + 10 by 20 by 1; with K 0.4 the neutral fibre lies
@@ -61,12 +66,7 @@ namespace RalveLin.Tests
         [Fact]
         public void FlatLengthOfOneBend()
         {
-            var rules = new SheetMetalRules { Thickness = 1, Radius = 1, KFactor = 0.4 };
-            Polyline outline = Polyline.Construct();
-            outline.SetPoints(new[] { new GeoPoint(0, 0, 0), new GeoPoint(40, 0, 0), new GeoPoint(40, 20, 0), new GeoPoint(0, 20, 0) }, true);
-            Solid plate = SheetMetalOperations.CreatePlate(outline, rules, 0);
-            Edge edge = plate.Shells[0].Edges.First(e => e.Curve3D is Line && Math.Abs(e.Curve3D.StartPoint.x - 40) < 1e-9 && Math.Abs(e.Curve3D.EndPoint.x - 40) < 1e-9 && Math.Abs(e.Curve3D.StartPoint.z - e.Curve3D.EndPoint.z) < 1e-9 && Math.Abs(e.Curve3D.StartPoint.z - plate.GetBoundingCube().Zmax) < 1e-9);
-            Solid folded = SheetMetalBending.AddFlange(plate, edge, rules, 10, 90);
+            Solid folded = FlangedPlate();
             Solid flat = SheetMetalBending.Unfold(folded);
             BoundingCube extent = flat.GetBoundingCube();
             Assert.Equal(40 + Math.PI / 2 * 1.4 + 10, Math.Max(extent.Xmax - extent.Xmin, extent.Ymax - extent.Ymin), 6);
@@ -77,12 +77,7 @@ namespace RalveLin.Tests
         [Fact]
         public void BendAngleEditedThroughItsFace()
         {
-            var rules = new SheetMetalRules { Thickness = 1, Radius = 1, KFactor = 0.4 };
-            Polyline outline = Polyline.Construct();
-            outline.SetPoints(new[] { new GeoPoint(0, 0, 0), new GeoPoint(40, 0, 0), new GeoPoint(40, 20, 0), new GeoPoint(0, 20, 0) }, true);
-            Solid plate = SheetMetalOperations.CreatePlate(outline, rules, 0);
-            Edge edge = plate.Shells[0].Edges.First(e => e.Curve3D is Line && Math.Abs(e.Curve3D.StartPoint.x - 40) < 1e-9 && Math.Abs(e.Curve3D.EndPoint.x - 40) < 1e-9 && Math.Abs(e.Curve3D.StartPoint.z - e.Curve3D.EndPoint.z) < 1e-9 && Math.Abs(e.Curve3D.StartPoint.z - plate.GetBoundingCube().Zmax) < 1e-9);
-            Solid folded = SheetMetalBending.AddFlange(plate, edge, rules, 10, 90);
+            Solid folded = FlangedPlate();
             Assert.Throws<InvalidOperationException>(() => SheetMetalBending.FindBend(folded, folded.Shells[0].Faces.First(f => f.Surface is PlaneSurface)));
             Solid edited = SheetMetalBending.Edit(folded, folded.Shells[0].Faces.First(f => f.Surface is CylindricalSurface), 45, 1, 10);
             Assert.Equal(800 + 20 * (Math.PI / 8 * 3 + 10), edited.Volume(1e-6), 3);
