@@ -8,10 +8,8 @@ namespace RalveLin.Actions
     /// finished by Enter (or Escape, or the finish command) once it has two points. A point on the previous
     /// one is refused.
     /// </summary>
-    internal class ConstrBSplinePoints : ConstructAction
+    internal class ConstrBSplinePoints : ConstructPointChain
     {
-        private readonly List<GeoPoint> points = new List<GeoPoint>();
-        private GeoPointInput pointInput;
         private BSpline spline;
         private GeoPoint mousePoint;
 
@@ -51,25 +49,6 @@ namespace RalveLin.Actions
         {
             ShowActiveObject = through.Count >= 2 && spline.ThroughPoints(through.ToArray(), System.Math.Min(3, through.Count - 1), false);
             return ShowActiveObject;
-        }
-
-        public override bool OnEnter(object sender)
-        {
-            if (points.Count < 2) return true;
-            pointInput.Fixed = true;
-            return base.OnEnter(sender);
-        }
-
-        public override bool OnEscape()
-        {
-            if (points.Count >= 2) return OnEnter(null);
-            return base.OnEscape();
-        }
-
-        public override bool OnCommand(string MenuId)
-        {
-            if (MenuId == "MenuId.Construct.Finish") return OnEnter(null);
-            return base.OnCommand(MenuId);
         }
 
         public override void OnDone()

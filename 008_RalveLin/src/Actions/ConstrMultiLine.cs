@@ -8,11 +8,9 @@ namespace RalveLin.Actions
     /// other in the drawing plane, finished by Enter (or Escape, or the finish command) once there are two
     /// points. A point on the previous one is refused; the spacing is remembered.
     /// </summary>
-    internal class ConstrMultiLine : ConstructAction
+    internal class ConstrMultiLine : ConstructPointChain
     {
         private static double lastSpacing = 10.0;
-        private readonly List<GeoPoint> points = new List<GeoPoint>();
-        private GeoPointInput pointInput;
         private GeoPoint mousePoint;
         private double spacing;
         private GeoObjectList result = new GeoObjectList();
@@ -73,25 +71,6 @@ namespace RalveLin.Actions
                 FeedBack.Add(line);
             }
             return result.Count == 2;
-        }
-
-        public override bool OnEnter(object sender)
-        {
-            if (points.Count < 2) return true;
-            pointInput.Fixed = true;
-            return base.OnEnter(sender);
-        }
-
-        public override bool OnEscape()
-        {
-            if (points.Count >= 2) return OnEnter(null);
-            return base.OnEscape();
-        }
-
-        public override bool OnCommand(string MenuId)
-        {
-            if (MenuId == "MenuId.Construct.Finish") return OnEnter(null);
-            return base.OnCommand(MenuId);
         }
 
         public override void OnDone()

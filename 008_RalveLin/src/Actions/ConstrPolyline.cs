@@ -8,12 +8,10 @@ namespace RalveLin.Actions
     /// command) once it has two points: one polyline, or (for the line command) one line per segment.
     /// A point on the previous one is refused.
     /// </summary>
-    internal class ConstrPolyline : ConstructAction
+    internal class ConstrPolyline : ConstructPointChain
     {
         private readonly bool asPolyline;
-        private readonly List<GeoPoint> points = new List<GeoPoint>();
         private Polyline polyline;
-        private GeoPointInput pointInput;
         private GeoPoint mousePoint;
 
         public ConstrPolyline(bool asPolyline)
@@ -61,25 +59,6 @@ namespace RalveLin.Actions
             points.Add(mousePoint);
             BasePoint = mousePoint;
             pointInput.Fixed = false;
-        }
-
-        public override bool OnEnter(object sender)
-        {
-            if (points.Count < 2) return true;
-            pointInput.Fixed = true;
-            return base.OnEnter(sender);
-        }
-
-        public override bool OnEscape()
-        {
-            if (points.Count >= 2) return OnEnter(null);
-            return base.OnEscape();
-        }
-
-        public override bool OnCommand(string MenuId)
-        {
-            if (MenuId == "MenuId.Construct.Finish") return OnEnter(null);
-            return base.OnCommand(MenuId);
         }
 
         public override void OnDone()
