@@ -310,6 +310,8 @@ Partial Public Class fmMain
             Case "MenuId.File.Save", "MenuId.File.Save.As"
                 ExecuteDocumentSave(id = "MenuId.File.Save.As")
             Case "MenuId.File.Print"
+                ' The print page lies on the file screen, hidden while the drawing is shown.
+                ShowFileScreen()
                 ShowFilePrintPage()
             Case Else
                 ' Drawing and analysis commands also need the drawing panel to be visible.

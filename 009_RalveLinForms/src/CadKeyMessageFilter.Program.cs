@@ -12,8 +12,8 @@ namespace RalveLin.Forms
 		public Func<Keys, bool, bool> ShortcutHandler { get; set; }
 
 		/// <summary>
-		/// A key other than Delete and Escape goes to <see cref="ShortcutHandler"/> while the main window is active,
-		/// unless it is typed into a text field.
+		/// A key goes to <see cref="ShortcutHandler"/> while the main window is active, unless it is typed into a
+		/// text field; Delete and Escape only when the frame has not taken them.
 		/// </summary>
 		private bool PreFilterShortcut(ref Message m, Keys key)
 		{
@@ -22,7 +22,6 @@ namespace RalveLin.Forms
 			if (form == null || form.IsDisposed || !(isActive?.Invoke() ?? false)) return false;
 			Control focused = Control.FromHandle(m.HWnd);
 			if (focused is TextBoxBase || focused is ComboBox || focused is NumericUpDown || focused is DataGridView || focused?.Parent is DataGridView) return false;
-			bool repeated = ((long)m.LParam & 0x40000000L) != 0;
 			return ShortcutHandler(key | Control.ModifierKeys, repeated);
 		}
 	}
