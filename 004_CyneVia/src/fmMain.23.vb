@@ -289,8 +289,12 @@ Partial Public Class fmMain
     Private Function CreateConfiguredPrintDocument(paper As FilePrintView.PrintPaperSizeChoice) As PrintDocument
         Dim document As New PrintDocument()
         Dim selectedPrinterName As String = filePrintView?.SelectedPrinterName
-        ' A blank name keeps the system default printer.
-        If Not String.IsNullOrWhiteSpace(selectedPrinterName) Then document.PrinterSettings.PrinterName = selectedPrinterName
+        ' A blank name keeps the system default printer. Mono throws NullReferenceException for a
+        ' name that no installed printer has, after taking the name; IsValid below then refuses it.
+        Try
+            If Not String.IsNullOrWhiteSpace(selectedPrinterName) Then document.PrinterSettings.PrinterName = selectedPrinterName
+        Catch ex As NullReferenceException
+        End Try
         If Not document.PrinterSettings.IsValid Then
             document.Dispose()
             Throw New InvalidOperationException(DialogText.Get("選択したプリンターを使用できません。"))
