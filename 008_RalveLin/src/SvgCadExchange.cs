@@ -628,8 +628,8 @@ namespace RalveLin
 			private static bool TryColor(SvgPaintServer paint, out Color color)
 			{
 				// Gradient and pattern paints are not colour servers and count as no paint. So do
-				// fully transparent colours.
-				if (paint is SvgColourServer colour && !colour.Colour.IsEmpty && colour.Colour.A > 0)
+				// "none" (the package's shared black colour server) and fully transparent colours.
+				if (paint is SvgColourServer colour && !ReferenceEquals(paint, SvgPaintServer.None) && !colour.Colour.IsEmpty && colour.Colour.A > 0)
 				{
 					color = colour.Colour;
 					return true;

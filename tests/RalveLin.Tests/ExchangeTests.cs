@@ -146,6 +146,7 @@ public class ExchangeTests
         Assert.Equal(3, Assert.IsType<Polyline>(objects[2]).Vertices.Length);
         Text readText = Assert.IsType<Text>(objects[3]);
         Assert.Equal("A'B;C", readText.TextString);
+        Assert.Equal(2.0, readText.TextSize, 6);
         Assert.Equal(text.FourPoints[2], readText.FourPoints[2], new PointComparer());
     }
 
@@ -185,6 +186,34 @@ public class ExchangeTests
         Assert.Equal(10 * Math.Sqrt(2), line.Length, 6);
         Ellipse circle = Assert.IsType<Ellipse>(Assert.Single(read, go => go is Ellipse));
         Assert.Equal(3.0, circle.Radius, 6);
+    }
+
+    [Theory]
+    [InlineData(".jww", "jww")]
+    [InlineData(".svg", "svg")]
+    public void TextsWrittenAndReadBackKeepTheirHeights(string extension, string format)
+    {
+        Project project = Project.CreateSimpleProject();
+        foreach (double height in new[] { 2.5, 7.0 })
+        {
+            Text text = Text.Construct();
+            text.Font = "Arial";
+            text.TextString = "H" + height;
+            text.SetDirections(height * GeoVector.XAxis, height * GeoVector.YAxis);
+            text.Location = new GeoPoint(0, 4 * height, 0);
+            project.GetActiveModel().Add(text);
+        }
+        string file = TempFile(extension);
+        project.WriteDetachedFileOutput(file, format, file, System.Drawing.Color.White);
+        Assert.Equal(new[] { 2.5, 7.0 }, Project.ReadFromFile(file).GetActiveModel().OfType<Text>().Select(t => Math.Round(t.TextSize, 6)).OrderBy(h => h));
+    }
+
+    [Fact]
+    public void SvgShapeWithFillNoneGetsNoHatch()
+    {
+        string file = TempFile(".svg");
+        File.WriteAllText(file, "<svg xmlns=\"http://www.w3.org/2000/svg\"><rect width=\"10\" height=\"10\" fill=\"none\" stroke=\"black\"/><rect x=\"20\" width=\"10\" height=\"10\" fill=\"red\"/></svg>");
+        Assert.Single(Project.ReadFromFile(file).GetActiveModel().OfType<Hatch>());
     }
 
     /// <summary>A SAT (version 4.0) cube of edge 10 with planar faces, straight edges and shared coedges.</summary>

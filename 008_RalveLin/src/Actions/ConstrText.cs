@@ -84,7 +84,7 @@ namespace RalveLin.Actions
                 if (d.Length < Precision.eps) return false;
                 GeoVector glyph = plane.Normal ^ d;
                 if (glyph.IsNullVector()) return false;
-                text.SetDirections(d, glyph.Normalized * text.GlyphDirection.Length);
+                text.SetDirections(d.Normalized * text.LineDirection.Length, glyph.Normalized * text.GlyphDirection.Length);
                 return true;
             }
             double width = System.Math.Abs(d * plane.DirectionX.Normalized);

@@ -113,14 +113,13 @@ namespace RalveLin.GeoObject
             }
         }
 
-        /// <summary>Sets both directions, each scaled to the current TextSize.</summary>
+        /// <summary>Sets both directions as given: their lengths are the text's width and height (TextSize).</summary>
         public void SetDirections(GeoVector lineDirection, GeoVector glyphDirection)
         {
-            double size = TextSize > 0.0 ? TextSize : 1.0;
             using (new Changing(this, "SetDirections"))
             {
-                this.lineDirection = size * lineDirection.Normalized;
-                this.glyphDirection = size * glyphDirection.Normalized;
+                this.lineDirection = lineDirection;
+                this.glyphDirection = glyphDirection;
                 InvalidateSecondaryData();
             }
         }

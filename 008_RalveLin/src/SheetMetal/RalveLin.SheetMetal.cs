@@ -260,8 +260,8 @@ namespace RalveLin.SheetMetal
                     caution.Location=new GeoPoint(output.Max(o=>o.GetBoundingCube().Xmax)+5,
                         output.Max(o=>o.GetBoundingCube().Ymax),placement.z);
                     caution.TextString=$"TRIANGULATED LOFT | N={part.Roll.Segments} | CHORD <= {DrawingUnits.ToDisplay(SheetMetalLoft.ChordError(part.Roll),unit):0.####} {DrawingUnits.Symbol(unit)} | NO BRAKE ALLOWANCE";
-                    caution.TextSize=2.5;
                     caution.SetDirections(GeoVector.XAxis,GeoVector.YAxis);
+                    caution.TextSize=2.5;
                     caution.UserData[KindKey]="LOFT_NOTE";
                     output.Add(caution);
                 }
