@@ -98,6 +98,30 @@ namespace CyneVia.Automation.Tests
 
         private static Point3 Round(Point3 p) => new(Math.Round(p.X, 6), Math.Round(p.Y, 6), Math.Round(p.Z, 6));
 
+        [Fact]
+        public async Task ExportToStlbWritesABinaryStlOfTheBoxes()
+        {
+            string path = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "t-" + Guid.NewGuid().ToString("N") + ".stlb");
+            try
+            {
+                DocumentInfo document = await Client.GetDocumentAsync();
+                ExportDocumentRequest request = Export(document, path, "stl");
+                FileOperationInfo output = await Client.ExportDocumentAsync(request);
+                for (int i = 0; i < 600 && output.State == "running"; i++)
+                {
+                    await Task.Delay(200);
+                    output = await Client.GetFileOperationAsync(request.OperationId);
+                }
+
+                Assert.True(output.State == "completed", output.State + " " + output.Error?.Code + " " + output.Error?.Message);
+                byte[] stl = File.ReadAllBytes(path);
+                // two boxes of 6 faces, 2 triangles each: 80-byte header, count, 50 bytes a facet
+                Assert.Equal(24u, BitConverter.ToUInt32(stl, 80));
+                Assert.Equal(84 + 50 * 24, stl.Length);
+            }
+            finally { File.Delete(path); }
+        }
+
         private ExportDocumentRequest Export(DocumentInfo document, string path, string format = "jdc", bool overwrite = false) =>
             new(document.Id, document.Revision, NewId(), path, format, overwrite);
 
