@@ -193,7 +193,7 @@ public sealed partial class CadApiService : ICadApi, ICadModelApi, ICadWorkspace
         // The tolerance is clamped to the range 1e-9 to 1. Each entity is measured independently,
         // in input order.
         var tolerance=Number(p.Tolerance,1e-9,1);
-        return new WorkspaceResult([],[],JsonSerializer.SerializeToElement(new{summary=new{units="length:mm, area:mm², volume:mm³, inertia:mm⁴",count=p.EntityIds.Length},values=p.EntityIds.Select(id=>MeasureOne(objects[id],tolerance)).ToArray()},LocalProtocol.Json));
+        return new WorkspaceResult([],[],JsonSerializer.SerializeToElement(new{summary=new{units="length:mm, area:mm², volume:mm³, inertia:mm⁴",count=p.EntityIds.Length},values=p.EntityIds.Select(id=>Measure(id,objects[id],tolerance)).ToArray()},LocalProtocol.Json));
     }
 
     private static WorkspaceResult CheckInterferenceWorker(InterferenceParameters p,Dictionary<string,GeoObject.IGeoObject> objects)

@@ -42,9 +42,6 @@ public sealed partial class CadApiService
         return (solid, references.Select(f => shell.Faces[f.Index]).ToArray());
     }
 
-    /// <summary>One entry of measure.geometry's values section, in the order of EntityIds.</summary>
-    private static object MeasureOne(IGeoObject obj, double tolerance) => Measure(null!, obj, tolerance);
-
     /// <summary>The labels on the faces of the given entities, one entry per labelled face.</summary>
     private object InspectSurfaceLabels(string[] entityIds) => ResolveEntities(entityIds, 100).SelectMany(owner =>
     {

@@ -99,6 +99,26 @@ namespace CyneVia.Automation.Tests
         private static Point3 Round(Point3 p) => new(Math.Round(p.X, 6), Math.Round(p.Y, 6), Math.Round(p.Z, 6));
 
         [Fact]
+        public async Task MeasureGeometryAnswersEachValueWithTheIdOfItsEntity()
+        {
+            DocumentInfo document = await Client.GetDocumentAsync();
+            string[] ids = (await Client.GetEntitiesAsync(new EntityQuery(document.Id, document.Revision))).Entities.Select(e => e.Id).ToArray();
+            var parameters = JsonSerializer.SerializeToElement(new MeasureParameters(ids), LocalProtocol.Json);
+
+            JobInfo job = await Client.StartOperationAsync(new StartOperationRequest(new OperationRequest(document.Id, document.Revision, NewId(), "measure.geometry", parameters)));
+            for (int i = 0; i < 600 && job.State == "running"; i++)
+            {
+                await Task.Delay(200);
+                job = await Client.GetJobAsync(job.Id);
+            }
+            Assert.True(job.State == "completed", job.State + " " + job.ErrorCode + " " + job.Message);
+            JsonElement values = (await Client.GetJobDataAsync(new JobDataRequest(job.Id, "values"))).Data;
+
+            Assert.Equal(ids, values.EnumerateArray().Select(v => v.GetProperty("id").GetString()));
+            Assert.All(values.EnumerateArray(), v => Assert.Equal(1000, v.GetProperty("volume").GetDouble(), 6));
+        }
+
+        [Fact]
         public async Task ExportToStlbWritesABinaryStlOfTheBoxes()
         {
             string path = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "t-" + Guid.NewGuid().ToString("N") + ".stlb");
