@@ -32,6 +32,8 @@ Public Class MainWindowTests
                            MdGlobal.MENU_TYPE = 1 AndAlso MdGlobal.myFrame IsNot Nothing
                 End Function)
         Loop
+        ' The header's buttons stand clear of the plan's notice, which reads whole.
+        Dim noticeCovered = UiThread.Run(Function() {window.btn_help, window.btn_support, window.btn_about}.Any(Function(b) b.Bounds.IntersectsWith(window.LA_LICENCE2.Bounds)))
         Dim closed As New ManualResetEventSlim()
         UiThread.Run(
             Sub()
@@ -40,6 +42,7 @@ Public Class MainWindowTests
                 window.Close()
             End Sub)
         Assert.True(fileScreenShown)
+        Assert.False(noticeCovered)
         Assert.True(closed.Wait(TimeSpan.FromSeconds(60)))
         ' The program's own ini path (under the test profile's roaming folder).
         Dim ini = MdGlobal.G_INIFILE
