@@ -74,7 +74,12 @@ namespace RalveLin.Forms
 
 		public void ShowProgressBar(bool show, double percent, string title)
 		{
-			if (frame.ProgressAction != null) frame.ProgressAction(show, percent, title);
+			if (frame.ProgressAction != null)
+			{
+				frame.ProgressAction(show, percent, title);
+				// The box that ShowCancellableProgress opened follows (and closes) with the status bar.
+				if (progressForm != null && progressForm.Visible) progressForm.ShowProgressBar(show, percent, title);
+			}
 			else if (show || progressForm != null) Progress.ShowProgressBar(show, percent, title);
 		}
 

@@ -137,6 +137,25 @@ namespace RalveLin.Forms.Tests
         }
 
         [Fact]
+        public void CancellableProgressBoxClosesWhenTheProgressGoesToTheStatusBar()
+        {
+            var statusBar = new List<bool>();
+            (bool opened, bool open) = ui.Invoke(() =>
+            {
+                // as fmMain sets it: the frame's progress goes to the main window's status bar
+                frame.ProgressAction = (show, percent, title) => statusBar.Add(show);
+                frame.UIService.ShowCancellableProgress("シェルを計算しています（Escで中止）", () => { });
+                bool shown = Application.OpenForms.OfType<ProgressForm>().Any(f => f.Visible);
+                frame.UIService.ShowProgressBar(false, 0.0, null);
+                return (shown, Application.OpenForms.OfType<ProgressForm>().Any(f => f.Visible));
+            });
+
+            Assert.True(opened);
+            Assert.False(open);
+            Assert.Equal(new[] { false }, statusBar);
+        }
+
+        [Fact]
         public void SaveWritesTheDrawingThatOpenReadsBackAndNewStartsAnEmptyOne()
         {
             string file = System.IO.Path.Combine(System.IO.Path.GetTempPath(), System.IO.Path.GetRandomFileName() + ".jdc");
