@@ -36,7 +36,7 @@ namespace RalveLin.Actions
 
         internal override IPropertyEntry GetPropertyEntry()
         {
-            ShowPropertyGroup group = new ShowPropertyGroup(resourceId);
+            ShowPropertyGroup group = new ShowPropertyGroup(resourceId) { LabelText = LabelText };
             group.AddSubEntries(entries);
             return group;
         }

@@ -68,7 +68,7 @@ namespace RalveLin.Actions
         /// <summary>The entry of this input in the properties explorer.</summary>
         internal virtual IPropertyEntry GetPropertyEntry()
         {
-            return new StringProperty(null, resourceId) { OnGetValue = () => ValueText, ReadOnly = true };
+            return new StringProperty(null, resourceId) { LabelText = LabelText, OnGetValue = () => ValueText, ReadOnly = true };
         }
 
         /// <summary>The value as shown in the properties explorer.</summary>

@@ -1,13 +1,15 @@
 using System;
 using System.Collections.Generic;
 using System.Globalization;
+using System.IO;
+using System.Text;
 
 namespace RalveLin.UserInterface
 {
     /// <summary>
-    /// Texts of the user interface by string id, per language and category. The translation tables
-    /// are not part of the kernel: entries come from AddString; an id without an entry gives the id
-    /// itself back.
+    /// Texts of the user interface by string id, per language and category. The Japanese texts of the
+    /// ids that the code reads are shipped in this assembly (StringTable.tsv, read once); more entries
+    /// come from AddString; an id without an entry gives the id itself back.
     /// </summary>
     public static class StringTable
     {
@@ -26,6 +28,29 @@ namespace RalveLin.UserInterface
 
         private static readonly Dictionary<(string language, string id, Category category), string> strings = new Dictionary<(string, string, Category), string>();
         private static string activeLanguage = "japanese";
+
+        /// <summary>
+        /// Reads the shipped table: a tab-separated text whose header names the categories of its
+        /// columns after the id column; an empty cell is no entry, "\n" in a text is a line break.
+        /// </summary>
+        static StringTable()
+        {
+            using (Stream stream = typeof(StringTable).Assembly.GetManifestResourceStream("RalveLin.StringTable.tsv"))
+            using (StreamReader reader = new StreamReader(stream, Encoding.UTF8))
+            {
+                string[] header = reader.ReadLine().Split('\t');
+                Category[] categories = new Category[header.Length];
+                for (int i = 1; i < header.Length; i++) categories[i] = (Category)Enum.Parse(typeof(Category), header[i]);
+                for (string line = reader.ReadLine(); line != null; line = reader.ReadLine())
+                {
+                    string[] cells = line.Split('\t');
+                    for (int i = 1; i < cells.Length; i++)
+                    {
+                        if (cells[i].Length > 0) strings[("japanese", cells[0], categories[i])] = cells[i].Replace("\\n", "\n");
+                    }
+                }
+            }
+        }
 
         /// <summary>
         /// The setting that keeps the active language between sessions.
