@@ -3,6 +3,8 @@ using Point = System.Drawing.Point;
 using RalveLin;
 using RalveLin.GeoObject;
 using System.Collections.Generic;
+using System.IO;
+using Path = System.IO.Path;
 using RalveLin.UserInterface;
 using MouseButtons = RalveLin.Substitutes.MouseButtons;
 using MouseEventArgs = RalveLin.Substitutes.MouseEventArgs;
@@ -61,8 +63,48 @@ public class FrameworkTests
     sealed class FrameWithControlCenter : FrameImpl
     {
         public readonly ScreenlessControlCenter Explorer = new();
+        public FileDialogs Dialogs;
         public FrameWithControlCenter(Project project) : base(project) { }
         public override IControlCenter ControlCenter => Explorer;
+        public override IUIService UIService => Dialogs;
+    }
+
+    /// <summary>The user's side of the file dialogs: answers each with <see cref="FileName"/> and keeps the titles and filters
+    /// that it was shown with; any other question is a failure of the test.</summary>
+    sealed class FileDialogs : IUIService
+    {
+        public string FileName;
+        public readonly List<(string title, string filter)> Shown = new();
+        public Substitutes.DialogResult ShowSaveFileDlg(string id, string title, string filter, ref int filterIndex, ref string fileName)
+        {
+            Shown.Add((title, filter));
+            fileName = FileName;
+            return Substitutes.DialogResult.OK;
+        }
+        public Substitutes.DialogResult ShowOpenFileDlg(string id, string title, string filter, ref int filterIndex, out string fileName)
+        {
+            Shown.Add((title, filter));
+            fileName = FileName;
+            return Substitutes.DialogResult.OK;
+        }
+        public Substitutes.DialogResult ShowMessageBox(string text, string caption, Substitutes.MessageBoxButtons buttons) => throw new InvalidOperationException(caption + ": " + text);
+        public void ShowProgressBar(bool show, double percent, string title) { }
+        public void ShowCancellableProgress(string title, Action cancel) { }
+        public bool ShowPartsListDialog(PartsListDialogData data) => throw new NotSupportedException();
+        public bool ShowBlockAttributeValuesDialog(string blockName, IList<BlockAttributePromptValue> values) => throw new NotSupportedException();
+        public bool ShowGeometricToleranceDialog(GeometricToleranceData data) => throw new NotSupportedException();
+        public bool ShowSurfaceFinishDialog(SurfaceFinishData data) => throw new NotSupportedException();
+        public IPaintTo3D CreatePaintInterface(Bitmap paintToBitmap, double precision) => throw new NotSupportedException();
+        public Substitutes.Keys ModifierKeys => Substitutes.Keys.None;
+        public Point CurrentMousePosition => Point.Empty;
+        public event EventHandler ApplicationIdle { add { } remove { } }
+    }
+
+    /// <summary>A file dialog's filter is pairs of a text and its patterns, all split by '|'.</summary>
+    static void AssertFilterPairs(string filter)
+    {
+        Assert.Contains("*.jdc", filter);
+        Assert.Equal(0, filter.Split('|').Length % 2);
     }
 
     static (FrameImpl frame, ModelView view) Frame(FrameImpl frame = null)
@@ -270,5 +312,62 @@ public class FrameworkTests
         Line[] legs = symbol.Children.OfType<Line>().Where(l => Precision.IsEqual(l.EndPoint, new GeoPoint(20, 0, 0)) || Precision.IsEqual(l.StartPoint, new GeoPoint(20, 0, 0))).ToArray();
         Assert.Equal(2, legs.Length);
         Assert.Equal(3, symbol.Children.Count);
+    }
+
+    [Fact]
+    public void Export_block_writes_copies_of_the_selection_to_the_file_chosen_in_its_dialog()
+    {
+        string fileName = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".jdc");
+        FrameWithControlCenter withDialogs = new(Project.CreateSimpleProject()) { Dialogs = new FileDialogs { FileName = fileName } };
+        (FrameImpl frame, ModelView view) = Frame(withDialogs);
+        Line line = Line.TwoPoints(new GeoPoint(10, 10, 0), new GeoPoint(40, 10, 0));
+        using (frame.Project.Undo.UndoFrame) view.Model.Add(line);
+        frame.SnapMode = 0;
+        Drag(view, 0, 30, 50, 0);
+        try
+        {
+            Assert.True(frame.OnCommand("MenuId.WBlock"));
+            Click(view, 10, 10);
+
+            (string title, string filter) = Assert.Single(withDialogs.Dialogs.Shown);
+            Assert.NotEqual("MenuId.WBlock", title);
+            AssertFilterPairs(filter);
+            Line written = Assert.IsType<Line>(Assert.Single(Project.ReadFromFile(fileName).GetActiveModel().AllObjects));
+            Assert.Equal(30.0, written.Length, 9);
+            Assert.Equal(new IGeoObject[] { line }, view.Model.AllObjects.ToArray());
+        }
+        finally
+        {
+            File.Delete(fileName);
+        }
+    }
+
+    [Fact]
+    public void Insert_block_offers_a_block_or_a_file_and_inserts_the_file_chosen_in_its_dialog()
+    {
+        string fileName = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".jdc");
+        Project blockFile = Project.CreateSimpleProject();
+        blockFile.GetActiveModel().Add(Line.TwoPoints(GeoPoint.Origin, new GeoPoint(30, 0, 0)));
+        Assert.True(blockFile.WriteToFile(fileName));
+        FrameWithControlCenter withDialogs = new(Project.CreateSimpleProject()) { Dialogs = new FileDialogs { FileName = fileName } };
+        (FrameImpl frame, ModelView view) = Frame(withDialogs);
+        frame.SnapMode = 0;
+        try
+        {
+            // a drawing without blocks inserts from a file, whose dialog opens as the command starts
+            Assert.True(frame.OnCommand("MenuId.Insert"));
+            MultipleChoiceProperty source = Assert.IsType<MultipleChoiceProperty>(withDialogs.Explorer.Pages["Action"].Entries[0]);
+            Assert.Equal(2, source.Choices.Length);
+            Assert.Equal(source.Choices[1], source.Value);
+            AssertFilterPairs(Assert.Single(withDialogs.Dialogs.Shown).filter);
+            Click(view, 50, 50);
+
+            BlockRef inserted = Assert.IsType<BlockRef>(Assert.Single(view.Model.AllObjects));
+            Assert.Equal(30.0, Assert.IsType<Line>(Assert.Single(inserted.ReferencedBlock.Children)).Length, 9);
+        }
+        finally
+        {
+            File.Delete(fileName);
+        }
     }
 }

@@ -22,7 +22,7 @@ namespace RalveLin.Actions
 
             public bool IsFileNameInput { get; set; }
             public string FileNameFilter { get; set; }
-            /// <summary>The file dialog opens for reading (else for saving).</summary>
+            /// <summary>The file dialog (for a file to read) opens as soon as the action starts.</summary>
             public bool InitOpenFile { get; set; }
             /// <summary>The input that gets the focus after the file dialog.</summary>
             public InputObject FileDialogNextInput { get; set; }
@@ -38,6 +38,23 @@ namespace RalveLin.Actions
             }
 
             internal override string ValueText => Content ?? string.Empty;
+
+            /// <summary>
+            /// Lets the user choose the file of a file name input in the file dialog: the chosen file becomes the value
+            /// and the focus goes on to <see cref="FileDialogNextInput"/>. False when no file was chosen.
+            /// </summary>
+            internal bool ChooseFile()
+            {
+                IUIService ui = constructAction?.Frame?.UIService;
+                if (ui == null || !IsFileNameInput || ReadOnly) return false;
+                int filterIndex = 1;
+                if (ui.ShowOpenFileDlg(resourceId, LabelText, FileNameFilter, ref filterIndex, out string fileName) != Substitutes.DialogResult.OK
+                    || string.IsNullOrEmpty(fileName)) return false;
+                ForceValue(fileName);
+                constructAction.KeyboardInputDone(this);
+                if (FileDialogNextInput != null && constructAction.IsActive) constructAction.SetFocus(FileDialogNextInput, false);
+                return true;
+            }
 
             internal override UserInterface.IPropertyEntry GetPropertyEntry()
             {

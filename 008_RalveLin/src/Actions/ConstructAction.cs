@@ -143,6 +143,8 @@ namespace RalveLin.Actions
             if (showActiveObject && activeObject != null) FeedBack.Add(activeObject);
             ShowInputs();
             if (currentIndex < 0) SetFocusToNext(0);
+            // a file name input that asks for its file at once shows the file dialog now
+            foreach (StringInput input in inputDefinitions.OfType<StringInput>().Where(file => file.InitOpenFile).ToArray()) input.ChooseFile();
         }
 
         public override void OnRemoveAction()
