@@ -73,9 +73,11 @@ namespace RalveLin
             Project res = new Project();
             res.LayerList = new LayerList();
             res.LayerList.Current = res.LayerList.EnsureZeroLayer();
+            // New objects are drawn in the foreground colour (black on the white view), with the default width and a solid line.
             res.ColorList = new ColorList();
-            res.LineWidthList = new LineWidthList();
-            res.LinePatternList = new LinePatternList();
+            res.ColorList.Current = res.ColorList.GetCadForegroundColor();
+            res.LineWidthList = LineWidthList.CreateDefault();
+            res.LinePatternList = LinePatternList.CreateDefault();
             res.HatchStyleList = new HatchStyleList { Owner = res };
             // The hatch command fills with the current style: a new drawing starts with a solid fill.
             HatchStyleSolid solid = new HatchStyleSolid();

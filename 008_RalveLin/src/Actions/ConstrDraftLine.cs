@@ -1870,6 +1870,7 @@ namespace RalveLin.Actions
 			if (model != null)
 			{
 				model.Add(toAdd);
+				EnsureDraftLineVisible(Frame);
 			}
 		}
 

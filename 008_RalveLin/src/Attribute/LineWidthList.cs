@@ -24,6 +24,18 @@ namespace RalveLin.Attribute
             set { currentByBlock = value; if (value) currentByLayer = false; OnDidModify(); }
         }
 
+        /// <summary>
+        /// The line widths of a new drawing: the default width "細線" (zero: the program shows it as 規定値 and
+        /// draws it with the default width), current, then the widths of drawings in mm on paper.
+        /// </summary>
+        public static LineWidthList CreateDefault()
+        {
+            LineWidthList res = new LineWidthList();
+            res.Current = res.CreateOrModify("細線", 0.0);
+            foreach (double width in new[] { 0.13, 0.18, 0.25, 0.35, 0.5, 0.7, 1.0 }) res.CreateOrFind(width, LineWidth.Scaling.Layout);
+            return res;
+        }
+
         /// <summary>The line width with this name set to the given width; added when there is none.</summary>
         public LineWidth CreateOrModify(string name, double width)
         {
