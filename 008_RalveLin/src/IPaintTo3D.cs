@@ -19,6 +19,7 @@ namespace RalveLin
         bool TriangulateText { get; }
         /// <summary>The length in world units of one pixel.</summary>
         double PixelToWorld { get; }
+        /// <summary>The colour of what is painted next; Color.Empty is the target's foreground colour (the contrast to its background).</summary>
         void SetColor(Color color, int lockColor = 0);
         void SetLineWidth(LineWidth lineWidth);
         void SetLinePattern(LinePattern pattern, int lockLinePattern = 0);
@@ -28,6 +29,11 @@ namespace RalveLin
         void Line2D(PointF p1, PointF p2);
         void Points(GeoPoint[] points, float size, PointSymbol pointSymbol);
         void Triangle(GeoPoint[] vertex, GeoVector[] normals, int[] indextriples);
+        /// <summary>
+        /// Paints the bitmap into the parallelogram at <paramref name="location"/> (its lower left corner) spanned by
+        /// <paramref name="directionWidth"/> (along its rows of pixels) and <paramref name="directionHeight"/> (up its columns).
+        /// </summary>
+        void RectangularBitmap(Bitmap bitmap, GeoPoint location, GeoVector directionWidth, GeoVector directionHeight);
         void PreparePointSymbol(PointSymbol pointSymbol);
         void PaintFaces(PaintTo3D.PaintMode paintMode);
         void UseZBuffer(bool use);

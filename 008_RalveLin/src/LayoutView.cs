@@ -418,6 +418,11 @@ namespace RalveLin
             public void Line2D(int sx, int sy, int ex, int ey) => target.Line2D(sx, sy, ex, ey);
             public void Line2D(PointF p1, PointF p2) => target.Line2D(p1, p2);
             public void Points(GeoPoint[] points, float size, PointSymbol pointSymbol) => target.Points(Map(points), size, pointSymbol);
+            public void RectangularBitmap(Bitmap bitmap, GeoPoint location, GeoVector directionWidth, GeoVector directionHeight)
+            {
+                GeoPoint origin = toPaper * location;
+                target.RectangularBitmap(bitmap, origin, toPaper * (location + directionWidth) - origin, toPaper * (location + directionHeight) - origin);
+            }
             public void Triangle(GeoPoint[] vertex, GeoVector[] normals, int[] indextriples)
             {
                 GeoPoint[] mapped = Map(vertex);

@@ -1,7 +1,8 @@
 // Stand-in for the OpenGL renderer of RalveLin.Forms (PaintToOpenGL), which is not rebuilt here.
 // It paints the same IPaintTo3D calls with System.Drawing into a bitmap: the projection comes from the
 // view, lines and polylines are drawn with the current pen, triangles are filled (flat shaded) and painted
-// far to near (the depth order stands in for the z-buffer), points get their symbols, the state stack keeps
+// far to near (the depth order stands in for the z-buffer), points get their symbols, bitmaps are mapped onto
+// their parallelogram, Color.Empty paints in the contrast to the background, the state stack keeps
 // colour, width, pattern and buffer flags, and display lists are recorded call lists that List replays.
 // On screen the canvas shows the bitmap this painter fills; PaintToBitmap paints a model view offscreen.
 // Compiled into RalveLin.Forms (a Compile link in 009_RalveLinForms/RalveLin.Forms.csproj).
@@ -162,7 +163,7 @@ namespace RalveLin.Forms
         {
             if (Record(p => p.SetColor(color, lockColor))) return;
             if (state.ColorLocked && lockColor == 0) return;
-            state.Color = color;
+            state.Color = color.IsEmpty ? PaintTo3D.GetContrastAvoidColor(Background) : color;
             state.ColorLocked = lockColor != 0;
         }
 
@@ -250,6 +251,19 @@ namespace RalveLin.Forms
                 double depth = (Depth(vertex[i0]) + Depth(vertex[i1]) + Depth(vertex[i2])) / 3.0;
                 Emit(depth, g => { using (SolidBrush b = new SolidBrush(shaded)) g.FillPolygon(b, corners); });
             }
+        }
+
+        /// <summary>The bitmap mapped onto the projected parallelogram (not in the faces-only pass: a picture is listed with the curves).</summary>
+        public void RectangularBitmap(Bitmap image, GeoPoint location, GeoVector directionWidth, GeoVector directionHeight)
+        {
+            if (Record(p => p.RectangularBitmap(image, location, directionWidth, directionHeight))) return;
+            if (image == null || state.PaintMode == PaintTo3D.PaintMode.FacesOnly) return;
+            GeoPoint upperLeft = location + directionHeight;
+            PointF[] target = { ToWindow(upperLeft), ToWindow(upperLeft + directionWidth), ToWindow(location) };
+            // seen edge-on there is nothing to show (and a singular mapping would spoil the drawing surface)
+            if (Math.Abs((target[1].X - target[0].X) * (target[2].Y - target[0].Y) - (target[1].Y - target[0].Y) * (target[2].X - target[0].X)) < 1.0) return;
+            double depth = (Depth(location) + Depth(upperLeft + directionWidth)) / 2.0;
+            Emit(depth, g => g.DrawImage(image, target));
         }
 
         public void PreparePointSymbol(PointSymbol pointSymbol) { }

@@ -41,6 +41,7 @@ public class GeoObjectModelTests
         public void Line2D(PointF p1, PointF p2) { }
         public void Points(GeoPoint[] points, float size, PointSymbol pointSymbol) { }
         public void Triangle(GeoPoint[] vertex, GeoVector[] normals, int[] indextriples) => Do(p => p.Triangles += indextriples.Length / 3);
+        public void RectangularBitmap(Bitmap bitmap, GeoPoint location, GeoVector directionWidth, GeoVector directionHeight) { }
         public void PreparePointSymbol(PointSymbol pointSymbol) { }
         public void PaintFaces(PaintTo3D.PaintMode paintMode) { }
         public void UseZBuffer(bool use) { }

@@ -436,16 +436,22 @@ namespace RalveLin.GeoObject
             foreach (IGeoObject part in parts) part.PaintTo3D(paintTo3D);
         }
 
-        /// <summary>Sets the colour, line width and pattern of this object (by layer or by block resolved) for painting.</summary>
+        /// <summary>
+        /// Sets the colour, line width and pattern of this object (by layer or by block resolved) for painting. Without
+        /// a colour (none of its own nor of its layer), and in the CAD foreground colour, it is painted in the foreground
+        /// colour of the target (Color.Empty), not in the colour of what was painted before.
+        /// </summary>
         protected void SetPaintAttributes(IPaintTo3D paintTo3D)
         {
-            if (this is IColorDef colorDef)
-            {
-                ColorDef color = LayerAttributeResolver.ResolveColor(this, colorDef.ColorDef);
-                if (color != null) paintTo3D.SetColor(color.Color);
-            }
+            if (this is IColorDef colorDef) SetPaintColor(paintTo3D, colorDef.ColorDef);
             if (this is ILineWidth lineWidth && paintTo3D.UseLineWidth) paintTo3D.SetLineWidth(LayerAttributeResolver.ResolveLineWidth(this, lineWidth.LineWidth));
             if (this is ILinePattern linePattern) paintTo3D.SetLinePattern(LayerAttributeResolver.ResolveLinePattern(this, linePattern.LinePattern));
+        }
+
+        protected void SetPaintColor(IPaintTo3D paintTo3D, ColorDef colorDef)
+        {
+            ColorDef color = LayerAttributeResolver.ResolveColor(this, colorDef);
+            paintTo3D.SetColor(color == null || color.IsCadForegroundColor ? System.Drawing.Color.Empty : color.Color);
         }
 
         /// <summary>Adds this object to the display lists of its layer (as a curve).</summary>

@@ -85,8 +85,14 @@ namespace RalveLin.GeoObject
 
         public override BoundingCube GetBoundingCube() => new BoundingCube(Corners());
 
+        /// <summary>The image in its place; the frame where there is no image and when selected.</summary>
         public override void PaintTo3D(IPaintTo3D paintTo3D)
         {
+            if (bitmap != null && !paintTo3D.SelectMode)
+            {
+                paintTo3D.RectangularBitmap(bitmap, location, directionWidth, directionHeight);
+                return;
+            }
             GeoPoint[] c = Corners();
             paintTo3D.SetColor(Color.Gray);
             paintTo3D.Polyline(c[0], c[1], c[2], c[3], c[0]);

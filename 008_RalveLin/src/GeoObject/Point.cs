@@ -97,7 +97,7 @@ namespace RalveLin.GeoObject
 
         public override void PaintTo3D(IPaintTo3D paintTo3D)
         {
-            if (colorDef != null) paintTo3D.SetColor(colorDef.Color);
+            SetPaintColor(paintTo3D, colorDef);
             paintTo3D.Points(new[] { location }, (float)size, symbol);
         }
     }
