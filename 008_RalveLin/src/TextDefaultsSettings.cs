@@ -252,10 +252,9 @@ namespace RalveLin
                         }
                     }
                 }
-                if (System.Drawing.FontFamily.Families.Length > 0)
-                {
-                    return System.Drawing.FontFamily.Families[0].Name;
-                }
+                // Without a preferred font the system's sans-serif face is taken: the first installed
+                // family may be a symbol font, which draws letters and digits as other signs.
+                return System.Drawing.FontFamily.GenericSansSerif.Name;
             }
 #pragma warning disable CA1031
             catch

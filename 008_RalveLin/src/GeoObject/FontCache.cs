@@ -38,9 +38,13 @@ namespace RalveLin.GeoObject
             }
         }
 
-        /// <summary>The extra advance between two neighbouring characters (relative to the text size).</summary>
+        /// <summary>
+        /// The extra advance between two neighbouring characters (relative to the text size); none next to white space,
+        /// which the typographic measure of a pair leaves out at its end.
+        /// </summary>
         public double GetKerning(string font, int attributes, char first, char second)
         {
+            if (char.IsWhiteSpace(first) || char.IsWhiteSpace(second)) return 0.0;
             double pair = Measure(font, attributes, new string(new[] { first, second }));
             if (double.IsNaN(pair)) return 0.0;
             Get(font, attributes, first, out double a);

@@ -12,10 +12,10 @@ using RalveLin.Shapes;
 namespace RalveLin.GeoObject
 {
     /// <summary>
-    /// A single line of text. Location is the reference point; LineDirection runs along the
-    /// baseline and GlyphDirection up the glyphs, both with the length TextSize. Alignment
-    /// (vertical) and LineAlignment (horizontal) tell where Location lies on the text box.
-    /// A text can also be the attribute definition (tag) of a block.
+    /// A text of one or more lines (separated by line breaks, each line below the one before). Location is the
+    /// reference point; LineDirection runs along the baseline and GlyphDirection up the glyphs, both with the
+    /// length TextSize. Alignment (vertical) and LineAlignment (horizontal, of each line) tell where Location
+    /// lies on the text box. A text can also be the attribute definition (tag) of a block.
     /// </summary>
     [Serializable]
     public class Text : IGeoObjectImpl, IColorDef, ISerializable, IJsonSerialize
@@ -37,6 +37,8 @@ namespace RalveLin.GeoObject
 
         /// <summary>The part of the glyph height below the baseline, relative to TextSize.</summary>
         private const double DescentFactor = 0.2;
+        /// <summary>The distance from one baseline to the next, relative to TextSize: the em (1 / 0.7) and a gap, so full-width glyphs stay apart.</summary>
+        private const double LineAdvanceFactor = 1.6;
 
         private GeoPoint location;
         private GeoVector lineDirection = GeoVector.XAxis;
@@ -200,21 +202,40 @@ namespace RalveLin.GeoObject
         /// <summary>The font style flags as used by the font cache: 1 bold, 2 italic, 4 underline, 8 strikeout.</summary>
         private int FontAttributes => (bold ? 1 : 0) | (italic ? 2 : 0) | (underline ? 4 : 0) | (strikeout ? 8 : 0);
 
-        /// <summary>The advance width of the text along the baseline in world units.</summary>
-        public double Length
+        /// <summary>The advance width of the text along the baseline (of its longest line) in world units.</summary>
+        public double Length => Lines.Max(LineLength) * TextSize;
+
+        /// <summary>The lines of the text (a text without line breaks has one).</summary>
+        private string[] Lines => textString.Replace("\r\n", "\n").Replace('\r', '\n').Split('\n');
+
+        /// <summary>The advance width of one line in text sizes.</summary>
+        private double LineLength(string line)
         {
-            get
+            double width = 0.0;
+            char previous = '\0';
+            foreach (char c in line)
             {
-                double width = 0.0;
-                char previous = '\0';
-                foreach (char c in textString)
-                {
-                    FontCache.GlobalFontCache.Get(font, FontAttributes, c, out double advance);
-                    width += advance;
-                    if (previous != '\0') width += FontCache.GlobalFontCache.GetKerning(font, FontAttributes, previous, c);
-                    previous = c;
-                }
-                return width * TextSize;
+                FontCache.GlobalFontCache.Get(font, FontAttributes, c, out double advance);
+                width += advance;
+                if (previous != '\0') width += FontCache.GlobalFontCache.GetKerning(font, FontAttributes, previous, c);
+                previous = c;
+            }
+            return width;
+        }
+
+        /// <summary>
+        /// The baseline of the first line above Location in text sizes, as Alignment places the whole text box:
+        /// the last line's lower edge at Bottom, the box's middle at Center, the first line's top at Top.
+        /// </summary>
+        private double FirstBaselineOffset(int lineCount)
+        {
+            double below = (lineCount - 1) * LineAdvanceFactor;
+            switch (alignment)
+            {
+                case AlignMode.Bottom: return DescentFactor + below;
+                case AlignMode.Center: return (below - 1.0) / 2.0;
+                case AlignMode.Top: return -1.0;
+                default: return 0.0;
             }
         }
 
@@ -231,17 +252,11 @@ namespace RalveLin.GeoObject
                 GeoVector up = glyphDirection.IsNullVector() ? GeoVector.YAxis : glyphDirection.Normalized;
                 double width = Length;
                 double dx = lineAlignment == LineAlignMode.Left ? 0.0 : (lineAlignment == LineAlignMode.Center ? width / 2.0 : width);
-                double dy;
-                switch (alignment)
-                {
-                    case AlignMode.Bottom: dy = -DescentFactor * size; break;
-                    case AlignMode.Center: dy = size / 2.0; break;
-                    case AlignMode.Top: dy = size; break;
-                    default: dy = 0.0; break;
-                }
-                GeoPoint baseStart = location - dx * along - dy * up;
-                GeoPoint lowerLeft = baseStart - DescentFactor * size * up;
-                GeoPoint upperLeft = baseStart + size * up;
+                int lineCount = Lines.Length;
+                double firstBaseline = FirstBaselineOffset(lineCount);
+                GeoPoint left = location - dx * along;
+                GeoPoint lowerLeft = left + (firstBaseline - (lineCount - 1) * LineAdvanceFactor - DescentFactor) * size * up;
+                GeoPoint upperLeft = left + (firstBaseline + 1.0) * size * up;
                 return new GeoPoint[] { lowerLeft, lowerLeft + width * along, upperLeft + width * along, upperLeft };
             }
         }
@@ -286,10 +301,8 @@ namespace RalveLin.GeoObject
         {
             if (glyphLoops != null) return glyphLoops;
             List<List<GeoPoint2D[]>> result = new List<List<GeoPoint2D[]>>();
-            double size = TextSize > 0.0 ? TextSize : 1.0;
-            double width = Length / size;
-            double dx = lineAlignment == LineAlignMode.Left ? 0.0 : (lineAlignment == LineAlignMode.Center ? width / 2.0 : width);
-            double dy = alignment == AlignMode.Bottom ? -DescentFactor : (alignment == AlignMode.Center ? 0.5 : (alignment == AlignMode.Top ? 1.0 : 0.0));
+            string[] lines = Lines;
+            double firstBaseline = FirstBaselineOffset(lines.Length);
             FontStyle style = (bold ? FontStyle.Bold : FontStyle.Regular) | (italic ? FontStyle.Italic : FontStyle.Regular);
             const float em = 1000.0f;
             FontFamily family;
@@ -301,37 +314,43 @@ namespace RalveLin.GeoObject
                 // the same scale as FontCache: the cap height (0.7 em) is one text size; y up from the baseline
                 double scale = 1.0 / (0.7 * em);
                 double ascent = em * family.GetCellAscent(style) / (double)family.GetEmHeight(style);
-                double x = 0.0;
-                char previous = '\0';
-                foreach (char c in textString)
+                for (int lineIndex = 0; lineIndex < lines.Length; lineIndex++)
                 {
-                    if (previous != '\0') x += FontCache.GlobalFontCache.GetKerning(font, FontAttributes, previous, c);
-                    previous = c;
-                    List<GeoPoint2D[]> loops = new List<GeoPoint2D[]>();
-                    if (!char.IsWhiteSpace(c))
+                    double lineWidth = LineLength(lines[lineIndex]);
+                    double dx = lineAlignment == LineAlignMode.Left ? 0.0 : (lineAlignment == LineAlignMode.Center ? lineWidth / 2.0 : lineWidth);
+                    double dy = -firstBaseline + lineIndex * LineAdvanceFactor;
+                    double x = 0.0;
+                    char previous = '\0';
+                    foreach (char c in lines[lineIndex])
                     {
-                        using (GraphicsPath path = new GraphicsPath())
+                        if (previous != '\0') x += FontCache.GlobalFontCache.GetKerning(font, FontAttributes, previous, c);
+                        previous = c;
+                        List<GeoPoint2D[]> loops = new List<GeoPoint2D[]>();
+                        if (!char.IsWhiteSpace(c))
                         {
-                            path.AddString(c.ToString(), family, (int)style, em, PointF.Empty, StringFormat.GenericTypographic);
-                            path.Flatten(null, 0.5f);
-                            if (path.PointCount > 0)
+                            using (GraphicsPath path = new GraphicsPath())
                             {
-                                PointF[] pathPoints = path.PathPoints;
-                                byte[] types = path.PathTypes;
-                                List<GeoPoint2D> loop = new List<GeoPoint2D>();
-                                for (int i = 0; i < pathPoints.Length; i++)
+                                path.AddString(c.ToString(), family, (int)style, em, PointF.Empty, StringFormat.GenericTypographic);
+                                path.Flatten(null, 0.5f);
+                                if (path.PointCount > 0)
                                 {
-                                    if ((types[i] & 0x07) == 0 && loop.Count > 0) { AddLoop(loops, loop); loop = new List<GeoPoint2D>(); }
-                                    loop.Add(new GeoPoint2D(x + pathPoints[i].X * scale - dx, (ascent - pathPoints[i].Y) * scale - dy));
-                                    if ((types[i] & 0x80) != 0) { AddLoop(loops, loop); loop = new List<GeoPoint2D>(); }
+                                    PointF[] pathPoints = path.PathPoints;
+                                    byte[] types = path.PathTypes;
+                                    List<GeoPoint2D> loop = new List<GeoPoint2D>();
+                                    for (int i = 0; i < pathPoints.Length; i++)
+                                    {
+                                        if ((types[i] & 0x07) == 0 && loop.Count > 0) { AddLoop(loops, loop); loop = new List<GeoPoint2D>(); }
+                                        loop.Add(new GeoPoint2D(x + pathPoints[i].X * scale - dx, (ascent - pathPoints[i].Y) * scale - dy));
+                                        if ((types[i] & 0x80) != 0) { AddLoop(loops, loop); loop = new List<GeoPoint2D>(); }
+                                    }
+                                    AddLoop(loops, loop);
                                 }
-                                AddLoop(loops, loop);
                             }
                         }
+                        if (loops.Count > 0) result.Add(loops);
+                        FontCache.GlobalFontCache.Get(font, FontAttributes, c, out double advance);
+                        x += advance;
                     }
-                    if (loops.Count > 0) result.Add(loops);
-                    FontCache.GlobalFontCache.Get(font, FontAttributes, c, out double advance);
-                    x += advance;
                 }
             }
             return glyphLoops = result;
@@ -498,11 +517,19 @@ namespace RalveLin.GeoObject
             SetPaintAttributes(paintTo3D);
             if (underline || strikeout)
             {
-                // from the lower edge of the text box (the descent below the baseline): just under and through the middle of the glyphs
-                GeoPoint[] box = FourPoints;
+                // under each line (just above the descent below its baseline) and through the middle of its glyphs
+                GeoVector along = lineDirection.IsNullVector() ? GeoVector.XAxis : lineDirection.Normalized;
                 GeoVector up = glyphDirection.IsNullVector() ? GeoVector.YAxis : glyphDirection.Normalized;
-                if (underline) paintTo3D.Polyline(box[0] + 0.1 * TextSize * up, box[1] + 0.1 * TextSize * up);
-                if (strikeout) paintTo3D.Polyline(box[0] + 0.55 * TextSize * up, box[1] + 0.55 * TextSize * up);
+                string[] lines = Lines;
+                double firstBaseline = FirstBaselineOffset(lines.Length);
+                for (int i = 0; i < lines.Length; i++)
+                {
+                    double width = LineLength(lines[i]) * TextSize;
+                    double dx = lineAlignment == LineAlignMode.Left ? 0.0 : (lineAlignment == LineAlignMode.Center ? width / 2.0 : width);
+                    GeoPoint start = location - dx * along + (firstBaseline - i * LineAdvanceFactor) * TextSize * up;
+                    if (underline) paintTo3D.Polyline(start - 0.1 * TextSize * up, start + width * along - 0.1 * TextSize * up);
+                    if (strikeout) paintTo3D.Polyline(start + 0.35 * TextSize * up, start + width * along + 0.35 * TextSize * up);
+                }
             }
             List<List<GeoPoint2D[]>> glyphs = GlyphLoops();
             if (!paintTo3D.TriangulateText)
