@@ -34,9 +34,10 @@ namespace RalveLin
         public bool AllowDrag { get; set; }
         public bool AllowDrop { get; set; }
         public Color BackgroundColor { get; set; } = Color.White;
-        /// <summary>The view this one is a viewport clone of (null if it is no clone).</summary>
-        public ModelView ViewportSource { get; private set; }
-        public bool IsViewportClone => ViewportSource != null;
+        private ModelView viewportSource;
+        /// <summary>The view this one is a viewport clone of; a view that is no clone is its own source.</summary>
+        public ModelView ViewportSource => viewportSource ?? this;
+        public bool IsViewportClone => viewportSource != null;
 
         public override bool IsLayerVisible(Layer l)
         {
@@ -61,7 +62,7 @@ namespace RalveLin
         {
             ProjectedModel pm = new ProjectedModel(source.Model, source.Projection.Clone());
             foreach (Layer l in source.GetVisibleLayers()) pm.AddVisibleLayer(l);
-            return new ModelView(project, pm) { ViewportSource = source, Name = source.Name };
+            return new ModelView(project, pm) { viewportSource = source, Name = source.Name };
         }
 
         /// <summary>A viewport clone reacts to the mouse only while its pane is active.</summary>
@@ -76,7 +77,7 @@ namespace RalveLin
         public void DisposeViewportClone()
         {
             if (Canvas != null) Disconnect(Canvas);
-            ViewportSource = null;
+            viewportSource = null;
         }
 
         /// <summary>The area of the projection plane visible in the canvas.</summary>
