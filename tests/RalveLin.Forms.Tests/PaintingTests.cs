@@ -1,0 +1,64 @@
+using System.Drawing;
+using RalveLin;
+using RalveLin.Attribute;
+using RalveLin.GeoObject;
+using RalveLin.Forms;
+using Line = RalveLin.GeoObject.Line;
+
+namespace RalveLin.Forms.Tests
+{
+    /// <summary>What the objects of a drawing look like when the program paints its model view into a bitmap (seen from the top).</summary>
+    public class PaintingTests
+    {
+        private static Bitmap Paint(params IGeoObject[] objects)
+        {
+            Project project = Project.CreateSimpleProject();
+            foreach (IGeoObject go in objects) project.GetActiveModel().Add(go);
+            ModelView view = new ModelView(project, new ProjectedModel(project.GetActiveModel(), new Projection(Projection.StandardProjection.FromTop)));
+            return PaintToOpenGL.PaintToBitmap(view, 200, 200, 1.0, 0.0, Color.White, 0.0, 0.0, 0.0, 0.0, false, 0.0, 0.25);
+        }
+
+        [Fact]
+        public void APictureShowsItsImage()
+        {
+            Bitmap image = new Bitmap(16, 12);
+            using (Graphics g = Graphics.FromImage(image)) g.Clear(Color.Red);
+            Picture picture = Picture.Construct();
+            picture.Set(image, GeoPoint.Origin, 40 * GeoVector.XAxis, 30 * GeoVector.YAxis);
+
+            Bitmap painted = Paint(picture);
+
+            Assert.Equal(Color.Red.ToArgb(), painted.GetPixel(100, 100).ToArgb());
+        }
+
+        [Fact]
+        public void AnObjectWithoutColourIsNotPaintedInTheColourOfTheObjectBefore()
+        {
+            Line red = Line.MakeLine(new GeoPoint(0, 40, 0), new GeoPoint(100, 40, 0));
+            red.ColorDef = new ColorDef("red", Color.Red);
+            Line uncoloured = Line.MakeLine(GeoPoint.Origin, new GeoPoint(100, 0, 0));
+
+            Bitmap painted = Paint(red, uncoloured);
+
+            // the lower line (y 0) is the bottom row with ink: painted in the foreground colour of the white view
+            int bottom = Enumerable.Range(0, 200).Last(y => painted.GetPixel(100, y).ToArgb() != Color.White.ToArgb());
+            Color ink = painted.GetPixel(100, bottom);
+            Assert.True(ink.R < 128 && ink.G < 128 && ink.B < 128, ink.ToString());
+        }
+
+        [Fact]
+        public void TheLinesOfATextLieOneBelowTheOther()
+        {
+            Text text = Text.Construct();
+            text.TextSize = 10;
+            text.TextString = "H\nH";
+
+            Bitmap painted = Paint(text);
+
+            // the rows with ink form two bands: the second line under the first, not beside it
+            bool[] inked = Enumerable.Range(0, 200).Select(y => Enumerable.Range(0, 200).Any(x => painted.GetPixel(x, y).ToArgb() != Color.White.ToArgb())).ToArray();
+            int bands = Enumerable.Range(0, 200).Count(y => inked[y] && (y == 0 || !inked[y - 1]));
+            Assert.Equal(2, bands);
+        }
+    }
+}
