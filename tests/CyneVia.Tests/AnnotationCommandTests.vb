@@ -15,7 +15,7 @@ Public Class AnnotationCommandTests
         Dim unused = TestProfile.Folder
     End Sub
 
-    Private Shared Sub Handler(window As fmMain, name As String)
+    Friend Shared Sub Handler(window As fmMain, name As String)
         GetType(fmMain).GetMethod(name, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(window, {window, EventArgs.Empty})
     End Sub
 
@@ -41,7 +41,7 @@ Public Class AnnotationCommandTests
     End Sub
 
     ''' <summary>A left click in the active view at the screen point of a model point.</summary>
-    Private Shared Sub Click(point As GeoPoint)
+    Friend Shared Sub Click(point As GeoPoint)
         UiThread.Run(
             Sub()
                 Dim view = MdGlobal.myFrame.ActiveView

@@ -1,0 +1,90 @@
+Imports System.Reflection
+Imports CyneVia
+Imports RalveLin
+Imports RalveLin.GeoObject
+
+''' <summary>
+''' A new drawing's line width and pattern dropdowns, its construction lines and the model-viewport split, run from the
+''' main window as a user runs them.
+''' </summary>
+Public Class DrawingAttributeTests
+
+    Public Sub New()
+        Dim unused = TestProfile.Folder
+    End Sub
+
+    ''' <summary>A line drawn with the line command between two clicked points (then Escape).</summary>
+    Private Shared Function DrawLine(window As fmMain, start As GeoPoint, [end] As GeoPoint) As Line
+        UiThread.Run(Sub() AnnotationCommandTests.Handler(window, "mLine1_Click"))
+        AnnotationCommandTests.Click(start)
+        AnnotationCommandTests.Click([end])
+        UiThread.Run(Function() MdGlobal.myFrame.PreProcessKeyDown(New Substitutes.KeyEventArgs(Substitutes.Keys.Escape)))
+        Return UiThread.Run(Function() MdGlobal.myFrame.Project.GetActiveModel().AllObjects.OfType(Of Line)().Single(Function(l) Precision.IsEqual(l.StartPoint, start)))
+    End Function
+
+    Private Shared Function ItemIndex(combo As ComboBox, text As String) As Integer
+        Return combo.Items.Cast(Of Object)().Select(Function(item) item.ToString()).ToList().IndexOf(text)
+    End Function
+
+    <Fact>
+    Public Sub The_width_and_pattern_dropdowns_list_a_new_drawings_entries_and_a_chosen_one_restyles_the_selection()
+        Dim window = UiThread.StartOnNewDrawing()
+        Try
+            UiThread.Run(
+                Sub()
+                    Assert.Equal("規定値", window.CB1.SelectedItem.ToString())
+                    Assert.Equal("実線", window.CB3.SelectedItem.ToString())
+                End Sub)
+            Dim line = DrawLine(window, New GeoPoint(0, 0, 0), New GeoPoint(50, 0, 0))
+            UiThread.Run(
+                Sub()
+                    DirectCast(MdGlobal.myFrame.ActiveAction, Actions.SelectObjectsAction).SetSelectedObjects(New GeoObjectList(line))
+                    window.CB1.SelectedIndex = ItemIndex(window.CB1, "0.5mm")
+                    window.CB3.SelectedIndex = ItemIndex(window.CB3, "破線")
+                End Sub)
+
+            Assert.Equal(0.5, line.LineWidth.Width)
+            Assert.Equal("破線", line.LinePattern.Name)
+        Finally
+            UiThread.CloseAll()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub A_construction_line_shows_at_once_and_a_line_drawn_after_it_keeps_the_drawings_attributes()
+        Dim window = UiThread.StartOnNewDrawing()
+        Try
+            UiThread.Run(Sub() AnnotationCommandTests.Handler(window, "mKLine2_Click"))
+            AnnotationCommandTests.Click(New GeoPoint(20, 20, 0))
+            UiThread.Run(Function() MdGlobal.myFrame.PreProcessKeyDown(New Substitutes.KeyEventArgs(Substitutes.Keys.Escape)))
+            Dim construction = UiThread.Run(Function() MdGlobal.myFrame.Project.GetActiveModel().AllObjects.OfType(Of Line)().Single())
+            Assert.True(UiThread.Run(Function() DirectCast(MdGlobal.myFrame.ActiveView, ModelView).IsLayerVisible(construction.Layer)))
+
+            Dim line = DrawLine(window, New GeoPoint(0, 0, 0), New GeoPoint(50, 0, 0))
+
+            Dim project = MdGlobal.myFrame.Project
+            Assert.Same(project.ColorList.Current, line.ColorDef)
+            Assert.Equal("細線", line.LineWidth.Name)
+            Assert.Equal("細線", line.LinePattern.Name)
+        Finally
+            UiThread.CloseAll()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Each_model_viewport_split_shows_its_views_and_leaves_a_model_view_active()
+        Dim window = UiThread.StartOnNewDrawing()
+        Try
+            Dim host = UiThread.Run(Function() DirectCast(GetType(fmMain).GetField("modelViewportHost", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(window), RalveLin.Forms.ModelViewportHost))
+            For Each viewport In {("TwoVertical", 2), ("ThreeLeft", 3), ("StandardFour", 4), ("Single", 1)}
+                Dim ran = UiThread.Run(Function() CBool(GetType(fmMain).GetMethod("TryExecuteMenuCommand", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(window, {"MenuId.View.ModelViewport." & viewport.Item1})))
+                Assert.True(ran, viewport.Item1)
+                Assert.Equal(viewport.Item2, UiThread.Run(Function() host.ModelViews.Count))
+                Assert.IsType(Of ModelView)(UiThread.Run(Function() MdGlobal.myFrame.ActiveView))
+            Next
+        Finally
+            UiThread.CloseAll()
+        End Try
+    End Sub
+
+End Class
