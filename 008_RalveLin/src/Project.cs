@@ -305,15 +305,19 @@ namespace RalveLin
         }
 
         /// <summary>
-        /// Sets the current layer, colour, line width, line pattern and style of the project on a new object.
+        /// Sets the current layer, colour, line width and line pattern of the project on a new object: "by layer" gives
+        /// the from-layer marker, "by block" the from-parent colour and no width or pattern, as a block insertion takes them.
         /// </summary>
         public void SetDefaults(IGeoObject go)
         {
             if (go == null) return;
             if (LayerList.Current != null) go.Layer = LayerList.Current;
-            if (go is IColorDef colored && ColorList.Current != null) colored.ColorDef = ColorList.Current;
-            if (go is ILineWidth withWidth && LineWidthList.Current != null) withWidth.LineWidth = LineWidthList.Current;
-            if (go is ILinePattern withPattern && LinePatternList.Current != null) withPattern.LinePattern = LinePatternList.Current;
+            ColorDef color = ColorList.CurrentByLayer ? ColorDef.CDfromLayer : ColorList.CurrentByBlock ? ColorDef.CDfromParent : ColorList.Current;
+            if (go is IColorDef colored && color != null) colored.ColorDef = color;
+            if (go is ILineWidth withWidth && (LineWidthList.CurrentByLayer || LineWidthList.CurrentByBlock || LineWidthList.Current != null))
+                withWidth.LineWidth = LineWidthList.CurrentByBlock ? null : LineWidthList.CurrentByLayer ? LineWidth.LWfromLayer : LineWidthList.Current;
+            if (go is ILinePattern withPattern && (LinePatternList.CurrentByLayer || LinePatternList.CurrentByBlock || LinePatternList.Current != null))
+                withPattern.LinePattern = LinePatternList.CurrentByBlock ? null : LinePatternList.CurrentByLayer ? LinePattern.LPfromLayer : LinePatternList.Current;
         }
 
         private TextDefaultsSettings TextDefaults

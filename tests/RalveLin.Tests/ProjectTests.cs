@@ -122,6 +122,22 @@ public class ProjectTests
     }
 
     [Fact]
+    public void A_new_object_takes_the_current_attributes_by_layer_and_by_block()
+    {
+        Project project = Project.CreateSimpleProject();
+        project.ColorList.CurrentByLayer = true;
+        project.LineWidthList.CurrentByLayer = true;
+        project.LinePatternList.CurrentByBlock = true;
+        Line line = Line.TwoPoints(GeoPoint.Origin, new GeoPoint(10, 0, 0));
+
+        project.SetDefaults(line);
+
+        Assert.Same(ColorDef.CDfromLayer, line.ColorDef);
+        Assert.Same(LineWidth.LWfromLayer, line.LineWidth);
+        Assert.Null(line.LinePattern);
+    }
+
+    [Fact]
     public void Undo_and_redo_of_an_add_and_a_modify()
     {
         Project project = Project.CreateSimpleProject();
