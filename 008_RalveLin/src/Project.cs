@@ -323,6 +323,14 @@ namespace RalveLin
             }
         }
 
+        /// <summary>
+        /// The entries of the drawing's own settings on the "Project" page of the properties explorer.
+        /// </summary>
+        public UserInterface.IPropertyEntry[] GetShowProperties()
+        {
+            return new UserInterface.IPropertyEntry[] { TextDefaults };
+        }
+
         public double DefaultTextSize
         {
             get { return TextDefaults.TextSize; }

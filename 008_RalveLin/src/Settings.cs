@@ -191,7 +191,8 @@ namespace RalveLin
 
         /// <summary>
         /// The typed entries that the program looks up by name and changes in place: colours and the
-        /// auto save folder (as an editable property). A value read from the file is kept.
+        /// auto save folder (as an editable property), and the auto save's switch and interval. A value
+        /// read from the file is kept.
         /// </summary>
         private void AddDefaults()
         {
@@ -201,6 +202,51 @@ namespace RalveLin
             }
             if (!(GetValue("AutoSave.Folder") is StringProperty))
                 entries["AutoSave.Folder"] = new StringProperty(GetValue("AutoSave.Folder") as string ?? string.Empty, "AutoSave.Folder");
+            // a folder typed on the "Global" page is a change of the setting, as one chosen with its browse command
+            // (these entries are made for the global settings only, also when they are read again)
+            StringProperty folder = (StringProperty)entries["AutoSave.Folder"];
+            folder.OnSetValue = value => GlobalSettings.SettingChangedEvent?.Invoke("AutoSave.Folder", folder);
+            // the main window's auto save reads these; as entries they can be changed on the "Global" page
+            if (!ContainsSetting("AutoSave.Enabled")) entries["AutoSave.Enabled"] = true;
+            if (!ContainsSetting("AutoSave.IntervalMinutes")) entries["AutoSave.IntervalMinutes"] = 10;
+        }
+
+        /// <summary>
+        /// The entries of the "Global" page of the properties explorer, by name: a setting that is an entry itself, and
+        /// a yes/no, whole number, number or text setting as the entry of its type that changes the setting. Lists,
+        /// colours and the recent files have no entry.
+        /// </summary>
+        public IPropertyEntry[] GetShowProperties()
+        {
+            List<IPropertyEntry> res = new List<IPropertyEntry>();
+            foreach (string name in entries.Keys.OrderBy(n => n, StringComparer.Ordinal).ToList())
+            {
+                switch (entries[name])
+                {
+                    case IPropertyEntry entry:
+                        res.Add(entry);
+                        break;
+                    case bool _:
+                        BooleanProperty yesNo = new BooleanProperty(name, "YesNo.Values");
+                        yesNo.GetBooleanEvent += () => GetBoolValue(name, false);
+                        yesNo.SetBooleanEvent += value => SetValue(name, value);
+                        res.Add(yesNo);
+                        break;
+                    case int _:
+                        IntegerProperty integer = new IntegerProperty(0, name);
+                        integer.GetIntEvent += sender => GetIntValue(name, 0);
+                        integer.SetIntEvent += (sender, value) => SetValue(name, value);
+                        res.Add(integer);
+                        break;
+                    case double _:
+                        res.Add(new DoubleProperty(() => GetDoubleValue(name, 0.0), value => SetValue(name, value), null, name));
+                        break;
+                    case string _:
+                        res.Add(new StringProperty(null, name) { OnGetValue = () => GetStringValue(name, string.Empty), OnSetValue = value => SetValue(name, value) });
+                        break;
+                }
+            }
+            return res.ToArray();
         }
 
         private static Settings Load()

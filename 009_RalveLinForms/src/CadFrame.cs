@@ -33,8 +33,47 @@ namespace RalveLin.Forms
 			// The project asks through the active frame whether to save changes.
 			ActiveFrame.Frame = this;
 			ActionStack = new ActionStack(this);
-			if (propertiesExplorer != null) propertiesExplorer.Frame = this;
+			if (propertiesExplorer != null)
+			{
+				propertiesExplorer.Frame = this;
+				// the settings pages, then the action page, which is in front
+				foreach (string title in new[] { "Project", "Global", "View", RalveLin.Actions.ConstructAction.InputPageTitle }) propertiesExplorer.AddPropertyPage(title, 0);
+				propertiesExplorer.ShowPropertyPage(RalveLin.Actions.ConstructAction.InputPageTitle);
+				propertiesExplorer.PropertyPageSelected += FillPropertyPage;
+				FillPropertyPage(propertiesExplorer.GetPropertyPage("Global"));
+			}
 			if (canvas != null) canvas.Frame = this;
+		}
+
+		/// <summary>Fills the "Project", "Global" or "View" page anew, from the drawing's own settings, the global settings
+		/// or the active view; done when the page comes to the front and when the project or the active view changes.</summary>
+		private void FillPropertyPage(IPropertyPage page)
+		{
+			IPropertyEntry[] entries;
+			switch ((page as PropertyPage)?.TitleId)
+			{
+				case "Project": entries = Project?.GetShowProperties(); break;
+				case "Global": entries = Settings.GlobalSettings.GetShowProperties(); break;
+				case "View": entries = GetViewProperties(ActiveView as ModelView); break;
+				default: return;
+			}
+			page.Clear();
+			foreach (IPropertyEntry entry in entries ?? new IPropertyEntry[0]) page.Add(entry, true);
+		}
+
+		/// <summary>The entries of the "View" page: which layers the model view shows.</summary>
+		private static IPropertyEntry[] GetViewProperties(ModelView view)
+		{
+			if (view?.Project?.LayerList == null) return null;
+			ShowPropertyGroup layers = new ShowPropertyGroup("View.Layers");
+			foreach (Layer layer in view.Project.LayerList)
+			{
+				BooleanProperty visible = new BooleanProperty("View.Layer", "YesNo.Values") { LabelText = layer.Name };
+				visible.GetBooleanEvent += () => view.IsLayerVisible(layer);
+				visible.SetBooleanEvent += value => view.SetLayerVisibility(layer, value);
+				layers.AddSubEntry(visible);
+			}
+			return new IPropertyEntry[] { layers };
 		}
 
 		/// <summary>Raised when the project was read from or saved to another file.</summary>
@@ -86,6 +125,7 @@ namespace RalveLin.Forms
 					}
 				}
 				base.Project = value;
+				if (propertiesExplorer != null) foreach (string title in new[] { "Project", "View" }) FillPropertyPage(propertiesExplorer.GetPropertyPage(title));
 			}
 		}
 
@@ -97,6 +137,7 @@ namespace RalveLin.Forms
 			{
 				if (value != null && value.Canvas == null && canvas != null) ((ICanvas)canvas).ShowView(value);
 				base.ActiveView = value;
+				if (propertiesExplorer != null) FillPropertyPage(propertiesExplorer.GetPropertyPage("View"));
 			}
 		}
 

@@ -21,11 +21,22 @@ namespace RalveLin.Forms
 			tabs.Dock = DockStyle.Fill;
 			tabs.ItemSize = new Size(72, 22);
 			tabs.DrawItem += DrawTab;
+			tabs.SelectedIndexChanged += (s, e) => { if (ActivePropertyPage != null) PropertyPageSelected?.Invoke(ActivePropertyPage); };
 			Controls.Add(tabs);
 		}
 
 		/// <summary>The frame whose pages this explorer shows.</summary>
 		public IFrame Frame { get; set; }
+
+		/// <summary>Raised when a page comes to the front (its owner may fill it anew).</summary>
+		public event System.Action<IPropertyPage> PropertyPageSelected;
+
+		/// <summary>Shows the current values of the entries again, then repaints.</summary>
+		public override void Refresh()
+		{
+			foreach (PropertyPage page in pages) page.RefreshAll();
+			base.Refresh();
+		}
 
 		public IPropertyPage ActivePropertyPage => tabs.SelectedTab as PropertyPage;
 

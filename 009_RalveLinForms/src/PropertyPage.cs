@@ -1,4 +1,5 @@
 using System.Collections.Generic;
+using System.Linq;
 using System.Windows.Forms;
 using RalveLin.UserInterface;
 
@@ -28,6 +29,7 @@ namespace RalveLin.Forms
 			tree.AfterExpand += (s, e) => (e.Node.Tag as IPropertyEntry)?.Opened(true);
 			tree.AfterCollapse += (s, e) => (e.Node.Tag as IPropertyEntry)?.Opened(false);
 			tree.AfterLabelEdit += OnAfterLabelEdit;
+			tree.NodeMouseClick += OnNodeMouseClick;
 			valueBox.Dock = DockStyle.Bottom;
 			valueBox.KeyDown += OnValueKeyDown;
 			Controls.Add(tree);
@@ -49,6 +51,7 @@ namespace RalveLin.Forms
 		private TreeNode MakeNode(IPropertyEntry entry)
 		{
 			TreeNode node = new TreeNode(NodeText(entry)) { Tag = entry };
+			if ((entry.Flags & PropertyEntryType.Highlight) != 0) node.ForeColor = System.Drawing.Color.Red;
 			nodes[entry] = node;
 			entry.Added(this);
 			IPropertyEntry[] subItems = entry.SubItems;
@@ -94,24 +97,46 @@ namespace RalveLin.Forms
 			valueBox.Text = string.Empty;
 		}
 
-		/// <summary>Shows the entry's current label, value and sub entries.</summary>
+		/// <summary>Shows the entry's current label, value and sub entries. Sub entries that are still the same are kept
+		/// (and shown again), so that an entry refreshed while the mouse moves keeps its place and selection.</summary>
 		public void Refresh(IPropertyEntry entry)
 		{
 			if (entry == null || !nodes.TryGetValue(entry, out TreeNode node)) return;
-			node.Text = NodeText(entry);
-			bool expanded = node.IsExpanded;
-			foreach (TreeNode child in node.Nodes) Forget(child);
-			node.Nodes.Clear();
-			IPropertyEntry[] subItems = entry.SubItems;
-			if (subItems != null)
+			string text = NodeText(entry);
+			if (node.Text != text) node.Text = text;
+			IPropertyEntry[] subItems = (entry.SubItems ?? new IPropertyEntry[0]).Where(sub => sub != null).ToArray();
+			if (subItems.SequenceEqual(node.Nodes.Cast<TreeNode>().Select(child => child.Tag as IPropertyEntry)))
+			{
+				foreach (IPropertyEntry sub in subItems) Refresh(sub);
+			}
+			else
+			{
+				bool expanded = node.IsExpanded;
+				foreach (TreeNode child in node.Nodes) Forget(child);
+				node.Nodes.Clear();
 				foreach (IPropertyEntry sub in subItems)
 				{
-					if (sub == null) continue;
 					sub.Parent = entry;
 					node.Nodes.Add(MakeNode(sub));
 				}
-			if (expanded) node.Expand();
-			if (ReferenceEquals(entry, selected)) valueBox.Text = entry.Value ?? string.Empty;
+				if (expanded) node.Expand();
+			}
+			if (ReferenceEquals(entry, selected) && !valueBox.Focused) valueBox.Text = entry.Value ?? string.Empty;
+		}
+
+		/// <summary>Shows the current values of all entries of the page.</summary>
+		internal void RefreshAll()
+		{
+			foreach (TreeNode node in tree.Nodes.Cast<TreeNode>().ToList()) Refresh(node.Tag as IPropertyEntry);
+		}
+
+		/// <summary>A right click on an entry with a context menu opens it; its commands go to the menu's handlers.</summary>
+		private void OnNodeMouseClick(object sender, TreeNodeMouseClickEventArgs e)
+		{
+			if (e.Button != MouseButtons.Right || !(e.Node.Tag is IPropertyEntry entry)) return;
+			tree.SelectedNode = e.Node;
+			MenuWithHandler[] menu = entry.ContextMenu;
+			if (menu != null && menu.Length > 0) new ContextMenuWithHandler(menu).Show(tree, e.Location);
 		}
 
 		public void OpenSubEntries(IPropertyEntry entry, bool open)
@@ -169,6 +194,9 @@ namespace RalveLin.Forms
 				selected.StartEdit(true);
 				selected.EndEdit(false, valueBox.Text != selected.Value, valueBox.Text);
 				Refresh(selected);
+				valueBox.Text = selected?.Value ?? string.Empty;
+				// the value may have changed an object of the drawing
+				foreach (IView view in Frame?.AllViews ?? new IView[0]) view.InvalidateAll();
 				e.Handled = e.SuppressKeyPress = true;
 			}
 			else if (e.KeyCode == Keys.Escape)

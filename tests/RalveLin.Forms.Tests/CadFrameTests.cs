@@ -3,6 +3,7 @@ using System.Windows.Forms;
 using RalveLin;
 using RalveLin.GeoObject;
 using RalveLin.Forms;
+using RalveLin.UserInterface;
 using Line = RalveLin.GeoObject.Line;
 using Point = System.Drawing.Point;
 
@@ -49,11 +50,12 @@ namespace RalveLin.Forms.Tests
         private readonly Form form;
         private readonly CadCanvas canvas;
         private readonly CadFrame frame;
+        private readonly PropertiesExplorer explorer;
 
         public CadFrameTests(UiThread ui)
         {
             this.ui = ui;
-            (form, canvas, frame) = ui.Invoke(() =>
+            (form, canvas, frame, explorer) = ui.Invoke(() =>
             {
                 var f = new Form { Size = new Size(800, 600) };
                 var explorer = new PropertiesExplorer { Dock = DockStyle.Right };
@@ -66,9 +68,12 @@ namespace RalveLin.Forms.Tests
                 project.GetActiveModel().Add(Make3D.MakeBox(new GeoPoint(20, 20, 0), 20 * GeoVector.XAxis, 20 * GeoVector.YAxis, 20 * GeoVector.ZAxis));
                 cadFrame.Project = project;
                 f.Show();
-                return (f, c, cadFrame);
+                return (f, c, cadFrame, explorer);
             });
         }
+
+        /// <summary>The entries shown on a page of the explorer, at the top level.</summary>
+        private TreeNode[] Nodes(string page) => ((PropertyPage)explorer.GetPropertyPage(page)).Controls.OfType<TreeView>().Single().Nodes.Cast<TreeNode>().ToArray();
 
         public void Dispose() => ui.Invoke(() => { form.Dispose(); return 0; });
 
@@ -134,6 +139,83 @@ namespace RalveLin.Forms.Tests
             // OK hands back the dialog's edited copy in place of the caller's data
             Assert.NotNull(data.Data);
             Assert.NotSame(original, data.Data);
+        }
+
+        [Fact]
+        public void TheSettingsPagesStandBeforeTheActionPageAndTheGlobalPageChangesASetting()
+        {
+            var (titles, project, layers, changed, interval) = ui.Invoke(() =>
+            {
+                TabControl tabs = explorer.Controls.OfType<TabControl>().Single();
+                string[] shown = tabs.TabPages.Cast<PropertyPage>().Select(p => p.TitleId).ToArray();
+                tabs.SelectedTab = (PropertyPage)explorer.GetPropertyPage("Global");
+                IPropertyEntry entry = Nodes("Global").Select(n => (IPropertyEntry)n.Tag).Single(e => e.ResourceId == "AutoSave.IntervalMinutes");
+                string name = null;
+                SettingChangedDelegate seen = (n, v) => name = n;
+                Settings.GlobalSettings.SettingChangedEvent += seen;
+                entry.EndEdit(false, true, "3");
+                Settings.GlobalSettings.SettingChangedEvent -= seen;
+                int value = Settings.GlobalSettings.GetIntValue("AutoSave.IntervalMinutes", 0);
+                Settings.GlobalSettings.SetValue("AutoSave.IntervalMinutes", 10);
+                return (shown, ((IPropertyEntry)Nodes("Project").Single().Tag).ResourceId, Nodes("View").Single().Nodes.Cast<TreeNode>().Select(n => n.Text).ToArray(), name, value);
+            });
+            Assert.Equal(new[] { "Project", "Global", "View", "Action" }, titles);
+            Assert.Equal("Project.TextDefaults", project);
+            Assert.Equal(new[] { "0: " + new BooleanProperty("View.Layer", "YesNo.Values").Choices[1] }, layers);
+            Assert.Equal("AutoSave.IntervalMinutes", changed);
+            Assert.Equal(3, interval);
+        }
+
+        [Fact]
+        public void ASelectedClothoidShowsItsEntriesOnTheActionPageAndAnEditChangesIt()
+        {
+            var (group, length) = ui.Invoke(() =>
+            {
+                Clothoid clothoid = Clothoid.Construct();
+                clothoid.SetData(GeoPoint.Origin, GeoVector.XAxis, GeoVector.YAxis, 50, 0, 40);
+                frame.Project.GetActiveModel().Add(clothoid);
+                frame.SelectedObjects = new GeoObjectList(clothoid);
+                TreeNode shown = Nodes("Action").Single();
+                shown.Nodes.Cast<TreeNode>().Select(n => (IPropertyEntry)n.Tag).Single(e => e.ResourceId == "Clothoid.EndLength").EndEdit(false, true, "25");
+                return (((IPropertyEntry)shown.Tag).ResourceId, clothoid.EndLength);
+            });
+            Assert.Equal("Clothoid.Object", group);
+            Assert.Equal(25, length, 6);
+        }
+
+        [Fact]
+        public void AMeasureShowsItsResultAsSoonAsItHasComputedIt()
+        {
+            string[] rows = ui.Invoke(() =>
+            {
+                Assert.True(frame.OnCommand("MenuId.Measure.Calculate.SolidMassProperties"));
+                IView view = canvas.GetView();
+                PointF top = view.Projection.ProjectF(new GeoPoint(30, 30, 20));
+                var click = new RalveLin.Substitutes.MouseEventArgs(RalveLin.Substitutes.MouseButtons.Left, 1, (int)top.X, (int)top.Y, 0);
+                view.OnMouseMove(click);
+                view.OnMouseUp(click);
+                return Nodes("Action").Select(n => n.Text).ToArray();
+            });
+            Assert.Contains(rows, row => row.Contains("容積 = 8000"));
+            Assert.Contains(rows, row => row.Contains("重心点 = 30, 30, 10"));
+        }
+
+        [Fact]
+        public void ARefusedInputShowsItsErrorBelowItAndTheActionStaysForTheCorrection()
+        {
+            var (action, texts, colour) = ui.Invoke(() =>
+            {
+                frame.SelectedObjects = new GeoObjectList(frame.Project.GetActiveModel().OfType<Line>().First());
+                Assert.True(frame.OnCommand("MenuId.Block"));
+                Nodes("Action").Select(n => (IPropertyEntry)n.Tag).First(e => e.ResourceId == "Block.Command.Name").EndEdit(false, true, " ");
+                // the base point as it is given
+                frame.ActiveAction.OnEnter(frame);
+                TreeNode[] nodes = Nodes("Action");
+                return (frame.ActiveAction.GetID(), nodes.Take(2).Select(n => n.Text).ToArray(), nodes[1].ForeColor);
+            });
+            Assert.Equal("Construct.NamedBlock", action);
+            Assert.Equal(StringTable.GetString("Block.Error.NameRequired"), texts[1]);
+            Assert.Equal(Color.Red, colour);
         }
 
         [Fact]

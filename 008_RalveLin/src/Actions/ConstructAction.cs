@@ -172,8 +172,35 @@ namespace RalveLin.Actions
                 if (entry == null) continue;
                 inputEntries[input] = entry;
                 inputPage.Add(entry, input is InputContainer container && container.IsOpen);
+                // the error of an input stands right below it
+                if (input.ErrorText != null) inputPage.Add(new InputErrorEntry(input.ErrorText), false);
             }
             if (ChangeTabInControlCenter) controlCenter.ShowPropertyPage(InputPageTitle);
+        }
+
+        /// <summary>The error that an input got (see <see cref="InputObject.SetError"/>): one highlighted line, the text as its label.</summary>
+        private sealed class InputErrorEntry : PropertyEntryImpl
+        {
+            public InputErrorEntry(string errorText)
+            {
+                LabelText = errorText;
+                ReadOnly = true;
+            }
+
+            public override PropertyEntryType Flags => PropertyEntryType.Highlight;
+        }
+
+        /// <summary>An input got an error while <see cref="OnDone"/> ran: the action stays for the correction.</summary>
+        private bool inputRefused;
+
+        /// <summary>The error of <paramref name="input"/> was set: a changed error is shown with the inputs, and an error
+        /// brings the action page to the front, so that a refused input doesn't look as if nothing happened.</summary>
+        internal void InputErrorSet(InputObject input, bool changed)
+        {
+            if (input.ErrorText != null) inputRefused = true;
+            if (inputPage == null || !changed) return;
+            ShowInputs();
+            if (input.ErrorText != null) Frame.ControlCenter.ShowPropertyPage(InputPageTitle);
         }
 
         private void HideInputs()
@@ -183,10 +210,11 @@ namespace RalveLin.Actions
             inputEntries.Clear();
         }
 
-        /// <summary>Shows the value of <paramref name="input"/> again (after the mouse changed it).</summary>
-        private void RefreshInput(InputObject input)
+        /// <summary>Shows the values of the inputs again (after the mouse or a typed value changed one of them: the
+        /// others, such as the result rows of a measure, may follow it).</summary>
+        private void RefreshInputs()
         {
-            if (input != null && inputEntries.TryGetValue(input, out IPropertyEntry entry)) entry.Refresh();
+            foreach (IPropertyEntry entry in inputEntries.Values.ToList()) entry.Refresh();
         }
 
         /// <summary>Called by the frame after the action started: when every required input was already given (from the
@@ -200,7 +228,7 @@ namespace RalveLin.Actions
         /// <summary>A value was typed into the entry of <paramref name="input"/>: when that fixed it, the action goes on as after a click.</summary>
         internal void KeyboardInputDone(InputObject input)
         {
-            RefreshInput(input);
+            RefreshInputs();
             if (!input.Fixed || !IsActive) return;
             int index = Array.IndexOf(inputDefinitions, input);
             if (index >= 0) SetCurrentIndex(index);
@@ -283,7 +311,7 @@ namespace RalveLin.Actions
             if (!RememberMouse(e, vw)) return;
             InputObject target = MouseInputTarget();
             target?.OnMouse(e, false, vw);
-            RefreshInput(target);
+            RefreshInputs();
         }
 
         public override void OnMouseUp(Substitutes.MouseEventArgs e, IView vw)
@@ -293,7 +321,7 @@ namespace RalveLin.Actions
             InputObject target = MouseInputTarget();
             if (target == null) return;
             target.OnMouse(e, true, vw);
-            RefreshInput(target);
+            RefreshInputs();
             if (target.Fixed) AdvanceOrFinish();
         }
 
@@ -468,7 +496,10 @@ namespace RalveLin.Actions
                 if (!SetFocusToNext(currentIndex + 1)) SetFocusToNext(0);
                 return;
             }
+            inputRefused = false;
             OnDone();
+            // OnDone refused an input (it shows the error): the action stays, as the actions expect
+            if (inputRefused) return;
             if (AutoRepeat() && Frame != null)
             {
                 foreach (InputObject input in inputDefinitions) input.Fixed = false;

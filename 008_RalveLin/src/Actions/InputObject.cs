@@ -49,7 +49,9 @@ namespace RalveLin.Actions
 
         public void SetError(string errorText)
         {
+            bool changed = ErrorText != errorText;
             ErrorText = errorText;
+            constructAction?.InputErrorSet(this, changed);
         }
 
         internal ConstructAction Action => constructAction;

@@ -61,7 +61,29 @@ namespace RalveLin.Actions
                 foreach (IGeoObject go in selectObjects) selectedObjects.Add(go);
             }
             foreach (IGeoObject go in selectedObjects) FeedBack.AddSelected(go);
+            ShowSelectedObjectsProperties();
             SelectedObjectListChangedEvent?.Invoke(this, selectedObjects);
+        }
+
+        /// <summary>While this action is the active one, the action page of the properties explorer shows the entries
+        /// of the selected objects (of one object opened); a construct action shows its inputs there instead.</summary>
+        private void ShowSelectedObjectsProperties()
+        {
+            if (!IsActive || Frame.ControlCenter == null) return;
+            UserInterface.IPropertyPage page = Frame.ControlCenter.AddPropertyPage(ConstructAction.InputPageTitle, 0);
+            page.Clear();
+            foreach (IGeoObject go in selectedObjects)
+            {
+                UserInterface.IPropertyEntry entry = go.GetShowProperties(Frame);
+                if (entry != null) page.Add(entry, selectedObjects.Count == 1);
+            }
+        }
+
+        /// <summary>Becoming the active action again (after a construct action) shows the selection's entries again.</summary>
+        public override void OnActivate(Action OldActiveAction, bool SettingAction)
+        {
+            base.OnActivate(OldActiveAction, SettingAction);
+            ShowSelectedObjectsProperties();
         }
 
         public void ClearSelectedObjects()

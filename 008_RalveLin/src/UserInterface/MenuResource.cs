@@ -12,6 +12,7 @@ namespace RalveLin.UserInterface
         {
             { "MenuId.PartsListVariableList", new[] { "MenuId.PartsListVariableList.New" } },
             { "MenuId.PartsListVariableEntry", new[] { "MenuId.PartsListVariableEntry.Edit", "MenuId.PartsListVariableEntry.Delete" } },
+            { "MenuId.Setting.AutoSave.Folder", new[] { "MenuId.Setting.AutoSave.Folder.Browse" } },
         };
 
         /// <summary>
