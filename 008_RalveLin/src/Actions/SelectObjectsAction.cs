@@ -66,17 +66,22 @@ namespace RalveLin.Actions
         }
 
         /// <summary>While this action is the active one, the action page of the properties explorer shows the entries
-        /// of the selected objects (of one object opened); a construct action shows its inputs there instead.</summary>
+        /// of the selected objects (of one object opened), in front when there are any; a construct action shows its
+        /// inputs there instead.</summary>
         private void ShowSelectedObjectsProperties()
         {
             if (!IsActive || Frame.ControlCenter == null) return;
             UserInterface.IPropertyPage page = Frame.ControlCenter.AddPropertyPage(ConstructAction.InputPageTitle, 0);
             page.Clear();
+            bool shown = false;
             foreach (IGeoObject go in selectedObjects)
             {
                 UserInterface.IPropertyEntry entry = go.GetShowProperties(Frame);
-                if (entry != null) page.Add(entry, selectedObjects.Count == 1);
+                if (entry == null) continue;
+                page.Add(entry, selectedObjects.Count == 1);
+                shown = true;
             }
+            if (shown) Frame.ControlCenter.ShowPropertyPage(ConstructAction.InputPageTitle);
         }
 
         /// <summary>Becoming the active action again (after a construct action) shows the selection's entries again.</summary>
