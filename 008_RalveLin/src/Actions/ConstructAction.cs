@@ -140,6 +140,7 @@ namespace RalveLin.Actions
 
         public override void OnSetAction()
         {
+            ended = false;
             if (showActiveObject && activeObject != null) FeedBack.Add(activeObject);
             ShowInputs();
             if (currentIndex < 0) SetFocusToNext(0);
@@ -227,20 +228,28 @@ namespace RalveLin.Actions
         /// <summary>Stepping through the solutions (see <see cref="MultiSolutionCount"/>).</summary>
         public virtual void OnSolution(int sol) { }
 
-        /// <summary>All required inputs are given: the default adds the active object to the model of the active view, as one undo step.</summary>
+        /// <summary>All required inputs are given: the default adds the active object to the model of the active view, as one undo step,
+        /// and ends the action (or starts it again, see <see cref="AutoRepeat"/>). An action that calls it itself (a click or Enter that
+        /// finishes) ends there; after the last input the action ends once its OnDone returns.</summary>
         public virtual void OnDone()
         {
-            if (activeObject == null || Frame == null) return;
             IGeoObject toAdd = activeObject;
-            ActiveObject = null;
-            Model model = (CurrentMouseView ?? Frame.ActiveView)?.Model;
-            if (model == null) return;
-            using (Frame.Project.Undo.UndoFrame)
+            Model model = Frame == null ? null : (CurrentMouseView ?? Frame.ActiveView)?.Model;
+            if (toAdd != null && model != null)
             {
-                model.Add(toAdd);
+                ActiveObject = null;
+                using (Frame.Project.Undo.UndoFrame)
+                {
+                    model.Add(toAdd);
+                }
+                KeepAsLastStyle(toAdd);
             }
-            KeepAsLastStyle(toAdd);
+            if (!finishing) EndOrRepeat();
         }
+
+        /// <summary>True while <see cref="AdvanceOrFinish"/> calls <see cref="OnDone"/>, which then ends the action itself.</summary>
+        private bool finishing;
+        private bool ended;
 
         /// <summary>Starts again after <see cref="OnDone"/> when true.</summary>
         public virtual bool AutoRepeat()
@@ -292,9 +301,11 @@ namespace RalveLin.Actions
             if (e.Button != Substitutes.MouseButtons.Left) return;
             InputObject target = MouseInputTarget();
             if (target == null) return;
+            int focused = currentIndex;
             target.OnMouse(e, true, vw);
             RefreshInput(target);
-            if (target.Fixed) AdvanceOrFinish();
+            // an open input that the action gave the focus to on this click keeps it
+            if (target.Fixed) AdvanceOrFinish(currentIndex != focused);
         }
 
         public override void OnMouseLeave(EventArgs e, IView vw) { }
@@ -461,14 +472,31 @@ namespace RalveLin.Actions
             return false;
         }
 
-        private void AdvanceOrFinish()
+        private void AdvanceOrFinish(bool keepFocus = false)
         {
+            // an action that ended in its own OnDone (called from an input's event) is not finished again
+            if (ended) return;
             if (inputDefinitions.Any(input => !input.Fixed && !input.Optional && !input.ReadOnly && !(input is InputContainer)))
             {
+                if (keepFocus && CurrentInput is InputObject current && !current.Fixed) return;
                 if (!SetFocusToNext(currentIndex + 1)) SetFocusToNext(0);
                 return;
             }
-            OnDone();
+            finishing = true;
+            try
+            {
+                OnDone();
+            }
+            finally
+            {
+                finishing = false;
+            }
+            EndOrRepeat();
+        }
+
+        private void EndOrRepeat()
+        {
+            if (ended) return;
             if (AutoRepeat() && Frame != null)
             {
                 foreach (InputObject input in inputDefinitions) input.Fixed = false;
@@ -477,6 +505,7 @@ namespace RalveLin.Actions
             }
             else
             {
+                ended = true;
                 RemoveThisAction();
             }
         }
