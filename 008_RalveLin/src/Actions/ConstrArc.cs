@@ -151,7 +151,12 @@ namespace RalveLin.Actions
                     break;
                 default:
                     if (given[2]) ok = arc.SetArc3Points(points[0], points[1], points[2], plane);
-                    else if (given[1]) ok = false;
+                    else if (given[1])
+                    {
+                        // the middle point is taken; the arc shows once the end point follows the mouse
+                        ShowActiveObject = false;
+                        return true;
+                    }
                     break;
             }
             ShowActiveObject = ok;
