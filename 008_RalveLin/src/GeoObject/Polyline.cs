@@ -166,6 +166,31 @@ namespace RalveLin.GeoObject
             res.CopyAttributes(this);
             return res;
         }
+        /// <summary>
+        /// The segments as lines: segment i runs from vertex i to vertex i + 1 (a closed polyline's last one back to vertex 0).
+        /// </summary>
+        public override ICurve[] SubCurves
+        {
+            get
+            {
+                ICurve[] res = new ICurve[SegmentCount];
+                for (int i = 0; i < res.Length; ++i) res[i] = Line.TwoPoints(Vertex(i), Vertex(i + 1));
+                return res;
+            }
+        }
+        /// <summary>
+        /// The segments as lines with the attributes of the polyline.
+        /// </summary>
+        public override GeoObjectList Decompose()
+        {
+            GeoObjectList res = new GeoObjectList();
+            foreach (ICurve segment in SubCurves)
+            {
+                ((IGeoObject)segment).CopyAttributes(this);
+                res.Add((IGeoObject)segment);
+            }
+            return res;
+        }
         public override void CopyGeometry(IGeoObject toCopyFrom)
         {
             Polyline o = (Polyline)toCopyFrom;
