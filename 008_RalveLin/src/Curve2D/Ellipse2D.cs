@@ -91,6 +91,21 @@ namespace RalveLin.Curve2D
             double integral = ab * sweep + cA * (Math.Cos(a1) - Math.Cos(a0)) + cB * (Math.Sin(a1) - Math.Sin(a0));
             return 0.5 * integral;
         }
+        /// <summary>
+        /// A circle (equal, perpendicular axes) has the concentric one as its exact parallel: left of a counterclockwise one is
+        /// towards the centre. Other ellipses are offset point by point.
+        /// </summary>
+        public override ICurve2D Parallel(double Dist, bool approxSpline, double precision, double roundAngle)
+        {
+            double r = majorAxis.Length;
+            if (Math.Abs(r - minorAxis.Length) > Precision.eps || Math.Abs(majorAxis * minorAxis) > Precision.eps * r) return base.Parallel(Dist, approxSpline, precision, roundAngle);
+            double nr = (majorAxis ^ minorAxis) * sweep > 0 ? r - Dist : r + Dist;
+            if (nr <= 0.0) return null;
+            Ellipse2D res = (Ellipse2D)Clone();
+            res.majorAxis = (nr / r) * majorAxis;
+            res.minorAxis = (nr / r) * minorAxis;
+            return res;
+        }
         public override IGeoObject MakeGeoObject(Plane p)
         {
             Ellipse res = Ellipse.Construct();
