@@ -3,7 +3,8 @@ using System;
 namespace RalveLin
 {
     /// <summary>
-    /// A direction angle in radians, always normalized to [0, 2*pi). Converts implicitly to and from double.
+    /// A direction angle in radians, normalized to [0, 2*pi); a full turn (+-2*pi, such as the 360° of a revolution or a
+    /// circular array) stays 2*pi. Converts implicitly to and from double.
     /// </summary>
     [Serializable]
     public partial struct Angle
@@ -12,7 +13,7 @@ namespace RalveLin
 
         public Angle(double radian)
         {
-            a = Normalize(radian);
+            a = FullTurnOrNormalized(radian);
         }
         /// <summary>
         /// The direction of the vector (x, y).
@@ -38,12 +39,12 @@ namespace RalveLin
         public double Radian
         {
             get { return a; }
-            set { a = Normalize(value); }
+            set { a = FullTurnOrNormalized(value); }
         }
         public double Degree
         {
             get { return a * 180.0 / Math.PI; }
-            set { a = Normalize(value * Math.PI / 180.0); }
+            set { a = FullTurnOrNormalized(value * Math.PI / 180.0); }
         }
         public static Angle FromDegree(double degree)
         {
@@ -59,6 +60,10 @@ namespace RalveLin
             if (r < 0.0) r += 2.0 * Math.PI;
             if (r >= 2.0 * Math.PI) r = 0.0;
             return r;
+        }
+        private static double FullTurnOrNormalized(double radian)
+        {
+            return Math.Abs(Math.Abs(radian) - 2.0 * Math.PI) < 1e-12 ? 2.0 * Math.PI : Normalize(radian);
         }
         public static implicit operator double(Angle a)
         {
