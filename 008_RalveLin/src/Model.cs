@@ -305,7 +305,8 @@ namespace RalveLin
         }
 
         /// <summary>
-        /// Unites the solid with the solids of the model it touches; returns false if nothing was united.
+        /// Unites the solid with the solids of the model it touches; a solid that touches none is added as it is.
+        /// Either way the solid is in the model afterwards and true is returned.
         /// </summary>
         public bool UniteSolid(Solid toUnite, bool multipleSolids)
         {
@@ -325,8 +326,9 @@ namespace RalveLin
                     changed = true;
                     if (!multipleSolids) break;
                 }
+                if (!changed) Add(toUnite);
             }
-            return changed;
+            return true;
         }
 
         /// <summary>

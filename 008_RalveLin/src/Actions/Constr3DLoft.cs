@@ -54,10 +54,10 @@ namespace RalveLin.Actions
             }
             GeoObjectList source =
                 ConstructAction.GetSolidPathSelectionObjects(selection);
-            // With a path guide and at least three picked objects, the last one is taken as the
-            // guide and the rest as sections. With fewer than three, every object is a section and
+            // With a path guide and more picked objects than the sections it needs, the last one is
+            // taken as the guide and the rest as sections. Otherwise every object is a section and
             // no guide is taken from the selection.
-            int sectionCount = pathGuided && source.Count >= 3
+            int sectionCount = pathGuided && source.Count > MinimumSections(makeSolid, pathGuided)
                 ? source.Count - 1
                 : source.Count;
             for (int i = 0; i < sectionCount; ++i)
@@ -88,6 +88,14 @@ namespace RalveLin.Actions
         {
             return false;
         }
+        /// <summary>
+        /// A loft needs two sections; a solid path loft also takes one, which it sweeps along the guide.
+        /// </summary>
+        private static int MinimumSections(bool makeSolid, bool pathGuided)
+        {
+            return makeSolid && pathGuided ? 1 : 2;
+        }
+        private int MinimumSectionCount => MinimumSections(this.makeSolid, this.pathGuided);
         public override string GetID()
         {
             if (this.pathGuided)
@@ -114,9 +122,9 @@ namespace RalveLin.Actions
             this.sectionsInput.ExcludeDraftLines = true;
             this.sectionsInput.ObjectPickMode = PickMode.lightweightCurves;
             this.sectionsInput.FallbackToNormalPickOnClick = true;
-            // Further section picks become optional once two sections exist, so a selection passed
+            // Further section picks become optional once enough sections exist, so a selection passed
             // in from the constructor can be finished straight away.
-            this.sectionsInput.Optional = this.sections.Count >= 2;
+            this.sectionsInput.Optional = this.sections.Count >= this.MinimumSectionCount;
             this.sectionsInput.MouseOverGeoObjectsEvent +=
                 this.OnMouseOverSections;
             // Clicking a face is only offered without a guide, because TryAddSection rejects faces
@@ -246,9 +254,9 @@ namespace RalveLin.Actions
                     return false;
                 }
             }
-            this.sectionsInput.Optional = this.sections.Count >= 2;
+            this.sectionsInput.Optional = this.sections.Count >= this.MinimumSectionCount;
             this.sectionsInput.SetError(
-                this.sections.Count >= 2
+                this.sections.Count >= this.MinimumSectionCount
                     ? null
                     : StringTable.GetString(
                         "Constr.Loft.Error.NeedTwo"));
@@ -553,14 +561,14 @@ namespace RalveLin.Actions
             }
             // The return value reports whether enough input exists to build a result. It is not
             // whether a preview was built.
-            return this.sections.Count >= 2 &&
+            return this.sections.Count >= this.MinimumSectionCount &&
                 (!this.pathGuided || this.guidePath != null);
         }
         private bool BuildResult()
         {
             this.ActiveObject = null;
             this.ShowActiveObject = false;
-            if (this.sections.Count < 2 ||
+            if (this.sections.Count < this.MinimumSectionCount ||
                 (this.pathGuided && this.guidePath == null))
             {
                 return false;
@@ -606,10 +614,14 @@ namespace RalveLin.Actions
             }
             else
             {
+                // A single section is swept along the guide.
                 result = this.pathGuided
                     ? (this.makeSolid
-                        ? Make3D.MakePathLoftSolid(
-                            paths, this.guidePath, this.Frame.Project)
+                        ? paths.Count == 1
+                            ? Make3D.MakePipe(
+                                paths[0], this.guidePath, this.Frame.Project) as Solid
+                            : Make3D.MakePathLoftSolid(
+                                paths, this.guidePath, this.Frame.Project)
                         : (IGeoObject)Make3D.MakePathLoftShell(
                             paths, this.guidePath, this.Frame.Project))
                     : (this.makeSolid
@@ -717,7 +729,7 @@ namespace RalveLin.Actions
                 return true;
             }
 
-            int sectionCount = pathGuided && source.Count >= 3
+            int sectionCount = pathGuided && source.Count > MinimumSections(makeSolid, pathGuided)
                 ? source.Count - 1
                 : source.Count;
             bool? wantedClosed = null;
@@ -780,7 +792,7 @@ namespace RalveLin.Actions
             // section input is not fixed. Otherwise it reports the missing guide.
             if (this.pathGuided && this.guidePath == null)
             {
-                if (this.sections.Count >= 2 &&
+                if (this.sections.Count >= this.MinimumSectionCount &&
                     !this.sectionsInput.Fixed)
                 {
                     return base.OnEnter(sender);
@@ -790,7 +802,7 @@ namespace RalveLin.Actions
                         "Constr.PathLoft.Error.NeedGuide"));
                 return true;
             }
-            if (this.sections.Count >= 2)
+            if (this.sections.Count >= this.MinimumSectionCount)
             {
                 this.OnDone();
                 return true;
