@@ -271,4 +271,163 @@ public class FrameworkTests
         Assert.Equal(2, legs.Length);
         Assert.Equal(3, symbol.Children.Count);
     }
+
+    static Ellipse Circle(GeoPoint center, GeoVector normal, double radius)
+    {
+        Ellipse circle = Ellipse.Construct();
+        circle.SetCirclePlaneCenterRadius(new Plane(center, normal), center, radius);
+        return circle;
+    }
+
+    static void Add(ModelView view, params IGeoObject[] objects)
+    {
+        using (view.Model.Undo.UndoFrame) foreach (IGeoObject go in objects) view.Model.Add(go);
+    }
+
+    [Fact]
+    public void A_three_point_arc_passes_through_its_three_points()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        frame.SnapMode = 0;
+
+        frame.OnCommand("MenuId.Constr.Arc.3Points");
+        Click(view, 0, 0);
+        Click(view, 50, 50);
+        Click(view, 100, 0);
+
+        Ellipse arc = Assert.IsType<Ellipse>(Assert.Single(view.Model.AllObjects));
+        Assert.True(Precision.IsEqual(new GeoPoint(50, 0, 0), arc.Center));
+        Assert.Equal(50.0, arc.Radius, 9);
+        Assert.Equal(Math.PI * 50.0, arc.Length, 6);
+    }
+
+    [Fact]
+    public void Move_and_copy_go_to_the_clicked_point_whatever_the_direction()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        frame.SnapMode = 0;
+        Ellipse circle = Circle(GeoPoint.Origin, GeoVector.ZAxis, 10);
+        Add(view, circle);
+
+        frame.SelectedObjects = new GeoObjectList(circle);
+        frame.OnCommand("MenuId.IxviTo.Modify.Move");
+        Click(view, 0, 0);
+        Click(view, 0, -80);
+        Assert.True(Precision.IsEqual(new GeoPoint(0, -80, 0), circle.Center));
+        Assert.IsType<Actions.SelectObjectsAction>(frame.ActiveAction);
+
+        frame.SelectedObjects = new GeoObjectList(circle);
+        frame.OnCommand("MenuId.IxviTo.Modify.Copy");
+        Click(view, 0, -80);
+        Click(view, -60, -160);
+        Ellipse copy = view.Model.AllObjects.OfType<Ellipse>().Single(e => !ReferenceEquals(e, circle));
+        Assert.True(Precision.IsEqual(new GeoPoint(-60, -160, 0), copy.Center));
+    }
+
+    [Fact]
+    public void Explode_turns_a_closed_polyline_into_its_segments()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        Polyline rectangle = Polyline.FromPoints(new[] { new GeoPoint(0, 0, 0), new GeoPoint(40, 0, 0), new GeoPoint(40, 20, 0), new GeoPoint(0, 20, 0) }, true);
+        Add(view, rectangle);
+
+        frame.SelectedObjects = new GeoObjectList(rectangle);
+        frame.OnCommand("MenuId.SelectedObjects.Decompose");
+
+        Line[] lines = view.Model.AllObjects.OfType<Line>().ToArray();
+        Assert.Equal(4, view.Model.AllObjects.Count());
+        Assert.Equal(120.0, lines.Sum(l => l.Length), 9);
+        Assert.True(Precision.IsEqual(new GeoPoint(0, 20, 0), lines[3].StartPoint) && Precision.IsEqual(GeoPoint.Origin, lines[3].EndPoint));
+        Assert.Equal(4, frame.SelectedObjects.Count);
+    }
+
+    [Fact]
+    public void The_offset_of_a_circle_is_the_concentric_circle()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        frame.SnapMode = 0;
+        Add(view, Circle(GeoPoint.Origin, GeoVector.ZAxis, 40));
+
+        frame.OnCommand("MenuId.Aequidist");
+        Click(view, 40, 0);
+        Click(view, 60, 0);
+
+        Ellipse offset = Assert.IsType<Ellipse>(view.Model.AllObjects.Last());
+        Assert.True(offset.IsCircle && !offset.IsArc);
+        Assert.Equal(60.0, offset.Radius, 9);
+    }
+
+    [Fact]
+    public void A_circular_array_over_the_full_turn_spreads_six_copies_sixty_degrees_apart()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        frame.SnapMode = 0;
+        Ellipse circle = Circle(new GeoPoint(50, 0, 0), GeoVector.ZAxis, 5);
+        Add(view, circle);
+
+        frame.SelectedObjects = new GeoObjectList(circle);
+        frame.OnCommand("MenuId.Copy.Circular");
+        Click(view, 0, 0);
+
+        double[] angles = view.Model.AllObjects.OfType<Ellipse>().Select(e => Math.Round(Math.Atan2(e.Center.y, e.Center.x) * 180.0 / Math.PI)).OrderBy(a => a).ToArray();
+        Assert.Equal(new double[] { -120, -60, 0, 60, 120, 180 }, angles);
+    }
+
+    [Fact]
+    public void A_full_turn_keeps_its_360_degrees_other_angles_are_directions()
+    {
+        Assert.Equal(2.0 * Math.PI, new Angle(2.0 * Math.PI).Radian);
+        Assert.Equal(360.0, Angle.FromDegree(-360.0).Degree, 9);
+        Assert.Equal(270.0, Angle.FromDegree(-90.0).Degree, 9);
+        Assert.Equal(0.0, Angle.FromDegree(720.0).Degree, 9);
+    }
+
+    [Fact]
+    public void A_full_turn_revolve_of_a_rectangle_gives_the_ring()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        frame.SnapMode = 0;
+        Polyline rectangle = Polyline.FromPoints(new[] { new GeoPoint(20, 0, 0), new GeoPoint(60, 0, 0), new GeoPoint(60, 30, 0), new GeoPoint(20, 30, 0) }, true);
+        Add(view, rectangle);
+
+        frame.SelectedObjects = new GeoObjectList(rectangle);
+        frame.OnCommand("MenuId.Constr.Solid.FaceRotate");
+        Click(view, 0, 0);
+        Click(view, 0, 50);
+
+        Solid ring = Assert.Single(view.Model.AllObjects.OfType<Solid>());
+        Assert.Equal(Math.PI * (60 * 60 - 20 * 20) * 30, ring.Volume(1e-3), 3);
+    }
+
+    [Fact]
+    public void A_loft_solid_away_from_any_solid_is_added_and_Enter_ends_the_action()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        Ellipse lower = Circle(GeoPoint.Origin, GeoVector.ZAxis, 40), upper = Circle(new GeoPoint(30, 0, 100), GeoVector.ZAxis, 30);
+        Add(view, lower, upper);
+
+        frame.SelectedObjects = new GeoObjectList(lower, upper);
+        frame.OnCommand("MenuId.Constr.Solid.Loft");
+        Assert.True(frame.PreProcessKeyDown(new Substitutes.KeyEventArgs(Substitutes.Keys.Enter)));
+
+        Solid loft = Assert.Single(view.Model.AllObjects.OfType<Solid>());
+        Assert.Equal(100.0 * Math.PI / 3.0 * (40 * 40 + 40 * 30 + 30 * 30), loft.Volume(1e-3), 3);
+        Assert.IsType<Actions.SelectObjectsAction>(frame.ActiveAction);
+    }
+
+    [Fact]
+    public void A_path_loft_of_one_circle_along_a_polyline_sweeps_it_to_a_pipe()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        Ellipse profile = Circle(GeoPoint.Origin, GeoVector.XAxis, 10);
+        Polyline guide = Polyline.FromPoints(new[] { GeoPoint.Origin, new GeoPoint(150, 0, 0), new GeoPoint(150, 100, 0) }, false);
+        Add(view, profile, guide);
+
+        frame.SelectedObjects = new GeoObjectList(profile, guide);
+        frame.OnCommand("MenuId.Constr.Solid.PathLoft");
+        frame.PreProcessKeyDown(new Substitutes.KeyEventArgs(Substitutes.Keys.Enter));
+
+        Solid pipe = Assert.Single(view.Model.AllObjects.OfType<Solid>());
+        Assert.Equal(Math.PI * 10 * 10 * 250, pipe.Volume(1e-3), 3);
+    }
 }
