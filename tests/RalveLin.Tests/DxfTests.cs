@@ -50,11 +50,12 @@ public class DxfTests
         model.Add(hatch);
         Block block = Block.Construct();
         block.Name = "Mark";
-        block.RefPoint = GeoPoint.Origin;
+        block.RefPoint = new GeoPoint(1, 0, 0);
         block.Add(GeoObject.Line.TwoPoints(new GeoPoint(-1, 0, 0), new GeoPoint(1, 0, 0)));
         project.AddBlockDefinition(block);
+        // the reference point (1,0) is inserted at (200,100): the line lies on 198..200
         BlockRef reference = BlockRef.Construct(block);
-        reference.Insertion = ModOp.Translate(200, 100, 0);
+        reference.Insertion = ModOp.Translate(199, 100, 0);
         model.Add(reference);
 
         string file = TempFile(".dxf");
@@ -80,7 +81,8 @@ public class DxfTests
             Assert.IsType<Attribute.HatchStyleSolid>(readHatch.HatchStyle);
             BlockRef readReference = Assert.Single(Of<BlockRef>(read));
             Assert.Equal("Mark", readReference.ReferencedBlock.Name);
-            Assert.Equal(new GeoPoint(200, 100, 0), readReference.Insertion * GeoPoint.Origin);
+            Assert.Equal(new GeoPoint(200, 100, 0), readReference.Insertion * readReference.ReferencedBlock.RefPoint);
+            Assert.Equal(198, readReference.GetBoundingCube().Xmin, 9);
         }
         finally
         {

@@ -71,7 +71,8 @@ public class GeoObjectModelTests
         block.RefPoint = new GeoPoint(1, 0, 0);
         block.Add(Line.MakeLine(new GeoPoint(1, 0, 0), new GeoPoint(11, 0, 0)));
         BlockRef reference = BlockRef.Construct(block);
-        reference.Insertion = ModOp.Translate(5, 5, 0);
+        // the insertion moves the reference point (1,0) to (5,5)
+        reference.Insertion = ModOp.Translate(4, 5, 0);
 
         reference.Modify(ModOp.Rotate(GeoVector.ZAxis, new SweepAngle(Math.PI / 2)));
 

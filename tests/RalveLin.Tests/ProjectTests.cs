@@ -281,4 +281,51 @@ public class ProjectTests
         Assert.Equal("ファイル a.jdc を開けませんでした。", DialogText.Format("ファイル {0} を開けませんでした。", "a.jdc"));
         Assert.Equal("No.Such.Id", StringTable.GetString("No.Such.Id"));
     }
+
+    private static void AssertExtent(IGeoObject placed, double xmin, double xmax, double ymin, double ymax)
+    {
+        BoundingCube extent = placed.GetBoundingCube();
+        Assert.Equal(xmin, extent.Xmin, 9);
+        Assert.Equal(xmax, extent.Xmax, 9);
+        Assert.Equal(ymin, extent.Ymin, 9);
+        Assert.Equal(ymax, extent.Ymax, 9);
+    }
+
+    // BLOCK from objects at x 400..420 with the base point (400,0), then an insertion of that block at (450,10)
+    [Fact]
+    public void A_block_made_from_objects_leaves_them_in_place_and_is_inserted_at_the_picked_point()
+    {
+        Project project = Project.CreateSimpleProject();
+        Model model = project.GetActiveModel();
+        Line line = Line.TwoPoints(new GeoPoint(400, 0, 0), new GeoPoint(420, 20, 0));
+        model.Add(line);
+
+        BlockRef created = Actions.BlockCommandOperations.CreateNamedBlock(project, model, new GeoObjectList(line), "B", new GeoPoint(400, 0, 0));
+        BlockRef inserted = Actions.BlockCommandOperations.CreateBlockReference(created.ReferencedBlock, new GeoPoint(450, 10, 0), 1, 1, 1, new Angle(0.0), Plane.XYPlane);
+
+        AssertExtent(Assert.Single(model), 400, 420, 0, 20);
+        AssertExtent(inserted, 450, 470, 10, 30);
+    }
+
+    [Fact]
+    public void The_value_of_a_block_attribute_is_drawn_where_its_definition_text_stood()
+    {
+        Project project = Project.CreateSimpleProject();
+        Model model = project.GetActiveModel();
+        Line line = Line.TwoPoints(new GeoPoint(400, 0, 0), new GeoPoint(420, 20, 0));
+        Text tag = Text.Construct();
+        tag.Set(5 * GeoVector.XAxis, 5 * GeoVector.YAxis, new GeoPoint(400, 30, 0), "Arial", "NUM", FontStyle.Regular, Text.AlignMode.Baseline, Text.LineAlignMode.Left);
+        tag.SetBlockAttributeDefinition("NUM", "Number", "A-7", BlockAttributeFlags.None);
+        model.Add(line);
+        model.Add(tag);
+        BlockRef created = Actions.BlockCommandOperations.CreateNamedBlock(project, model, new GeoObjectList(line, tag), "T", new GeoPoint(400, 0, 0));
+        BlockRef inserted = Actions.BlockCommandOperations.CreateBlockReference(created.ReferencedBlock, GeoPoint.Origin, 1, 1, 1, new Angle(0.0), Plane.XYPlane);
+
+        inserted.SetAttributeValue(0, "XY-42");
+
+        Text drawn = Assert.Single(inserted.Decompose().OfType<Text>());
+        Assert.Equal("XY-42", drawn.TextString);
+        Assert.True((drawn.Location | new GeoPoint(0, 30, 0)) < 1e-9);
+        Assert.Equal("A-7", Assert.Single(created.Decompose().OfType<Text>()).TextString);
+    }
 }

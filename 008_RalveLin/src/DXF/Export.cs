@@ -434,7 +434,7 @@ namespace RalveLin.DXF
             GeoVector x = m * GeoVector.XAxis, y = m * GeoVector.YAxis, z = m * GeoVector.ZAxis;
             Cad.Insert res = new Cad.Insert(record)
             {
-                InsertPoint = P(m * GeoPoint.Origin), Rotation = Math.Atan2(x.y, x.x), XScale = x.Length,
+                InsertPoint = P(m * definition.RefPoint), Rotation = Math.Atan2(x.y, x.x), XScale = x.Length,
                 YScale = m.Determinant < 0 ? -y.Length : y.Length, ZScale = z.Length
             };
             foreach (BlockAttributeInstance attribute in reference.BlockAttributes)
@@ -443,7 +443,7 @@ namespace RalveLin.DXF
                 if (attribute.TextTemplate != null)
                 {
                     Text placed = (Text)attribute.TextTemplate.Clone();
-                    placed.Modify(m * ModOp.Translate(GeoPoint.Origin - definition.RefPoint));
+                    placed.Modify(m);
                     SetText(a, placed);
                 }
                 else a.InsertPoint = res.InsertPoint;

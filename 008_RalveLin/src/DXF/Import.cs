@@ -466,7 +466,7 @@ namespace RalveLin.DXF
             if (insert.Block == null || !blocks.TryGetValue(insert.Block, out Block block)) return null;
             BlockRef reference = BlockRef.Construct(block);
             reference.Insertion = ModOp.Translate(Point(insert.InsertPoint) - GeoPoint.Origin) * ModOp.Rotate(GeoVector.ZAxis, new SweepAngle(insert.Rotation))
-                * ModOp.Scale(insert.XScale, insert.YScale, insert.ZScale);
+                * ModOp.Scale(insert.XScale, insert.YScale, insert.ZScale) * ModOp.Translate(GeoPoint.Origin - block.RefPoint);
             for (int i = 0; i < reference.BlockAttributes.Count; i++)
             {
                 Cad.AttributeEntity attribute = insert.Attributes.OfType<Cad.AttributeEntity>().FirstOrDefault(a => string.Equals(a.Tag, reference.BlockAttributes[i].Tag, StringComparison.OrdinalIgnoreCase));

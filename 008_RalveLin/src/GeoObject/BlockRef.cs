@@ -49,7 +49,7 @@ namespace RalveLin.GeoObject
             }
         }
 
-        /// <summary>Maps the block's coordinates (relative to its reference point) to the model.</summary>
+        /// <summary>Maps the block's coordinates to the model (an insertion moves the reference point to the insertion point).</summary>
         public ModOp Insertion
         {
             get => insertion;
@@ -197,11 +197,9 @@ namespace RalveLin.GeoObject
         {
             DynamicPlacementParameter parameter = DynamicPlacementParameters.FirstOrDefault(p => p.Id == parameterId)
                 ?? throw new ArgumentException("no placement parameter " + parameterId, nameof(parameterId));
-            Block definition = dynamicSourceDefinition ?? referencedBlock;
-            ModOp toModel = insertion * ModOp.Translate(GeoPoint.Origin - (definition?.RefPoint ?? GeoPoint.Origin));
-            GeoPoint location = toModel * parameter.Location;
-            GeoVector normal = (toModel * GeoVector.ZAxis).Normalized;
-            GeoVector from = toModel * parameter.Direction;
+            GeoPoint location = insertion * parameter.Location;
+            GeoVector normal = (insertion * GeoVector.ZAxis).Normalized;
+            GeoVector from = insertion * parameter.Direction;
             GeoVector to = reverse ? -alignmentTangent : alignmentTangent;
             if (parameter.IsPerpendicular) to = normal ^ to;
             from = from - (from * normal) * normal;
@@ -244,18 +242,25 @@ namespace RalveLin.GeoObject
                 Block result = Block.Construct();
                 Block definition = EvaluatedDefinition;
                 if (definition == null) return result;
-                ModOp toModel = insertion * ModOp.Translate(GeoPoint.Origin - definition.RefPoint);
                 GeoObjectList placed = new GeoObjectList();
                 foreach (IGeoObject child in definition.Children)
                 {
-                    if (child is IGeoObjectImpl { IsVisibleInDocument: false }) continue;
+                    // an attribute definition's text is drawn as the reference's value below
+                    if (child is IGeoObjectImpl { IsVisibleInDocument: false } or Text { IsBlockAttributeDefinition: true }) continue;
                     IGeoObject clone = child.Clone();
-                    clone.Modify(toModel);
+                    clone.Modify(insertion);
                     placed.Add(clone);
+                }
+                for (int i = 0; i < blockAttributes.Count; i++)
+                {
+                    if (!(blockAttributes[i].TextTemplate?.Clone() is Text text) || FindBlockAttributeDefinition(i)?.Flags.HasFlag(BlockAttributeFlags.Hidden) == true) continue;
+                    text.TextString = blockAttributes[i].Value ?? string.Empty;
+                    text.Modify(insertion);
+                    placed.Add(text);
                 }
                 result.Set(placed);
                 result.Name = definition.Name;
-                result.RefPoint = insertion * GeoPoint.Origin;
+                result.RefPoint = insertion * definition.RefPoint;
                 result.CopyAttributes(this);
                 return result;
             }
