@@ -66,7 +66,7 @@ namespace RalveLin
         }
 
         /// <summary>
-        /// A new project with one empty model and the default attribute lists.
+        /// A new project with one empty model seen from the top and the default attribute lists.
         /// </summary>
         public static Project CreateSimpleProject()
         {
@@ -86,6 +86,7 @@ namespace RalveLin
             res.FilterList = new FilterList();
             Model model = new Model();
             res.AddModel(model);
+            res.projectedModels.Add(new ProjectedModel(model, new Projection(Projection.StandardProjection.FromTop)));
             res.isModified = false;
             return res;
         }

@@ -75,9 +75,10 @@ namespace RalveLin.Forms
 			Location = new Point(state.WindowOffsetX, state.WindowOffsetY);
 			initialFolder = state.SelectedFolder;
 
+			// the root node is expanded as the first tab is shown: its subfolders are filled on expanding
+			folders.BeforeExpand += (s, e) => FillSubFolders(e.Node);
 			RefreshTabs(state.ActiveTabName);
 			tabs.SelectedIndexChanged += (s, e) => ShowTab();
-			folders.BeforeExpand += (s, e) => FillSubFolders(e.Node);
 			folders.AfterSelect += (s, e) => ShowFolder(e.Node?.Tag as string);
 			files.ItemActivate += (s, e) => RequestInsert();
 		}
@@ -85,7 +86,8 @@ namespace RalveLin.Forms
 		/// <summary>Raised when the user asks to insert the chosen drawing with the current options.</summary>
 		public event EventHandler<BlockManagerInsertRequestEventArgs> InsertRequested;
 
-		private static string HomeRoot => Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments);
+		/// <summary>The installed program's block library (Program sets it), else the documents folder.</summary>
+		private static string HomeRoot => AppDomain.CurrentDomain.GetData("CyneVia.BlockHome") as string ?? Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments);
 
 		private string ActiveRoot
 		{

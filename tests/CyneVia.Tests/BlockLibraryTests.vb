@@ -40,4 +40,15 @@ Public Class BlockLibraryTests
         Assert.False(IO.File.Exists(Path.Combine(profile, "block-seed-state.json")))
     End Sub
 
+    <Fact>
+    Public Sub The_shipped_library_is_placed_in_the_profile_and_each_file_reads_as_a_block()
+        Dim profile = TestProfile.NewFolder()
+        BundledBlockLibrary.EnsureLibrary(AppContext.BaseDirectory, profile)
+        Dim placed = Directory.GetFiles(Path.Combine(profile, "block"), "*.jdc", SearchOption.AllDirectories)
+        Assert.NotEmpty(placed)
+        For Each placedFile In placed
+            Assert.NotEqual(0, RalveLin.Actions.BlockCommandOperations.CreateBlockDefinitionFromFile(RalveLin.Project.CreateSimpleProject(), placedFile).Count)
+        Next
+    End Sub
+
 End Class

@@ -156,40 +156,5 @@ namespace RalveLin.Forms.Tests
             }
             finally { System.IO.File.Delete(file); }
         }
-
-        [Fact]
-        public void PurgeListsAnUnusedLayerAndAnUnusedBlockAndRemovesThem()
-        {
-            Project project = frame.Project;
-            project.LayerList.CreateOrFind("Unused");
-            Block spare = Block.Construct();
-            spare.Name = "Spare";
-            spare.Add(Line.MakeLine(GeoPoint.Origin, new GeoPoint(1, 0, 0)));
-            project.AddBlockDefinition(spare);
-            string[] listed = null;
-            bool removed = ui.Invoke(() =>
-            {
-                // reads the list and presses the dialog's remove button from inside its modal loop
-                var timer = new System.Windows.Forms.Timer { Interval = 100 };
-                timer.Tick += (_, _) =>
-                {
-                    Form dialog = Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.Modal);
-                    if (dialog == null) return;
-                    timer.Stop();
-                    IEnumerable<Control> All(Control c) => c.Controls.Cast<Control>().SelectMany(child => All(child).Prepend(child));
-                    listed = All(dialog).OfType<CheckedListBox>().Single().Items.Cast<object>().Select(i => i.ToString()).ToArray();
-                    All(dialog).OfType<Button>().Single(b => b.Text == "削除").PerformClick();
-                };
-                timer.Start();
-                try { return PurgeDialog.ShowPurgeDialog(project, form); }
-                finally { timer.Dispose(); }
-            });
-
-            Assert.Contains("Layer: Unused", listed);
-            Assert.Contains("Block: Spare", listed);
-            Assert.True(removed);
-            Assert.Null(project.LayerList.Get("Unused"));
-            Assert.Null(project.FindBlockDefinition("Spare"));
-        }
     }
 }

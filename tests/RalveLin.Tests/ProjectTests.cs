@@ -328,4 +328,34 @@ public class ProjectTests
         Assert.True((drawn.Location | new GeoPoint(0, 30, 0)) < 1e-9);
         Assert.Equal("A-7", Assert.Single(created.Decompose().OfType<Text>()).TextString);
     }
+
+    // A rectangle and a circle made a dynamic block with its base point at the rectangle's corner, a distance along
+    // the bottom edge and a stretch of the right side, as the block editor builds it
+    [Fact]
+    public void A_dynamic_block_stays_in_place_is_inserted_at_the_picked_point_and_stretches_through_its_property()
+    {
+        Project project = Project.CreateSimpleProject();
+        Model model = project.GetActiveModel();
+        Polyline rectangle = Polyline.Construct();
+        rectangle.SetPoints(new[] { new GeoPoint(300, -300, 0), new GeoPoint(360, -300, 0), new GeoPoint(360, -260, 0), new GeoPoint(300, -260, 0) }, true);
+        Ellipse circle = Ellipse.Construct();
+        circle.SetCirclePlaneCenterRadius(Plane.XYPlane, new GeoPoint(330, -280, 0), 10);
+        model.Add(rectangle);
+        model.Add(circle);
+        DynamicBlockEditSession session = new DynamicBlockEditSession(project, null, new GeoObjectList(rectangle, circle), model);
+        session.BasePoint = new GeoPoint(300, -300, 0);
+        int distance = session.PutParameter(new DynamicParameterSettings { Kind = DynamicParameterKind.Distance, First = new GeoPoint(300, -300, 0), Second = new GeoPoint(360, -300, 0) });
+        session.AddAction(distance, DynamicActionKind.Stretch, session.Geometry.OfType<Polyline>(), new BoundingRect(350, -310, 370, -250), 0, new DynamicActionSettings());
+
+        BlockRef placed = session.PrepareSave().Apply();
+        BlockRef inserted = Actions.BlockCommandOperations.CreateBlockReference(placed.ReferencedBlock, new GeoPoint(600, -450, 0), 1, 1, 1, new Angle(0.0), Plane.XYPlane);
+        AssertExtent(placed, 300, 360, -300, -260);
+        AssertExtent(inserted, 600, 660, -450, -410);
+
+        StringProperty value = Assert.IsType<StringProperty>(Assert.Single(inserted.GetShowProperties(null).SubItems));
+        value.SetString("100");
+
+        AssertExtent(inserted, 600, 700, -450, -410);
+        Assert.Equal("100", value.Value);
+    }
 }

@@ -163,6 +163,20 @@ namespace RalveLin.GeoObject
             DynamicBlockState = System.Text.Json.JsonSerializer.Serialize(state);
         }
 
+        /// <summary>The dynamic parameters that are shown in the properties, under the block's name; none for a static block.</summary>
+        public override UserInterface.IPropertyEntry GetShowProperties(IFrame frame)
+        {
+            UserInterface.IPropertyEntry[] values = DynamicBlockValues.Where(v => v.ShowInProperties).Select(v => new UserInterface.StringProperty(v.Value, null)
+            {
+                LabelText = v.Label,
+                ReadOnly = v.ReadOnly,
+                OnGetValue = () => DynamicBlockValues.FirstOrDefault(current => current.Key == v.Key)?.Value,
+                // An invalid value is ignored and the entry refreshes, showing the unchanged value.
+                OnSetValue = input => { try { SetDynamicBlockValue(v.Key, input); } catch (ArgumentException) { } catch (InvalidOperationException) { } }
+            }).ToArray();
+            return values.Length == 0 ? null : new UserInterface.GroupProperty(null, values) { LabelText = referencedBlock?.Name };
+        }
+
         /// <summary>Returns every dynamic parameter to its definition's value (an empty stored state).</summary>
         public void ResetDynamicBlock()
         {

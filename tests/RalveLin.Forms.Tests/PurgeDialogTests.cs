@@ -1,0 +1,53 @@
+using System.Windows.Forms;
+using RalveLin;
+using RalveLin.GeoObject;
+using Line = RalveLin.GeoObject.Line;
+
+// each test class runs its own Windows Forms thread: under Mono two of them must not run side by side
+[assembly: CollectionBehavior(DisableTestParallelization = true)]
+
+namespace RalveLin.Forms.Tests
+{
+    /// <summary>The purge dialog as the program's purge command shows it.</summary>
+    public class PurgeDialogTests : IClassFixture<UiThread>
+    {
+        private readonly UiThread ui;
+
+        public PurgeDialogTests(UiThread ui) => this.ui = ui;
+
+        [Fact]
+        public void PurgeListsAnUnusedLayerAndAnUnusedBlockAndRemovesThem()
+        {
+            Project project = Project.CreateSimpleProject();
+            project.LayerList.CreateOrFind("Unused");
+            Block spare = Block.Construct();
+            spare.Name = "Spare";
+            spare.Add(Line.MakeLine(GeoPoint.Origin, new GeoPoint(1, 0, 0)));
+            project.AddBlockDefinition(spare);
+            string[] listed = null;
+            bool removed = ui.Invoke(() =>
+            {
+                // reads the list and presses the dialog's remove button from inside its modal loop
+                var timer = new System.Windows.Forms.Timer { Interval = 100 };
+                timer.Tick += (_, _) =>
+                {
+                    Form dialog = Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.Modal);
+                    if (dialog == null) return;
+                    timer.Stop();
+                    IEnumerable<Control> All(Control c) => c.Controls.Cast<Control>().SelectMany(child => All(child).Prepend(child));
+                    listed = All(dialog).OfType<CheckedListBox>().Single().Items.Cast<object>().Select(i => i.ToString()).ToArray();
+                    All(dialog).OfType<Button>().Single(b => b.Text == "削除").PerformClick();
+                };
+                timer.Start();
+                try { return PurgeDialog.ShowPurgeDialog(project, null); }
+                finally { timer.Dispose(); }
+            });
+
+            Assert.Contains("Layer: Unused", listed);
+            Assert.Contains("Block: Spare", listed);
+            Assert.True(removed);
+            Assert.Null(project.LayerList.Get("Unused"));
+            Assert.Null(project.FindBlockDefinition("Spare"));
+        }
+    }
+}
