@@ -7,7 +7,8 @@ using RalveLin.Forms;
 namespace RalveLin.Forms.Tests
 {
     /// <summary>The block library window.</summary>
-    public class BlockManagerFormTests : IClassFixture<UiThread>
+    [Collection("UI thread")]
+    public class BlockManagerFormTests
     {
         private readonly UiThread ui;
 

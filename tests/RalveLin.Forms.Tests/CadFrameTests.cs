@@ -40,11 +40,16 @@ namespace RalveLin.Forms.Tests
         }
     }
 
+    /// <summary>One UI thread for all the test classes that show forms: Mono's X11 driver hangs with two of them.</summary>
+    [CollectionDefinition("UI thread")]
+    public sealed class UiThreadCollection : ICollectionFixture<UiThread> { }
+
     /// <summary>
     /// A form holding a CadCanvas and a PropertiesExplorer, joined by a CadFrame as fmMain joins them, showing a
     /// project with a line from (0,0) to (100,0) and a 20 mm box standing on (20,20)..(40,40).
     /// </summary>
-    public class CadFrameTests : IClassFixture<UiThread>, IDisposable
+    [Collection("UI thread")]
+    public class CadFrameTests : IDisposable
     {
         private readonly UiThread ui;
         private readonly Form form;

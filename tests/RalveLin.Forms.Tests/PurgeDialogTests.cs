@@ -3,13 +3,14 @@ using RalveLin;
 using RalveLin.GeoObject;
 using Line = RalveLin.GeoObject.Line;
 
-// each test class runs its own Windows Forms thread: under Mono two of them must not run side by side
+// the test classes run one after another: they share the kernel's global settings
 [assembly: CollectionBehavior(DisableTestParallelization = true)]
 
 namespace RalveLin.Forms.Tests
 {
     /// <summary>The purge dialog as the program's purge command shows it.</summary>
-    public class PurgeDialogTests : IClassFixture<UiThread>
+    [Collection("UI thread")]
+    public class PurgeDialogTests
     {
         private readonly UiThread ui;
 
