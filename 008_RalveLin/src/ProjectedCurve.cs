@@ -54,7 +54,13 @@ namespace RalveLin
             GeoPoint2D uv = surface.PositionOf(curve3D.PointAt(Position3D(position)));
             // at a pole u is undefined: the u of the curve just beside it
             foreach (double v in surface.GetVSingularities()) if (Math.Abs(uv.y - v) < 1e-6) uv.x = surface.PositionOf(curve3D.PointAt(Position3D(position < 0.5 ? position + 1e-3 : position - 1e-3))).x;
-            if (!domain.IsEmpty()) SurfaceHelper.AdjustPeriodic(surface, domain, ref uv);
+            if ((surface.IsUPeriodic && surface.UPeriod > 0.0) || (surface.IsVPeriodic && surface.VPeriod > 0.0))
+            {   // the curve's middle is kept in the domain and every point near the middle: an end on the seam (of a half
+                // circle on a cone) takes the side of its curve, and the 2D curve does not jump by a period
+                GeoPoint2D middle = surface.PositionOf(curve3D.PointAt(0.5));
+                if (!domain.IsEmpty()) SurfaceHelper.AdjustPeriodic(surface, domain, ref middle);
+                SurfaceHelper.AdjustPeriodicStartPoint(surface, middle, ref uv);
+            }
             return uvModification.HasValue ? uvModification.Value * uv : uv;
         }
         public override GeoVector2D DirectionAt(double position)

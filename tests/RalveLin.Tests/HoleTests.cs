@@ -83,6 +83,20 @@ namespace RalveLin.Tests
             Assert.True(preset.Matches(hole));
         }
 
+        // A blind hole 10 x 10 deep with the default 118° drill tip: the tool's tip cone reports its full opening angle
+        // (the half angle 59° made it), and the cut removes the bore and the cone of height 5 / tan(59°).
+        [Fact]
+        public void BlindHoleWithDrillTipRemovesBoreAndTip()
+        {
+            var hole = new HoleDefinition { Diameter = 10, Depth = 10 };
+            Solid box = Box();
+            Solid tool = HoleGeometry.MakeTool(hole, HoleLocation.Create(new GeoPoint(20, 20, 20), -GeoVector.ZAxis), box.GetBoundingCube());
+            Assert.All(tool.Faces.Select(f => f.Surface).OfType<ConicalSurface>(), cone => Assert.Equal(118, cone.OpeningAngle.Degree, 9));
+            Solid[] result = Solid.Subtract(box, tool);
+            Assert.Single(result);
+            Assert.Equal(40 * 40 * 20 - Math.PI * 25 * (10 + 5 / Math.Tan(59 * Math.PI / 180) / 3), result[0].Volume(1e-6), 4);
+        }
+
         // Six M8 holes on a pitch circle of 30 around the centre of the top face, and a 2 x 3 grid.
         [Fact]
         public void PresetExpandsToCircularAndRectangularPositions()

@@ -4,8 +4,9 @@ using System.Runtime.Serialization;
 namespace RalveLin.GeoObject
 {
     /// <summary>
-    /// Circular cone with apex Location: Location + v·(ZAxis + tan(OpeningAngle)·(cos(u)·XAxis + sin(u)·YAxis)),
-    /// with unit axes inside (the XAxis and YAxis properties give them scaled), v measured from <c>vOffset</c>. u is periodic with 2π.
+    /// Circular cone with apex Location: Location + v·(cos(a)·ZAxis + sin(a)·(cos(u)·XAxis + sin(u)·YAxis)), a the half angle
+    /// (the constructor's openingAngle), with unit axes inside (the XAxis, YAxis and ZAxis properties give them scaled): v is
+    /// the distance from the apex along a surface line, measured from <c>vOffset</c>. u is periodic with 2π.
     /// </summary>
     [Serializable]
     public class ConicalSurface : ISurfaceImpl, ISerializable
@@ -29,36 +30,37 @@ namespace RalveLin.GeoObject
 
         public GeoPoint Location => location;
         /// <summary>
-        /// The radial axes scaled by tan(OpeningAngle), so that a point is Location + v·(cos(u)·XAxis + sin(u)·YAxis + ZAxis),
-        /// the frame that the volume formulas of Shell use.
+        /// The radial axes scaled by the sine and the axis by the cosine of the half angle, so that a point is
+        /// Location + v·(cos(u)·XAxis + sin(u)·YAxis + ZAxis), the frame that the volume formulas of Shell use.
         /// </summary>
-        public GeoVector XAxis => Math.Tan(openingAngle) * xAxis;
-        public GeoVector YAxis => Math.Tan(openingAngle) * yAxis;
-        public GeoVector ZAxis => zAxis;
+        public GeoVector XAxis => Math.Sin(openingAngle) * xAxis;
+        public GeoVector YAxis => Math.Sin(openingAngle) * yAxis;
+        public GeoVector ZAxis => Math.Cos(openingAngle) * zAxis;
         public GeoVector Axis => zAxis;
         /// <summary>
-        /// Half of the opening angle: the angle between axis and surface lines.
+        /// The full opening angle at the apex, twice the half angle between axis and surface lines that the
+        /// constructor takes (a 118° drill tip is made with 59° and reports 118°).
         /// </summary>
-        public Angle OpeningAngle => new Angle(openingAngle);
+        public Angle OpeningAngle => new Angle(2.0 * openingAngle);
 
         private GeoVector Radial(double u) => Math.Cos(u) * xAxis + Math.Sin(u) * yAxis;
         public override GeoPoint PointAt(GeoPoint2D uv)
         {
             double v = uv.y + vOffset;
-            return location + v * (zAxis + Math.Tan(openingAngle) * Radial(uv.x));
+            return location + v * VDirection(uv);
         }
         public override GeoVector UDirection(GeoPoint2D uv)
         {
             double v = uv.y + vOffset;
-            return (v * Math.Tan(openingAngle)) * (-Math.Sin(uv.x) * xAxis + Math.Cos(uv.x) * yAxis);
+            return (v * Math.Sin(openingAngle)) * (-Math.Sin(uv.x) * xAxis + Math.Cos(uv.x) * yAxis);
         }
-        public override GeoVector VDirection(GeoPoint2D uv) => zAxis + Math.Tan(openingAngle) * Radial(uv.x);
+        public override GeoVector VDirection(GeoPoint2D uv) => Math.Cos(openingAngle) * zAxis + Math.Sin(openingAngle) * Radial(uv.x);
         public override GeoVector GetNormal(GeoPoint2D uv)
         {
             // UDirection × VDirection, but also defined at the apex (v = 0)
             GeoVector du = -Math.Sin(uv.x) * xAxis + Math.Cos(uv.x) * yAxis;
             GeoVector n = du ^ VDirection(uv);
-            return (uv.y + vOffset) * Math.Tan(openingAngle) < 0 ? -n : n;
+            return (uv.y + vOffset) * Math.Sin(openingAngle) < 0 ? -n : n;
         }
         public override GeoPoint2D PositionOf(GeoPoint p)
         {
@@ -76,9 +78,9 @@ namespace RalveLin.GeoObject
         }
         public override ICurve FixedV(double v, double umin, double umax)
         {
-            double r = (v + vOffset) * Math.Tan(openingAngle);
+            double r = (v + vOffset) * Math.Sin(openingAngle);
             Ellipse e = Ellipse.Construct();
-            e.SetEllipseArcCenterAxis(location + (v + vOffset) * zAxis, r * xAxis, r * yAxis, umin, umax - umin);
+            e.SetEllipseArcCenterAxis(location + (v + vOffset) * Math.Cos(openingAngle) * zAxis, r * xAxis, r * yAxis, umin, umax - umin);
             return e;
         }
         public override ISurface Clone() => new ConicalSurface(location, xAxis, yAxis, zAxis, openingAngle, vOffset);

@@ -285,15 +285,16 @@ namespace RalveLin.GeoObject
                         stepNormal = p - (torus.Location + torus.MajorRadius * radial.Normalized);
                         break;
                     }
-                case ConicalSurface cone when !IfcCompatibleSurfaces && cone.OpeningAngle.Radian > 0 && cone.OpeningAngle.Radian < Math.PI / 2:
+                case ConicalSurface cone when !IfcCompatibleSurfaces && cone.OpeningAngle.Radian > 0 && cone.OpeningAngle.Radian < Math.PI:
                     {
+                        double semiAngle = cone.OpeningAngle.Radian / 2;
                         // placed at the apex with radius 0; the cone opens towards the positive axis
                         GeoVector z = cone.ZAxis.Normalized;
                         double v = (p - cone.Location) * z;
                         if (v < 0) z = -z;
-                        res = Write("CONICAL_SURFACE('',#" + Placement(cone.Location, z, cone.XAxis) + ",0.," + Real(cone.OpeningAngle.Radian) + ")");
+                        res = Write("CONICAL_SURFACE('',#" + Placement(cone.Location, z, cone.XAxis) + ",0.," + Real(semiAngle) + ")");
                         GeoVector radial = (p - cone.Location) - ((p - cone.Location) * z) * z;
-                        stepNormal = Math.Cos(cone.OpeningAngle.Radian) * radial.Normalized - Math.Sin(cone.OpeningAngle.Radian) * z;
+                        stepNormal = Math.Cos(semiAngle) * radial.Normalized - Math.Sin(semiAngle) * z;
                         break;
                     }
                 case NurbsSurface nurbs when !nurbs.IsUPeriodic && !nurbs.IsVPeriodic:

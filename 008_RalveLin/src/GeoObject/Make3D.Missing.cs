@@ -88,7 +88,7 @@ namespace RalveLin.GeoObject
             }
             ConicalSurface surface = new ConicalSurface(apex, xn, z ^ xn, z, Math.Atan(tan), 0.0);
             double v1 = radius1 / tan / Math.Cos(0.0), v2 = radius2 / tan;
-            // v runs along the axis from the apex (the surface point is apex + v·(z + tan·radial))
+            // v runs from the apex along the surface line
             GeoPoint b1 = location + radius1 * xn, b2 = location + directionZ + radius2 * xn;
             GeoPoint2D uv1 = surface.PositionOf(b1), uv2 = surface.PositionOf(b2);
             double w1 = uv1.y, w2 = uv2.y;
@@ -838,9 +838,11 @@ namespace RalveLin.GeoObject
                 {
                     double hApex = h0 - r0 * (h1 - h0) / (r1 - r0);
                     GeoVector z = (r1 - r0) / (h1 - h0) > 0 ? axis : -axis;
-                    surface = new ConicalSurface(location + hApex * axis, radial, axis ^ radial, z, Math.Atan(Math.Abs((r1 - r0) / (h1 - h0))), 0.0);
-                    v0 = Math.Abs(h0 - hApex);
-                    v1 = Math.Abs(h1 - hApex);
+                    double halfAngle = Math.Atan(Math.Abs((r1 - r0) / (h1 - h0)));
+                    surface = new ConicalSurface(location + hApex * axis, radial, axis ^ radial, z, halfAngle, 0.0);
+                    // v runs along the surface line from the apex
+                    v0 = Math.Abs(h0 - hApex) / Math.Cos(halfAngle);
+                    v1 = Math.Abs(h1 - hApex) / Math.Cos(halfAngle);
                 }
             }
             else if (curve is Ellipse arc && arc.IsCircle && Math.Abs(arc.Normal * axis) < Precision.eps && DistanceToAxis(arc.Center, location, axis) > arc.Radius
