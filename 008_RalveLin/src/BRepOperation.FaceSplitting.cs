@@ -202,13 +202,28 @@ namespace RalveLin
         /// </summary>
         private List<SimpleShape> SplitFaceArea(Face face, IEnumerable<Edge> cuts)
         {
+            double precision = UvPrecision(face) * 10.0;
             List<ICurve2D> cutCurves = new List<ICurve2D>();
+            List<GeoPoint2D> borderPoints = new List<GeoPoint2D>();
             foreach (Edge edge in cuts)
             {
                 ICurve2D c2d = CurveOnFace(face, edge.Curve3D, BooleanPrecision);
-                if (c2d != null) cutCurves.Add(c2d);
+                if (c2d == null) continue;
+                // a cut along the border (an edge of the other operand lying on an edge of this face, as the rim of a
+                // countersink tool on the entry face) splits nothing, its numeric points would only chop up the border;
+                // where it ends inside a border curve, that curve is split. A tiny one is where a curve of the other operand
+                // touches the border (a cylinder tangent to a wall of a box): the border is split at the touching point.
+                if (Enumerable.Range(0, 5).All(i => face.Area.GetPosition(c2d.PointAt(i / 4.0), precision * 10.0) == Border.Position.OnCurve))
+                {
+                    if (edge.Curve3D.Length < BooleanPrecision * 1000.0) borderPoints.Add(c2d.PointAt(0.5));
+                    else
+                    {
+                        if (!face.Vertices.Any(v => (v.Position | edge.Curve3D.StartPoint) < BooleanPrecision * 100.0)) borderPoints.Add(c2d.StartPoint);
+                        if (!face.Vertices.Any(v => (v.Position | edge.Curve3D.EndPoint) < BooleanPrecision * 100.0)) borderPoints.Add(c2d.EndPoint);
+                    }
+                }
+                else cutCurves.Add(c2d);
             }
-            double precision = UvPrecision(face) * 10.0;
             List<SimpleShape> res = new List<SimpleShape> { face.Area };
             // cuts which reach the border of the face split it; loops of cuts inside the face cut out their region
             List<List<ICurve2D>> chains = ConnectedCurves(cutCurves, precision * 10.0);
@@ -218,7 +233,7 @@ namespace RalveLin
                 bool touchesBorder = chain.Any(c => face.Area.GetPosition(c.StartPoint, precision * 10.0) == Border.Position.OnCurve || face.Area.GetPosition(c.EndPoint, precision * 10.0) == Border.Position.OnCurve);
                 (touchesBorder ? splitting : inner).AddRange(chain);
             }
-            if (splitting.Count > 0) res = SplitArea(face.Area, splitting, precision);
+            if (splitting.Count > 0 || borderPoints.Count > 0) res = SplitArea(face.Area, splitting, borderPoints, precision);
             if (inner.Count > 0)
             {
                 foreach (SimpleShape loop in CompoundShape.CreateFromList(inner.ToArray(), precision * 10.0).SimpleShapes)
@@ -237,14 +252,23 @@ namespace RalveLin
         }
 
         /// <summary>
-        /// The region cut into pieces by the curves which run through it from border to border.
+        /// The region cut into pieces by the curves which run through it from border to border, its border also split at
+        /// the given points.
         /// </summary>
-        private static List<SimpleShape> SplitArea(SimpleShape shape, List<ICurve2D> cuts, double precision)
+        private static List<SimpleShape> SplitArea(SimpleShape shape, List<ICurve2D> cuts, List<GeoPoint2D> borderPoints, double precision)
         {
             SimpleShape oriented = new SimpleShape(shape.Outline.CloneReverse(false), shape.Holes.Select(h => h.CloneReverse(false)).ToArray(), true);
             List<ICurve2D> borders = new List<ICurve2D>(oriented.Outline.GetClonedSegments());
             foreach (Border hole in oriented.Holes) borders.AddRange(hole.GetClonedSegments());
             List<ICurve2D> pieces = CompoundShape.SplitAt(borders, cuts, precision);
+            foreach (GeoPoint2D point in borderPoints)
+            {
+                pieces = pieces.SelectMany(c =>
+                {
+                    double t = c.PositionOf(point);
+                    return t * c.Length > precision && (1.0 - t) * c.Length > precision && (c.PointAt(t) | point) <= precision ? c.Split(t) : new[] { c };
+                }).ToList();
+            }
             for (int i = 0; i < cuts.Count; i++)
             {
                 List<ICurve2D> others = new List<ICurve2D>(borders);

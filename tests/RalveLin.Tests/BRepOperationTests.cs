@@ -53,6 +53,39 @@ namespace RalveLin.Tests
             AssertOneClosedSolid(Boolean(Box(0, 0, 0, 10), cylinder, operation), expectedVolume);
         }
 
+        // a cylinder extruded from a circle (centre 120, 20, radius 10, height 25)
+        private static Solid ExtrudedCylinder()
+        {
+            Ellipse circle = Ellipse.Construct();
+            circle.SetCirclePlaneCenterRadius(new Plane(new GeoPoint(120, 20, 0), GeoVector.ZAxis), new GeoPoint(120, 20, 0), 10.0);
+            return (Solid)Make3D.MakePrism(circle, 25.0 * GeoVector.ZAxis, null, false);
+        }
+
+        // the extruded cylinder taken first and the box 115..135 x 15..35 x 5..25 sharing its top plane: they overlap where
+        // the disc has x >= 115 and y >= 15 (the disc less two segments of 100π/3 - 25√3 plus their common corner of
+        // 25π/3 - 25√3 + 25, i.e. 125π/3 + 25√3 + 25) over a height of 20
+        [Theory]
+        [InlineData("intersection")]
+        [InlineData("union")]
+        [InlineData("difference")]
+        public void BooleanOfExtrudedCylinderAndBoxSharingItsTopPlane(string operation)
+        {
+            double overlap = 20.0 * (125.0 * Math.PI / 3.0 + 25.0 * Math.Sqrt(3.0) + 25.0), cylinder = Math.PI * 100.0 * 25.0;
+            double expected = operation == "intersection" ? overlap : operation == "union" ? 8000.0 + cylinder - overlap : cylinder - overlap;
+            AssertOneClosedSolid(Boolean(ExtrudedCylinder(), Box(115, 15, 5, 20), operation), expected);
+        }
+
+        // the interference check of that pair gives the overlap; so it does for the box 110..130 x 10..30 x 0..20, whose
+        // walls touch the cylinder's side along four lines
+        [Fact]
+        public void InterferenceOfExtrudedCylinderAndBoxIsTheirOverlap()
+        {
+            var check = Solid.CheckInterferences(new[] { ExtrudedCylinder(), Box(115, 15, 5, 20) });
+            Assert.Equal(20.0 * (125.0 * Math.PI / 3.0 + 25.0 * Math.Sqrt(3.0) + 25.0), Assert.Single(check.InterferenceSolids).Volume(1e-6), 3);
+            check = Solid.CheckInterferences(new[] { ExtrudedCylinder(), Box(110, 10, 0, 20) });
+            Assert.Equal(Math.PI * 100.0 * 20.0, Assert.Single(check.InterferenceSolids).Volume(1e-6), 3);
+        }
+
         // a sphere (radius 4) about the box's corner: its seam lies in a box face, its south pole on a box edge;
         // an eighth of it is inside the box. The sphere's poles are the only open edges.
         [Theory]

@@ -97,6 +97,19 @@ namespace RalveLin.Tests
             Assert.Equal(40 * 40 * 20 - Math.PI * 25 * (10 + 5 / Math.Tan(59 * Math.PI / 180) / 3), result[0].Volume(1e-6), 4);
         }
 
+        // A countersunk through hole 6.6 with a 90° countersink of 13: the rim of the tool's cone lies in the entry face.
+        [Fact]
+        public void CountersunkHoleWhoseRimLiesInTheEntryFaceIsCut()
+        {
+            var hole = new HoleDefinition { Diameter = 6.6, Through = true, Entry = HoleEntry.CounterBore, EntryDiameter = 13, EntryAngle = 90 };
+            Solid box = Box();
+            Solid tool = HoleGeometry.MakeTool(hole, HoleLocation.Create(new GeoPoint(20, 20, 20), -GeoVector.ZAxis), box.GetBoundingCube());
+            Solid[] result = Solid.Subtract(box, tool);
+            Assert.Single(result);
+            double h = 6.5 - 3.3, cone = Math.PI * h / 3 * (6.5 * 6.5 + 6.5 * 3.3 + 3.3 * 3.3);
+            Assert.Equal(40 * 40 * 20 - cone - Math.PI * 3.3 * 3.3 * (20 - h), result[0].Volume(1e-6), 4);
+        }
+
         // Six M8 holes on a pitch circle of 30 around the centre of the top face, and a 2 x 3 grid.
         [Fact]
         public void PresetExpandsToCircularAndRectangularPositions()

@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Generic;
 
 namespace RalveLin.Curve2D
 {
@@ -80,6 +81,31 @@ namespace RalveLin.Curve2D
         {
             if (StartPos == EndPos) return null;
             return new EllipseArc2D(center, majorAxis, minorAxis, start + StartPos * sweep, (EndPos - StartPos) * sweep, false);
+        }
+        /// <summary>
+        /// Exact intersection with a line (the points on both curves, as the general method gives them), the general
+        /// method otherwise.
+        /// </summary>
+        public override GeoPoint2DWithParameter[] Intersect(ICurve2D IntersectWith)
+        {
+            if (!(IntersectWith is Line2D l)) return base.Intersect(IntersectWith);
+            // the line's normal distance of P(a): cos a·(M^D) + sin a·(N^D) + (C-S)^D = 0
+            GeoVector2D d = l.EndPoint - l.StartPoint;
+            double ca = majorAxis ^ d, sa = minorAxis ^ d, k = (center - l.StartPoint) ^ d, r = Math.Sqrt(ca * ca + sa * sa);
+            List<GeoPoint2DWithParameter> res = new List<GeoPoint2DWithParameter>();
+            if (r == 0.0 || d * d == 0.0 || Math.Abs(k) - r > Precision.eps * d.Length) return res.ToArray(); // a tangent within eps touches
+            double phi = Math.Atan2(sa, ca), delta = Math.Acos(Math.Max(-1.0, Math.Min(1.0, -k / r)));
+            foreach (double a in delta == 0.0 ? new double[] { phi } : new double[] { phi - delta, phi + delta })
+            {
+                // the position on this arc nearest to 0..1 among the turns of the angle
+                double period = 2.0 * Math.PI / Math.Abs(sweep), t = (a - start) / sweep;
+                t -= Math.Floor(t / period) * period;
+                if (t > 1.0 && period - t < t - 1.0) t -= period;
+                GeoPoint2D q = PointAt(t);
+                double s = ((q - l.StartPoint) * d) / (d * d);
+                if (t >= -1e-9 && t <= 1.0 + 1e-9 && s >= -1e-9 && s <= 1.0 + 1e-9) res.Add(new GeoPoint2DWithParameter(q, t, s));
+            }
+            return res.ToArray();
         }
         public override double GetArea()
         {

@@ -157,9 +157,9 @@ namespace RalveLin.Curve2D
                 }
                 return new GeoPoint2DWithParameter[0];
             }
-            if (IntersectWith is Circle2D c)
+            if (IntersectWith is Circle2D || IntersectWith is Ellipse2D)
             {
-                GeoPoint2DWithParameter[] res = c.Intersect(this);
+                GeoPoint2DWithParameter[] res = IntersectWith.Intersect(this);
                 for (int i = 0; i < res.Length; i++) res[i] = new GeoPoint2DWithParameter(res[i].p, res[i].par2, res[i].par1);
                 return res;
             }

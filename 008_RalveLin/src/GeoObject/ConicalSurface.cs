@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Generic;
 using System.Runtime.Serialization;
 
 namespace RalveLin.GeoObject
@@ -82,6 +83,29 @@ namespace RalveLin.GeoObject
             Ellipse e = Ellipse.Construct();
             e.SetEllipseArcCenterAxis(location + (v + vOffset) * Math.Cos(openingAngle) * zAxis, r * xAxis, r * yAxis, umin, umax - umin);
             return e;
+        }
+        public override GeoPoint2D[] GetLineIntersection(GeoPoint startPoint, GeoVector direction)
+        {
+            // relative to the apex: x² + y² = tan²(a)·z², both halves of the cone (v < 0 is the half behind the apex)
+            GeoVector s = startPoint - location;
+            double k = Math.Tan(openingAngle) * Math.Tan(openingAngle);
+            double sx = s * xAxis, sy = s * yAxis, sz = s * zAxis, dx = direction * xAxis, dy = direction * yAxis, dz = direction * zAxis;
+            double a = dx * dx + dy * dy - k * dz * dz, b = 2 * (sx * dx + sy * dy - k * sz * dz), c = sx * sx + sy * sy - k * sz * sz;
+            List<double> roots = new List<double>();
+            if (Math.Abs(a) < 1e-300) { if (Math.Abs(b) > 1e-300) roots.Add(-c / b); }
+            else
+            {
+                double disc = b * b - 4 * a * c;
+                if (disc >= 0) roots.AddRange(disc == 0 ? new double[] { -b / (2 * a) } : new double[] { (-b - Math.Sqrt(disc)) / (2 * a), (-b + Math.Sqrt(disc)) / (2 * a) });
+            }
+            List<GeoPoint2D> res = new List<GeoPoint2D>();
+            foreach (double t in roots)
+            {
+                GeoVector d = s + t * direction;
+                double v = (d * zAxis) / Math.Cos(openingAngle), sign = v < 0 ? -1.0 : 1.0;
+                res.Add(new GeoPoint2D(Math.Atan2(sign * (d * yAxis), sign * (d * xAxis)), v - vOffset));
+            }
+            return res.ToArray();
         }
         public override ISurface Clone() => new ConicalSurface(location, xAxis, yAxis, zAxis, openingAngle, vOffset);
         public override void CopyData(ISurface copyFrom)
