@@ -139,6 +139,16 @@ namespace RalveLin.GeoObject
             vmin = double.NegativeInfinity;
             vmax = double.PositiveInfinity;
         }
+        public override bool SameGeometry(BoundingRect thisBounds, ISurface other, BoundingRect otherBounds, double precision, out ModOp2D firstToSecond)
+        {
+            firstToSecond = default;
+            if (!(other is ConicalSurface o)) return false;
+            if ((location | o.location) > precision || Math.Abs(openingAngle - o.openingAngle) > precision || !Precision.SameDirection(zAxis, o.zAxis)) return false;
+            // the same cone: u turned (and mirrored with the other handedness of the frame), v shifted by the offsets
+            double sign = (xAxis ^ yAxis) * (o.xAxis ^ o.yAxis) > 0.0 ? 1.0 : -1.0;
+            firstToSecond = new ModOp2D(sign, 0.0, Math.Atan2(xAxis * o.yAxis, xAxis * o.xAxis), 0.0, 1.0, vOffset - o.vOffset);
+            return true;
+        }
         public override bool IsUPeriodic => true;
         public override double UPeriod => 2.0 * Math.PI;
 
