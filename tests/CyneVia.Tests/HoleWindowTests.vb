@@ -68,24 +68,29 @@ Public Class HoleWindowTests
         Return Math.PI / 4 * (11 * 11 * 6.5 + d * d * (20 - 6.5))
     End Function
 
-    ''' <summary>
-    ''' The main window on a new drawing with a 60 x 60 x 20 box (from z = 0 up) seen from above, and the hole window of the
-    ''' ribbon's hole button set to a counterbore, one click on the top face at (30, 30) (or two in a circle of six), applied.
-    ''' </summary>
-    Private Shared Function PlaceCounterbores(ByRef window As fmMain, ByRef box As Solid, circle As Boolean) As HoleForm
+    ''' <summary>The main window on a new drawing with a 60 x 60 x 20 box (from z = 0 up) seen from above, the hole worker beside the tests.</summary>
+    Private Shared Function NewDrawingWithBox(ByRef window As fmMain) As Solid
         Dim workerBeside = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "IxviToKernelWorker.exe")
         If Not File.Exists(workerBeside) Then
             ' The worker is started from beside the program: in the tests, from beside the test assembly.
             File.Copy(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "out", "IxviToKernelWorker.exe"), workerBeside)
         End If
         window = UiThread.StartOnNewDrawing()
-        box = UiThread.Run(
+        Return UiThread.Run(
             Function()
                 Dim solid = Make3D.MakeBox(GeoPoint.Origin, 60 * GeoVector.XAxis, 60 * GeoVector.YAxis, 20 * GeoVector.ZAxis)
                 MdGlobal.myFrame.Project.GetActiveModel().Add(solid)
                 MdGlobal.myFrame.ActiveView.Projection.SetDirection(-GeoVector.ZAxis, GeoVector.YAxis, solid.GetBoundingCube(), True)
                 Return solid
             End Function)
+    End Function
+
+    ''' <summary>
+    ''' The main window on a new drawing with a 60 x 60 x 20 box (from z = 0 up) seen from above, and the hole window of the
+    ''' ribbon's hole button set to a counterbore, one click on the top face at (30, 30) (or two in a circle of six), applied.
+    ''' </summary>
+    Private Shared Function PlaceCounterbores(ByRef window As fmMain, ByRef box As Solid, circle As Boolean) As HoleForm
+        box = NewDrawingWithBox(window)
         Dim full = box.Volume(0.000001)
         Dim hole = OpenHoleWindow(window)
         UiThread.Run(Sub()
@@ -156,6 +161,40 @@ Public Class HoleWindowTests
             Assert.Same(holed, TheSolid())
             UiThread.Run(Sub() MdGlobal.myFrame.OnCommand("MenuId.Edit.Undo"))
             Assert.Same(box, TheSolid())
+        Finally
+            UiThread.CloseAll()
+        End Try
+    End Sub
+
+    ''' <summary>A blind hole of bore d, 10 deep, with the 118° drill tip (a cone of height d / 2 / tan 59°).</summary>
+    Private Shared Function Blind(d As Double) As Double
+        Return Math.PI / 4 * d * d * (10 + d / 2 / Math.Tan(59 * Math.PI / 180) / 3)
+    End Function
+
+    ' A blind hole with its drill tip, then edited by a double click on the tip to a bore of 8 while the holed solid is
+    ' selected: the replaced solid leaves the selection, so a measure started next can't work on the old body.
+    <Fact>
+    Public Sub A_blind_hole_with_a_drill_tip_is_cut_and_edited_and_the_replaced_solid_leaves_the_selection()
+        Dim window As fmMain = Nothing
+        Try
+            Dim full = NewDrawingWithBox(window).Volume(0.000001)
+            Dim hole = OpenHoleWindow(window)
+            UiThread.Run(Sub()
+                             Find(Of ComboBox)(hole.Form, "EndCombo").SelectedIndex = 1
+                             Click(hole.Action, New GeoPoint(30, 30, 20))
+                         End Sub)
+            Dim message = Apply(hole.Form, hole.Action)
+            Assert.True(Math.Abs(full - Blind(6) - TheSolid().Volume(0.000001)) < 0.001, message)
+            Dim holed = TheSolid()
+            UiThread.Run(Sub()
+                             Find(Of Button)(hole.Form, "CloseButton").PerformClick()
+                             MdGlobal.myFrame.SelectedObjects = New GeoObjectList(holed)
+                         End Sub)
+            Dim edit = OpenHoleWindow(window, New GeoPoint(31, 30, 9))
+            UiThread.Run(Sub() Find(Of NumericUpDown)(edit.Form, "DiameterInput").Value = 8)
+            message = Apply(edit.Form, edit.Action)
+            Assert.True(Math.Abs(full - Blind(8) - TheSolid().Volume(0.000001)) < 0.001, message)
+            Assert.Empty(UiThread.Run(Function() MdGlobal.myFrame.SelectedObjects.ToArray()))
         Finally
             UiThread.CloseAll()
         End Try

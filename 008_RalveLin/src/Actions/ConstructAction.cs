@@ -293,7 +293,8 @@ namespace RalveLin.Actions
             InputObject target = MouseInputTarget();
             if (target == null) return;
             target.OnMouse(e, true, vw);
-            RefreshInput(target);
+            // a click may change what the other inputs show too (the result of a measure after a solid is picked)
+            foreach (InputObject input in inputDefinitions) RefreshInput(input);
             if (target.Fixed) AdvanceOrFinish();
         }
 

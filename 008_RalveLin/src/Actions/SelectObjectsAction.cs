@@ -69,6 +69,33 @@ namespace RalveLin.Actions
             SetSelectedObjects(new GeoObjectList());
         }
 
+        private Model[] watchedModels = new Model[0];
+
+        public override void OnSetAction()
+        {
+            base.OnSetAction();
+            // objects that leave a model (a solid replaced by a hole edit, deleted, taken back by undo) leave the selection
+            watchedModels = Frame?.Project?.ToArray() ?? new Model[0];
+            foreach (Model model in watchedModels) model.GeoObjectRemovedEvent += ObjectRemoved;
+        }
+
+        public override void OnRemoveAction()
+        {
+            foreach (Model model in watchedModels) model.GeoObjectRemovedEvent -= ObjectRemoved;
+            base.OnRemoveAction();
+        }
+
+        private void ObjectRemoved(IGeoObject removed)
+        {
+            // a selected face or edge belongs to the removed object through its owners
+            bool Gone(IGeoObject go)
+            {
+                for (IGeoObject owner = go; owner != null; owner = owner.Owner as IGeoObject) if (ReferenceEquals(owner, removed)) return true;
+                return false;
+            }
+            if (selectedObjects.Any(Gone)) SetSelectedObjects(new GeoObjectList(selectedObjects.Where(go => !Gone(go)).ToArray()));
+        }
+
         private System.Drawing.Point? dragStart;
 
         /// <summary>Dragging with the left button selects by a rectangle (see <see cref="OnMouseUp"/>).</summary>
