@@ -113,8 +113,8 @@ namespace RalveLin
         /// <summary>Size in pixels of the square around the mouse that picking and snapping look at (half width).</summary>
         protected int PickRadius => Canvas?.Frame?.GetIntSetting("Select.PickRadius", 5) ?? 5;
 
-        /// <summary>The visible objects under the mouse (a square of <see cref="PickRadius"/> pixels around it); with a
-        /// single-object mode only the one nearest to the viewer.</summary>
+        /// <summary>The visible objects under the mouse (a square of <see cref="PickRadius"/> pixels around it); faces the
+        /// nearest to the viewer first; with a single-object mode only the one nearest to the viewer.</summary>
         public virtual GeoObjectList PickObjects(System.Drawing.Point MousePoint, PickMode pickMode)
         {
             GeoObjectList res = new GeoObjectList();
@@ -127,18 +127,14 @@ namespace RalveLin
             {
                 if (go.HitTest(area, false)) res.Add(go);
             }
-            if ((pickMode == PickMode.single || pickMode == PickMode.singleFace || pickMode == PickMode.singleEdge) && res.Count > 1)
+            bool single = pickMode == PickMode.single || pickMode == PickMode.singleFace || pickMode == PickMode.singleEdge;
+            if ((single || faces) && res.Count > 1)
             {
-                // the one nearest to the viewer along the viewing ray through the mouse
+                // nearest to the viewer first, along the viewing ray through the mouse
                 Axis beam = Projection.PointBeam(MousePoint);
-                IGeoObject nearest = res[0];
-                double best = double.MaxValue;
-                foreach (IGeoObject go in res)
-                {
-                    double pos = go.Position(beam.Location, beam.Direction, Projection.DeviceToWorldFactor * r);
-                    if (pos < best) { best = pos; nearest = go; }
-                }
-                res = new GeoObjectList(nearest);
+                double precision = Projection.DeviceToWorldFactor * r;
+                res = new GeoObjectList(System.Linq.Enumerable.OrderBy(res, go => go.Position(beam.Location, beam.Direction, precision)));
+                if (single) res = new GeoObjectList(res[0]);
             }
             return res;
         }
