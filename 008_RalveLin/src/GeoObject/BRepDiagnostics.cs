@@ -14,14 +14,10 @@ namespace RalveLin.GeoObject
             return ok;
         }
 
+        /// <summary>The loops of every face; an open shell (a surface) may pass, its callers check closedness where they need it.</summary>
         public static bool ValidateShellStrict(Shell shell, double precision, out string reason)
         {
             bool ok = BRepFaceLoopValidator.ValidateShell(shell, precision, out BRepFaceLoopValidationReport report);
-            if (ok && !shell.IsClosed)
-            {
-                report.Error("shell is not closed: " + shell.OpenEdgesExceptPoles.Length + " open edges");
-                ok = false;
-            }
             reason = report.ToString();
             return ok;
         }
@@ -42,6 +38,11 @@ namespace RalveLin.GeoObject
             foreach (Shell shell in shells)
             {
                 if (!ValidateShellStrict(shell, precision, out reason)) return false;
+                if (!shell.IsClosed)
+                {
+                    reason = "shell is not closed: " + shell.OpenEdgesExceptPoles.Length + " open edges";
+                    return false;
+                }
             }
             reason = string.Empty;
             return true;

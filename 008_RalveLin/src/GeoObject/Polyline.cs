@@ -70,6 +70,19 @@ namespace RalveLin.GeoObject
         }
         private int SegmentCount => closed ? vertices.Length : vertices.Length - 1;
         private GeoPoint Vertex(int i) => vertices[i % vertices.Length];
+        /// <summary>
+        /// A polyline is made of its segments: they are its sub curves, as lines (a closed one also its closing segment).
+        /// </summary>
+        public override bool IsComposed => true;
+        public override ICurve[] SubCurves
+        {
+            get
+            {
+                ICurve[] res = new ICurve[Math.Max(0, SegmentCount)];
+                for (int i = 0; i < res.Length; ++i) res[i] = Line.TwoPoints(Vertex(i), Vertex(i + 1));
+                return res;
+            }
+        }
 
         protected override double[] GetBasePoints()
         {
