@@ -271,4 +271,44 @@ public class FrameworkTests
         Assert.Equal(2, legs.Length);
         Assert.Equal(3, symbol.Children.Count);
     }
+
+    // a box 100 x 60 x 40 seen from above: the click lands on its top face, which is nearer than the bottom face under it
+    [Fact]
+    public void Offset_faces_offsets_the_top_face_that_is_clicked_not_the_bottom_face_under_it()
+    {
+        FrameWithControlCenter withExplorer = new(Project.CreateSimpleProject());
+        (FrameImpl frame, ModelView view) = Frame(withExplorer);
+        using (frame.Project.Undo.UndoFrame) view.Model.Add(Make3D.MakeBox(GeoPoint.Origin, 100 * GeoVector.XAxis, 60 * GeoVector.YAxis, 40 * GeoVector.ZAxis));
+
+        Assert.True(frame.OnCommand("MenuId.Face.Offset"));
+        Click(view, 50, 30);
+        withExplorer.Explorer.Pages["Action"].Entries[1].EndEdit(false, true, "10");
+
+        Solid offset = Assert.IsType<Solid>(Assert.Single(view.Model.AllObjects));
+        BoundingCube extent = offset.GetExtent(0.0);
+        Assert.Equal(0.0, extent.Zmin, 6);
+        Assert.Equal(50.0, extent.Zmax, 6);
+        Assert.Equal(300000.0, offset.Volume(1e-6), 3);
+    }
+
+    // a circle and a closed rectangle above an open planar surface (an extruded line), projected from above onto it
+    [Fact]
+    public void A_circle_and_a_closed_rectangle_project_onto_the_open_surface_clicked()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        Shell surface = Assert.IsType<Shell>(Make3D.MakePrism((IGeoObject)Line.TwoPoints(GeoPoint.Origin, new GeoPoint(100, 0, 0)), 60 * GeoVector.YAxis, null, true));
+        Ellipse circle = Ellipse.Construct();
+        circle.SetCirclePlaneCenterRadius(new Plane(new GeoPoint(0, 0, 20), GeoVector.ZAxis), new GeoPoint(30, 30, 20), 12);
+        Polyline rectangle = Polyline.FromPoints(new[] { new GeoPoint(60, 20, 20), new GeoPoint(85, 20, 20), new GeoPoint(85, 40, 20), new GeoPoint(60, 40, 20) }, true);
+        using (frame.Project.Undo.UndoFrame) { view.Model.Add(surface); view.Model.Add(circle); view.Model.Add(rectangle); }
+        frame.SelectedObjects = new GeoObjectList(circle, rectangle);
+
+        Assert.True(frame.OnCommand("MenuId.Curve.ProjectToFace"));
+        Click(view, 50, 55);
+
+        Shell split = Assert.Single(view.Model.AllObjects.OfType<Shell>());
+        Assert.Equal(3, split.Faces.Length);
+        Assert.Contains(split.Faces, f => Precision.IsEqual(f.GetExtent(0.0).GetCenter(), new GeoPoint(72.5, 30, 0)));
+        Assert.Contains(split.Faces, f => Precision.IsEqual(f.GetExtent(0.0).GetCenter(), new GeoPoint(30, 30, 0)));
+    }
 }
