@@ -144,6 +144,7 @@ namespace RalveLin
             if (pieces == null || pieces.Length == 0) return -1;
             int best = -1;
             double bestDistance = double.MaxValue;
+            bool bestInside = false;
             for (int i = 0; i < pieces.Length; i++)
             {
                 Face face = pieces[i];
@@ -157,12 +158,13 @@ namespace RalveLin
                     double candidate = surfacePoint | point;
                     // A projection inside the piece shrinks its distance a millionfold so
                     // containing pieces nearly always win over ones whose surface only passes
-                    // close by.
+                    // close by; at the same distance (a point on the common surface) the containing piece wins.
                     if (inside) candidate *= 1e-6;
-                    if (candidate < bestDistance)
+                    if (candidate < bestDistance || (candidate == bestDistance && inside && !bestInside))
                     {
                         bestDistance = candidate;
                         best = i;
+                        bestInside = inside;
                     }
                 }
                 catch { }

@@ -397,4 +397,29 @@ public class BRepTests
         Assert.Equal(8, box.Shells[0].Vertices.Length);
         Assert.Equal(1, box.Volume(1e-6), 9);
     }
+
+    private static Face PlanarSurface(params GeoPoint[] corners) => Make3D.MakeFace(Polyline.FromPoints(corners, true), null, true);
+
+    // a planar surface 100 x 60 trimmed by a plane across it at x = 50 (both halves 3000, the points (25, 30) and (75, 30)
+    // found in their halves) and by a cylinder of radius 15 about the middle of its edge x = 100 (a half disc cut off)
+    [Fact]
+    public void A_planar_surface_is_split_by_a_crossing_plane_and_by_a_cylinder_and_the_piece_under_a_point_is_found()
+    {
+        Face target = Face.MakeFace(new PlaneSurface(Plane.XYPlane), new BoundingRect(0, 0, 100, 60));
+        Face plane = PlanarSurface(new GeoPoint(50, -10, -10), new GeoPoint(50, 70, -10), new GeoPoint(50, 70, 10), new GeoPoint(50, -10, 10));
+        Assert.True(SurfaceTrimOperation.TrySplitFace(target, plane, out Face[] halves, out string reason), reason);
+        Assert.Equal(2, halves.Length);
+        Assert.All(halves, h => Assert.Equal(3000.0, Math.Abs(h.Area.Area), 6));
+        Assert.Equal(0.0, halves[SurfaceTrimOperation.FindPiece(halves, new GeoPoint(25, 30, 0))].GetExtent(0.0).Xmin, 6);
+        Assert.Equal(50.0, halves[SurfaceTrimOperation.FindPiece(halves, new GeoPoint(75, 30, 0))].GetExtent(0.0).Xmin, 6);
+
+        Ellipse circle = Ellipse.Construct();
+        circle.SetCirclePlaneCenterRadius(new Plane(new GeoPoint(100, 30, -10), GeoVector.ZAxis), new GeoPoint(100, 30, -10), 15);
+        Face cylinder = Assert.IsType<Shell>(Make3D.MakePrism((IGeoObject)circle, 20 * GeoVector.ZAxis, null, true)).Faces[0];
+        Assert.True(SurfaceTrimOperation.TrySplitFace(target, cylinder, out Face[] pieces, out reason), reason);
+        Assert.Equal(2, pieces.Length);
+        BoundingCube halfDisc = pieces[1].GetExtent(0.0);
+        Assert.Equal(85.0, halfDisc.Xmin, 6);
+        Assert.Equal(30.0, halfDisc.Ymax - halfDisc.Ymin, 6);
+    }
 }

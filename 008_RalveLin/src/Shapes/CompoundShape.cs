@@ -339,6 +339,8 @@ namespace RalveLin.Shapes
                         if ((rest[i].StartPoint | last.EndPoint) > precision) continue;
                         GeoVector2D dout = rest[i].StartDirection;
                         double turn = Math.Atan2(din ^ dout, din * dout);
+                        // going back the way it came (a cut walked both ways) is the last choice, not a left turn
+                        if (turn > Math.PI - 1e-6) turn = -Math.PI;
                         if (turn > bestTurn)
                         {
                             bestTurn = turn;
