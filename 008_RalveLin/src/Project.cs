@@ -73,9 +73,11 @@ namespace RalveLin
             Project res = new Project();
             res.LayerList = new LayerList();
             res.LayerList.Current = res.LayerList.EnsureZeroLayer();
+            // New objects are drawn in the foreground colour (black on the white view), with the default width and a solid line.
             res.ColorList = new ColorList();
-            res.LineWidthList = new LineWidthList();
-            res.LinePatternList = new LinePatternList();
+            res.ColorList.Current = res.ColorList.GetCadForegroundColor();
+            res.LineWidthList = LineWidthList.CreateDefault();
+            res.LinePatternList = LinePatternList.CreateDefault();
             res.HatchStyleList = new HatchStyleList { Owner = res };
             // The hatch command fills with the current style: a new drawing starts with a solid fill.
             HatchStyleSolid solid = new HatchStyleSolid();
@@ -303,15 +305,19 @@ namespace RalveLin
         }
 
         /// <summary>
-        /// Sets the current layer, colour, line width, line pattern and style of the project on a new object.
+        /// Sets the current layer, colour, line width and line pattern of the project on a new object: "by layer" gives
+        /// the from-layer marker, "by block" the from-parent colour and no width or pattern, as a block insertion takes them.
         /// </summary>
         public void SetDefaults(IGeoObject go)
         {
             if (go == null) return;
             if (LayerList.Current != null) go.Layer = LayerList.Current;
-            if (go is IColorDef colored && ColorList.Current != null) colored.ColorDef = ColorList.Current;
-            if (go is ILineWidth withWidth && LineWidthList.Current != null) withWidth.LineWidth = LineWidthList.Current;
-            if (go is ILinePattern withPattern && LinePatternList.Current != null) withPattern.LinePattern = LinePatternList.Current;
+            ColorDef color = ColorList.CurrentByLayer ? ColorDef.CDfromLayer : ColorList.CurrentByBlock ? ColorDef.CDfromParent : ColorList.Current;
+            if (go is IColorDef colored && color != null) colored.ColorDef = color;
+            if (go is ILineWidth withWidth && (LineWidthList.CurrentByLayer || LineWidthList.CurrentByBlock || LineWidthList.Current != null))
+                withWidth.LineWidth = LineWidthList.CurrentByBlock ? null : LineWidthList.CurrentByLayer ? LineWidth.LWfromLayer : LineWidthList.Current;
+            if (go is ILinePattern withPattern && (LinePatternList.CurrentByLayer || LinePatternList.CurrentByBlock || LinePatternList.Current != null))
+                withPattern.LinePattern = LinePatternList.CurrentByBlock ? null : LinePatternList.CurrentByLayer ? LinePattern.LPfromLayer : LinePatternList.Current;
         }
 
         private TextDefaultsSettings TextDefaults
@@ -321,6 +327,14 @@ namespace RalveLin
                 if (textDefaults == null) textDefaults = new TextDefaultsSettings();
                 return textDefaults;
             }
+        }
+
+        /// <summary>
+        /// The entries of the drawing's own settings on the "Project" page of the properties explorer.
+        /// </summary>
+        public UserInterface.IPropertyEntry[] GetShowProperties()
+        {
+            return new UserInterface.IPropertyEntry[] { TextDefaults };
         }
 
         public double DefaultTextSize

@@ -98,6 +98,50 @@ namespace CyneVia.Automation.Tests
 
         private static Point3 Round(Point3 p) => new(Math.Round(p.X, 6), Math.Round(p.Y, 6), Math.Round(p.Z, 6));
 
+        [Fact]
+        public async Task MeasureGeometryAnswersEachValueWithTheIdOfItsEntity()
+        {
+            DocumentInfo document = await Client.GetDocumentAsync();
+            string[] ids = (await Client.GetEntitiesAsync(new EntityQuery(document.Id, document.Revision))).Entities.Select(e => e.Id).ToArray();
+            var parameters = JsonSerializer.SerializeToElement(new MeasureParameters(ids), LocalProtocol.Json);
+
+            JobInfo job = await Client.StartOperationAsync(new StartOperationRequest(new OperationRequest(document.Id, document.Revision, NewId(), "measure.geometry", parameters)));
+            for (int i = 0; i < 600 && job.State == "running"; i++)
+            {
+                await Task.Delay(200);
+                job = await Client.GetJobAsync(job.Id);
+            }
+            Assert.True(job.State == "completed", job.State + " " + job.ErrorCode + " " + job.Message);
+            JsonElement values = (await Client.GetJobDataAsync(new JobDataRequest(job.Id, "values"))).Data;
+
+            Assert.Equal(ids, values.EnumerateArray().Select(v => v.GetProperty("id").GetString()));
+            Assert.All(values.EnumerateArray(), v => Assert.Equal(1000, v.GetProperty("volume").GetDouble(), 6));
+        }
+
+        [Fact]
+        public async Task ExportToStlbWritesABinaryStlOfTheBoxes()
+        {
+            string path = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "t-" + Guid.NewGuid().ToString("N") + ".stlb");
+            try
+            {
+                DocumentInfo document = await Client.GetDocumentAsync();
+                ExportDocumentRequest request = Export(document, path, "stl");
+                FileOperationInfo output = await Client.ExportDocumentAsync(request);
+                for (int i = 0; i < 600 && output.State == "running"; i++)
+                {
+                    await Task.Delay(200);
+                    output = await Client.GetFileOperationAsync(request.OperationId);
+                }
+
+                Assert.True(output.State == "completed", output.State + " " + output.Error?.Code + " " + output.Error?.Message);
+                byte[] stl = File.ReadAllBytes(path);
+                // two boxes of 6 faces, 2 triangles each: 80-byte header, count, 50 bytes a facet
+                Assert.Equal(24u, BitConverter.ToUInt32(stl, 80));
+                Assert.Equal(84 + 50 * 24, stl.Length);
+            }
+            finally { File.Delete(path); }
+        }
+
         private ExportDocumentRequest Export(DocumentInfo document, string path, string format = "jdc", bool overwrite = false) =>
             new(document.Id, document.Revision, NewId(), path, format, overwrite);
 

@@ -122,6 +122,22 @@ public class ProjectTests
     }
 
     [Fact]
+    public void A_new_object_takes_the_current_attributes_by_layer_and_by_block()
+    {
+        Project project = Project.CreateSimpleProject();
+        project.ColorList.CurrentByLayer = true;
+        project.LineWidthList.CurrentByLayer = true;
+        project.LinePatternList.CurrentByBlock = true;
+        Line line = Line.TwoPoints(GeoPoint.Origin, new GeoPoint(10, 0, 0));
+
+        project.SetDefaults(line);
+
+        Assert.Same(ColorDef.CDfromLayer, line.ColorDef);
+        Assert.Same(LineWidth.LWfromLayer, line.LineWidth);
+        Assert.Null(line.LinePattern);
+    }
+
+    [Fact]
     public void Undo_and_redo_of_an_add_and_a_modify()
     {
         Project project = Project.CreateSimpleProject();
@@ -195,6 +211,7 @@ public class ProjectTests
         public void Line2D(PointF p1, PointF p2) { }
         public void Points(GeoPoint[] points, float size, PointSymbol pointSymbol) { }
         public void Triangle(GeoPoint[] vertex, GeoVector[] normals, int[] indextriples) { }
+        public void RectangularBitmap(Bitmap bitmap, GeoPoint location, GeoVector directionWidth, GeoVector directionHeight) { }
         public void PreparePointSymbol(PointSymbol pointSymbol) { }
         public void PaintFaces(PaintTo3D.PaintMode paintMode) { }
         public void UseZBuffer(bool use) { }

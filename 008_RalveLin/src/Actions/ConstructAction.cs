@@ -140,9 +140,12 @@ namespace RalveLin.Actions
 
         public override void OnSetAction()
         {
+            ended = false;
             if (showActiveObject && activeObject != null) FeedBack.Add(activeObject);
             ShowInputs();
             if (currentIndex < 0) SetFocusToNext(0);
+            // a file name input that asks for its file at once shows the file dialog now
+            foreach (StringInput input in inputDefinitions.OfType<StringInput>().Where(file => file.InitOpenFile).ToArray()) input.ChooseFile();
         }
 
         public override void OnRemoveAction()
@@ -172,8 +175,35 @@ namespace RalveLin.Actions
                 if (entry == null) continue;
                 inputEntries[input] = entry;
                 inputPage.Add(entry, input is InputContainer container && container.IsOpen);
+                // the error of an input stands right below it
+                if (input.ErrorText != null) inputPage.Add(new InputErrorEntry(input.ErrorText), false);
             }
             if (ChangeTabInControlCenter) controlCenter.ShowPropertyPage(InputPageTitle);
+        }
+
+        /// <summary>The error that an input got (see <see cref="InputObject.SetError"/>): one highlighted line, the text as its label.</summary>
+        private sealed class InputErrorEntry : PropertyEntryImpl
+        {
+            public InputErrorEntry(string errorText)
+            {
+                LabelText = errorText;
+                ReadOnly = true;
+            }
+
+            public override PropertyEntryType Flags => PropertyEntryType.Highlight;
+        }
+
+        /// <summary>An input got an error while <see cref="OnDone"/> ran: the action stays for the correction.</summary>
+        private bool inputRefused;
+
+        /// <summary>The error of <paramref name="input"/> was set: a changed error is shown with the inputs, and an error
+        /// brings the action page to the front, so that a refused input doesn't look as if nothing happened.</summary>
+        internal void InputErrorSet(InputObject input, bool changed)
+        {
+            if (input.ErrorText != null) inputRefused = true;
+            if (inputPage == null || !changed) return;
+            ShowInputs();
+            if (input.ErrorText != null) Frame.ControlCenter.ShowPropertyPage(InputPageTitle);
         }
 
         private void HideInputs()
@@ -183,10 +213,11 @@ namespace RalveLin.Actions
             inputEntries.Clear();
         }
 
-        /// <summary>Shows the value of <paramref name="input"/> again (after the mouse changed it).</summary>
-        private void RefreshInput(InputObject input)
+        /// <summary>Shows the values of the inputs again (after the mouse or a typed value changed one of them: the
+        /// others, such as the result rows of a measure, may follow it).</summary>
+        private void RefreshInputs()
         {
-            if (input != null && inputEntries.TryGetValue(input, out IPropertyEntry entry)) entry.Refresh();
+            foreach (IPropertyEntry entry in inputEntries.Values.ToList()) entry.Refresh();
         }
 
         /// <summary>Called by the frame after the action started: when every required input was already given (from the
@@ -200,7 +231,7 @@ namespace RalveLin.Actions
         /// <summary>A value was typed into the entry of <paramref name="input"/>: when that fixed it, the action goes on as after a click.</summary>
         internal void KeyboardInputDone(InputObject input)
         {
-            RefreshInput(input);
+            RefreshInputs();
             if (!input.Fixed || !IsActive) return;
             int index = Array.IndexOf(inputDefinitions, input);
             if (index >= 0) SetCurrentIndex(index);
@@ -227,20 +258,28 @@ namespace RalveLin.Actions
         /// <summary>Stepping through the solutions (see <see cref="MultiSolutionCount"/>).</summary>
         public virtual void OnSolution(int sol) { }
 
-        /// <summary>All required inputs are given: the default adds the active object to the model of the active view, as one undo step.</summary>
+        /// <summary>All required inputs are given: the default adds the active object to the model of the active view, as one undo step,
+        /// and ends the action (or starts it again, see <see cref="AutoRepeat"/>). An action that calls it itself (a click or Enter that
+        /// finishes) ends there; after the last input the action ends once its OnDone returns.</summary>
         public virtual void OnDone()
         {
-            if (activeObject == null || Frame == null) return;
             IGeoObject toAdd = activeObject;
-            ActiveObject = null;
-            Model model = (CurrentMouseView ?? Frame.ActiveView)?.Model;
-            if (model == null) return;
-            using (Frame.Project.Undo.UndoFrame)
+            Model model = Frame == null ? null : (CurrentMouseView ?? Frame.ActiveView)?.Model;
+            if (toAdd != null && model != null)
             {
-                model.Add(toAdd);
+                ActiveObject = null;
+                using (Frame.Project.Undo.UndoFrame)
+                {
+                    model.Add(toAdd);
+                }
+                KeepAsLastStyle(toAdd);
             }
-            KeepAsLastStyle(toAdd);
+            if (!finishing) EndOrRepeat();
         }
+
+        /// <summary>True while <see cref="AdvanceOrFinish"/> calls <see cref="OnDone"/>, which then ends the action itself.</summary>
+        private bool finishing;
+        private bool ended;
 
         /// <summary>Starts again after <see cref="OnDone"/> when true.</summary>
         public virtual bool AutoRepeat()
@@ -283,7 +322,7 @@ namespace RalveLin.Actions
             if (!RememberMouse(e, vw)) return;
             InputObject target = MouseInputTarget();
             target?.OnMouse(e, false, vw);
-            RefreshInput(target);
+            RefreshInputs();
         }
 
         public override void OnMouseUp(Substitutes.MouseEventArgs e, IView vw)
@@ -292,9 +331,11 @@ namespace RalveLin.Actions
             if (e.Button != Substitutes.MouseButtons.Left) return;
             InputObject target = MouseInputTarget();
             if (target == null) return;
+            int focused = currentIndex;
             target.OnMouse(e, true, vw);
-            RefreshInput(target);
-            if (target.Fixed) AdvanceOrFinish();
+            RefreshInputs();
+            // an open input that the action gave the focus to on this click keeps it
+            if (target.Fixed) AdvanceOrFinish(currentIndex != focused);
         }
 
         public override void OnMouseLeave(EventArgs e, IView vw) { }
@@ -461,14 +502,34 @@ namespace RalveLin.Actions
             return false;
         }
 
-        private void AdvanceOrFinish()
+        private void AdvanceOrFinish(bool keepFocus = false)
         {
+            // an action that ended in its own OnDone (called from an input's event) is not finished again
+            if (ended) return;
             if (inputDefinitions.Any(input => !input.Fixed && !input.Optional && !input.ReadOnly && !(input is InputContainer)))
             {
+                if (keepFocus && CurrentInput is InputObject current && !current.Fixed) return;
                 if (!SetFocusToNext(currentIndex + 1)) SetFocusToNext(0);
                 return;
             }
-            OnDone();
+            inputRefused = false;
+            finishing = true;
+            try
+            {
+                OnDone();
+            }
+            finally
+            {
+                finishing = false;
+            }
+            // OnDone refused an input (it shows the error): the action stays, as the actions expect
+            if (inputRefused) return;
+            EndOrRepeat();
+        }
+
+        private void EndOrRepeat()
+        {
+            if (ended) return;
             if (AutoRepeat() && Frame != null)
             {
                 foreach (InputObject input in inputDefinitions) input.Fixed = false;
@@ -477,6 +538,7 @@ namespace RalveLin.Actions
             }
             else
             {
+                ended = true;
                 RemoveThisAction();
             }
         }

@@ -49,7 +49,9 @@ namespace RalveLin.Actions
 
         public void SetError(string errorText)
         {
+            bool changed = ErrorText != errorText;
             ErrorText = errorText;
+            constructAction?.InputErrorSet(this, changed);
         }
 
         internal ConstructAction Action => constructAction;
@@ -68,7 +70,7 @@ namespace RalveLin.Actions
         /// <summary>The entry of this input in the properties explorer.</summary>
         internal virtual IPropertyEntry GetPropertyEntry()
         {
-            return new StringProperty(null, resourceId) { OnGetValue = () => ValueText, ReadOnly = true };
+            return new StringProperty(null, resourceId) { LabelText = LabelText, OnGetValue = () => ValueText, ReadOnly = true };
         }
 
         /// <summary>The value as shown in the properties explorer.</summary>

@@ -71,18 +71,9 @@ namespace RalveLin.GeoObject
         private int SegmentCount => closed ? vertices.Length : vertices.Length - 1;
         private GeoPoint Vertex(int i) => vertices[i % vertices.Length];
         /// <summary>
-        /// A polyline is made of its segments: they are its sub curves, as lines (a closed one also its closing segment).
+        /// A polyline is made of its segments (<see cref="SubCurves"/>).
         /// </summary>
         public override bool IsComposed => true;
-        public override ICurve[] SubCurves
-        {
-            get
-            {
-                ICurve[] res = new ICurve[Math.Max(0, SegmentCount)];
-                for (int i = 0; i < res.Length; ++i) res[i] = Line.TwoPoints(Vertex(i), Vertex(i + 1));
-                return res;
-            }
-        }
 
         protected override double[] GetBasePoints()
         {
@@ -177,6 +168,31 @@ namespace RalveLin.GeoObject
             res.vertices = (GeoPoint[])vertices.Clone();
             res.closed = closed;
             res.CopyAttributes(this);
+            return res;
+        }
+        /// <summary>
+        /// The segments as lines: segment i runs from vertex i to vertex i + 1 (a closed polyline's last one back to vertex 0).
+        /// </summary>
+        public override ICurve[] SubCurves
+        {
+            get
+            {
+                ICurve[] res = new ICurve[SegmentCount];
+                for (int i = 0; i < res.Length; ++i) res[i] = Line.TwoPoints(Vertex(i), Vertex(i + 1));
+                return res;
+            }
+        }
+        /// <summary>
+        /// The segments as lines with the attributes of the polyline.
+        /// </summary>
+        public override GeoObjectList Decompose()
+        {
+            GeoObjectList res = new GeoObjectList();
+            foreach (ICurve segment in SubCurves)
+            {
+                ((IGeoObject)segment).CopyAttributes(this);
+                res.Add((IGeoObject)segment);
+            }
             return res;
         }
         public override void CopyGeometry(IGeoObject toCopyFrom)
