@@ -70,6 +70,10 @@ namespace RalveLin.GeoObject
         }
         private int SegmentCount => closed ? vertices.Length : vertices.Length - 1;
         private GeoPoint Vertex(int i) => vertices[i % vertices.Length];
+        /// <summary>
+        /// A polyline is made of its segments (<see cref="SubCurves"/>).
+        /// </summary>
+        public override bool IsComposed => true;
 
         protected override double[] GetBasePoints()
         {
