@@ -14,6 +14,10 @@ namespace RalveLin
         {
             private InterpolatedDualSurfaceCurve curve3D;
             private bool onSurface1;
+            /// <summary>
+            /// A small affine change of the (u,v) points, set when an end point is moved (Border.Connect closes gaps so).
+            /// </summary>
+            private ModOp2D? uvModification;
 
             public ProjectedCurve(InterpolatedDualSurfaceCurve curve3D, bool onSurface1)
             {
@@ -111,19 +115,28 @@ namespace RalveLin
 
             public override GeoPoint2D PointAt(double position)
             {
-                return curve3D.UvAt(position, onSurface1);
+                GeoPoint2D uv = curve3D.UvAt(position, onSurface1);
+                return uvModification.HasValue ? uvModification.Value * uv : uv;
             }
             public override GeoVector2D DirectionAt(double position)
             {
-                if (AnalyticDirection(position, out GeoPoint2D _, out GeoVector2D d)) return d;
+                if (AnalyticDirection(position, out GeoPoint2D _, out GeoVector2D d)) return uvModification.HasValue ? uvModification.Value * d : d;
                 const double h = 1e-6;
                 double p0 = Math.Max(0.0, position - h), p1 = Math.Min(1.0, position + h);
                 return (1.0 / (p1 - p0)) * (PointAt(p1) - PointAt(p0));
             }
-            public override ICurve2D Clone() => new ProjectedCurve(curve3D, onSurface1);
+            public override ICurve2D Clone() => new ProjectedCurve(curve3D, onSurface1) { uvModification = uvModification };
             public override void Copy(ICurve2D toCopyFrom)
             {
+                // a moved end point comes as this curve, transformed (GeneralCurve2D.ChangeEndpoint)
+                ModOp2D? modification = null;
+                if (toCopyFrom is TransformedCurve2D transformed && transformed.OriginalCurve is ProjectedCurve original)
+                {
+                    modification = original.uvModification.HasValue ? transformed.Transform * original.uvModification.Value : transformed.Transform;
+                    toCopyFrom = original;
+                }
                 ProjectedCurve o = (ProjectedCurve)toCopyFrom;
+                uvModification = modification ?? o.uvModification;
                 curve3D = o.curve3D;
                 onSurface1 = o.onSurface1;
             }

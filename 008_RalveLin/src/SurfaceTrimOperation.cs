@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
+using RalveLin.Curve2D;
 using RalveLin.GeoObject;
 using RalveLin.Shapes;
 
@@ -43,18 +44,24 @@ namespace RalveLin
                     return false;
                 }
 
+                // Section edges without a parameter curve on the target are skipped and do not
+                // count as splits. An edge continuing the previous one (the halves of a closed
+                // section) makes one section curve with it.
+                List<List<ICurve2D>> sections = new List<List<ICurve2D>>();
+                foreach (var candidate in candidates)
+                {
+                    var uv = candidate?.Edge?.Curve2D(targetClone);
+                    if (uv == null) continue;
+                    if (sections.Count > 0 && (sections[sections.Count - 1].Last().EndPoint | uv.StartPoint) <= precision) sections[sections.Count - 1].Add(uv.Clone());
+                    else sections.Add(new List<ICurve2D> { uv.Clone() });
+                }
                 // Every section curve is applied in turn to every region so far; a region the
                 // curve misses is kept whole.
                 List<SimpleShape> regions = new List<SimpleShape> { targetClone.Area };
                 int splits = 0;
-                foreach (var candidate in candidates)
+                foreach (var section in sections)
                 {
-                    Edge edge = candidate?.Edge;
-                    var uv = edge?.Curve2D(targetClone);
-                    // Section edges without a parameter curve on the target are skipped and do not
-                    // count as splits.
-                    if (uv == null) continue;
-                    Border border = new Border(uv.Clone());
+                    Border border = new Border(section.ToArray());
                     List<SimpleShape> nextRegions = new List<SimpleShape>();
                     foreach (var region in regions)
                     {

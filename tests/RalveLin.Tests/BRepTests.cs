@@ -422,4 +422,22 @@ public class BRepTests
         Assert.Equal(85.0, halfDisc.Xmin, 6);
         Assert.Equal(30.0, halfDisc.Ymax - halfDisc.Ymin, 6);
     }
+
+    // a cylinder of radius 15 wholly inside the surface (about its middle) cuts a closed circle: the disc and the surface
+    // with a hole, each found under a point
+    [Fact]
+    public void A_planar_surface_is_split_by_a_cylinder_inside_it_into_the_disc_and_the_surface_with_a_hole()
+    {
+        Face target = Face.MakeFace(new PlaneSurface(Plane.XYPlane), new BoundingRect(0, 0, 100, 60));
+        Ellipse circle = Ellipse.Construct();
+        circle.SetCirclePlaneCenterRadius(new Plane(new GeoPoint(50, 30, -10), GeoVector.ZAxis), new GeoPoint(50, 30, -10), 15);
+        Face cylinder = Assert.IsType<Shell>(Make3D.MakePrism((IGeoObject)circle, 20 * GeoVector.ZAxis, null, true)).Faces[0];
+        Assert.True(SurfaceTrimOperation.TrySplitFace(target, cylinder, out Face[] pieces, out string reason), reason);
+        Assert.Equal(2, pieces.Length);
+        Face disc = pieces[SurfaceTrimOperation.FindPiece(pieces, new GeoPoint(50, 30, 0))];
+        Assert.Equal(0, disc.Area.NumHoles);
+        Assert.Equal(35.0, disc.GetExtent(0.0).Xmin, 6);
+        Assert.Equal(65.0, disc.GetExtent(0.0).Xmax, 6);
+        Assert.Equal(1, pieces[SurfaceTrimOperation.FindPiece(pieces, new GeoPoint(10, 10, 0))].Area.NumHoles);
+    }
 }

@@ -1167,6 +1167,16 @@ namespace RalveLin.GeoObject
                         + " secondPaves=" + secondBoundaryPaves.Count);
                 return;
             }
+            // A closed section (a circle wholly inside both faces) is cut in halves, since a closed
+            // result cannot become an edge.
+            for (int n = intervals.Count - 1; n >= 0; --n)
+            {
+                Interval closed = intervals[n];
+                if ((curve3D.PointAt(closed.From) | curve3D.PointAt(closed.To)) > precision * 100.0)
+                    continue;
+                intervals[n] = new Interval(closed.From, 0.5 * (closed.From + closed.To));
+                intervals.Insert(n + 1, new Interval(0.5 * (closed.From + closed.To), closed.To));
+            }
 
             for (int n = 0; n < intervals.Count; ++n)
             {
