@@ -333,6 +333,24 @@ public class FrameworkTests
         Assert.Equal(300000.0, offset.Volume(1e-6), 3);
     }
 
+    // a 30 mm cube seen from above, its top face clicked and the thickness typed: the shell is built off the UI thread,
+    // replaces the cube, and only then the action ends (it was ended, and the build cancelled, as soon as OnDone awaited)
+    [Fact]
+    public void Shell_with_a_typed_thickness_hollows_the_cube_whose_face_is_clicked()
+    {
+        FrameWithControlCenter withExplorer = new(Project.CreateSimpleProject()) { Dialogs = new FileDialogs() };
+        (FrameImpl frame, ModelView view) = Frame(withExplorer);
+        using (frame.Project.Undo.UndoFrame) view.Model.Add(Make3D.MakeBox(GeoPoint.Origin, 30 * GeoVector.XAxis, 30 * GeoVector.YAxis, 30 * GeoVector.ZAxis));
+
+        Assert.True(frame.OnCommand("MenuId.Constr.Solid.Shell"));
+        Click(view, 15, 15);
+        withExplorer.Explorer.Pages["Action"].Entries[1].EndEdit(false, true, "2");
+
+        Assert.True(System.Threading.SpinWait.SpinUntil(() => frame.ActiveAction?.GetID() != "Constr.Solid.Shell", 30000));
+        Solid shell = Assert.IsType<Solid>(Assert.Single(view.Model.AllObjects));
+        Assert.Equal(30 * 30 * 30 - 26 * 26 * 28, shell.Volume(1e-6), 3);
+    }
+
     // a circle and a closed rectangle above an open planar surface (an extruded line), projected from above onto it
     [Fact]
     public void A_circle_and_a_closed_rectangle_project_onto_the_open_surface_clicked()

@@ -260,7 +260,7 @@ namespace RalveLin.Actions
 
         /// <summary>All required inputs are given: the default adds the active object to the model of the active view, as one undo step,
         /// and ends the action (or starts it again, see <see cref="AutoRepeat"/>). An action that calls it itself (a click or Enter that
-        /// finishes) ends there; after the last input the action ends once its OnDone returns.</summary>
+        /// finishes) ends there; after the last input the action ends once its OnDone returns (unless it refused an input or runs on asynchronously).</summary>
         public virtual void OnDone()
         {
             IGeoObject toAdd = activeObject;
@@ -522,8 +522,9 @@ namespace RalveLin.Actions
             {
                 finishing = false;
             }
-            // OnDone refused an input (it shows the error): the action stays, as the actions expect
-            if (inputRefused) return;
+            // OnDone refused an input (it shows the error), or it goes on asynchronously (the shell keeps the action while its
+            // build runs and ends it by base.OnDone): the action stays, as the actions expect
+            if (inputRefused || GetType().GetMethod(nameof(OnDone), Type.EmptyTypes).IsDefined(typeof(System.Runtime.CompilerServices.AsyncStateMachineAttribute), false)) return;
             EndOrRepeat();
         }
 
