@@ -306,6 +306,13 @@ namespace RalveLin
             (action as ConstructAction)?.FinishIfAllInputsGiven();
         }
 
+        /// <summary>Ends the running actions down to the selection action, which stays (the main window listens to its selection).</summary>
+        private void ReturnToSelection()
+        {
+            while (actionStack.Count > 0 && !(ActiveAction is SelectObjectsAction)) RemoveAction(ActiveAction);
+            if (actionStack.Count == 0) SetAction(new SelectObjectsAction(this));
+        }
+
         public virtual void RemoveActiveAction()
         {
             if (ActiveAction != null && !(ActiveAction is SelectObjectsAction && actionStack.Count == 1)) RemoveAction(ActiveAction);
@@ -526,7 +533,7 @@ namespace RalveLin
                     return true;
                 case "MenuId.Edit.SelectAll":
                     if (view?.Model == null) return false;
-                    SetAction(new SelectObjectsAction(this));
+                    ReturnToSelection();
                     SelectedObjects = new GeoObjectList(view.Model.Where(go => go.IsVisible && (go.Layer == null || view.IsLayerVisible(go.Layer))));
                     return true;
                 case "MenuId.Object.Delete":
@@ -575,7 +582,7 @@ namespace RalveLin
                         GeoObjectList pasted = new GeoObjectList(clipboard.Select(go => go.Clone()));
                         foreach (IGeoObject go in pasted) go.UpdateAttributes(project);
                         using (project.Undo.UndoFrame) model.Add(pasted);
-                        SetAction(new SelectObjectsAction(this));
+                        ReturnToSelection();
                         SelectedObjects = pasted;
                         return true;
                     }
@@ -640,7 +647,7 @@ namespace RalveLin
                         foreach (IGeoObject go in sources) SectionPlaneIntersection.Collect(go, new PlaneSurface(plane), sections);
                         foreach (IGeoObject go in sections) project.SetDefaults(go);
                         if (sections.Count > 0) using (project.Undo.UndoFrame) model.Add(sections);
-                        SetAction(new SelectObjectsAction(this));
+                        ReturnToSelection();
                         SelectedObjects = sections;
                         return true;
                     }

@@ -69,6 +69,20 @@ Public Class DrawingKeyTests
     End Sub
 
     <Fact>
+    Public Sub Ctrl_A_selects_all_and_the_ribbon_offers_the_edit_commands_for_it()
+        Dim window = UiThread.StartOnNewDrawing()
+        Try
+            AddLine(0)
+            Assert.True(UiThread.Run(Function() CBool(GetType(fmMain).GetMethod("HandleRegisteredShortcut", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(window, {Keys.Control Or Keys.A, False}))))
+            Assert.Single(UiThread.Run(Function() MdGlobal.myFrame.SelectedObjects.ToArray()))
+            ' The window listens to the selection action it hooked at the start: Move and Delete light up.
+            Assert.True(UiThread.Run(Function() window.GP2_btnEdit1.Enabled AndAlso window.GP2_btnEdit4.Enabled))
+        Finally
+            UiThread.CloseAll()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub A_key_assigned_in_the_shortcut_window_runs_its_command_once_while_it_is_held()
         Dim window = UiThread.StartOnNewDrawing()
         Try
