@@ -113,8 +113,8 @@ namespace RalveLin
         /// <summary>Size in pixels of the square around the mouse that picking and snapping look at (half width).</summary>
         protected int PickRadius => Canvas?.Frame?.GetIntSetting("Select.PickRadius", 5) ?? 5;
 
-        /// <summary>The visible objects under the mouse (a square of <see cref="PickRadius"/> pixels around it); faces the
-        /// nearest to the viewer first; with a single-object mode only the one nearest to the viewer.</summary>
+        /// <summary>The visible objects under the mouse (a square of <see cref="PickRadius"/> pixels around it); whole objects and
+        /// faces the nearest to the viewer first; with a single-object mode only the one nearest to the viewer.</summary>
         public virtual GeoObjectList PickObjects(System.Drawing.Point MousePoint, PickMode pickMode)
         {
             GeoObjectList res = new GeoObjectList();
@@ -128,7 +128,7 @@ namespace RalveLin
                 if (go.HitTest(area, false)) res.Add(go);
             }
             bool single = pickMode == PickMode.single || pickMode == PickMode.singleFace || pickMode == PickMode.singleEdge;
-            if ((single || faces) && res.Count > 1)
+            if ((single || faces || pickMode == PickMode.normal) && res.Count > 1)
             {
                 // nearest to the viewer first, along the viewing ray through the mouse
                 Axis beam = Projection.PointBeam(MousePoint);

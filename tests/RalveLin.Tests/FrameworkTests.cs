@@ -569,4 +569,22 @@ public class FrameworkTests
         Solid pipe = Assert.Single(view.Model.AllObjects.OfType<Solid>());
         Assert.Equal(Math.PI * 10 * 10 * 250, pipe.Volume(1e-3), 3);
     }
+
+    // a circle above a box 100 x 60 x 40 seen from above: the click on the circle selects it, not the box under it
+    [Fact]
+    public void A_click_selects_the_curve_above_a_solid_not_the_solid_under_it()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        Ellipse circle = Ellipse.Construct();
+        circle.SetCirclePlaneCenterRadius(new Plane(new GeoPoint(0, 0, 60), GeoVector.ZAxis), new GeoPoint(30, 30, 60), 12);
+        using (frame.Project.Undo.UndoFrame)
+        {
+            view.Model.Add(Make3D.MakeBox(GeoPoint.Origin, 100 * GeoVector.XAxis, 60 * GeoVector.YAxis, 40 * GeoVector.ZAxis));
+            view.Model.Add(circle);
+        }
+
+        Click(view, 42, 30);
+
+        Assert.Same(circle, Assert.Single(frame.SelectedObjects));
+    }
 }
