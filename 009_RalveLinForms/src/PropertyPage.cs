@@ -8,13 +8,15 @@ namespace RalveLin.Forms
 	/// <summary>
 	/// A tab of the <see cref="PropertiesExplorer"/>: the entries as a tree ("label: value"), sub
 	/// entries below their parent. The value of the selected entry is edited in the box below the tree
-	/// (Enter accepts, Escape drops), its label by a label edit in the tree.
+	/// (Enter accepts, Escape drops), or picked from the list below the tree for an entry with a list of choices; its
+	/// label by a label edit in the tree.
 	/// </summary>
 	public class PropertyPage : TabPage, IPropertyPage
 	{
 		private readonly PropertiesExplorer explorer;
 		private readonly TreeView tree = new TreeView();
 		private readonly TextBox valueBox = new TextBox();
+		private readonly ComboBox choiceBox = new ComboBox { DropDownStyle = ComboBoxStyle.DropDownList, Dock = DockStyle.Bottom, Visible = false };
 		private readonly Dictionary<IPropertyEntry, TreeNode> nodes = new Dictionary<IPropertyEntry, TreeNode>();
 		private IPropertyEntry selected;
 
@@ -32,8 +34,10 @@ namespace RalveLin.Forms
 			tree.NodeMouseClick += OnNodeMouseClick;
 			valueBox.Dock = DockStyle.Bottom;
 			valueBox.KeyDown += OnValueKeyDown;
+			choiceBox.SelectionChangeCommitted += (s, e) => Accept(choiceBox.SelectedItem as string, true);
 			Controls.Add(tree);
 			Controls.Add(valueBox);
+			Controls.Add(choiceBox);
 		}
 
 		public string TitleId { get; }
@@ -95,6 +99,8 @@ namespace RalveLin.Forms
 			tree.Nodes.Clear();
 			selected = null;
 			valueBox.Text = string.Empty;
+			choiceBox.Visible = false;
+			valueBox.Visible = true;
 		}
 
 		/// <summary>Shows the entry's current label, value and sub entries. Sub entries that are still the same are kept
@@ -122,6 +128,7 @@ namespace RalveLin.Forms
 				if (expanded) node.Expand();
 			}
 			if (ReferenceEquals(entry, selected) && !valueBox.Focused) valueBox.Text = entry.Value ?? string.Empty;
+			if (ReferenceEquals(entry, selected) && choiceBox.Visible) choiceBox.SelectedItem = entry.Value;
 		}
 
 		/// <summary>Shows the current values of all entries of the page.</summary>
@@ -183,7 +190,28 @@ namespace RalveLin.Forms
 			selected = entry;
 			valueBox.Text = entry?.Value ?? string.Empty;
 			valueBox.ReadOnly = entry == null || entry.ReadOnly;
+			// a drop-down entry offers its choices in the list instead of the text box
+			string[] choices = entry == null || entry.ReadOnly || (entry.Flags & PropertyEntryType.DropDown) == 0 ? null
+				: (entry as MultipleChoiceProperty)?.Choices ?? (entry as BooleanProperty)?.Choices;
+			choiceBox.Items.Clear();
+			if (choices != null) choiceBox.Items.AddRange(choices);
+			choiceBox.SelectedItem = entry?.Value;
+			choiceBox.Visible = choices != null;
+			valueBox.Visible = choices == null;
 			entry?.Selected(previous);
+		}
+
+		/// <summary>Takes <paramref name="text"/> as the new value of the selected entry (a choice picked from the list
+		/// counts as given, also when it is the value shown).</summary>
+		private void Accept(string text, bool picked = false)
+		{
+			if (selected == null || selected.ReadOnly || text == null) return;
+			selected.StartEdit(true);
+			selected.EndEdit(false, picked || text != selected.Value, text);
+			Refresh(selected);
+			valueBox.Text = selected?.Value ?? string.Empty;
+			// the value may have changed an object of the drawing
+			foreach (IView view in Frame?.AllViews ?? new IView[0]) view.InvalidateAll();
 		}
 
 		private void OnValueKeyDown(object sender, KeyEventArgs e)
@@ -191,12 +219,7 @@ namespace RalveLin.Forms
 			if (selected == null || selected.ReadOnly) return;
 			if (e.KeyCode == Keys.Enter)
 			{
-				selected.StartEdit(true);
-				selected.EndEdit(false, valueBox.Text != selected.Value, valueBox.Text);
-				Refresh(selected);
-				valueBox.Text = selected?.Value ?? string.Empty;
-				// the value may have changed an object of the drawing
-				foreach (IView view in Frame?.AllViews ?? new IView[0]) view.InvalidateAll();
+				Accept(valueBox.Text);
 				e.Handled = e.SuppressKeyPress = true;
 			}
 			else if (e.KeyCode == Keys.Escape)

@@ -220,6 +220,7 @@ namespace RalveLin.Forms.Tests
                 view.OnMouseUp(click);
                 return Nodes("Action").Select(n => n.Text).ToArray();
             });
+            Assert.StartsWith("ソリッド: ", rows[0]);
             Assert.Contains(rows, row => row.Contains("容積 = 8000"));
             Assert.Contains(rows, row => row.Contains("重心点 = 30, 30, 10"));
         }
@@ -240,6 +241,54 @@ namespace RalveLin.Forms.Tests
             Assert.Equal("Construct.NamedBlock", action);
             Assert.Equal(StringTable.GetString("Block.Error.NameRequired"), texts[1]);
             Assert.Equal(Color.Red, colour);
+        }
+
+        [Fact]
+        public void InsertOffersItsSourcesAndBlocksInTheListAndThePickedBlockIsPlacedByAClick()
+        {
+            var (sources, blocks, inserted) = ui.Invoke(() =>
+            {
+                Block block = Block.Construct();
+                block.Name = "B1";
+                block.Add(Line.TwoPoints(GeoPoint.Origin, new GeoPoint(10, 0, 0)));
+                frame.Project.AddBlockDefinition(block);
+                frame.SnapMode = 0;
+                Assert.True(frame.OnCommand("MenuId.Insert"));
+                // as a user: select the entry on the action page, open the list below the tree and pick a choice
+                string[] Pick(string resourceId, int choice)
+                {
+                    var page = (PropertyPage)explorer.GetPropertyPage("Action");
+                    TreeView tree = page.Controls.OfType<TreeView>().Single();
+                    tree.SelectedNode = tree.Nodes.Cast<TreeNode>().Single(n => ((IPropertyEntry)n.Tag).ResourceId == resourceId);
+                    ComboBox list = page.Controls.OfType<ComboBox>().Single();
+                    string[] offered = list.Items.Cast<string>().ToArray();
+                    list.SelectedIndex = choice;
+                    typeof(ComboBox).GetMethod("OnSelectionChangeCommitted", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).Invoke(list, new object[] { EventArgs.Empty });
+                    return offered;
+                }
+                // a file chosen as the source is kept for the next Insert, which asks for the file at once (cancelled
+                // here); back to the drawing's blocks, the block list, locked while a file is the source, is offered
+                string[] offeredSources = Pick("Insert.Source", 1);
+                frame.ActiveAction.OnEscape(frame);
+                var timer = new System.Windows.Forms.Timer { Interval = 100 };
+                timer.Tick += (_, _) => Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.Modal)?.Close();
+                timer.Start();
+                try { Assert.True(frame.OnCommand("MenuId.Insert")); }
+                finally { timer.Dispose(); }
+                Pick("Insert.Source", 0);
+                string[] offeredBlocks = Pick("Insert.Block", 0);
+                IView view = canvas.GetView();
+                PointF at = view.Projection.ProjectF(new GeoPoint(60, -40, 0));
+                var click = new RalveLin.Substitutes.MouseEventArgs(RalveLin.Substitutes.MouseButtons.Left, 1, (int)at.X, (int)at.Y, 0);
+                view.OnMouseMove(click);
+                view.OnMouseUp(click);
+                return (offeredSources, offeredBlocks, frame.Project.GetActiveModel().OfType<BlockRef>().SingleOrDefault());
+            });
+            Assert.Equal(StringTable.GetString("Insert.Source.Values").Split('|').Skip(1), sources);
+            Assert.Equal(new[] { "B1" }, blocks);
+            Assert.NotNull(inserted);
+            Assert.Equal("B1", inserted.ReferencedBlock.Name);
+            Assert.InRange(inserted.GetExtent(0.0).Xmin, 59, 61);
         }
 
         [Fact]

@@ -49,10 +49,16 @@ namespace RalveLin.Actions
 
             internal override string ValueText => Value >= 0 && Value < choices.Length ? choices[Value] : string.Empty;
 
+            /// <summary>A chosen value fixes the input like a click.</summary>
             internal override UserInterface.IPropertyEntry GetPropertyEntry()
             {
                 UserInterface.MultipleChoiceProperty res = new UserInterface.MultipleChoiceProperty(resourceId, choices, ValueText) { LabelText = LabelText, ReadOnly = ReadOnly };
-                res.ValueChangedEvent += (sender, newValue) => ForceValue(res.ChoiceIndex(newValue as string));
+                res.ValueChangedEvent += (sender, newValue) =>
+                {
+                    ForceValue(res.ChoiceIndex(newValue as string));
+                    Fixed = true;
+                    constructAction?.KeyboardInputDone(this);
+                };
                 return res;
             }
 

@@ -160,6 +160,8 @@ namespace RalveLin.Actions
 
         private UserInterface.IPropertyPage inputPage;
         private readonly Dictionary<InputObject, IPropertyEntry> inputEntries = new Dictionary<InputObject, IPropertyEntry>();
+        /// <summary>Whether each shown input was read-only when its entry was made.</summary>
+        private readonly Dictionary<InputObject, bool> shownReadOnly = new Dictionary<InputObject, bool>();
 
         /// <summary>Puts an entry for every input on the action page of the properties explorer (if the frame has one).</summary>
         private void ShowInputs()
@@ -174,6 +176,7 @@ namespace RalveLin.Actions
                 IPropertyEntry entry = input.GetPropertyEntry();
                 if (entry == null) continue;
                 inputEntries[input] = entry;
+                shownReadOnly[input] = input.ReadOnly;
                 inputPage.Add(entry, input is InputContainer container && container.IsOpen);
                 // the error of an input stands right below it
                 if (input.ErrorText != null) inputPage.Add(new InputErrorEntry(input.ErrorText), false);
@@ -211,12 +214,15 @@ namespace RalveLin.Actions
             inputPage?.Clear();
             inputPage = null;
             inputEntries.Clear();
+            shownReadOnly.Clear();
         }
 
         /// <summary>Shows the values of the inputs again (after the mouse or a typed value changed one of them: the
         /// others, such as the result rows of a measure, may follow it).</summary>
         private void RefreshInputs()
         {
+            // an input that another one's value made editable or read-only is shown anew
+            if (inputEntries.Keys.Any(input => input.ReadOnly != shownReadOnly[input])) ShowInputs();
             foreach (IPropertyEntry entry in inputEntries.Values.ToList()) entry.Refresh();
         }
 
