@@ -372,6 +372,31 @@ public class FrameworkTests
         Assert.Contains(split.Faces, f => Precision.IsEqual(f.GetExtent(0.0).GetCenter(), new GeoPoint(30, 30, 0)));
     }
 
+    // a circle under a planar surface 100 x 60 extruded into a cylinder surface with the ribbon's surface extrude (one
+    // face, not two halves that the trim, taking one cutter face, refused), then the surface trimmed by it: the disc clicked goes
+    [Fact]
+    public void A_planar_surface_trimmed_by_a_cylinder_extruded_from_a_circle_loses_the_disc_clicked()
+    {
+        FrameWithControlCenter withExplorer = new(Project.CreateSimpleProject()) { Dialogs = new FileDialogs() };
+        (FrameImpl frame, ModelView view) = Frame(withExplorer);
+        Face surface = Face.MakeFace(new PlaneSurface(Plane.XYPlane), new BoundingRect(0, 0, 100, 60));
+        Ellipse circle = Ellipse.Construct();
+        circle.SetCirclePlaneCenterRadius(new Plane(new GeoPoint(50, 30, -10), GeoVector.ZAxis), new GeoPoint(50, 30, -10), 15);
+        using (frame.Project.Undo.UndoFrame) { view.Model.Add(surface); view.Model.Add(circle); }
+        frame.SelectedObjects = new GeoObjectList(circle);
+        Assert.True(frame.OnCommand("MenuId.Constr.Face.ObjectExtrude"));
+        withExplorer.Explorer.Pages["Action"].Entries[1].EndEdit(false, true, "20");
+
+        frame.SelectedObjects = new GeoObjectList(surface, Assert.Single(view.Model.AllObjects.OfType<Shell>()));
+        Assert.True(frame.OnCommand("MenuId.Constr.Face.SurfaceTrim"));
+        Click(view, 50, 30);
+
+        Face trimmed = Assert.Single(view.Model.AllObjects.OfType<Face>());
+        Assert.Equal(1, trimmed.Area.NumHoles);
+        Assert.Equal(35.0, trimmed.Area.Hole(0).Extent.Left, 6);
+        Assert.Equal(65.0, trimmed.Area.Hole(0).Extent.Right, 6);
+    }
+
     [Fact]
     public void Export_block_writes_copies_of_the_selection_to_the_file_chosen_in_its_dialog()
     {

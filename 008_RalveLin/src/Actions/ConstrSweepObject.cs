@@ -167,10 +167,10 @@ namespace RalveLin.Actions
                         if (face != null) result = Make3D.MakePrism(face, height * Direction(source), Frame.Project);
                         break;
                     case SweepKind.ExtrudeSurface:
+                        // swept as the automation extrudes a curve to a surface: one face a curve, so a circle is one
+                        // whole cylinder (a ruled shell splits a closed curve into two half faces)
                         Path path = source as Path ?? Path.FromSegments(new[] { ((ICurve)source).Clone() }, false);
-                        Path moved = (Path)path?.Clone();
-                        moved?.Modify(ModOp.Translate(height * Direction(source)));
-                        if (path != null) result = Make3D.MakeRuledShell(path, moved, Frame.Project);
+                        if (path != null) result = Make3D.MakePrism(path, height * Direction(source), Frame.Project, true);
                         break;
                     case SweepKind.RevolveSurface:
                         if (axisEndGiven) result = RevolvedSurface((ICurve)source);
