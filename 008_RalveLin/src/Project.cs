@@ -84,6 +84,8 @@ namespace RalveLin
             res.HatchStyleList.Add(solid);
             res.HatchStyleList.Current = solid;
             res.DimensionStyleList = new DimensionStyleList();
+            // Dimensions take the current style (its clone on a layout's paper): a new drawing starts with one.
+            res.DimensionStyleList.Current = new DimensionStyle { Name = "標準" };
             res.StyleList = new StyleList();
             res.FilterList = new FilterList();
             Model model = new Model();
