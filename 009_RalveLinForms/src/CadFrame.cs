@@ -91,14 +91,15 @@ namespace RalveLin.Forms
 
 		public override IControlCenter ControlCenter => propertiesExplorer;
 
-		/// <summary>Setting a project makes a model view of each of its projected models and shows the first one in the canvas.</summary>
+		/// <summary>Setting a project makes a model view of each of its projected models and a layout view of each layout, and shows the first one in the canvas.</summary>
 		public override Project Project
 		{
 			get { return base.Project; }
 			set
 			{
 				if (ReferenceEquals(base.Project, value)) return;
-				foreach (IView view in projectViews)
+				// the layout views that layout creation attached go with the old project too
+				foreach (IView view in projectViews.Union(AllViews.OfType<LayoutView>()).ToList())
 				{
 					if (view.Canvas != null) view.Disconnect(view.Canvas);
 					RemoveView(view);
@@ -117,6 +118,13 @@ namespace RalveLin.Forms
 						if (!projectedModel.LayerVisibilityInitialized) foreach (Layer layer in value.LayerList ?? Enumerable.Empty<Layer>()) projectedModel.AddVisibleLayer(layer);
 						projectViews.Add(view);
 						AddView(view);
+					}
+					// then a layout view of each of its layouts, which the print page lists and layout.activate shows
+					for (int i = 0; i < value.LayoutCount; i++)
+					{
+						LayoutView layoutView = new LayoutView(value.GetLayout(i), value);
+						projectViews.Add(layoutView);
+						AddView(layoutView);
 					}
 					if (projectViews.Count > 0)
 					{

@@ -210,8 +210,9 @@ public sealed partial class CadApiService : ICadAutomationApi, ICadModelApi, ICa
         // Undo detaches the view and redo reattaches it. The active view is switched to a model
         // view before removing the layout view, so the frame is never left on a removed view.
         toggle = () => { project.Undo.AddUndoStep(new ReversibleChange(toggle!)); if (attached) { if (ReferenceEquals(frame.ActiveView, layoutView)) frame.ActiveView = frame.AllViews.OfType<ModelView>().First(); frame.RemoveView(layoutView); } else frame.AddView(layoutView); attached = !attached; project.IsModified = true; return true; };
-        // Attaching the view and adding the paper objects happen as one atomic step.
-        Atomic(() => { toggle!(); layout.PaperModel.Add(new GeoObjectList(paperObjects)); });
+        // Attaching the view, adding the layout to the project and adding the paper objects happen
+        // as one atomic step.
+        Atomic(() => { toggle!(); project.AddLayout(layout); layout.PaperModel.Add(new GeoObjectList(paperObjects)); });
         revision++; return [];
     }
 }

@@ -196,5 +196,49 @@ namespace CyneVia.Automation.Tests
             Assert.Equal(new[] { "STD", "Pro" }, dxf.LicenseRestriction.RequiredPlans);
             Assert.Equal(2, (await Client.GetDocumentAsync()).ObjectCount);
         }
+
+        private static OperationRequest Operation(DocumentInfo document, string operation, object parameters) =>
+            new(document.Id, document.Revision, NewId(), operation, JsonSerializer.SerializeToElement(parameters, LocalProtocol.Json));
+
+        /// <summary>A top view of the boxes and a paper dimension of their 15 mm width, on an A4 landscape sheet.</summary>
+        private static LayoutCreateParameters Sheet(string name) => new(name, 297, 210,
+            new[] { new LayoutViewParameters(new Point3(0, 0, -1), new Point3(0, 1, 0), new Point3(0, 0, 0), new Point3(50, 50, 0), 2, new LayoutRectangle(20, 120, 20, 120), new[] { "0" }) },
+            Array.Empty<GeometryDefinition>(),
+            new[] { new LayoutDimensionParameters(new DimensionParameters("linear", new[] { new Point3(50, 50, 0), new Point3(80, 50, 0) }, new Point3(65, 40, 0), new Point3(0, 0, 1), new Point3(1, 0, 0)), 0.5) });
+
+        private async Task<string[]> LayoutNames()
+        {
+            DocumentInfo document = await Client.GetDocumentAsync();
+            JsonElement layouts = (await Client.QueryAsync(new QueryRequest(document.Id, document.Revision, "layouts", Array.Empty<string>()))).Data;
+            return layouts.EnumerateArray().Select(l => l.GetProperty("name").GetString()).ToArray();
+        }
+
+        [Fact]
+        public async Task ALayoutMadeInANewDrawingIsListedAnnotatedAndItsNameTaken()
+        {
+            await Client.ExecuteOperationAsync(Operation(await Client.GetDocumentAsync(), "layout.create", Sheet("A")));
+
+            Assert.Equal(new[] { "A" }, await LayoutNames());
+            EditResult annotated = await Client.ExecuteOperationAsync(Operation(await Client.GetDocumentAsync(), "layout.annotations",
+                new LayoutAnnotationsParameters("A", Array.Empty<int>(), new[] { new LayoutLeaderParameters("R5", new Point3(60, 60, 0), new Point3(90, 90, 0)) })));
+            Assert.True(annotated.Changed);
+            CadApiException duplicate = await Refused(async () => await Client.ExecuteOperationAsync(Operation(await Client.GetDocumentAsync(), "layout.create", Sheet("A"))));
+            Assert.Equal("Provide a unique printable layout name.", duplicate.Message);
+        }
+
+        [Fact]
+        public async Task UndoOfALayoutCreationTakesItOffTheListAndRedoBringsItBack()
+        {
+            await Client.ExecuteOperationAsync(Operation(await Client.GetDocumentAsync(), "layout.create", Sheet("A")));
+            DocumentInfo document = await Client.GetDocumentAsync();
+
+            await Client.UndoAsync(new HistoryRequest(document.Id, document.Revision, NewId()));
+            Assert.Empty(await LayoutNames());
+            Assert.Empty(cad.Frame.AllViews.OfType<RalveLin.LayoutView>());
+            document = await Client.GetDocumentAsync();
+            await Client.RedoAsync(new HistoryRequest(document.Id, document.Revision, NewId()));
+            Assert.Equal(new[] { "A" }, await LayoutNames());
+            Assert.Equal("A", Assert.Single(cad.Frame.AllViews.OfType<RalveLin.LayoutView>()).Layout.Name);
+        }
     }
 }

@@ -311,5 +311,26 @@ namespace RalveLin.Forms.Tests
             }
             finally { System.IO.File.Delete(file); }
         }
+
+        [Fact]
+        public void AnOpenedDrawingsLayoutsGetTheirLayoutViewsInPlaceOfTheOldOnes()
+        {
+            string file = System.IO.Path.Combine(System.IO.Path.GetTempPath(), System.IO.Path.GetRandomFileName() + ".jdc.json");
+            try
+            {
+                var (shown, layout) = ui.Invoke(() =>
+                {
+                    // a layout made as layout.create makes it: in the project, its view attached to the frame
+                    Layout made = new Layout(frame.Project) { Name = "A4" };
+                    frame.Project.AddLayout(made);
+                    frame.AddView(new LayoutView(made, frame.Project));
+                    Assert.True(frame.Project.WriteToFile(file));
+                    Assert.True(frame.OpenProjectFile(file, false, false));
+                    return (frame.AllViews.OfType<LayoutView>().ToArray(), frame.Project.GetLayout(0));
+                });
+                Assert.Same(layout, Assert.Single(shown).Layout);
+            }
+            finally { System.IO.File.Delete(file); }
+        }
     }
 }
