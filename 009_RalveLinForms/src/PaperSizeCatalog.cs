@@ -34,14 +34,16 @@ namespace RalveLin.Forms
 			new Entry("B4 (JIS)", 257, 364), new Entry("B5 (JIS)", 182, 257), new Entry("Letter", 215.9, 279.4), new Entry("Legal", 215.9, 355.6),
 		};
 
-		/// <summary>Printer sizes first, then the standard sizes it lacks, then the preferred size (portrait widths, within 0.5 mm counted as one size).</summary>
+		/// <summary>Printer sizes first, then the standard sizes it lacks (portrait widths, within 0.5 mm counted as one size), then
+		/// the preferred size as it is oriented, which the print page selects: a listed size turned (A4 横 for 297 x 210) or a user-defined one.</summary>
 		public static IReadOnlyList<Entry> Build(PrinterSettings printerSettings, double preferredWidthMillimeters, double preferredHeightMillimeters)
 		{
 			List<Entry> result = new List<Entry>();
 			foreach (Entry entry in PrinterSizes(printerSettings).Concat(standardSizes)) AddDistinct(result, entry);
-			if (preferredWidthMillimeters > 0 && preferredHeightMillimeters > 0 && !result.Any(e => Same(e, preferredWidthMillimeters, preferredHeightMillimeters)))
+			if (preferredWidthMillimeters > 0 && preferredHeightMillimeters > 0 && !result.Any(e => Same(e, preferredWidthMillimeters, preferredHeightMillimeters) && (e.WidthMillimeters > e.HeightMillimeters) == (preferredWidthMillimeters > preferredHeightMillimeters)))
 			{
-				string label = DialogText.Get("ユーザー定義") + string.Format(CultureInfo.InvariantCulture, " ({0:0.#} x {1:0.#} mm)", preferredWidthMillimeters, preferredHeightMillimeters);
+				Entry turned = result.FirstOrDefault(e => Same(e, preferredWidthMillimeters, preferredHeightMillimeters));
+				string label = turned != null ? turned.Label + " " + DialogText.Get(preferredWidthMillimeters > preferredHeightMillimeters ? "横" : "縦") : DialogText.Get("ユーザー定義") + string.Format(CultureInfo.InvariantCulture, " ({0:0.#} x {1:0.#} mm)", preferredWidthMillimeters, preferredHeightMillimeters);
 				result.Add(new Entry(label, preferredWidthMillimeters, preferredHeightMillimeters));
 			}
 			return result;

@@ -66,4 +66,30 @@ Public Class PrintTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub The_print_page_lists_a_layout_and_offers_its_297_by_210_paper_as_A4_landscape()
+        Dim window = UiThread.StartOnNewDrawing()
+        Try
+            Dim shown = UiThread.Run(
+                Function()
+                    ' a layout as layout.create makes it: in the project, its view attached to the frame and shown
+                    Dim project = MdGlobal.myFrame.Project
+                    Dim layout As New Layout(project) With {.Name = "Sheet", .PaperWidth = 297, .PaperHeight = 210}
+                    project.AddLayout(layout)
+                    Dim layoutView As New LayoutView(layout, project)
+                    MdGlobal.myFrame.AddView(layoutView)
+                    MdGlobal.myFrame.ActiveView = layoutView
+                    GetType(fmMain).GetMethod("ShowFilePrintPage", Flags).Invoke(window, Nothing)
+                    Dim view = DirectCast(GetType(fmMain).GetField("filePrintView", Flags).GetValue(window), FilePrintView)
+                    Return (view.OutputViewComboBox.Text, view.SelectedPaperSize)
+                End Function)
+            Assert.Equal("Sheet", shown.Item1)
+            Dim paper = shown.Item2
+            Assert.Equal("A4 " & RalveLin.UserInterface.DialogText.Get("横"), paper.Label)
+            Assert.Equal({297.0, 210.0}, {paper.WidthMillimeters, paper.HeightMillimeters})
+        Finally
+            UiThread.CloseAll()
+        End Try
+    End Sub
+
 End Class
