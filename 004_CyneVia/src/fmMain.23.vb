@@ -378,7 +378,8 @@ Partial Public Class fmMain
                     Try
                         AddHandler Document.PrintPage,
                             Sub(Sender2, DrawPageEvtArgs)
-                                DrawPageEvtArgs.Graphics.DrawImageUnscaled(imagePrintBitmap, 0, 0)
+                                ' The page bitmap covers the paper, in hundredths of an inch from its corner.
+                                DrawPageEvtArgs.Graphics.DrawImage(imagePrintBitmap, New RectangleF(-DrawPageEvtArgs.PageSettings.HardMarginX, -DrawPageEvtArgs.PageSettings.HardMarginY, CSng(paper.WidthMillimeters / 0.254), CSng(paper.HeightMillimeters / 0.254)))
                             End Sub
                         ShowStatusProgress(True, 70, DialogText.Get("プリンターへ送信中"))
                         ' Print runs the PrintPage handler before returning, so the bitmap is
