@@ -810,7 +810,7 @@ namespace RalveLin
             {
                 objects = svg ? SvgCadExchange.Read(fileName, project) : Project.ReadFromFile(fileName)?.GetActiveModel()?.AllObjects;
             }
-            catch (Exception ex) when (ex is System.IO.IOException || ex is UnauthorizedAccessException || ex is System.IO.InvalidDataException || ex is FormatException || ex is NotSupportedException || ex is ApplicationException)
+            catch (Exception ex) when (ex is System.IO.IOException || ex is UnauthorizedAccessException || ex is System.IO.InvalidDataException || ex is FormatException || ex is NotSupportedException || ex is ApplicationException || ex is System.Xml.XmlException)
             {
                 UIService.ShowMessageBox(ex.Message, title, Substitutes.MessageBoxButtons.OK);
                 return true;

@@ -151,7 +151,7 @@ namespace RalveLin.Forms
 				// SXF goes through the converter program, with a cancellable progress window
 				read = extension == ".sfc" || extension == ".p21" ? SxfImportDialog.Read(OwnerWindow, fileName) : Project.ReadFromFile(fileName);
 			}
-			catch (Exception ex) when (ex is IOException or UnauthorizedAccessException or InvalidDataException or FormatException or NotSupportedException or ApplicationException)
+			catch (Exception ex) when (ex is IOException or UnauthorizedAccessException or InvalidDataException or FormatException or NotSupportedException or ApplicationException or System.Xml.XmlException)
 			{
 				if (showErrors) MessageBox.Show(OwnerWindow, ex.Message, Path.GetFileName(fileName), MessageBoxButtons.OK, MessageBoxIcon.Error);
 				return false;

@@ -311,5 +311,19 @@ namespace RalveLin.Forms.Tests
             }
             finally { System.IO.File.Delete(file); }
         }
+
+        [Fact]
+        public void OpeningAnSvgFileThatIsNoXmlFailsAndKeepsTheDrawing()
+        {
+            string file = System.IO.Path.Combine(System.IO.Path.GetTempPath(), System.IO.Path.GetRandomFileName() + ".svg");
+            System.IO.File.WriteAllText(file, "<svg xmlns=\"http://www.w3.org/2000/svg\"><line x1=\"0\"</svg");
+            try
+            {
+                Project before = ui.Invoke(() => frame.Project);
+                Assert.False(ui.Invoke(() => frame.OpenProjectFile(file, false, false)));
+                Assert.Same(before, ui.Invoke(() => frame.Project));
+            }
+            finally { System.IO.File.Delete(file); }
+        }
     }
 }

@@ -426,6 +426,27 @@ public class FrameworkTests
     }
 
     [Fact]
+    public void Importing_an_svg_file_that_is_no_xml_ends_in_a_message_and_leaves_the_drawing_as_it_was()
+    {
+        string fileName = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".svg");
+        File.WriteAllText(fileName, "<svg xmlns=\"http://www.w3.org/2000/svg\"><line x1=\"0\"</svg");
+        FrameWithControlCenter withDialogs = new(Project.CreateSimpleProject()) { Dialogs = new FileDialogs { FileName = fileName } };
+        (FrameImpl frame, ModelView view) = Frame(withDialogs);
+        try
+        {
+            // the stand-in answers the message box by throwing its caption and text
+            InvalidOperationException shown = Assert.Throws<InvalidOperationException>(() => frame.OnCommand("MenuId.Import.SVG"));
+            Assert.StartsWith(StringTable.GetString("MenuId.Import.SVG") + ": ", shown.Message);
+            Assert.Empty(view.Model.AllObjects);
+            Assert.IsType<Actions.SelectObjectsAction>(frame.ActiveAction);
+        }
+        finally
+        {
+            File.Delete(fileName);
+        }
+    }
+
+    [Fact]
     public void Insert_block_offers_a_block_or_a_file_and_inserts_the_file_chosen_in_its_dialog()
     {
         string fileName = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".jdc");
