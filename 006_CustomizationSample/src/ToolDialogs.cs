@@ -99,8 +99,13 @@ public sealed class ToolDialogs : IToolUi
         // Returns null on cancel or close. Numbers come back in invariant culture so callers can
         // parse them regardless of the user's locale.
         return dialog.ShowDialog(Form.ActiveForm) != DialogResult.OK ? null :
-            controls.ToDictionary(x => x.Key, x => x.Value is NumericUpDown n ? n.Value.ToString(System.Globalization.CultureInfo.InvariantCulture) : x.Value.Text);
+            controls.ToDictionary(x => x.Key, x => x.Value is NumericUpDown n ? Typed(n).ToString(System.Globalization.CultureInfo.InvariantCulture) : x.Value.Text);
     }
+
+    // Mono's NumericUpDown keeps its old Value after a number is typed over its text, so the shown
+    // text is read, held within the box's range; text that is no number leaves the Value.
+    private static decimal Typed(NumericUpDown box) =>
+        decimal.TryParse(box.Text, System.Globalization.NumberStyles.Number, System.Globalization.CultureInfo.CurrentCulture, out var typed) ? Math.Min(Math.Max(typed, box.Minimum), box.Maximum) : box.Value;
 
     /// <summary>
     /// Cancel, Esc or closing the box all count as not confirmed.

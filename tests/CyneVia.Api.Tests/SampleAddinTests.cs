@@ -1,4 +1,5 @@
 using System.Text.Json;
+using System.Windows.Forms;
 using CyneVia.Api;
 using Customization.Sample;
 
@@ -31,6 +32,38 @@ public class SampleAddinTests
         var buttons = Assert.Single(context.Tabs).Panels.SelectMany(p => p.Buttons).ToArray();
         Assert.Equal(["number", "replace", "case", "frame", "array", "similar", "duplicates", "bylayer", "measure", "blocks"], buttons.Select(b => b.Id));
         Assert.All(buttons, b => Assert.Equal((b.Id + "24.png", b.Id + "48.png"), (b.SmallIconPath, b.LargeIconPath)));
+    }
+
+    [Fact]
+    public void Numbers_typed_over_the_boxes_of_the_numbering_dialog_are_returned_on_confirm()
+    {
+        Dictionary<string, string> values = null;
+        var thread = new Thread(() =>
+        {
+            // types over each box's selected text as a user does, and confirms from inside the modal loop
+            var timer = new System.Windows.Forms.Timer { Interval = 100 };
+            timer.Tick += (_, _) =>
+            {
+                var dialog = Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.Modal);
+                if (dialog == null) return;
+                timer.Stop();
+                IEnumerable<Control> All(Control c) => c.Controls.Cast<Control>().SelectMany(child => All(child).Prepend(child));
+                foreach (var (box, typed) in All(dialog).OfType<NumericUpDown>().Zip(["3", "5"], (n, t) => (All(n).OfType<TextBox>().Single(), t)))
+                {
+                    box.SelectAll();
+                    box.SelectedText = typed;
+                }
+                ((Button)dialog.AcceptButton).PerformClick();
+            };
+            timer.Start();
+            values = new ToolDialogs().Ask("文字連番", "", new("start", "開始番号", "1", null, -1_000_000, 1_000_000, 0), new("step", "増分", "1", null, -1_000_000, 1_000_000, 0));
+            timer.Dispose();
+        });
+        thread.SetApartmentState(ApartmentState.STA);
+        thread.Start();
+        thread.Join();
+
+        Assert.Equal(("3", "5"), (values["start"], values["step"]));
     }
 
     private static EntityDetail Line(string id, Point3 start, Point3 end) =>
