@@ -72,6 +72,8 @@ namespace RalveLin
                 case StandardProjection.Isometric: SetDirection(new GeoVector(-1, 1, -1), GeoVector.ZAxis); break;
                 default: SetDirection(new GeoVector(0, 0, -1), GeoVector.YAxis); break;
             }
+            // a standard view draws in its own plane (from the front: x right, z up), as the drawing views expect of it
+            drawingPlane = ProjectionPlane;
         }
 
         /// <summary>A projection looking along direction with up pointing upwards on the screen.</summary>

@@ -625,6 +625,8 @@ namespace RalveLin.Actions
 			projectedRight.Norm();
 			Projection projection = new Projection(Projection.StandardProjection.FromTop);
 			projection.SetDirection(projectedDirection, projectedRight, modelExtent, true);
+			// The view draws in its own plane, as a view projected or cut from it later reads it.
+			projection.DrawingPlane = projection.ProjectionPlane;
 			projection.Display = GetProjectionDisplayMode();
 			return projection;
 		}
