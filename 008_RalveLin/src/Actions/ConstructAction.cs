@@ -528,9 +528,10 @@ namespace RalveLin.Actions
             {
                 finishing = false;
             }
-            // OnDone refused an input (it shows the error), or it goes on asynchronously (the shell keeps the action while its
+            // OnDone refused an input (it shows the error), opened one again for the next value (ResetInputObjectsForRepeat: after
+            // the base view the projected views follow), or it goes on asynchronously (the shell keeps the action while its
             // build runs and ends it by base.OnDone): the action stays, as the actions expect
-            if (inputRefused || GetType().GetMethod(nameof(OnDone), Type.EmptyTypes).IsDefined(typeof(System.Runtime.CompilerServices.AsyncStateMachineAttribute), false)) return;
+            if (inputRefused || inputDefinitions.Any(input => !input.Fixed && !input.Optional && !input.ReadOnly && !(input is InputContainer)) || GetType().GetMethod(nameof(OnDone), Type.EmptyTypes).IsDefined(typeof(System.Runtime.CompilerServices.AsyncStateMachineAttribute), false)) return;
             EndOrRepeat();
         }
 
