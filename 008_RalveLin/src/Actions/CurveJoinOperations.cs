@@ -801,8 +801,10 @@ namespace RalveLin.Actions
                 // The hash covers the same fields, in the same conditional way, as Equals, so
                 // equal keys hash equally.
                 var hash = new HashCode();
-                // Ordinal string handling matches the ordinal comparison in Equals.
-                hash.Add(layerName, StringComparer.Ordinal);
+                // Ordinal string handling matches the ordinal comparison in Equals. An object without
+                // a layer (a section's cutting-line annotation) hashes as the empty name: the net48
+                // HashCode, unlike .NET's, hands null to the comparer, which throws.
+                hash.Add(layerName ?? string.Empty, StringComparer.Ordinal);
                 hash.Add(hasColor);
                 if (hasColor)
                 {
