@@ -125,6 +125,24 @@ Partial Public Class fmMain
 
         group.Items.Add(TripleItemGroup8)
 
+        '図面ビュー: 基本図・投影図・断面図・補助投影図。2D 書き出しと同じく、レイアウト表示の間だけ有効
+        Dim TripleItemGroupViews As New Krypton.Ribbon.KryptonRibbonGroupTriple
+        TripleItemGroupViews.MaximumSize = Krypton.Ribbon.GroupItemSize.Large
+        TripleItemGroupViews.MinimumSize = Krypton.Ribbon.GroupItemSize.Large
+        Dim btnVIEWS As New KryptonRibbonGroupButton
+        btnVIEWS.TextLine1 = RibbonText.Text("Label.DrawingView")
+        btnVIEWS.ButtonType = GroupButtonType.DropDown
+        Dim mnuViews As New Krypton.Toolkit.KryptonContextMenuItems
+        For Each id As String In {"MenuId.ViewBase", "MenuId.ViewProject", "MenuId.ViewSection", "MenuId.ViewAuxiliary"}
+            mnuViews.Items.Add(New Krypton.Toolkit.KryptonContextMenuItem(StringTable.GetString(id), Nothing, Sub(s, e) CadCanvas1.ExecuteRepeatableCommand(id)))
+        Next
+        btnVIEWS.KryptonContextMenu = New Krypton.Toolkit.KryptonContextMenu
+        btnVIEWS.KryptonContextMenu.Items.Add(mnuViews)
+        btnVIEWS.Enabled = IsLayoutViewActive()
+        _btnDrawingViews = btnVIEWS
+        TripleItemGroupViews.Items.Add(btnVIEWS)
+        group.Items.Add(TripleItemGroupViews)
+
         'IFCライブラリ(2022/5/4)
         Dim TripleItemGroup45 As New Krypton.Ribbon.KryptonRibbonGroupTriple
         TripleItemGroup45.MaximumSize = Krypton.Ribbon.GroupItemSize.Large

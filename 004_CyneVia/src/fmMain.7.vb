@@ -464,6 +464,7 @@ Partial Public Class fmMain
         ' The 2D layout export is the reverse of the modeling buttons: it is on only in a
         ' layout view.
         If _btnExportLayout2D IsNot Nothing Then _btnExportLayout2D.Enabled = IsLayoutViewActive()
+        If _btnDrawingViews IsNot Nothing Then _btnDrawingViews.Enabled = IsLayoutViewActive()
 
         If ToolStripSplitButton1 IsNot Nothing Then ToolStripSplitButton1.Enabled = enableMenuCoordinateCommands
         If viewportSplitButton IsNot Nothing Then viewportSplitButton.Enabled = isModelingEnabled

@@ -231,6 +231,7 @@ Partial Public Class fmMain
     Private _btnExportCAD As KryptonRibbonGroupButton
     Private _btnExportSVG As KryptonRibbonGroupButton
     Private _btnExportLayout2D As KryptonRibbonGroupButton
+    Private _btnDrawingViews As KryptonRibbonGroupButton
     Private _btnExportIFC As KryptonRibbonGroupButton
 
 End Class

@@ -207,6 +207,11 @@ namespace RalveLin
             { "MenuId.Block", frame => new ConstructNamedBlock(ActiveModel(frame), frame.SelectedObjects) },
             { "MenuId.WBlock", frame => new ConstructWriteBlock(ActiveModel(frame), frame.SelectedObjects) },
             { "MenuId.Insert", frame => new ConstructInsertBlock(frame.Project) },
+            // drawing views on the sheet of the active layout view
+            { "MenuId.ViewBase", frame => frame.ActiveView is LayoutView view ? new ViewBaseAction(view, view.Layout, frame.Project, frame.Project.GetActiveModel()) : null },
+            { "MenuId.ViewProject", frame => frame.ActiveView is LayoutView view ? new ViewSourceAction(view, "MenuId.ViewProject") : null },
+            { "MenuId.ViewSection", frame => frame.ActiveView is LayoutView view ? new ViewSourceAction(view, "MenuId.ViewSection") : null },
+            { "MenuId.ViewAuxiliary", frame => frame.ActiveView is LayoutView view ? new ViewSourceAction(view, "MenuId.ViewAuxiliary") : null },
         };
 
         public FrameImpl()
@@ -397,6 +402,10 @@ namespace RalveLin
                 case "MenuId.RemoveOverlappingCurves":
                     CommandState.Enabled = SelectedObjects.Count > 1; return true;
                 case "MenuId.LayoutView.Export2D":
+                case "MenuId.ViewBase":
+                case "MenuId.ViewProject":
+                case "MenuId.ViewSection":
+                case "MenuId.ViewAuxiliary":
                     CommandState.Enabled = ActiveView is LayoutView; return true;
                 case "MenuId.SectionPlane.Live":
                     {

@@ -1,0 +1,75 @@
+using System.Linq;
+using RalveLin.UserInterface;
+
+namespace RalveLin.Actions
+{
+    /// <summary>
+    /// The start of the drawing-view commands that work from a view on the sheet: a click picks the source view (a base
+    /// or projected view, see <see cref="ViewBaseAction.CanProjectFrom"/>), then the projected or auxiliary view action
+    /// starts on it. For a section view the next clicks are the cutting points on the sheet, which Enter ends, and the
+    /// section placement starts with them.
+    /// </summary>
+    internal sealed class ViewSourceAction : ConstructPointChain
+    {
+        private readonly LayoutView layoutView;
+        private readonly string menuId;
+        private GeoPointInput sourceInput;
+        private LayoutPatch source;
+
+        internal ViewSourceAction(LayoutView layoutView, string menuId)
+        {
+            this.layoutView = layoutView;
+            this.menuId = menuId;
+            OnlyThisView = layoutView;
+            ChangeTabInControlCenter = true;
+        }
+
+        public override string GetID()
+        {
+            return "ViewSource";
+        }
+
+        public override bool WorksOnLayoutView => true;
+
+        public override void OnSetAction()
+        {
+            TitleId = menuId;
+            points.Clear();
+            sourceInput = new GeoPointInput("ViewSource.Source");
+            sourceInput.MouseClickEvent += OnSourceClick;
+            pointInput = new GeoPointInput("ViewSection.CuttingPoint");
+            pointInput.MouseClickEvent += (up, p, view) =>
+            {
+                if (!up || !pointInput.Fixed) return;
+                // a click adds the point; the input stays open for the next one
+                points.Add(p);
+                BasePoint = p;
+                pointInput.Fixed = false;
+            };
+            if (menuId == "MenuId.ViewSection") SetInput(sourceInput, pointInput);
+            else SetInput(sourceInput);
+            base.OnSetAction();
+        }
+
+        private void OnSourceClick(bool up, GeoPoint p, IView view)
+        {
+            if (!up) return;
+            // the topmost view whose frame holds the click
+            source = layoutView.Layout.Patches.LastOrDefault(patch => patch.ViewVisible && patch.Area != null && patch.Area.Extent.Contains(new GeoPoint2D(p.x, p.y)));
+            if (ViewBaseAction.CanProjectFrom(source))
+            {
+                sourceInput.SetError(null);
+                return;
+            }
+            sourceInput.Fixed = false;
+            sourceInput.SetError(StringTable.GetString("ViewProject.Error.Source"));
+        }
+
+        public override void OnDone()
+        {
+            if (menuId == "MenuId.ViewSection") Frame.SetAction(new ViewSectionPlacementAction(layoutView, layoutView.Layout, Frame.Project, source, points.ToArray()));
+            else if (menuId == "MenuId.ViewAuxiliary") Frame.SetAction(new ViewAuxiliaryAction(layoutView, layoutView.Layout, Frame.Project, source));
+            else Frame.SetAction(new ViewBaseAction(layoutView, layoutView.Layout, Frame.Project, source));
+        }
+    }
+}
