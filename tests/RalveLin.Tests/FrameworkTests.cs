@@ -630,4 +630,118 @@ public class FrameworkTests
 
         Assert.Same(circle, Assert.Single(frame.SelectedObjects));
     }
+
+    // a sheet 420 x 297 shown in a layout view (paper (x, y) at pixel (x, 300 - y)) and made active, over a box 100 x 60 x 40
+    static (FrameWithControlCenter frame, LayoutView sheet) Sheet(string fileName = null)
+    {
+        FrameWithControlCenter frame = new(Project.CreateSimpleProject()) { Dialogs = new FileDialogs { FileName = fileName } };
+        (_, ModelView view) = Frame(frame);
+        using (frame.Project.Undo.UndoFrame) view.Model.Add(Make3D.MakeBox(GeoPoint.Origin, 100 * GeoVector.XAxis, 60 * GeoVector.YAxis, 40 * GeoVector.ZAxis));
+        LayoutView sheet = new(new Layout(frame.Project) { Name = "Sheet", PaperWidth = 420, PaperHeight = 297 }, frame.Project);
+        sheet.Projection.SetPlacement(1.0, 0.0, 300.0);
+        sheet.Connect(new ScreenlessCanvas(frame));
+        frame.AddView(sheet);
+        frame.ActiveView = sheet;
+        return (frame, sheet);
+    }
+
+    static void ClickPaper(IView sheet, double x, double y) => Click(sheet, x - 100, y - 200);
+
+    static void Enter(FrameImpl frame) => frame.PreProcessKeyDown(new Substitutes.KeyEventArgs(Substitutes.Keys.Enter));
+
+    // the frame of a placed view: the projected extent at the scale (1) and 2.5 mm around it, centred where clicked
+    static void AssertArea(LayoutPatch patch, double x, double y, double width, double height)
+    {
+        BoundingRect area = patch.Area.Extent;
+        Assert.Equal(x, area.GetCenter().x, 6);
+        Assert.Equal(y, area.GetCenter().y, 6);
+        Assert.Equal(width + 5, area.Width, 6);
+        Assert.Equal(height + 5, area.Height, 6);
+    }
+
+    // the base view command places the front view at scale 1 where clicked and goes on with the views projected from it
+    // (the top view above, the right view beside it) until Enter; the projected view command refuses a click on the bare
+    // paper, takes the right view clicked as its source and projects the top view seen from it above it; undo removes it
+    [Fact]
+    public void Base_and_projected_views_are_placed_where_clicked_on_the_sheet()
+    {
+        (FrameWithControlCenter frame, LayoutView sheet) = Sheet();
+
+        Assert.True(frame.OnCommand("MenuId.ViewBase"));
+        Assert.Equal(7, Assert.IsType<Actions.ConstructAction.MultipleChoiceInput>(((Actions.ConstructAction)frame.ActiveAction).Inputs[0]).Choices.Length);
+        ClickPaper(sheet, 120, 200);
+        ClickPaper(sheet, 120, 262);
+        ClickPaper(sheet, 220, 200);
+        Enter(frame);
+        Assert.IsType<Actions.SelectObjectsAction>(frame.ActiveAction);
+        Assert.True(frame.OnCommand("MenuId.ViewProject"));
+        ClickPaper(sheet, 300, 60);
+        Assert.Equal(StringTable.GetString("ViewProject.Error.Source"), ((Actions.ConstructAction)frame.ActiveAction).Inputs[0].ErrorText);
+        Assert.NotEqual("ViewProject.Error.Source", StringTable.GetString("ViewProject.Error.Source"));
+        ClickPaper(sheet, 220, 200);
+        ClickPaper(sheet, 220, 270);
+
+        LayoutPatch[] views = sheet.Layout.Patches;
+        Assert.Equal(4, views.Length);
+        AssertArea(views[0], 120, 200, 100, 40);
+        AssertArea(views[1], 120, 262, 100, 60);
+        AssertArea(views[2], 220, 200, 60, 40);
+        AssertArea(views[3], 220, 270, 60, 100);
+        Assert.True(frame.OnCommand("MenuId.Edit.Undo"));
+        Assert.Equal(3, sheet.Layout.PatchCount);
+    }
+
+    // a section through the middle of the front view: its source clicked, the cutting points clicked and ended by Enter, the
+    // section view (seen from the right) placed where clicked with the cutting-line annotation and its title; Export 2D
+    // writes them to the drawing file at these paper coordinates
+    [Fact]
+    public void A_section_view_is_cut_along_the_points_clicked_and_exported_with_its_annotation()
+    {
+        string fileName = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".jdc");
+        (FrameWithControlCenter frame, LayoutView sheet) = Sheet(fileName);
+        frame.OnCommand("MenuId.ViewBase");
+        ClickPaper(sheet, 120, 200);
+        Enter(frame);
+        try
+        {
+            Assert.True(frame.OnCommand("MenuId.ViewSection"));
+            ClickPaper(sheet, 100, 195);
+            ClickPaper(sheet, 120, 228);
+            ClickPaper(sheet, 120, 172);
+            Enter(frame);
+            ClickPaper(sheet, 250, 200);
+
+            LayoutPatch section = sheet.Layout.Patches[1];
+            Assert.Equal(Actions.LayoutDrawingViewKind.Section, section.DrawingViewKind);
+            AssertArea(section, 250, 200, 60, 40);
+            Assert.True(frame.OnCommand("MenuId.LayoutView.Export2D"));
+            IGeoObject[] exported = Project.ReadFromFile(fileName).GetActiveModel().AllObjects.ToArray();
+            Text title = Assert.Single(exported.OfType<Text>(), text => text.TextString == "A-A");
+            Assert.Equal(250.0, title.Location.x, 6);
+            Assert.Contains(exported.OfType<Line>(), line => Precision.IsEqual(line.StartPoint, new GeoPoint(120, 228, 0)) && Precision.IsEqual(line.EndPoint, new GeoPoint(120, 172, 0)));
+            Assert.Equal(280.0, exported.OfType<Line>().Max(line => line.GetExtent(0.0).Xmax), 6);
+        }
+        finally
+        {
+            File.Delete(fileName);
+        }
+    }
+
+    // an auxiliary view of the front face clicked in the front view, placed where clicked
+    [Fact]
+    public void An_auxiliary_view_of_the_face_clicked_is_placed_where_clicked()
+    {
+        (FrameWithControlCenter frame, LayoutView sheet) = Sheet();
+        frame.OnCommand("MenuId.ViewBase");
+        ClickPaper(sheet, 120, 200);
+        Enter(frame);
+
+        Assert.True(frame.OnCommand("MenuId.ViewAuxiliary"));
+        ClickPaper(sheet, 100, 195);
+        ClickPaper(sheet, 150, 210);
+        ClickPaper(sheet, 330, 120);
+
+        AssertArea(sheet.Layout.Patches[1], 330, 120, 100, 40);
+        Assert.IsType<Actions.SelectObjectsAction>(frame.ActiveAction);
+    }
 }
