@@ -1560,7 +1560,7 @@ namespace RalveLin.GeoObject
         {
             for (int pass = 0; pass < 16 && triangles.Count < 600000; pass++)
             {
-                Dictionary<long, int> midpoints = new Dictionary<long, int>();
+                Dictionary<long, int> midpoints = new Dictionary<long, int>(Analysis.AnalysisSparseSystem.EntryComparer);
                 long Key(int a, int b) => a < b ? ((long)a << 32) | (uint)b : ((long)b << 32) | (uint)a;
                 void Mark(int a, int b)
                 {
@@ -1644,7 +1644,7 @@ namespace RalveLin.GeoObject
         private static void DelaunayFlips(List<GeoPoint2D> uv, List<int> triangles, double su, double sv)
         {
             long Key(int a, int b) => a < b ? ((long)a << 32) | (uint)b : ((long)b << 32) | (uint)a;
-            Dictionary<long, List<int>> edgeTriangles = new Dictionary<long, List<int>>();
+            Dictionary<long, List<int>> edgeTriangles = new Dictionary<long, List<int>>(Analysis.AnalysisSparseSystem.EntryComparer);
             void AddEdge(int a, int b, int t)
             {
                 long k = Key(a, b);
@@ -1664,7 +1664,7 @@ namespace RalveLin.GeoObject
             }
             GeoPoint2D S(int i) => new GeoPoint2D(uv[i].x * su, uv[i].y * sv);
             Queue<long> queue = new Queue<long>(edgeTriangles.Keys);
-            HashSet<long> queued = new HashSet<long>(edgeTriangles.Keys);
+            HashSet<long> queued = new HashSet<long>(edgeTriangles.Keys, Analysis.AnalysisSparseSystem.EntryComparer);
             long guard = Math.Min(20L * count + (long)count * count / 2 + 1000, 2000000L);
             while (queue.Count > 0 && guard-- > 0)
             {
