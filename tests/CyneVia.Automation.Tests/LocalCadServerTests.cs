@@ -119,6 +119,34 @@ namespace CyneVia.Automation.Tests
         }
 
         [Fact]
+        public async Task MeasureGeometryOfASphereAtTheDefaultToleranceAnswersWithinTheWait()
+        {
+            DocumentInfo document = await Client.GetDocumentAsync();
+            var sphere = JsonSerializer.SerializeToElement(new PrimitiveParameters("sphere", new Point3(50, 0, 0), Radius: 10), LocalProtocol.Json);
+            JobInfo made = await Finished(await Client.StartOperationAsync(new StartOperationRequest(new OperationRequest(document.Id, document.Revision, NewId(), "solid.primitive", sphere))));
+            EditResult committed = await Client.CommitJobAsync(new CommitJobRequest(document.Id, document.Revision, NewId(), made.Id));
+            var parameters = JsonSerializer.SerializeToElement(new MeasureParameters(new[] { Assert.Single(committed.Entities).Id }), LocalProtocol.Json);
+
+            // the centroid triangulates the sphere's faces to the tolerance 0.001, which ran past the job's time limit
+            JobInfo job = await Finished(await Client.StartOperationAsync(new StartOperationRequest(new OperationRequest(document.Id, committed.Document.Revision, NewId(), "measure.geometry", parameters))));
+
+            Assert.True(job.State == "completed", job.State + " " + job.ErrorCode + " " + job.Message);
+            JsonElement value = (await Client.GetJobDataAsync(new JobDataRequest(job.Id, "values"))).Data[0];
+            Assert.Equal(4000 * Math.PI / 3, value.GetProperty("volume").GetDouble(), 3);
+            Assert.Equal(50, value.GetProperty("centroid").GetProperty("x").GetDouble(), 3);
+        }
+
+        private async Task<JobInfo> Finished(JobInfo job)
+        {
+            for (int i = 0; i < 600 && job.State == "running"; i++)
+            {
+                await Task.Delay(200);
+                job = await Client.GetJobAsync(job.Id);
+            }
+            return job;
+        }
+
+        [Fact]
         public async Task ExportToStlbWritesABinaryStlOfTheBoxes()
         {
             string path = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "t-" + Guid.NewGuid().ToString("N") + ".stlb");
