@@ -59,7 +59,11 @@ namespace RalveLin
                 // circle on a cone) takes the side of its curve, and the 2D curve does not jump by a period
                 GeoPoint2D middle = surface.PositionOf(curve3D.PointAt(0.5));
                 if (!domain.IsEmpty()) SurfaceHelper.AdjustPeriodic(surface, domain, ref middle);
-                SurfaceHelper.AdjustPeriodicStartPoint(surface, middle, ref uv);
+                // the ends of a closed curve (a circle once round a cylinder) are half a period from the middle either
+                // way: they take the side of the point just inside them
+                GeoPoint2D inside = surface.PositionOf(curve3D.PointAt(Position3D(position < 0.5 ? position + 1e-3 : position - 1e-3)));
+                SurfaceHelper.AdjustPeriodicStartPoint(surface, middle, ref inside);
+                SurfaceHelper.AdjustPeriodicStartPoint(surface, inside, ref uv);
             }
             return uvModification.HasValue ? uvModification.Value * uv : uv;
         }

@@ -372,29 +372,32 @@ public class FrameworkTests
         Assert.Contains(split.Faces, f => Precision.IsEqual(f.GetExtent(0.0).GetCenter(), new GeoPoint(30, 30, 0)));
     }
 
-    // a circle under a planar surface 100 x 60 extruded into a cylinder surface with the ribbon's surface extrude (one
-    // face, not two halves that the trim, taking one cutter face, refused), then the surface trimmed by it: the disc clicked goes
+    // a circle under a planar surface 120 x 120 (made from a closed polyline as the ribbon's planar surface makes it) extruded
+    // into a cylinder surface with the ribbon's surface extrude (one face, not two halves that the trim, taking one cutter face,
+    // refused), then the surface trimmed by it: the disc clicked goes, the hole's border is the circle's two halves
     [Fact]
     public void A_planar_surface_trimmed_by_a_cylinder_extruded_from_a_circle_loses_the_disc_clicked()
     {
         FrameWithControlCenter withExplorer = new(Project.CreateSimpleProject()) { Dialogs = new FileDialogs() };
         (FrameImpl frame, ModelView view) = Frame(withExplorer);
-        Face surface = Face.MakeFace(new PlaneSurface(Plane.XYPlane), new BoundingRect(0, 0, 100, 60));
+        Polyline outline = Polyline.FromPoints(new[] { new GeoPoint(560, 120, 0), new GeoPoint(680, 120, 0), new GeoPoint(680, 240, 0), new GeoPoint(560, 240, 0) }, true);
         Ellipse circle = Ellipse.Construct();
-        circle.SetCirclePlaneCenterRadius(new Plane(new GeoPoint(50, 30, -10), GeoVector.ZAxis), new GeoPoint(50, 30, -10), 15);
-        using (frame.Project.Undo.UndoFrame) { view.Model.Add(surface); view.Model.Add(circle); }
+        circle.SetCirclePlaneCenterRadius(new Plane(new GeoPoint(600, 200, -10), GeoVector.ZAxis), new GeoPoint(600, 200, -10), 10);
+        using (frame.Project.Undo.UndoFrame) { view.Model.Add(outline); view.Model.Add(circle); }
+        frame.SelectedObjects = new GeoObjectList(outline);
+        Assert.True(frame.OnCommand("MenuId.Constr.Face.FromObject"));
+        Face surface = Assert.Single(view.Model.AllObjects.OfType<Face>());
         frame.SelectedObjects = new GeoObjectList(circle);
         Assert.True(frame.OnCommand("MenuId.Constr.Face.ObjectExtrude"));
         withExplorer.Explorer.Pages["Action"].Entries[1].EndEdit(false, true, "20");
 
         frame.SelectedObjects = new GeoObjectList(surface, Assert.Single(view.Model.AllObjects.OfType<Shell>()));
         Assert.True(frame.OnCommand("MenuId.Constr.Face.SurfaceTrim"));
-        Click(view, 50, 30);
+        Click(view, 597, 203);
 
         Face trimmed = Assert.Single(view.Model.AllObjects.OfType<Face>());
         Assert.Equal(1, trimmed.Area.NumHoles);
-        Assert.Equal(35.0, trimmed.Area.Hole(0).Extent.Left, 6);
-        Assert.Equal(65.0, trimmed.Area.Hole(0).Extent.Right, 6);
+        Assert.All(trimmed.HoleEdges(0), e => Assert.Equal(Math.PI * 10, e.Curve3D.Length, 2));
     }
 
     [Fact]
