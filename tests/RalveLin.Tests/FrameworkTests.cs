@@ -333,6 +333,29 @@ public class FrameworkTests
         Assert.Equal(300000.0, offset.Volume(1e-6), 3);
     }
 
+    // a slot 20 x 6 x 5 cut into the top of a box 100 x 60 x 40, its floor clicked from above (the walls can't be seen):
+    // rotated 90 degrees about its centre, the slot runs the other way and the volume stays
+    [Fact]
+    public void Rotate_features_turns_the_slot_whose_floor_is_clicked_about_its_centre()
+    {
+        FrameWithControlCenter withExplorer = new(Project.CreateSimpleProject());
+        (FrameImpl frame, ModelView view) = Frame(withExplorer);
+        Solid box = Make3D.MakeBox(GeoPoint.Origin, 100 * GeoVector.XAxis, 60 * GeoVector.YAxis, 40 * GeoVector.ZAxis);
+        Solid slotted = Solid.Subtract(box, Make3D.MakeBox(new GeoPoint(40, 27, 35), 20 * GeoVector.XAxis, 6 * GeoVector.YAxis, 5 * GeoVector.ZAxis))[0];
+        using (frame.Project.Undo.UndoFrame) view.Model.Add(slotted);
+
+        Assert.True(frame.OnCommand("MenuId.Face.Rotate"));
+        Click(view, 50, 30);
+        withExplorer.Explorer.Pages["Action"].Entries[1].EndEdit(false, true, "50; 30; 40");
+        withExplorer.Explorer.Pages["Action"].Entries[2].EndEdit(false, true, "90");
+
+        Solid rotated = Assert.IsType<Solid>(Assert.Single(view.Model.AllObjects));
+        Face floor = Assert.Single(rotated.Shells[0].Faces, f => Math.Abs(f.GetExtent(0.0).Zmax - 35) < 1e-6);
+        Assert.Equal(47.0, floor.GetExtent(0.0).Xmin, 6);
+        Assert.Equal(20.0, floor.GetExtent(0.0).Ymin, 6);
+        Assert.Equal(239400.0, rotated.Volume(1e-6), 3);
+    }
+
     // a 30 mm cube seen from above, its top face clicked and the thickness typed: the shell is built off the UI thread,
     // replaces the cube, and only then the action ends (it was ended, and the build cancelled, as soon as OnDone awaited)
     [Fact]

@@ -597,7 +597,23 @@ namespace RalveLin.GeoObject
             {
                 foreach (Path loop in Path.FromSegments(group.Item2))
                 {
-                    if (!loop.IsClosed) return false;
+                    if (!loop.IsClosed)
+                    {
+                        // a face picked on a pocket or boss (its floor) stands for all of it: the faces beside it are
+                        // taken, up to the faces that hold the feature in a hole of theirs
+                        HashSet<Face> grown = new HashSet<Face>(feature);
+                        Queue<Face> toVisit = new Queue<Face>(feature);
+                        while (toVisit.Count > 0)
+                        {
+                            Face face = toVisit.Dequeue();
+                            foreach (Edge edge in face.AllEdges)
+                            {
+                                Face other = edge.OtherFace(face);
+                                if (other != null && !Enumerable.Range(0, other.HoleCount).Any(i => other.HoleEdges(i).Contains(edge)) && grown.Add(other)) toVisit.Enqueue(other);
+                            }
+                        }
+                        return grown.Count > feature.Count && FeatureFromFaces(grown, out featureFaces, out connection, out isGap);
+                    }
                     Face cap = Face.MakeFace(group.Item1.Surface.Clone(), loop.Curves);
                     cap.OrientedOutward = group.Item1.OrientedOutward;
                     connection.Add(cap);
