@@ -395,6 +395,36 @@ public class FrameworkTests
         Assert.Contains(split.Faces, f => Precision.IsEqual(f.GetExtent(0.0).GetCenter(), new GeoPoint(30, 30, 0)));
     }
 
+    // a circle and then a closed square above a box 100 x 60 x 45, each projected from above onto its top face: the second
+    // projection splits a face the first one made, and the box keeps its volume with the imprinted faces facing up
+    [Fact]
+    public void Curves_projected_one_after_the_other_onto_a_box_imprint_its_top_and_keep_its_volume()
+    {
+        FrameWithControlCenter withExplorer = new(Project.CreateSimpleProject());
+        (FrameImpl frame, ModelView view) = Frame(withExplorer);
+        Ellipse circle = Ellipse.Construct();
+        circle.SetCirclePlaneCenterRadius(new Plane(new GeoPoint(30, 30, 60), GeoVector.ZAxis), new GeoPoint(30, 30, 60), 10);
+        Polyline square = Polyline.FromPoints(new[] { new GeoPoint(60, 20, 60), new GeoPoint(80, 20, 60), new GeoPoint(80, 40, 60), new GeoPoint(60, 40, 60) }, true);
+        using (frame.Project.Undo.UndoFrame)
+        {
+            view.Model.Add(Make3D.MakeBox(GeoPoint.Origin, 100 * GeoVector.XAxis, 60 * GeoVector.YAxis, 45 * GeoVector.ZAxis));
+            view.Model.Add(circle);
+            view.Model.Add(square);
+        }
+        foreach (ICurve curve in new ICurve[] { circle, square })
+        {
+            frame.SelectedObjects = new GeoObjectList((IGeoObject)curve);
+            Assert.True(frame.OnCommand("MenuId.Curve.ProjectToFace"));
+            Click(view, 50, 50);
+        }
+
+        Solid imprinted = Assert.Single(view.Model.AllObjects.OfType<Solid>());
+        Face[] top = imprinted.Shells[0].Faces.Where(f => f.GetExtent(0.0).Zmin > 44.9).ToArray();
+        Assert.Equal(3, top.Length);
+        Assert.All(top, f => Assert.True(f.Surface.GetNormal(f.Area.GetSomeInnerPoint()).z > 0));
+        Assert.Equal(270000.0, imprinted.Volume(1e-6), 3);
+    }
+
     // a circle under a planar surface 120 x 120 (made from a closed polyline as the ribbon's planar surface makes it) extruded
     // into a cylinder surface with the ribbon's surface extrude (one face, not two halves that the trim, taking one cutter face,
     // refused), then the surface trimmed by it: the disc clicked goes, the hole's border is the circle's two halves

@@ -1164,6 +1164,8 @@ namespace RalveLin.GeoObject
           face.UserData.Add(ProjectedRegionMarker, true);
         if (!sourceFace.OrientedOutward)
           face.ReverseOrientation();
+        // the piece now faces out of the solid: so it is marked, or a later projection onto it reverses its pieces
+        face.OrientedOutward = true;
         if (!face.CheckConsistency())
           return false;
         destination.Add(face);
