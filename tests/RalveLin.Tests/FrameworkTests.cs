@@ -333,6 +333,29 @@ public class FrameworkTests
         Assert.Equal(300000.0, offset.Volume(1e-6), 3);
     }
 
+    // a slot 20 x 6 x 5 cut into the top of a box 100 x 60 x 40, its floor clicked from above (the walls can't be seen):
+    // rotated 90 degrees about its centre, the slot runs the other way and the volume stays
+    [Fact]
+    public void Rotate_features_turns_the_slot_whose_floor_is_clicked_about_its_centre()
+    {
+        FrameWithControlCenter withExplorer = new(Project.CreateSimpleProject());
+        (FrameImpl frame, ModelView view) = Frame(withExplorer);
+        Solid box = Make3D.MakeBox(GeoPoint.Origin, 100 * GeoVector.XAxis, 60 * GeoVector.YAxis, 40 * GeoVector.ZAxis);
+        Solid slotted = Solid.Subtract(box, Make3D.MakeBox(new GeoPoint(40, 27, 35), 20 * GeoVector.XAxis, 6 * GeoVector.YAxis, 5 * GeoVector.ZAxis))[0];
+        using (frame.Project.Undo.UndoFrame) view.Model.Add(slotted);
+
+        Assert.True(frame.OnCommand("MenuId.Face.Rotate"));
+        Click(view, 50, 30);
+        withExplorer.Explorer.Pages["Action"].Entries[1].EndEdit(false, true, "50; 30; 40");
+        withExplorer.Explorer.Pages["Action"].Entries[2].EndEdit(false, true, "90");
+
+        Solid rotated = Assert.IsType<Solid>(Assert.Single(view.Model.AllObjects));
+        Face floor = Assert.Single(rotated.Shells[0].Faces, f => Math.Abs(f.GetExtent(0.0).Zmax - 35) < 1e-6);
+        Assert.Equal(47.0, floor.GetExtent(0.0).Xmin, 6);
+        Assert.Equal(20.0, floor.GetExtent(0.0).Ymin, 6);
+        Assert.Equal(239400.0, rotated.Volume(1e-6), 3);
+    }
+
     // a 30 mm cube seen from above, its top face clicked and the thickness typed: the shell is built off the UI thread,
     // replaces the cube, and only then the action ends (it was ended, and the build cancelled, as soon as OnDone awaited)
     [Fact]
@@ -372,29 +395,62 @@ public class FrameworkTests
         Assert.Contains(split.Faces, f => Precision.IsEqual(f.GetExtent(0.0).GetCenter(), new GeoPoint(30, 30, 0)));
     }
 
-    // a circle under a planar surface 100 x 60 extruded into a cylinder surface with the ribbon's surface extrude (one
-    // face, not two halves that the trim, taking one cutter face, refused), then the surface trimmed by it: the disc clicked goes
+    // a circle and then a closed square above a box 100 x 60 x 45, each projected from above onto its top face: the second
+    // projection splits a face the first one made, and the box keeps its volume with the imprinted faces facing up
+    [Fact]
+    public void Curves_projected_one_after_the_other_onto_a_box_imprint_its_top_and_keep_its_volume()
+    {
+        FrameWithControlCenter withExplorer = new(Project.CreateSimpleProject());
+        (FrameImpl frame, ModelView view) = Frame(withExplorer);
+        Ellipse circle = Ellipse.Construct();
+        circle.SetCirclePlaneCenterRadius(new Plane(new GeoPoint(30, 30, 60), GeoVector.ZAxis), new GeoPoint(30, 30, 60), 10);
+        Polyline square = Polyline.FromPoints(new[] { new GeoPoint(60, 20, 60), new GeoPoint(80, 20, 60), new GeoPoint(80, 40, 60), new GeoPoint(60, 40, 60) }, true);
+        using (frame.Project.Undo.UndoFrame)
+        {
+            view.Model.Add(Make3D.MakeBox(GeoPoint.Origin, 100 * GeoVector.XAxis, 60 * GeoVector.YAxis, 45 * GeoVector.ZAxis));
+            view.Model.Add(circle);
+            view.Model.Add(square);
+        }
+        foreach (ICurve curve in new ICurve[] { circle, square })
+        {
+            frame.SelectedObjects = new GeoObjectList((IGeoObject)curve);
+            Assert.True(frame.OnCommand("MenuId.Curve.ProjectToFace"));
+            Click(view, 50, 50);
+        }
+
+        Solid imprinted = Assert.Single(view.Model.AllObjects.OfType<Solid>());
+        Face[] top = imprinted.Shells[0].Faces.Where(f => f.GetExtent(0.0).Zmin > 44.9).ToArray();
+        Assert.Equal(3, top.Length);
+        Assert.All(top, f => Assert.True(f.Surface.GetNormal(f.Area.GetSomeInnerPoint()).z > 0));
+        Assert.Equal(270000.0, imprinted.Volume(1e-6), 3);
+    }
+
+    // a circle under a planar surface 120 x 120 (made from a closed polyline as the ribbon's planar surface makes it) extruded
+    // into a cylinder surface with the ribbon's surface extrude (one face, not two halves that the trim, taking one cutter face,
+    // refused), then the surface trimmed by it: the disc clicked goes, the hole's border is the circle's two halves
     [Fact]
     public void A_planar_surface_trimmed_by_a_cylinder_extruded_from_a_circle_loses_the_disc_clicked()
     {
         FrameWithControlCenter withExplorer = new(Project.CreateSimpleProject()) { Dialogs = new FileDialogs() };
         (FrameImpl frame, ModelView view) = Frame(withExplorer);
-        Face surface = Face.MakeFace(new PlaneSurface(Plane.XYPlane), new BoundingRect(0, 0, 100, 60));
+        Polyline outline = Polyline.FromPoints(new[] { new GeoPoint(560, 120, 0), new GeoPoint(680, 120, 0), new GeoPoint(680, 240, 0), new GeoPoint(560, 240, 0) }, true);
         Ellipse circle = Ellipse.Construct();
-        circle.SetCirclePlaneCenterRadius(new Plane(new GeoPoint(50, 30, -10), GeoVector.ZAxis), new GeoPoint(50, 30, -10), 15);
-        using (frame.Project.Undo.UndoFrame) { view.Model.Add(surface); view.Model.Add(circle); }
+        circle.SetCirclePlaneCenterRadius(new Plane(new GeoPoint(600, 200, -10), GeoVector.ZAxis), new GeoPoint(600, 200, -10), 10);
+        using (frame.Project.Undo.UndoFrame) { view.Model.Add(outline); view.Model.Add(circle); }
+        frame.SelectedObjects = new GeoObjectList(outline);
+        Assert.True(frame.OnCommand("MenuId.Constr.Face.FromObject"));
+        Face surface = Assert.Single(view.Model.AllObjects.OfType<Face>());
         frame.SelectedObjects = new GeoObjectList(circle);
         Assert.True(frame.OnCommand("MenuId.Constr.Face.ObjectExtrude"));
         withExplorer.Explorer.Pages["Action"].Entries[1].EndEdit(false, true, "20");
 
         frame.SelectedObjects = new GeoObjectList(surface, Assert.Single(view.Model.AllObjects.OfType<Shell>()));
         Assert.True(frame.OnCommand("MenuId.Constr.Face.SurfaceTrim"));
-        Click(view, 50, 30);
+        Click(view, 597, 203);
 
         Face trimmed = Assert.Single(view.Model.AllObjects.OfType<Face>());
         Assert.Equal(1, trimmed.Area.NumHoles);
-        Assert.Equal(35.0, trimmed.Area.Hole(0).Extent.Left, 6);
-        Assert.Equal(65.0, trimmed.Area.Hole(0).Extent.Right, 6);
+        Assert.All(trimmed.HoleEdges(0), e => Assert.Equal(Math.PI * 10, e.Curve3D.Length, 2));
     }
 
     [Fact]
