@@ -264,6 +264,13 @@ Partial Public Class fmMain
 
             Dim previewController As New PreviewPrintController()
             document.PrintController = previewController
+            ' Mono's preview controller makes the page image as the paper is listed (portrait) and leaves Landscape
+            ' out, which cut a landscape sheet off; the preview takes the paper turned instead.
+            If document.DefaultPageSettings.Landscape Then
+                Dim listed As PaperSize = document.DefaultPageSettings.PaperSize
+                document.DefaultPageSettings.PaperSize = New PaperSize(listed.PaperName, listed.Height, listed.Width)
+                document.DefaultPageSettings.Landscape = False
+            End If
             layoutView.Print(document)
             Dim pages() As PreviewPageInfo = previewController.GetPreviewPageInfo()
             ' No page image means nothing was printed. This is reported as an error instead of

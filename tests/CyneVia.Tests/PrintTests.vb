@@ -125,17 +125,17 @@ Public Class PrintTests
         If queue Is Nothing Then Return
         Dim window = UiThread.StartOnNewDrawing()
         Try
-            ' A sheet with a 100 mm line 30 mm above its lower edge.
+            ' A landscape sheet (A4 横) with a 100 mm line 30 mm above its lower edge, reaching past the portrait width.
             Dim api = DirectCast(GetType(fmMain).GetField("customizationApi", Flags).GetValue(window), Automation.CadApiService)
-            For Each operation In {Tuple.Create("layout.create", "{""name"":""Sheet"",""width"":210,""height"":297,""views"":[],""dimensions"":[],""objects"":[{""line"":{""start"":{""x"":55,""y"":30,""z"":0},""end"":{""x"":155,""y"":30,""z"":0}}}]}"),
+            For Each operation In {Tuple.Create("layout.create", "{""name"":""Sheet"",""width"":297,""height"":210,""views"":[],""dimensions"":[],""objects"":[{""line"":{""start"":{""x"":155,""y"":30,""z"":0},""end"":{""x"":255,""y"":30,""z"":0}}}]}"),
                                    Tuple.Create("layout.activate", "{""name"":""Sheet""}")}
                 Dim document = api.GetDocumentAsync().Result
                 api.ExecuteOperationAsync(New Api.OperationRequest(document.Id, document.Revision, Guid.NewGuid().ToString("D"), operation.Item1, System.Text.Json.JsonDocument.Parse(operation.Item2).RootElement)).Wait()
             Next
             Dim view = UiThread.Run(Function() ShowPrintView(window, queue))
             Dim page = PrintedPage(window, view, queue)
-            Assert.InRange(page.Left * 210, 54.5, 55.5)
-            Assert.InRange((page.Top + page.Bottom) / 2 * 297, 266, 268)
+            Assert.InRange(page.Left * 297, 154.5, 155.5)
+            Assert.InRange((page.Top + page.Bottom) / 2 * 210, 179, 181)
         Finally
             UiThread.CloseAll()
         End Try
