@@ -712,6 +712,22 @@ public class FrameworkTests
         Assert.Equal(3, sheet.Layout.PatchCount);
     }
 
+    // as in the program, each click is followed by a move to where the mouse already is (Windows Forms raises one): Enter
+    // right after a projected view is clicked ends the command instead of placing that view a second time
+    [Fact]
+    public void Enter_right_after_a_projected_view_is_clicked_ends_the_command()
+    {
+        (FrameWithControlCenter frame, LayoutView sheet) = Sheet();
+        frame.OnCommand("MenuId.ViewBase");
+        ClickPaper(sheet, 120, 200);
+        ClickPaper(sheet, 120, 262);
+        sheet.OnMouseMove(new MouseEventArgs(MouseButtons.None, 0, 120, 300 - 262, 0));
+        Enter(frame);
+
+        Assert.Equal(2, sheet.Layout.PatchCount);
+        Assert.IsType<Actions.SelectObjectsAction>(frame.ActiveAction);
+    }
+
     // a section through the middle of the front view: its source clicked, the cutting points clicked and ended by Enter, the
     // section view (seen from the right) placed where clicked with the cutting-line annotation and its title; Export 2D
     // writes them to the drawing file at these paper coordinates

@@ -325,6 +325,8 @@ namespace RalveLin.Actions
 
         public override void OnMouseMove(Substitutes.MouseEventArgs e, IView vw)
         {
+            // a move to where the mouse already is (Windows Forms raises one after each click) gives no input a value
+            if (ReferenceEquals(vw, CurrentMouseView) && CurrentMousePoint == new System.Drawing.Point(e.X, e.Y)) return;
             if (!RememberMouse(e, vw)) return;
             InputObject target = MouseInputTarget();
             target?.OnMouse(e, false, vw);
