@@ -254,6 +254,19 @@ namespace CyneVia.Automation.Tests
             Assert.Equal("Provide a unique printable layout name.", duplicate.Message);
         }
 
+        /// <summary>The texts and curves the paper object at index shows on layout A.</summary>
+        private RalveLin.GeoObject.GeoObjectList Shown(int index) => cad.Frame.Project.GetLayout(0).PaperModel[index].Decompose();
+
+        [Fact]
+        public async Task ALeaderWithoutAColourIsDrawnInTheForegroundColour()
+        {
+            await Client.ExecuteOperationAsync(Operation(await Client.GetDocumentAsync(), "layout.create", Sheet("A")));
+            await Client.ExecuteOperationAsync(Operation(await Client.GetDocumentAsync(), "layout.annotations",
+                new LayoutAnnotationsParameters("A", Array.Empty<int>(), new[] { new LayoutLeaderParameters("R5", new Point3(60, 60, 0), new Point3(90, 90, 0)) })));
+
+            Assert.All(Shown(1).OfType<RalveLin.Attribute.IColorDef>(), o => Assert.True(o.ColorDef.IsCadForegroundColor));
+        }
+
         [Fact]
         public async Task UndoOfALayoutCreationTakesItOffTheListAndRedoBringsItBack()
         {

@@ -42,6 +42,8 @@ namespace RalveLin.Attribute
         {
             this.name = name ?? string.Empty;
             this.color = color;
+            // Colour 7 ("7", or "7 : ..." as in the colour list) is the CAD foreground colour whatever its stored RGB.
+            isCadForegroundColor = this.name == "7" || this.name.StartsWith("7 :", StringComparison.Ordinal);
         }
 
         public ColorDef(string name, Color color, ColorSource source) : this(name, color)
