@@ -258,6 +258,15 @@ namespace CyneVia.Automation.Tests
         private RalveLin.GeoObject.GeoObjectList Shown(int index) => cad.Frame.Project.GetLayout(0).PaperModel[index].Decompose();
 
         [Fact]
+        public async Task APaperDimensionShowsItsPaperLengthTimesItsValueScale()
+        {
+            await Client.ExecuteOperationAsync(Operation(await Client.GetDocumentAsync(), "layout.create", Sheet("A")));
+
+            // 30 mm of paper at value scale 0.5
+            Assert.Equal("15", Assert.Single(Shown(0).OfType<RalveLin.GeoObject.Text>()).TextString);
+        }
+
+        [Fact]
         public async Task ALeaderWithoutAColourIsDrawnInTheForegroundColour()
         {
             await Client.ExecuteOperationAsync(Operation(await Client.GetDocumentAsync(), "layout.create", Sheet("A")));

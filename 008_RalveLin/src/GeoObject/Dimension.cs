@@ -418,8 +418,8 @@ namespace RalveLin.GeoObject
             return result;
         }
 
-        /// <summary>The measured value of a length: the paper length times the measurement scale.</summary>
-        private double Measured(double length) => length * (associativeDimension?.MeasurementScaleFactor ?? 1.0);
+        /// <summary>The measured value of a length: the paper length times the value scale and the measurement scale.</summary>
+        private double Measured(double length) => length * valueScaleFactor * (associativeDimension?.MeasurementScaleFactor ?? 1.0);
 
         /// <summary>The text of a segment: prefix, the explicit text or else the measured value, postfix.</summary>
         private string SegmentString(int index, string measured) => (GetPrefix(index) ?? string.Empty) + (GetDimText(index) ?? measured) + (GetPostfix(index) ?? string.Empty);
