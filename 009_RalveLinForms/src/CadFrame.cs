@@ -238,6 +238,8 @@ namespace RalveLin.Forms
 						int filterIndex = 1;
 						fileName = own ? fileName : null;
 						if (UIService.ShowSaveFileDlg("MenuId.File.Save", null, DialogText.Get("図面 (*.jdc)|*.jdc|JSON 図面 (*.jdc.json)|*.jdc.json"), ref filterIndex, ref fileName) != Substitutes.DialogResult.OK) return true;
+						// Mono's dialog appends only ".json" of "*.jdc.json" to a bare name.
+						if (filterIndex == 2 && !fileName.EndsWith(".jdc.json", StringComparison.OrdinalIgnoreCase)) fileName = Path.ChangeExtension(fileName, ".jdc.json");
 					}
 					if (!Project.WriteToFile(fileName))
 					{

@@ -313,6 +313,38 @@ namespace RalveLin.Forms.Tests
         }
 
         [Fact]
+        public void SaveAsJsonDrawingWithANameWithoutExtensionWritesTheJsonDrawingExtension()
+        {
+            string bare = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "lay" + Guid.NewGuid().ToString("N"));
+            try
+            {
+                string saved = ui.Invoke(() =>
+                {
+                    // fills in the save dialog from inside its modal loop, as a user choosing the JSON type and typing a bare name
+                    var timer = new System.Windows.Forms.Timer { Interval = 100 };
+                    timer.Tick += (_, _) =>
+                    {
+                        Form dialog = Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.Modal);
+                        if (dialog == null) return;
+                        timer.Stop();
+                        IEnumerable<Control> All(Control c) => c.Controls.Cast<Control>().SelectMany(x => All(x).Prepend(x));
+                        ComboBox[] boxes = All(dialog).OfType<ComboBox>().ToArray();
+                        boxes.Single(b => b.Items.Contains("JSON 図面 (*.jdc.json)")).SelectedIndex = 1;
+                        boxes.Single(b => b.DropDownStyle == ComboBoxStyle.DropDown).Text = bare;
+                        ((Button)dialog.AcceptButton).PerformClick();
+                    };
+                    timer.Start();
+                    try { Assert.True(frame.OnCommand("MenuId.File.Save.As")); }
+                    finally { timer.Dispose(); }
+                    return frame.Project.FileName;
+                });
+                Assert.Equal(bare + ".jdc.json", saved);
+                Assert.True(System.IO.File.Exists(saved));
+            }
+            finally { System.IO.File.Delete(bare + ".jdc.json"); System.IO.File.Delete(bare + ".json"); }
+        }
+
+        [Fact]
         public void AnOpenedDrawingsLayoutsGetTheirLayoutViewsInPlaceOfTheOldOnes()
         {
             string file = System.IO.Path.Combine(System.IO.Path.GetTempPath(), System.IO.Path.GetRandomFileName() + ".jdc.json");
