@@ -34,7 +34,7 @@ namespace RalveLin.Forms
 			tree.NodeMouseClick += OnNodeMouseClick;
 			valueBox.Dock = DockStyle.Bottom;
 			valueBox.KeyDown += OnValueKeyDown;
-			choiceBox.SelectionChangeCommitted += (s, e) => Accept(choiceBox.SelectedItem as string, true);
+			choiceBox.SelectionChangeCommitted += (s, e) => Accept(choiceBox.SelectedItem as string);
 			Controls.Add(tree);
 			Controls.Add(valueBox);
 			Controls.Add(choiceBox);
@@ -202,12 +202,12 @@ namespace RalveLin.Forms
 		}
 
 		/// <summary>Takes <paramref name="text"/> as the new value of the selected entry (a choice picked from the list
-		/// counts as given, also when it is the value shown).</summary>
-		private void Accept(string text, bool picked = false)
+		/// or a value confirmed with Enter counts as given, also when it is the value shown).</summary>
+		private void Accept(string text)
 		{
 			if (selected == null || selected.ReadOnly || text == null) return;
 			selected.StartEdit(true);
-			selected.EndEdit(false, picked || text != selected.Value, text);
+			selected.EndEdit(false, true, text);
 			Refresh(selected);
 			valueBox.Text = selected?.Value ?? string.Empty;
 			// the value may have changed an object of the drawing

@@ -292,6 +292,32 @@ namespace RalveLin.Forms.Tests
         }
 
         [Fact]
+        public void AValueConfirmedWithEnterIsTakenAlsoWhenItIsTheValueShown()
+        {
+            Dimension made = ui.Invoke(() =>
+            {
+                Assert.True(frame.OnCommand("MenuId.Constr.Sloping.Dimension"));
+                var page = (PropertyPage)explorer.GetPropertyPage("Action");
+                TreeView tree = page.Controls.OfType<TreeView>().Single();
+                TextBox box = page.Controls.OfType<TextBox>().Single();
+                // as a user: select the row, type into the box below the tree (or keep the text it shows) and press Enter
+                void Type(int row, string text)
+                {
+                    tree.SelectedNode = tree.Nodes[row];
+                    box.Text = text ?? box.Text;
+                    typeof(Control).GetMethod("OnKeyDown", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).Invoke(box, new object[] { new KeyEventArgs(Keys.Enter) });
+                }
+                Type(0, null);
+                Type(1, "200; 200; 0");
+                Type(2, "100; 0; 0");
+                return frame.Project.GetActiveModel().OfType<Dimension>().SingleOrDefault();
+            });
+            Assert.NotNull(made);
+            Assert.Equal(GeoPoint.Origin, made.GetPoint(0));
+            Assert.Equal(new GeoPoint(200, 200, 0), made.GetPoint(1));
+        }
+
+        [Fact]
         public void SaveWritesTheDrawingThatOpenReadsBackAndNewStartsAnEmptyOne()
         {
             string file = System.IO.Path.Combine(System.IO.Path.GetTempPath(), System.IO.Path.GetRandomFileName() + ".jdc");
