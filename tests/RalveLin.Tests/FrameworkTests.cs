@@ -356,6 +356,41 @@ public class FrameworkTests
         Assert.Equal(239400.0, rotated.Volume(1e-6), 3);
     }
 
+    // a round pocket r8 x 10 in the top of a box 100 x 60 x 40, its floor clicked from above, taken from (30, 30, 40) to
+    // (70, 30, 40) by a feature command: the floor alone closed on the wall around it, so it was taken for the feature
+    static Solid PocketTakenBy(string command)
+    {
+        FrameWithControlCenter withExplorer = new(Project.CreateSimpleProject());
+        (FrameImpl frame, ModelView view) = Frame(withExplorer);
+        Solid box = Make3D.MakeBox(GeoPoint.Origin, 100 * GeoVector.XAxis, 60 * GeoVector.YAxis, 40 * GeoVector.ZAxis);
+        using (frame.Project.Undo.UndoFrame) view.Model.Add(Solid.Subtract(box, Make3D.MakeCylinder(new GeoPoint(30, 30, 30), 8 * GeoVector.XAxis, 10 * GeoVector.ZAxis))[0]);
+
+        Assert.True(frame.OnCommand(command));
+        Click(view, 30, 30);
+        withExplorer.Explorer.Pages["Action"].Entries[1].EndEdit(false, true, "30; 30; 40");
+        withExplorer.Explorer.Pages["Action"].Entries[2].EndEdit(false, true, "70; 30; 40");
+        return Assert.IsType<Solid>(Assert.Single(view.Model.AllObjects));
+    }
+
+    static double[] FloorsXmin(Solid solid) => solid.Shells[0].Faces.Where(f => f.Surface is PlaneSurface && Math.Abs(f.GetExtent(0.0).Zmax - 30) < 1e-6)
+        .Select(f => Math.Round(f.GetExtent(0.0).Xmin, 6)).OrderBy(x => x).ToArray();
+
+    [Fact]
+    public void Move_features_carries_the_round_pocket_whose_floor_is_clicked()
+    {
+        Solid moved = PocketTakenBy("MenuId.Face.MoveFeature");
+        Assert.Equal(new[] { 62.0 }, FloorsXmin(moved));
+        Assert.Equal(240000 - 640 * Math.PI, moved.Volume(1e-6), 3);
+    }
+
+    [Fact]
+    public void Copy_features_adds_a_second_round_pocket_whose_floor_is_clicked()
+    {
+        Solid copied = PocketTakenBy("MenuId.Face.Copy");
+        Assert.Equal(new[] { 22.0, 62.0 }, FloorsXmin(copied));
+        Assert.Equal(240000 - 1280 * Math.PI, copied.Volume(1e-6), 3);
+    }
+
     // a 30 mm cube seen from above, its top face clicked and the thickness typed: the shell is built off the UI thread,
     // replaces the cube, and only then the action ends (it was ended, and the build cancelled, as soon as OnDone awaited)
     [Fact]

@@ -583,11 +583,13 @@ namespace RalveLin.GeoObject
             if (feature.Count == 0 || feature.Count == faces.Length) return false;
             // the boundary edges of the feature, grouped by the surface of the face beside them
             List<Tuple<Face, List<ICurve>>> groups = new List<Tuple<Face, List<ICurve>>>();
+            bool held = true;
             foreach (Edge edge in feature.SelectMany(f => f.AllEdges).Distinct())
             {
                 Face outside = feature.Contains(edge.PrimaryFace) ? edge.SecondaryFace : edge.PrimaryFace;
                 if (outside == null && (!feature.Contains(edge.PrimaryFace) || !feature.Contains(edge.SecondaryFace))) return false;
                 if (outside == null || feature.Contains(outside) || edge.Curve3D == null) continue;
+                held &= Enumerable.Range(0, outside.HoleCount).Any(i => outside.HoleEdges(i).Contains(edge));
                 Tuple<Face, List<ICurve>> group = groups.FirstOrDefault(g => g.Item1 == outside || g.Item1.SameSurface(outside));
                 if (group == null) groups.Add(group = Tuple.Create(outside, new List<ICurve>()));
                 group.Item2.Add(edge.Curve3D.Clone());
@@ -597,10 +599,11 @@ namespace RalveLin.GeoObject
             {
                 foreach (Path loop in Path.FromSegments(group.Item2))
                 {
-                    if (!loop.IsClosed)
+                    if (!loop.IsClosed || !held)
                     {
                         // a face picked on a pocket or boss (its floor) stands for all of it: the faces beside it are
-                        // taken, up to the faces that hold the feature in a hole of theirs
+                        // taken, up to the faces that hold the feature in a hole of theirs (a round floor's boundary
+                        // closes on the wall around it, which holds it in no hole)
                         HashSet<Face> grown = new HashSet<Face>(feature);
                         Queue<Face> toVisit = new Queue<Face>(feature);
                         while (toVisit.Count > 0)
