@@ -709,11 +709,11 @@ public class FrameworkTests
     }
 
     // a sheet 420 x 297 shown in a layout view (paper (x, y) at pixel (x, 300 - y)) and made active, over a box 100 x 60 x 40
-    static (FrameWithControlCenter frame, LayoutView sheet) Sheet(string fileName = null)
+    static (FrameWithControlCenter frame, LayoutView sheet) Sheet(string fileName = null, Solid body = null)
     {
         FrameWithControlCenter frame = new(Project.CreateSimpleProject()) { Dialogs = new FileDialogs { FileName = fileName } };
         (_, ModelView view) = Frame(frame);
-        using (frame.Project.Undo.UndoFrame) view.Model.Add(Make3D.MakeBox(GeoPoint.Origin, 100 * GeoVector.XAxis, 60 * GeoVector.YAxis, 40 * GeoVector.ZAxis));
+        using (frame.Project.Undo.UndoFrame) view.Model.Add(body ?? Make3D.MakeBox(GeoPoint.Origin, 100 * GeoVector.XAxis, 60 * GeoVector.YAxis, 40 * GeoVector.ZAxis));
         LayoutView sheet = new(new Layout(frame.Project) { Name = "Sheet", PaperWidth = 420, PaperHeight = 297 }, frame.Project);
         sheet.Projection.SetPlacement(1.0, 0.0, 300.0);
         sheet.Connect(new ScreenlessCanvas(frame));
@@ -813,6 +813,40 @@ public class FrameworkTests
             Assert.Equal(250.0, title.Location.x, 6);
             Assert.Contains(exported.OfType<Line>(), line => Precision.IsEqual(line.StartPoint, new GeoPoint(120, 228, 0)) && Precision.IsEqual(line.EndPoint, new GeoPoint(120, 172, 0)));
             Assert.Equal(280.0, exported.OfType<Line>().Max(line => line.GetExtent(0.0).Xmax), 6);
+        }
+        finally
+        {
+            File.Delete(fileName);
+        }
+    }
+
+    // the box with a through hole along Z and its top edge at x = 100 chamfered 20/20: Export 2D of its front, top and right
+    // views keeps each edge once where edges meet or fall on the same place on paper (the top view's long edges beside the
+    // chamfer, the right view's outline pieces), the top view's hole circle and both hole lines of the front view
+    [Fact]
+    public void Export_2D_of_the_front_top_and_right_views_keeps_each_edge_once()
+    {
+        string fileName = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".jdc");
+        Solid holed = Make3D.MakeBox(GeoPoint.Origin, 100 * GeoVector.XAxis, 60 * GeoVector.YAxis, 40 * GeoVector.ZAxis).Subtract(Make3D.MakeCylinder(new GeoPoint(50, 30, -5), 10 * GeoVector.XAxis, 50 * GeoVector.ZAxis)).Single();
+        Face top = holed.Shells[0].Faces.Single(f => f.Surface is PlaneSurface && f.GetExtent(0.0).Zmin > 39);
+        Edge edge = top.AllEdges.Single(e => e.Curve3D.GetExtent().Xmin > 99);
+        (FrameWithControlCenter frame, LayoutView sheet) = Sheet(fileName, Solid.MakeSolid((Shell)Make3D.MakeChamfer(top, new[] { edge }, 20, 20, out _).Single()));
+        frame.OnCommand("MenuId.ViewBase");
+        ClickPaper(sheet, 70, 110);
+        ClickPaper(sheet, 70, 170);
+        ClickPaper(sheet, 200, 110);
+        Enter(frame);
+        try
+        {
+            Assert.True(frame.OnCommand("MenuId.LayoutView.Export2D"));
+            ICurve[] curves = Project.ReadFromFile(fileName).GetActiveModel().AllObjects.OfType<ICurve>().ToArray();
+            bool Has(double x0, double y0, double x1, double y1) => curves.Count(c => (c.StartPoint | new GeoPoint(x0, y0, 0)) + (c.EndPoint | new GeoPoint(x1, y1, 0)) < 1e-6 || (c.StartPoint | new GeoPoint(x1, y1, 0)) + (c.EndPoint | new GeoPoint(x0, y0, 0)) < 1e-6) == 1;
+
+            Assert.Equal(25, curves.Length);
+            Assert.True(Has(20, 140, 100, 140) && Has(20, 200, 100, 200));
+            Assert.Equal(new[] { "70 160", "70 180" }, curves.Where(c => Math.Abs((c.PointAt(0.5) | new GeoPoint(70, 170, 0)) - 10) < 1e-4).Select(c => $"{c.PointAt(0.5).x:0.####} {c.PointAt(0.5).y:0.####}").OrderBy(p => p));
+            Assert.True(Has(60, 90, 60, 130) && Has(80, 90, 80, 130));
+            Assert.True(Has(170, 90, 170, 110) && Has(170, 110, 170, 130) && Has(230, 90, 230, 110) && Has(230, 110, 230, 130));
         }
         finally
         {

@@ -74,6 +74,23 @@ namespace RalveLin.GeoObject
             e.SetEllipseArcCenterAxis(location + v * zAxis, xAxis, yAxis, umin, umax - umin);
             return e;
         }
+        /// <summary>
+        /// The lines where the cylinder runs parallel to <paramref name="direction"/>: normal·direction = a·cos(u) + b·sin(u)
+        /// vanishes at u0 + k·π; every such line within umin..umax (a bound included) is given, none when seen along the axis.
+        /// </summary>
+        public override Curve2D.ICurve2D[] GetTangentCurves(GeoVector direction, double umin, double umax, double vmin, double vmax)
+        {
+            double a = (yAxis ^ zAxis) * direction, b = -((xAxis ^ zAxis) * direction);
+            List<Curve2D.ICurve2D> res = new List<Curve2D.ICurve2D>();
+            if (Math.Abs(a) + Math.Abs(b) <= 1e-10 * direction.Length * ((yAxis ^ zAxis).Length + (xAxis ^ zAxis).Length)) return res.ToArray();
+            double u0 = Math.Atan2(a, -b);
+            for (double u = u0 + Math.Ceiling((umin - u0) / Math.PI - 1e-9) * Math.PI; u <= umax + 1e-9 * Math.PI; u += Math.PI)
+            {
+                double onBounds = Math.Max(umin, Math.Min(umax, u));
+                res.Add(new Curve2D.Line2D(new GeoPoint2D(onBounds, vmin), new GeoPoint2D(onBounds, vmax)));
+            }
+            return res.ToArray();
+        }
         public override GeoPoint2D[] GetLineIntersection(GeoPoint startPoint, GeoVector direction)
         {
             // in local coordinates: (x0 + t·dx)² / rx² + (y0 + t·dy)² / ry² = 1 for orthogonal axes

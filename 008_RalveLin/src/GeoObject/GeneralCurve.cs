@@ -94,6 +94,7 @@ namespace RalveLin.GeoObject
             List<double> pos = new List<double>();
             for (int i = 0; i < bp.Length - 1; ++i)
             {
+                if (bp[i + 1] <= bp[i]) continue; // a base point given twice
                 for (int j = 0; j < 16; ++j)
                 {
                     double t = bp[i] + j * (bp[i + 1] - bp[i]) / 16;
@@ -182,7 +183,7 @@ namespace RalveLin.GeoObject
         }
         public virtual double DistanceTo(GeoPoint p)
         {
-            return p | PointAt(PositionOf(p));
+            return p | PointAt(Math.Max(0.0, Math.Min(1.0, PositionOf(p))));
         }
 
         public virtual GeoPoint StartPoint
