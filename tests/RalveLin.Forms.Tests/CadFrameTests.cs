@@ -244,6 +244,27 @@ namespace RalveLin.Forms.Tests
         }
 
         [Fact]
+        public void PointsTypedIntoTheActionPageMakeAPolylineAndASplineThroughThem()
+        {
+            var (polyline, spline) = ui.Invoke(() =>
+            {
+                IGeoObject Make(string command, string entry, params string[] typed)
+                {
+                    Assert.True(frame.OnCommand(command));
+                    foreach (string text in typed) Nodes("Action").Select(n => (IPropertyEntry)n.Tag).Single(e => e.ResourceId == entry).EndEdit(false, true, text);
+                    frame.ActiveAction.OnEnter(frame);
+                    return frame.Project.GetActiveModel().Last();
+                }
+                // the point typed again on the previous one is refused
+                return (Make("MenuId.Constr.Polyline", "Polyline.Point", "0;0;0", "100;0;0", "100;0;0", "100;50;0"),
+                        Make("MenuId.Constr.BSpline.Points", "BSpline.Point", "0;0;0", "30;20;0", "60;-10;0", "90;10;0"));
+            });
+            Assert.Equal(new[] { GeoPoint.Origin, new GeoPoint(100, 0, 0), new GeoPoint(100, 50, 0) }, Assert.IsType<Polyline>(polyline).Vertices);
+            foreach (GeoPoint p in new[] { GeoPoint.Origin, new GeoPoint(30, 20, 0), new GeoPoint(60, -10, 0), new GeoPoint(90, 10, 0) })
+                Assert.InRange(Assert.IsType<BSpline>(spline).DistanceTo(p), 0, 1e-6);
+        }
+
+        [Fact]
         public void InsertOffersItsSourcesAndBlocksInTheListAndThePickedBlockIsPlacedByAClick()
         {
             var (sources, blocks, inserted) = ui.Invoke(() =>

@@ -5,13 +5,14 @@ namespace RalveLin.Actions
 {
     /// <summary>
     /// A spline (cubic, or of lower degree for fewer points) through points clicked one after the other,
-    /// finished by Enter (or Escape, or the finish command) once it has two points. A point on the previous
-    /// one is refused.
+    /// finished by Enter (or Escape, or the finish command) once it has two points. A typed point is added
+    /// as a clicked one is; a point on the previous one is refused.
     /// </summary>
     internal class ConstrBSplinePoints : ConstructPointChain
     {
         private BSpline spline;
         private GeoPoint mousePoint;
+        private bool typed;
 
         public override string GetID()
         {
@@ -29,6 +30,7 @@ namespace RalveLin.Actions
             {
                 if (points.Count > 0 && Precision.IsEqual(p, points[points.Count - 1])) return false;
                 mousePoint = p;
+                typed = didSnap == SnapPointFinder.DidSnapModes.KeyboardInput;
                 Show(new List<GeoPoint>(points) { p });
                 return true;
             };
@@ -53,6 +55,15 @@ namespace RalveLin.Actions
 
         public override void OnDone()
         {
+            // a typed point fixed the input: it is added as after a click, and the chain goes on
+            if (typed && pointInput.Fixed)
+            {
+                typed = false;
+                points.Add(mousePoint);
+                BasePoint = mousePoint;
+                pointInput.Fixed = false;
+                return;
+            }
             if (!Show(points)) return;
             base.OnDone();
         }

@@ -6,13 +6,14 @@ namespace RalveLin.Actions
     /// <summary>
     /// A chain of points clicked one after the other, finished by Enter (or Escape, or the finish
     /// command) once it has two points: one polyline, or (for the line command) one line per segment.
-    /// A point on the previous one is refused.
+    /// A typed point is added as a clicked one is; a point on the previous one is refused.
     /// </summary>
     internal class ConstrPolyline : ConstructPointChain
     {
         private readonly bool asPolyline;
         private Polyline polyline;
         private GeoPoint mousePoint;
+        private bool typed;
 
         public ConstrPolyline(bool asPolyline)
         {
@@ -43,6 +44,7 @@ namespace RalveLin.Actions
         {
             if (points.Count > 0 && Precision.IsEqual(p, points[points.Count - 1])) return false;
             mousePoint = p;
+            typed = didSnap == SnapPointFinder.DidSnapModes.KeyboardInput;
             if (points.Count > 0)
             {
                 List<GeoPoint> shown = new List<GeoPoint>(points) { p };
@@ -63,6 +65,13 @@ namespace RalveLin.Actions
 
         public override void OnDone()
         {
+            // a typed point fixed the input: it is added as after a click, and the chain goes on
+            if (typed && pointInput.Fixed)
+            {
+                typed = false;
+                OnMouseClick(true, mousePoint, null);
+                return;
+            }
             if (points.Count < 2) return;
             polyline.SetPoints(points.ToArray(), false);
             if (asPolyline)
