@@ -47,6 +47,24 @@ namespace RalveLin.Forms.Tests
         }
 
         [Fact]
+        public void ASolidIsPaintedInTheColourGivenToItAndUndoGivesTheOldOneBack()
+        {
+            Project project = Project.CreateSimpleProject();
+            Solid box = Make3D.MakeBox(GeoPoint.Origin, 100 * GeoVector.XAxis, 100 * GeoVector.YAxis, 100 * GeoVector.ZAxis);
+            box.ColorDef = new ColorDef("blue", Color.Blue);
+            project.GetActiveModel().Add(box);
+            ModelView view = new ModelView(project, new ProjectedModel(project.GetActiveModel(), new Projection(Projection.StandardProjection.FromTop)));
+            Color Middle() => PaintToOpenGL.PaintToBitmap(view, 200, 200, 1.0, 0.0, Color.White, 0.0, 0.0, 0.0, 0.0, false, 0.0, 0.25).GetPixel(100, 100);
+            using (project.Undo.UndoFrame) box.ColorDef = new ColorDef("red", Color.Red);
+
+            Color red = Middle();
+            Assert.True(red.R > 200 && red.G < 60 && red.B < 60, red.ToString());
+            project.Undo.UndoLastStep();
+            Color blue = Middle();
+            Assert.True(blue.B > 200 && blue.R < 60 && blue.G < 60, blue.ToString());
+        }
+
+        [Fact]
         public void TheLinesOfATextLieOneBelowTheOther()
         {
             Text text = Text.Construct();

@@ -47,7 +47,7 @@ namespace RalveLin.GeoObject
         public ColorDef ColorDef
         {
             get { return colorDef; }
-            set { colorDef = value; }
+            set { if (faces == null) colorDef = value; else SetTopLevel(value, true); }
         }
         public void SetTopLevel(ColorDef newValue, bool overwriteChildNullColor = false)
         {
