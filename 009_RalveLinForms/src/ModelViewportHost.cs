@@ -195,11 +195,11 @@ public sealed class ModelViewportHost : System.Windows.Forms.UserControl
 			return false;
 		}
 
-		// Panes 0 to 2 look along -Y, +Z and +X with their given up vectors; pane 3 looks along
-		// the normalized (-1,-1,-1) diagonal.
-		SetDirectionAndFit(this.panes[0].View, -GeoVector.YAxis, GeoVector.ZAxis);
-		SetDirectionAndFit(this.panes[1].View, GeoVector.ZAxis, GeoVector.YAxis);
-		SetDirectionAndFit(this.panes[2].View, GeoVector.XAxis, GeoVector.ZAxis);
+		// Panes 0 to 2 look along +Y, -Z and -X (front, top and right side, as the view direction
+		// commands) with their given up vectors; pane 3 looks along the normalized (-1,-1,-1) diagonal.
+		SetDirectionAndFit(this.panes[0].View, GeoVector.YAxis, GeoVector.ZAxis);
+		SetDirectionAndFit(this.panes[1].View, -GeoVector.ZAxis, GeoVector.YAxis);
+		SetDirectionAndFit(this.panes[2].View, -GeoVector.XAxis, GeoVector.ZAxis);
 
 		var isometricDirection = new GeoVector(-1.0, -1.0, -1.0);
 		isometricDirection.Norm();

@@ -265,6 +265,31 @@ namespace RalveLin.Forms.Tests
         }
 
         [Fact]
+        public void TheStandardFourViewsLookAsTheViewDirectionCommandsFrontTopRightAndIsometric()
+        {
+            var (panes, commands) = ui.Invoke(() =>
+            {
+                var host = new ModelViewportHost(frame, canvas);
+                form.Controls.Add(host);
+                Assert.True(host.ApplyStandardFourViews());
+                (GeoVector, GeoVector) Axes(Projection p) => (p.ProjectionPlane.DirectionX, p.ProjectionPlane.DirectionY);
+                var shown = host.ModelViews.Select(v => Axes(((IView)v).Projection)).ToArray();
+                // the view direction commands on the active view: 正面, 平面, 右側面 and the isometric one from (1, 1, 1)
+                var picked = new[] { "FromFront", "FromTop", "FromRight", "Isometric2" }.Select(d =>
+                {
+                    Assert.True(frame.OnCommand("MenuId.Projection.Direction." + d));
+                    return Axes(frame.ActiveView.Projection);
+                }).ToArray();
+                return (shown, picked);
+            });
+            for (int i = 0; i < 4; i++)
+            {
+                Assert.True(Precision.SameDirection(commands[i].Item1, panes[i].Item1, false), "x of pane " + i);
+                Assert.True(Precision.SameDirection(commands[i].Item2, panes[i].Item2, false), "y of pane " + i);
+            }
+        }
+
+        [Fact]
         public void InsertOffersItsSourcesAndBlocksInTheListAndThePickedBlockIsPlacedByAClick()
         {
             var (sources, blocks, inserted) = ui.Invoke(() =>
