@@ -521,7 +521,10 @@ namespace RalveLin.Actions
                 return;
             }
             inputRefused = false;
-            finishing = true;
+            // an OnDone that goes on asynchronously (the shell keeps the action while its build runs) ends the action by its
+            // own base.OnDone, also when that comes before OnDone returns here (the build was done before the await)
+            bool goesOn = GetType().GetMethod(nameof(OnDone), Type.EmptyTypes).IsDefined(typeof(System.Runtime.CompilerServices.AsyncStateMachineAttribute), false);
+            finishing = !goesOn;
             try
             {
                 OnDone();
@@ -531,9 +534,8 @@ namespace RalveLin.Actions
                 finishing = false;
             }
             // OnDone refused an input (it shows the error), opened one again for the next value (ResetInputObjectsForRepeat: after
-            // the base view the projected views follow), or it goes on asynchronously (the shell keeps the action while its
-            // build runs and ends it by base.OnDone): the action stays, as the actions expect
-            if (inputRefused || inputDefinitions.Any(input => !input.Fixed && !input.Optional && !input.ReadOnly && !(input is InputContainer)) || GetType().GetMethod(nameof(OnDone), Type.EmptyTypes).IsDefined(typeof(System.Runtime.CompilerServices.AsyncStateMachineAttribute), false)) return;
+            // the base view the projected views follow), or it goes on asynchronously: the action stays, as the actions expect
+            if (goesOn || inputRefused || inputDefinitions.Any(input => !input.Fixed && !input.Optional && !input.ReadOnly && !(input is InputContainer))) return;
             EndOrRepeat();
         }
 
