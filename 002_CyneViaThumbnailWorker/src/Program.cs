@@ -55,6 +55,11 @@ internal static class Program
             }
             return 0;
         }
+        catch (InvalidDataException)
+        {
+            // Project.ReadFromFile refuses a file that is not a readable drawing this way.
+            return 5;
+        }
         catch (Exception exception)
         {
             Console.Error.WriteLine(exception);

@@ -286,7 +286,7 @@ namespace RalveLin.Tests
         }
 
         [Fact]
-        public void ThumbnailWorkerWritesAPngAndRefusesMissingFilesAndBadSizes()
+        public void ThumbnailWorkerWritesAPngAndRefusesMissingOrUnreadableFilesAndBadSizes()
         {
             string folder = Folder(), drawing = Path.Combine(folder, "drawing.jdc"), png = Path.Combine(folder, "drawing.png");
             Project project = Project.CreateSimpleProject();
@@ -300,6 +300,8 @@ namespace RalveLin.Tests
 
             Assert.Equal(3, Run("CyneVia.ThumbnailWorker.exe", Path.Combine(folder, "missing.jdc"), png, "128", "96"));
             Assert.Equal(4, Run("CyneVia.ThumbnailWorker.exe", drawing, png, "wide", "96"));
+            File.WriteAllBytes(drawing, new byte[] { 0x8b, 0x1f, 0x00, 0xff, 0x7b });
+            Assert.Equal(5, Run("CyneVia.ThumbnailWorker.exe", drawing, png, "128", "96"));
         }
     }
 }
