@@ -193,11 +193,21 @@ namespace RalveLin
                 Shapes.Border clip = patch.IsDetailView ? Shapes.Border.MakeCircle(patch.DetailCenter, patch.DetailRadius) : patch.Area;
                 PatchPaint paint = new PatchPaint(paintTo3D, patch.Projection, clip?.Extent);
                 paintTo3D.PushState();
-                // only a shaded view fills the faces; wireframe and hidden line views show the edges
-                if (patch.Projection.Display != Projection.DisplayMode.Shaded) paintTo3D.PaintFaces(PaintTo3D.PaintMode.CurvesOnly);
-                foreach (IGeoObject go in patch.Model)
+                // only a shaded view fills the faces; wireframe and hidden line views show the lines of
+                // their 2D export (without hidden edges and seams, with the silhouettes), on the paper
+                if (patch.Projection.Display != Projection.DisplayMode.Shaded)
                 {
-                    if (go.IsVisible && patch.IsLayerVisible(go.Layer)) go.PaintTo3D(paint);
+                    paintTo3D.PaintFaces(PaintTo3D.PaintMode.CurvesOnly);
+                    Model lines = new Model();
+                    Actions.Layout2DExportOperations.AddPatch(Layout, patch, lines, new Actions.Layout2DExportStatistics());
+                    foreach (IGeoObject go in lines) go.PaintTo3D(paintTo3D);
+                }
+                else
+                {
+                    foreach (IGeoObject go in patch.Model)
+                    {
+                        if (go.IsVisible && patch.IsLayerVisible(go.Layer)) go.PaintTo3D(paint);
+                    }
                 }
                 paintTo3D.PopState();
                 if (patch.ShowFrame && patch.Area != null && !patch.IsDetailView)

@@ -60,5 +60,26 @@ namespace RalveLin.Forms.Tests
             int bands = Enumerable.Range(0, 200).Count(y => inked[y] && (y == 0 || !inked[y - 1]));
             Assert.Equal(2, bands);
         }
+
+        [Fact]
+        public void ASheetShowsAHiddenLineViewAsItsExportDoesWithTheHolesOutlineAndWithoutItsSeam()
+        {
+            // the right view (hidden lines, scale 1) of a box with a hole along Z, its centre at paper (100, 50)
+            Project project = Project.CreateSimpleProject();
+            Solid box = Make3D.MakeBox(GeoPoint.Origin, 100 * GeoVector.XAxis, 60 * GeoVector.YAxis, 40 * GeoVector.ZAxis);
+            project.GetActiveModel().Add(box.Subtract(Make3D.MakeCylinder(new GeoPoint(50, 30, -10), 10 * GeoVector.XAxis, 60 * GeoVector.ZAxis)).Single());
+            Layout layout = new Layout(project) { PaperWidth = 200, PaperHeight = 100 };
+            Projection right = new Projection(Projection.StandardProjection.FromRight) { Display = Projection.DisplayMode.HiddenLines };
+            GeoPoint2D centre = right.ProjectUnscaled(new GeoPoint(50, 30, 20));
+            right.SetPlacement(1.0, 100 - centre.x, 50 - centre.y);
+            layout.AddPatchAndGet(project.GetActiveModel(), right, Shapes.Border.MakeRectangle(60, 140, 20, 80), null);
+
+            Bitmap sheet = new LayoutView(layout, project).CreatePreviewBitmap(400, 200);
+
+            // 2 pixels per mm, the row of paper y 50: the hole's outline at paper x 90 and 110, its seam (model y 30) at 100
+            bool Ink(int x) => Enumerable.Range(2 * x - 1, 3).Any(px => sheet.GetPixel(px, 100).GetBrightness() < 0.5);
+            Assert.True(Ink(90) && Ink(110));
+            Assert.False(Ink(100));
+        }
     }
 }

@@ -132,7 +132,7 @@ namespace RalveLin.Actions
         /// Projects one model view onto the sheet and clips it to the patch frame: a circle for
         /// detail views, otherwise the patch area, and the whole sheet when the patch has no area.
         /// </summary>
-        private static void AddPatch(Layout layout, LayoutPatch patch, Model target, Layout2DExportStatistics statistics)
+        internal static void AddPatch(Layout layout, LayoutPatch patch, Model target, Layout2DExportStatistics statistics)
         {
             if (patch?.Model == null || patch.Projection == null) return;
             // Display units come from the patch model for the whole block, so dimensions are
