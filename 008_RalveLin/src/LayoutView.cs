@@ -107,7 +107,8 @@ namespace RalveLin
         }
 
         /// <summary>
-        /// The planar faces of the patch's model under the mouse, nearest to the viewer first.
+        /// The planar faces of the patch's model under the mouse, nearest to the viewer first; faces seen
+        /// face-on (normal along the viewing direction) are left out, as they only show the view again.
         /// </summary>
         public Face[] PickDrawingPlanarFaces(LayoutPatch patch, System.Drawing.Point mousePoint)
         {
@@ -124,7 +125,7 @@ namespace RalveLin
             {
                 if (!go.IsVisible || !patch.IsLayerVisible(go.Layer)) continue;
                 IEnumerable<Face> faces = go is Solid solid ? solid.Faces : go is Shell shell ? shell.Faces : go is Face face ? new[] { face } : new Face[0];
-                res.AddRange(faces.Where(f => f.Surface is PlaneSurface && f.HitTest(area, false)));
+                res.AddRange(faces.Where(f => f.Surface is PlaneSurface plane && !Precision.SameDirection(plane.Normal, patch.Projection.Direction, true) && f.HitTest(area, false)));
             }
             // the nearest to the viewer: the largest depth along the viewing direction of the patch
             return res.OrderByDescending(f => (toView * f.GetExtent(0.0).GetCenter()).z).ToArray();

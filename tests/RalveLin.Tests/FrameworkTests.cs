@@ -820,7 +820,8 @@ public class FrameworkTests
         }
     }
 
-    // an auxiliary view of the front face clicked in the front view, placed where clicked
+    // an auxiliary view of the face seen edge-on where clicked in the front view (its right edge: the right face, not the
+    // front face under it, which would give the front view again), placed along that face's normal
     [Fact]
     public void An_auxiliary_view_of_the_face_clicked_is_placed_where_clicked()
     {
@@ -831,10 +832,10 @@ public class FrameworkTests
 
         Assert.True(frame.OnCommand("MenuId.ViewAuxiliary"));
         ClickPaper(sheet, 100, 195);
-        ClickPaper(sheet, 150, 210);
+        ClickPaper(sheet, 170, 205);
         ClickPaper(sheet, 330, 120);
 
-        AssertArea(sheet.Layout.Patches[1], 330, 120, 100, 40);
+        AssertArea(sheet.Layout.Patches[1], 330, 200, 60, 40);
         Assert.IsType<Actions.SelectObjectsAction>(frame.ActiveAction);
     }
 }
