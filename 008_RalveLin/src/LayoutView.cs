@@ -107,7 +107,8 @@ namespace RalveLin
         }
 
         /// <summary>
-        /// The planar faces of the patch's model under the mouse, nearest to the viewer first.
+        /// The planar faces of the patch's model under the mouse, nearest to the viewer first; faces seen
+        /// face-on (normal along the viewing direction) are left out, as they only show the view again.
         /// </summary>
         public Face[] PickDrawingPlanarFaces(LayoutPatch patch, System.Drawing.Point mousePoint)
         {
@@ -124,7 +125,7 @@ namespace RalveLin
             {
                 if (!go.IsVisible || !patch.IsLayerVisible(go.Layer)) continue;
                 IEnumerable<Face> faces = go is Solid solid ? solid.Faces : go is Shell shell ? shell.Faces : go is Face face ? new[] { face } : new Face[0];
-                res.AddRange(faces.Where(f => f.Surface is PlaneSurface && f.HitTest(area, false)));
+                res.AddRange(faces.Where(f => f.Surface is PlaneSurface plane && !Precision.SameDirection(plane.Normal, patch.Projection.Direction, true) && f.HitTest(area, false)));
             }
             // the nearest to the viewer: the largest depth along the viewing direction of the patch
             return res.OrderByDescending(f => (toView * f.GetExtent(0.0).GetCenter()).z).ToArray();
@@ -193,11 +194,21 @@ namespace RalveLin
                 Shapes.Border clip = patch.IsDetailView ? Shapes.Border.MakeCircle(patch.DetailCenter, patch.DetailRadius) : patch.Area;
                 PatchPaint paint = new PatchPaint(paintTo3D, patch.Projection, clip?.Extent);
                 paintTo3D.PushState();
-                // only a shaded view fills the faces; wireframe and hidden line views show the edges
-                if (patch.Projection.Display != Projection.DisplayMode.Shaded) paintTo3D.PaintFaces(PaintTo3D.PaintMode.CurvesOnly);
-                foreach (IGeoObject go in patch.Model)
+                // only a shaded view fills the faces; wireframe and hidden line views show the lines of
+                // their 2D export (without hidden edges and seams, with the silhouettes), on the paper
+                if (patch.Projection.Display != Projection.DisplayMode.Shaded)
                 {
-                    if (go.IsVisible && patch.IsLayerVisible(go.Layer)) go.PaintTo3D(paint);
+                    paintTo3D.PaintFaces(PaintTo3D.PaintMode.CurvesOnly);
+                    Model lines = new Model();
+                    Actions.Layout2DExportOperations.AddPatch(Layout, patch, lines, new Actions.Layout2DExportStatistics());
+                    foreach (IGeoObject go in lines) go.PaintTo3D(paintTo3D);
+                }
+                else
+                {
+                    foreach (IGeoObject go in patch.Model)
+                    {
+                        if (go.IsVisible && patch.IsLayerVisible(go.Layer)) go.PaintTo3D(paint);
+                    }
                 }
                 paintTo3D.PopState();
                 if (patch.ShowFrame && patch.Area != null && !patch.IsDetailView)
