@@ -97,17 +97,24 @@ namespace RalveLin.Tests
             Assert.Equal(40 * 40 * 20 - Math.PI * 25 * (10 + 5 / Math.Tan(59 * Math.PI / 180) / 3), result[0].Volume(1e-6), 4);
         }
 
-        // A countersunk through hole 6.6 with a 90° countersink of 13: the rim of the tool's cone lies in the entry face.
+        // Two countersunk through holes 6 with a 90° countersink of 12 in the top of a box 100 x 60 x 20: the rim of the tool's
+        // cone lies in the entry face. Where that rim is the traced cone/plane curve (not the tool cylinder's circle), the
+        // entry face's area is integrated along a spline of many knots.
         [Fact]
         public void CountersunkHoleWhoseRimLiesInTheEntryFaceIsCut()
         {
-            var hole = new HoleDefinition { Diameter = 6.6, Through = true, Entry = HoleEntry.CounterBore, EntryDiameter = 13, EntryAngle = 90 };
-            Solid box = Box();
-            Solid tool = HoleGeometry.MakeTool(hole, HoleLocation.Create(new GeoPoint(20, 20, 20), -GeoVector.ZAxis), box.GetBoundingCube());
-            Solid[] result = Solid.Subtract(box, tool);
-            Assert.Single(result);
-            double h = 6.5 - 3.3, cone = Math.PI * h / 3 * (6.5 * 6.5 + 6.5 * 3.3 + 3.3 * 3.3);
-            Assert.Equal(40 * 40 * 20 - cone - Math.PI * 3.3 * 3.3 * (20 - h), result[0].Volume(1e-6), 4);
+            var hole = new HoleDefinition { Diameter = 6, Through = true, Entry = HoleEntry.CounterBore, EntryDiameter = 12, EntryAngle = 90 };
+            Solid result = Make3D.MakeBox(GeoPoint.Origin, 100 * GeoVector.XAxis, 60 * GeoVector.YAxis, 20 * GeoVector.ZAxis);
+            GeoPoint[] centers = { new GeoPoint(37.07, 21.377, 20), new GeoPoint(76.954, 41.174, 20) };
+            foreach (GeoPoint center in centers)
+            {
+                Solid tool = HoleGeometry.MakeTool(hole, HoleLocation.Create(center, -GeoVector.ZAxis), result.GetBoundingCube());
+                Solid[] cut = Solid.Subtract(result, tool);
+                Assert.Single(cut);
+                result = cut[0];
+            }
+            // each hole: the countersink's cone 3 deep (r 6 to 3) and the bore 17 deep, 216π
+            Assert.Equal(120000 - centers.Length * 216 * Math.PI, result.Volume(1e-6), 3);
         }
 
         // Six M8 holes on a pitch circle of 30 around the centre of the top face, and a 2 x 3 grid.

@@ -260,6 +260,7 @@ namespace RalveLin.Curve2D
             return (endParam - startParam) * d;
         }
         protected override int InitialSampleCount => Math.Max(8, Math.Min(256, 2 * poles.Length * Math.Max(1, degree)));
+        protected override IEnumerable<double> PieceBreaks => Array.ConvertAll(knots, k => (k - startParam) / (endParam - startParam));
         public override ICurve2D Clone()
         {
             return new BSpline2D(poles, weights, knots, multiplicities, degree, periodic, startParam, endParam);

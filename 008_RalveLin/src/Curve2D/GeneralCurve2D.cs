@@ -254,16 +254,25 @@ namespace RalveLin.Curve2D
             if (reverse) res.Reverse();
             return res;
         }
+        /// <summary>
+        /// Positions where the curve is smooth only piecewise (the knots of a spline).
+        /// </summary>
+        protected virtual IEnumerable<double> PieceBreaks => new double[0];
         public virtual double GetArea()
         {
             MakeTriangulation();
-            // Gauss-Legendre (3 points) on every interval of the sampled polyline of 0.5*(x*y' - y*x')
+            // Gauss-Legendre (3 points) on every interval of the sampled polyline of 0.5*(x*y' - y*x'), split also where
+            // the curve is not smooth (Gauss points across a knot of a spline through uneven points miss its changes of speed)
+            SortedSet<double> breaks = new SortedSet<double>(triangulationParameters);
+            foreach (double b in PieceBreaks) if (b > 0.0 && b < 1.0) breaks.Add(b);
+            double[] pars = new double[breaks.Count];
+            breaks.CopyTo(pars);
             double[] gx = { -Math.Sqrt(0.6), 0.0, Math.Sqrt(0.6) };
             double[] gw = { 5.0 / 9.0, 8.0 / 9.0, 5.0 / 9.0 };
             double a = 0.0;
-            for (int i = 1; i < triangulationParameters.Length; i++)
+            for (int i = 1; i < pars.Length; i++)
             {
-                double t0 = triangulationParameters[i - 1], t1 = triangulationParameters[i];
+                double t0 = pars[i - 1], t1 = pars[i];
                 double h = (t1 - t0) / 2.0, m = (t1 + t0) / 2.0;
                 for (int k = 0; k < 3; k++)
                 {
