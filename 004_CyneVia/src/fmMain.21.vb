@@ -441,19 +441,21 @@ Partial Public Class fmMain
     End Sub
 
     Private Sub CadCanvas1_MouseMove(sender As Object, e As MouseEventArgs) Handles CadCanvas1.MouseMove
-        If myFrame Is Nothing OrElse myFrame.ActiveView Is Nothing Then
+        ' The view of the canvas under the cursor (a viewport pane need not be the active view).
+        Dim view = CType(sender, ICanvas).GetView()
+        If myFrame Is Nothing OrElse view Is Nothing Then
             Return
         End If
         ' Model coordinates are divided by millimetres per unit, so they are taken as millimetres.
         ' For example 2540 with 25.4 mm per unit shows 100, with up to five decimals.
-        Dim wcsPoint = myFrame.ActiveView.Projection.DrawingPlanePoint(e.Location)
+        Dim wcsPoint = view.Projection.DrawingPlanePoint(e.Location)
         Dim drawingUnitsForCursor = DrawingUnits.ForFrame(myFrame)
         Dim millimetersPerUnit = DrawingUnits.MillimetersPerUnit(drawingUnitsForCursor)
         Dim unitSymbol = DrawingUnits.Symbol(drawingUnitsForCursor)
         ST_LA4.Text = "WCS (" & unitSymbol & "):  " & "X=" + (wcsPoint.x / millimetersPerUnit).ToString("0.#####") + "  Y=" + (wcsPoint.y / millimetersPerUnit).ToString("0.#####") + "  " & "Z=" + (wcsPoint.z / millimetersPerUnit).ToString("0.#####")
         ' UCS values are the same point converted into drawing-plane local coordinates, using the
         ' same unit scaling.
-        Dim point = myFrame.ActiveView.Projection.DrawingPlane.ToLocal(wcsPoint)
+        Dim point = view.Projection.DrawingPlane.ToLocal(wcsPoint)
         ST_LA5.Text = "UCS (" & unitSymbol & "):  " & "X=" + (point.x / millimetersPerUnit).ToString("0.#####") + "  Y=" + (point.y / millimetersPerUnit).ToString("0.#####") + "  " & "Z=" + (point.z / millimetersPerUnit).ToString("0.#####")
     End Sub
 

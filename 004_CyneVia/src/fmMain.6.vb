@@ -93,6 +93,11 @@ Partial Public Class fmMain
         If Not result Then
             ST_LA3.Text = RalveLin.UserInterface.DialogText.Get("モデルビューの分割に失敗しました")
         End If
+        ' Each pane's canvas shows the cursor's coordinates in the status bar as CadCanvas1 does (once per canvas).
+        For Each paneCanvas In modelViewportHost.ModelViews.Select(Function(v) CType(v.Canvas, CadCanvas)).Where(Function(c) c IsNot CadCanvas1)
+            RemoveHandler paneCanvas.MouseMove, AddressOf CadCanvas1_MouseMove
+            AddHandler paneCanvas.MouseMove, AddressOf CadCanvas1_MouseMove
+        Next
         Return True
     End Function
 

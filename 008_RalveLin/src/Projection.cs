@@ -185,11 +185,13 @@ namespace RalveLin
             return new Axis(inverseProjection * new GeoPoint(q.x, q.y, 1e6), Direction);
         }
 
-        /// <summary>The point of the drawing plane under a window point.</summary>
+        /// <summary>The point of the drawing plane under a window point; for a drawing plane seen edge-on the point of the plane
+        /// through its location facing the viewer.</summary>
         public GeoPoint DrawingPlanePoint(System.Drawing.Point p)
         {
             Axis beam = PointBeam(p);
-            return drawingPlane.Intersect(beam.Location, beam.Direction);
+            if (drawingPlane.Intersect(beam.Location, beam.Direction, out GeoPoint ip)) return ip;
+            return new Plane(drawingPlane.Location, Direction).Intersect(beam.Location, beam.Direction);
         }
 
         /// <summary>The rectangle of the unscaled projection plane that the window rectangle (pixels) covers.</summary>

@@ -2,7 +2,7 @@ Imports CyneVia
 Imports RalveLin
 Imports RalveLin.GeoObject
 
-''' <summary>The status bar of the main window prompts for the current input of a command in words (the string table's).</summary>
+''' <summary>The status bar of the main window prompts for the current input of a command in words (the string table's) and shows the cursor's coordinates.</summary>
 Public Class StatusPromptTests
 
     Public Sub New()
@@ -25,6 +25,34 @@ Public Class StatusPromptTests
                     view.OnMouseUp(New Substitutes.MouseEventArgs(Substitutes.MouseButtons.Left, 1, x, y, 0))
                 End Sub)
             Assert.Equal("終点を指定してください", UiThread.Run(Function() window.ST_LA3.Text))
+        Finally
+            UiThread.CloseAll()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Each_pane_of_the_standard_four_views_shows_the_coordinates_under_the_cursor()
+        Dim window = UiThread.StartOnNewDrawing()
+        Try
+            ' A point seen in the front, the top and the right side pane, the cursor over it in its pane.
+            Dim points = {New GeoPoint(10, 0, 20), New GeoPoint(10, 20, 0), New GeoPoint(0, 10, 20)}
+            Assert.True(UiThread.Run(Function() window.OnCommand("MenuId.View.ModelViewport.StandardFour")))
+            For i = 0 To 2
+                Dim point = points(i)
+                Dim shown = UiThread.Run(
+                    Function()
+                        Dim view = DirectCast(window.CadCanvas1.Parent.Parent, RalveLin.Forms.ModelViewportHost).ModelViews(i)
+                        Dim screen = view.Projection.WorldToWindow(point)
+                        GetType(Control).GetMethod("OnMouseMove", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(view.Canvas,
+                            {New MouseEventArgs(MouseButtons.None, 0, CInt(Math.Round(screen.x)), CInt(Math.Round(screen.y)), 0)})
+                        Return (window.ST_LA4.Text, view.Projection.DeviceToWorldFactor)
+                    End Function)
+                Dim m = System.Text.RegularExpressions.Regex.Match(shown.Item1, "X=(\S+)  Y=(\S+)  Z=(\S+)")
+                Assert.True(m.Success, shown.Item1)
+                Assert.InRange(Double.Parse(m.Groups(1).Value) - point.x, -shown.Item2, shown.Item2)
+                Assert.InRange(Double.Parse(m.Groups(2).Value) - point.y, -shown.Item2, shown.Item2)
+                Assert.InRange(Double.Parse(m.Groups(3).Value) - point.z, -shown.Item2, shown.Item2)
+            Next
         Finally
             UiThread.CloseAll()
         End Try
