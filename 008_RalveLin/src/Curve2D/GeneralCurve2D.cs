@@ -396,12 +396,13 @@ namespace RalveLin.Curve2D
                 GeoVector2D d = DirectionAt(t);
                 GeoVector2D d2 = (DirectionAt(Math.Min(1.0, t + h)) - DirectionAt(Math.Max(0.0, t - h))) / (Math.Min(1.0, t + h) - Math.Max(0.0, t - h));
                 return d ^ d2;
-            }).ToArray();
+            }, true).ToArray(); // a straight piece (curvature 0 throughout) has none
         }
         /// <summary>
-        /// The positions in [0,1] where <paramref name="f"/> changes its sign (sampled on the triangulation, refined by bisection).
+        /// The positions in [0,1] where <paramref name="f"/> changes its sign (sampled on the triangulation, refined by bisection);
+        /// samples where it is 0 are zeros too, unless <paramref name="signChangesOnly"/>.
         /// </summary>
-        protected List<double> ZerosOf(Func<double, double> f)
+        protected List<double> ZerosOf(Func<double, double> f, bool signChangesOnly = false)
         {
             MakeTriangulation();
             List<double> res = new List<double>();
@@ -413,10 +414,11 @@ namespace RalveLin.Curve2D
             }
             pars.Sort();
             double prevT = pars[0], prevF = f(prevT);
-            if (prevF == 0.0) res.Add(prevT);
+            if (prevF == 0.0 && !signChangesOnly) res.Add(prevT);
             for (int i = 1; i < pars.Count; i++)
             {
                 double t = pars[i], ft = f(t);
+                if (ft == 0.0 && signChangesOnly) continue; // the next sample of the other sign brackets it
                 if (ft == 0.0)
                 {
                     res.Add(t);
