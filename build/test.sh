@@ -6,6 +6,8 @@
 set -u
 cd "$(dirname "$0")/.."
 export MONO_IOMAP="${MONO_IOMAP:-all}" DOTNET_NOLOGO=1 DOTNET_CLI_TELEMETRY_OPTOUT=1
+# A native crash exits at once with its stacks (Mono's crash dumper otherwise can hang until the timeout).
+export MONO_DEBUG="${MONO_DEBUG:-no-gdb-backtrace}"
 results="$PWD/tests/TestResults"
 rm -rf "$results"; mkdir -p "$results"
 
@@ -28,7 +30,13 @@ for dir in tests/*/; do
         counters=$(grep -o '<Counters [^>]*' "$results/$name.trx" 2>/dev/null)
         p=$(attr passed "$counters"); f=$(attr failed "$counters")
     else
-        timeout 1200 "${display[@]}" mono "$runner" "$assembly" -noshadow -xml "$results/$name.xml"
+        # Rarely, libgdiplus's native memory is found damaged and Mono aborts (a signal, no results): such an assembly
+        # is run once more. A failed test or a time-out is never run again.
+        for try in 1 2; do
+            timeout 1200 "${display[@]}" mono "$runner" "$assembly" -noshadow -xml "$results/$name.xml"; rc=$?
+            [ -f "$results/$name.xml" ] || [ "$rc" -le 128 ] || [ "$try" -eq 2 ] && break
+            echo "$name: mono crashed (exit $rc); running it once more"
+        done
         counters=$(grep -o '<assembly [^>]*' "$results/$name.xml" 2>/dev/null)
         p=$(attr passed "$counters"); e=$(attr errors "$counters"); f=$(( $(attr failed "$counters") + ${e:-0} ))
     fi
