@@ -36,15 +36,20 @@ namespace RalveLin.Actions
             };
             pointInput.MouseClickEvent += (up, p, view) =>
             {
-                if (!up || !pointInput.Fixed) return;
-                points.Add(mousePoint);
-                BasePoint = mousePoint;
-                pointInput.Fixed = false;
+                if (up && pointInput.Fixed) AddPoint();
             };
             SetInput(pointInput);
             ActiveObject = spline;
             ShowActiveObject = false;
             base.OnSetAction();
+        }
+
+        /// <summary>Adds the point the input holds to the chain and opens the input for the next one.</summary>
+        private void AddPoint()
+        {
+            points.Add(mousePoint);
+            BasePoint = mousePoint;
+            pointInput.Fixed = false;
         }
 
         private bool Show(List<GeoPoint> through)
@@ -59,9 +64,7 @@ namespace RalveLin.Actions
             if (typed && pointInput.Fixed)
             {
                 typed = false;
-                points.Add(mousePoint);
-                BasePoint = mousePoint;
-                pointInput.Fixed = false;
+                AddPoint();
                 return;
             }
             if (!Show(points)) return;

@@ -583,13 +583,14 @@ namespace RalveLin.GeoObject
             if (feature.Count == 0 || feature.Count == faces.Length) return false;
             // the boundary edges of the feature, grouped by the surface of the face beside them
             List<Tuple<Face, List<ICurve>>> groups = new List<Tuple<Face, List<ICurve>>>();
+            bool InHoleOf(Face face, Edge edge) => Enumerable.Range(0, face.HoleCount).Any(i => face.HoleEdges(i).Contains(edge));
             bool held = true;
             foreach (Edge edge in feature.SelectMany(f => f.AllEdges).Distinct())
             {
                 Face outside = feature.Contains(edge.PrimaryFace) ? edge.SecondaryFace : edge.PrimaryFace;
                 if (outside == null && (!feature.Contains(edge.PrimaryFace) || !feature.Contains(edge.SecondaryFace))) return false;
                 if (outside == null || feature.Contains(outside) || edge.Curve3D == null) continue;
-                held &= Enumerable.Range(0, outside.HoleCount).Any(i => outside.HoleEdges(i).Contains(edge));
+                held &= InHoleOf(outside, edge);
                 Tuple<Face, List<ICurve>> group = groups.FirstOrDefault(g => g.Item1 == outside || g.Item1.SameSurface(outside));
                 if (group == null) groups.Add(group = Tuple.Create(outside, new List<ICurve>()));
                 group.Item2.Add(edge.Curve3D.Clone());
@@ -612,7 +613,7 @@ namespace RalveLin.GeoObject
                             foreach (Edge edge in face.AllEdges)
                             {
                                 Face other = edge.OtherFace(face);
-                                if (other != null && !Enumerable.Range(0, other.HoleCount).Any(i => other.HoleEdges(i).Contains(edge)) && grown.Add(other)) toVisit.Enqueue(other);
+                                if (other != null && !InHoleOf(other, edge) && grown.Add(other)) toVisit.Enqueue(other);
                             }
                         }
                         return grown.Count > feature.Count && FeatureFromFaces(grown, out featureFaces, out connection, out isGap);
