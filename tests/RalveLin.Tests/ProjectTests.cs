@@ -261,6 +261,25 @@ public class ProjectTests
     }
 
     [Fact]
+    public void A_paper_dimension_with_a_value_scale_reads_the_same_in_the_2D_export_of_its_layout()
+    {
+        Project project = Project.CreateSimpleProject();
+        Layout layout = new Layout(project) { PaperWidth = 420, PaperHeight = 297 };
+        Dimension dimension = Dimension.Construct();
+        dimension.DimType = Dimension.EDimType.DimLinear;
+        dimension.AddPoint(new GeoPoint(10, 10, 0));
+        dimension.AddPoint(new GeoPoint(60, 10, 0));
+        dimension.DimLineRef = new GeoPoint(10, 20, 0);
+        dimension.ValueScaleFactor = 2;
+        layout.PaperModel.Add(dimension);
+
+        Project exported = RalveLin.Actions.Layout2DExportOperations.CreateProject(new LayoutView(layout, project), out _);
+
+        Dimension copy = Assert.IsType<Dimension>(Assert.Single(exported.GetActiveModel()));
+        Assert.Equal("100", Assert.Single(copy.Decompose().OfType<Text>()).TextString);
+    }
+
+    [Fact]
     public void Global_settings_go_to_the_given_file_and_nowhere_when_never_saved()
     {
         string fileName = TempFile("CyneVia.GlobalSettings.json");

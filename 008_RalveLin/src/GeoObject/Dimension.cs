@@ -347,6 +347,7 @@ namespace RalveLin.GeoObject
             calloutAttributeNames = (string[])other.calloutAttributeNames.Clone();
             calloutAttributeValues = (string[])other.calloutAttributeValues.Clone();
             associativeDimension = other.associativeDimension?.Clone();
+            valueScaleFactor = other.valueScaleFactor;
         }
 
         public override IGeoObject Clone()
