@@ -95,6 +95,26 @@ public class ProjectTests
     }
 
     [Fact]
+    public void A_sphere_saves_at_the_same_size_after_a_hover_has_triangulated_it_and_reads_back_whole()
+    {
+        Project project = Project.CreateSimpleProject();
+        Solid sphere = Make3D.MakeSphere(GeoPoint.Origin, 10);
+        project.GetActiveModel().Add(sphere);
+        string file = TempFile("球.jdc.json");
+        Assert.True(project.WriteToFile(file) && project.WriteToFile(file)); // the second save holds the file name, as every later one
+        long before = new FileInfo(file).Length;
+
+        BoundingCube pick = new BoundingCube(new GeoPoint(10, 0, 0), 1); // a measuring tool's hover picks through the faces' triangles
+        Assert.True(sphere.HitTest(ref pick, 0.01));
+        Assert.True(project.WriteToFile(file));
+
+        Assert.Equal(before, new FileInfo(file).Length);
+        Solid read = Assert.IsType<Solid>(Project.ReadFromFile(file).GetActiveModel()[0]);
+        Assert.Equal(sphere.Shells[0].Faces.Length, read.Shells[0].Faces.Length);
+        Assert.Equal(4188.790, read.Volume(1e-3), 3);
+    }
+
+    [Fact]
     public void A_backup_snapshot_reads_back_through_the_stream_reader_and_an_unknown_format_is_refused()
     {
         Project project = CreateDrawing();

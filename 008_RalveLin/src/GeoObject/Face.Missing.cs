@@ -347,6 +347,22 @@ namespace RalveLin.GeoObject
                 InvalidateSecondaryData();
             }
         }
+        protected Face(SerializationInfo info, StreamingContext context) : this()
+        {
+            foreach (SerializationEntry entry in info)
+            {   // drawings written before this constructor hold all fields under their own names (surface, colorDef, ...)
+                switch (entry.Name.ToLowerInvariant())
+                {
+                    case "surface": surface = (ISurface)entry.Value; break;
+                    case "outline": outline = (Edge[])entry.Value; break;
+                    case "holes": holes = (Edge[][])entry.Value; break;
+                    case "orientedoutward": orientedOutward = (bool)entry.Value; break;
+                    case "name": name = (string)entry.Value; break;
+                    case "colordef": colorDef = (ColorDef)entry.Value; break;
+                    case "transparency": transparency = (int)entry.Value; break;
+                }
+            }
+        }
         public void GetObjectData(SerializationInfo info, StreamingContext context)
         {
             info.AddValue("Surface", surface);
