@@ -200,17 +200,16 @@ namespace RalveLin
             }
             if (ext == 0.0) return new Plane();
             var evd = MathNet.Numerics.LinearAlgebra.Matrix<double>.Build.DenseOfArray(cov).Evd(MathNet.Numerics.LinearAlgebra.Symmetricity.Symmetric);
-            // eigenvalues ascending: the smallest belongs to the normal, the largest to the main direction
+            // eigenvalues ascending: the smallest belongs to the normal, the x-direction follows from it as in Plane(location, normal)
             var ev = evd.EigenValues;
             var vec = evd.EigenVectors;
             double l1 = ev[1].Real, l2 = ev[2].Real;
             if (l1 <= 1e-20 * Math.Max(1.0, l2) || Math.Sqrt(Math.Max(0.0, l1)) < Precision.eps * 1e-3) return new Plane();
             GeoVector n = new GeoVector(vec[0, 0], vec[1, 0], vec[2, 0]);
-            GeoVector dx = new GeoVector(vec[0, 2], vec[1, 2], vec[2, 2]);
             Plane res;
             try
             {
-                res = new Plane(c, dx, n ^ dx);
+                res = new Plane(c, n);
             }
             catch (PlaneException)
             {

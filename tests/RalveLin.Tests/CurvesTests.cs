@@ -191,5 +191,18 @@ namespace RalveLin.Tests
             Assert.Equal(SnapPointFinder.DidSnapModes.DidSnapToDropPoint, spf.DidSnap);
             Assert.True((spf.SnapPoint | new GeoPoint(5, 8, 0)) < 1e-7);
         }
+
+        [Fact]
+        public void SectionMomentsOfAnLShapedPolylineInItsPlaneAreAboutTheXAndYDirections()
+        {
+            Polyline l = Polyline.FromPoints(new[] { new GeoPoint(0, 0, 0), new GeoPoint(60, 0, 0), new GeoPoint(60, 20, 0), new GeoPoint(20, 20, 0), new GeoPoint(20, 50, 0), new GeoPoint(0, 50, 0) }, true);
+
+            // measure.geometry takes the moments in the curve's own plane, as here
+            double[] section = RalveLin.Actions.AutomationDirectEditing.SectionProperties(l, l.GetPlane());
+
+            Assert.Equal(1800, section[0], 6);
+            Assert.Equal(335000, section[4], 3);
+            Assert.Equal(540000, section[5], 3);
+        }
     }
 }
