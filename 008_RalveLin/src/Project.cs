@@ -417,7 +417,7 @@ namespace RalveLin
         public bool SaveModified()
         {
             if (!IsModified) return true;
-            IUIService ui = ActiveFrame.Frame?.UIService;
+            IUIService ui = FrameImpl.MainFrame?.UIService;
             if (ui == null) return true;
             string title = string.IsNullOrEmpty(FileName) ? UserInterface.DialogText.Get("新規図面") : System.IO.Path.GetFileName(FileName);
             Substitutes.DialogResult answer = ui.ShowMessageBox(UserInterface.DialogText.Format("{0} は変更されています。保存しますか？", title), title, Substitutes.MessageBoxButtons.YesNoCancel);

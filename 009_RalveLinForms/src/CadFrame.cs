@@ -30,8 +30,9 @@ namespace RalveLin.Forms
 			canvas = cadCanvas;
 			this.owner = owner;
 			uiService = new UIService(this);
-			// The project asks through the active frame whether to save changes.
-			ActiveFrame.Frame = this;
+			// The project asks through the main frame whether to save changes; a sub-frame (block editor, its test
+			// window) is the main frame while open, and its opener gives the previous one back when it closes.
+			MainFrame = this;
 			ActionStack = new ActionStack(this);
 			if (propertiesExplorer != null)
 			{

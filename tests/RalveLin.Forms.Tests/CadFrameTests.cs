@@ -450,5 +450,34 @@ namespace RalveLin.Forms.Tests
             }
             finally { System.IO.File.Delete(file); }
         }
+
+        [Fact]
+        public void AfterTheBlockEditorWasClosedAChangedDrawingStillAsksToBeSavedAndCancelKeepsIt()
+        {
+            var (kept, asked) = ui.Invoke(() =>
+            {
+                string question = null;
+                IEnumerable<Control> AllControls(Control c) => c.Controls.Cast<Control>().SelectMany(x => AllControls(x).Prepend(x));
+                // as a user: close the shown editor, answer No to saving the block, then Cancel to saving the drawing
+                var timer = new System.Windows.Forms.Timer { Interval = 100 };
+                timer.Tick += (_, _) =>
+                {
+                    Form dialog = Application.OpenForms.Cast<Form>().LastOrDefault(f => f.Modal);
+                    if (dialog is DynamicBlockEditorForm editor) { if (AllControls(editor).OfType<CadCanvas>().Any(c => c.Frame != null)) editor.BeginInvoke(new Action(editor.Close)); }
+                    else if (dialog?.Text == DialogText.Get("ブロックエディター")) dialog.DialogResult = DialogResult.No;
+                    else if (dialog != null) { question = dialog.Text; dialog.DialogResult = DialogResult.Cancel; }
+                };
+                timer.Start();
+                try
+                {
+                    frame.Project.IsModified = true;
+                    DynamicBlockEditorForm.Open(frame, true);
+                    return (!frame.Project.SaveModified(), question);
+                }
+                finally { timer.Dispose(); }
+            });
+            Assert.True(kept);
+            Assert.Equal(DialogText.Get("新規図面"), asked);
+        }
     }
 }
