@@ -80,6 +80,8 @@ namespace RalveLin
         public Projection(GeoVector direction, GeoVector up)
         {
             SetDirection(direction, up);
+            // it draws in the plane of its right and its up (from the front: x right, z up), so the up it was made with reads back
+            drawingPlane = new Plane(GeoPoint.Origin, ProjectionPlane.DirectionX, up);
         }
 
         public static Projection FromTop => new Projection(StandardProjection.FromTop);

@@ -290,5 +290,32 @@ namespace CyneVia.Automation.Tests
             Assert.Equal(new[] { "A" }, await LayoutNames());
             Assert.Equal("A", Assert.Single(cad.Frame.AllViews.OfType<RalveLin.LayoutView>()).Layout.Name);
         }
+
+        [Fact]
+        public async Task LayoutViewsListTheUpEachViewWasMadeWithAndAnUpdateWithItLeavesTheViewAsItWas()
+        {
+            // an isometric and a front view, both made with z up
+            Point3 up = new(0, 0, 1);
+            LayoutViewParameters View(Point3 direction, Point3 viewUp) =>
+                new(direction, viewUp, new Point3(0, 0, 0), new Point3(150, 100, 0), 2, new LayoutRectangle(20, 280, 20, 190), new[] { "0" });
+            await Client.ExecuteOperationAsync(Operation(await Client.GetDocumentAsync(), "layout.create", new LayoutCreateParameters("A", 297, 210,
+                new[] { View(new Point3(-1, -1, -1), up), View(new Point3(0, 1, 0), up) }, Array.Empty<GeometryDefinition>(), Array.Empty<LayoutDimensionParameters>())));
+            RalveLin.LayoutPatch[] patches = cad.Frame.Project.GetLayout(0).Patches;
+            RalveLin.GeoPoint corner = new(10, 10, 10);
+            RalveLin.GeoPoint2D[] before = patches.Select(p => p.Projection.WorldToWindow(corner)).ToArray();
+            DocumentInfo document = await Client.GetDocumentAsync();
+            JsonElement views = (await Client.QueryAsync(new QueryRequest(document.Id, document.Revision, "layoutViews", Array.Empty<string>()))).Data[0].GetProperty("views");
+
+            foreach (JsonElement view in views.EnumerateArray())
+            {
+                Point3 listedUp = view.GetProperty("up").Deserialize<Point3>(LocalProtocol.Json);
+                Assert.Equal(up, listedUp);
+                await Client.ExecuteOperationAsync(Operation(await Client.GetDocumentAsync(), "layout.view", new LayoutViewEditParameters("A", "update",
+                    view.GetProperty("index").GetInt32(), View(view.GetProperty("direction").Deserialize<Point3>(LocalProtocol.Json), listedUp))));
+            }
+
+            RalveLin.GeoPoint2D[] after = cad.Frame.Project.GetLayout(0).Patches.Select(p => p.Projection.WorldToWindow(corner)).ToArray();
+            Assert.All(before.Zip(after, (b, a) => (b - a).Length), d => Assert.True(d < 1e-9));
+        }
     }
 }
