@@ -33,6 +33,9 @@ namespace RalveLin.Forms.Tests
 
         public T Invoke<T>(Func<T> work) => (T)dispatcher.Invoke(work);
 
+        /// <summary>Every control inside <paramref name="control"/>, at any depth (a dialog's boxes and buttons).</summary>
+        public static IEnumerable<Control> AllControls(Control control) => control.Controls.Cast<Control>().SelectMany(child => AllControls(child).Prepend(child));
+
         public void Dispose()
         {
             dispatcher.BeginInvoke(new Action(Application.ExitThread));
@@ -399,8 +402,7 @@ namespace RalveLin.Forms.Tests
                         Form dialog = Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.Modal);
                         if (dialog == null) return;
                         timer.Stop();
-                        IEnumerable<Control> All(Control c) => c.Controls.Cast<Control>().SelectMany(x => All(x).Prepend(x));
-                        ComboBox[] boxes = All(dialog).OfType<ComboBox>().ToArray();
+                        ComboBox[] boxes = UiThread.AllControls(dialog).OfType<ComboBox>().ToArray();
                         boxes.Single(b => b.Items.Contains("JSON 図面 (*.jdc.json)")).SelectedIndex = 1;
                         boxes.Single(b => b.DropDownStyle == ComboBoxStyle.DropDown).Text = bare;
                         ((Button)dialog.AcceptButton).PerformClick();
@@ -457,13 +459,12 @@ namespace RalveLin.Forms.Tests
             var (kept, asked) = ui.Invoke(() =>
             {
                 string question = null;
-                IEnumerable<Control> AllControls(Control c) => c.Controls.Cast<Control>().SelectMany(x => AllControls(x).Prepend(x));
                 // as a user: close the shown editor, answer No to saving the block, then Cancel to saving the drawing
                 var timer = new System.Windows.Forms.Timer { Interval = 100 };
                 timer.Tick += (_, _) =>
                 {
                     Form dialog = Application.OpenForms.Cast<Form>().LastOrDefault(f => f.Modal);
-                    if (dialog is DynamicBlockEditorForm editor) { if (AllControls(editor).OfType<CadCanvas>().Any(c => c.Frame != null)) editor.BeginInvoke(new Action(editor.Close)); }
+                    if (dialog is DynamicBlockEditorForm editor) { if (UiThread.AllControls(editor).OfType<CadCanvas>().Any(c => c.Frame != null)) editor.BeginInvoke(new Action(editor.Close)); }
                     else if (dialog?.Text == DialogText.Get("ブロックエディター")) dialog.DialogResult = DialogResult.No;
                     else if (dialog != null) { question = dialog.Text; dialog.DialogResult = DialogResult.Cancel; }
                 };

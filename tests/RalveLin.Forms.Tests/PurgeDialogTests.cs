@@ -35,9 +35,8 @@ namespace RalveLin.Forms.Tests
                     Form dialog = Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.Modal);
                     if (dialog == null) return;
                     timer.Stop();
-                    IEnumerable<Control> All(Control c) => c.Controls.Cast<Control>().SelectMany(child => All(child).Prepend(child));
-                    listed = All(dialog).OfType<CheckedListBox>().Single().Items.Cast<object>().Select(i => i.ToString()).ToArray();
-                    All(dialog).OfType<Button>().Single(b => b.Text == "削除").PerformClick();
+                    listed = UiThread.AllControls(dialog).OfType<CheckedListBox>().Single().Items.Cast<object>().Select(i => i.ToString()).ToArray();
+                    UiThread.AllControls(dialog).OfType<Button>().Single(b => b.Text == "削除").PerformClick();
                 };
                 timer.Start();
                 try { return PurgeDialog.ShowPurgeDialog(project, null); }
