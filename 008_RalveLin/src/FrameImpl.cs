@@ -580,7 +580,7 @@ namespace RalveLin
                     {
                         GeoObjectList selected = SelectedObjects;
                         if (selected.Count == 0) return true;
-                        clipboard = new GeoObjectList(selected.Select(go => go.Clone()));
+                        clipboard = ClipboardWorkPlanePlacement.CreateClipboardPayload(new GeoObjectList(selected.Select(go => go.Clone())), view?.Projection.DrawingPlane ?? Plane.XYPlane);
                         if (menuId == "MenuId.Edit.Cut") OnFrameCommand("MenuId.Object.Delete");
                         return true;
                     }
@@ -588,7 +588,7 @@ namespace RalveLin
                     {
                         Model model = view?.Model ?? project.GetActiveModel();
                         if (clipboard == null || clipboard.Count == 0 || model == null) return true;
-                        GeoObjectList pasted = new GeoObjectList(clipboard.Select(go => go.Clone()));
+                        GeoObjectList pasted = ClipboardWorkPlanePlacement.CreatePasteObjects(clipboard, view?.Projection.DrawingPlane ?? Plane.XYPlane);
                         foreach (IGeoObject go in pasted) go.UpdateAttributes(project);
                         using (project.Undo.UndoFrame) model.Add(pasted);
                         ReturnToSelection();

@@ -618,6 +618,29 @@ public class FrameworkTests
         Assert.True(Precision.IsEqual(new GeoPoint(-60, -160, 0), copy.Center));
     }
 
+    // copied in the XY plane and pasted with the XZ plane current, the copy stands in XZ; pasted with XY current, where it was
+    [Fact]
+    public void Paste_puts_the_copies_on_the_drawing_plane_current_when_pasting()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        Ellipse circle = Circle(new GeoPoint(100, 250, 0), GeoVector.ZAxis, 20);
+        Add(view, circle);
+
+        frame.SelectedObjects = new GeoObjectList(circle);
+        frame.OnCommand("MenuId.Edit.Copy");
+        frame.OnCommand("MenuId.DrawingPlane.StandardXZ");
+        frame.OnCommand("MenuId.Edit.Paste");
+        Ellipse inXZ = Assert.IsType<Ellipse>(Assert.Single(frame.SelectedObjects));
+        Assert.True(Precision.IsEqual(new GeoPoint(100, 0, 250), inXZ.Center));
+        Assert.True(Precision.SameDirection(GeoVector.YAxis, inXZ.Plane.Normal, true));
+
+        frame.OnCommand("MenuId.DrawingPlane.StandardXY");
+        frame.OnCommand("MenuId.Edit.Paste");
+        Ellipse inXY = Assert.IsType<Ellipse>(Assert.Single(frame.SelectedObjects));
+        Assert.True(Precision.IsEqual(circle.Center, inXY.Center));
+        Assert.True(Precision.SameDirection(GeoVector.ZAxis, inXY.Plane.Normal, true));
+    }
+
     [Fact]
     public void Explode_turns_a_closed_polyline_into_its_segments()
     {
