@@ -333,6 +333,27 @@ public class FrameworkTests
         Assert.Equal(300000.0, offset.Volume(1e-6), 3);
     }
 
+    // the tops of two boxes side by side, at z 40 and z 30: the line joins their nearest edges and the distance is told
+    [Fact]
+    public void Face_distance_adds_the_line_between_the_faces_and_shows_the_distance()
+    {
+        FrameWithControlCenter withDialogs = new(Project.CreateSimpleProject()) { Dialogs = new FileDialogs() };
+        (FrameImpl frame, ModelView view) = Frame(withDialogs);
+        using (frame.Project.Undo.UndoFrame)
+        {
+            view.Model.Add(Make3D.MakeBox(GeoPoint.Origin, 40 * GeoVector.XAxis, 40 * GeoVector.YAxis, 40 * GeoVector.ZAxis));
+            view.Model.Add(Make3D.MakeBox(new GeoPoint(90, 0, 0), 40 * GeoVector.XAxis, 40 * GeoVector.YAxis, 30 * GeoVector.ZAxis));
+        }
+
+        Assert.True(frame.OnCommand("MenuId.Measure.Calculate.FaceDistance"));
+        Click(view, 20, 20);
+        // the stand-in answers the message box by throwing its caption and text
+        InvalidOperationException shown = Assert.Throws<InvalidOperationException>(() => Click(view, 110, 20));
+        Assert.Equal(StringTable.GetString("MenuId.Measure.Calculate.FaceDistance") + ": 面間距離 = " + Math.Sqrt(2600).ToString("0.############"), shown.Message);
+        Line line = Assert.Single(view.Model.AllObjects.OfType<Line>());
+        Assert.Equal(Math.Sqrt(2600), line.Length, 6);
+    }
+
     // a slot 20 x 6 x 5 cut into the top of a box 100 x 60 x 40, its floor clicked from above (the walls can't be seen):
     // rotated 90 degrees about its centre, the slot runs the other way and the volume stays
     [Fact]

@@ -473,8 +473,8 @@ namespace RalveLin.Actions
 
     /// <summary>
     /// Measures the distance between two picked faces and previews a line joining their closest
-    /// points. Unlike the other measurements, the result is shown only in the input row, not as
-    /// text.
+    /// points. Unlike the other measurements, the result is not left as text: it is shown in the
+    /// input row and, as the action ends with the second face, in a message.
     /// </summary>
     internal sealed class CalculateFaceDistance : ConstructAction
     {
@@ -541,6 +541,7 @@ namespace RalveLin.Actions
         {
             if (!hasResult) return;
             base.OnDone();
+            Frame.UIService?.ShowMessageBox(resultValue, StringTable.GetString(GetID()), MessageBoxButtons.OK);
         }
 
         public override string GetID()
