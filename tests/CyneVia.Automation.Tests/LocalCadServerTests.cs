@@ -317,5 +317,22 @@ namespace CyneVia.Automation.Tests
             RalveLin.GeoPoint2D[] after = cad.Frame.Project.GetLayout(0).Patches.Select(p => p.Projection.WorldToWindow(corner)).ToArray();
             Assert.All(before.Zip(after, (b, a) => (b - a).Length), d => Assert.True(d < 1e-9));
         }
+
+        [Fact]
+        public async Task AFillDrawnBeforeFillSetIsDrawnInItsNewColour()
+        {
+            PolylineDefinition rectangle = new(new[] { new Point3(0, -100, 0), new Point3(60, -100, 0), new Point3(60, -60, 0), new Point3(0, -60, 0) }, true);
+            EditResult created = await Client.ExecuteOperationAsync(Operation(await Client.GetDocumentAsync(), "fill.create",
+                new CreateFillsParameters(new[] { new FillDefinition(new GeometryDefinition(Polyline: rectangle), new FillAppearance(new CadColor("rgb", "FF0000"))) })));
+            var fill = (RalveLin.GeoObject.Hatch)cad.Frame.Project.GetActiveModel()[2];
+            fill.Decompose(); // drawn in red, as the screen draws it
+
+            await Client.ExecuteOperationAsync(Operation(await Client.GetDocumentAsync(), "fill.set",
+                new SetFillParameters(new[] { Assert.Single(created.Entities).Id }, new FillAppearance(new CadColor("rgb", "00FF00")))));
+
+            RalveLin.Attribute.IColorDef[] drawn = fill.Decompose().OfType<RalveLin.Attribute.IColorDef>().ToArray();
+            Assert.NotEmpty(drawn);
+            Assert.All(drawn, face => Assert.Equal(System.Drawing.Color.FromArgb(0, 255, 0).ToArgb(), face.ColorDef.Color.ToArgb()));
+        }
     }
 }

@@ -47,7 +47,7 @@ namespace RalveLin.GeoObject
             }
         }
 
-        public ColorDef ColorDef
+        public virtual ColorDef ColorDef
         {
             get => colorDef;
             set

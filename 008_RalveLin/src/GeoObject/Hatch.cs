@@ -54,13 +54,24 @@ namespace RalveLin.GeoObject
             }
         }
 
+        /// <summary>The colour of the content that has none of its own (from the hatch style): made again with it.</summary>
+        public override ColorDef ColorDef
+        {
+            get => base.ColorDef;
+            set
+            {
+                needsRecalc = true;
+                base.ColorDef = value;
+            }
+        }
+
         /// <summary>0 (opaque) to 255 (invisible).</summary>
         public int Transparency
         {
             get => transparency;
             set
             {
-                using (new ChangingAttribute(this, "Transparency", transparency)) { transparency = Math.Max(0, Math.Min(255, value)); }
+                using (new ChangingAttribute(this, "Transparency", transparency)) { transparency = Math.Max(0, Math.Min(255, value)); needsRecalc = true; }
             }
         }
 
@@ -101,6 +112,7 @@ namespace RalveLin.GeoObject
             {
                 if (geoObject.Layer == null) geoObject.Layer = Layer;
                 if (geoObject is IColorDef colored && colored.ColorDef == null) colored.ColorDef = ColorDef;
+                if (geoObject is ITransparency transparent) transparent.Transparency = transparency;
             }
             Set(content);
             needsRecalc = false;
