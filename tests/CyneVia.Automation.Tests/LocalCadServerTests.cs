@@ -334,5 +334,35 @@ namespace CyneVia.Automation.Tests
             Assert.NotEmpty(drawn);
             Assert.All(drawn, face => Assert.Equal(System.Drawing.Color.FromArgb(0, 255, 0).ToArgb(), face.ColorDef.Color.ToArgb()));
         }
+
+        /// <summary>Runs a worker operation and commits its result.</summary>
+        private async Task<EditResult> Committed(string operation, object parameters)
+        {
+            DocumentInfo document = await Client.GetDocumentAsync();
+            JobInfo job = await Client.StartOperationAsync(new StartOperationRequest(Operation(document, operation, parameters)));
+            for (int i = 0; i < 600 && job.State == "running"; i++)
+            {
+                await Task.Delay(200);
+                job = await Client.GetJobAsync(job.Id);
+            }
+            Assert.True(job.State == "ready", job.State + " " + job.ErrorCode + " " + job.Message);
+            return await Client.CommitJobAsync(new CommitJobRequest(document.Id, document.Revision, NewId(), job.Id));
+        }
+
+        [Fact]
+        public async Task AJoinedPathExplodesIntoItsLinesAtTheirPlaces()
+        {
+            Point3[] corners = { new(500, 0, 0), new(550, 0, 0), new(550, 40, 0), new(500, 40, 0) };
+            DocumentInfo document = await Client.GetDocumentAsync();
+            EditResult lines = await Client.CreateGeometryAsync(new CreateGeometryRequest(document.Id, document.Revision, NewId(),
+                corners.Zip(corners.Skip(1), (a, b) => new LineDefinition(a, b)).ToArray(), Array.Empty<CircleDefinition>()));
+            EditResult path = await Committed("curve.join", new CurveJoinParameters(lines.Entities.Select(e => e.Id).ToArray()));
+
+            await Committed("entities.explode", new ExplodeParameters(new[] { Assert.Single(path.Entities).Id }));
+
+            RalveLin.GeoObject.Line[] parts = cad.Frame.Project.GetActiveModel().AllObjects.OfType<RalveLin.GeoObject.Line>().ToArray();
+            Assert.Equal(corners.Take(3), parts.Select(l => Round(new Point3(l.StartPoint.x, l.StartPoint.y, l.StartPoint.z))));
+            Assert.Equal(corners.Skip(1), parts.Select(l => Round(new Point3(l.EndPoint.x, l.EndPoint.y, l.EndPoint.z))));
+        }
     }
 }

@@ -400,6 +400,18 @@ namespace RalveLin.GeoObject
             for (int i = 0; i < c2d.Length; ++i) c2d[i] = subCurves[i].GetProjectedCurve(p);
             return new Path2D(c2d);
         }
+        /// <summary>The sub-curves (copies) with the attributes of the path.</summary>
+        public override GeoObjectList Decompose()
+        {
+            GeoObjectList res = new GeoObjectList();
+            foreach (ICurve c in subCurves)
+            {
+                IGeoObject part = (IGeoObject)c.Clone();
+                part.CopyAttributes(this);
+                res.Add(part);
+            }
+            return res;
+        }
         public override IGeoObject Clone()
         {
             Path res = Construct();
