@@ -5,8 +5,8 @@ using RalveLin.GeoObject;
 namespace RalveLin
 {
     /// <summary>
-    /// A linear drive of an animation: moves its objects along the axis through <see cref="Location"/> in
-    /// <see cref="Direction"/>; <see cref="Position"/> is the distance travelled from the starting place.
+    /// A rotation drive of an animation: turns its objects about the axis through <see cref="Location"/> in
+    /// <see cref="Direction"/>; <see cref="Position"/> is the angle (radians) turned from the starting place.
     /// </summary>
     public class AxisDrive : IDrive
     {
@@ -28,11 +28,11 @@ namespace RalveLin
         /// <summary>The direction of the axis (its length does not matter).</summary>
         public GeoVector Direction { get; set; }
 
-        /// <summary>The movement of this drive alone at its current position: a translation along the axis.</summary>
+        /// <summary>The movement of this drive alone at its current position: a rotation about the axis.</summary>
         public ModOp OwnMovement()
         {
             if (Direction.IsNullVector()) return ModOp.Identity;
-            return ModOp.Translate(Position * Direction.Normalized);
+            return ModOp.Rotate(Location, Direction, new SweepAngle(Position));
         }
     }
 }

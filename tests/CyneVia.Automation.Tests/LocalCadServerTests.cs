@@ -364,5 +364,28 @@ namespace CyneVia.Automation.Tests
             Assert.Equal(corners.Take(3), parts.Select(l => Round(new Point3(l.StartPoint.x, l.StartPoint.y, l.StartPoint.z))));
             Assert.Equal(corners.Skip(1), parts.Select(l => Round(new Point3(l.EndPoint.x, l.EndPoint.y, l.EndPoint.z))));
         }
+
+        [Fact]
+        public async Task ADriveIsScheduledByItsNameTurnsItsBoxAndIsUpdatedAndRemoved()
+        {
+            async Task<EditResult> Op(string operation, object parameters) => await Client.ExecuteOperationAsync(Operation(await Client.GetDocumentAsync(), operation, parameters));
+            DocumentInfo document = await Client.GetDocumentAsync();
+            string box = (await Client.GetEntitiesAsync(new EntityQuery(document.Id, document.Revision))).Entities[0].Id;
+            AnimationDriveParameters d1 = new("D1", "axis", new[] { box }, new Point3(5, 5, 0), new Point3(0, 0, 1));
+            await Op("animation.drive", d1);
+
+            await Op("animation.schedule", new AnimationScheduleParameters("S1", new[] { new AnimationTrack("D1", new[] { new AnimationKeyframe(0, 0), new AnimationKeyframe(6, 2 * Math.PI) }) }));
+            RalveLin.Model model = cad.Frame.Project.GetActiveModel();
+            model.AllSchedules.Find("S1").SetTime(1.5);
+
+            // a quarter turn about (5, 5) takes the box's corner (10, 0) to (10, 10)
+            Assert.True((RalveLin.DriveList.Movement(model.AllDrives[0]) * new RalveLin.GeoPoint(10, 0, 0) | new RalveLin.GeoPoint(10, 10, 0)) < 1e-9);
+            Assert.Equal("Drive not found: D2", (await Refused(() => Op("animation.schedule", new AnimationScheduleParameters("S2", new[] { new AnimationTrack("D2", new[] { new AnimationKeyframe(0, 0) }) })))).Message);
+            Assert.Equal("A selected object already belongs to another drive.", (await Refused(() => Op("animation.drive", d1 with { Name = "D2" }))).Message);
+            await Op("animation.drive", d1 with { AxisOrigin = new Point3(0, 0, 0) });
+            await Op("animation.schedule", new AnimationScheduleParameters("S1", Array.Empty<AnimationTrack>(), "remove"));
+            await Op("animation.drive", d1 with { Mode = "remove" });
+            Assert.Empty(model.AllDrives);
+        }
     }
 }
