@@ -57,6 +57,40 @@ namespace CyneVia.Automation.Tests
         public void ShowContextMenu(MenuWithHandler[] contextMenu, Point viewPosition, Action<int> collapsed = null) { }
     }
 
+    /// <summary>A properties explorer without a screen: it keeps the entries of its pages (the action page of a running input).</summary>
+    public sealed class ScreenlessControlCenter : IControlCenter
+    {
+        public readonly Dictionary<string, Page> Pages = new();
+        public IPropertyPage AddPropertyPage(string titleId, int iconId) => Pages.TryGetValue(titleId, out Page p) ? p : Pages[titleId] = new Page();
+        public IPropertyPage GetPropertyPage(string titleId) => Pages.TryGetValue(titleId, out Page p) ? p : null;
+        public IPropertyPage ActivePropertyPage => null;
+        public bool ShowPropertyPage(string titleId) => Pages.ContainsKey(titleId);
+        public void HidePropertyPage(string titleId) { }
+        public void RemovePropertyPage(string titleId) => Pages.Remove(titleId);
+
+        public sealed class Page : IPropertyPage
+        {
+            public readonly List<IPropertyEntry> Entries = new();
+            public IFrame Frame => null;
+            public void Add(IPropertyEntry entry, bool showOpen) { Entries.Add(entry); entry.Added(this); }
+            public void Remove(IPropertyEntry entry) => Entries.Remove(entry);
+            public void Clear() => Entries.Clear();
+            public void Refresh(IPropertyEntry entry) { }
+            public void OpenSubEntries(IPropertyEntry entry, bool open) { }
+            public void StartEditLabel(IPropertyEntry entry) { }
+            public void MakeVisible(IPropertyEntry entry) { }
+            public void SelectEntry(IPropertyEntry entry) { }
+            public IPropertyEntry GetCurrentSelection() => null;
+        }
+    }
+
+    sealed class FrameWithControlCenter : FrameImpl
+    {
+        public readonly ScreenlessControlCenter Explorer = new();
+        public FrameWithControlCenter(Project project) : base(project) { }
+        public override IControlCenter ControlCenter => Explorer;
+    }
+
     /// <summary>
     /// One CAD session without a window: a project with two overlapping 10 mm boxes in a FrameImpl with a
     /// model view, CadApiService wired as fmMain.InitializeCustomization wires it for the Free plan (an
@@ -70,6 +104,7 @@ namespace CyneVia.Automation.Tests
         private readonly string sessions = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "t-sessions-" + Guid.NewGuid().ToString("N"));
 
         public FrameImpl Frame { get; }
+        public ScreenlessControlCenter Explorer => ((FrameWithControlCenter)Frame).Explorer;
         public CadApiService Service { get; }
         public LocalCadServer Server { get; }
         public LocalCadClient Client { get; }
@@ -81,7 +116,7 @@ namespace CyneVia.Automation.Tests
                 Project project = Project.CreateSimpleProject();
                 project.GetActiveModel().Add(Make3D.MakeBox(GeoPoint.Origin, 10 * GeoVector.XAxis, 10 * GeoVector.YAxis, 10 * GeoVector.ZAxis));
                 project.GetActiveModel().Add(Make3D.MakeBox(new GeoPoint(5, 5, 5), 10 * GeoVector.XAxis, 10 * GeoVector.YAxis, 10 * GeoVector.ZAxis));
-                var frame = new FrameImpl(project);
+                var frame = new FrameWithControlCenter(project);
                 Projection projection = new Projection(Projection.StandardProjection.FromTop);
                 projection.SetPlacement(1.0, 100.0, 100.0);
                 var view = new ModelView(project, new ProjectedModel(project.GetActiveModel(), projection));

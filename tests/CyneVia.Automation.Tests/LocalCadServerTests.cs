@@ -6,10 +6,11 @@ namespace CyneVia.Automation.Tests
     /// <summary>LocalCadClient against the real LocalCadServer and CadApiService, over the session's named pipe.</summary>
     public class LocalCadServerTests : IClassFixture<UiThread>, IDisposable
     {
+        private readonly UiThread ui;
         private readonly Session cad;
         private LocalCadClient Client => cad.Client;
 
-        public LocalCadServerTests(UiThread ui) { cad = new Session(ui); }
+        public LocalCadServerTests(UiThread ui) { this.ui = ui; cad = new Session(ui); }
         public void Dispose() => cad.Dispose();
 
         private static string NewId() => Guid.NewGuid().ToString("D");
@@ -386,6 +387,23 @@ namespace CyneVia.Automation.Tests
             await Op("animation.schedule", new AnimationScheduleParameters("S1", Array.Empty<AnimationTrack>(), "remove"));
             await Op("animation.drive", d1 with { Mode = "remove" });
             Assert.Empty(model.AllDrives);
+        }
+
+        [Fact]
+        public async Task AValueOutOfRangeIsRefusedWithItsHintAndTheInputKeepsWaitingForTheNext()
+        {
+            DocumentInfo document = await Client.GetDocumentAsync();
+            CadInputResult input = await Client.StartInputAsync(new CadInputRequest(document.Id, document.Revision, NewId(), "double", "Value", ValueOptions: new ValueInputOptions(Minimum: 1, Maximum: 50)));
+            List<RalveLin.UserInterface.IPropertyEntry> page = cad.Explorer.Pages["Action"].Entries;
+
+            ui.Dispatcher.Invoke(new Action(() => page[0].EndEdit(false, true, "80")));
+
+            Assert.Equal("waiting", (await Client.GetInputAsync(input.InputId)).State);
+            Assert.Equal("有効範囲内の数値を入力してください。", page[1].Value);
+            ui.Dispatcher.Invoke(new Action(() => page[0].EndEdit(false, true, "12.5")));
+            CadInputResult accepted = await Client.GetInputAsync(input.InputId);
+            Assert.Equal("accepted", accepted.State);
+            Assert.Equal(12.5, accepted.Number);
         }
     }
 }
