@@ -6,10 +6,11 @@ namespace CyneVia.Automation.Tests
     /// <summary>LocalCadClient against the real LocalCadServer and CadApiService, over the session's named pipe.</summary>
     public class LocalCadServerTests : IClassFixture<UiThread>, IDisposable
     {
+        private readonly UiThread ui;
         private readonly Session cad;
         private LocalCadClient Client => cad.Client;
 
-        public LocalCadServerTests(UiThread ui) { cad = new Session(ui); }
+        public LocalCadServerTests(UiThread ui) { this.ui = ui; cad = new Session(ui); }
         public void Dispose() => cad.Dispose();
 
         private static string NewId() => Guid.NewGuid().ToString("D");
@@ -316,6 +317,93 @@ namespace CyneVia.Automation.Tests
 
             RalveLin.GeoPoint2D[] after = cad.Frame.Project.GetLayout(0).Patches.Select(p => p.Projection.WorldToWindow(corner)).ToArray();
             Assert.All(before.Zip(after, (b, a) => (b - a).Length), d => Assert.True(d < 1e-9));
+        }
+
+        [Fact]
+        public async Task AFillDrawnBeforeFillSetIsDrawnInItsNewColour()
+        {
+            PolylineDefinition rectangle = new(new[] { new Point3(0, -100, 0), new Point3(60, -100, 0), new Point3(60, -60, 0), new Point3(0, -60, 0) }, true);
+            EditResult created = await Client.ExecuteOperationAsync(Operation(await Client.GetDocumentAsync(), "fill.create",
+                new CreateFillsParameters(new[] { new FillDefinition(new GeometryDefinition(Polyline: rectangle), new FillAppearance(new CadColor("rgb", "FF0000"))) })));
+            var fill = (RalveLin.GeoObject.Hatch)cad.Frame.Project.GetActiveModel()[2];
+            fill.Decompose(); // drawn in red, as the screen draws it
+
+            await Client.ExecuteOperationAsync(Operation(await Client.GetDocumentAsync(), "fill.set",
+                new SetFillParameters(new[] { Assert.Single(created.Entities).Id }, new FillAppearance(new CadColor("rgb", "00FF00")))));
+
+            RalveLin.Attribute.IColorDef[] drawn = fill.Decompose().OfType<RalveLin.Attribute.IColorDef>().ToArray();
+            Assert.NotEmpty(drawn);
+            Assert.All(drawn, face => Assert.Equal(System.Drawing.Color.FromArgb(0, 255, 0).ToArgb(), face.ColorDef.Color.ToArgb()));
+        }
+
+        /// <summary>Runs a worker operation and commits its result.</summary>
+        private async Task<EditResult> Committed(string operation, object parameters)
+        {
+            DocumentInfo document = await Client.GetDocumentAsync();
+            JobInfo job = await Client.StartOperationAsync(new StartOperationRequest(Operation(document, operation, parameters)));
+            for (int i = 0; i < 600 && job.State == "running"; i++)
+            {
+                await Task.Delay(200);
+                job = await Client.GetJobAsync(job.Id);
+            }
+            Assert.True(job.State == "ready", job.State + " " + job.ErrorCode + " " + job.Message);
+            return await Client.CommitJobAsync(new CommitJobRequest(document.Id, document.Revision, NewId(), job.Id));
+        }
+
+        [Fact]
+        public async Task AJoinedPathExplodesIntoItsLinesAtTheirPlaces()
+        {
+            Point3[] corners = { new(500, 0, 0), new(550, 0, 0), new(550, 40, 0), new(500, 40, 0) };
+            DocumentInfo document = await Client.GetDocumentAsync();
+            EditResult lines = await Client.CreateGeometryAsync(new CreateGeometryRequest(document.Id, document.Revision, NewId(),
+                corners.Zip(corners.Skip(1), (a, b) => new LineDefinition(a, b)).ToArray(), Array.Empty<CircleDefinition>()));
+            EditResult path = await Committed("curve.join", new CurveJoinParameters(lines.Entities.Select(e => e.Id).ToArray()));
+
+            await Committed("entities.explode", new ExplodeParameters(new[] { Assert.Single(path.Entities).Id }));
+
+            RalveLin.GeoObject.Line[] parts = cad.Frame.Project.GetActiveModel().AllObjects.OfType<RalveLin.GeoObject.Line>().ToArray();
+            Assert.Equal(corners.Take(3), parts.Select(l => Round(new Point3(l.StartPoint.x, l.StartPoint.y, l.StartPoint.z))));
+            Assert.Equal(corners.Skip(1), parts.Select(l => Round(new Point3(l.EndPoint.x, l.EndPoint.y, l.EndPoint.z))));
+        }
+
+        [Fact]
+        public async Task ADriveIsScheduledByItsNameTurnsItsBoxAndIsUpdatedAndRemoved()
+        {
+            async Task<EditResult> Op(string operation, object parameters) => await Client.ExecuteOperationAsync(Operation(await Client.GetDocumentAsync(), operation, parameters));
+            DocumentInfo document = await Client.GetDocumentAsync();
+            string box = (await Client.GetEntitiesAsync(new EntityQuery(document.Id, document.Revision))).Entities[0].Id;
+            AnimationDriveParameters d1 = new("D1", "axis", new[] { box }, new Point3(5, 5, 0), new Point3(0, 0, 1));
+            await Op("animation.drive", d1);
+
+            await Op("animation.schedule", new AnimationScheduleParameters("S1", new[] { new AnimationTrack("D1", new[] { new AnimationKeyframe(0, 0), new AnimationKeyframe(6, 2 * Math.PI) }) }));
+            RalveLin.Model model = cad.Frame.Project.GetActiveModel();
+            model.AllSchedules.Find("S1").SetTime(1.5);
+
+            // a quarter turn about (5, 5) takes the box's corner (10, 0) to (10, 10)
+            Assert.True((RalveLin.DriveList.Movement(model.AllDrives[0]) * new RalveLin.GeoPoint(10, 0, 0) | new RalveLin.GeoPoint(10, 10, 0)) < 1e-9);
+            Assert.Equal("Drive not found: D2", (await Refused(() => Op("animation.schedule", new AnimationScheduleParameters("S2", new[] { new AnimationTrack("D2", new[] { new AnimationKeyframe(0, 0) }) })))).Message);
+            Assert.Equal("A selected object already belongs to another drive.", (await Refused(() => Op("animation.drive", d1 with { Name = "D2" }))).Message);
+            await Op("animation.drive", d1 with { AxisOrigin = new Point3(0, 0, 0) });
+            await Op("animation.schedule", new AnimationScheduleParameters("S1", Array.Empty<AnimationTrack>(), "remove"));
+            await Op("animation.drive", d1 with { Mode = "remove" });
+            Assert.Empty(model.AllDrives);
+        }
+
+        [Fact]
+        public async Task AValueOutOfRangeIsRefusedWithItsHintAndTheInputKeepsWaitingForTheNext()
+        {
+            DocumentInfo document = await Client.GetDocumentAsync();
+            CadInputResult input = await Client.StartInputAsync(new CadInputRequest(document.Id, document.Revision, NewId(), "double", "Value", ValueOptions: new ValueInputOptions(Minimum: 1, Maximum: 50)));
+            List<RalveLin.UserInterface.IPropertyEntry> page = cad.Explorer.Pages["Action"].Entries;
+
+            ui.Dispatcher.Invoke(new Action(() => page[0].EndEdit(false, true, "80")));
+
+            Assert.Equal("waiting", (await Client.GetInputAsync(input.InputId)).State);
+            Assert.Equal("有効範囲内の数値を入力してください。", page[1].Value);
+            ui.Dispatcher.Invoke(new Action(() => page[0].EndEdit(false, true, "12.5")));
+            CadInputResult accepted = await Client.GetInputAsync(input.InputId);
+            Assert.Equal("accepted", accepted.State);
+            Assert.Equal(12.5, accepted.Number);
         }
     }
 }
