@@ -627,6 +627,8 @@ namespace RalveLin
                 copy.Modify(move);
                 copies.Add(copy);
                 if (copy.Layer != null && !res.LayerList.Contains(copy.Layer) && res.LayerList.Find(copy.Layer.Name) == null) res.LayerList.Add(copy.Layer);
+                // a copy on a layer whose name the new project already has (its own "0") goes onto that layer
+                if (copy.Layer != null) copy.Layer = res.LayerList.Find(copy.Layer.Name);
                 if (copy is BlockRef reference && reference.ReferencedBlock != null) res.SymbolList.Add(reference.ReferencedBlock);
             }
             res.GetActiveModel().Add(copies);

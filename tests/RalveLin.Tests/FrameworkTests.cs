@@ -517,6 +517,36 @@ public class FrameworkTests
     }
 
     [Fact]
+    public void Export_cad_of_a_selection_writes_a_drawing_whose_objects_lie_on_its_own_layers()
+    {
+        string fileName = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".jdc");
+        FrameWithControlCenter withDialogs = new(Project.CreateSimpleProject()) { Dialogs = new FileDialogs { FileName = fileName } };
+        (FrameImpl frame, ModelView view) = Frame(withDialogs);
+        Ellipse circle = Ellipse.Construct();
+        circle.SetCirclePlaneCenterRadius(Plane.XYPlane, new GeoPoint(20, 20, 0), 10);
+        circle.Layer = frame.Project.LayerList.Current;
+        Line line = Line.TwoPoints(new GeoPoint(0, 0, 0), new GeoPoint(40, 0, 0));
+        line.Layer = frame.Project.LayerList.CreateOrFind("WALLS");
+        line.Layer.ColorDef = new RalveLin.Attribute.ColorDef("red", Color.Red);
+        using (frame.Project.Undo.UndoFrame) view.Model.Add(new GeoObjectList(circle, line));
+        frame.SelectedObjects = new GeoObjectList(circle, line);
+        try
+        {
+            Assert.True(frame.OnCommand("MenuId.Export.Selection"));
+
+            // the opened drawing's views show the layers of its layer list
+            Project read = Project.ReadFromFile(fileName);
+            Assert.All(read.GetActiveModel().AllObjects, go => Assert.Contains(go.Layer, read.LayerList));
+            var walls = read.GetActiveModel().AllObjects.OfType<Line>().Single().Layer;
+            Assert.Equal(("WALLS", Color.Red.ToArgb()), (walls.Name, walls.ColorDef.Color.ToArgb()));
+        }
+        finally
+        {
+            File.Delete(fileName);
+        }
+    }
+
+    [Fact]
     public void Importing_an_svg_file_that_is_no_xml_ends_in_a_message_and_leaves_the_drawing_as_it_was()
     {
         string fileName = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".svg");
