@@ -455,7 +455,7 @@ namespace RalveLin
         /// <summary>
         /// True for the program's own formats: ".jdc" and ".jdc.json" (also ".json").
         /// </summary>
-        private static bool IsNativeFileName(string fileName)
+        public static bool IsNativeFileName(string fileName)
         {
             string format = FormatOf(fileName);
             return format == "jdc" || format == "jdc.json";

@@ -172,6 +172,8 @@ namespace RalveLin.Forms
 			}
 			read.FileName = fileName;
 			Project = read;
+			// a drawing of another format brings no view of its own: it is shown whole, as the program's start shows a drawing
+			if (!Project.IsNativeFileName(fileName)) ActiveView?.ZoomTotal(1.1);
 			if (addToRecentFiles) MRUFiles.AddPath(fileName, Path.GetExtension(fileName).TrimStart('.'));
 			FileNameChangedEvent?.Invoke(fileName);
 			return true;

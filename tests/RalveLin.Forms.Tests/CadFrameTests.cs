@@ -388,6 +388,35 @@ namespace RalveLin.Forms.Tests
         }
 
         [Fact]
+        public void ADxfDrawingOpensWithItsObjectsInTheMiddleOfTheCanvasAndAJdcSavedAfterZoomingWithThatView()
+        {
+            string file = System.IO.Path.Combine(System.IO.Path.GetTempPath(), System.IO.Path.GetRandomFileName());
+            // a line (0,0)-(400,300) and a circle c(200,150) r80
+            System.IO.File.WriteAllText(file + ".dxf", string.Join("\n", "0", "SECTION", "2", "ENTITIES", "0", "LINE", "8", "0", "10", "0", "20", "0", "30", "0", "11", "400", "21", "300", "31", "0",
+                "0", "CIRCLE", "8", "0", "10", "200", "20", "150", "30", "0", "40", "80", "0", "ENDSEC", "0", "EOF"));
+            try
+            {
+                var (corners, client, zoomed, reopened) = ui.Invoke(() =>
+                {
+                    Assert.True(frame.OpenProjectFile(file + ".dxf", false, false));
+                    Projection shown = frame.ActiveView.Projection;
+                    GeoPoint2D[] seen = new[] { new GeoPoint(0, 0, 0), new GeoPoint(400, 300, 0) }.Select(p => shown.WorldToWindow(p)).ToArray();
+                    Assert.True(frame.OnCommand("MenuId.Zoom.DetailPlus"));
+                    frame.ActiveView.Projection.GetPlacement(out double f, out double dx, out double dy);
+                    Assert.True(frame.Project.WriteToFile(file + ".jdc"));
+                    Assert.True(frame.OpenProjectFile(file + ".jdc", false, false));
+                    frame.ActiveView.Projection.GetPlacement(out double f2, out double dx2, out double dy2);
+                    return (seen, canvas.ClientRectangle, (f, dx, dy), (f2, dx2, dy2));
+                });
+                Assert.All(corners, p => Assert.True(client.Contains((int)p.x, (int)p.y), p.ToString()));
+                Assert.Equal(client.Left + client.Width / 2.0, (corners[0].x + corners[1].x) / 2.0, 0);
+                Assert.Equal(client.Top + client.Height / 2.0, (corners[0].y + corners[1].y) / 2.0, 0);
+                Assert.Equal(zoomed, reopened);
+            }
+            finally { System.IO.File.Delete(file + ".dxf"); System.IO.File.Delete(file + ".jdc"); }
+        }
+
+        [Fact]
         public void SaveAsJsonDrawingWithANameWithoutExtensionWritesTheJsonDrawingExtension()
         {
             string bare = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "lay" + Guid.NewGuid().ToString("N"));
