@@ -365,7 +365,7 @@ public sealed class DynamicBlockEditorForm : Form, ICommandHandler
     }
     private void BeginActionSelection(int parameterId, DynamicActionKind kind, int replaceId, DynamicActionSettings? actionSettings, GeoObjectList initial)
     {
-        if (kind is DynamicActionKind.Stretch or DynamicActionKind.Scale)
+        if (kind is DynamicActionKind.Stretch or DynamicActionKind.PolarStretch)
         {
             PickPoints(2, true, DialogText.Get("伸縮範囲の対角2点をクリックしてください。その後、動かす図形を選択します。Escで取り消します。"),
                 p => SelectTargets(new BoundingRect(new[] { new GeoPoint2D(p[0].x, p[0].y), new GeoPoint2D(p[1].x, p[1].y) })));

@@ -480,5 +480,59 @@ namespace RalveLin.Forms.Tests
             Assert.True(kept);
             Assert.Equal(DialogText.Get("新規図面"), asked);
         }
+
+        [Fact]
+        public void APolarStretchAsksForTheFrameThenTheObjectsAndStretchesTheFramedEndOfTheLine()
+        {
+            var (asked, extent) = ui.Invoke(() =>
+            {
+                var session = new DynamicBlockEditSession(frame.Project, null, new GeoObjectList(frame.Project.GetActiveModel().OfType<Line>().First()), frame.Project.GetActiveModel());
+                session.PutParameter(new DynamicParameterSettings { Kind = DynamicParameterKind.Polar, Label = "極方向", Second = new GeoPoint(100, 0, 0) });
+                // as a user: 極ストレッチ, the first choice, and its settings as they are
+                var timer = new System.Windows.Forms.Timer { Interval = 100 };
+                timer.Tick += (_, _) =>
+                {
+                    Form dialog = Application.OpenForms.Cast<Form>().LastOrDefault(f => f.Modal);
+                    if (dialog is DynamicTextForm choice) UiThread.AllControls(choice).OfType<ListBox>().Single().SelectedIndex = 0;
+                    if (dialog is DynamicTextForm or DynamicActionForm) ((Button)dialog.AcceptButton).PerformClick();
+                };
+                timer.Start();
+                IFrame previous = FrameImpl.MainFrame;
+                using var editor = new DynamicBlockEditorForm(frame, session);
+                try
+                {
+                    editor.Show();
+                    Application.DoEvents();
+                    Button add = UiThread.AllControls(editor).OfType<Button>().Single(b => b.Text == "+ 動作");
+                    TabPage page = UiThread.AllControls(editor).OfType<TabPage>().Single(p => p.Contains(add));
+                    ((TabControl)page.Parent).SelectedTab = page;
+                    add.PerformClick();
+                    CadCanvas drawing = UiThread.AllControls(editor).OfType<CadCanvas>().Single();
+                    IView view = drawing.GetView();
+                    string action = drawing.Frame.ActiveAction.GetID();
+                    void Click(GeoPoint point)
+                    {
+                        PointF at = view.Projection.ProjectF(point);
+                        var click = new RalveLin.Substitutes.MouseEventArgs(RalveLin.Substitutes.MouseButtons.Left, 1, (int)at.X, (int)at.Y, 0);
+                        view.OnMouseMove(click);
+                        view.OnMouseDown(click);
+                        view.OnMouseUp(click);
+                    }
+                    // the frame round the end at (100,0), then the line, then Enter
+                    Click(new GeoPoint(90, -10, 0));
+                    Click(new GeoPoint(110, 10, 0));
+                    Application.DoEvents();
+                    Click(new GeoPoint(50, 0, 0));
+                    drawing.Frame.ActiveAction.OnEnter(drawing.Frame);
+                    BlockRef placed = session.PrepareSave().Apply();
+                    placed.SetDynamicBlockValue(placed.DynamicBlockValues.Single(v => v.Label == "極方向").Key, "80");
+                    return (action, placed.GetBoundingCube());
+                }
+                finally { timer.Dispose(); FrameImpl.MainFrame = previous; }
+            });
+            Assert.StartsWith("DynamicBlock.Editor.Points", asked);
+            Assert.Equal(0, extent.Xmin, 6);
+            Assert.Equal(80, extent.Xmax, 6);
+        }
     }
 }
