@@ -68,6 +68,8 @@ public sealed class DynamicLookupForm : Form
     /// </summary>
     private void SetColumns(string[] keys)
     {
+        // Mono's grid loses its new-row line when the columns are cleared under a current cell.
+        grid.CurrentCell = null;
         grid.Columns.Clear();
         columnKeys = keys;
         grid.Columns.Add("lookupName", DialogText.Get("名前"));

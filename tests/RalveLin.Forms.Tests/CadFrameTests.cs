@@ -534,5 +534,40 @@ namespace RalveLin.Forms.Tests
             Assert.Equal(0, extent.Xmin, 6);
             Assert.Equal(80, extent.Xmax, 6);
         }
+
+        [Fact]
+        public void AfterItsColumnsAreSetTheLookupTableTakesRowsAndTheChosenRowSetsTheInput()
+        {
+            string value = ui.Invoke(() =>
+            {
+                var session = new DynamicBlockEditSession(frame.Project, null, new GeoObjectList(frame.Project.GetActiveModel().OfType<Line>().First()), frame.Project.GetActiveModel());
+                session.PutParameter(new DynamicParameterSettings { Kind = DynamicParameterKind.Distance, Label = "X", Second = new GeoPoint(100, 0, 0) });
+                int lookup = session.PutParameter(new DynamicParameterSettings { Kind = DynamicParameterKind.Lookup, Label = "サイズ", First = new GeoPoint(0, 20, 0) });
+                DynamicLookupSettings table = session.GetLookup(lookup);
+                // a refusal is answered and leaves the table unsaved
+                var timer = new System.Windows.Forms.Timer { Interval = 100 };
+                timer.Tick += (_, _) => { Form refusal = Application.OpenForms.Cast<Form>().LastOrDefault(f => f.Modal); if (refusal != null) refusal.DialogResult = DialogResult.OK; };
+                timer.Start();
+                using var dialog = new DynamicLookupForm(table, session.LookupInputs, () => session.PutLookup(table));
+                try
+                {
+                    dialog.Show();
+                    Application.DoEvents();
+                    // as a user: a click into the table, X ticked, 列の設定… pressed, then the rows typed in
+                    DataGridView grid = UiThread.AllControls(dialog).OfType<DataGridView>().Single();
+                    grid.CurrentCell = grid.Rows[0].Cells[0];
+                    UiThread.AllControls(dialog).OfType<CheckedListBox>().First().SetItemChecked(0, true);
+                    UiThread.AllControls(dialog).OfType<Button>().Single(b => b.Text == "列の設定...").PerformClick();
+                    grid.Rows.Add("S", "20");
+                    grid.Rows.Add("L", "60");
+                    ((Button)dialog.AcceptButton).PerformClick();
+                }
+                finally { timer.Dispose(); }
+                BlockRef placed = session.PrepareSave().Apply();
+                placed.SetDynamicBlockValue(placed.DynamicBlockValues.Single(v => v.Label == "サイズ").Key, "L");
+                return placed.DynamicBlockValues.Single(v => v.Label == "X").Value;
+            });
+            Assert.Equal("60", value);
+        }
     }
 }
