@@ -98,6 +98,8 @@ public sealed class DynamicLookupForm : Form
             DynamicLookupInput input = inputList.Items.Cast<DynamicLookupInput>().First(i => i.Key == key);
             nameMatchList.Items.Add(input, names.Contains(key));
         }
+        // Mono's list does not repaint an item put back at its place with its tick, so it looked unticked.
+        nameMatchList.Invalidate();
     }
     /// <summary>
     /// 入力項目の一覧を表へ反映する。
