@@ -68,6 +68,8 @@ public sealed class DynamicLookupForm : Form
     /// </summary>
     private void SetColumns(string[] keys)
     {
+        // Mono's grid loses its new-row line when the columns are cleared under a current cell.
+        grid.CurrentCell = null;
         grid.Columns.Clear();
         columnKeys = keys;
         grid.Columns.Add("lookupName", DialogText.Get("名前"));
@@ -96,6 +98,8 @@ public sealed class DynamicLookupForm : Form
             DynamicLookupInput input = inputList.Items.Cast<DynamicLookupInput>().First(i => i.Key == key);
             nameMatchList.Items.Add(input, names.Contains(key));
         }
+        // Mono's list does not repaint an item put back at its place with its tick, so it looked unticked.
+        nameMatchList.Invalidate();
     }
     /// <summary>
     /// 入力項目の一覧を表へ反映する。
