@@ -236,7 +236,8 @@ namespace RalveLin
             Actions.Action[] actions = (Canvas.Frame as FrameImpl)?.Actions ?? (Canvas.Frame?.ActiveAction != null ? new[] { Canvas.Frame.ActiveAction } : new Actions.Action[0]);
             paintTo3D.PushState();
             paintTo3D.SelectMode = true;
-            foreach (Actions.Action action in actions) foreach (IGeoObject go in action.FeedBack.SelectedObjects) go.PaintTo3D(paintTo3D);
+            // an object of another model (the model's selection seen on a layout sheet, the sheet's in the model) is not shown here
+            foreach (Actions.Action action in actions) foreach (IGeoObject go in action.FeedBack.SelectedObjects) if (!(go.Owner is Model owner) || owner == Model) go.PaintTo3D(paintTo3D);
             paintTo3D.SelectMode = false;
             paintTo3D.PopState();
             PaintHandlers(PaintBuffer.DrawingAspect.Select, extent, paintTo3D);

@@ -440,6 +440,39 @@ namespace RalveLin.Forms.Tests
         }
 
         [Fact]
+        public void ALayoutShowsTheSelectedObjectsOfItsSheetButNotTheSelectedBoxOfTheModel()
+        {
+            var (modelBox, sheetLine) = ui.Invoke(() =>
+            {
+                // the box (model 20..40) selected in the model view, then a layout with a line at paper y 100 shown
+                Solid box = frame.Project.GetActiveModel().OfType<Solid>().Single();
+                frame.SelectedObjects = new GeoObjectList(box);
+                Layout layout = new Layout(frame.Project) { Name = "N1", PaperWidth = 297, PaperHeight = 210 };
+                Line line = Line.MakeLine(new GeoPoint(100, 100, 0), new GeoPoint(200, 100, 0));
+                layout.PaperModel.Add(line);
+                frame.Project.AddLayout(layout);
+                LayoutView sheet = new LayoutView(layout, frame.Project);
+                frame.AddView(sheet);
+                frame.ActiveView = sheet;
+                // painted in the selection colour (yellow) within 2 pixels of the paper point
+                bool Selected(GeoPoint p)
+                {
+                    using (Bitmap shown = new Bitmap(canvas.Width, canvas.Height))
+                    {
+                        canvas.DrawToBitmap(shown, new Rectangle(0, 0, shown.Width, shown.Height));
+                        PointF pixel = sheet.Projection.ProjectF(p);
+                        return (from dx in Enumerable.Range(-2, 5) from dy in Enumerable.Range(-2, 5) select shown.GetPixel((int)pixel.X + dx, (int)pixel.Y + dy)).Any(c => c.R > 150 && c.G > 150 && c.B < 100);
+                    }
+                }
+                bool atBox = Selected(new GeoPoint(30, 30, 0));
+                frame.SelectedObjects = new GeoObjectList(line);
+                return (atBox, Selected(new GeoPoint(150, 100, 0)));
+            });
+            Assert.False(modelBox, "the model's box, its x and y taken for paper millimetres");
+            Assert.True(sheetLine, "the sheet's own line");
+        }
+
+        [Fact]
         public void OpeningAnSvgFileThatIsNoXmlFailsAndKeepsTheDrawing()
         {
             string file = System.IO.Path.Combine(System.IO.Path.GetTempPath(), System.IO.Path.GetRandomFileName() + ".svg");
