@@ -191,6 +191,14 @@ namespace RalveLin.Forms
             if (Record(p => p.Polyline(points))) return;
             if (points == null || points.Length < 2 || state.PaintMode == PaintTo3D.PaintMode.FacesOnly) return;
             Pen pen = MakePen();
+            if (state.Dash != null)
+            {
+                // a dashed polyline is one stroke: its dashes run on from segment to segment (as a GL line strip's stipple does)
+                PointF[] window = points.Select(ToWindow).ToArray();
+                double depth = points.Max(Depth);
+                Emit(depth + 1e-6 * (1 + Math.Abs(depth)), g => g.DrawLines(pen, window));
+                return;
+            }
             for (int i = 0; i < points.Length - 1; i++)
             {
                 PointF a = ToWindow(points[i]), b = ToWindow(points[i + 1]);

@@ -18,6 +18,27 @@ namespace RalveLin.Forms.Tests
             return PaintToOpenGL.PaintToBitmap(view, 200, 200, 1.0, 0.0, Color.White, 0.0, 0.0, 0.0, 0.0, false, 0.0, 0.25);
         }
 
+        /// <summary>A project whose current layer WALLS is dashed (破線), the line pattern chosen "by layer" (as the layer bar sets it).</summary>
+        private static Project WithDashedLayer(out Layer walls)
+        {
+            Project project = Project.CreateSimpleProject();
+            walls = project.LayerList.CreateOrFind("WALLS");
+            walls.LinePattern = project.LinePatternList.Find("破線");
+            project.LayerList.Current = walls;
+            project.LinePatternList.CurrentByLayer = true;
+            return project;
+        }
+
+        /// <summary>The model of the project seen from the top at one pixel per mm, the origin in the middle of 200 x 200 pixels.</summary>
+        private static Bitmap PaintAtScale1(Project project)
+        {
+            ModelView view = new ModelView(project, new ProjectedModel(project.GetActiveModel(), new Projection(Projection.StandardProjection.FromTop)));
+            return PaintToOpenGL.PaintToBitmap(view, 200, 200, 1.0, 1.0, Color.White, 0.0, 0.0, 0.0, 0.0, false, 0.0, 0.25);
+        }
+
+        /// <summary>The gaps between the dashes along <paramref name="ink"/> sampled at 720 places.</summary>
+        private static int Gaps(Func<int, bool> ink) => Enumerable.Range(0, 720).Count(i => ink(i) && !ink(i + 1));
+
         [Fact]
         public void APictureShowsItsImage()
         {
@@ -77,6 +98,42 @@ namespace RalveLin.Forms.Tests
             bool[] inked = Enumerable.Range(0, 200).Select(y => Enumerable.Range(0, 200).Any(x => painted.GetPixel(x, y).ToArgb() != Color.White.ToArgb())).ToArray();
             int bands = Enumerable.Range(0, 200).Count(y => inked[y] && (y == 0 || !inked[y - 1]));
             Assert.Equal(2, bands);
+        }
+
+        [Fact]
+        public void ACircleDrawnWithTheByLayerPatternOnADashedLayerIsDashedAndSolidWhenTheLayerIsMadeSolid()
+        {
+            Project project = WithDashedLayer(out Layer walls);
+            Ellipse circle = Ellipse.Construct();
+            circle.SetCirclePlaneCenterRadius(Plane.XYPlane, GeoPoint.Origin, 70);
+            project.SetDefaults(circle);
+            project.GetActiveModel().Add(circle);
+            // ink on the circle (radius 70 pixels about the middle) at the 720 places around it
+            Func<int, bool> OnCircle(Bitmap painted) => i => Enumerable.Range(69, 3).Any(r => painted.GetPixel(
+                (int)Math.Round(100 + r * Math.Cos(i * Math.PI / 360)), (int)Math.Round(100 - r * Math.Sin(i * Math.PI / 360))).GetBrightness() < 0.9);
+
+            Assert.InRange(Gaps(OnCircle(PaintAtScale1(project))), 15, 30);
+            walls.LinePattern = project.LinePatternList.Find("細線");
+            Assert.Equal(0, Gaps(OnCircle(PaintAtScale1(project))));
+        }
+
+        [Fact]
+        public void ALineDrawnWithTheByLayerPatternOnADashedLayerIsStillDashedAfterSaveAndOpen()
+        {
+            Project project = WithDashedLayer(out _);
+            Line line = Line.MakeLine(new GeoPoint(-90, 0, 0), new GeoPoint(90, 0, 0));
+            project.SetDefaults(line);
+            project.GetActiveModel().Add(line);
+            string file = System.IO.Path.Combine(System.IO.Path.GetTempPath(), System.IO.Path.GetRandomFileName() + ".jdc");
+            try
+            {
+                Assert.True(project.WriteToFile(file));
+                Bitmap painted = PaintAtScale1(Project.ReadFromFile(file));
+
+                // the line along the middle row, from x 10 to 190: 180 pixels of dashes (16 pixels) and gaps (4 pixels) on screen
+                Assert.InRange(Gaps(i => painted.GetPixel(10 + i / 4, 100).GetBrightness() < 0.9), 7, 10);
+            }
+            finally { System.IO.File.Delete(file); }
         }
 
         [Fact]

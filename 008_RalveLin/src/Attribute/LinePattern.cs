@@ -7,7 +7,7 @@ namespace RalveLin.Attribute
     /// A named dash pattern: alternating stroke and gap lengths. An empty pattern is a solid line.
     /// </summary>
     [Serializable]
-    public class LinePattern : INamedAttribute, ISerializable
+    public class LinePattern : INamedAttribute, ISerializable, IObjectReference
     {
         public enum Scaling
         {
@@ -49,6 +49,9 @@ namespace RalveLin.Attribute
         public static LinePattern LPfromLayer => lpFromLayer ??= new LinePattern("(by layer)");
 
         public static bool IsByLayer(LinePattern linePattern) => ReferenceEquals(linePattern, LPfromLayer);
+
+        /// <summary>A "by layer" pattern read from a file is the one <see cref="LPfromLayer"/>, not a copy of it.</summary>
+        public object GetRealObject(StreamingContext context) => name == LPfromLayer.Name ? LPfromLayer : this;
 
         public string Name
         {
