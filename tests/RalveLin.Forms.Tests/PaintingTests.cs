@@ -26,6 +26,7 @@ namespace RalveLin.Forms.Tests
             walls.LinePattern = project.LinePatternList.Find("破線");
             project.LayerList.Current = walls;
             project.LinePatternList.CurrentByLayer = true;
+            project.LineWidthList.CurrentByLayer = true;
             return project;
         }
 
@@ -128,7 +129,10 @@ namespace RalveLin.Forms.Tests
             try
             {
                 Assert.True(project.WriteToFile(file));
-                Bitmap painted = PaintAtScale1(Project.ReadFromFile(file));
+                Project read = Project.ReadFromFile(file);
+                Bitmap painted = PaintAtScale1(read);
+
+                Assert.True(LineWidth.IsByLayer(((Line)read.GetActiveModel()[0]).LineWidth));
 
                 // the line along the middle row, from x 10 to 190: 180 pixels of dashes (16 pixels) and gaps (4 pixels) on screen
                 Assert.InRange(Gaps(i => painted.GetPixel(10 + i / 4, 100).GetBrightness() < 0.9), 7, 10);

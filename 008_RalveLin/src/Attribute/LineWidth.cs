@@ -8,7 +8,7 @@ namespace RalveLin.Attribute
     /// in millimetres on the paper (layout) or independent of the zoom.
     /// </summary>
     [Serializable]
-    public class LineWidth : INamedAttribute, ISerializable
+    public class LineWidth : INamedAttribute, ISerializable, IObjectReference
     {
         public enum Scaling
         {
@@ -51,6 +51,9 @@ namespace RalveLin.Attribute
         public static LineWidth LWfromLayer => lwFromLayer ??= new LineWidth("(by layer)", 0.0);
 
         public static bool IsByLayer(LineWidth lineWidth) => ReferenceEquals(lineWidth, LWfromLayer);
+
+        /// <summary>A "by layer" width read from a file is the one <see cref="LWfromLayer"/>, not a copy of it.</summary>
+        public object GetRealObject(StreamingContext context) => name == LWfromLayer.Name ? LWfromLayer : this;
 
         public string Name
         {
