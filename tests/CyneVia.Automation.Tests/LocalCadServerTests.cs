@@ -317,5 +317,35 @@ namespace CyneVia.Automation.Tests
             RalveLin.GeoPoint2D[] after = cad.Frame.Project.GetLayout(0).Patches.Select(p => p.Projection.WorldToWindow(corner)).ToArray();
             Assert.All(before.Zip(after, (b, a) => (b - a).Length), d => Assert.True(d < 1e-9));
         }
+
+        /// <summary>Runs the worker operation and commits its result.</summary>
+        private async Task<EditResult> Committed(string operation, object parameters)
+        {
+            DocumentInfo document = await Client.GetDocumentAsync();
+            JobInfo job = await Finished(await Client.StartOperationAsync(new StartOperationRequest(Operation(document, operation, parameters))));
+            Assert.True(job.State == "ready", job.State + " " + job.ErrorCode + " " + job.Message);
+            return await Client.CommitJobAsync(new CommitJobRequest(document.Id, document.Revision, NewId(), job.Id));
+        }
+
+        private async Task<JsonElement> Measured(string id, double tolerance = 0.001)
+        {
+            JobInfo job = await Finished(await Client.StartOperationAsync(new StartOperationRequest(Operation(await Client.GetDocumentAsync(), "measure.geometry", new MeasureParameters(new[] { id }, tolerance)))));
+            return (await Client.GetJobDataAsync(new JobDataRequest(job.Id, "values"))).Data[0];
+        }
+
+        [Theory]
+        [InlineData(true)]
+        [InlineData(false)]
+        public async Task AScrewOfACircleIsAHelicalSolidOfEitherHand(bool rightHanded)
+        {
+            DocumentInfo document = await Client.GetDocumentAsync();
+            EditResult circle = await Client.CreateGeometryAsync(new(document.Id, document.Revision, NewId(), Array.Empty<LineDefinition>(), new[] { new CircleDefinition(new Point3(30, 700, 5), 3, new Point3(0, 1, 0)) }));
+
+            EditResult screw = await Committed("geometry.screw", new ScrewParameters(Assert.Single(circle.Entities).Id, new Point3(0, 700, 0), new Point3(0, 0, 1), 10, 3, rightHanded));
+
+            // the circle's area 9π swept 3 times round the axis 30 away, within the loft's tolerance (a coarse centroid
+            // tolerance: its triangulation of the lofted faces at 0.001 takes half a minute)
+            Assert.Equal(9 * Math.PI * 2 * Math.PI * 30 * 3, (await Measured(Assert.Single(screw.Entities).Id, 0.05)).GetProperty("volume").GetDouble(), 1.0);
+        }
     }
 }

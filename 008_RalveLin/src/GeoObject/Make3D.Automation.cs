@@ -51,10 +51,15 @@ namespace RalveLin.GeoObject
             {
                 double t = turns * i / count;
                 Path p = (Path)section.Clone();
-                p.Modify(ModOp.Translate(t * advance) * ModOp.Rotate(axisPoint, axis, new SweepAngle(sense * 2.0 * Math.PI * t)));
+                // a SweepAngle stops at a full turn: the part of a turn beyond the whole turns
+                p.Modify(ModOp.Translate(t * advance) * ModOp.Rotate(axisPoint, axis, new SweepAngle(sense * 2.0 * Math.PI * (t - Math.Floor(t)))));
                 sections.Add(p);
             }
-            return MakeLoftSolid(sections, null);
+            // the loft's own solid turns its caps away from the farthest section, which a helix has on both sides of
+            // them: the open loft is closed with its end sections and turned outward
+            if (!(MakeLoftShell(sections, null) is Shell shell) || !shell.CloseOpenEdges(shell.OpenEdges)) return null;
+            shell.AssertOutwardOrientation();
+            return Solid.MakeSolid(shell);
         }
     }
 }
