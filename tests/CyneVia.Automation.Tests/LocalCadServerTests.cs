@@ -347,5 +347,26 @@ namespace CyneVia.Automation.Tests
             // tolerance: its triangulation of the lofted faces at 0.001 takes half a minute)
             Assert.Equal(9 * Math.PI * 2 * Math.PI * 30 * 3, (await Measured(Assert.Single(screw.Entities).Id, 0.05)).GetProperty("volume").GetDouble(), 1.0);
         }
+
+        [Fact]
+        public async Task AFloorAndTwoWallsSharingEdgesAreSewnIntoOneShellOfThreeFaces()
+        {
+            List<string> faces = new();
+            foreach (Point3[] outline in new[] {
+                new[] { new Point3(900, 600, 0), new Point3(960, 600, 0), new Point3(960, 640, 0), new Point3(900, 640, 0) },
+                new[] { new Point3(900, 600, 0), new Point3(960, 600, 0), new Point3(960, 600, 30), new Point3(900, 600, 30) },
+                new[] { new Point3(900, 600, 0), new Point3(900, 640, 0), new Point3(900, 640, 30), new Point3(900, 600, 30) } })
+            {
+                DocumentInfo document = await Client.GetDocumentAsync();
+                EditResult polyline = await Client.CreateCurvesAsync(new(document.Id, document.Revision, NewId(), new[] { new PolylineDefinition(outline, true) }, Array.Empty<ArcDefinition>()));
+                faces.Add(Assert.Single((await Committed("surface.create", new CreateFaceParameters(Assert.Single(polyline.Entities).Id, true))).Entities).Id);
+            }
+
+            EditResult sewn = await Committed("surface.sew", new SewParameters(faces.ToArray()));
+
+            EntityInfo shell = Assert.Single(sewn.Entities);
+            Assert.Equal("Shell", shell.Kind, ignoreCase: true);
+            Assert.Equal(3, (await Client.GetTopologyAsync(new TopologyRequest(sewn.Document.Id, sewn.Document.Revision, shell.Id))).Total);
+        }
     }
 }

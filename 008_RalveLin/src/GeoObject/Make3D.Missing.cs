@@ -183,7 +183,12 @@ namespace RalveLin.GeoObject
         {
             if (faceShape is Face f) return (Face)f.Clone();
             if (!(faceShape is ICurve curve) || !curve.IsClosed || curve.GetPlanarState() == PlanarState.NonPlanar) return null;
-            ICurve[] curves = curve is Path path ? path.Curves.Select(c => c.Clone()).ToArray() : new ICurve[] { curve.Clone() };
+            ICurve[] curves = new ICurve[] { curve.Clone() };
+            if (curves[0] is Path path)
+            {   // a path's polylines, like a polyline below, give one edge per segment (edges to sew faces along)
+                path.Flatten();
+                curves = path.Curves;
+            }
             if (curve is Polyline polyline)
             {   // one edge per segment: a polyline as a single edge gives a single (non-planar) side face
                 GeoPoint[] v = polyline.Vertices;
