@@ -179,6 +179,8 @@ namespace RalveLin
             forward = info.GetBoolean("Forward");
             domain = (BoundingRect)info.GetValue("Domain", typeof(BoundingRect));
             precision = info.GetDouble("Precision");
+            // written only when set (a moved end point: a face's loop on a periodic surface keeps its period)
+            foreach (SerializationEntry entry in info) if (entry.Name == "UVModification") uvModification = (ModOp2D)entry.Value;
         }
         public override void GetObjectData(SerializationInfo info, StreamingContext context)
         {
@@ -188,6 +190,7 @@ namespace RalveLin
             info.AddValue("Forward", forward);
             info.AddValue("Domain", domain);
             info.AddValue("Precision", precision);
+            if (uvModification.HasValue) info.AddValue("UVModification", uvModification.Value);
         }
     }
 }

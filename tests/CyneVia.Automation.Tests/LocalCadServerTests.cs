@@ -368,5 +368,19 @@ namespace CyneVia.Automation.Tests
             Assert.Equal("Shell", shell.Kind, ignoreCase: true);
             Assert.Equal(3, (await Client.GetTopologyAsync(new TopologyRequest(sewn.Document.Id, sewn.Document.Revision, shell.Id))).Total);
         }
+
+        [Fact]
+        public async Task ACylindersTopFaceOffsetBy10KeepsTheCentroidOnTheAxis()
+        {
+            string cylinder = Assert.Single((await Committed("solid.primitive", new PrimitiveParameters("cylinder", new Point3(300, 320, 0), Axis: new Point3(0, 0, 30), Radius: 15))).Entities).Id;
+            DocumentInfo document = await Client.GetDocumentAsync();
+            TopologyItem top = (await Client.GetTopologyAsync(new TopologyRequest(document.Id, document.Revision, cylinder))).Items.Single(f => f.Normal == new Point3(0, 0, 1));
+
+            EditResult offset = await Committed("face.offset", new FaceOffsetParameters(cylinder, new[] { top.Reference }, 10));
+
+            JsonElement value = await Measured(Assert.Single(offset.Entities).Id);
+            Assert.Equal(28274.3339, value.GetProperty("volume").GetDouble(), 4);
+            Assert.Equal(new Point3(300, 320, 20), Round(value.GetProperty("centroid").Deserialize<Point3>(LocalProtocol.Json)));
+        }
     }
 }
