@@ -336,16 +336,11 @@ namespace CyneVia.Automation.Tests
             Assert.All(drawn, face => Assert.Equal(System.Drawing.Color.FromArgb(0, 255, 0).ToArgb(), face.ColorDef.Color.ToArgb()));
         }
 
-        /// <summary>Runs a worker operation and commits its result.</summary>
+        /// <summary>Runs the worker operation and commits its result.</summary>
         private async Task<EditResult> Committed(string operation, object parameters)
         {
             DocumentInfo document = await Client.GetDocumentAsync();
-            JobInfo job = await Client.StartOperationAsync(new StartOperationRequest(Operation(document, operation, parameters)));
-            for (int i = 0; i < 600 && job.State == "running"; i++)
-            {
-                await Task.Delay(200);
-                job = await Client.GetJobAsync(job.Id);
-            }
+            JobInfo job = await Finished(await Client.StartOperationAsync(new StartOperationRequest(Operation(document, operation, parameters))));
             Assert.True(job.State == "ready", job.State + " " + job.ErrorCode + " " + job.Message);
             return await Client.CommitJobAsync(new CommitJobRequest(document.Id, document.Revision, NewId(), job.Id));
         }
@@ -404,6 +399,62 @@ namespace CyneVia.Automation.Tests
             CadInputResult accepted = await Client.GetInputAsync(input.InputId);
             Assert.Equal("accepted", accepted.State);
             Assert.Equal(12.5, accepted.Number);
+        }
+
+        private async Task<JsonElement> Measured(string id, double tolerance = 0.001)
+        {
+            JobInfo job = await Finished(await Client.StartOperationAsync(new StartOperationRequest(Operation(await Client.GetDocumentAsync(), "measure.geometry", new MeasureParameters(new[] { id }, tolerance)))));
+            return (await Client.GetJobDataAsync(new JobDataRequest(job.Id, "values"))).Data[0];
+        }
+
+        [Theory]
+        [InlineData(true)]
+        [InlineData(false)]
+        public async Task AScrewOfACircleIsAHelicalSolidOfEitherHand(bool rightHanded)
+        {
+            DocumentInfo document = await Client.GetDocumentAsync();
+            EditResult circle = await Client.CreateGeometryAsync(new(document.Id, document.Revision, NewId(), Array.Empty<LineDefinition>(), new[] { new CircleDefinition(new Point3(30, 700, 5), 3, new Point3(0, 1, 0)) }));
+
+            EditResult screw = await Committed("geometry.screw", new ScrewParameters(Assert.Single(circle.Entities).Id, new Point3(0, 700, 0), new Point3(0, 0, 1), 10, 3, rightHanded));
+
+            // the circle's area 9π swept 3 times round the axis 30 away, within the loft's tolerance (a coarse centroid
+            // tolerance: its triangulation of the lofted faces at 0.001 takes half a minute)
+            Assert.Equal(9 * Math.PI * 2 * Math.PI * 30 * 3, (await Measured(Assert.Single(screw.Entities).Id, 0.05)).GetProperty("volume").GetDouble(), 1.0);
+        }
+
+        [Fact]
+        public async Task AFloorAndTwoWallsSharingEdgesAreSewnIntoOneShellOfThreeFaces()
+        {
+            List<string> faces = new();
+            foreach (Point3[] outline in new[] {
+                new[] { new Point3(900, 600, 0), new Point3(960, 600, 0), new Point3(960, 640, 0), new Point3(900, 640, 0) },
+                new[] { new Point3(900, 600, 0), new Point3(960, 600, 0), new Point3(960, 600, 30), new Point3(900, 600, 30) },
+                new[] { new Point3(900, 600, 0), new Point3(900, 640, 0), new Point3(900, 640, 30), new Point3(900, 600, 30) } })
+            {
+                DocumentInfo document = await Client.GetDocumentAsync();
+                EditResult polyline = await Client.CreateCurvesAsync(new(document.Id, document.Revision, NewId(), new[] { new PolylineDefinition(outline, true) }, Array.Empty<ArcDefinition>()));
+                faces.Add(Assert.Single((await Committed("surface.create", new CreateFaceParameters(Assert.Single(polyline.Entities).Id, true))).Entities).Id);
+            }
+
+            EditResult sewn = await Committed("surface.sew", new SewParameters(faces.ToArray()));
+
+            EntityInfo shell = Assert.Single(sewn.Entities);
+            Assert.Equal("Shell", shell.Kind, ignoreCase: true);
+            Assert.Equal(3, (await Client.GetTopologyAsync(new TopologyRequest(sewn.Document.Id, sewn.Document.Revision, shell.Id))).Total);
+        }
+
+        [Fact]
+        public async Task ACylindersTopFaceOffsetBy10KeepsTheCentroidOnTheAxis()
+        {
+            string cylinder = Assert.Single((await Committed("solid.primitive", new PrimitiveParameters("cylinder", new Point3(300, 320, 0), Axis: new Point3(0, 0, 30), Radius: 15))).Entities).Id;
+            DocumentInfo document = await Client.GetDocumentAsync();
+            TopologyItem top = (await Client.GetTopologyAsync(new TopologyRequest(document.Id, document.Revision, cylinder))).Items.Single(f => f.Normal == new Point3(0, 0, 1));
+
+            EditResult offset = await Committed("face.offset", new FaceOffsetParameters(cylinder, new[] { top.Reference }, 10));
+
+            JsonElement value = await Measured(Assert.Single(offset.Entities).Id);
+            Assert.Equal(28274.3339, value.GetProperty("volume").GetDouble(), 4);
+            Assert.Equal(new Point3(300, 320, 20), Round(value.GetProperty("centroid").Deserialize<Point3>(LocalProtocol.Json)));
         }
     }
 }
