@@ -1587,6 +1587,15 @@ namespace RalveLin
                 Shell root = TryRoundBossConcaveExtrudedEdgeChain(toRound, edges, radius);
                 if (root != null) return root;
             }
+            // one edge of a closed smooth rim (one half of the rim of a cylinder or of a hole): the whole rim is rounded
+            if (edges.Length == 1)
+            {
+                if (ClosedCylinderRimFillet.TryCreate(toRound, edges[0], radius, out Shell hole)) return hole;
+                Edge[] rim = new[] { edges[0].PrimaryFace, edges[0].SecondaryFace }.Where(f => f != null)
+                    .SelectMany(f => Enumerable.Range(0, f.HoleCount).Select(f.HoleEdges).Prepend(f.OutlineEdges))
+                    .FirstOrDefault(loop => loop.Length > 1 && loop.Contains(edges[0]) && TryOrderClosedSmoothCurvePathByGeometry(loop, out _));
+                if (rim != null && RoundEdges(toRound, rim, radius) is Shell whole) return whole;
+            }
             // one concave edge between two planes: the fillet adds material
             if (edges.Length == 1)
             {

@@ -907,4 +907,35 @@ public class FrameworkTests
         AssertArea(sheet.Layout.Patches[1], 330, 200, 60, 40);
         Assert.IsType<Actions.SelectObjectsAction>(frame.ActiveAction);
     }
+
+    // Fillet from the ribbon: the radius typed, one edge clicked from above, Enter (the solid in the view is replaced)
+    static Solid FilletClicked(Solid solid, string command, string radius, double x, double y)
+    {
+        FrameWithControlCenter withExplorer = new(Project.CreateSimpleProject());
+        (FrameImpl frame, ModelView view) = Frame(withExplorer);
+        using (frame.Project.Undo.UndoFrame) view.Model.Add(solid);
+        Assert.True(frame.OnCommand(command));
+        withExplorer.Explorer.Pages["Action"].Entries[1].EndEdit(false, true, radius);
+        Click(view, x, y);
+        Enter(frame);
+        return Assert.IsType<Solid>(Assert.Single(view.Model.AllObjects));
+    }
+
+    // the top rim of a cylinder r20 h50 is two half circles; one of them clicked, rounded r5: the whole rim is rounded, the
+    // section r² - πr²/4 outside the arc goes round the axis at its centroid 20 - r + r/(6(1 - π/4)) (Pappus)
+    [Fact]
+    public void Fillet_of_one_half_of_a_cylinder_rim_clicked_rounds_the_whole_rim()
+    {
+        Solid rounded = FilletClicked(Make3D.MakeCylinder(new GeoPoint(0, 0, -50), 20 * GeoVector.XAxis, 50 * GeoVector.ZAxis), "MenuId.Fillet", "5", 0, 20);
+        Assert.Equal(62195.30971, rounded.Volume(1e-6), 5);
+    }
+
+    // a box 100 x 60 x 20 with a hole r10 through it; one half of the hole's top rim clicked, rounded r2: the whole rim
+    [Fact]
+    public void Fillet_of_one_half_of_a_hole_rim_clicked_rounds_the_whole_rim()
+    {
+        Solid box = Make3D.MakeBox(new GeoPoint(0, 0, -20), 100 * GeoVector.XAxis, 60 * GeoVector.YAxis, 20 * GeoVector.ZAxis);
+        Solid holed = Solid.Subtract(box, Make3D.MakeCylinder(new GeoPoint(50, 30, -30), 10 * GeoVector.XAxis, 40 * GeoVector.ZAxis))[0];
+        Assert.Equal(113660.47, FilletClicked(holed, "MenuId.Fillet", "2", 50, 40).Volume(1e-6), 2);
+    }
 }
