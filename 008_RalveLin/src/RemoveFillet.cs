@@ -2037,7 +2037,9 @@ namespace RalveLin
             // Generic path. It classifies the edges of every fillet into lengthway edges
             // (fillEdge, with their support faces collected in faces), end edges shared with
             // another fillet (edgesBetweenFillets) and end edges shared with an ordinary face
-            // (edgesBetween).
+            // (edgesBetween). An edge of a fillet split in pieces along one neighbour (the cap of a rim fillet is sewn
+            // in quarter arcs) is joined first, so that each support has one lengthway edge.
+            foreach (RalveLin.GeoObject.Face fillet in fillets) fillet.CombineConnectedSameSurfaceEdges();
             System.Collections.Generic.HashSet<RalveLin.GeoObject.Face> faces = new System.Collections.Generic.HashSet<RalveLin.GeoObject.Face>();
             System.Collections.Generic.HashSet<Edge> edgesBetweenFillets = new System.Collections.Generic.HashSet<Edge>();
             System.Collections.Generic.HashSet<Edge> edgesBetween = new System.Collections.Generic.HashSet<Edge>();

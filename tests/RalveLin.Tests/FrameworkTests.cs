@@ -938,4 +938,14 @@ public class FrameworkTests
         Solid holed = Solid.Subtract(box, Make3D.MakeCylinder(new GeoPoint(50, 30, -30), 10 * GeoVector.XAxis, 40 * GeoVector.ZAxis))[0];
         Assert.Equal(113660.47, FilletClicked(holed, "MenuId.Fillet", "2", 50, 40).Volume(1e-6), 2);
     }
+
+    // the rim fillet r5 of the cylinder r20 h50 (two torus halves), one half clicked with Change radius and 3 typed: the
+    // whole rim gets the radius 3
+    [Fact]
+    public void Change_radius_of_one_half_of_a_cylinder_rim_fillet_clicked_changes_the_whole_rim()
+    {
+        Solid cylinder = Make3D.MakeCylinder(new GeoPoint(0, 0, -50), 20 * GeoVector.XAxis, 50 * GeoVector.ZAxis);
+        Solid rounded = Solid.MakeSolid(Make3D.MakeFillet(cylinder.Shells[0].Edges.Where(e => e.Curve3D is Ellipse && e.Curve3D.StartPoint.z > -1).ToArray(), 5, out _));
+        Assert.Equal(62597.27612, FilletClicked(rounded, "MenuId.Fillet.ChangeRadius", "3", 0, 18).Volume(1e-6), 5);
+    }
 }

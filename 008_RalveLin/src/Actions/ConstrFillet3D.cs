@@ -103,7 +103,8 @@ namespace RalveLin.Actions
             {
                 foreach (IGrouping<Shell, Face> group in faces.GroupBy(f => f.Owner as Shell))
                 {
-                    Shell changed = group.Key == null ? null : FilletRadiusEditing.ChangeRadius(group.Key, group.ToArray(), size);
+                    // the picked faces with the faces of their rounding (both halves of a rim), as the automation's resize takes them
+                    Shell changed = group.Key == null ? null : FilletRadiusEditing.ChangeRadius(group.Key, group.SelectMany(FilletRadiusEditing.Connected).Distinct().ToArray(), size);
                     if (changed == null) return;
                     results.Add(new FaceEditResult { Original = group.Key, Replacement = changed });
                 }

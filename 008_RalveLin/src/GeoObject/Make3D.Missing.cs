@@ -430,10 +430,10 @@ namespace RalveLin.GeoObject
                 if (n.Length > Precision.eps && Math.Abs(n.Normalized * d3) < Precision.eps) return new PlaneSurface(new Plane(first.StartPoint, d1, d2));
             }
             if (first is Ellipse e1 && second is Ellipse e2 && e1.IsCircle && e2.IsCircle && Math.Abs(e1.Radius - e2.Radius) < Precision.eps)
-            {   // two circles of one radius, the second moved along their normal: a cylinder, u along the first arc from its middle
+            {   // two circles of one radius, the second moved along or against their normal: a cylinder, u along the first arc from its middle
                 // (no jump at ±π), v from the first to the second
                 GeoVector height = e2.Center - e1.Center;
-                if (height.Length > Precision.eps && Precision.SameDirection(height, e1.Normal, false) && Precision.SameDirection(e1.Normal, e2.Normal, false))
+                if (height.Length > Precision.eps && Precision.SameDirection(height, e1.Normal, true) && Precision.SameDirection(e1.Normal, e2.Normal, false))
                     return new CylindricalSurface(e1.Center, e1.Radius * (e1.PointAt(0.5) - e1.Center).Normalized, e1.Radius * e1.DirectionAt(0.5).Normalized, height);
             }
             return new RuledSurface(first, second);

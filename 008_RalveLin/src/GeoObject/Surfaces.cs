@@ -149,8 +149,8 @@ namespace RalveLin.GeoObject
                 b[0] = -f1.x; b[1] = -f1.y; b[2] = -f1.z;
                 b[3] = -f2.x; b[4] = -f2.y; b[5] = -f2.z;
                 var lu = a.LU();
-                if (Math.Abs(lu.Determinant) < 1e-300) return false;
-                var x = lu.Solve(b);
+                // a singular system (two of the surfaces are parts of one, e.g. both halves of a cylinder): the shortest step
+                var x = Math.Abs(lu.Determinant) < 1e-300 ? a.PseudoInverse() * b : lu.Solve(b);
                 uv1 = new GeoPoint2D(uv1.x + x[0], uv1.y + x[1]);
                 uv2 = new GeoPoint2D(uv2.x + x[2], uv2.y + x[3]);
                 uv3 = new GeoPoint2D(uv3.x + x[4], uv3.y + x[5]);
