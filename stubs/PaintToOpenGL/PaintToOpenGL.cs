@@ -191,6 +191,14 @@ namespace RalveLin.Forms
             if (Record(p => p.Polyline(points))) return;
             if (points == null || points.Length < 2 || state.PaintMode == PaintTo3D.PaintMode.FacesOnly) return;
             Pen pen = MakePen();
+            if (state.Dash != null)
+            {
+                // a pattern runs on along the whole polyline; drawn segment by segment it starts again at each point
+                double depth = points.Max(Depth);
+                PointF[] window = points.Select(ToWindow).ToArray();
+                Emit(depth + 1e-6 * (1 + Math.Abs(depth)), g => g.DrawLines(pen, window));
+                return;
+            }
             for (int i = 0; i < points.Length - 1; i++)
             {
                 PointF a = ToWindow(points[i]), b = ToWindow(points[i + 1]);

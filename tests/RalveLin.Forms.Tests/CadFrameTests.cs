@@ -119,6 +119,49 @@ namespace RalveLin.Forms.Tests
             Assert.Equal("MenuId.Constr.Line.TwoPoints", canvas.LastRepeatableCommandId);
         }
 
+        // circle centre lines on a circle r80 about (200,-300), then the centre line between (600,-200)-(950,-200) and
+        // (600,-400)-(950,-400): all three go on the one centre-line layer with the dash-dot pattern, which the view made
+        // before that layer shows; undo takes them off
+        [Fact]
+        public void CentreLinesGoOnTheCentreLineLayerThatTheViewShowsAndUndoTakesThemOff()
+        {
+            var (layers, pattern, shown, centreLines, left) = ui.Invoke(() =>
+            {
+                Model model = frame.Project.GetActiveModel();
+                Ellipse circle = Ellipse.Construct();
+                circle.SetCirclePlaneCenterRadius(Plane.XYPlane, new GeoPoint(200, -300, 0), 80);
+                using (frame.Project.Undo.UndoFrame) model.Add(new GeoObjectList(circle, Line.TwoPoints(new GeoPoint(600, -200, 0), new GeoPoint(950, -200, 0)), Line.TwoPoints(new GeoPoint(600, -400, 0), new GeoPoint(950, -400, 0))));
+                frame.SnapMode = 0;
+                ModelView view = Assert.IsType<ModelView>(canvas.GetView());
+                view.ZoomTotal(1.1);
+                void Click(double x, double y)
+                {
+                    PointF at = view.Projection.ProjectF(new GeoPoint(x, y, 0));
+                    var click = new RalveLin.Substitutes.MouseEventArgs(RalveLin.Substitutes.MouseButtons.Left, 1, (int)Math.Round(at.X), (int)Math.Round(at.Y), 0);
+                    view.OnMouseMove(click);
+                    view.OnMouseDown(click);
+                    view.OnMouseUp(click);
+                }
+                Assert.True(frame.OnCommand("MenuId.Constr.Line.CenterMark"));
+                Click(280, -300);
+                Assert.True(frame.OnCommand("MenuId.Constr.Line.CenterBetween"));
+                Click(800, -200);
+                Click(800, -400);
+                Line[] lines = model.OfType<Line>().Where(l => l.Layer?.Name == "中心線").ToArray();
+                Attribute.Layer layer = lines.FirstOrDefault()?.Layer;
+                var result = (frame.Project.LayerList.Count(l => l.Name == "中心線"), layer?.LinePattern?.Name, layer != null && view.IsLayerVisible(layer), lines.Length, 0);
+                Assert.True(frame.OnCommand("MenuId.Edit.Undo"));
+                Assert.True(frame.OnCommand("MenuId.Edit.Undo"));
+                result.Item5 = model.OfType<Line>().Count(l => l.Layer?.Name == "中心線");
+                return result;
+            });
+            Assert.Equal(1, layers);
+            Assert.Equal("CENTER", pattern);
+            Assert.True(shown);
+            Assert.Equal(3, centreLines);
+            Assert.Equal(0, left);
+        }
+
         [Fact]
         public void UiServiceOpensThePartsListDialogAndKeepsItsDataOnOk()
         {

@@ -64,6 +64,21 @@ namespace RalveLin.Forms.Tests
             Assert.True(blue.B > 200 && blue.R < 60 && blue.G < 60, blue.ToString());
         }
 
+        // the centre-line pattern (a long dash, a gap, a dot, a gap) on a line painted as a polygon of several steps shorter
+        // than the dash: the gaps show between its ends
+        [Fact]
+        public void ADashDotLineShowsItsGapsAlsoWhereItsDashIsLongerThanTheStepsOfItsPolygon()
+        {
+            Line line = Line.MakeLine(GeoPoint.Origin, new GeoPoint(100, 0, 0));
+            line.LinePattern = new LinePattern("CENTER", 31.75, 6.35, 6.35, 6.35);
+
+            Bitmap painted = Paint(line);
+
+            int row = Enumerable.Range(0, 200).First(y => painted.GetPixel(100, y).ToArgb() != Color.White.ToArgb());
+            int[] inked = Enumerable.Range(0, 200).Where(x => painted.GetPixel(x, row).ToArgb() != Color.White.ToArgb()).ToArray();
+            Assert.True(inked.Last() - inked.First() + 1 - inked.Length > 20, string.Join(",", inked));
+        }
+
         [Fact]
         public void TheLinesOfATextLieOneBelowTheOther()
         {

@@ -27,7 +27,9 @@ public class FrameworkTests
         public void ShowView(IView toShow) => toShow.Connect(this);
         public IView GetView() => null;
         public Point PointToClient(Point mousePosition) => mousePosition;
-        public void Invalidate() { }
+        /// <summary>Called when the view asks to be painted again.</summary>
+        public Action Invalidated;
+        public void Invalidate() => Invalidated?.Invoke();
         public void SetRubberBand(Rectangle rectangle, bool crossing) { }
         public void ClearRubberBand() { }
         public void ShowContextMenu(MenuWithHandler[] contextMenu, Point viewPosition, Action<int> collapsed = null) { }
@@ -279,6 +281,48 @@ public class FrameworkTests
         Assert.True(Precision.IsEqual(new GeoPoint(0, -10, 0), lines[0].StartPoint));
         Assert.True(Precision.IsEqual(new GeoPoint(0, 10, 0), lines[0].EndPoint));
         Assert.True(Precision.IsEqual(clothoid.EndPoint, lines[5].PointAt(0.5)));
+    }
+
+    // a triangle A (100,-600), B (500,-600), C (300,-253.59): sides AB and AC clicked, then the point (350,-600) on AB where the
+    // circle (r 144.338) touches it; the arc runs from there to the contact on AC, 120 degrees inside the corner
+    [Fact]
+    public void An_arc_by_two_tangents_and_a_point_runs_from_one_contact_to_the_other()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        GeoPoint a = new(100, -600, 0), b = new(500, -600, 0), c = new(300, -600 + 200 * Math.Sqrt(3), 0);
+        using (frame.Project.Undo.UndoFrame) { view.Model.Add(Line.TwoPoints(a, b)); view.Model.Add(Line.TwoPoints(a, c)); view.Model.Add(Line.TwoPoints(b, c)); }
+        frame.SnapMode = 0;
+
+        Assert.True(frame.OnCommand("MenuId.Constr.Arc.TwoTangentsPoint"));
+        Click(view, 200, -600);
+        Click(view, 150, -513);
+        Click(view, 350, -600);
+
+        Ellipse arc = Assert.Single(view.Model.AllObjects.OfType<Ellipse>());
+        Assert.Equal(144.338, arc.Radius, 2);
+        Assert.True(Precision.IsEqual(new GeoPoint(350, -600, 0), arc.StartPoint));
+        Assert.True((arc.EndPoint | new GeoPoint(225, -383.494, 0)) < 1e-3);
+        Assert.Equal(120.0, Math.Abs(arc.SweepParameter) * 180 / Math.PI, 3);
+    }
+
+    // a closed square of four lines clicked inside with the hatch command: the view is painted again once the hatch is in
+    // the model, while the command waits for the next click
+    [Fact]
+    public void A_hatch_is_painted_right_after_its_click_while_the_command_goes_on()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        GeoPoint[] corners = { new(0, 0, 0), new(50, 0, 0), new(50, 50, 0), new(0, 50, 0) };
+        using (frame.Project.Undo.UndoFrame) for (int i = 0; i < 4; i++) view.Model.Add(Line.TwoPoints(corners[i], corners[(i + 1) % 4]));
+        frame.SnapMode = 0;
+        int paintedWith = 0;
+        ((ScreenlessCanvas)view.Canvas).Invalidated = () => paintedWith = view.Model.Count;
+
+        Assert.True(frame.OnCommand("MenuId.Constr.Hatch.Inside"));
+        Click(view, 25, 25);
+
+        Assert.Single(view.Model.AllObjects.OfType<Hatch>());
+        Assert.Equal(5, paintedWith);
+        Assert.Equal("Constr.Hatch.Inside", frame.ActiveAction.GetID());
     }
 
     [Fact]

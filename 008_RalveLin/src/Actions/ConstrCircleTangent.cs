@@ -198,20 +198,22 @@ namespace RalveLin.Actions
             {
                 bool ccw = ((from.x - best.x) * (to.y - best.y) - (from.y - best.y) * (to.x - best.x)) > 0.0;
                 circle.SetArcPlaneCenterStartEndPoint(plane, best, from, to, plane, ccw);
+                // with two tangents and a point the arc between the contacts is the one through the point
+                if (mode == TangentMode.TwoTangentsPoint && circle.DistanceTo(point) > Precision.eps) circle.SetArcPlaneCenterStartEndPoint(plane, best, from, to, plane, !ccw);
             }
             else circle.SetCirclePlaneCenterRadius(plane, plane.ToGlobal(best), r);
             ShowActiveObject = true;
             return true;
         }
 
-        /// <summary>The points where the circle about <paramref name="center"/> touches the first curve and the second curve (or goes through the point).</summary>
+        /// <summary>The points where the circle about <paramref name="center"/> touches the first curve and the second curve (or, with one curve, goes through the point).</summary>
         private bool TryContacts(Plane plane, GeoPoint2D center, out GeoPoint2D from, out GeoPoint2D to)
         {
             from = to = center;
             GeoPoint2D[] feet = curves[0].GetProjectedCurve(plane).PerpendicularFoot(center);
             if (feet.Length == 0) return false;
             from = feet.OrderBy(f => f | plane.Project(picks[0])).First();
-            if (pointGiven && (mode == TangentMode.TangentPointRadius || mode == TangentMode.TwoTangentsPoint))
+            if (pointGiven && mode == TangentMode.TangentPointRadius)
             {
                 to = plane.Project(point);
                 return true;
@@ -220,6 +222,9 @@ namespace RalveLin.Actions
             GeoPoint2D[] feet2 = curves[1].GetProjectedCurve(plane).PerpendicularFoot(center);
             if (feet2.Length == 0) return false;
             to = feet2.OrderBy(f => f | plane.Project(picks[1])).First();
+            // a point given on a tangent curve is where the circle touches it
+            if (pointGiven && Distance(plane, 0, point) < Precision.eps) from = plane.Project(point);
+            else if (pointGiven && Distance(plane, 1, point) < Precision.eps) to = plane.Project(point);
             return (from | to) > Precision.eps;
         }
 

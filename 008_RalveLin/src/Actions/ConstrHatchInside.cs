@@ -109,6 +109,8 @@ namespace RalveLin.Actions
             if (result.Count == 0 || model == null) return;
             using (Frame.Project.Undo.UndoFrame) model.Add(result);
             result = new GeoObjectList();
+            // the action goes on, so nothing else repaints the view
+            (CurrentMouseView ?? Frame.ActiveView)?.InvalidateAll();
         }
     }
 }

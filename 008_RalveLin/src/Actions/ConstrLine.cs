@@ -304,7 +304,17 @@ namespace RalveLin.Actions
             FeedBack.ClearAll();
             Model model = (CurrentMouseView ?? Frame.ActiveView)?.Model;
             if (result.Count == 0 || model == null) return;
-            using (Frame.Project.Undo.UndoFrame) model.Add(result);
+            using (Frame.Project.Undo.UndoFrame)
+            {
+                if (mode == LineMode.CenterBetween || mode == LineMode.CenterMark)
+                {
+                    // centre lines go on the shared centre-line layer; one made now is not yet among the visible layers of the views
+                    bool made = Frame.Project.LayerList.Find(CenterLineAttributes.LayerName) == null;
+                    CenterLineAttributes.Apply(Frame.Project, result.OfType<Line>());
+                    if (made) foreach (ModelView view in Frame.AllViews.OfType<ModelView>()) view.SetLayerVisibility(result[0].Layer, true);
+                }
+                model.Add(result);
+            }
         }
     }
 }
