@@ -924,6 +924,7 @@ namespace RalveLin
             Add(new GeoPoint2D(extent.Left, extent.Bottom), new GeoPoint2D(extent.Right, extent.Bottom), plane.DirectionX, new GeoPoint2D(extent.Left, extent.Bottom - offset));
             Add(new GeoPoint2D(extent.Left, extent.Bottom), new GeoPoint2D(extent.Left, extent.Top), plane.DirectionY, new GeoPoint2D(extent.Left - offset, extent.Bottom));
             if (dimensions.Count > 0) using (project.Undo.UndoFrame) model.Add(dimensions);
+            InvalidateViews();
             return true;
         }
 

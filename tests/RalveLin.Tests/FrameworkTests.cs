@@ -325,6 +325,24 @@ public class FrameworkTests
         Assert.Equal("Constr.Hatch.Inside", frame.ActiveAction.GetID());
     }
 
+    // a rectangle of four lines 600..700 x -100..-40 selected by a window: Auto dimension paints the view again with its
+    // horizontal and vertical dimension in the model
+    [Fact]
+    public void Auto_dimension_paints_the_view_again_with_its_dimensions()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        GeoPoint[] corners = { new(600, -100, 0), new(700, -100, 0), new(700, -40, 0), new(600, -40, 0) };
+        using (frame.Project.Undo.UndoFrame) for (int i = 0; i < 4; i++) view.Model.Add(Line.TwoPoints(corners[i], corners[(i + 1) % 4]));
+        Drag(view, 590, -30, 710, -110);
+        int paintedWith = 0;
+        ((ScreenlessCanvas)view.Canvas).Invalidated = () => paintedWith = view.Model.Count;
+
+        Assert.True(frame.OnCommand("MenuId.Constr.Automatic.Dimension"));
+
+        Assert.Equal(2, view.Model.AllObjects.OfType<Dimension>().Count());
+        Assert.Equal(6, paintedWith);
+    }
+
     [Fact]
     public void A_geometric_tolerance_frame_hangs_on_a_leader_from_the_picked_feature_as_one_block()
     {
@@ -375,6 +393,30 @@ public class FrameworkTests
         Assert.Equal(0.0, extent.Zmin, 6);
         Assert.Equal(50.0, extent.Zmax, 6);
         Assert.Equal(300000.0, offset.Volume(1e-6), 3);
+    }
+
+    // a box 100 x 60 x 40 seen from the front: its front face clicked, Enter, then its bottom edge as the axis (a click on the
+    // face, where the edge is asked, is not taken) and 5 degrees typed: the face leans about that edge
+    [Fact]
+    public void Taper_faces_takes_the_clicked_edge_as_its_axis()
+    {
+        FrameWithControlCenter withExplorer = new(Project.CreateSimpleProject());
+        (FrameImpl frame, ModelView view) = Frame(withExplorer);
+        view.Projection = new Projection(Projection.StandardProjection.FromFront);
+        view.Projection.SetPlacement(1.0, 100.0, 100.0);
+        using (frame.Project.Undo.UndoFrame) view.Model.Add(Make3D.MakeBox(GeoPoint.Origin, 100 * GeoVector.XAxis, 60 * GeoVector.YAxis, 40 * GeoVector.ZAxis));
+        List<IPropertyEntry> entries = withExplorer.Explorer.Pages["Action"].Entries;
+
+        Assert.True(frame.OnCommand("MenuId.Face.Taper"));
+        Click(view, 50, 20);
+        frame.ActiveAction.OnEnter(frame);
+        Click(view, 50, 20);
+        Assert.Equal("0", entries[1].Value);
+        Click(view, 50, 0);
+        entries[2].EndEdit(false, true, "5");
+
+        Solid tapered = Assert.IsType<Solid>(Assert.Single(view.Model.AllObjects));
+        Assert.Contains(Math.Round(tapered.Volume(1e-6)), new[] { 233001.0, 246999.0 });
     }
 
     // a slot 20 x 6 x 5 cut into the top of a box 100 x 60 x 40, its floor clicked from above (the walls can't be seen):

@@ -48,7 +48,9 @@ namespace RalveLin.Actions
 
             internal override void OnMouse(Substitutes.MouseEventArgs e, bool up, IView vw)
             {
-                object[] picked = vw.PickObjects(new System.Drawing.Point(e.X, e.Y), PickMode.onlyFaces).Cast<object>().ToArray();
+                // the faces under the mouse, then the edges (the owners of the picked edge curves) for inputs that ask for edges
+                System.Drawing.Point point = new System.Drawing.Point(e.X, e.Y);
+                object[] picked = vw.PickObjects(point, PickMode.onlyFaces).Cast<object>().Concat(vw.PickObjects(point, PickMode.onlyEdges).Select(c => c.Owner).OfType<Edge>()).ToArray();
                 if (MouseOverBRepObjectsEvent != null)
                 {
                     if (MouseOverBRepObjectsEvent(this, picked, up) && up && !MultipleInput) Fixed = true;
