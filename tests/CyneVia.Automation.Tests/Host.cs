@@ -6,6 +6,7 @@ using CyneVia.Automation;
 using RalveLin;
 using RalveLin.GeoObject;
 using RalveLin.UserInterface;
+using RalveLin.Tests;
 
 namespace CyneVia.Automation.Tests
 {
@@ -55,33 +56,6 @@ namespace CyneVia.Automation.Tests
         public void SetRubberBand(Rectangle rectangle, bool crossing) { }
         public void ClearRubberBand() { }
         public void ShowContextMenu(MenuWithHandler[] contextMenu, Point viewPosition, Action<int> collapsed = null) { }
-    }
-
-    /// <summary>A properties explorer without a screen: it keeps the entries of its pages (the action page of a running input).</summary>
-    public sealed class ScreenlessControlCenter : IControlCenter
-    {
-        public readonly Dictionary<string, Page> Pages = new();
-        public IPropertyPage AddPropertyPage(string titleId, int iconId) => Pages.TryGetValue(titleId, out Page p) ? p : Pages[titleId] = new Page();
-        public IPropertyPage GetPropertyPage(string titleId) => Pages.TryGetValue(titleId, out Page p) ? p : null;
-        public IPropertyPage ActivePropertyPage => null;
-        public bool ShowPropertyPage(string titleId) => Pages.ContainsKey(titleId);
-        public void HidePropertyPage(string titleId) { }
-        public void RemovePropertyPage(string titleId) => Pages.Remove(titleId);
-
-        public sealed class Page : IPropertyPage
-        {
-            public readonly List<IPropertyEntry> Entries = new();
-            public IFrame Frame => null;
-            public void Add(IPropertyEntry entry, bool showOpen) { Entries.Add(entry); entry.Added(this); }
-            public void Remove(IPropertyEntry entry) => Entries.Remove(entry);
-            public void Clear() => Entries.Clear();
-            public void Refresh(IPropertyEntry entry) { }
-            public void OpenSubEntries(IPropertyEntry entry, bool open) { }
-            public void StartEditLabel(IPropertyEntry entry) { }
-            public void MakeVisible(IPropertyEntry entry) { }
-            public void SelectEntry(IPropertyEntry entry) { }
-            public IPropertyEntry GetCurrentSelection() => null;
-        }
     }
 
     sealed class FrameWithControlCenter : FrameImpl
