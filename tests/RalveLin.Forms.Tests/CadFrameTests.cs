@@ -640,6 +640,27 @@ namespace RalveLin.Forms.Tests
             Assert.Equal(80, extent.Xmax, 6);
         }
 
+        // a lookup shown in the block editor: the mouse leaving the drawing is offered to its marker's handler too
+        [Fact]
+        public void TheMouseLeavesTheBlockEditorsDrawingWhileALookupIsShown()
+        {
+            ui.Invoke(() =>
+            {
+                var session = new DynamicBlockEditSession(frame.Project, null, new GeoObjectList(frame.Project.GetActiveModel().OfType<Line>().First()), frame.Project.GetActiveModel());
+                session.PutParameter(new DynamicParameterSettings { Kind = DynamicParameterKind.Lookup, Label = "サイズ", First = new GeoPoint(0, 20, 0) });
+                IFrame previous = FrameImpl.MainFrame;
+                using var editor = new DynamicBlockEditorForm(frame, session);
+                try
+                {
+                    editor.Show();
+                    Application.DoEvents();
+                    UiThread.AllControls(editor).OfType<CadCanvas>().Single().GetView().OnMouseLeave(EventArgs.Empty);
+                }
+                finally { FrameImpl.MainFrame = previous; }
+                return 0;
+            });
+        }
+
         [Fact]
         public void AfterItsColumnsAreSetTheLookupTableTakesRowsAndTheChosenRowSetsTheInput()
         {

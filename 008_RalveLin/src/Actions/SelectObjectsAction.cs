@@ -16,8 +16,7 @@ namespace RalveLin.Actions
         {
             Down,
             Move,
-            Up,
-            Leave
+            Up
         }
 
         public delegate void SelectedObjectListChanged(SelectObjectsAction sender, GeoObjectList selectedObjects);
@@ -186,11 +185,6 @@ namespace RalveLin.Actions
                 if (go.HitTest(area, !crossing)) res.Add(go);
             }
             return res;
-        }
-
-        public override void OnMouseLeave(EventArgs e, IView vw)
-        {
-            Filter(MouseAction.Leave, null, vw);
         }
 
         /// <summary>Escape clears the selection; the select action itself stays.</summary>
