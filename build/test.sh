@@ -15,7 +15,9 @@ dotnet build CyneVia.sln -nologo -v minimal -clp:ErrorsOnly || { echo "build fai
 
 packages=$(dotnet nuget locals global-packages --list | sed 's/^global-packages: //')
 runner="$packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
-display=(); command -v xvfb-run >/dev/null && display=(xvfb-run -a)
+# Xvfb resets when its last client disconnects and drops a connection made meanwhile; Mono's Windows Forms opens the
+# display twice when it starts, so without -noreset its second connection is sometimes refused ("Could not open display").
+display=(); command -v xvfb-run >/dev/null && display=(xvfb-run -a -s "-screen 0 1280x1024x24 -noreset")
 passed=0 failed=0
 attr() { sed -n "s/.* $1=\"\([0-9]*\)\".*/\1/p" <<<"$2"; }
 
