@@ -193,6 +193,37 @@ namespace RalveLin
                     if (toIgnore != null && toIgnore.Contains(go)) continue;
                     go.FindSnapPoint(spf);
                 }
+                if (spf.SnapToIntersectionPoint)
+                {
+                    // where two of the curves under the mouse cross
+                    GeoObjectList near = PickObjects(mousePoint, PickMode.normal);
+                    if (toIgnore != null) near.RemoveAll(go => toIgnore.Contains(go));
+                    for (int i = 0; i < near.Count; ++i)
+                    {
+                        for (int j = i + 1; j < near.Count; ++j)
+                        {
+                            if (!(near[i] is ICurve c1) || !(near[j] is ICurve c2)) continue;
+                            Curves.Intersect(c1, c2, out _, out _, out GeoPoint[] crossings);
+                            foreach (GeoPoint p in crossings) spf.Check(p, near[i], SnapPointFinder.DidSnapModes.DidSnapCurveInterMedian);
+                        }
+                    }
+                }
+                if (spf.SnapToFaceSurface)
+                {
+                    // the point of a shown face under the mouse, the nearest to the viewer
+                    Axis beam = Projection.PointBeam(mousePoint);
+                    GeoPoint best = GeoPoint.Invalid;
+                    Face bestFace = null;
+                    foreach (IGeoObject go in PickObjects(mousePoint, PickMode.onlyFaces))
+                    {
+                        if (!(go is Face face) || (toIgnore != null && toIgnore.Contains(((face.Owner as Shell)?.Owner ?? face.Owner) as IGeoObject))) continue;
+                        foreach (GeoPoint p in face.GetLineIntersection(beam.Location, beam.Direction))
+                        {
+                            if (!best.IsValid || (p - best) * beam.Direction < 0) { best = p; bestFace = face; }
+                        }
+                    }
+                    spf.Check(best, bestFace, SnapPointFinder.DidSnapModes.DidSnapToFaceSurface);
+                }
             }
             worldPoint = spf.SourcePoint3D;
             if (spf.DidSnap != SnapPointFinder.DidSnapModes.DidNotSnap)

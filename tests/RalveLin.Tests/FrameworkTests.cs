@@ -152,6 +152,76 @@ public class FrameworkTests
         Assert.Equal(SnapPointFinder.DidSnapModes.DidNotSnap, view.LastSnapMode);
     }
 
+    static Ellipse Circle(double x, double y, double r)
+    {
+        Ellipse circle = Ellipse.Construct();
+        circle.SetCirclePlaneCenterRadius(Plane.XYPlane, new GeoPoint(x, y, 0), r);
+        return circle;
+    }
+
+    /// <summary>Draws a line from the first click to the second with only <paramref name="mode"/> on; its end point.</summary>
+    static GeoPoint LineEnd(FrameImpl frame, ModelView view, SnapPointFinder.SnapModes mode, double x1, double y1, double x2, double y2)
+    {
+        frame.SnapMode = mode;
+        frame.OnCommand("MenuId.Constr.Line.TwoPoints");
+        Click(view, x1, y1);
+        Click(view, x2, y2);
+        return view.Model.AllObjects.OfType<Line>().Last().EndPoint;
+    }
+
+    [Fact]
+    public void The_tangent_snap_ends_the_line_where_it_touches_the_circle()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        using (frame.Project.Undo.UndoFrame) view.Model.Add(Circle(100, -50, 50));
+
+        GeoPoint end = LineEnd(frame, view, SnapPointFinder.SnapModes.TANGENT, -50, -50, 85, -1);
+
+        Assert.True(Precision.IsEqual(new GeoPoint(100 - 50 / 3.0, -50 + 100 * Math.Sqrt(2) / 3, 0), end));
+    }
+
+    [Fact]
+    public void The_intersection_snap_takes_the_crossing_of_two_lines_and_of_a_line_and_a_circle()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        using (frame.Project.Undo.UndoFrame) view.Model.Add(new GeoObjectList(Line.TwoPoints(new GeoPoint(0, -50, 0), new GeoPoint(200, -50, 0)), Line.TwoPoints(new GeoPoint(50, -100, 0), new GeoPoint(50, 0, 0)), Circle(150, -50, 30)));
+
+        Assert.True(Precision.IsEqual(new GeoPoint(50, -50, 0), LineEnd(frame, view, SnapPointFinder.SnapModes.IN, 0, 50, 52, -48)));
+        Assert.True(Precision.IsEqual(new GeoPoint(120, -50, 0), LineEnd(frame, view, SnapPointFinder.SnapModes.IN, 0, 50, 122, -47)));
+    }
+
+    /// <summary>A frame showing a box 100 × 100 × 50 at the origin in an isometric view.</summary>
+    static (FrameImpl frame, ModelView view) BoxInIsometricView()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        view.Projection.SetDirection(new GeoVector(-1, 1, -1), GeoVector.ZAxis);
+        using (frame.Project.Undo.UndoFrame) view.Model.Add(Make3D.MakeBox(GeoPoint.Origin, 100 * GeoVector.XAxis, 100 * GeoVector.YAxis, 50 * GeoVector.ZAxis));
+        return (frame, view);
+    }
+
+    [Fact]
+    public void The_surface_snap_takes_the_point_of_the_top_face_under_the_mouse()
+    {
+        (FrameImpl frame, ModelView view) = BoxInIsometricView();
+        PointF mouse = view.Projection.ProjectF(new GeoPoint(50, 50, 50));
+
+        GeoPoint end = LineEnd(frame, view, SnapPointFinder.SnapModes.SURFACE, 280, -180, mouse.X - 100, 100 - mouse.Y);
+
+        Assert.Equal(50, end.z, 6);
+        Assert.True((end | new GeoPoint(50, 50, 50)) < 2);
+    }
+
+    [Fact]
+    public void The_end_point_snap_catches_a_corner_of_a_solid()
+    {
+        (FrameImpl frame, ModelView view) = BoxInIsometricView();
+        PointF corner = view.Projection.ProjectF(new GeoPoint(0, 0, 50));
+
+        GeoPoint end = LineEnd(frame, view, SnapPointFinder.SnapModes.SNAP_POINT, 280, -180, corner.X - 98, 100 - corner.Y);
+
+        Assert.True(Precision.IsEqual(new GeoPoint(0, 0, 50), end));
+    }
+
     [Fact]
     public void An_unknown_command_is_not_handled_and_an_action_command_replaces_the_running_action()
     {

@@ -313,8 +313,8 @@ namespace RalveLin.GeoObject
             return res.ToArray();
         }
         /// <summary>
-        /// Snap points of a curve: its ends (and the joints of composed curves), the middle, the point under the mouse and the
-        /// feet of the perpendiculars from the base point.
+        /// Snap points of a curve: its ends (and the joints of composed curves), the middle, the point under the mouse, the
+        /// feet of the perpendiculars from the base point and the points where a line from the base point touches it.
         /// </summary>
         public override void FindSnapPoint(SnapPointFinder spf)
         {
@@ -334,6 +334,10 @@ namespace RalveLin.GeoObject
             if (spf.SnapToDropPoint && spf.BasePointValid)
             {
                 foreach (double t in FootPositions(spf.BasePoint)) spf.Check(PointAt(t), this, SnapPointFinder.DidSnapModes.DidSnapToDropPoint);
+            }
+            if (spf.SnapToTangentPoint && spf.BasePointValid && Curves.GetCommonPlane(spf.BasePoint, this, out Plane plane))
+            {
+                foreach (GeoPoint2D p in GetProjectedCurve(plane).TangentPoints(plane.Project(spf.BasePoint), plane.Project(spf.SourcePoint3D))) spf.Check(plane.ToGlobal(p), this, SnapPointFinder.DidSnapModes.DidSnapToDropPoint);
             }
         }
         public virtual double[] GetSavePositions()

@@ -1208,5 +1208,12 @@ namespace RalveLin.GeoObject
             foreach (Face face in faces) res = Math.Min(res, face.Position(fromHere, direction, precision));
             return res;
         }
+        /// <summary>
+        /// The corners (vertices) of the shell are its snap points.
+        /// </summary>
+        public override void FindSnapPoint(SnapPointFinder spf)
+        {
+            if (spf.Accept(this) && spf.SnapToObjectSnapPoint) foreach (Vertex vertex in Vertices) spf.Check(vertex.Position, this, SnapPointFinder.DidSnapModes.DidSnapToObjectSnapPoint);
+        }
     }
 }

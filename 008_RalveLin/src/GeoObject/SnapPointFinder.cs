@@ -130,6 +130,12 @@ namespace RalveLin.GeoObject
             get { return (snapModes & SnapModes.OR_POINT) != 0; }
         }
 
+        public bool SnapToTangentPoint => (snapModes & SnapModes.TANGENT) != 0;
+
+        public bool SnapToIntersectionPoint => (snapModes & SnapModes.IN) != 0;
+
+        public bool SnapToFaceSurface => (snapModes & SnapModes.SURFACE) != 0;
+
         /// <summary>
         /// True if the object takes part in the search (not filtered out).
         /// </summary>

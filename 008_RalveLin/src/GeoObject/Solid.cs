@@ -470,5 +470,10 @@ namespace RalveLin.GeoObject
             foreach (Shell shell in shells) res = Math.Min(res, shell.Position(fromHere, direction, precision));
             return res;
         }
+
+        public override void FindSnapPoint(SnapPointFinder spf)
+        {
+            foreach (Shell shell in shells) shell.FindSnapPoint(spf);
+        }
     }
 }
