@@ -67,6 +67,13 @@ namespace RalveLin.Forms
         /// <summary>No selected-menu behavior is needed by a test-only form.</summary>
         public void OnSelected(MenuWithHandler selected, bool selectedState) { }
 
+        /// <summary>Ctrl+Z on the canvas takes back the last change of the preview (a dragged grip, a reset).</summary>
+        protected override bool ProcessCmdKey(ref Message msg, Keys keyData)
+        {
+            if (frame != null && canvas.ContainsFocus && keyData == (Keys.Control | Keys.Z)) { project.Undo.UndoLastStep(); return true; }
+            return base.ProcessCmdKey(ref msg, keyData);
+        }
+
         /// <summary>Disconnects the editing view during disposal.</summary>
         /// <param name="disposing"><see langword="true"/> when managed resources may be released.</param>
         protected override void Dispose(bool disposing)

@@ -695,5 +695,102 @@ namespace RalveLin.Forms.Tests
             });
             Assert.Equal("60", value);
         }
+
+        /// <summary>The session of a block made of the drawing's line, as the block editor opens it for the line selected.</summary>
+        private DynamicBlockEditSession LineBlock() => new DynamicBlockEditSession(frame.Project, null, new GeoObjectList(frame.Project.GetActiveModel().OfType<Line>().First()), frame.Project.GetActiveModel());
+
+        /// <summary>Presses the mouse at <paramref name="from"/>, moves it to <paramref name="to"/> and lets go there, in the canvas' view.</summary>
+        private void Drag(GeoPoint from, GeoPoint to)
+        {
+            IView view = canvas.GetView();
+            RalveLin.Substitutes.MouseEventArgs At(GeoPoint point) { PointF p = view.Projection.ProjectF(point); return new RalveLin.Substitutes.MouseEventArgs(RalveLin.Substitutes.MouseButtons.Left, 1, (int)Math.Round(p.X), (int)Math.Round(p.Y), 0); }
+            view.OnMouseDown(At(from));
+            view.OnMouseMove(At(to));
+            view.OnMouseUp(At(to));
+        }
+
+        // a distance D (increment 10) along the line stretching its end, on a selected reference: its grip dragged 30 further
+        [Fact]
+        public void ADistanceGripDraggedFurtherAlongItLengthensTheReferenceAsOneUndoStepAndThePageShowsIt()
+        {
+            var (value, end, shown, undone) = ui.Invoke(() =>
+            {
+                var session = LineBlock();
+                int d = session.PutParameter(new DynamicParameterSettings { Kind = DynamicParameterKind.Distance, Label = "D", Second = new GeoPoint(100, 0, 0), Increment = 10 });
+                session.AddAction(d, DynamicActionKind.Stretch, session.Geometry.OfType<Line>().ToArray(), new BoundingRect(90, -10, 110, 10));
+                BlockRef placed = session.PrepareSave().Apply();
+                frame.SelectedObjects = new GeoObjectList(placed);
+                Drag(new GeoPoint(100, 0, 0), new GeoPoint(130, 1, 0));
+                var result = (placed.DynamicBlockValues.Single().Value, placed.GetBoundingCube().Xmax, Nodes("Action").Single().Nodes[0].Text, "");
+                frame.OnCommand("MenuId.Edit.Undo");
+                return result with { Item4 = placed.DynamicBlockValues.Single().Value };
+            });
+            Assert.Equal("130", value);
+            Assert.Equal(130, end, 6);
+            Assert.Equal("D: 130", shown);
+            Assert.Equal("100", undone);
+        }
+
+        // a polar PD/PA (30 at 0°, steps 10 and 15°) and an XY (20, 20 from (0,-40), steps 10): its grip turned a quarter, X's and Y's dragged
+        [Fact]
+        public void APolarGripTurnedAQuarterAddsNinetyDegreesAndTheXYGripsMoveXAndY()
+        {
+            double[] values = ui.Invoke(() =>
+            {
+                var session = LineBlock();
+                session.PutParameter(new DynamicParameterSettings { Kind = DynamicParameterKind.Polar, Label = "PD", SecondaryLabel = "PA", Second = new GeoPoint(30, 0, 0), Increment = 10, SecondaryIncrement = 15 });
+                session.PutParameter(new DynamicParameterSettings { Kind = DynamicParameterKind.XY, Label = "X", SecondaryLabel = "Y", First = new GeoPoint(0, -40, 0), Second = new GeoPoint(20, -20, 0), Increment = 10, SecondaryIncrement = 10 });
+                BlockRef placed = session.PrepareSave().Apply();
+                frame.SelectedObjects = new GeoObjectList(placed);
+                Drag(new GeoPoint(30, 0, 0), new GeoPoint(1, 29, 0));
+                Drag(new GeoPoint(20, -40, 0), new GeoPoint(41, -41, 0));
+                Drag(new GeoPoint(0, -20, 0), new GeoPoint(1, -11, 0));
+                return placed.DynamicBlockValues.Select(v => double.Parse(v.Value, System.Globalization.CultureInfo.InvariantCulture)).ToArray();
+            });
+            Assert.Equal(new[] { 30.0, 90, 40, 30 }, values.Select(v => Math.Round(v, 6)));
+        }
+
+        // a flip F, a distance D and a visibility V whose state B shows F's grip only
+        [Fact]
+        public void InTheStateThatHidesItDsGripTakesNoDragAndAClickOnTheFlipGripFlips()
+        {
+            var (distance, flip) = ui.Invoke(() =>
+            {
+                var session = LineBlock();
+                session.PutParameter(new DynamicParameterSettings { Kind = DynamicParameterKind.Distance, Label = "D", Second = new GeoPoint(100, 0, 0) });
+                int f = session.PutParameter(new DynamicParameterSettings { Kind = DynamicParameterKind.Flip, Label = "F", First = new GeoPoint(50, 20, 0), Second = new GeoPoint(60, 20, 0) });
+                int v = session.PutParameter(new DynamicParameterSettings { Kind = DynamicParameterKind.Visibility, Label = "V", First = new GeoPoint(0, 30, 0) });
+                session.SetVisibilityState(v, "A", session.Geometry.ToArray());
+                session.SetVisibilityState(v, "B", session.Geometry.ToArray());
+                session.SetVisibilityGripParameters(v, "B", new[] { f });
+                BlockRef placed = session.PrepareSave().Apply();
+                placed.SetDynamicBlockValue(placed.DynamicBlockValues.Single(x => x.Label == "V").Key, "B");
+                frame.SelectedObjects = new GeoObjectList(placed);
+                Drag(new GeoPoint(50, 20, 0), new GeoPoint(50, 20, 0));
+                Drag(new GeoPoint(100, 0, 0), new GeoPoint(130, 0, 0));
+                return (placed.DynamicBlockValues.Single(x => x.Label == "D").Value, placed.DynamicBlockValues.Single(x => x.Label == "F").Value);
+            });
+            Assert.Equal("100", distance);
+            Assert.Equal("反転あり", flip);
+        }
+
+        // a distance X and a lookup サイズ with the rows S (X 20) and L (X 60): L chosen on the page
+        [Fact]
+        public void ALookupRowChosenOnThePageShowsTheValueItSetsInTheTree()
+        {
+            string shown = ui.Invoke(() =>
+            {
+                var session = LineBlock();
+                session.PutParameter(new DynamicParameterSettings { Kind = DynamicParameterKind.Distance, Label = "X", Second = new GeoPoint(100, 0, 0) });
+                DynamicLookupSettings table = session.GetLookup(session.PutParameter(new DynamicParameterSettings { Kind = DynamicParameterKind.Lookup, Label = "サイズ", First = new GeoPoint(0, 20, 0) }));
+                table.InputKeys = new[] { session.LookupInputs.Single().Key }; table.Names = new[] { "S", "L" }; table.Rows = new[] { new[] { 20.0 }, new[] { 60.0 } };
+                session.PutLookup(table);
+                frame.SelectedObjects = new GeoObjectList(session.PrepareSave().Apply());
+                TreeNode group = Nodes("Action").Single();
+                ((IPropertyEntry)group.Nodes[1].Tag).EndEdit(false, true, "L");
+                return group.Nodes[0].Text;
+            });
+            Assert.Equal("X: 60", shown);
+        }
     }
 }

@@ -155,11 +155,12 @@ namespace RalveLin.GeoObject
 
         public IEnumerable<DynamicBlockValue> DynamicBlockValues => (IEnumerable<DynamicBlockValue>)DynamicDefinition?.Values(ReadDynamicState()) ?? new DynamicBlockValue[0];
 
-        /// <summary>Sets one dynamic parameter (by key) to the given input and stores the new state.</summary>
-        public void SetDynamicBlockValue(string key, string value)
+        /// <summary>Sets one dynamic parameter (by key) to the given input and stores the new state; with <paramref name="snap"/>
+        /// (a dragged grip) an input outside the limits or off the increment is brought onto them instead of being refused.</summary>
+        public void SetDynamicBlockValue(string key, string value, bool snap = false)
         {
             DynamicBlockDefinition definition = DynamicDefinition ?? throw new InvalidOperationException("not a dynamic block reference");
-            Dictionary<string, string> state = definition.Change(ReadDynamicState(), key, value, false);
+            Dictionary<string, string> state = definition.Change(ReadDynamicState(), key, value, snap);
             DynamicBlockState = System.Text.Json.JsonSerializer.Serialize(state);
         }
 
