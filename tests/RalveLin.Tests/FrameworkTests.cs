@@ -1081,4 +1081,17 @@ public class FrameworkTests
         Solid rounded = Solid.MakeSolid(Make3D.MakeFillet(cylinder.Shells[0].Edges.Where(e => e.Curve3D is Ellipse && e.Curve3D.StartPoint.z > -1).ToArray(), 5, out _));
         Assert.Equal(62597.27612, FilletClicked(rounded, "MenuId.Fillet.ChangeRadius", "3", 0, 18).Volume(1e-6), 5);
     }
+
+    // the plane y = 30 through the axis of a cylinder r15 h40 (two half cylinders): each seam edge in it belongs to two faces
+    [Fact]
+    public void Section_curve_through_a_cylinder_axis_gives_its_rectangle_once()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        Solid cylinder = Make3D.MakeCylinder(new GeoPoint(200, 30, 0), 15 * GeoVector.XAxis, 40 * GeoVector.ZAxis);
+        view.Model.Add(cylinder);
+        view.Projection.DrawingPlane = new Plane(new GeoPoint(0, 30, 0), GeoVector.XAxis, GeoVector.ZAxis);
+        frame.SelectedObjects = new GeoObjectList(cylinder);
+        Assert.True(frame.OnCommand("MenuId.PlaneIntersection"));
+        Assert.Equal(4, frame.SelectedObjects.Count);
+    }
 }

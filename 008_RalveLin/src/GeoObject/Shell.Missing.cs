@@ -645,11 +645,13 @@ namespace RalveLin.GeoObject
             return faces.SelectMany(f => f.GetLineIntersection(location, direction)).ToArray();
         }
         /// <summary>
-        /// The curves where the plane cuts the faces of this shell.
+        /// The curves where the plane cuts the faces of this shell; an edge in the plane (cut from both its faces) once.
         /// </summary>
         public ICurve[] GetPlaneIntersection(PlaneSurface pl)
         {
-            return faces.SelectMany(f => f.GetPlaneIntersection(pl)).ToArray();
+            List<ICurve> res = new List<ICurve>();
+            foreach (ICurve c in faces.SelectMany(f => f.GetPlaneIntersection(pl))) if (!res.Any(r => Curves.SameGeometry(r, c, Precision.eps, out _))) res.Add(c);
+            return res.ToArray();
         }
         public bool Repair()
         {
