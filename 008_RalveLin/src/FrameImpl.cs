@@ -665,7 +665,12 @@ namespace RalveLin
                         Block[] sections = SelectedObjects.OfType<Block>().Where(Attribute.SectionPlaneManager.IsMarker).ToArray();
                         if (sections.Length == 0) return true;
                         bool live = !Attribute.SectionPlaneManager.IsLive(sections[0]);
-                        using (project.Undo.UndoFrame) foreach (Block section in sections) Attribute.SectionPlaneManager.SetLive(section, live);
+                        using (project.Undo.UndoFrame)
+                        {
+                            foreach (Block section in sections) Attribute.SectionPlaneManager.SetLive(section, live);
+                            // the plane made live is the one that cuts the display
+                            if (live && sections[0].Owner is Model model) Attribute.SectionPlaneManager.SetActive(model, sections[0]);
+                        }
                         InvalidateViews();
                         return true;
                     }

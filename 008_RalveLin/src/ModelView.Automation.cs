@@ -1,5 +1,6 @@
 using System;
 using System.Drawing;
+using RalveLin.Attribute;
 using RalveLin.GeoObject;
 
 namespace RalveLin
@@ -32,10 +33,14 @@ namespace RalveLin
             if (Model != null)
             {
                 if (precision > 0) foreach (IGeoObject go in Model) go.PrepareDisplayList(precision);
+                bool live = SectionPlaneManager.TryGetLivePlane(Model, out Plane section);
+                if (live) paintTo3D.SetClipPlane(section);
                 foreach (IGeoObject go in Model)
                 {
                     if (go.IsVisible && (go.Layer == null || IsLayerVisible(go.Layer))) go.PaintTo3D(paintTo3D);
                 }
+                if (live && section.Normal * projection.Direction < 0.0) foreach (Face cap in SectionPlaneIntersection.CreateLiveCaps(Model, section)) cap.PaintTo3D(paintTo3D);
+                paintTo3D.SetClipPlane(null);
             }
             if (showDrawingPlane && drawingPlaneSize > 0)
             {

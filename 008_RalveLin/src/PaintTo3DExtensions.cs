@@ -5,7 +5,7 @@ using System.Linq;
 namespace RalveLin
 {
     /// <summary>
-    /// The calls that end and free a painting on an <see cref="IPaintTo3D"/>, and its projection and background
+    /// The calls that end and free a painting on an <see cref="IPaintTo3D"/>, and its projection, clip plane and background
     /// (MakeCurrent is in <see cref="PaintTo3DContext"/>). The
     /// renderer of the forms library (RalveLin.Forms.PaintToOpenGL, which the kernel does not reference) has them as
     /// public members; they are reached by name, so painters without them (display list recorders, test painters) simply
@@ -23,6 +23,12 @@ namespace RalveLin
         public static void SetProjection(this IPaintTo3D paintTo3D, Projection projection)
         {
             paintTo3D?.GetType().GetProperty("Projection", typeof(Projection))?.SetValue(paintTo3D, projection);
+        }
+
+        /// <summary>Cuts away what is painted on the side of <paramref name="plane"/>'s normal (null: nothing), if the painter can.</summary>
+        public static void SetClipPlane(this IPaintTo3D paintTo3D, Plane? plane)
+        {
+            paintTo3D?.GetType().GetProperty("ClipPlane", typeof(Plane?))?.SetValue(paintTo3D, plane);
         }
 
         /// <summary>Starts a new picture in <paramref name="background"/> (if the painter can clear).</summary>

@@ -230,7 +230,11 @@ namespace RalveLin
             PaintHandlers(PaintBuffer.DrawingAspect.Background, extent, paintTo3D);
             if (Model != null)
             {
+                // the live section cuts the model (and its selection) and shows the cut faces where they face the viewer
+                bool live = SectionPlaneManager.TryGetLivePlane(Model, out Plane section);
+                if (live) paintTo3D.SetClipPlane(section);
                 foreach (IGeoObject go in VisibleObjects(false)) go.PaintTo3D(paintTo3D);
+                if (live && section.Normal * Projection.Direction < 0.0) foreach (Face cap in SectionPlaneIntersection.CreateLiveCaps(Model, section)) cap.PaintTo3D(paintTo3D);
             }
             PaintHandlers(PaintBuffer.DrawingAspect.Drawing, extent, paintTo3D);
             Actions.Action[] actions = (Canvas.Frame as FrameImpl)?.Actions ?? (Canvas.Frame?.ActiveAction != null ? new[] { Canvas.Frame.ActiveAction } : new Actions.Action[0]);
@@ -240,6 +244,7 @@ namespace RalveLin
             foreach (Actions.Action action in actions) foreach (IGeoObject go in action.FeedBack.SelectedObjects) if (!(go.Owner is Model owner) || owner == Model) go.PaintTo3D(paintTo3D);
             paintTo3D.SelectMode = false;
             paintTo3D.PopState();
+            paintTo3D.SetClipPlane(null);
             PaintHandlers(PaintBuffer.DrawingAspect.Select, extent, paintTo3D);
             foreach (Actions.Action action in actions)
             {

@@ -4,6 +4,7 @@
 // far to near (the depth order stands in for the z-buffer), points get their symbols, bitmaps are mapped onto
 // their parallelogram, Color.Empty paints in the contrast to the background, the state stack keeps
 // colour, width, pattern and buffer flags, and display lists are recorded call lists that List replays.
+// A clip plane (the live section) cuts away the parts of triangles, lines and points on the side of its normal.
 // On screen the canvas shows the bitmap this painter fills; PaintToBitmap paints a model view offscreen.
 // Compiled into RalveLin.Forms (a Compile link in 009_RalveLinForms/RalveLin.Forms.csproj).
 using System;
@@ -75,6 +76,8 @@ namespace RalveLin.Forms
         public double PixelsPerMillimeter { get; set; }
         public Color Background { get; set; } = Color.White;
         public Bitmap Bitmap => bitmap;
+        /// <summary>What lies on the side of this plane's normal is not painted (null: nothing is cut away).</summary>
+        public Plane? ClipPlane { get; set; }
 
         public bool PaintSurfaces => true;
         public bool PaintEdges => true;
@@ -152,6 +155,32 @@ namespace RalveLin.Forms
 
         private PointF ToWindow(GeoPoint p) => Projection == null ? new PointF((float)p.x, (float)p.y) : Projection.ProjectF(p);
 
+        private bool IsCut(GeoPoint p) => ClipPlane.HasValue && ClipPlane.Value.Distance(p) > RalveLin.Precision.eps;
+
+        /// <summary>Cuts the segment at the clip plane to the part that is kept (false: nothing is kept).</summary>
+        private bool Clip(ref GeoPoint a, ref GeoPoint b)
+        {
+            if (IsCut(a) == IsCut(b)) return !IsCut(a);
+            double da = ClipPlane.Value.Distance(a), db = ClipPlane.Value.Distance(b);
+            GeoPoint x = a + (da / (da - db)) * (b - a);
+            if (IsCut(a)) a = x; else b = x;
+            return true;
+        }
+
+        /// <summary>The part of the polygon that is kept by the clip plane.</summary>
+        private GeoPoint[] Clip(GeoPoint[] polygon)
+        {
+            List<GeoPoint> res = new List<GeoPoint>();
+            for (int i = 0; i < polygon.Length; i++)
+            {
+                GeoPoint a = polygon[i], b = polygon[(i + 1) % polygon.Length];
+                if (!Clip(ref a, ref b)) continue;
+                res.Add(a);
+                if (IsCut(polygon[(i + 1) % polygon.Length])) res.Add(b);
+            }
+            return res.ToArray();
+        }
+
         /// <summary>Paints now (overlay) or after the depth sort, as the z-buffer state says.</summary>
         private void Emit(double depth, Action<Graphics> paint)
         {
@@ -191,7 +220,7 @@ namespace RalveLin.Forms
             if (Record(p => p.Polyline(points))) return;
             if (points == null || points.Length < 2 || state.PaintMode == PaintTo3D.PaintMode.FacesOnly) return;
             Pen pen = MakePen();
-            if (state.Dash != null)
+            if (state.Dash != null && !points.Any(IsCut))
             {
                 // a dashed polyline is one stroke: its dashes run on from segment to segment (as a GL line strip's stipple does)
                 PointF[] window = points.Select(ToWindow).ToArray();
@@ -201,9 +230,11 @@ namespace RalveLin.Forms
             }
             for (int i = 0; i < points.Length - 1; i++)
             {
-                PointF a = ToWindow(points[i]), b = ToWindow(points[i + 1]);
+                GeoPoint s = points[i], e = points[i + 1];
+                if (!Clip(ref s, ref e)) continue;
+                PointF a = ToWindow(s), b = ToWindow(e);
                 // a small bias towards the viewer keeps edges visible on the faces they bound
-                Emit(Math.Max(Depth(points[i]), Depth(points[i + 1])) + 1e-6 * (1 + Math.Abs(Depth(points[i]))), g => g.DrawLine(pen, a, b));
+                Emit(Math.Max(Depth(s), Depth(e)) + 1e-6 * (1 + Math.Abs(Depth(s))), g => g.DrawLine(pen, a, b));
             }
         }
 
@@ -224,7 +255,7 @@ namespace RalveLin.Forms
             if (points == null || state.PaintMode == PaintTo3D.PaintMode.FacesOnly) return;
             Pen pen = MakePen();
             float r = Math.Max(1f, size / 2f);
-            foreach (GeoPoint point in points)
+            foreach (GeoPoint point in points.Where(p => !IsCut(p)))
             {
                 PointF c = ToWindow(point);
                 Emit(Depth(point) + 1e-6, g => PaintSymbol(g, pen, c, r, pointSymbol));
@@ -250,13 +281,15 @@ namespace RalveLin.Forms
             for (int i = 0; i + 2 < indextriples.Length; i += 3)
             {
                 int i0 = indextriples[i], i1 = indextriples[i + 1], i2 = indextriples[i + 2];
-                PointF[] corners = { ToWindow(vertex[i0]), ToWindow(vertex[i1]), ToWindow(vertex[i2]) };
+                GeoPoint[] kept = Clip(new[] { vertex[i0], vertex[i1], vertex[i2] });
+                if (kept.Length < 3) continue;
+                PointF[] corners = kept.Select(ToWindow).ToArray();
                 GeoVector n = normals != null && normals.Length > Math.Max(i0, Math.Max(i1, i2)) ? normals[i0] + normals[i1] + normals[i2] : (vertex[i1] - vertex[i0]) ^ (vertex[i2] - vertex[i0]);
                 double light = 1.0;
                 if (!n.IsNullVector()) light = 0.45 + 0.55 * Math.Abs(n.Normalized * view.Normalized);
                 int alpha = state.Blending ? baseColor.A : 255;
                 Color shaded = Color.FromArgb(alpha, (int)(baseColor.R * light), (int)(baseColor.G * light), (int)(baseColor.B * light));
-                double depth = (Depth(vertex[i0]) + Depth(vertex[i1]) + Depth(vertex[i2])) / 3.0;
+                double depth = kept.Average(Depth);
                 Emit(depth, g => { using (SolidBrush b = new SolidBrush(shaded)) g.FillPolygon(b, corners); });
             }
         }

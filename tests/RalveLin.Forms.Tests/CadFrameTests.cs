@@ -695,5 +695,40 @@ namespace RalveLin.Forms.Tests
             });
             Assert.Equal("60", value);
         }
+
+        // a section plane at z 10 through the box (z 0..20), made live with the toggle: seen from the top, the box's cut
+        // face at z 10 (orange) where its top was, on the canvas and in the preview that view.capture paints; toggled
+        // again, the box's top
+        [Fact]
+        public void ALiveSectionShowsTheCutFaceOfTheBoxUntilToggledAgain()
+        {
+            bool[] cut = ui.Invoke(() =>
+            {
+                ModelView view = Assert.IsType<ModelView>(canvas.GetView());
+                Block section = RalveLin.Attribute.SectionPlaneManager.Create(new Plane(new GeoPoint(30, 30, 10), GeoVector.XAxis, GeoVector.YAxis), 40, 40);
+                frame.Project.GetActiveModel().Add(section);
+                frame.SelectedObjects = new GeoObjectList(section);
+                view.ZoomTotal(1.1);
+                bool Orange(Color c) => c.R > 200 && c.G > 100 && c.G < 160 && c.B < 60;
+                bool Shown()
+                {
+                    using Bitmap shown = new Bitmap(canvas.Width, canvas.Height);
+                    canvas.DrawToBitmap(shown, new Rectangle(0, 0, shown.Width, shown.Height));
+                    PointF middle = view.Projection.ProjectF(new GeoPoint(30, 30, 10));
+                    return Orange(shown.GetPixel((int)middle.X, (int)middle.Y));
+                }
+                bool Captured()
+                {
+                    using Bitmap captured = new Bitmap(200, 200);
+                    using (PaintToOpenGL paint = new PaintToOpenGL(captured, 0.0)) { view.PaintModelPreview(paint, new Rectangle(0, 0, 200, 200), 1.1, 0, Color.White, 0, 0, false, 0, 0.25); paint.FinishPaint(); }
+                    return (from x in Enumerable.Range(0, 200) from y in Enumerable.Range(0, 200) select captured.GetPixel(x, y)).Any(Orange);
+                }
+                Assert.True(frame.OnCommand("MenuId.SectionPlane.Live"));
+                bool[] live = { Shown(), Captured() };
+                Assert.True(frame.OnCommand("MenuId.SectionPlane.Live"));
+                return live.Concat(new[] { Shown(), Captured() }).ToArray();
+            });
+            Assert.Equal(new[] { true, true, false, false }, cut);
+        }
     }
 }

@@ -74,6 +74,14 @@ namespace RalveLin.Attribute
             section.SetUserDataValue(ActiveKey, true);
         }
 
+        /// <summary>The plane of the model's active live section plane (what lies on its normal's side is cut away).</summary>
+        public static bool TryGetLivePlane(Model model, out Plane plane)
+        {
+            plane = Plane.XYPlane;
+            Block section = model?.OfType<Block>().FirstOrDefault(b => IsMarker(b) && IsActive(b) && IsLive(b));
+            return section != null && TryGetPlane(section, out plane, out _, out _);
+        }
+
         /// <summary>False when the model's active live section plane cuts the point away.</summary>
         public static bool IsPointVisible(Model model, GeoPoint point)
         {
