@@ -147,7 +147,7 @@ namespace RalveLin
             return preferred[0];
         }
 
-        private static string FindInstalledFontName(string requested)
+        internal static string FindInstalledFontName(string requested)
         {
             if (string.IsNullOrWhiteSpace(requested))
             {

@@ -191,8 +191,8 @@ namespace RalveLin
 
         /// <summary>
         /// The typed entries that the program looks up by name and changes in place: colours and the
-        /// auto save folder (as an editable property), and the auto save's switch and interval. A value
-        /// read from the file is kept.
+        /// auto save folder (as an editable property), the auto save's switch and interval, and the
+        /// DXF/DWG substitute font. A value read from the file is kept.
         /// </summary>
         private void AddDefaults()
         {
@@ -209,6 +209,8 @@ namespace RalveLin
             // the main window's auto save reads these; as entries they can be changed on the "Global" page
             if (!ContainsSetting("AutoSave.Enabled")) entries["AutoSave.Enabled"] = true;
             if (!ContainsSetting("AutoSave.IntervalMinutes")) entries["AutoSave.IntervalMinutes"] = 10;
+            // the font that DXF/DWG texts get whose style names no installed font
+            if (!(GetValue("DxfDwg.SubstituteFont") is DxfDwgSubstituteFontSetting)) entries["DxfDwg.SubstituteFont"] = new DxfDwgSubstituteFontSetting();
         }
 
         /// <summary>

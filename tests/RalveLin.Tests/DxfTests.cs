@@ -187,4 +187,25 @@ public class DxfTests
             File.Delete(file);
         }
     }
+    // the 全般 page offers DXF/DWG の代替フォント among the installed fonts; a DXF text whose style
+    // names a font that is not installed opens in the font chosen there, one whose style names an installed font keeps it
+    [Fact]
+    public void A_dxf_text_whose_style_font_is_not_installed_opens_in_the_substitute_font_of_the_settings()
+    {
+        UserInterface.MultipleChoiceProperty setting = Assert.IsAssignableFrom<UserInterface.MultipleChoiceProperty>(
+            Settings.GlobalSettings.GetShowProperties().Single(entry => entry.Label == "DXF/DWG の代替フォント"));
+        string installed = setting.Choices.First(), chosen = setting.Choices.Last();
+        setting.EndEdit(false, true, chosen);
+        string file = TempFile(".dxf");
+        File.WriteAllText(file, "0\nSECTION\n2\nTABLES\n0\nTABLE\n2\nSTYLE\n0\nSTYLE\n2\nA\n3\nnosuchfont.shx\n0\nSTYLE\n2\nB\n3\n" + installed
+            + ".ttf\n0\nENDTAB\n0\nENDSEC\n0\nSECTION\n2\nENTITIES\n0\nTEXT\n8\n0\n10\n0\n20\n0\n40\n5\n1\na\n7\nA\n0\nTEXT\n8\n0\n10\n0\n20\n9\n40\n5\n1\nb\n7\nB\n0\nENDSEC\n0\nEOF\n");
+        try
+        {
+            Assert.Equal(new[] { chosen, installed }, Of<Text>(Project.ReadFromFile(file)).Select(text => text.Font));
+        }
+        finally
+        {
+            File.Delete(file);
+        }
+    }
 }

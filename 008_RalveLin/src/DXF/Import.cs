@@ -366,7 +366,9 @@ namespace RalveLin.DXF
             if (height <= 0) height = 1.0;
             Text text = Text.Construct();
             TextStyle textStyle = style != null && document.TextStyles.Contains(style) ? document.TextStyles[style] : null;
-            string font = textStyle == null || string.IsNullOrWhiteSpace(textStyle.Filename) ? "Arial" : System.IO.Path.GetFileNameWithoutExtension(textStyle.Filename);
+            // a style that names no installed font gives the substitute font of the settings
+            string font = DxfDwgSubstituteFontSetting.FindInstalledFontName(textStyle == null || string.IsNullOrWhiteSpace(textStyle.Filename) ? null : System.IO.Path.GetFileNameWithoutExtension(textStyle.Filename))
+                ?? DxfDwgSubstituteFontSetting.GetConfiguredFontName();
             GeoVector line = Math.Cos(rotation) * ax + Math.Sin(rotation) * ay, glyph = -Math.Sin(rotation) * ax + Math.Cos(rotation) * ay;
             line.Length = height * (widthFactor > 0 ? widthFactor : 1.0);
             glyph.Length = height;
