@@ -19,6 +19,7 @@ namespace RalveLin
         public static IFrame MainFrame { get; set; }
 
         private Project project;
+        private PartsListLiveUpdates partsListLiveUpdates;
         private readonly List<IView> views = new List<IView>();
         private readonly List<Actions.Action> actionStack = new List<Actions.Action>();
         private IView activeView;
@@ -245,6 +246,9 @@ namespace RalveLin
                 if (old != null) ProjectClosedEvent?.Invoke(old, this);
                 project = value;
                 selectedObjects = new GeoObjectList();
+                // the parts lists of the project shown (in a frame with a user interface) follow its balloons and components
+                partsListLiveUpdates?.Dispose();
+                partsListLiveUpdates = project != null && UIService != null ? new PartsListLiveUpdates(this) : null;
                 if (project != null)
                 {
                     ProjectOpenedEvent?.Invoke(project, this);

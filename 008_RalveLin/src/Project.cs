@@ -39,7 +39,7 @@ namespace RalveLin
         private readonly List<ProjectedModel> projectedModels = new List<ProjectedModel>();
         private int activeModelIndex;
         private bool isModified;
-        private List<PartsListColumnDefinition> partsListColumns;
+        private PartsListDefaultsSettings partsListDefaults;
         private PartsListComponentData partsListComponentDefaults;
         private TextDefaultsSettings textDefaults;
 
@@ -152,14 +152,10 @@ namespace RalveLin
 
         public List<PartsListColumnDefinition> PartsListColumns
         {
-            get
-            {
-                if (partsListColumns == null) partsListColumns = PartsListVariables.CreateDefaultColumns();
-                return partsListColumns;
-            }
+            get { return PartsListDefaults.Columns; }
             set
             {
-                partsListColumns = value;
+                PartsListDefaults.Columns = value;
                 IsModified = true;
             }
         }
@@ -333,11 +329,23 @@ namespace RalveLin
         }
 
         /// <summary>
+        /// The parts list columns of the drawing, with their entries on the "Project" page.
+        /// </summary>
+        private PartsListDefaultsSettings PartsListDefaults
+        {
+            get
+            {
+                if (partsListDefaults == null) partsListDefaults = new PartsListDefaultsSettings();
+                return partsListDefaults;
+            }
+        }
+
+        /// <summary>
         /// The entries of the drawing's own settings on the "Project" page of the properties explorer.
         /// </summary>
         public UserInterface.IPropertyEntry[] GetShowProperties()
         {
-            return new UserInterface.IPropertyEntry[] { TextDefaults };
+            return new UserInterface.IPropertyEntry[] { TextDefaults, PartsListDefaults };
         }
 
         public double DefaultTextSize
@@ -481,6 +489,7 @@ namespace RalveLin
         public bool WriteToFile(string fileName)
         {
             if (string.IsNullOrWhiteSpace(fileName)) return false;
+            PartsListLiveUpdates.FlushProject(this);
             ProjectWritingEvent?.Invoke(this);
             try
             {
@@ -603,12 +612,16 @@ namespace RalveLin
         }
 
         /// <summary>
-        /// The bytes to write for a save (saving: ProjectWritingEvent is raised first, as for a
-        /// save) or an export of the whole project.
+        /// The bytes to write for a save (saving: the parts lists are brought up to date and
+        /// ProjectWritingEvent is raised first, as for a save) or an export of the whole project.
         /// </summary>
         public byte[] CaptureFileOutputSnapshot(bool saving)
         {
-            if (saving) ProjectWritingEvent?.Invoke(this);
+            if (saving)
+            {
+                PartsListLiveUpdates.FlushProject(this);
+                ProjectWritingEvent?.Invoke(this);
+            }
             return CreateBackupSnapshot();
         }
 

@@ -227,7 +227,7 @@ namespace RalveLin.Forms.Tests
                 Settings.GlobalSettings.SettingChangedEvent -= seen;
                 int value = Settings.GlobalSettings.GetIntValue("AutoSave.IntervalMinutes", 0);
                 Settings.GlobalSettings.SetValue("AutoSave.IntervalMinutes", 10);
-                return (shown, ((IPropertyEntry)Nodes("Project").Single().Tag).ResourceId, Nodes("View").Single().Nodes.Cast<TreeNode>().Select(n => n.Text).ToArray(), name, value);
+                return (shown, ((IPropertyEntry)Nodes("Project").First().Tag).ResourceId, Nodes("View").Single().Nodes.Cast<TreeNode>().Select(n => n.Text).ToArray(), name, value);
             });
             Assert.Equal(new[] { "Project", "Global", "View", "Action" }, titles);
             Assert.Equal("Project.TextDefaults", project);

@@ -72,7 +72,9 @@ public class FrameworkTests
         public IPaintTo3D CreatePaintInterface(Bitmap paintToBitmap, double precision) => throw new NotSupportedException();
         public Substitutes.Keys ModifierKeys => Substitutes.Keys.None;
         public Point CurrentMousePosition => Point.Empty;
-        public event EventHandler ApplicationIdle { add { } remove { } }
+        /// <summary>What waits for the program to be idle; the test calls it where the program would be idle.</summary>
+        public EventHandler Idle;
+        public event EventHandler ApplicationIdle { add { Idle += value; } remove { Idle -= value; } }
     }
 
     /// <summary>A file dialog's filter is pairs of a text and its patterns, all split by '|'.</summary>
@@ -1080,5 +1082,83 @@ public class FrameworkTests
         Solid cylinder = Make3D.MakeCylinder(new GeoPoint(0, 0, -50), 20 * GeoVector.XAxis, 50 * GeoVector.ZAxis);
         Solid rounded = Solid.MakeSolid(Make3D.MakeFillet(cylinder.Shells[0].Edges.Where(e => e.Curve3D is Ellipse && e.Curve3D.StartPoint.z > -1).ToArray(), 5, out _));
         Assert.Equal(62597.27612, FilletClicked(rounded, "MenuId.Fillet.ChangeRadius", "3", 0, 18).Volume(1e-6), 5);
+    }
+    static Dimension Balloon(string text)
+    {
+        Dimension balloon = Dimension.Construct();
+        balloon.DimType = Dimension.EDimType.DimLocation;
+        balloon.LocationSymbolType = Dimension.ELocationSymbolType.Balloon;
+        balloon.AddPoint(GeoPoint.Origin);
+        balloon.DimLineRef = new GeoPoint(10, 10, 0);
+        balloon.SetDimText(0, text);
+        return balloon;
+    }
+
+    // a parts list with バルーンと同期 ticked gets balloon 2's row when the program is next idle and loses it when the
+    // balloon is deleted; a drawing saved right after balloon 3 is placed holds its row; a table with the box unticked stays
+    [Fact]
+    public void A_parts_list_in_step_with_the_balloons_follows_them_and_is_saved_up_to_date()
+    {
+        FileDialogs dialogs = new();
+        FrameWithControlCenter frame = new(null) { Dialogs = dialogs };
+        frame.Project = Project.CreateSimpleProject();
+        Model model = frame.Project.GetActiveModel();
+        Block table = PartsListOperations.CreateBlock(new PartsListData { Rows = { new PartsListRow { Item = "1" } } }, model);
+        Block unticked = PartsListOperations.CreateBlock(new PartsListData { SynchronizeWithCallouts = false, Rows = { new PartsListRow { Item = "1" } } }, model);
+        model.Add(new GeoObjectList(Balloon("1"), table, unticked));
+        Dimension second = Balloon("2");
+        model.Add(second);
+        dialogs.Idle?.Invoke(null, EventArgs.Empty);
+        Assert.Equal(new[] { "1", "2" }, PartsListOperations.ReadData(table).Rows.Select(row => row.Item));
+        model.Remove(second);
+        dialogs.Idle?.Invoke(null, EventArgs.Empty);
+        Assert.Equal(new[] { "1" }, PartsListOperations.ReadData(table).Rows.Select(row => row.Item));
+        model.Add(Balloon("3"));
+        string file = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".jdc.json");
+        Assert.True(frame.Project.WriteToFile(file));
+        Block saved = Project.ReadFromFile(file).GetActiveModel().OfType<Block>().First();
+        File.Delete(file);
+        Assert.Equal(new[] { "1", "3" }, PartsListOperations.ReadData(saved).Rows.Select(row => row.Item));
+        Assert.Single(PartsListOperations.ReadData(unticked).Rows);
+    }
+
+    // the 図面 page: each parts list column with 表示/見出し/幅/順番; 新規… adds a variable that is renamed (not onto a name in
+    // use) and deleted, a built-in one is neither; the columns go into the drawing's file
+    [Fact]
+    public void The_project_page_adds_renames_and_deletes_parts_list_variables_that_the_file_keeps()
+    {
+        Project project = Project.CreateSimpleProject();
+        IPropertyEntry group = project.GetShowProperties().Single(entry => entry.Label == "部品表の列");
+        IPropertyEntry item = group.SubItems[0];
+        Assert.Equal(new[] { "表示", "見出し", "幅", "順番" }, item.SubItems.Select(entry => entry.Label));
+        Assert.True(group.ContextMenu.Single().Target.OnCommand("MenuId.PartsListVariableList.New"));
+        group.SubItems.Last().EndEdit(false, true, "item");
+        group.SubItems.Last().EndEdit(false, true, "Finish");
+        item.EndEdit(false, true, "Part");
+        item.ContextMenu[1].Target.OnCommand("MenuId.PartsListVariableEntry.Delete");
+        string file = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".jdc.json");
+        Assert.True(project.WriteToFile(file));
+        List<PartsListColumnDefinition> read = Project.ReadFromFile(file).PartsListColumns;
+        File.Delete(file);
+        Assert.Equal(new[] { "Item", "Finish" }, new[] { read.First().Variable, read.Last().Variable });
+        group.SubItems.Last().ContextMenu[1].Target.OnCommand("MenuId.PartsListVariableEntry.Delete");
+        Assert.Equal(read.Count - 1, project.PartsListColumns.Count);
+    }
+
+    // a solid selected shows its parts list values; a name typed there is taken back by one undo
+    [Fact]
+    public void A_selected_solid_shows_its_parts_list_values_and_one_undo_takes_back_a_name_typed_there()
+    {
+        FrameWithControlCenter withExplorer = new(Project.CreateSimpleProject());
+        (FrameImpl frame, ModelView view) = Frame(withExplorer);
+        Solid box = Make3D.MakeBox(GeoPoint.Origin, 10 * GeoVector.XAxis, 10 * GeoVector.YAxis, 10 * GeoVector.ZAxis);
+        using (frame.Project.Undo.UndoFrame) view.Model.Add(box);
+        ((Actions.SelectObjectsAction)frame.ActiveAction).SetSelectedObjects(new GeoObjectList(box));
+        IPropertyEntry name = withExplorer.Explorer.Pages["Action"].Entries.Single(entry => entry.Label == "部品情報").SubItems.Single(entry => entry.Label == "名称");
+        name.EndEdit(false, true, "Base");
+        Assert.Equal("Base", name.Value);
+        Assert.True(frame.OnCommand("MenuId.Edit.Undo"));
+        Assert.Equal("", name.Value);
+        Assert.Same(box, Assert.Single(view.Model.AllObjects));
     }
 }

@@ -66,7 +66,7 @@ namespace RalveLin.Actions
 
         /// <summary>While this action is the active one, the action page of the properties explorer shows the entries
         /// of the selected objects (of one object opened), in front when there are any; a construct action shows its
-        /// inputs there instead.</summary>
+        /// inputs there instead. A solid or block reference (a component) shows its parts-list values after its entries.</summary>
         private void ShowSelectedObjectsProperties()
         {
             if (!IsActive || Frame.ControlCenter == null) return;
@@ -75,10 +75,12 @@ namespace RalveLin.Actions
             bool shown = false;
             foreach (IGeoObject go in selectedObjects)
             {
-                UserInterface.IPropertyEntry entry = go.GetShowProperties(Frame);
-                if (entry == null) continue;
-                page.Add(entry, selectedObjects.Count == 1);
-                shown = true;
+                UserInterface.IPropertyEntry[] entries = { go.GetShowProperties(Frame), ComponentNumbering.IsComponent(go) ? new PartsListComponentProperty(go, Frame) : null };
+                foreach (UserInterface.IPropertyEntry entry in entries.Where(e => e != null))
+                {
+                    page.Add(entry, selectedObjects.Count == 1);
+                    shown = true;
+                }
             }
             if (shown) Frame.ControlCenter.ShowPropertyPage(ConstructAction.InputPageTitle);
         }

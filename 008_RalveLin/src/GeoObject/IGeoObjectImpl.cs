@@ -113,16 +113,18 @@ namespace RalveLin.GeoObject
 
         public UserData UserData => userData ??= new UserData();
 
-        /// <summary>Sets a user data value (null removes it) as an undoable change.</summary>
+        /// <summary>Sets a user data value (null removes it) as an undoable change: undo sets the old value again.</summary>
         public void SetUserDataValue(string name, object value)
         {
             object old = userData?.GetData(name);
-            using (new ChangingAttribute(this, "UserData", old))
+            using (new ChangingAttribute(this, nameof(RestoreUserDataValue), new KeyValuePair<string, object>(name, old)))
             {
                 if (value == null) UserData.RemoveUserData(name);
                 else UserData[name] = value;
             }
         }
+
+        internal void RestoreUserDataValue(KeyValuePair<string, object> entry) => SetUserDataValue(entry.Key, entry.Value);
 
         public virtual bool IsVisible
         {
