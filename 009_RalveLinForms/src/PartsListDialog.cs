@@ -297,6 +297,10 @@ namespace RalveLin.Forms
                 // FillWeight must be positive, so zero or negative paper widths are raised to 1.
                 column.FillWeight = (float)Math.Max(1.0, definition.PaperWidth);
                 column.Visible = true;
+                // Mono's grid puts a column given an occupied display index after the occupant when the occupant
+                // comes first in the collection, so the column takes its place in the collection too.
+                partsDataGridView.Columns.Remove(column);
+                partsDataGridView.Columns.Insert(displayIndex, column);
                 column.DisplayIndex = displayIndex++;
             }
         }

@@ -165,7 +165,9 @@ namespace RalveLin.Forms.Tests
         [Fact]
         public void UiServiceOpensThePartsListDialogAndKeepsItsDataOnOk()
         {
+            // a column of the drawing's own third among the shown ones
             var original = new PartsListData();
+            original.Columns.Insert(2, new PartsListColumnDefinition("Finish", "仕上げ", 20, true));
             var data = new PartsListDialogData(original, new List<PartsListRow>());
             string opened = null;
             bool accepted = ui.Invoke(() =>
@@ -190,6 +192,7 @@ namespace RalveLin.Forms.Tests
             // OK hands back the dialog's edited copy in place of the caller's data
             Assert.NotNull(data.Data);
             Assert.NotSame(original, data.Data);
+            Assert.Equal(new[] { "Item", "PartNumber", "Finish", "Description", "Quantity" }, PartsListVariables.ActiveColumns(data.Data.Columns).Select(c => c.Variable));
         }
 
         [Fact]
