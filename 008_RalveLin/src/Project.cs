@@ -633,6 +633,15 @@ namespace RalveLin
             }
             res.GetActiveModel().Add(copies);
             if (model != null) res.GetActiveModel().DisplayLengthUnit = model.DisplayLengthUnit;
+            // the drawing opens with the view of the drawing it was written from, the copies where their sources were shown
+            Projection shown = model?.OwnerProject?.GetProjectedModel()?.Projection.Clone();
+            if (shown != null)
+            {
+                shown.GetPlacement(out double factor, out double dx, out double dy);
+                GeoPoint2D moved = shown.ProjectUnscaled(basePoint);
+                shown.SetPlacement(factor, dx + factor * moved.x, dy - factor * moved.y);
+                res.GetProjectedModel().Projection = shown;
+            }
             res.Undo.Clear();
             res.isModified = false;
             return res;

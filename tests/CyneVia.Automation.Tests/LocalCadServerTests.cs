@@ -243,6 +243,18 @@ namespace CyneVia.Automation.Tests
         }
 
         [Fact]
+        public async Task ALayerMadeBySetIsShownInTheModelViewAtOnce()
+        {
+            // the model view shows the layers it was opened with, as the program's frame sets them
+            var view = cad.Frame.AllViews.OfType<RalveLin.ModelView>().Single();
+            ui.Invoke(() => { foreach (var layer in cad.Frame.Project.LayerList.ToList()) view.SetLayerVisibility(layer, true); return 0; });
+
+            await Client.ExecuteOperationAsync(Operation(await Client.GetDocumentAsync(), "layers.set", new SetLayerParameters("WALLS", MakeCurrent: true)));
+
+            Assert.True(view.IsLayerVisible(cad.Frame.Project.LayerList.Find("WALLS")));
+        }
+
+        [Fact]
         public async Task ALayoutMadeInANewDrawingIsListedAnnotatedAndItsNameTaken()
         {
             await Client.ExecuteOperationAsync(Operation(await Client.GetDocumentAsync(), "layout.create", Sheet("A")));

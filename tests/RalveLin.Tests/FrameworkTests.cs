@@ -597,11 +597,13 @@ public class FrameworkTests
     }
 
     [Fact]
-    public void Export_cad_of_a_selection_writes_a_drawing_whose_objects_lie_on_its_own_layers()
+    public void Export_cad_of_a_selection_writes_a_drawing_whose_objects_lie_on_its_own_layers_and_in_its_view()
     {
         string fileName = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".jdc");
         FrameWithControlCenter withDialogs = new(Project.CreateSimpleProject()) { Dialogs = new FileDialogs { FileName = fileName } };
         (FrameImpl frame, ModelView view) = Frame(withDialogs);
+        // the view shows the project's own model view, as the program's frame joins them
+        frame.Project.GetProjectedModel().Projection = view.Projection;
         Ellipse circle = Ellipse.Construct();
         circle.SetCirclePlaneCenterRadius(Plane.XYPlane, new GeoPoint(20, 20, 0), 10);
         circle.Layer = frame.Project.LayerList.Current;
@@ -619,6 +621,30 @@ public class FrameworkTests
             Assert.All(read.GetActiveModel().AllObjects, go => Assert.Contains(go.Layer, read.LayerList));
             var walls = read.GetActiveModel().AllObjects.OfType<Line>().Single().Layer;
             Assert.Equal(("WALLS", Color.Red.ToArgb()), (walls.Name, walls.ColorDef.Color.ToArgb()));
+            Assert.Equal(new GeoPoint2D(120, 80), read.GetProjectedModel().Projection.WorldToWindow(new GeoPoint(20, 20, 0)));
+        }
+        finally
+        {
+            File.Delete(fileName);
+        }
+    }
+
+    [Fact]
+    public void Write_block_of_a_selection_writes_a_drawing_whose_objects_lie_on_its_own_layers()
+    {
+        string fileName = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".jdc");
+        (FrameImpl frame, ModelView view) = Frame(new FrameWithControlCenter(Project.CreateSimpleProject()) { Dialogs = new FileDialogs { FileName = fileName } });
+        Line line = Line.TwoPoints(new GeoPoint(0, 0, 0), new GeoPoint(40, 0, 0));
+        line.Layer = frame.Project.LayerList.CreateOrFind("WALLS");
+        using (frame.Project.Undo.UndoFrame) view.Model.Add(line);
+        frame.SelectedObjects = new GeoObjectList(line);
+        try
+        {
+            Assert.True(frame.OnCommand("MenuId.WBlock"));
+            Click(view, 0, 0);
+
+            Project read = Project.ReadFromFile(fileName);
+            Assert.Contains(read.GetActiveModel().AllObjects.OfType<Line>().Single().Layer, read.LayerList);
         }
         finally
         {

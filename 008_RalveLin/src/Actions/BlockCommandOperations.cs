@@ -149,6 +149,8 @@ namespace RalveLin.Actions
                 // Parts-list columns are carried over so component values keep their meaning in
                 // the written file.
                 project.PartsListColumns = sourceModel.OwnerProject.PartsListColumns;
+                // the written drawing opens with the view of the drawing it was written from
+                if (sourceModel.OwnerProject.GetProjectedModel() != null) project.GetProjectedModel().Projection = sourceModel.OwnerProject.GetProjectedModel().Projection.Clone();
             }
             Model targetModel = project.GetActiveModel();
             BlockImportOperations import = new BlockImportOperations();

@@ -398,11 +398,13 @@ namespace RalveLin.GeoObject
 
         public virtual bool HasValidData() => true;
 
-        /// <summary>Points the attributes at the entries of the container's lists with the same names.</summary>
+        /// <summary>Points the attributes at the entries of the container's lists with the same names; a layer the container
+        /// lacks is added to its layer list (which alone the container's views show).</summary>
         public virtual void UpdateAttributes(IAttributeListContainer alc)
         {
             if (alc == null) return;
-            if (layer != null) layer = alc.LayerList.Find(layer.Name) ?? layer;
+            if (layer != null && alc.LayerList.Find(layer.Name) == null) alc.LayerList.Add(layer);
+            if (layer != null) layer = alc.LayerList.Find(layer.Name);
             if (style != null) style = alc.StyleList.Find(style.Name) ?? style;
             if (this is IColorDef colorDef && colorDef.ColorDef != null && colorDef.ColorDef.Source == ColorDef.ColorSource.fromObject)
                 colorDef.ColorDef = alc.ColorList.Find(colorDef.ColorDef.Name) ?? colorDef.ColorDef;
