@@ -694,7 +694,34 @@ namespace RalveLin
                 case "MenuId.CheckClosedContour":
                     {
                         ClosedContourCheckResult checkResult = ClosedContourCheckOperations.Check(SelectedObjects, Precision.eps);
-                        UIService?.ShowMessageBox(ClosedContourCheckOperations.FormatResult(checkResult), StringTable.GetString("MenuId.CheckClosedContour"), Substitutes.MessageBoxButtons.OK);
+                        string text = ClosedContourCheckOperations.FormatResult(checkResult), title = StringTable.GetString("MenuId.CheckClosedContour");
+                        if (checkResult.ProblemPoints.Count == 0 && checkResult.OverlapPairCount == 0)
+                        {
+                            UIService?.ShowMessageBox(text, title, Substitutes.MessageBoxButtons.OK);
+                            return true;
+                        }
+                        // while the answer is asked for, the problem places are marked and the overlapping parts drawn in red
+                        Attribute.ColorDef markColor = new Attribute.ColorDef("", Color.Red);
+                        List<IGeoObject> marks = new List<IGeoObject>();
+                        foreach (ICurve curve in checkResult.OverlapCurves) if ((curve as IGeoObject)?.Clone() is Attribute.IColorDef copy) { copy.ColorDef = markColor; marks.Add((IGeoObject)copy); }
+                        foreach (GeoPoint problem in checkResult.ProblemPoints)
+                        {
+                            GeoObject.Point mark = GeoObject.Point.Construct();
+                            mark.Location = problem;
+                            mark.Symbol = PointSymbol.Circle;
+                            mark.Size = 12;
+                            mark.ColorDef = markColor;
+                            marks.Add(mark);
+                        }
+                        Actions.Action marking = ActiveAction;
+                        foreach (IGeoObject mark in marks) marking?.FeedBack.Add(mark);
+                        ClosedContourDialogChoice choice = UIService?.ShowClosedContourDialog(text, title) ?? ClosedContourDialogChoice.Close;
+                        foreach (IGeoObject mark in marks) marking?.FeedBack.Remove(mark);
+                        if (choice == ClosedContourDialogChoice.RemoveOverlaps) return OnFrameCommand("MenuId.RemoveOverlappingCurves");
+                        if (choice != ClosedContourDialogChoice.ConnectGaps) return true;
+                        ContourGapRepairResult repair = ClosedContourCheckOperations.PrepareGapRepair(view?.Model, SelectedObjects, ClosedContourCheckOperations.DefaultRepairGap);
+                        if (repair.HasChanges) ReplaceObjects(view?.Model, repair.ConsumedObjects, repair.ReplacementObjects, repair.ResultSelection);
+                        else UIService?.ShowMessageBox(StringTable.GetFormattedString("ClosedContourCheck.Result.NotConnected", ClosedContourCheckOperations.DefaultRepairGap), title, Substitutes.MessageBoxButtons.OK);
                         return true;
                     }
                 case "MenuId.BlockCount":

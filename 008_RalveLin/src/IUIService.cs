@@ -20,6 +20,8 @@ namespace RalveLin
         bool ShowBlockAttributeValuesDialog(string blockName, IList<BlockAttributePromptValue> values);
         bool ShowGeometricToleranceDialog(GeoObject.GeometricToleranceData data);
         bool ShowSurfaceFinishDialog(GeoObject.SurfaceFinishData data);
+        /// <summary>Shows the result of the closed contour check and asks what is to be done about it.</summary>
+        ClosedContourDialogChoice ShowClosedContourDialog(string text, string caption);
         IPaintTo3D CreatePaintInterface(Bitmap paintToBitmap, double precision);
         Substitutes.Keys ModifierKeys { get; }
         System.Drawing.Point CurrentMousePosition { get; }

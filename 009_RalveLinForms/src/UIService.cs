@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Drawing;
 using System.IO;
 using System.Windows.Forms;
+using RalveLin.UserInterface;
 
 namespace RalveLin.Forms
 {
@@ -106,6 +107,26 @@ namespace RalveLin.Forms
 		public bool ShowSurfaceFinishDialog(RalveLin.GeoObject.SurfaceFinishData data)
 		{
 			return SurfaceFinishDialog.ShowDialog(Owner, data);
+		}
+
+		/// <summary>The check's result with its three answers: connect the gaps, remove the overlaps, close.</summary>
+		public ClosedContourDialogChoice ShowClosedContourDialog(string text, string caption)
+		{
+			using (Form dialog = new Form { Text = caption, FormBorderStyle = FormBorderStyle.FixedDialog, MinimizeBox = false, MaximizeBox = false, ShowInTaskbar = false, StartPosition = FormStartPosition.CenterParent })
+			{
+				Label message = new Label { Text = text, AutoSize = true, Location = new Point(12, 12) };
+				Button close = new Button { Text = DialogText.Get("閉じる"), DialogResult = DialogResult.Cancel, AutoSize = true };
+				FlowLayoutPanel buttons = new FlowLayoutPanel { Dock = DockStyle.Bottom, FlowDirection = FlowDirection.RightToLeft, Height = 36 };
+				buttons.Controls.Add(close);
+				buttons.Controls.Add(new Button { Text = DialogText.Get("重なりを除く"), DialogResult = DialogResult.No, AutoSize = true });
+				buttons.Controls.Add(new Button { Text = DialogText.Get("切れ目をつなぐ"), DialogResult = DialogResult.Yes, AutoSize = true });
+				dialog.Controls.Add(message);
+				dialog.Controls.Add(buttons);
+				dialog.CancelButton = close;
+				dialog.ClientSize = new Size(Math.Max(message.PreferredWidth + 24, 360), message.PreferredHeight + 24 + buttons.Height);
+				DialogResult answer = dialog.ShowDialog(Owner);
+				return answer == DialogResult.Yes ? ClosedContourDialogChoice.ConnectGaps : answer == DialogResult.No ? ClosedContourDialogChoice.RemoveOverlaps : ClosedContourDialogChoice.Close;
+			}
 		}
 
 		public IPaintTo3D CreatePaintInterface(Bitmap paintToBitmap, double precision)

@@ -69,6 +69,10 @@ public class FrameworkTests
         public bool ShowBlockAttributeValuesDialog(string blockName, IList<BlockAttributePromptValue> values) => throw new NotSupportedException();
         public bool ShowGeometricToleranceDialog(GeometricToleranceData data) => throw new NotSupportedException();
         public bool ShowSurfaceFinishDialog(SurfaceFinishData data) => throw new NotSupportedException();
+        /// <summary>Answers the closed contour check; Asked runs while it is asked.</summary>
+        public ClosedContourDialogChoice Answer;
+        public Action Asked;
+        public ClosedContourDialogChoice ShowClosedContourDialog(string text, string caption) { Asked?.Invoke(); return Answer; }
         public IPaintTo3D CreatePaintInterface(Bitmap paintToBitmap, double precision) => throw new NotSupportedException();
         public Substitutes.Keys ModifierKeys => Substitutes.Keys.None;
         public Point CurrentMousePosition => Point.Empty;
@@ -650,6 +654,62 @@ public class FrameworkTests
         {
             File.Delete(fileName);
         }
+    }
+
+    /// <summary>A frame whose model holds the lines through <paramref name="corners"/> (each to the next), all selected; the
+    /// closed contour check is answered with <paramref name="answer"/>.</summary>
+    static (FrameWithControlCenter frame, Model model) SelectedLines(ClosedContourDialogChoice answer, params GeoPoint[] corners)
+    {
+        FrameWithControlCenter frame = new(Project.CreateSimpleProject()) { Dialogs = new FileDialogs { Answer = answer } };
+        Model model = Frame(frame).view.Model;
+        using (frame.Project.Undo.UndoFrame) for (int i = 1; i < corners.Length; i++) model.Add(Line.TwoPoints(corners[i - 1], corners[i]));
+        frame.SelectedObjects = model.AllObjects;
+        return (frame, model);
+    }
+
+    [Fact]
+    public void The_closed_contour_check_marks_the_gap_ends_and_connecting_them_closes_the_outline_as_one_undo_step()
+    {
+        (FrameWithControlCenter frame, Model model) = SelectedLines(ClosedContourDialogChoice.ConnectGaps,
+            new GeoPoint(0, 0, 0), new GeoPoint(100, 0, 0), new GeoPoint(100, 50, 0), new GeoPoint(0, 50, 0), new GeoPoint(0, 0.005, 0));
+        GeoPoint[] marked = null;
+        frame.Dialogs.Asked = () => marked = frame.ActiveAction.FeedBack.FeedBackObjects.OfType<GeoObject.Point>().Select(p => p.Location).ToArray();
+
+        Assert.True(frame.OnCommand("MenuId.CheckClosedContour"));
+
+        Assert.Equal(new[] { 0.005, 0.0 }, marked.Select(p => p.y).OrderByDescending(y => y));
+        Assert.Empty(frame.ActiveAction.FeedBack.FeedBackObjects);
+        Assert.True(ClosedContourCheckOperations.Check(model.AllObjects, Precision.eps).IsAllClosed);
+        frame.OnCommand("MenuId.Edit.Undo");
+        Assert.Equal(2, ClosedContourCheckOperations.Check(model.AllObjects, Precision.eps).DanglingEndpointCount);
+    }
+
+    [Fact]
+    public void The_closed_contour_check_marks_where_lines_overlap_and_removing_the_overlaps_leaves_one_line()
+    {
+        (FrameWithControlCenter frame, Model model) = SelectedLines(ClosedContourDialogChoice.RemoveOverlaps, new GeoPoint(0, 0, 0), new GeoPoint(100, 0, 0));
+        model.Add(Line.TwoPoints(new GeoPoint(50, 0, 0), new GeoPoint(150, 0, 0)));
+        frame.SelectedObjects = model.AllObjects;
+        double[] marked = null;
+        frame.Dialogs.Asked = () => marked = frame.ActiveAction.FeedBack.FeedBackObjects.OfType<Line>().Select(l => l.Length).ToArray();
+
+        Assert.True(frame.OnCommand("MenuId.CheckClosedContour"));
+
+        // the part the two share
+        Assert.Equal(new[] { 50.0 }, marked);
+        Assert.Single(model.AllObjects);
+    }
+
+    [Fact]
+    public void A_gap_wider_than_the_repair_gap_is_not_connected_and_the_check_says_so()
+    {
+        (FrameWithControlCenter frame, Model model) = SelectedLines(ClosedContourDialogChoice.ConnectGaps,
+            new GeoPoint(0, 0, 0), new GeoPoint(100, 0, 0), new GeoPoint(100, 50, 0), new GeoPoint(0, 50, 0), new GeoPoint(0, 2, 0));
+
+        InvalidOperationException said = Assert.Throws<InvalidOperationException>(() => frame.OnCommand("MenuId.CheckClosedContour"));
+
+        Assert.Contains(0.01.ToString(), said.Message);
+        Assert.Equal(2, ClosedContourCheckOperations.Check(model.AllObjects, Precision.eps).DanglingEndpointCount);
     }
 
     [Fact]
