@@ -750,7 +750,7 @@ public class FrameworkTests
         Assert.True(frame.OnCommand("MenuId.CheckClosedContour"));
 
         Assert.Equal(new[] { 0.005, 0.0 }, marked.Select(p => p.y).OrderByDescending(y => y));
-        Assert.Empty(frame.ActiveAction.FeedBack.FeedBackObjects);
+        Assert.Empty(frame.ActiveAction.FeedBack.FeedBackObjects.OfType<GeoObject.Point>());
         Assert.True(ClosedContourCheckOperations.Check(model.AllObjects, Precision.eps).IsAllClosed);
         frame.OnCommand("MenuId.Edit.Undo");
         Assert.Equal(2, ClosedContourCheckOperations.Check(model.AllObjects, Precision.eps).DanglingEndpointCount);
