@@ -336,6 +336,27 @@ namespace CyneVia.Automation.Tests
             Assert.All(drawn, face => Assert.Equal(System.Drawing.Color.FromArgb(0, 255, 0).ToArgb(), face.ColorDef.Color.ToArgb()));
         }
 
+        [Fact]
+        public async Task OneUndoOfAFillSetGivesBackTheDrawnFillAndOneRedoAppliesItAgain()
+        {
+            PolylineDefinition rectangle = new(new[] { new Point3(0, -100, 0), new Point3(60, -100, 0), new Point3(60, -60, 0), new Point3(0, -60, 0) }, true);
+            EditResult created = await Client.ExecuteOperationAsync(Operation(await Client.GetDocumentAsync(), "fill.create",
+                new CreateFillsParameters(new[] { new FillDefinition(new GeometryDefinition(Polyline: rectangle), new FillAppearance(new CadColor("rgb", "FF0000"))) })));
+            var fill = (RalveLin.GeoObject.Hatch)cad.Frame.Project.GetActiveModel()[2];
+            fill.Decompose(); // drawn, as the screen draws it
+            await Client.ExecuteOperationAsync(Operation(await Client.GetDocumentAsync(), "fill.set",
+                new SetFillParameters(new[] { Assert.Single(created.Entities).Id }, new FillAppearance(new CadColor("rgb", "0000FF"), "linear", new CadColor("rgb", "FFFF00"), 45, 100))));
+            fill.Decompose();
+
+            DocumentInfo document = await Client.GetDocumentAsync();
+            await Client.UndoAsync(new HistoryRequest(document.Id, document.Revision, NewId()));
+            Assert.Equal((255, RalveLin.Attribute.HatchGradientPattern.None, null, 0.0, 0), (fill.ColorDef.Color.R, fill.GradientPattern, fill.GradientColor2, fill.GradientAngle.Degree, fill.Transparency));
+            Assert.All(fill.Decompose().OfType<RalveLin.Attribute.IColorDef>(), face => Assert.Equal(255, face.ColorDef.Color.R));
+            document = await Client.GetDocumentAsync();
+            await Client.RedoAsync(new HistoryRequest(document.Id, document.Revision, NewId()));
+            Assert.Equal((255, RalveLin.Attribute.HatchGradientPattern.Linear, 100), (fill.ColorDef.Color.B, fill.GradientPattern, fill.Transparency));
+        }
+
         /// <summary>Runs the worker operation and commits its result.</summary>
         private async Task<EditResult> Committed(string operation, object parameters)
         {

@@ -298,6 +298,37 @@ public class FrameworkTests
         Assert.Equal("Constr.Hatch.Inside", frame.ActiveAction.GetID());
     }
 
+    // the hatch's content made when it is first drawn is no undo step of its own
+    [Fact]
+    public void One_undo_takes_back_a_hatch_that_was_drawn()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        GeoPoint[] corners = { new(0, 0, 0), new(50, 0, 0), new(50, 50, 0), new(0, 50, 0) };
+        using (frame.Project.Undo.UndoFrame) for (int i = 0; i < 4; i++) view.Model.Add(Line.TwoPoints(corners[i], corners[(i + 1) % 4]));
+        frame.SnapMode = 0;
+        frame.OnCommand("MenuId.Constr.Hatch.Inside");
+        Click(view, 25, 25);
+        frame.PreProcessKeyDown(new Substitutes.KeyEventArgs(Substitutes.Keys.Escape));
+
+        Assert.Single(view.Model.AllObjects.OfType<Hatch>()).Decompose(); // drawn, as the screen draws it
+        frame.OnCommand("MenuId.Edit.Undo");
+        Assert.Equal(4, view.Model.Count);
+    }
+
+    // the property page's content entry (内容) changes the text and its plain text as one undo step
+    [Fact]
+    public void One_undo_takes_back_an_MText_content_changed_on_its_page()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        MText text = MText.Construct();
+        text.RawContent = "A";
+        using (frame.Project.Undo.UndoFrame) view.Model.Add(text);
+
+        ((StringProperty)text.GetShowProperties(frame).SubItems[0]).SetString("B");
+        frame.OnCommand("MenuId.Edit.Undo");
+        Assert.Equal(("A", "A"), (text.RawContent, text.TextString));
+    }
+
     // a rectangle of four lines 600..700 x -100..-40 selected by a window: Auto dimension paints the view again with its
     // horizontal and vertical dimension in the model
     [Fact]

@@ -81,7 +81,7 @@ namespace RalveLin.GeoObject
             get => gradientAngle;
             set
             {
-                using (new ChangingAttribute(this, "GradientAngle", gradientAngle)) { gradientAngle = value; }
+                using (new ChangingAttribute(this, "GradientAngle", (Angle)gradientAngle)) { gradientAngle = value; }
             }
         }
 
@@ -118,10 +118,12 @@ namespace RalveLin.GeoObject
             needsRecalc = false;
         }
 
-        /// <summary>Recalc when shape, plane or style changed since the last one.</summary>
+        /// <summary>Recalc when shape, plane or style changed since the last one: derived data, no undo step of its own.</summary>
         public void ConditionalRecalc()
         {
-            if (needsRecalc) Recalc();
+            if (!needsRecalc) return;
+            if (Owner is Model model) model.Undo.UpdateDerivedData(Recalc);
+            else Recalc();
         }
 
         /// <summary>A hatch with this hatch's data whose content is the given (clipped) objects.</summary>

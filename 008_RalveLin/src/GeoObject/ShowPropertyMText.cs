@@ -26,7 +26,7 @@ namespace RalveLin.GeoObject
                 StringProperty content = new StringProperty(mText.RawContent, "MText.Content")
                 {
                     OnGetValue = () => mText.RawContent,
-                    OnSetValue = value => mText.RawContent = value
+                    OnSetValue = value => { using (Frame.Project.Undo.UndoFrame) mText.RawContent = value; }
                 };
                 subItems = new IPropertyEntry[] { content };
                 return subItems;
