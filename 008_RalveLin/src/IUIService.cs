@@ -20,6 +20,9 @@ namespace RalveLin
         bool ShowBlockAttributeValuesDialog(string blockName, IList<BlockAttributePromptValue> values);
         bool ShowGeometricToleranceDialog(GeoObject.GeometricToleranceData data);
         bool ShowSurfaceFinishDialog(GeoObject.SurfaceFinishData data);
+        /// <summary>Opens the multiline text editor over the text's box in the view: its OK hands the raw content to
+        /// <paramref name="commit"/>, its ✕ or Escape calls <paramref name="cancel"/>.</summary>
+        void ShowMTextEditor(IView view, GeoObject.MText mText, Action<string> commit, Action cancel);
         IPaintTo3D CreatePaintInterface(Bitmap paintToBitmap, double precision);
         Substitutes.Keys ModifierKeys { get; }
         System.Drawing.Point CurrentMousePosition { get; }

@@ -138,6 +138,16 @@ internal sealed class MTextEditorOverlay : UserControl
         LoadSpans();
     }
 
+    /// <summary>
+    /// Mono's RichTextBox drops the formats of the text it was given before it had a handle, so the spans
+    /// are loaded again once the editor is created.
+    /// </summary>
+    protected override void OnCreateControl()
+    {
+        base.OnCreateControl();
+        LoadSpans();
+    }
+
     internal string BuildRawContent()
     {
         // The MText's font, bold and italic are passed as the base the spans are encoded against.
@@ -447,6 +457,8 @@ internal sealed class MTextEditorOverlay : UserControl
         Font font = editor.SelectionFont ?? editor.Font;
         FontStyle style = enabled ? font.Style | flag : font.Style & ~flag;
         editor.SelectionFont = CreateFont(font.FontFamily.Name, font.SizeInPoints, style);
+        // Selected again: Mono's RichTextBox goes on reporting the font from before the change until then.
+        editor.Select(editor.SelectionStart, editor.SelectionLength);
         dirty = true;
         editor.Focus();
     }
@@ -459,6 +471,7 @@ internal sealed class MTextEditorOverlay : UserControl
         }
         Font font = editor.SelectionFont ?? editor.Font;
         editor.SelectionFont = CreateFont(ResolveFont(name), font.SizeInPoints, font.Style);
+        editor.Select(editor.SelectionStart, editor.SelectionLength);
         dirty = true;
         editor.Focus();
     }
@@ -475,6 +488,7 @@ internal sealed class MTextEditorOverlay : UserControl
         // floor avoids dividing by zero.
         float editorPointSize = basePointSize * drawingTextHeight / (float)Math.Max(mtext.TextSize, 1e-9);
         editor.SelectionFont = CreateFont(font.FontFamily.Name, Math.Clamp(editorPointSize, 1f, 144f), font.Style);
+        editor.Select(editor.SelectionStart, editor.SelectionLength);
         dirty = true;
         editor.Focus();
     }

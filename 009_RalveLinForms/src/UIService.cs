@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Drawing;
 using System.IO;
+using System.Linq;
 using System.Windows.Forms;
 
 namespace RalveLin.Forms
@@ -106,6 +107,28 @@ namespace RalveLin.Forms
 		public bool ShowSurfaceFinishDialog(RalveLin.GeoObject.SurfaceFinishData data)
 		{
 			return SurfaceFinishDialog.ShowDialog(Owner, data);
+		}
+
+		/// <summary>The editor lies over the text's box on the view's canvas (at least as big as its bar), its text at the
+		/// size the view shows; OK or ✕ closes it.</summary>
+		public void ShowMTextEditor(IView view, RalveLin.GeoObject.MText mText, Action<string> commit, Action cancel)
+		{
+			if (!(view?.Canvas is Control canvas)) return;
+			PointF[] corners = Array.ConvertAll(mText.GetRectangleCorners(), view.Projection.ProjectF);
+			RectangleF box = RectangleF.FromLTRB(corners.Min(p => p.X), corners.Min(p => p.Y), corners.Max(p => p.X), corners.Max(p => p.Y));
+			MTextEditorOverlay overlay = new MTextEditorOverlay(mText, (float)(mText.TextSize * view.Projection.WorldToDeviceFactor * 72.0 / 96.0));
+			void Close()
+			{
+				canvas.Controls.Remove(overlay);
+				overlay.Dispose();
+				canvas.Focus();
+			}
+			overlay.CommitRequested += (s, e) => { string raw = overlay.BuildRawContent(); Close(); commit(raw); };
+			overlay.CancelRequested += (s, e) => { Close(); cancel?.Invoke(); };
+			canvas.Controls.Add(overlay);
+			// placed once on the canvas: Mono lays the bar out when the size is set then
+			overlay.Bounds = new Rectangle((int)box.X, (int)box.Y, Math.Max((int)box.Width, 560), Math.Max((int)box.Height, 160));
+			overlay.FocusEditor();
 		}
 
 		public IPaintTo3D CreatePaintInterface(Bitmap paintToBitmap, double precision)

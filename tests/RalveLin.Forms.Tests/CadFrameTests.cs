@@ -162,6 +162,100 @@ namespace RalveLin.Forms.Tests
             Assert.Equal(0, left);
         }
 
+        /// <summary>A click (or with <paramref name="clicks"/> 2 the second press of a double click) on the world point.</summary>
+        private static void Click(IView view, GeoPoint point, int clicks = 1)
+        {
+            PointF at = view.Projection.ProjectF(point);
+            var click = new RalveLin.Substitutes.MouseEventArgs(RalveLin.Substitutes.MouseButtons.Left, clicks, (int)at.X, (int)at.Y, 0);
+            view.OnMouseMove(click);
+            view.OnMouseDown(click);
+            view.OnMouseUp(click);
+        }
+
+        /// <summary>The multiline text editor's text box and its bar's entries (buttons and boxes by their text).</summary>
+        private (RichTextBox text, Func<string, ToolStripItem> bar) Editor()
+        {
+            Control editor = UiThread.AllControls(canvas).OfType<UserControl>().Single();
+            return (UiThread.AllControls(editor).OfType<RichTextBox>().Single(), name => UiThread.AllControls(editor).OfType<ToolStrip>().Single().Items.Cast<ToolStripItem>().First(i => i.Text == name || i.ToolTipText == name));
+        }
+
+        // Multiline text: the box (200,60)-(300,30) clicked, two lines typed in the editor that opens over it, the word
+        // "word" made bold and 10 mm high with the bar, OK: the MText holds the codes, and one undo takes it back
+        [Fact]
+        public void AMultilineTextIsTypedAndFormattedInItsEditorAndOneUndoTakesItBack()
+        {
+            var (raw, plain, left) = ui.Invoke(() =>
+            {
+                frame.SnapMode = 0;
+                IView view = canvas.GetView();
+                Assert.True(frame.OnCommand("MenuId.Constr.Text.MText"));
+                Click(view, new GeoPoint(200, 60, 0));
+                Click(view, new GeoPoint(300, 30, 0));
+                var (text, bar) = Editor();
+                text.Text = "MTEXT-BOX\nsecond word";
+                text.Select(17, 4);
+                ((ToolStripButton)bar("B")).PerformClick();
+                ((ToolStripComboBox)bar("文字高さ (mm)")).SelectedItem = "10";
+                ((ToolStripButton)bar("OK")).PerformClick();
+                MText made = frame.Project.GetActiveModel().OfType<MText>().Single();
+                var result = (made.RawContent, made.TextString, 0);
+                Assert.True(frame.OnCommand("MenuId.Edit.Undo"));
+                result.Item3 = frame.Project.GetActiveModel().OfType<MText>().Count();
+                return result;
+            });
+            Assert.Contains("|b1|", raw);
+            Assert.Contains("\\H2x;word}", raw);
+            Assert.Equal("MTEXT-BOX\nsecond word", plain);
+            Assert.Equal(0, left);
+        }
+
+        // its ✕ ends the command and leaves no text
+        [Fact]
+        public void TheMultilineTextEditorsCancelLeavesNoText()
+        {
+            var (texts, action) = ui.Invoke(() =>
+            {
+                frame.SnapMode = 0;
+                IView view = canvas.GetView();
+                frame.OnCommand("MenuId.Constr.Text.MText");
+                Click(view, new GeoPoint(200, 60, 0));
+                Click(view, new GeoPoint(300, 30, 0));
+                var (text, bar) = Editor();
+                text.Text = "abc";
+                ((ToolStripButton)bar("X")).PerformClick();
+                return (frame.Project.GetActiveModel().OfType<MText>().Count(), frame.ActiveAction.GetID());
+            });
+            Assert.Equal(0, texts);
+            Assert.Equal("SelectObjects", action);
+        }
+
+        // a double click on an MText with a 2x high word opens it in the editor with that format; a line added there is
+        // one undo step
+        [Fact]
+        public void ADoubleClickedMultilineTextIsEditedInItsEditorAsOneUndoStep()
+        {
+            var (edited, undone) = ui.Invoke(() =>
+            {
+                MText mText = MText.Construct();
+                mText.Location = new GeoPoint(200, 60, 0);
+                mText.TextSize = 5;
+                mText.RawContent = "{\\H2x;big} text";
+                using (frame.Project.Undo.UndoFrame) frame.Project.GetActiveModel().Add(mText);
+                IView view = canvas.GetView();
+                Click(view, new GeoPoint(203, 58, 0));
+                Click(view, new GeoPoint(203, 58, 0), 2);
+                var (text, bar) = Editor();
+                text.AppendText("\nmore");
+                ((ToolStripButton)bar("OK")).PerformClick();
+                string result = mText.RawContent;
+                frame.OnCommand("MenuId.Edit.Undo");
+                return (result, mText.RawContent);
+            });
+            Assert.Contains("\\H2x;big}", edited);
+            Assert.Contains("\\Pmore", edited);
+            Assert.Equal("{\\H2x;big} text", undone);
+        }
+
         [Fact]
         public void UiServiceOpensThePartsListDialogAndKeepsItsDataOnOk()
         {

@@ -69,6 +69,7 @@ public class FrameworkTests
         public bool ShowBlockAttributeValuesDialog(string blockName, IList<BlockAttributePromptValue> values) => throw new NotSupportedException();
         public bool ShowGeometricToleranceDialog(GeometricToleranceData data) => throw new NotSupportedException();
         public bool ShowSurfaceFinishDialog(SurfaceFinishData data) => throw new NotSupportedException();
+        public void ShowMTextEditor(IView view, MText mText, Action<string> commit, Action cancel) => throw new NotSupportedException();
         public IPaintTo3D CreatePaintInterface(Bitmap paintToBitmap, double precision) => throw new NotSupportedException();
         public Substitutes.Keys ModifierKeys => Substitutes.Keys.None;
         public Point CurrentMousePosition => Point.Empty;

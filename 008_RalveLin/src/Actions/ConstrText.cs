@@ -62,6 +62,11 @@ namespace RalveLin.Actions
             {
                 GeoPointInput secondInput = new GeoPointInput(mode == TextMode.TwoPoints ? "Text.DirectionPoint" : "Text.BoxCorner");
                 secondInput.SetGeoPointExEvent += (p, didSnap) => SetSecondPoint(p);
+                // the box's corner clicked: the multiline text is typed and formatted in its editor, whose OK gives the content
+                if (mode == TextMode.MText) secondInput.MouseClickEvent += (up, p, vw) =>
+                {
+                    if (up && secondInput.Fixed) Frame.UIService?.ShowMTextEditor(vw, (GeoObject.MText)text, raw => { contentInput.ForceValue(raw); KeyboardInputDone(contentInput); }, RemoveThisAction);
+                };
                 SetInput(locationInput, secondInput, contentInput);
             }
             ActiveObject = text;

@@ -128,6 +128,12 @@ namespace RalveLin.Actions
         public override void OnMouseDown(Substitutes.MouseEventArgs e, IView vw)
         {
             if (Filter(MouseAction.Down, e, vw)) return;
+            // a double click on a multiline text (selected by its first click) opens it in its editor: OK changes it as one undo step
+            if (e.Clicks == 2 && selectedObjects.Count == 1 && selectedObjects[0] is GeoObject.MText mText && Frame?.UIService != null)
+            {
+                Frame.UIService.ShowMTextEditor(vw, mText, raw => { using (Frame.Project.Undo.UndoFrame) mText.RawContent = raw; }, null);
+                return;
+            }
             if (e.Button == Substitutes.MouseButtons.Left) dragStart = new System.Drawing.Point(e.X, e.Y);
         }
 
