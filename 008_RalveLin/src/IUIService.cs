@@ -22,6 +22,9 @@ namespace RalveLin
         bool ShowSurfaceFinishDialog(GeoObject.SurfaceFinishData data);
         /// <summary>Shows the result of the closed contour check and asks what is to be done about it.</summary>
         ClosedContourDialogChoice ShowClosedContourDialog(string text, string caption);
+        /// <summary>Opens the multiline text editor over the text's box in the view: its OK hands the raw content to
+        /// <paramref name="commit"/>, its ✕ or Escape calls <paramref name="cancel"/>.</summary>
+        void ShowMTextEditor(IView view, GeoObject.MText mText, Action<string> commit, Action cancel);
         IPaintTo3D CreatePaintInterface(Bitmap paintToBitmap, double precision);
         Substitutes.Keys ModifierKeys { get; }
         System.Drawing.Point CurrentMousePosition { get; }
