@@ -1063,6 +1063,14 @@ public class FrameworkTests
         Assert.Equal(62195.30971, rounded.Volume(1e-6), 5);
     }
 
+    // a radius of 30 does not fit the rim of the cylinder r20: refused, the cylinder stays as it was
+    [Fact]
+    public void Fillet_of_a_cylinder_rim_with_a_radius_beyond_the_rim_is_refused()
+    {
+        Solid rounded = FilletClicked(Make3D.MakeCylinder(new GeoPoint(0, 0, -50), 20 * GeoVector.XAxis, 50 * GeoVector.ZAxis), "MenuId.Fillet", "30", 0, 20);
+        Assert.Equal(62831.85307, rounded.Volume(1e-6), 5);
+    }
+
     // a box 100 x 60 x 20 with a hole r10 through it; one half of the hole's top rim clicked, rounded r2: the whole rim
     [Fact]
     public void Fillet_of_one_half_of_a_hole_rim_clicked_rounds_the_whole_rim()

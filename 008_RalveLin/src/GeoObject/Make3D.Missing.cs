@@ -375,8 +375,11 @@ namespace RalveLin.GeoObject
             if (toExtrude == null || along == null) return null;
             if (along is Line line) return ExtrudeCurveToFace(toExtrude, line.EndPoint - line.StartPoint);
             if (along is Ellipse e && e.IsCircle)
-            {   // sweep along an arc: rotate about the arc's axis
+            {   // sweep along an arc: rotate about the arc's axis; a section reaching past the arc's centre would come out on the
+                // other side of it, overlapping itself: no face
                 GeoVector axis = e.Normal;
+                GeoVector[] radial = new[] { toExtrude.StartPoint, toExtrude.PointAt(0.5), toExtrude.EndPoint }.Select(p => (p - e.Center) - ((p - e.Center) * axis) * axis).ToArray();
+                if (radial.Any(a => radial.Any(b => a * b < 0.0))) return null;
                 double sweep = e.SweepParameter;
                 if (sweep < 0)
                 {
