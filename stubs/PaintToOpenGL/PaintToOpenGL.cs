@@ -2,8 +2,9 @@
 // It paints the same IPaintTo3D calls with System.Drawing into a bitmap: the projection comes from the
 // view, lines and polylines are drawn with the current pen, triangles are filled (flat shaded) and painted
 // far to near (the depth order stands in for the z-buffer), points get their symbols, bitmaps are mapped onto
-// their parallelogram, Color.Empty paints in the contrast to the background, the state stack keeps
-// colour, width, pattern and buffer flags, and display lists are recorded call lists that List replays.
+// their parallelogram and surface labels onto their triangles, Color.Empty paints in the contrast to the
+// background, the state stack keeps colour, width, pattern and buffer flags, and display lists are recorded
+// call lists that List replays.
 // On screen the canvas shows the bitmap this painter fills; PaintToBitmap paints a model view offscreen.
 // Compiled into RalveLin.Forms (a Compile link in 009_RalveLinForms/RalveLin.Forms.csproj).
 using System;
@@ -16,7 +17,7 @@ using RalveLin.GeoObject;
 
 namespace RalveLin.Forms
 {
-    public class PaintToOpenGL : IPaintTo3D, IDisposable
+    public class PaintToOpenGL : IPaintTo3D, ISurfaceLabelPainter, IDisposable
     {
         private sealed class State
         {
@@ -54,6 +55,8 @@ namespace RalveLin.Forms
         private readonly List<Deferred> deferred = new List<Deferred>();
         private int order;
         private float defaultWidth = 1f;
+        private GeoPoint[] faceVertices;
+        private int[] faceTriangles;
 
         /// <summary>Paints into <paramref name="target"/> (the caller keeps it).</summary>
         public PaintToOpenGL(Bitmap target, double precision)
@@ -245,6 +248,8 @@ namespace RalveLin.Forms
         {
             if (Record(p => p.Triangle(vertex, normals, indextriples))) return;
             if (vertex == null || indextriples == null || state.PaintMode == PaintTo3D.PaintMode.CurvesOnly || state.PaintMode == PaintTo3D.PaintMode.Annotations) return;
+            faceVertices = vertex;
+            faceTriangles = indextriples;
             Color baseColor = CurrentColor;
             GeoVector view = Projection != null ? Projection.Direction : new GeoVector(0, 0, -1);
             for (int i = 0; i + 2 < indextriples.Length; i += 3)
@@ -259,6 +264,43 @@ namespace RalveLin.Forms
                 double depth = (Depth(vertex[i0]) + Depth(vertex[i1]) + Depth(vertex[i2])) / 3.0;
                 Emit(depth, g => { using (SolidBrush b = new SolidBrush(shaded)) g.FillPolygon(b, corners); });
             }
+        }
+
+        /// <summary>The label's bitmap mapped onto each of its triangles (on the face they lie on: painted after it, as the edges are).</summary>
+        public void SurfaceLabel(Bitmap pixels, GeoPoint[] points, GeoPoint2D[] textureCoordinates, int[] indices)
+        {
+            if (Record(p => p.SurfaceLabel(pixels, points, textureCoordinates, indices))) return;
+            if (pixels == null || state.PaintMode == PaintTo3D.PaintMode.CurvesOnly || state.PaintMode == PaintTo3D.PaintMode.Annotations) return;
+            for (int i = 0; i + 2 < indices.Length; i += 3)
+            {
+                int[] t = { indices[i], indices[i + 1], indices[i + 2] };
+                PointF[] corners = t.Select(k => ToWindow(points[k])).ToArray();
+                GeoPoint2D[] uv = t.Select(k => textureCoordinates[k]).ToArray();
+                // seen edge-on the whole picture would shrink below a pixel: nothing to show (and a singular mapping would
+                // spoil the drawing surface)
+                if (Math.Abs((corners[1].X - corners[0].X) * (corners[2].Y - corners[0].Y) - (corners[1].Y - corners[0].Y) * (corners[2].X - corners[0].X))
+                    < Math.Abs((uv[1].x - uv[0].x) * (uv[2].y - uv[0].y) - (uv[1].y - uv[0].y) * (uv[2].x - uv[0].x))) continue;
+                double depth = Math.Max(t.Max(k => Depth(points[k])), FaceDepthAt(new GeoPoint(t.Select(k => points[k]).ToArray())));
+                Emit(depth + 1e-6 * (1 + Math.Abs(depth)), g => SurfaceLabelPrinting.DrawTriangle(g, pixels, corners, uv));
+            }
+        }
+
+        /// <summary>The depth by which the triangle painted last that <paramref name="p"/> lies on (the least excess of the
+        /// areas p makes with its sides over its own area) is sorted, so that a label is painted after its face.</summary>
+        private double FaceDepthAt(GeoPoint p)
+        {
+            double least = double.MaxValue, depth = double.MinValue;
+            for (int i = 0; faceTriangles != null && i + 2 < faceTriangles.Length; i += 3)
+            {
+                GeoPoint a = faceVertices[faceTriangles[i]], b = faceVertices[faceTriangles[i + 1]], c = faceVertices[faceTriangles[i + 2]];
+                double excess = ((a - p) ^ (b - p)).Length + ((b - p) ^ (c - p)).Length + ((c - p) ^ (a - p)).Length - ((b - a) ^ (c - a)).Length;
+                if (excess < least)
+                {
+                    least = excess;
+                    depth = (Depth(a) + Depth(b) + Depth(c)) / 3.0;
+                }
+            }
+            return depth;
         }
 
         /// <summary>The bitmap mapped onto the projected parallelogram (not in the faces-only pass: a picture is listed with the curves).</summary>

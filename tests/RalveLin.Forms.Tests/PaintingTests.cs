@@ -160,5 +160,53 @@ namespace RalveLin.Forms.Tests
             Assert.True(Ink(90) && Ink(110));
             Assert.False(Ink(100));
         }
+
+        [Fact]
+        public void ALabelOnTheTopFaceOfABoxIsPaintedOnItAtItsPlaceAndSize()
+        {
+            // a box 100 x 60 x 40 seen from the top at 2 pixels per mm (its top face fills 200 x 120 pixels), the label
+            // "ABC" in red, 60 x 30 with its centre at (50, 30, 40): nothing red outside the pixels 40..160 x 70..130; the
+            // label "SIDE" on the front face is seen edge-on
+            Solid box = Make3D.MakeBox(GeoPoint.Origin, 100 * GeoVector.XAxis, 60 * GeoVector.YAxis, 40 * GeoVector.ZAxis);
+            Face top = box.Shells[0].Faces.Single(f => f.Surface is PlaneSurface && f.GetExtent(0.0).Zmin > 39);
+            Face front = box.Shells[0].Faces.Single(f => f.Surface is PlaneSurface && f.GetExtent(0.0).Ymax < 1);
+            SurfaceLabel.Apply(top, SurfaceLabel.Create(top, new GeoPoint(50, 30, 40), 60, 30, 0, "ABC", null, "Yu Gothic", Color.Red.ToArgb()), "add");
+            SurfaceLabel.Apply(front, SurfaceLabel.Create(front, new GeoPoint(50, 0, 20), 40, 20, 0, "SIDE", null, "Yu Gothic", Color.Red.ToArgb()), "add");
+
+            Bitmap painted = Paint(box);
+
+            bool Red(int x, int y) { Color c = painted.GetPixel(x, y); return c.R > 150 && c.G < 100 && c.B < 100; }
+            int[] red = Enumerable.Range(0, 200).SelectMany(x => Enumerable.Range(0, 200).Where(y => Red(x, y)).Select(y => x * 1000 + y)).ToArray();
+            Assert.True(red.Length > 500, red.Length.ToString());
+            Assert.All(red, p => Assert.True(p / 1000 >= 40 && p / 1000 <= 160 && p % 1000 >= 70 && p % 1000 <= 130, p.ToString()));
+        }
+
+        [Fact]
+        public void ARedPictureOnTheSideOfACylinderSeenFromAboveIsNotCoveredByTheLongTrianglesOfItsFace()
+        {
+            // a red picture 20 x 20 on the front of a cylinder r20 h50 low on its side, seen from the front and above: the
+            // face's triangles run the whole height, their middles lie nearer to the eye than much of the picture
+            string file = System.IO.Path.Combine(System.IO.Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".png");
+            using (Bitmap image = new Bitmap(8, 8))
+            {
+                using (Graphics g = Graphics.FromImage(image)) g.Clear(Color.Red);
+                image.Save(file);
+            }
+            Solid cylinder = Make3D.MakeCylinder(GeoPoint.Origin, 20 * GeoVector.XAxis, 50 * GeoVector.ZAxis);
+            Face front = cylinder.Shells[0].Faces.Single(f => f.Surface is CylindricalSurface && f.GetExtent(0.0).Ymin < -19);
+            try { SurfaceLabel.Apply(front, SurfaceLabel.Create(front, new GeoPoint(0, -20, 15), 20, 20, 0, null, file), "add"); }
+            finally { System.IO.File.Delete(file); }
+
+            Bitmap painted = (Bitmap)PaintToOpenGL.PaintToBitmap(new GeoObjectList(cylinder), new GeoVector(0, 1, -1), 200, 200, Color.White);
+
+            bool Red(int x, int y) { Color c = painted.GetPixel(x, y); return c.R > 200 && c.G < 60 && c.B < 60; }
+            int[] xs = Enumerable.Range(0, 200).Where(x => Enumerable.Range(0, 200).Any(y => Red(x, y))).ToArray();
+            int[] ys = Enumerable.Range(0, 200).Where(y => xs.Any(x => Red(x, y))).ToArray();
+            // the inner half of the picture's place is red but for the hairlines where its triangles meet (stripes of the face
+            // over it left little more than half of it red)
+            int w = xs.Last() - xs.First(), h = ys.Last() - ys.First();
+            int red = Enumerable.Range(xs.First() + w / 4, w / 2).Sum(x => Enumerable.Range(ys.First() + h / 4, h / 2).Count(y => Red(x, y)));
+            Assert.True(w > 10 && h > 10 && red > 0.75 * (w / 2) * (h / 2), w + " x " + h + ": " + red);
+        }
     }
 }

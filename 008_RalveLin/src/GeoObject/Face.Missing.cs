@@ -1205,6 +1205,7 @@ namespace RalveLin.GeoObject
                 AssureDisplayNormalsNoLock(evaluator);
                 if (colorDef != null && !paintTo3D.SelectMode) paintTo3D.SetColor(colorDef.Color);
                 paintTo3D.Triangle(trianglePoint, triangleNormal, GetDisplayTriangleIndexNoLock(evaluator));
+                if (withLabels) SurfaceLabels?.Paint(this, paintTo3D, trianglePoint, triangleUVPoint, triangleIndex);
             }
         }
             /// <summary>
