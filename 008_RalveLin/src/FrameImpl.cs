@@ -259,6 +259,8 @@ namespace RalveLin
             set
             {
                 if (ReferenceEquals(activeView, value)) return;
+                // the selection belongs to the view's model: a sheet does not act on the model's objects, nor the model on the sheet's
+                if (!ReferenceEquals(activeView?.Model, value?.Model)) SelectedObjects = new GeoObjectList();
                 activeView = value;
                 ActiveViewChangedEvent?.Invoke(value);
             }

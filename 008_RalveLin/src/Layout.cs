@@ -20,7 +20,8 @@ namespace RalveLin
         public Layout(Project project)
         {
             this.project = project;
-            PaperModel = new Model();
+            // the paper's objects belong to the project: their changes are its undo steps
+            PaperModel = new Model { OwnerProject = project };
             PaperWidth = 297.0;
             PaperHeight = 210.0;
         }

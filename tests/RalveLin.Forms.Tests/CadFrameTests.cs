@@ -545,6 +545,40 @@ namespace RalveLin.Forms.Tests
         }
 
         [Fact]
+        public void OnASheetTheEditCommandsActOnTheSheetsSelectionAloneAndUndoBringsADeletedLineBack()
+        {
+            var (onSheet, boxKept, deleted, undone, backInModel) = ui.Invoke(() =>
+            {
+                // the box selected in the model view, then a layout with a line on its paper activated
+                Solid box = frame.Project.GetActiveModel().OfType<Solid>().Single();
+                frame.SelectedObjects = new GeoObjectList(box);
+                Layout layout = new Layout(frame.Project) { Name = "N1" };
+                Line line = Line.MakeLine(new GeoPoint(100, 100, 0), new GeoPoint(200, 100, 0));
+                layout.PaperModel.Add(line);
+                frame.Project.AddLayout(layout);
+                IView modelView = frame.ActiveView;
+                frame.AddView(new LayoutView(layout, frame.Project));
+                frame.ActiveView = frame.AllViews.OfType<LayoutView>().Single();
+                int selected = frame.SelectedObjects.Count;
+                frame.OnCommand("MenuId.Object.Delete");
+                bool kept = frame.Project.GetActiveModel().Contains(box);
+                frame.SelectedObjects = new GeoObjectList(line);
+                frame.OnCommand("MenuId.Object.Delete");
+                bool gone = !layout.PaperModel.Contains(line);
+                frame.OnCommand("MenuId.Edit.Undo");
+                bool back = layout.PaperModel.Contains(line);
+                frame.SelectedObjects = new GeoObjectList(line);
+                frame.ActiveView = modelView;
+                return (selected, kept, gone, back, frame.SelectedObjects.Count);
+            });
+            Assert.Equal(0, onSheet);
+            Assert.True(boxKept, "Delete on the sheet took the model's box");
+            Assert.True(deleted);
+            Assert.True(undone, "Ctrl+Z brings the sheet's line back");
+            Assert.Equal(0, backInModel);
+        }
+
+        [Fact]
         public void OpeningAnSvgFileThatIsNoXmlFailsAndKeepsTheDrawing()
         {
             string file = System.IO.Path.Combine(System.IO.Path.GetTempPath(), System.IO.Path.GetRandomFileName() + ".svg");
