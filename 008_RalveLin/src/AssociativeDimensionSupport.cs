@@ -107,6 +107,7 @@ namespace RalveLin
             switch (dimension.DimType)
             {
             case Dimension.EDimType.DimPoints:
+            case Dimension.EDimType.DimLinear:
             case Dimension.EDimType.DimParallel:
                 return TryCreateLinear(patch, dimension, edges, tolerance, out data);
             case Dimension.EDimType.DimRadius:

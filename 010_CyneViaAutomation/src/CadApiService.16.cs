@@ -26,7 +26,9 @@ public sealed partial class CadApiService:IxviToApi.ICadAutomationApi,IxviToApi.
  // Sources are removed before the results are added. If a removed source still has the model as
  // its owner, the model refused the removal, and throwing inside Atomic keeps the drawing from
  // holding both the old and new geometry.
- ahr.Atomic(()=>{foreach(var s in sources){ahr.model.Remove(s);if(s.Owner==ahr.model)throw new IxviToApi.CadApiException("deletion_rejected","The model rejected replacement.");}ahr.AddObjects(objects);});
+ ahr.Atomic(()=>{foreach(var s in sources){ahr.model.Remove(s);if(s.Owner==ahr.model)throw new IxviToApi.CadApiException("deletion_rejected","The model rejected replacement.");}ahr.AddObjects(objects);
+ // the dimensions of the layouts' drawing views follow the model edges they are linked to (through the edges' drawing ids)
+ foreach(var sheet in ahr.frameAccessor?.Invoke()?.AllViews.OfType<RalveLin.LayoutView>()??[])foreach(var patch in sheet.Layout.Patches)sheet.UpdateAssociativeDimensionsForPatch(patch,true);});
  // The result counts as changed only if something was removed or added. It is remembered under the
  // operation id before the job is marked committed.
  var result=new IxviToApi.EditResult(ahr.Snapshot(),infos,sources.Length!=0||objects.Length!=0);ahr.Remember(request.OperationId,fingerprint,result);

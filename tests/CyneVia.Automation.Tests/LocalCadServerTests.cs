@@ -443,6 +443,42 @@ namespace CyneVia.Automation.Tests
             Assert.Equal(3, (await Client.GetTopologyAsync(new TopologyRequest(sewn.Document.Id, sewn.Document.Revision, shell.Id))).Total);
         }
 
+        // a dimension on a layout's front drawing view linked to the box's bottom front edge (as one placed there is linked)
+        // measures 120 after face.offset moves the box's +X face by 20, and 100 again after undo
+        [Fact]
+        public async Task ALayoutDimensionLinkedToAnEdgeFollowsFaceOffsetAndItsUndo()
+        {
+            string box = Assert.Single((await Committed("solid.primitive", new PrimitiveParameters("box", new Point3(200, 0, 0), new Point3(100, 60, 40)))).Entities).Id;
+            RalveLin.GeoObject.Dimension dimension = ui.Invoke(() =>
+            {
+                RalveLin.Project project = cad.Frame.Project;
+                RalveLin.Layout layout = new(project) { Name = "N1" };
+                project.AddLayout(layout);
+                RalveLin.LayoutView sheet = new(layout, project);
+                cad.Frame.AddView(sheet);
+                RalveLin.LayoutPatch front = layout.AddPatchAndGet(project.GetActiveModel(), new RalveLin.Projection(RalveLin.Projection.StandardProjection.FromFront), RalveLin.Shapes.Border.MakeRectangle(0, 297, 0, 210), sheet);
+                front.ConfigureDrawingView(RalveLin.Actions.LayoutDrawingViewKind.Base, Guid.NewGuid(), Guid.Empty, RalveLin.Actions.LayoutProjectionMethod.ThirdAngle);
+                RalveLin.GeoObject.Edge bottom = project.GetActiveModel().OfType<RalveLin.GeoObject.Solid>().Last().Edges.Single(e => e.Curve3D.GetExtent().Ymax < 1e-6 && e.Curve3D.GetExtent().Zmax < 1e-6);
+                RalveLin.GeoObject.Dimension made = RalveLin.GeoObject.Dimension.Construct();
+                made.DimType = RalveLin.GeoObject.Dimension.EDimType.DimLinear;
+                made.AddPoint(RalveLin.GeoPoint.Origin);
+                made.AddPoint(new RalveLin.GeoPoint(1, 0, 0));
+                made.ChangeAssociativeDimension(new RalveLin.GeoObject.AssociativeDimensionData { DrawingViewId = front.DrawingViewId, Kind = RalveLin.GeoObject.AssociativeDimensionKind.Linear, MeasurementScaleFactor = 1,
+                    Anchors = new[] { RalveLin.GeoObject.AssociativeAnchorMode.StartPoint, RalveLin.GeoObject.AssociativeAnchorMode.EndPoint }.Select(mode => new RalveLin.GeoObject.AssociativeDimensionAnchor { EdgeId = bottom.EnsureDrawingId(), Mode = mode }).ToArray() });
+                layout.PaperModel.Add(made);
+                sheet.UpdateAssociativeDimensionsForPatch(front, false);
+                return made;
+            });
+            TopologyItem plusX = (await Client.GetTopologyAsync(new TopologyRequest((await Client.GetDocumentAsync()).Id, (await Client.GetDocumentAsync()).Revision, box))).Items.Single(f => f.Normal == new Point3(1, 0, 0));
+
+            await Committed("face.offset", new FaceOffsetParameters(box, new[] { plusX.Reference }, 20));
+
+            Assert.Equal(120, dimension.GetPoint(0) | dimension.GetPoint(1), 6);
+            DocumentInfo document = await Client.GetDocumentAsync();
+            await Client.UndoAsync(new HistoryRequest(document.Id, document.Revision, NewId()));
+            Assert.Equal(100, dimension.GetPoint(0) | dimension.GetPoint(1), 6);
+        }
+
         [Fact]
         public async Task ACylindersTopFaceOffsetBy10KeepsTheCentroidOnTheAxis()
         {

@@ -988,6 +988,34 @@ public class FrameworkTests
         }
     }
 
+    // a horizontal dimension clicked near the ends of the front view's bottom edge (paper y 180, x 70..170) is taken onto them
+    // and linked to that edge: after the box's +X face is offset by 20 (as Offset faces applies it) it ends at the new corner,
+    // and undo puts it back
+    [Fact]
+    public void A_dimension_placed_on_a_drawing_view_follows_an_offset_face_of_the_model()
+    {
+        (FrameWithControlCenter frame, LayoutView sheet) = Sheet();
+        frame.Project.AddLayout(sheet.Layout);
+        frame.OnCommand("MenuId.ViewBase");
+        ClickPaper(sheet, 120, 200);
+        Enter(frame);
+        frame.OnCommand("MenuId.Constr.Horizontal.Dimension");
+        ClickPaper(sheet, 72, 179);
+        ClickPaper(sheet, 168, 181);
+        ClickPaper(sheet, 120, 170);
+        Dimension dimension = sheet.Layout.PaperModel.OfType<Dimension>().Single();
+        Assert.Equal(new GeoPoint(170, 180, 0), dimension.GetPoint(1));
+
+        Shell shell = frame.Project.GetActiveModel().OfType<Solid>().Single().Shells[0];
+        Parametric offset = new(shell);
+        Assert.True(offset.OffsetFacesOriented(shell.Faces.Where(f => f.GetExtent(0.0).Xmin > 99), 20) && offset.Apply());
+        Assert.True(Actions.FaceEditResult.ApplyAll(frame, new[] { new Actions.FaceEditResult { Original = shell, Replacement = offset.Result(), OffsetHistory = offset } }));
+        Assert.Equal(new GeoPoint(70, 180, 0), dimension.GetPoint(0));
+        Assert.Equal(new GeoPoint(190, 180, 0), dimension.GetPoint(1));
+        frame.OnCommand("MenuId.Edit.Undo");
+        Assert.Equal(new GeoPoint(170, 180, 0), dimension.GetPoint(1));
+    }
+
     // the box with a through hole along Z and its top edge at x = 100 chamfered 20/20: Export 2D of its front, top and right
     // views keeps each edge once where edges meet or fall on the same place on paper (the top view's long edges beside the
     // chamfer, the right view's outline pieces), the top view's hole circle and both hole lines of the front view

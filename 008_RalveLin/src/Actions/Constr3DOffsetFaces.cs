@@ -551,6 +551,12 @@ namespace RalveLin.Actions
             {
                 throw new InvalidOperationException(error ?? "The selected faces cannot be offset by this distance.");
             }
+            // the offset edges keep the drawing ids of the edges they come from: the layouts' dimensions on them follow
+            if (edit.OffsetHistory != null)
+            {
+                edit.OffsetHistory.GetDictionaries(out _, out Dictionary<Edge, Edge> edges, out _);
+                foreach (KeyValuePair<Edge, Edge> edge in edges) if (edge.Value != null) edge.Value.DrawingId = edge.Key.DrawingId;
+            }
 
             // A sheet-metal result is preferred, then a hole result, and only then a solid built
             // from the replacement shell.

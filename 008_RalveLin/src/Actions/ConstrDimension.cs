@@ -91,6 +91,24 @@ namespace RalveLin.Actions
             base.OnSetAction();
         }
 
+        /// <summary>A dimension placed on a drawing view of a layout is linked to the model edges it measures (a point
+        /// within the pick radius of an edge or of its end is taken onto it), so that it follows the model.</summary>
+        public override void OnDone()
+        {
+            if ((CurrentMouseView ?? Frame.ActiveView) is LayoutView sheet)
+            {
+                double tolerance = Frame.GetIntSetting("Select.PickRadius", 5) * sheet.Projection.DeviceToWorldFactor;
+                foreach (LayoutPatch patch in sheet.Layout.Patches)
+                {
+                    if (!AssociativeDimensionSupport.TryCreate(patch, dimension, tolerance, out AssociativeDimensionData data)) continue;
+                    dimension.ChangeAssociativeDimension(data);
+                    AssociativeDimensionSupport.Update(patch, dimension, AssociativeDimensionSupport.BuildEdgeLookup(patch.Model), false);
+                    break;
+                }
+            }
+            base.OnDone();
+        }
+
         private GeoPointInput PointInput(int index, string resourceId)
         {
             GeoPointInput input = new GeoPointInput(resourceId) { DefinesBasePoint = index == 0 };

@@ -61,6 +61,8 @@ namespace RalveLin.Actions
                     model.Remove(oldObject);
                     model.Add(newObject);
                 }
+                // the dimensions of the layouts' drawing views follow an offset's edges
+                foreach (FaceEditResult result in results) if (result.OffsetHistory != null) AssociativeDimensionHistory.RebindAfterFaceOffset(frame.Project, result.Original, result.Replacement, result.OffsetHistory);
             }
             return true;
         }
