@@ -1016,6 +1016,26 @@ public class FrameworkTests
         Assert.Equal(new GeoPoint(170, 180, 0), dimension.GetPoint(1));
     }
 
+    // a radius dimension clicked on the hole's circle (radius 10, scale 1) in the top view above the front view is made on
+    // that circle and linked to the hole's edge
+    [Fact]
+    public void A_radius_dimension_is_made_on_a_hole_circle_of_a_drawing_view_and_linked_to_its_edge()
+    {
+        (FrameWithControlCenter frame, LayoutView sheet) = Sheet(null, Make3D.MakeBox(GeoPoint.Origin, 100 * GeoVector.XAxis, 60 * GeoVector.YAxis, 40 * GeoVector.ZAxis).Subtract(Make3D.MakeCylinder(new GeoPoint(50, 30, -5), 10 * GeoVector.XAxis, 50 * GeoVector.ZAxis)).Single());
+        frame.OnCommand("MenuId.ViewBase");
+        ClickPaper(sheet, 120, 200);
+        ClickPaper(sheet, 120, 262);
+        Enter(frame);
+        frame.OnCommand("MenuId.Constr.Radius.Dimension");
+        ClickPaper(sheet, 129, 263);
+        ClickPaper(sheet, 150, 285);
+
+        Dimension dimension = sheet.Layout.PaperModel.OfType<Dimension>().Single();
+        Assert.Equal(10, dimension.Radius, 6);
+        Assert.Equal(0, dimension.GetPoint(0) | new GeoPoint(120, 262, 0), 6);
+        Assert.Equal(Actions.LayoutDrawingViewKind.Projected, sheet.Layout.Patches.Single(p => p.DrawingViewId == dimension.AssociativeDimension.DrawingViewId).DrawingViewKind);
+    }
+
     // the box with a through hole along Z and its top edge at x = 100 chamfered 20/20: Export 2D of its front, top and right
     // views keeps each edge once where edges meet or fall on the same place on paper (the top view's long edges beside the
     // chamfer, the right view's outline pieces), the top view's hole circle and both hole lines of the front view

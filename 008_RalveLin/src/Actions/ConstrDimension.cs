@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Generic;
 using System.Linq;
 using RalveLin.GeoObject;
 
@@ -150,7 +151,7 @@ namespace RalveLin.Actions
             CurveInput input = new CurveInput(resourceId);
             input.MouseOverCurvesEvent += (sender, picked, up) =>
             {
-                ICurve curve = picked.FirstOrDefault(c => accept(c) && !ReferenceEquals(c, curves[1 - index]));
+                ICurve curve = picked.Concat(DrawingViewCircles()).FirstOrDefault(c => accept(c) && !ReferenceEquals(c, curves[1 - index]));
                 if (curve == null) return false;
                 sender.SetCurves(new[] { curve }, curve);
                 curves[index] = curve;
@@ -158,6 +159,30 @@ namespace RalveLin.Actions
                 return true;
             };
             return input;
+        }
+
+        /// <summary>For a radius or diameter on a layout: the circles (in paper coordinates) that the drawing views show of the
+        /// model's circular edges under the mouse.</summary>
+        private IEnumerable<ICurve> DrawingViewCircles()
+        {
+            if ((kind != DimensionKind.Radius && kind != DimensionKind.Diameter) || !(CurrentMouseView is LayoutView sheet)) yield break;
+            double tolerance = Frame.GetIntSetting("Select.PickRadius", 5) * sheet.Projection.DeviceToWorldFactor;
+            foreach (LayoutPatch patch in sheet.Layout.Patches)
+            {
+                if (!patch.ViewVisible || patch.Projection == null) continue;
+                patch.Projection.GetPlacement(out double factor, out double dx, out double dy);
+                foreach (Edge edge in AssociativeDimensionSupport.EnumerateEdges(patch.Model))
+                {
+                    // a circle that faces the view is seen as a circle
+                    if (!(edge.Curve3D is Ellipse ellipse) || !ellipse.IsCircle || !Precision.SameDirection(ellipse.Normal, patch.Projection.Direction, true)) continue;
+                    GeoPoint2D projected = patch.Projection.ProjectUnscaled(ellipse.Center);
+                    GeoPoint center = new GeoPoint(factor * projected.x + dx, factor * projected.y + dy, 0.0);
+                    if (Math.Abs((CurrentMousePosition - center).Length - Math.Abs(factor) * ellipse.Radius) > tolerance) continue;
+                    Ellipse circle = Ellipse.Construct();
+                    circle.SetCirclePlaneCenterRadius(Plane.XYPlane, center, Math.Abs(factor) * ellipse.Radius);
+                    yield return circle;
+                }
+            }
         }
 
         /// <summary>Makes the dimension from what is given; false if it measures nothing.</summary>
