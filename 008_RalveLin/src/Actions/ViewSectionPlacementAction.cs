@@ -571,8 +571,8 @@ namespace RalveLin.Actions {
 
             createdAnnotation = BuildJisAnnotation(viewId, previewArea);
             createdTitle = BuildSectionTitle(viewId);
-            layout.PaperModel.Add(createdAnnotation);
-            layout.PaperModel.Add(createdTitle);
+            // the paper's changes are the project's undo steps; the toggle registered when the action ends undoes these
+            project.Undo.UpdateDerivedData(() => { layout.PaperModel.Add(createdAnnotation); layout.PaperModel.Add(createdTitle); });
             project.IsModified = true;
             layoutView.Refresh();
             if (layoutView.Canvas != null) {
