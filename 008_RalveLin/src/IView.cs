@@ -16,6 +16,7 @@ namespace RalveLin
         ICanvas Canvas { get; }
         Rectangle DisplayRectangle { get; }
         SnapPointFinder.DidSnapModes LastSnapMode { get; }
+        IGeoObject LastSnapObject { get; }
         void Connect(ICanvas canvas);
         void Disconnect(ICanvas canvas);
         void SetPaintHandler(PaintBuffer.DrawingAspect aspect, PaintView paintHandler);

@@ -32,6 +32,7 @@ namespace RalveLin
         public ICanvas Canvas { get; private set; }
         public Rectangle DisplayRectangle => Canvas != null ? Canvas.ClientRectangle : Rectangle.Empty;
         public SnapPointFinder.DidSnapModes LastSnapMode { get; protected set; }
+        public IGeoObject LastSnapObject { get; protected set; }
 
         public virtual void Connect(ICanvas canvas)
         {
@@ -226,6 +227,7 @@ namespace RalveLin
                 }
             }
             worldPoint = spf.SourcePoint3D;
+            LastSnapObject = spf.SnapObject;
             if (spf.DidSnap != SnapPointFinder.DidSnapModes.DidNotSnap)
             {
                 worldPoint = spf.SnapPoint;

@@ -1245,4 +1245,26 @@ public class FrameworkTests
         Assert.Equal("", name.Value);
         Assert.Same(box, Assert.Single(view.Model.AllObjects));
     }
+
+    // a balloon placed from the ribbon by clicking a box's corner, and one on a block reference's corner, link to the box
+    // and to the reference
+    [Fact]
+    public void A_balloon_clicked_onto_a_solid_or_a_block_reference_links_to_it()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        Solid box = Make3D.MakeBox(GeoPoint.Origin, 10 * GeoVector.XAxis, 10 * GeoVector.YAxis, 10 * GeoVector.ZAxis);
+        Block part = Block.Construct();
+        part.Add(Make3D.MakeBox(new GeoPoint(50, 0, 0), 10 * GeoVector.XAxis, 10 * GeoVector.YAxis, 10 * GeoVector.ZAxis));
+        BlockRef reference = BlockRef.Construct(part);
+        Add(view, box, reference);
+        frame.SnapMode = SnapPointFinder.SnapModes.SNAP_POINT;
+        foreach ((IGeoObject component, double x) in new[] { ((IGeoObject)box, 11.0), (reference, 61.0) })
+        {
+            Assert.True(frame.OnCommand("MenuId.Constr.Labeling.Balloon"));
+            Click(view, x, 11);
+            Click(view, x + 20, 30);
+            Dimension balloon = view.Model.AllObjects.OfType<Dimension>().Last();
+            Assert.Same(component, balloon.UserData.GetData("RalveLin.PartsList.LinkedComponent"));
+        }
+    }
 }

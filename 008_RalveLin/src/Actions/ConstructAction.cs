@@ -469,6 +469,7 @@ namespace RalveLin.Actions
             GeoPoint p = basePointValid ? SnapPoint(e, basePoint, vw, out SnapPointFinder.DidSnapModes mode) : SnapPoint(e, vw, out mode);
             CurrentMousePosition = p;
             LastSnapMode = mode;
+            LastSnapObject = vw.LastSnapObject;
             if (AutoCursor) SetCursor(mode, "Arrow");
             return true;
         }

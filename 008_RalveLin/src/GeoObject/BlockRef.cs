@@ -336,6 +336,12 @@ namespace RalveLin.GeoObject
 
         public override void PaintTo3DList(IPaintTo3D paintTo3D, ICategorizedDislayLists lists) => Flattened.PaintTo3DList(paintTo3D, lists);
 
-        public override void FindSnapPoint(SnapPointFinder spf) => Flattened.FindSnapPoint(spf);
+        /// <summary>The placed geometry's snap points; a snap to that temporary copy is a snap to the reference.</summary>
+        public override void FindSnapPoint(SnapPointFinder spf)
+        {
+            IGeoObject before = spf.SnapObject;
+            Flattened.FindSnapPoint(spf);
+            if (!ReferenceEquals(spf.SnapObject, before)) spf.SnapObject = this;
+        }
     }
 }

@@ -108,7 +108,7 @@ namespace RalveLin.GeoObject
 
         public GeoPoint SnapPoint { get; private set; }
 
-        public IGeoObject SnapObject { get; private set; }
+        public IGeoObject SnapObject { get; internal set; }
 
         public bool SnapToObjectSnapPoint
         {
