@@ -924,5 +924,35 @@ namespace RalveLin.Forms.Tests
             });
             Assert.Equal(new[] { true, true, false, false }, cut);
         }
+
+        // a red label on the box's top face (z 20) and a live section plane at z 10: the label is cut away with the top, on
+        // the canvas and in the preview that view.capture paints
+        [Fact]
+        public void ALiveSectionCutsAwayTheLabelOnTheCutAwayTopOfTheBox()
+        {
+            int[] red = ui.Invoke(() =>
+            {
+                ModelView view = Assert.IsType<ModelView>(canvas.GetView());
+                Face top = frame.Project.GetActiveModel().OfType<Solid>().Single().Shells[0].Faces.Single(f => f.GetExtent(0.0).Zmin > 19);
+                SurfaceLabel.Apply(top, SurfaceLabel.Create(top, new GeoPoint(30, 30, 20), 18, 18, 0, "ABC", null, "Yu Gothic", Color.Red.ToArgb()), "add");
+                Block section = RalveLin.Attribute.SectionPlaneManager.Create(new Plane(new GeoPoint(30, 30, 10), GeoVector.XAxis, GeoVector.YAxis), 40, 40);
+                frame.Project.GetActiveModel().Add(section);
+                frame.SelectedObjects = new GeoObjectList(section);
+                view.ZoomTotal(1.1);
+                bool Red(Color c) => c.R > 200 && c.G < 60 && c.B < 60;
+                int Reds()
+                {
+                    using Bitmap shown = new Bitmap(canvas.Width, canvas.Height);
+                    canvas.DrawToBitmap(shown, new Rectangle(0, 0, shown.Width, shown.Height));
+                    using Bitmap captured = new Bitmap(200, 200);
+                    using (PaintToOpenGL paint = new PaintToOpenGL(captured, 0.0)) { view.PaintModelPreview(paint, new Rectangle(0, 0, 200, 200), 1.1, 0, Color.White, 0, 0, false, 0, 0.25); paint.FinishPaint(); }
+                    return new[] { shown, captured }.Sum(b => (from x in Enumerable.Range(0, b.Width) from y in Enumerable.Range(0, b.Height) select b.GetPixel(x, y)).Count(Red));
+                }
+                int whole = Reds();
+                Assert.True(frame.OnCommand("MenuId.SectionPlane.Live"));
+                return new[] { whole, Reds() };
+            });
+            Assert.True(red[0] > 0 && red[1] == 0, red[0] + ", " + red[1]);
+        }
     }
 }
