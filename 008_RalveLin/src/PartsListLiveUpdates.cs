@@ -335,7 +335,8 @@ if(!(frame.ActiveAction is RalveLin.Actions.SelectObjectsAction action)
 ||action.IsEditingGeometry||project.Undo.IsApplyingChange) {
 return;
 }
-try { Flush(); }
+// The views paint only when asked, so the view shown is asked to show the rewritten tables.
+try { Flush(); frame.ActiveView?.InvalidateAll(); }
 catch(System.Exception ex) {
 // A failed update shows a message box but queued stays set, so the next idle tries again.
 frame.UIService.ShowMessageBox("部品表を自動更新できませんでした。\n"+ex.Message,

@@ -1380,6 +1380,26 @@ public class FrameworkTests
         Assert.Single(PartsListOperations.ReadData(unticked).Rows);
     }
 
+    // the table rewritten when the program is idle after a balloon is deleted is painted again, not left as it was drawn
+    [Fact]
+    public void A_parts_list_rewritten_after_a_balloon_is_deleted_is_painted_again()
+    {
+        FileDialogs dialogs = new();
+        FrameWithControlCenter frame = new(null) { Dialogs = dialogs };
+        frame.Project = Project.CreateSimpleProject();
+        ModelView view = Frame(frame).view;
+        Model model = frame.Project.GetActiveModel();
+        Dimension balloon = Balloon("1");
+        Block table = PartsListOperations.CreateBlock(new PartsListData { Rows = { new PartsListRow { Item = "1" } } }, model);
+        model.Add(new GeoObjectList(balloon, table));
+        dialogs.Idle?.Invoke(null, EventArgs.Empty);
+        model.Remove(balloon);
+        int painted = -1;
+        ((ScreenlessCanvas)view.Canvas).Invalidated = () => painted = PartsListOperations.ReadData(table).Rows.Count;
+        dialogs.Idle?.Invoke(null, EventArgs.Empty);
+        Assert.Equal(0, painted);
+    }
+
     // the 図面 page: each parts list column with 表示/見出し/幅/順番; 新規… adds a variable that is renamed (not onto a name in
     // use) and deleted, a built-in one is neither; the columns go into the drawing's file
     [Fact]
