@@ -639,9 +639,13 @@ namespace RalveLin
                 IGeoObject copy = go.Clone();
                 copy.Modify(move);
                 copies.Add(copy);
-                if (copy.Layer != null && !res.LayerList.Contains(copy.Layer) && res.LayerList.Find(copy.Layer.Name) == null) res.LayerList.Add(copy.Layer);
-                // a copy on a layer whose name the new project already has (its own "0") goes onto that layer
-                if (copy.Layer != null) copy.Layer = res.LayerList.Find(copy.Layer.Name);
+                if (copy.Layer != null)
+                {
+                    // a copy on a layer whose name the new project already has (its own "0") goes onto that layer
+                    Layer own = res.LayerList.Find(copy.Layer.Name);
+                    if (own != null) copy.Layer = own;
+                    else res.LayerList.Add(copy.Layer);
+                }
                 if (copy is BlockRef reference && reference.ReferencedBlock != null) res.SymbolList.Add(reference.ReferencedBlock);
             }
             res.GetActiveModel().Add(copies);

@@ -112,7 +112,7 @@ namespace RalveLin
         public virtual void ClearPolarTrackingLine() { }
 
         /// <summary>Size in pixels of the square around the mouse that picking and snapping look at (half width).</summary>
-        protected int PickRadius => Canvas?.Frame?.GetIntSetting("Select.PickRadius", 5) ?? 5;
+        protected internal int PickRadius => Canvas?.Frame?.GetIntSetting("Select.PickRadius", 5) ?? 5;
 
         /// <summary>The visible objects under the mouse (a square of <see cref="PickRadius"/> pixels around it); whole objects and
         /// faces the nearest to the viewer first; with a single-object mode only the one nearest to the viewer.</summary>

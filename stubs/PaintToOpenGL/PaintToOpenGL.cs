@@ -307,16 +307,17 @@ namespace RalveLin.Forms
             for (int i = 0; i + 2 < indices.Length; i += 3)
             {
                 int[] t = { indices[i], indices[i + 1], indices[i + 2] };
-                PointF[] corners = t.Select(k => ToWindow(points[k])).ToArray();
+                GeoPoint[] triangle = t.Select(k => points[k]).ToArray();
+                PointF[] corners = triangle.Select(ToWindow).ToArray();
                 GeoPoint2D[] uv = t.Select(k => textureCoordinates[k]).ToArray();
                 // the clip plane cuts the label as it cuts the face
-                PointF[] kept = Clip(t.Select(k => points[k]).ToArray()).Select(ToWindow).ToArray();
+                PointF[] kept = Clip(triangle).Select(ToWindow).ToArray();
                 if (kept.Length < 3) continue;
                 // seen edge-on the whole picture would shrink below a pixel: nothing to show (and a singular mapping would
                 // spoil the drawing surface)
                 if (Math.Abs((corners[1].X - corners[0].X) * (corners[2].Y - corners[0].Y) - (corners[1].Y - corners[0].Y) * (corners[2].X - corners[0].X))
                     < Math.Abs((uv[1].x - uv[0].x) * (uv[2].y - uv[0].y) - (uv[1].y - uv[0].y) * (uv[2].x - uv[0].x))) continue;
-                double depth = Math.Max(t.Max(k => Depth(points[k])), FaceDepthAt(new GeoPoint(t.Select(k => points[k]).ToArray())));
+                double depth = Math.Max(triangle.Max(Depth), FaceDepthAt(new GeoPoint(triangle)));
                 Emit(depth + 1e-6 * (1 + Math.Abs(depth)), g =>
                 {
                     GraphicsState saved = g.Save();

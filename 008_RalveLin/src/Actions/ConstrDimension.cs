@@ -98,7 +98,7 @@ namespace RalveLin.Actions
         {
             if ((CurrentMouseView ?? Frame.ActiveView) is LayoutView sheet)
             {
-                double tolerance = Frame.GetIntSetting("Select.PickRadius", 5) * sheet.Projection.DeviceToWorldFactor;
+                double tolerance = sheet.PickRadius * sheet.Projection.DeviceToWorldFactor;
                 foreach (LayoutPatch patch in sheet.Layout.Patches)
                 {
                     if (!AssociativeDimensionSupport.TryCreate(patch, dimension, tolerance, out AssociativeDimensionData data)) continue;
@@ -166,7 +166,7 @@ namespace RalveLin.Actions
         private IEnumerable<ICurve> DrawingViewCircles()
         {
             if ((kind != DimensionKind.Radius && kind != DimensionKind.Diameter) || !(CurrentMouseView is LayoutView sheet)) yield break;
-            double tolerance = Frame.GetIntSetting("Select.PickRadius", 5) * sheet.Projection.DeviceToWorldFactor;
+            double tolerance = sheet.PickRadius * sheet.Projection.DeviceToWorldFactor;
             foreach (LayoutPatch patch in sheet.Layout.Patches)
             {
                 if (!patch.ViewVisible || patch.Projection == null) continue;

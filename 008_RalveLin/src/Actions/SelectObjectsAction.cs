@@ -107,14 +107,20 @@ namespace RalveLin.Actions
             base.OnSetAction();
             // objects that leave a model (a solid replaced by a hole edit, deleted, taken back by undo) leave the selection
             watchedModels = Frame?.Project?.ToArray() ?? new Model[0];
-            foreach (Model model in watchedModels) model.GeoObjectRemovedEvent += ObjectRemoved;
-            foreach (Model model in watchedModels) model.GeoObjectDidChangeEvent += ObjectChanged;
+            foreach (Model model in watchedModels)
+            {
+                model.GeoObjectRemovedEvent += ObjectRemoved;
+                model.GeoObjectDidChangeEvent += ObjectChanged;
+            }
         }
 
         public override void OnRemoveAction()
         {
-            foreach (Model model in watchedModels) model.GeoObjectRemovedEvent -= ObjectRemoved;
-            foreach (Model model in watchedModels) model.GeoObjectDidChangeEvent -= ObjectChanged;
+            foreach (Model model in watchedModels)
+            {
+                model.GeoObjectRemovedEvent -= ObjectRemoved;
+                model.GeoObjectDidChangeEvent -= ObjectChanged;
+            }
             base.OnRemoveAction();
         }
 

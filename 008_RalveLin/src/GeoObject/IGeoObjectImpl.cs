@@ -405,8 +405,12 @@ namespace RalveLin.GeoObject
         public virtual void UpdateAttributes(IAttributeListContainer alc)
         {
             if (alc == null) return;
-            if (layer != null && alc.LayerList.Find(layer.Name) == null) alc.LayerList.Add(layer);
-            if (layer != null) layer = alc.LayerList.Find(layer.Name);
+            if (layer != null)
+            {
+                Layer own = alc.LayerList.Find(layer.Name);
+                if (own != null) layer = own;
+                else alc.LayerList.Add(layer);
+            }
             if (style != null) style = alc.StyleList.Find(style.Name) ?? style;
             if (this is IColorDef colorDef && colorDef.ColorDef != null && colorDef.ColorDef.Source == ColorDef.ColorSource.fromObject)
                 colorDef.ColorDef = alc.ColorList.Find(colorDef.ColorDef.Name) ?? colorDef.ColorDef;
