@@ -331,14 +331,21 @@ namespace CyneVia.Automation.Tests
             Assert.All(before.Zip(after, (b, a) => (b - a).Length), d => Assert.True(d < 1e-9));
         }
 
-        [Fact]
-        public async Task AFillDrawnBeforeFillSetIsDrawnInItsNewColour()
+        /// <summary>A red fill of a rectangle made by fill.create, drawn (its content made) as the screen draws it.</summary>
+        private async Task<(EditResult, RalveLin.GeoObject.Hatch)> RedFillDrawn()
         {
             PolylineDefinition rectangle = new(new[] { new Point3(0, -100, 0), new Point3(60, -100, 0), new Point3(60, -60, 0), new Point3(0, -60, 0) }, true);
             EditResult created = await Client.ExecuteOperationAsync(Operation(await Client.GetDocumentAsync(), "fill.create",
                 new CreateFillsParameters(new[] { new FillDefinition(new GeometryDefinition(Polyline: rectangle), new FillAppearance(new CadColor("rgb", "FF0000"))) })));
             var fill = (RalveLin.GeoObject.Hatch)cad.Frame.Project.GetActiveModel()[2];
-            fill.Decompose(); // drawn in red, as the screen draws it
+            fill.Decompose();
+            return (created, fill);
+        }
+
+        [Fact]
+        public async Task AFillDrawnBeforeFillSetIsDrawnInItsNewColour()
+        {
+            (EditResult created, RalveLin.GeoObject.Hatch fill) = await RedFillDrawn();
 
             await Client.ExecuteOperationAsync(Operation(await Client.GetDocumentAsync(), "fill.set",
                 new SetFillParameters(new[] { Assert.Single(created.Entities).Id }, new FillAppearance(new CadColor("rgb", "00FF00")))));
@@ -351,11 +358,7 @@ namespace CyneVia.Automation.Tests
         [Fact]
         public async Task OneUndoOfAFillSetGivesBackTheDrawnFillAndOneRedoAppliesItAgain()
         {
-            PolylineDefinition rectangle = new(new[] { new Point3(0, -100, 0), new Point3(60, -100, 0), new Point3(60, -60, 0), new Point3(0, -60, 0) }, true);
-            EditResult created = await Client.ExecuteOperationAsync(Operation(await Client.GetDocumentAsync(), "fill.create",
-                new CreateFillsParameters(new[] { new FillDefinition(new GeometryDefinition(Polyline: rectangle), new FillAppearance(new CadColor("rgb", "FF0000"))) })));
-            var fill = (RalveLin.GeoObject.Hatch)cad.Frame.Project.GetActiveModel()[2];
-            fill.Decompose(); // drawn, as the screen draws it
+            (EditResult created, RalveLin.GeoObject.Hatch fill) = await RedFillDrawn();
             await Client.ExecuteOperationAsync(Operation(await Client.GetDocumentAsync(), "fill.set",
                 new SetFillParameters(new[] { Assert.Single(created.Entities).Id }, new FillAppearance(new CadColor("rgb", "0000FF"), "linear", new CadColor("rgb", "FFFF00"), 45, 100))));
             fill.Decompose();

@@ -355,15 +355,21 @@ public class FrameworkTests
         Assert.Equal(120.0, Math.Abs(arc.SweepParameter) * 180 / Math.PI, 3);
     }
 
+    // a closed 50 x 50 square of four lines (one undo step), clicked with snapping off
+    static void SquareOfLines(FrameImpl frame, ModelView view)
+    {
+        GeoPoint[] corners = { new(0, 0, 0), new(50, 0, 0), new(50, 50, 0), new(0, 50, 0) };
+        using (frame.Project.Undo.UndoFrame) for (int i = 0; i < 4; i++) view.Model.Add(Line.TwoPoints(corners[i], corners[(i + 1) % 4]));
+        frame.SnapMode = 0;
+    }
+
     // a closed square of four lines clicked inside with the hatch command: the view is painted again once the hatch is in
     // the model, while the command waits for the next click
     [Fact]
     public void A_hatch_is_painted_right_after_its_click_while_the_command_goes_on()
     {
         (FrameImpl frame, ModelView view) = Frame();
-        GeoPoint[] corners = { new(0, 0, 0), new(50, 0, 0), new(50, 50, 0), new(0, 50, 0) };
-        using (frame.Project.Undo.UndoFrame) for (int i = 0; i < 4; i++) view.Model.Add(Line.TwoPoints(corners[i], corners[(i + 1) % 4]));
-        frame.SnapMode = 0;
+        SquareOfLines(frame, view);
         int paintedWith = 0;
         ((ScreenlessCanvas)view.Canvas).Invalidated = () => paintedWith = view.Model.Count;
 
@@ -380,9 +386,7 @@ public class FrameworkTests
     public void One_undo_takes_back_a_hatch_that_was_drawn()
     {
         (FrameImpl frame, ModelView view) = Frame();
-        GeoPoint[] corners = { new(0, 0, 0), new(50, 0, 0), new(50, 50, 0), new(0, 50, 0) };
-        using (frame.Project.Undo.UndoFrame) for (int i = 0; i < 4; i++) view.Model.Add(Line.TwoPoints(corners[i], corners[(i + 1) % 4]));
-        frame.SnapMode = 0;
+        SquareOfLines(frame, view);
         frame.OnCommand("MenuId.Constr.Hatch.Inside");
         Click(view, 25, 25);
         frame.PreProcessKeyDown(new Substitutes.KeyEventArgs(Substitutes.Keys.Escape));
