@@ -331,6 +331,71 @@ namespace CyneVia.Automation.Tests
             Assert.All(before.Zip(after, (b, a) => (b - a).Length), d => Assert.True(d < 1e-9));
         }
 
+        /// <summary>Text@centre of each label on the faces of the entity, as cad_query surfaceLabels lists them.</summary>
+        private async Task<string[]> LabelTexts(string entity)
+        {
+            DocumentInfo document = await Client.GetDocumentAsync();
+            JsonElement faces = (await Client.QueryAsync(new QueryRequest(document.Id, document.Revision, "surfaceLabels", new[] { entity }))).Data;
+            return faces.EnumerateArray().SelectMany(f => f.GetProperty("labels").EnumerateArray()).Select(l => l.GetProperty("text").GetString() + "@" + Round(l.GetProperty("center").Deserialize<Point3>(LocalProtocol.Json))).ToArray();
+        }
+
+        /// <summary>The id of the box from (0,0,0) to (10,10,10).</summary>
+        private async Task<string> LowerBox()
+        {
+            DocumentInfo document = await Client.GetDocumentAsync();
+            return (await Client.GetEntitiesAsync(new EntityQuery(document.Id, document.Revision))).Entities.Single(e => e.Bounds.Maximum.Z < 11).Id;
+        }
+
+        /// <summary>face.label on the top face (z 10) of the lower box, centred at (x, 5, 10); its result.</summary>
+        private async Task<EditResult> Label(string box, double x, string mode = "add", string labelId = null)
+        {
+            DocumentInfo document = await Client.GetDocumentAsync();
+            TopologyItem top = (await Client.GetTopologyAsync(new TopologyRequest(document.Id, document.Revision, box))).Items.Single(f => f.Normal == new Point3(0, 0, 1));
+            return await Client.ExecuteOperationAsync(Operation(document, "face.label", new SurfaceLabelParameters(top.Reference, new Point3(x, 5, 10), 4, 2, Text: "SOLO", Color: "FF00FF", Mode: mode, LabelId: labelId)));
+        }
+
+        private async Task History(bool undo)
+        {
+            DocumentInfo document = await Client.GetDocumentAsync();
+            HistoryRequest request = new(document.Id, document.Revision, NewId());
+            await (undo ? Client.UndoAsync(request) : Client.RedoAsync(request));
+        }
+
+        // a layout, then a label on the lower box's top face: one undo takes off just the label (the layout stays), one redo
+        // puts it back
+        [Fact]
+        public async Task OneUndoAfterFaceLabelTakesOffJustTheLabelAndRedoPutsItBack()
+        {
+            await Client.ExecuteOperationAsync(Operation(await Client.GetDocumentAsync(), "layout.create", Sheet("A")));
+            string box = await LowerBox();
+            await Label(box, 5);
+
+            await History(undo: true);
+            Assert.Empty(await LabelTexts(box));
+            Assert.Equal(new[] { "A" }, await LayoutNames());
+            await History(undo: false);
+            Assert.Equal(new[] { "SOLO@" + new Point3(5, 5, 10) }, await LabelTexts(box));
+        }
+
+        // a label moved with face.label (replace) and then removed: each one undo step, that gives back the label as it was
+        [Fact]
+        public async Task ALabelMovedOrRemovedWithFaceLabelIsOneUndoStepEach()
+        {
+            string box = await LowerBox();
+            await Label(box, 5);
+            DocumentInfo document = await Client.GetDocumentAsync();
+            string id = (await Client.QueryAsync(new QueryRequest(document.Id, document.Revision, "surfaceLabels", new[] { box }))).Data[0].GetProperty("labels")[0].GetProperty("id").GetString();
+
+            await Label(box, 4, "replace", id);
+            await History(undo: true);
+            string[] beforeMove = await LabelTexts(box);
+            await Label(box, 5, "remove", id);
+            await History(undo: true);
+
+            Assert.Equal(new[] { "SOLO@" + new Point3(5, 5, 10) }, beforeMove);
+            Assert.Equal(beforeMove, await LabelTexts(box));
+        }
+
         /// <summary>A red fill of a rectangle made by fill.create, drawn (its content made) as the screen draws it.</summary>
         private async Task<(EditResult, RalveLin.GeoObject.Hatch)> RedFillDrawn()
         {

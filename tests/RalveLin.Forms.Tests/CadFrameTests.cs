@@ -988,5 +988,30 @@ namespace RalveLin.Forms.Tests
             });
             Assert.True(red[0] > 0 && red[1] == 0, red[0] + ", " + red[1]);
         }
+
+        // a circle added, then ラベル貼り付け clicked on the box's top face (z 20): one undo takes off just the label (the
+        // circle stays), one redo puts it back
+        [Fact]
+        public void OneUndoAfterALabelPutOnAFaceTakesOffJustTheLabelAndRedoPutsItBack()
+        {
+            var shown = ui.Invoke(() =>
+            {
+                Model model = frame.Project.GetActiveModel();
+                Ellipse circle = Ellipse.Construct();
+                circle.SetCirclePlaneCenterRadius(Plane.XYPlane, new GeoPoint(80, 30, 0), 5);
+                using (frame.Project.Undo.UndoFrame) model.Add(circle);
+                frame.SnapMode = 0;
+                Assert.True(frame.OnCommand("MenuId.Constr.SurfaceLabel"));
+                Click(canvas.GetView(), new GeoPoint(30, 30, 20));
+                // the labels on the box's faces and the circles in the model
+                (int, int) Shown() => (model.OfType<Solid>().Single().Faces.Sum(f => f.SurfaceLabels?.Items.Length ?? 0), model.OfType<Ellipse>().Count());
+                var labelled = Shown();
+                Assert.True(frame.OnCommand("MenuId.Edit.Undo"));
+                var undone = Shown();
+                Assert.True(frame.OnCommand("MenuId.Edit.Redo"));
+                return new[] { labelled, undone, Shown() };
+            });
+            Assert.Equal(new[] { (1, 1), (0, 1), (1, 1) }, shown);
+        }
     }
 }

@@ -661,7 +661,9 @@ namespace RalveLin.GeoObject
         }
         internal void SetFaceSurfaceLabels(Face face, SurfaceLabelSet labels)
         {
-            using (new ChangingAttribute(this, "SurfaceLabels", face.SurfaceLabels))
+            // The model listens to the solid that owns this shell, not to the shell: the change is noted there (or here
+            // for a shell of its own), and its undo copies back the solid or shell as it was, with its labels.
+            using (new Changing(Owner as Solid ?? (IGeoObjectImpl)this, "SurfaceLabels"))
             {
                 face.SetSurfaceLabelsCore(labels);
             }
