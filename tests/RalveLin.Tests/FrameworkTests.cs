@@ -1465,4 +1465,63 @@ public class FrameworkTests
             Assert.Same(component, balloon.UserData.GetData("RalveLin.PartsList.LinkedComponent"));
         }
     }
+    /// <summary>Makes 部品 the current layer and 赤 the current colour of the frame's project.</summary>
+    static (RalveLin.Attribute.Layer, RalveLin.Attribute.ColorDef) PartsLayerInRed(FrameImpl frame)
+    {
+        frame.Project.LayerList.Current = frame.Project.LayerList.CreateOrFind("部品");
+        frame.Project.ColorList.Current = frame.Project.ColorList.CreateOrFind("赤", Color.Red);
+        return (frame.Project.LayerList.Current, frame.Project.ColorList.Current);
+    }
+
+    // a balloon and a marker are placed on the current layer in the current colour, as a leader is
+    [Fact]
+    public void A_balloon_and_a_marker_take_the_current_layer_and_colour()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        frame.SnapMode = 0;
+        (RalveLin.Attribute.Layer layer, RalveLin.Attribute.ColorDef red) = PartsLayerInRed(frame);
+
+        Assert.True(frame.OnCommand("MenuId.Constr.Labeling.Balloon"));
+        Click(view, 10, 10);
+        Click(view, 30, 30);
+        Assert.True(frame.OnCommand("MenuId.Constr.Labeling.Marker"));
+        Click(view, 60, 30);
+
+        Assert.Equal(2, view.Model.AllObjects.OfType<Dimension>().Count());
+        Assert.All(view.Model.AllObjects, go => { Assert.Same(layer, go.Layer); Assert.Same(red, ((Dimension)go).ColorDef); });
+    }
+
+    // a chamfer dimension, a datum identifier, an attribute definition (and the text of its exploded reference) and a block
+    // count table are placed on the current layer
+    [Fact]
+    public void A_chamfer_dimension_a_datum_identifier_an_attribute_definition_and_a_block_count_table_take_the_current_layer()
+    {
+        FrameWithControlCenter withExplorer = new(Project.CreateSimpleProject());
+        (FrameImpl frame, ModelView view) = Frame(withExplorer);
+        frame.SnapMode = 0;
+        Add(view, Line.TwoPoints(GeoPoint.Origin, new GeoPoint(30, 0, 0)), Line.TwoPoints(new GeoPoint(30, 0, 0), new GeoPoint(40, 10, 0)),
+            Line.TwoPoints(new GeoPoint(40, 10, 0), new GeoPoint(40, 40, 0)));
+        (RalveLin.Attribute.Layer layer, _) = PartsLayerInRed(frame);
+
+        Assert.True(frame.OnCommand("MenuId.Constr.Chamfer.Dimension"));
+        Click(view, 35, 5);
+        Click(view, 60, 0);
+        Assert.True(frame.OnCommand("MenuId.Constr.DatumIdentifier"));
+        Click(view, 0, 40);
+        Click(view, 20, 60);
+        Assert.Equal(new[] { layer, layer }, view.Model.AllObjects.OfType<Dimension>().Select(d => d.Layer));
+
+        Assert.True(frame.OnCommand("MenuId.Constr.Block.AttributeDefinition"));
+        withExplorer.Explorer.Pages["Action"].Entries[0].EndEdit(false, true, "NUM");
+        withExplorer.Explorer.Pages["Action"].Entries[3].EndEdit(false, true, "-50; -50; 0");
+        Enter(frame);
+        Text definition = view.Model.AllObjects.OfType<Text>().Single();
+        Assert.Same(layer, definition.Layer);
+        BlockRef reference = Actions.BlockCommandOperations.CreateNamedBlock(frame.Project, view.Model, new GeoObjectList(definition), "番号", GeoPoint.Origin);
+        Assert.Same(layer, reference.Flattened.Children.OfType<Text>().Single().Layer);
+
+        Assert.True(frame.OnCommand("MenuId.BlockCount"));
+        Click(view, -80, 80);
+        Assert.Same(layer, view.Model.AllObjects.OfType<Block>().Single().Layer);
+    }
 }

@@ -57,7 +57,7 @@ namespace RalveLin.Actions
             }
         }
 
-        /// <summary>Show the attributes (layer, colour ...) of the active object in the properties explorer.</summary>
+        /// <summary>The active object the action starts with takes the current attributes (layer, colour, line width and pattern) of the project.</summary>
         public bool ShowAttributes { get; set; }
         public bool AutoCursor { get; set; }
         public bool UseFilter { get; set; }
@@ -141,6 +141,7 @@ namespace RalveLin.Actions
         public override void OnSetAction()
         {
             ended = false;
+            if (ShowAttributes && activeObject != null) Frame?.Project?.SetDefaults(activeObject);
             if (showActiveObject && activeObject != null) FeedBack.Add(activeObject);
             ShowInputs();
             if (currentIndex < 0) SetFocusToNext(0);
