@@ -922,7 +922,9 @@ namespace RalveLin
             {
                 project.ExternalReferences.Add(definition);
                 project.AddBlockDefinition(definition);
-                (view?.Model ?? project.GetActiveModel()).Add(BlockRef.Construct(definition));
+                BlockRef reference = BlockRef.Construct(definition);
+                project.SetDefaults(reference);
+                (view?.Model ?? project.GetActiveModel()).Add(reference);
             }
             InvalidateViews();
             return true;

@@ -1524,4 +1524,26 @@ public class FrameworkTests
         Click(view, -80, 80);
         Assert.Same(layer, view.Model.AllObjects.OfType<Block>().Single().Layer);
     }
+
+    // a drawing attached as an external reference is placed on the current layer
+    [Fact]
+    public void An_attached_drawing_takes_the_current_layer()
+    {
+        string fileName = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".jdc");
+        Project drawing = Project.CreateSimpleProject();
+        drawing.GetActiveModel().Add(Line.TwoPoints(GeoPoint.Origin, new GeoPoint(30, 0, 0)));
+        Assert.True(drawing.WriteToFile(fileName));
+        FrameWithControlCenter withDialogs = new(Project.CreateSimpleProject()) { Dialogs = new FileDialogs { FileName = fileName } };
+        (FrameImpl frame, ModelView view) = Frame(withDialogs);
+        (RalveLin.Attribute.Layer layer, _) = PartsLayerInRed(frame);
+        try
+        {
+            Assert.True(frame.OnCommand("MenuId.ExternalReference.Attach"));
+            Assert.Same(layer, Assert.IsType<BlockRef>(Assert.Single(view.Model.AllObjects)).Layer);
+        }
+        finally
+        {
+            File.Delete(fileName);
+        }
+    }
 }
