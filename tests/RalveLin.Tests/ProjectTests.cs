@@ -414,4 +414,64 @@ public class ProjectTests
         AssertExtent(inserted, 600, 700, -450, -410);
         Assert.Equal("100", value.Value);
     }
+
+    private static string Values(BlockRef reference) => string.Join(", ", reference.DynamicBlockValues.Select(v => v.Label + "=" + v.Value + " (" + string.Join(", ", v.Choices) + ")"));
+
+    // a plain block PB of a line, a circle and a rectangle with two references; in the block editor a visibility V
+    // (A all three, B without the line) is added and saved: both references read V and switch, one undo takes it back
+    [Fact]
+    public void Saving_a_plain_block_with_a_visibility_in_the_editor_gives_its_references_the_visibility_and_undo_takes_it_back()
+    {
+        Project project = Project.CreateSimpleProject();
+        Model model = project.GetActiveModel();
+        Line line = Line.TwoPoints(GeoPoint.Origin, new GeoPoint(100, 0, 0));
+        Ellipse circle = Ellipse.Construct();
+        circle.SetCirclePlaneCenterRadius(Plane.XYPlane, new GeoPoint(50, 30, 0), 10);
+        Polyline rectangle = Polyline.Construct();
+        rectangle.SetPoints(new[] { new GeoPoint(0, 50, 0), new GeoPoint(100, 50, 0), new GeoPoint(100, 80, 0), new GeoPoint(0, 80, 0) }, true);
+        model.Add(new GeoObjectList(line, circle, rectangle));
+        BlockRef first = Actions.BlockCommandOperations.CreateNamedBlock(project, model, new GeoObjectList(line, circle, rectangle), "PB", GeoPoint.Origin);
+        Block plain = first.ReferencedBlock;
+        BlockRef second = Actions.BlockCommandOperations.CreateBlockReference(plain, new GeoPoint(300, 0, 0), 1, 1, 1, new Angle(0.0), Plane.XYPlane);
+        model.Add(second);
+        DynamicBlockEditSession session = new DynamicBlockEditSession(project, plain);
+        int v = session.PutParameter(new DynamicParameterSettings { Kind = DynamicParameterKind.Visibility, Label = "V", First = new GeoPoint(0, 100, 0) });
+        session.SetVisibilityState(v, "A", session.Geometry.ToArray());
+        session.SetVisibilityState(v, "B", session.Geometry.Where(o => !(o is Line)).ToArray());
+
+        session.PrepareSave().Apply();
+
+        Assert.Equal(new[] { "V=A (A, B)", "V=A (A, B)" }, new[] { Values(first), Values(second) });
+        second.SetDynamicBlockValue(second.DynamicBlockValues.Single().Key, "B");
+        Assert.Equal(new[] { 3, 2 }, new[] { first.Decompose().Count, second.Decompose().Count });
+        project.Undo.UndoLastStep(); // V=B
+        project.Undo.UndoLastStep(); // the save
+        Assert.Equal(new[] { "", "" }, new[] { Values(first), Values(second) });
+        Assert.Same(plain, second.ReferencedBlock);
+    }
+
+    // a dynamic block DV of a line with a distance D (500) and one reference; V (A, B) added in the editor and saved:
+    // the reference reads D and V, also after the drawing is saved and read again
+    [Fact]
+    public void Saving_a_dynamic_block_with_an_added_visibility_gives_its_reference_the_visibility_also_after_reopening()
+    {
+        Project project = Project.CreateSimpleProject();
+        Model model = project.GetActiveModel();
+        Line line = Line.TwoPoints(GeoPoint.Origin, new GeoPoint(500, 0, 0));
+        model.Add(line);
+        DynamicBlockEditSession create = new DynamicBlockEditSession(project, null, new GeoObjectList(line), model);
+        create.PutParameter(new DynamicParameterSettings { Kind = DynamicParameterKind.Distance, Label = "D", Second = new GeoPoint(500, 0, 0) });
+        BlockRef placed = create.PrepareSave().Apply();
+        DynamicBlockEditSession session = new DynamicBlockEditSession(project, placed.ReferencedBlock);
+        int v = session.PutParameter(new DynamicParameterSettings { Kind = DynamicParameterKind.Visibility, Label = "V", First = new GeoPoint(0, 100, 0) });
+        session.SetVisibilityState(v, "A", session.Geometry.ToArray());
+        session.SetVisibilityState(v, "B", session.Geometry.ToArray());
+
+        session.PrepareSave().Apply();
+        string file = TempFile("DV.jdc.json");
+        Assert.True(project.WriteToFile(file));
+
+        Assert.Equal("D=500 (), V=A (A, B)", Values(placed));
+        Assert.Equal("D=500 (), V=A (A, B)", Values(Project.ReadFromFile(file).GetActiveModel().OfType<BlockRef>().Single()));
+    }
 }
