@@ -55,6 +55,8 @@ public static class ClosedContourCheckOperations
                 result.CommonPlane = plane;
                 result.HasCommonPlane = true;
             }
+            // lines all on one line lie in a plane too, though no common plane is found for them
+            else result.IsCoplanar = OnOneLine(curves);
         }
         catch { result.IsCoplanar = false; }
 
@@ -457,7 +459,7 @@ public static class ClosedContourCheckOperations
     {
         target = GeoPoint.Origin;
         ICurve first = a.Leaf.Curve, second = b.Leaf.Curve;
-        if (!Curves.GetCommonPlane(first, second, out Plane _)) return false;
+        if (!Curves.GetCommonPlane(first, second, out Plane _) && !OnOneLine(new[] { first, second })) return false;
 
         if (first is Line || first is Ellipse)
         {
@@ -494,6 +496,14 @@ public static class ClosedContourCheckOperations
         if (first is Line) { target = b.Point; return true; }
         if (second is Line) { target = a.Point; return true; }
         return false;
+    }
+
+    /// <summary>Lines that all lie on one line: they lie in every plane through it, though none is their common plane.</summary>
+    private static bool OnOneLine(IEnumerable<ICurve> curves)
+    {
+        if (!curves.All(c => c is Line)) return false;
+        Plane.FromPoints(curves.SelectMany(c => new[] { c.StartPoint, c.EndPoint }).ToArray(), out _, out bool isLinear);
+        return isLinear;
     }
 
     private static int FindOrAddNode(GeoPoint point, GeoPoint origin, double tolerance,

@@ -72,7 +72,8 @@ public class FrameworkTests
         /// <summary>Answers the closed contour check; Asked runs while it is asked.</summary>
         public ClosedContourDialogChoice Answer;
         public Action Asked;
-        public ClosedContourDialogChoice ShowClosedContourDialog(string text, string caption) { Asked?.Invoke(); return Answer; }
+        public string AskedText;
+        public ClosedContourDialogChoice ShowClosedContourDialog(string text, string caption) { AskedText = text; Asked?.Invoke(); return Answer; }
         public void ShowMTextEditor(IView view, MText mText, Action<string> commit, Action cancel) => throw new NotSupportedException();
         public IPaintTo3D CreatePaintInterface(Bitmap paintToBitmap, double precision) => throw new NotSupportedException();
         public Substitutes.Keys ModifierKeys => Substitutes.Keys.None;
@@ -806,6 +807,37 @@ public class FrameworkTests
         // the part the two share
         Assert.Equal(new[] { 50.0 }, marked);
         Assert.Single(model.AllObjects);
+    }
+
+    // a side broken into two pieces on one line: the gap is connected in its middle
+    [Fact]
+    public void A_gap_between_two_pieces_of_one_straight_side_is_connected_as_one_undo_step()
+    {
+        (FrameWithControlCenter frame, Model model) = SelectedLines(ClosedContourDialogChoice.ConnectGaps,
+            new GeoPoint(900.005, 0, 0), new GeoPoint(940, 0, 0), new GeoPoint(940, 70, 0), new GeoPoint(870, 70, 0), new GeoPoint(870, 0, 0), new GeoPoint(900, 0, 0));
+
+        Assert.True(frame.OnCommand("MenuId.CheckClosedContour"));
+
+        Assert.True(ClosedContourCheckOperations.Check(model.AllObjects, Precision.eps).IsAllClosed);
+        Assert.Equal(2, model.AllObjects.OfType<Line>().Count(l => (l.StartPoint | new GeoPoint(900.0025, 0, 0)) < 1e-9 || (l.EndPoint | new GeoPoint(900.0025, 0, 0)) < 1e-9));
+        frame.OnCommand("MenuId.Edit.Undo");
+        Assert.Equal(2, ClosedContourCheckOperations.Check(model.AllObjects, Precision.eps).DanglingEndpointCount);
+    }
+
+    // overlapping lines and identical lines lie on one line, which is in a plane: the check names the overlap
+    [Fact]
+    public void Lines_on_one_line_that_overlap_or_are_identical_check_as_overlapping()
+    {
+        foreach (double end in new[] { 150.0, 100.0 })
+        {
+            (FrameWithControlCenter frame, Model model) = SelectedLines(ClosedContourDialogChoice.Close, new GeoPoint(0, 0, 0), new GeoPoint(100, 0, 0));
+            model.Add(Line.TwoPoints(new GeoPoint(end - 100, 0, 0), new GeoPoint(end, 0, 0)));
+            frame.SelectedObjects = model.AllObjects;
+
+            Assert.True(frame.OnCommand("MenuId.CheckClosedContour"));
+
+            Assert.StartsWith(StringTable.GetString("ClosedContourCheck.Result.OverlapFound") + Environment.NewLine, frame.Dialogs.AskedText);
+        }
     }
 
     [Fact]
