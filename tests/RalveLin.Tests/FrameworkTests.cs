@@ -356,6 +356,31 @@ public class FrameworkTests
         Assert.Equal(120.0, Math.Abs(arc.SweepParameter) * 180 / Math.PI, 3);
     }
 
+    // the radius typed before the two lines are picked is kept and used: the circle of radius 15 in the corner they make;
+    // a parallel line 20 away, between which and the first no such circle fits, is refused as the second curve
+    [Fact]
+    public void A_radius_typed_before_the_two_tangent_curves_are_picked_is_used_for_the_circle()
+    {
+        FrameWithControlCenter withExplorer = new(Project.CreateSimpleProject());
+        (FrameImpl frame, ModelView view) = Frame(withExplorer);
+        GeoPoint[] ends = { new(0, 0, 0), new(100, 0, 0), new(0, 0, 0), new(0, 100, 0), new(0, 20, 0), new(100, 20, 0) };
+        using (frame.Project.Undo.UndoFrame) for (int i = 0; i < ends.Length; i += 2) view.Model.Add(Line.TwoPoints(ends[i], ends[i + 1]));
+        frame.SnapMode = 0;
+
+        Assert.True(frame.OnCommand("MenuId.Constr.Circle.TwoTangentsRadius"));
+        IPropertyEntry radius = withExplorer.Explorer.Pages["Action"].Entries[2];
+        radius.EndEdit(false, true, "15");
+        Assert.Equal(15.0, double.Parse(radius.Value), 6);
+        Click(view, 60, 0);
+        Click(view, 60, 20);
+        Assert.Empty(view.Model.AllObjects.OfType<Ellipse>());
+        Click(view, 0, 60);
+
+        Ellipse circle = Assert.Single(view.Model.AllObjects.OfType<Ellipse>());
+        Assert.Equal(15.0, circle.Radius, 6);
+        Assert.True(Precision.IsEqual(new GeoPoint(15, 15, 0), circle.Center));
+    }
+
     // a closed 50 x 50 square of four lines (one undo step), clicked with snapping off
     static void SquareOfLines(FrameImpl frame, ModelView view)
     {

@@ -79,7 +79,8 @@ namespace RalveLin.Actions
                     if (r <= Precision.eps) return false;
                     double old = radius;
                     radius = r;
-                    if (Update()) return true;
+                    // before the curves are picked the radius is kept for them
+                    if (Update() || curves.Take(CurveCount).Contains(null)) return true;
                     radius = old;
                     Update();
                     return false;
@@ -105,7 +106,8 @@ namespace RalveLin.Actions
                 sender.SetCurves(new[] { curve }, curve);
                 curves[index] = curve;
                 picks[index] = CurrentMousePosition;
-                bool last = index == CurveCount - 1 && mode == TangentMode.ThreeTangents;
+                // the last curve must give a circle also when the radius or point was given before it
+                bool last = index == CurveCount - 1 && (mode == TangentMode.ThreeTangents || Inputs.All(i => i.Fixed || ReferenceEquals(i, input)));
                 return Update() || !last;
             };
             return input;
