@@ -231,8 +231,8 @@ namespace RalveLin
                 bool verticesMoved = (start | curve.StartPoint) > precision || (end | curve.EndPoint) > precision;
                 if (!faces.Any(Changed) && !verticesMoved) moved = curve.Clone();
                 else if (SameMovement(faces, out ModOp common)) moved = curve.CloneModified(common);
-                else if (curve is Line)
-                {
+                else if (curve is Line || (curve is SurfaceCurve surfaceCurve && surfaceCurve.TryGetCenterLineLine(out _)))
+                {   // also a straight curve on a surface, as a split leaves it
                     if ((end - start).Length < precision || (end - start) * (curve.EndPoint - curve.StartPoint) <= 0.0) return false; // the edge collapses or turns over
                     moved = Line.TwoPoints(start, end);
                 }

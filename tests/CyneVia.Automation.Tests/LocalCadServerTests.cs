@@ -528,5 +528,29 @@ namespace CyneVia.Automation.Tests
             Assert.Equal(28274.3339, value.GetProperty("volume").GetDouble(), 4);
             Assert.Equal(new Point3(300, 320, 20), Round(value.GetProperty("centroid").Deserialize<Point3>(LocalProtocol.Json)));
         }
+
+        // a box 80 x 60 x 40 with its two top edges along x rounded (r 5) and its bottom edge at x 900 chamfered (3 x 3): its +X face
+        // offset by 10 adds 10 times the face's area 2400 - 2 (1 - π/4) 25, undo brings the box back, and -5 takes 5 times it away
+        [Fact]
+        public async Task ThePlusXFaceOfABoxWithFilletsAndAChamferIsOffsetAndUndone()
+        {
+            string box = Assert.Single((await Committed("solid.primitive", new PrimitiveParameters("box", new Point3(900, 500, 0), new Point3(80, 60, 40)))).Entities).Id;
+            async Task<TopologyItem[]> Topology(string id, string kind) { DocumentInfo d = await Client.GetDocumentAsync(); return (await Client.GetTopologyAsync(new TopologyRequest(d.Id, d.Revision, id, kind))).Items; }
+            TopologyItem[] edges = await Topology(box, "edge");
+            string filleted = Assert.Single((await Committed("solid.fillet", new FilletParameters(box, edges.Where(e => e.Bounds.Minimum.Z > 39 && e.Bounds.Maximum.X - e.Bounds.Minimum.X > 79).Select(e => e.Reference).ToArray(), 5))).Entities).Id;
+            TopologyItem bottom = (await Topology(filleted, "face")).Single(f => f.Normal == new Point3(0, 0, -1));
+            TopologyItem edge = (await Topology(filleted, "edge")).Single(e => e.Bounds.Maximum.Z < 1 && e.Bounds.Maximum.X < 901);
+            string chamfered = Assert.Single((await Committed("solid.chamfer", new ChamferParameters(filleted, bottom.Reference, new[] { edge.Reference }, 3, 3))).Entities).Id;
+            TopologyItem plusX = (await Topology(chamfered, "face")).Single(f => f.Normal == new Point3(1, 0, 0));
+
+            EditResult thicker = await Committed("face.offset", new FaceOffsetParameters(chamfered, new[] { plusX.Reference }, 10));
+            Assert.Equal(214764.29, (await Measured(Assert.Single(thicker.Entities).Id)).GetProperty("volume").GetDouble(), 2);
+            DocumentInfo document = await Client.GetDocumentAsync();
+            await Client.UndoAsync(new HistoryRequest(document.Id, document.Revision, NewId()));
+            Assert.Equal(190871.59, (await Measured(chamfered)).GetProperty("volume").GetDouble(), 2);
+            plusX = (await Topology(chamfered, "face")).Single(f => f.Normal == new Point3(1, 0, 0));
+            EditResult thinner = await Committed("face.offset", new FaceOffsetParameters(chamfered, new[] { plusX.Reference }, -5));
+            Assert.Equal(178925.24, (await Measured(Assert.Single(thinner.Entities).Id)).GetProperty("volume").GetDouble(), 2);
+        }
     }
 }

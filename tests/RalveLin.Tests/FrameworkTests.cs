@@ -480,6 +480,30 @@ public class FrameworkTests
         Assert.Equal(300000.0, offset.Volume(1e-6), 3);
     }
 
+    // a box 80 x 60 x 40 at (900, 500, 0) with its two top edges along x rounded (r 5) and its bottom edge at x 900 chamfered (3 x 3),
+    // seen from the right: its +X face clicked and 10 typed adds 10 times the face's area 2400 - 2 (1 - π/4) 25; undo brings it back
+    [Fact]
+    public void Offset_faces_offsets_the_plus_x_face_of_a_box_with_fillets_and_a_chamfer()
+    {
+        FrameWithControlCenter withExplorer = new(Project.CreateSimpleProject());
+        (FrameImpl frame, ModelView view) = Frame(withExplorer);
+        Solid box = Make3D.MakeBox(new GeoPoint(900, 500, 0), 80 * GeoVector.XAxis, 60 * GeoVector.YAxis, 40 * GeoVector.ZAxis);
+        Solid filleted = Solid.MakeSolid(Make3D.MakeFillet(box.Edges.Where(e => e.Curve3D.GetExtent().Zmin > 39 && e.Curve3D.Length > 79).ToArray(), 5, out _));
+        Face bottom = filleted.Shells[0].Faces.Single(f => f.GetExtent(0.0).Zmax < 1);
+        using (frame.Project.Undo.UndoFrame) view.Model.Add(Solid.MakeSolid((Shell)Make3D.MakeChamfer(bottom, bottom.AllEdges.Where(e => e.Curve3D.GetExtent().Xmax < 901).ToArray(), 3, 3, out _)[0]));
+        view.Projection = new Projection(Projection.StandardProjection.FromRight);
+        GeoPoint2D middle = view.Projection.ProjectUnscaled(new GeoPoint(980, 530, 20));
+        view.Projection.SetPlacement(1.0, 100 - middle.x, 100 + middle.y);
+
+        Assert.True(frame.OnCommand("MenuId.Face.Offset"));
+        Click(view, 0, 0);
+        withExplorer.Explorer.Pages["Action"].Entries[1].EndEdit(false, true, "10");
+
+        Assert.Equal(214764.29, Assert.IsType<Solid>(Assert.Single(view.Model.AllObjects)).Volume(1e-6), 2);
+        frame.OnCommand("MenuId.Edit.Undo");
+        Assert.Equal(190871.59, Assert.IsType<Solid>(Assert.Single(view.Model.AllObjects)).Volume(1e-6), 2);
+    }
+
     // the tops of two boxes side by side, at z 40 and z 30: the line joins their nearest edges and the distance is told
     [Fact]
     public void Face_distance_adds_the_line_between_the_faces_and_shows_the_distance()
