@@ -208,4 +208,25 @@ public class DxfTests
             File.Delete(file);
         }
     }
+
+    // a DXF style names its font by the file (group 3) and may carry the family in its extended data (ACAD, 1000):
+    // an installed file or family opens in that font's family, not in the substitute font
+    [Fact]
+    public void A_dxf_text_whose_style_names_an_installed_font_file_opens_in_its_family()
+    {
+        UserInterface.MultipleChoiceProperty setting = Assert.IsAssignableFrom<UserInterface.MultipleChoiceProperty>(
+            Settings.GlobalSettings.GetShowProperties().Single(entry => entry.Label == "DXF/DWG の代替フォント"));
+        setting.EndEdit(false, true, setting.Choices.First(name => !name.StartsWith("DejaVu")));
+        string file = TempFile(".dxf");
+        File.WriteAllText(file, "0\nSECTION\n2\nTABLES\n0\nTABLE\n2\nSTYLE\n0\nSTYLE\n2\nA\n3\nDejaVuSerif.ttf\n0\nSTYLE\n2\nB\n3\nmono.ttf\n1001\nACAD\n1000\nDejaVu Sans Mono\n"
+            + "0\nENDTAB\n0\nENDSEC\n0\nSECTION\n2\nENTITIES\n0\nTEXT\n8\n0\n10\n0\n20\n0\n40\n5\n1\na\n7\nA\n0\nTEXT\n8\n0\n10\n0\n20\n9\n40\n5\n1\nb\n7\nB\n0\nENDSEC\n0\nEOF\n");
+        try
+        {
+            Assert.Equal(new[] { "DejaVu Serif", "DejaVu Sans Mono" }, Of<Text>(Project.ReadFromFile(file)).Select(text => text.Font));
+        }
+        finally
+        {
+            File.Delete(file);
+        }
+    }
 }

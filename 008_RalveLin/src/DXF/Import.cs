@@ -35,6 +35,7 @@ namespace RalveLin.DXF
         private CadDocument document;
         private readonly Dictionary<BlockRecord, Block> blocks = new Dictionary<BlockRecord, Block>();
         private readonly Dictionary<string, ColorDef> colors = new Dictionary<string, ColorDef>();
+        private readonly Dictionary<TextStyle, string> styleFonts = new Dictionary<TextStyle, string>();
 
         /// <summary>
         /// Reads the DXF file (or refuses a DWG file with a NotSupportedException). A malformed DXF file is refused
@@ -368,12 +369,36 @@ namespace RalveLin.DXF
             TextStyle textStyle = style != null && document.TextStyles.Contains(style) ? document.TextStyles[style] : null;
             // a style that names no installed font gives the substitute font of the settings
             string font = DxfDwgSubstituteFontSetting.FindInstalledFontName(textStyle == null || string.IsNullOrWhiteSpace(textStyle.Filename) ? null : System.IO.Path.GetFileNameWithoutExtension(textStyle.Filename))
-                ?? DxfDwgSubstituteFontSetting.GetConfiguredFontName();
+                ?? InstalledFontOf(textStyle) ?? DxfDwgSubstituteFontSetting.GetConfiguredFontName();
             GeoVector line = Math.Cos(rotation) * ax + Math.Sin(rotation) * ay, glyph = -Math.Sin(rotation) * ax + Math.Cos(rotation) * ay;
             line.Length = height * (widthFactor > 0 ? widthFactor : 1.0);
             glyph.Length = height;
             text.Set(line, glyph, Ocs(location, normal), font, value ?? string.Empty, System.Drawing.FontStyle.Regular, Text.AlignMode.Baseline, Text.LineAlignMode.Left);
             return text;
+        }
+
+        /// <summary>The installed family of a style: the family its extended data names (ACAD, first 1000), else the family
+        /// of its font file (group 3) found in the font folders; null if neither is installed. Looked up once a style.</summary>
+        private string InstalledFontOf(TextStyle style)
+        {
+            if (style == null) return null;
+            if (styleFonts.TryGetValue(style, out string font)) return font;
+            if (style.ExtendedData.TryGet("ACAD", out ExtendedData data) && data.Records.OfType<ExtendedDataString>().FirstOrDefault() is ExtendedDataString family)
+                font = DxfDwgSubstituteFontSetting.FindInstalledFontName(family.Value);
+            string name = System.IO.Path.GetFileName(style.Filename ?? string.Empty);
+            foreach (string folder in new[] { Environment.GetFolderPath(Environment.SpecialFolder.Fonts), "/usr/share/fonts", "/usr/local/share/fonts" })
+            {
+                string file = font != null || name.Length == 0 || !Directory.Exists(folder) ? null
+                    : Directory.EnumerateFiles(folder, "*", SearchOption.AllDirectories).FirstOrDefault(f => string.Equals(System.IO.Path.GetFileName(f), name, StringComparison.OrdinalIgnoreCase));
+                if (file == null) continue;
+                using (System.Drawing.Text.PrivateFontCollection fonts = new System.Drawing.Text.PrivateFontCollection())
+                {
+                    fonts.AddFontFile(file);
+                    font = fonts.Families.Length == 0 ? null : DxfDwgSubstituteFontSetting.FindInstalledFontName(fonts.Families[0].Name);
+                }
+                break;
+            }
+            return styleFonts[style] = font;
         }
 
         /// <summary>The text of an MTEXT without its formatting codes (paragraphs become line breaks).</summary>
