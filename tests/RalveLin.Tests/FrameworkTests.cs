@@ -197,6 +197,20 @@ public class FrameworkTests
         Assert.True(Precision.IsEqual(new GeoPoint(120, -50, 0), LineEnd(frame, view, SnapPointFinder.SnapModes.IN, 0, 50, 122, -47)));
     }
 
+    [Fact]
+    public void The_middle_snap_of_an_arc_and_a_circle_is_exact()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        Ellipse half = Ellipse.Construct(), quarter = Ellipse.Construct();
+        half.SetArcPlaneCenterRadiusAngles(Plane.XYPlane, new GeoPoint(100, -50, 0), 70, 0, Math.PI);
+        quarter.SetArcPlaneCenterRadiusAngles(Plane.XYPlane, new GeoPoint(200, -150, 0), 40, 0, Math.PI / 2);
+        using (frame.Project.Undo.UndoFrame) view.Model.Add(new GeoObjectList(half, quarter, Circle(-20, -100, 40)));
+
+        Assert.True((LineEnd(frame, view, SnapPointFinder.SnapModes.CENTER, 0, 80, 101, 21) | new GeoPoint(100, 20, 0)) < 1e-9);
+        Assert.True((LineEnd(frame, view, SnapPointFinder.SnapModes.CENTER, 0, 80, 229, -121) | new GeoPoint(200 + 20 * Math.Sqrt(2), -150 + 20 * Math.Sqrt(2), 0)) < 1e-9);
+        Assert.True((LineEnd(frame, view, SnapPointFinder.SnapModes.CENTER, 0, 80, -59, -99) | new GeoPoint(-60, -100, 0)) < 1e-9);
+    }
+
     /// <summary>A frame showing a box 100 × 100 × 50 at the origin in an isometric view.</summary>
     static (FrameImpl frame, ModelView view) BoxInIsometricView()
     {

@@ -145,6 +145,7 @@ namespace RalveLin.GeoObject
             return true;
         }
         public override double Length => IsCircle ? Math.Abs(sweepParameter) * majorAxis.Length : base.Length;
+        public override double PositionAtLength(double length) => IsCircle ? length / Length : base.PositionAtLength(length);
         public override double PositionToParameter(double position) => startParameter + position * sweepParameter;
         public override double ParameterToPosition(double parameter) => (parameter - startParameter) / sweepParameter;
         /// <summary>
