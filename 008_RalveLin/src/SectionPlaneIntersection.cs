@@ -77,6 +77,7 @@ internal static class SectionPlaneIntersection
                     continue;
                 curve2D.Modify(ModOp.Translate(localOriginOffset));
                 curve2D.CopyAttributes(sectionPlane);
+                curve2D.UserData.CloneFrom(null); // the plane's layer and colour, not its section plane data
                 section.Add(curve2D);
             }
             catch (System.Exception)
@@ -89,6 +90,7 @@ internal static class SectionPlaneIntersection
 
         section.RefPoint = targetOrigin;
         section.CopyAttributes(sectionPlane);
+        section.UserData.CloneFrom(null); // else the 2D block would be a (live) section plane too
         progress?.Invoke(100);
         return section;
     }

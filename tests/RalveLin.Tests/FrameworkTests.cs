@@ -211,6 +211,28 @@ public class FrameworkTests
         Assert.True((LineEnd(frame, view, SnapPointFinder.SnapModes.CENTER, 0, 80, -59, -99) | new GeoPoint(-60, -100, 0)) < 1e-9);
     }
 
+    // Section curves to XY plane while the live section is on: once the plane is toggled off nothing cuts the drawing,
+    // the plane is the only section plane and the 2D block lies on the plane's layer in its colour
+    [Fact]
+    public void Section_curves_made_while_the_live_section_is_on_are_no_section_plane()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        Block plane = RalveLin.Attribute.SectionPlaneManager.Create(new Plane(new GeoPoint(50, -50, 20), GeoVector.XAxis, GeoVector.YAxis), 120, 120);
+        frame.Project.SetDefaults(plane);
+        using (frame.Project.Undo.UndoFrame) view.Model.Add(new GeoObjectList(Make3D.MakeBox(new GeoPoint(0, -100, 0), 100 * GeoVector.XAxis, 100 * GeoVector.YAxis, 50 * GeoVector.ZAxis), plane));
+        frame.SelectedObjects = new GeoObjectList(plane);
+        frame.OnCommand("MenuId.SectionPlane.Live");
+        frame.OnCommand("MenuId.SectionPlane.Generate2D");
+        Click(view, 150, 50);
+        frame.SelectedObjects = new GeoObjectList(plane);
+        frame.OnCommand("MenuId.SectionPlane.Live");
+
+        Block section2D = view.Model.OfType<Block>().Single(block => block.Name == "断面2D");
+        Assert.Equal(new[] { plane }, view.Model.OfType<Block>().Where(RalveLin.Attribute.SectionPlaneManager.IsMarker));
+        Assert.False(RalveLin.Attribute.SectionPlaneManager.TryGetLivePlane(view.Model, out _));
+        Assert.True(section2D.Layer == plane.Layer && section2D.ColorDef == plane.ColorDef && section2D.Count > 0);
+    }
+
     /// <summary>A frame showing a box 100 × 100 × 50 at the origin in an isometric view.</summary>
     static (FrameImpl frame, ModelView view) BoxInIsometricView()
     {
