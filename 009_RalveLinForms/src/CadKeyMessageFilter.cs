@@ -52,7 +52,6 @@ namespace RalveLin.Forms
 			Control focused = Control.FromHandle(m.HWnd);
 			if (focused is TextBoxBase || focused is ComboBox || focused is NumericUpDown || focused is DataGridView || focused?.Parent is DataGridView) return false;
 			if (focused is CadCanvas) return PreFilterShortcut(ref m, key); // the canvas hands its other keys to the frame itself
-			if (propertiesExplorer != null && focused != null && propertiesExplorer.Contains(focused) && key == Keys.Escape) return false;
 			Substitutes.KeyEventArgs e = new Substitutes.KeyEventArgs((Substitutes.Keys)(int)(key | Control.ModifierKeys));
 			return frame != null && frame.PreProcessKeyDown(e) || PreFilterShortcut(ref m, key);
 		}

@@ -224,7 +224,9 @@ namespace RalveLin.Forms
 			}
 			else if (e.KeyCode == Keys.Escape)
 			{
-				valueBox.Text = selected.Value ?? string.Empty;
+				// a first Escape gives back the shown value; once it is shown, Escape goes on to the frame (ends the running command)
+				if (valueBox.Text == (selected.Value ?? string.Empty)) Frame?.PreProcessKeyDown(new Substitutes.KeyEventArgs(Substitutes.Keys.Escape));
+				else valueBox.Text = selected.Value ?? string.Empty;
 				e.Handled = e.SuppressKeyPress = true;
 			}
 		}

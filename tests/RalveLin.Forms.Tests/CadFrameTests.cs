@@ -506,6 +506,37 @@ namespace RalveLin.Forms.Tests
             Assert.Equal(new GeoPoint(200, 200, 0), made.GetPoint(1));
         }
 
+        // Escape with the focus on the action page: on its tree it ends the running command; in the value box the first
+        // gives back the shown value and the second ends the command
+        [Fact]
+        public void EscapeOnTheActionPageEndsTheRunningCommand()
+        {
+            var (afterTree, restored, afterFirst, afterSecond) = ui.Invoke(() =>
+            {
+                var filter = new CadKeyMessageFilter(() => form, () => true, frame, explorer);
+                var page = (PropertyPage)explorer.GetPropertyPage("Action");
+                TreeView tree = page.Controls.OfType<TreeView>().Single();
+                TextBox box = page.Controls.OfType<TextBox>().Single();
+                Assert.True(frame.OnCommand("MenuId.Constr.Circle.CenterRadius"));
+                Message m = Message.Create(tree.Handle, 0x100, (IntPtr)(int)Keys.Escape, (IntPtr)0x40000001);
+                filter.PreFilterMessage(ref m);
+                string tree1 = frame.ActiveAction.GetID();
+                Assert.True(frame.OnCommand("MenuId.Constr.Circle.CenterRadius"));
+                tree.SelectedNode = tree.Nodes[0];
+                box.Text = "abc";
+                void Escape() => typeof(Control).GetMethod("OnKeyDown", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).Invoke(box, new object[] { new KeyEventArgs(Keys.Escape) });
+                Escape();
+                var result = (tree1, box.Text, frame.ActiveAction.GetID(), "");
+                Escape();
+                result.Item4 = frame.ActiveAction.GetID();
+                return result;
+            });
+            Assert.Equal("SelectObjects", afterTree);
+            Assert.Equal("0; 0; 0", restored);
+            Assert.Equal("Constr.Circle.CenterRadius", afterFirst);
+            Assert.Equal("SelectObjects", afterSecond);
+        }
+
         [Fact]
         public void SaveWritesTheDrawingThatOpenReadsBackAndNewStartsAnEmptyOne()
         {
