@@ -130,8 +130,8 @@ namespace RalveLin.Forms
 			}
 		}
 
-		/// <summary>The editor lies over the text's box on the view's canvas (at least as big as its bar), its text at the
-		/// size the view shows; OK or ✕ closes it.</summary>
+		/// <summary>The editor lies over the text's box on the view's canvas (at least as big as its bar, moved inside the
+		/// canvas), its text at the size the view shows; OK or ✕ closes it.</summary>
 		public void ShowMTextEditor(IView view, RalveLin.GeoObject.MText mText, Action<string> commit, Action cancel)
 		{
 			if (!(view?.Canvas is Control canvas)) return;
@@ -147,8 +147,10 @@ namespace RalveLin.Forms
 			overlay.CommitRequested += (s, e) => { string raw = overlay.BuildRawContent(); Close(); commit(raw); };
 			overlay.CancelRequested += (s, e) => { Close(); cancel?.Invoke(); };
 			canvas.Controls.Add(overlay);
-			// placed once on the canvas: Mono lays the bar out when the size is set then
-			overlay.Bounds = new Rectangle((int)box.X, (int)box.Y, Math.Max((int)box.Width, 560), Math.Max((int)box.Height, 160));
+			// placed once on the canvas: Mono lays the bar out when the size is set then; moved left or up to lie wholly
+			// inside the canvas, so that its whole bar can be reached
+			Size size = new Size(Math.Max((int)box.Width, 560), Math.Max((int)box.Height, 160));
+			overlay.Bounds = new Rectangle(Math.Max(0, Math.Min((int)box.X, canvas.ClientSize.Width - size.Width)), Math.Max(0, Math.Min((int)box.Y, canvas.ClientSize.Height - size.Height)), size.Width, size.Height);
 			overlay.FocusEditor();
 		}
 

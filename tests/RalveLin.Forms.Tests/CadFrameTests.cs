@@ -256,6 +256,25 @@ namespace RalveLin.Forms.Tests
             Assert.Equal("{\\H2x;big} text", undone);
         }
 
+        // a double click on an MText near the canvas's bottom right corner opens its editor wholly inside the canvas
+        [Fact]
+        public void TheMultilineTextEditorOfATextNearTheCornerLiesInsideTheCanvas()
+        {
+            var (editor, client) = ui.Invoke(() =>
+            {
+                IView view = canvas.GetView();
+                MText mText = MText.Construct();
+                mText.Location = view.Projection.DrawingPlanePoint(new Point(canvas.ClientSize.Width - 80, canvas.ClientSize.Height - 30));
+                mText.TextSize = 5;
+                mText.RawContent = "corner";
+                using (frame.Project.Undo.UndoFrame) frame.Project.GetActiveModel().Add(mText);
+                Click(view, mText.Location + new GeoVector(2, -2, 0));
+                Click(view, mText.Location + new GeoVector(2, -2, 0), 2);
+                return (UiThread.AllControls(canvas).OfType<UserControl>().Single().Bounds, canvas.ClientRectangle);
+            });
+            Assert.True(client.Contains(editor), editor + " in " + client);
+        }
+
         [Fact]
         public void UiServiceOpensThePartsListDialogAndKeepsItsDataOnOk()
         {
