@@ -1230,6 +1230,28 @@ public class FrameworkTests
         Assert.Equal(Actions.LayoutDrawingViewKind.Projected, sheet.Layout.Patches.Single(p => p.DrawingViewId == dimension.AssociativeDimension.DrawingViewId).DrawingViewKind);
     }
 
+    // an angle dimension measures the angle on the side where it is placed, whatever the order of the clicks: three points
+    // (vertex, then legs along 0° and -45°), four points and two picked lines (the lines x = 70 and y = 0 meeting at (70, 0)),
+    // placed inside the wedge or corner and outside it
+    [Fact]
+    public void An_angle_dimension_measures_the_angle_on_the_side_where_it_is_placed()
+    {
+        static double Degrees(string command, params double[] clicks)
+        {
+            (FrameImpl frame, ModelView view) = Frame();
+            using (frame.Project.Undo.UndoFrame) view.Model.Add(new GeoObjectList(Line.TwoPoints(new GeoPoint(70, 0, 0), new GeoPoint(70, -40, 0)), Line.TwoPoints(new GeoPoint(0, 0, 0), new GeoPoint(40, 0, 0))));
+            frame.OnCommand(command);
+            for (int i = 0; i < clicks.Length; i += 2) Click(view, clicks[i], clicks[i + 1]);
+            return view.Model.AllObjects.OfType<Dimension>().Single().Decompose().OfType<Ellipse>().Single().SweepParameter * 180 / Math.PI;
+        }
+        Assert.Equal(45, Degrees("MenuId.Constr.Angle.Dimension.3p", 0, 0, 40, 0, 30, -30, 18, -8), 6);
+        Assert.Equal(315, Degrees("MenuId.Constr.Angle.Dimension.3p", 0, 0, 40, 0, 30, -30, -20, 0), 6);
+        Assert.Equal(90, Degrees("MenuId.Constr.Angle.Dimension.4p", 70, 0, 70, -40, 0, 0, 40, 0, 62, -8), 6);
+        Assert.Equal(270, Degrees("MenuId.Constr.Angle.Dimension.4p", 70, 0, 70, -40, 0, 0, 40, 0, 78, 8), 6);
+        Assert.Equal(90, Degrees("MenuId.Constr.Angle.Dimension.Objects", 70, -30, 30, 0, 62, -8), 6);
+        Assert.Equal(270, Degrees("MenuId.Constr.Angle.Dimension.Objects", 70, -30, 30, 0, 78, 8), 6);
+    }
+
     // the box with a through hole along Z and its top edge at x = 100 chamfered 20/20: Export 2D of its front, top and right
     // views keeps each edge once where edges meet or fall on the same place on paper (the top view's long edges beside the
     // chamfer, the right view's outline pieces), the top view's hole circle and both hole lines of the front view
