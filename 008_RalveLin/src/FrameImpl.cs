@@ -856,6 +856,8 @@ namespace RalveLin
             try
             {
                 objects = svg ? SvgCadExchange.Read(fileName, project) : Project.ReadFromFile(fileName)?.GetActiveModel()?.AllObjects;
+                // an SVG file has no layers: its objects go on the current layer, as those of the other formats read without one
+                if (svg) foreach (IGeoObject go in objects) if (go.Layer == null) go.Layer = project.LayerList.Current;
             }
             catch (Exception ex) when (ex is System.IO.IOException || ex is UnauthorizedAccessException || ex is System.IO.InvalidDataException || ex is FormatException || ex is NotSupportedException || ex is ApplicationException || ex is System.Xml.XmlException)
             {

@@ -579,8 +579,7 @@ namespace RalveLin
                     res = ProjectWith(new GeoObjectList(new ImportOBJ().Read(fileName)));
                     break;
                 case "svg":
-                    res = CreateSimpleProject();
-                    res.GetActiveModel().Add(SvgCadExchange.Read(fileName, res));
+                    res = ProjectWith(SvgCadExchange.Read(fileName, CreateSimpleProject()));
                     break;
                 default:
                     throw new NotSupportedException(UserInterface.DialogText.Format("ファイル形式 {0} はまだ読み込めません。", format));

@@ -870,6 +870,69 @@ public class FrameworkTests
         }
     }
 
+    // into a drawing whose view shows layer 0 only: a file with a line on WALLS inserted exploded, and a DXF with a line on
+    // WALL brought in by Import CAD, show their line at once on the layer it brings in; one undo takes each back
+    [Fact]
+    public void Objects_brought_in_from_another_file_show_at_once_on_the_layers_they_bring_in()
+    {
+        string drawing = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".jdc"), dxf = Path.ChangeExtension(drawing, ".dxf");
+        Project blockFile = Project.CreateSimpleProject();
+        Line walls = Line.TwoPoints(GeoPoint.Origin, new GeoPoint(30, 0, 0));
+        walls.Layer = blockFile.LayerList.CreateOrFind("WALLS");
+        blockFile.GetActiveModel().Add(walls);
+        Assert.True(blockFile.WriteToFile(drawing));
+        File.WriteAllText(dxf, "0\nSECTION\n2\nENTITIES\n0\nLINE\n8\nWALL\n10\n0\n20\n0\n30\n0\n11\n30\n21\n0\n31\n0\n0\nENDSEC\n0\nEOF\n");
+        try
+        {
+            foreach ((string command, string file, string layer) in new[] { ("MenuId.Insert", drawing, "WALLS"), ("MenuId.Import", dxf, "WALL") })
+            {
+                FrameWithControlCenter withDialogs = new(Project.CreateSimpleProject()) { Dialogs = new FileDialogs { FileName = file } };
+                (FrameImpl frame, ModelView view) = Frame(withDialogs);
+                view.SetLayerVisibility(frame.Project.LayerList.Current, true);
+                frame.SnapMode = 0;
+                frame.OnCommand(command);
+                if (command == "MenuId.Insert") withDialogs.Explorer.Pages["Action"].Entries.OfType<BooleanProperty>().Single(p => p.ResourceId == "Insert.Explode").BooleanValue = true;
+                Click(view, 50, 50);
+                Line line = Assert.IsType<Line>(Assert.Single(view.Model.AllObjects));
+                Assert.Equal(layer, line.Layer.Name);
+                Assert.True(view.IsLayerVisible(line.Layer), layer + " is shown");
+                frame.OnCommand("MenuId.Edit.Undo");
+                Assert.Empty(view.Model.AllObjects);
+            }
+        }
+        finally
+        {
+            Settings.GlobalSettings.SetValue("Insert.ExplodeOnInsert", false);
+            File.Delete(drawing);
+            File.Delete(dxf);
+        }
+    }
+
+    // an SVG file has no layers: opened, its objects are on the new drawing's current layer; imported, on the current layer
+    // of the drawing they go into
+    [Fact]
+    public void An_svg_file_opened_or_imported_puts_its_objects_on_the_current_layer()
+    {
+        string fileName = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".svg");
+        File.WriteAllText(fileName, "<svg xmlns=\"http://www.w3.org/2000/svg\"><circle cx=\"10\" cy=\"10\" r=\"5\" fill=\"none\" stroke=\"black\"/></svg>");
+        FrameWithControlCenter withDialogs = new(Project.CreateSimpleProject()) { Dialogs = new FileDialogs { FileName = fileName } };
+        (FrameImpl frame, ModelView view) = Frame(withDialogs);
+        frame.SnapMode = 0;
+        try
+        {
+            Project opened = Project.ReadFromFile(fileName);
+            Assert.Same(opened.LayerList.Current, Assert.Single(opened.GetActiveModel().AllObjects).Layer);
+            frame.Project.LayerList.Current = frame.Project.LayerList.CreateOrFind("DRAFT");
+            frame.OnCommand("MenuId.Import.SVG");
+            Click(view, 50, 50);
+            Assert.Same(frame.Project.LayerList.Current, Assert.Single(view.Model.AllObjects).Layer);
+        }
+        finally
+        {
+            File.Delete(fileName);
+        }
+    }
+
     static Ellipse Circle(GeoPoint center, GeoVector normal, double radius)
     {
         Ellipse circle = Ellipse.Construct();

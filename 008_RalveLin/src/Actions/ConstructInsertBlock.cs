@@ -34,6 +34,8 @@ namespace RalveLin.Actions
         private int blockIndex;
         private string fileName;
         private Block fileDefinition;
+        // the layers the project had before the command; a file's definition adds those it brings in as it is read
+        private readonly int knownLayers;
         private GeoPoint insertionPoint;
         private double scaleX;
         private double scaleY;
@@ -50,6 +52,7 @@ namespace RalveLin.Actions
         internal ConstructInsertBlock(Project project)
         {
             explodeOnInsert = Settings.GlobalSettings.GetBoolValue(ExplodeSetting, false);
+            knownLayers = project.LayerList.Count;
             blockDefinitions = new List<Block>();
             foreach (IGeoObject item in project.SymbolList)
             {
@@ -436,6 +439,8 @@ namespace RalveLin.Actions
                         // registered here instead of the outer one.
                         BlockImportOperations.RegisterReferences(Frame.Project, objects);
                         DrawingImportOperations.UpdateAttributes(objects, Frame.Project);
+                        // a layer the parts bring in is not yet among the visible layers of the views
+                        for (int i = knownLayers; i < Frame.Project.LayerList.Count; i++) foreach (IView shown in Frame.AllViews) (shown as ModelView)?.SetLayerVisibility(Frame.Project.LayerList[i], true);
                         foreach (IGeoObject item in objects)
                         {
                             if (item is BlockRef nested)

@@ -401,7 +401,7 @@ namespace RalveLin.GeoObject
         public virtual bool HasValidData() => true;
 
         /// <summary>Points the attributes at the entries of the container's lists with the same names; a layer the container
-        /// lacks is added to its layer list (which alone the container's views show).</summary>
+        /// lacks is added to its layer list (not to the visible layers of its views).</summary>
         public virtual void UpdateAttributes(IAttributeListContainer alc)
         {
             if (alc == null) return;
