@@ -987,6 +987,69 @@ public class FrameworkTests
         }
     }
 
+    // into a drawing whose view shows layer 0 only: a file with a line on WALLS inserted exploded, and a DXF with a line on
+    // WALL brought in by Import CAD, show their line at once on the layer it brings in; one undo takes each back
+    [Fact]
+    public void Objects_brought_in_from_another_file_show_at_once_on_the_layers_they_bring_in()
+    {
+        string drawing = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".jdc"), dxf = Path.ChangeExtension(drawing, ".dxf");
+        Project blockFile = Project.CreateSimpleProject();
+        Line walls = Line.TwoPoints(GeoPoint.Origin, new GeoPoint(30, 0, 0));
+        walls.Layer = blockFile.LayerList.CreateOrFind("WALLS");
+        blockFile.GetActiveModel().Add(walls);
+        Assert.True(blockFile.WriteToFile(drawing));
+        File.WriteAllText(dxf, "0\nSECTION\n2\nENTITIES\n0\nLINE\n8\nWALL\n10\n0\n20\n0\n30\n0\n11\n30\n21\n0\n31\n0\n0\nENDSEC\n0\nEOF\n");
+        try
+        {
+            foreach ((string command, string file, string layer) in new[] { ("MenuId.Insert", drawing, "WALLS"), ("MenuId.Import", dxf, "WALL") })
+            {
+                FrameWithControlCenter withDialogs = new(Project.CreateSimpleProject()) { Dialogs = new FileDialogs { FileName = file } };
+                (FrameImpl frame, ModelView view) = Frame(withDialogs);
+                view.SetLayerVisibility(frame.Project.LayerList.Current, true);
+                frame.SnapMode = 0;
+                frame.OnCommand(command);
+                if (command == "MenuId.Insert") withDialogs.Explorer.Pages["Action"].Entries.OfType<BooleanProperty>().Single(p => p.ResourceId == "Insert.Explode").BooleanValue = true;
+                Click(view, 50, 50);
+                Line line = Assert.IsType<Line>(Assert.Single(view.Model.AllObjects));
+                Assert.Equal(layer, line.Layer.Name);
+                Assert.True(view.IsLayerVisible(line.Layer), layer + " is shown");
+                frame.OnCommand("MenuId.Edit.Undo");
+                Assert.Empty(view.Model.AllObjects);
+            }
+        }
+        finally
+        {
+            Settings.GlobalSettings.SetValue("Insert.ExplodeOnInsert", false);
+            File.Delete(drawing);
+            File.Delete(dxf);
+        }
+    }
+
+    // an SVG file has no layers: opened, its objects are on the new drawing's current layer; imported, on the current layer
+    // of the drawing they go into
+    [Fact]
+    public void An_svg_file_opened_or_imported_puts_its_objects_on_the_current_layer()
+    {
+        string fileName = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".svg");
+        File.WriteAllText(fileName, "<svg xmlns=\"http://www.w3.org/2000/svg\"><circle cx=\"10\" cy=\"10\" r=\"5\" fill=\"none\" stroke=\"black\"/></svg>");
+        FrameWithControlCenter withDialogs = new(Project.CreateSimpleProject()) { Dialogs = new FileDialogs { FileName = fileName } };
+        (FrameImpl frame, ModelView view) = Frame(withDialogs);
+        frame.SnapMode = 0;
+        try
+        {
+            Project opened = Project.ReadFromFile(fileName);
+            Assert.Same(opened.LayerList.Current, Assert.Single(opened.GetActiveModel().AllObjects).Layer);
+            frame.Project.LayerList.Current = frame.Project.LayerList.CreateOrFind("DRAFT");
+            frame.OnCommand("MenuId.Import.SVG");
+            Click(view, 50, 50);
+            Assert.Same(frame.Project.LayerList.Current, Assert.Single(view.Model.AllObjects).Layer);
+        }
+        finally
+        {
+            File.Delete(fileName);
+        }
+    }
+
     static Ellipse Circle(GeoPoint center, GeoVector normal, double radius)
     {
         Ellipse circle = Ellipse.Construct();
@@ -1345,6 +1408,28 @@ public class FrameworkTests
         Assert.Equal(10, dimension.Radius, 6);
         Assert.Equal(0, dimension.GetPoint(0) | new GeoPoint(120, 262, 0), 6);
         Assert.Equal(Actions.LayoutDrawingViewKind.Projected, sheet.Layout.Patches.Single(p => p.DrawingViewId == dimension.AssociativeDimension.DrawingViewId).DrawingViewKind);
+    }
+
+    // an angle dimension measures the angle on the side where it is placed, whatever the order of the clicks: three points
+    // (vertex, then legs along 0° and -45°), four points and two picked lines (the lines x = 70 and y = 0 meeting at (70, 0)),
+    // placed inside the wedge or corner and outside it
+    [Fact]
+    public void An_angle_dimension_measures_the_angle_on_the_side_where_it_is_placed()
+    {
+        static double Degrees(string command, params double[] clicks)
+        {
+            (FrameImpl frame, ModelView view) = Frame();
+            using (frame.Project.Undo.UndoFrame) view.Model.Add(new GeoObjectList(Line.TwoPoints(new GeoPoint(70, 0, 0), new GeoPoint(70, -40, 0)), Line.TwoPoints(new GeoPoint(0, 0, 0), new GeoPoint(40, 0, 0))));
+            frame.OnCommand(command);
+            for (int i = 0; i < clicks.Length; i += 2) Click(view, clicks[i], clicks[i + 1]);
+            return view.Model.AllObjects.OfType<Dimension>().Single().Decompose().OfType<Ellipse>().Single().SweepParameter * 180 / Math.PI;
+        }
+        Assert.Equal(45, Degrees("MenuId.Constr.Angle.Dimension.3p", 0, 0, 40, 0, 30, -30, 18, -8), 6);
+        Assert.Equal(315, Degrees("MenuId.Constr.Angle.Dimension.3p", 0, 0, 40, 0, 30, -30, -20, 0), 6);
+        Assert.Equal(90, Degrees("MenuId.Constr.Angle.Dimension.4p", 70, 0, 70, -40, 0, 0, 40, 0, 62, -8), 6);
+        Assert.Equal(270, Degrees("MenuId.Constr.Angle.Dimension.4p", 70, 0, 70, -40, 0, 0, 40, 0, 78, 8), 6);
+        Assert.Equal(90, Degrees("MenuId.Constr.Angle.Dimension.Objects", 70, -30, 30, 0, 62, -8), 6);
+        Assert.Equal(270, Degrees("MenuId.Constr.Angle.Dimension.Objects", 70, -30, 30, 0, 78, 8), 6);
     }
 
     // the box with a through hole along Z and its top edge at x = 100 chamfered 20/20: Export 2D of its front, top and right
