@@ -138,6 +138,8 @@ namespace RalveLin
 				{
 					BlockRef replacement = (BlockRef)reference.Clone();
 					replacement.ReferencedBlock = definition;
+					// The replacement reads its parameters from the new definition, as a newly inserted reference does.
+					if (definition.UserData[DynamicBlockDefinition.MetadataKey] is string) replacement.DynamicSourceDefinition = definition;
 					// State is rebuilt from scratch for the new definition; the old serialized
 					// state is never copied straight across.
 					replacement.DynamicBlockState = null;

@@ -474,4 +474,24 @@ public class ProjectTests
         Assert.Equal("D=500 (), V=A (A, B)", Values(placed));
         Assert.Equal("D=500 (), V=A (A, B)", Values(Project.ReadFromFile(file).GetActiveModel().OfType<BlockRef>().Single()));
     }
+
+    // a dynamic block's reference written as a drawing (WBlock) brings one copy of its definition, which is also its dynamic source
+    [Fact]
+    public void Writing_a_dynamic_block_reference_as_a_drawing_brings_its_definition_once()
+    {
+        Project project = Project.CreateSimpleProject();
+        Model model = project.GetActiveModel();
+        Line line = Line.TwoPoints(GeoPoint.Origin, new GeoPoint(500, 0, 0));
+        model.Add(line);
+        DynamicBlockEditSession create = new DynamicBlockEditSession(project, null, new GeoObjectList(line), model);
+        create.PutParameter(new DynamicParameterSettings { Kind = DynamicParameterKind.Distance, Label = "D", Second = new GeoPoint(500, 0, 0) });
+        BlockRef placed = create.PrepareSave().Apply();
+
+        Project written = Actions.BlockCommandOperations.CreateWBlockProject(model, new GeoObjectList(placed), GeoPoint.Origin, null);
+
+        BlockRef copy = written.GetActiveModel().OfType<BlockRef>().Single();
+        Assert.Equal(new[] { placed.ReferencedBlock.Name }, written.SymbolList.OfType<Block>().Select(b => b.Name).ToArray());
+        Assert.Same(copy.ReferencedBlock, copy.DynamicSourceDefinition);
+        Assert.Equal("D=500 ()", Values(copy));
+    }
 }

@@ -45,7 +45,7 @@ namespace RalveLin.GeoObject
             get => referencedBlock;
             set
             {
-                using (new ChangingAttribute(this, "ReferencedBlock", referencedBlock)) { referencedBlock = value; if (value?.UserData[DynamicBlockDefinition.MetadataKey] is string) dynamicSourceDefinition = value; }
+                using (new ChangingAttribute(this, "ReferencedBlock", referencedBlock)) { referencedBlock = value; }
             }
         }
 
