@@ -216,7 +216,7 @@ namespace RalveLin.Forms
 
 		private void OnValueKeyDown(object sender, KeyEventArgs e)
 		{
-			if (selected == null || selected.ReadOnly) return;
+			if ((selected == null || selected.ReadOnly) && e.KeyCode != Keys.Escape) return;
 			if (e.KeyCode == Keys.Enter)
 			{
 				Accept(valueBox.Text);
@@ -225,8 +225,8 @@ namespace RalveLin.Forms
 			else if (e.KeyCode == Keys.Escape)
 			{
 				// a first Escape gives back the shown value; once it is shown, Escape goes on to the frame (ends the running command)
-				if (valueBox.Text == (selected.Value ?? string.Empty)) Frame?.PreProcessKeyDown(new Substitutes.KeyEventArgs(Substitutes.Keys.Escape));
-				else valueBox.Text = selected.Value ?? string.Empty;
+				if (valueBox.Text == (selected?.Value ?? string.Empty)) Frame?.PreProcessKeyDown(new Substitutes.KeyEventArgs(Substitutes.Keys.Escape));
+				else valueBox.Text = selected?.Value ?? string.Empty;
 				e.Handled = e.SuppressKeyPress = true;
 			}
 		}

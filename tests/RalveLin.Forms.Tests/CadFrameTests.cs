@@ -526,11 +526,11 @@ namespace RalveLin.Forms.Tests
         }
 
         // Escape with the focus on the action page: on its tree it ends the running command; in the value box the first
-        // gives back the shown value and the second ends the command
+        // gives back the shown value and the second ends the command, also with no entry selected
         [Fact]
         public void EscapeOnTheActionPageEndsTheRunningCommand()
         {
-            var (afterTree, restored, afterFirst, afterSecond) = ui.Invoke(() =>
+            var (afterTree, restored, afterFirst, afterSecond, noEntry) = ui.Invoke(() =>
             {
                 var filter = new CadKeyMessageFilter(() => form, () => true, frame, explorer);
                 var page = (PropertyPage)explorer.GetPropertyPage("Action");
@@ -541,11 +541,16 @@ namespace RalveLin.Forms.Tests
                 filter.PreFilterMessage(ref m);
                 string tree1 = frame.ActiveAction.GetID();
                 Assert.True(frame.OnCommand("MenuId.Constr.Circle.CenterRadius"));
+                void Escape() => typeof(Control).GetMethod("OnKeyDown", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).Invoke(box, new object[] { new KeyEventArgs(Keys.Escape) });
+                box.Text = "abc";
+                Escape();
+                Escape();
+                string noEntry1 = box.Text + "|" + frame.ActiveAction.GetID();
+                Assert.True(frame.OnCommand("MenuId.Constr.Circle.CenterRadius"));
                 tree.SelectedNode = tree.Nodes[0];
                 box.Text = "abc";
-                void Escape() => typeof(Control).GetMethod("OnKeyDown", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).Invoke(box, new object[] { new KeyEventArgs(Keys.Escape) });
                 Escape();
-                var result = (tree1, box.Text, frame.ActiveAction.GetID(), "");
+                var result = (tree1, box.Text, frame.ActiveAction.GetID(), "", noEntry1);
                 Escape();
                 result.Item4 = frame.ActiveAction.GetID();
                 return result;
@@ -554,6 +559,7 @@ namespace RalveLin.Forms.Tests
             Assert.Equal("0; 0; 0", restored);
             Assert.Equal("Constr.Circle.CenterRadius", afterFirst);
             Assert.Equal("SelectObjects", afterSecond);
+            Assert.Equal("|SelectObjects", noEntry);
         }
 
         [Fact]
