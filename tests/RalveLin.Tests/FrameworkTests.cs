@@ -393,7 +393,8 @@ public class FrameworkTests
     }
 
     // the radius typed before the two lines are picked is kept and used: the circle of radius 15 in the corner they make;
-    // a parallel line 20 away, between which and the first no such circle fits, is refused as the second curve
+    // a parallel line 20 away, between which and the first no such circle fits, is refused as the second curve;
+    // before that the mouse, with the focus on the radius (Tab, Tab), gives it nothing while no curve is picked
     [Fact]
     public void A_radius_typed_before_the_two_tangent_curves_are_picked_is_used_for_the_circle()
     {
@@ -405,6 +406,10 @@ public class FrameworkTests
 
         Assert.True(frame.OnCommand("MenuId.Constr.Circle.TwoTangentsRadius"));
         IPropertyEntry radius = withExplorer.Explorer.Pages["Action"].Entries[2];
+        string shown = radius.Value;
+        for (int i = 0; i < 2; i++) frame.PreProcessKeyDown(new Substitutes.KeyEventArgs(Substitutes.Keys.Tab));
+        Click(view, 60, 60);
+        Assert.Equal(shown, radius.Value);
         radius.EndEdit(false, true, "15");
         Assert.Equal(15.0, double.Parse(radius.Value), 6);
         Click(view, 60, 0);

@@ -86,8 +86,9 @@ namespace RalveLin.Actions
                     return false;
                 };
                 radiusInput.GetLengthEvent += () => radius;
-                if (mode != TangentMode.TangentPointRadius) radiusInput.CalculateLengthEvent += p => Math.Max(Distance(ActiveDrawingPlane, 0, p), Precision.eps * 10);
-                else radiusInput.CalculateLengthEvent += p => Math.Max((p | point) / 2.0, Precision.eps * 10);
+                // the mouse gives no radius before the curves are picked (0 is refused), only a typed one is kept for them
+                if (mode != TangentMode.TangentPointRadius) radiusInput.CalculateLengthEvent += p => curves.Take(CurveCount).Contains(null) ? 0.0 : Math.Max(Distance(ActiveDrawingPlane, 0, p), Precision.eps * 10);
+                else radiusInput.CalculateLengthEvent += p => curves.Take(CurveCount).Contains(null) ? 0.0 : Math.Max((p | point) / 2.0, Precision.eps * 10);
                 inputs.Add(radiusInput);
             }
             SetInput(inputs.ToArray());
