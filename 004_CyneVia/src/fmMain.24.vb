@@ -309,6 +309,9 @@ Partial Public Class fmMain
 
     Private Function StartNewCyneViaInstance(ParamArray arguments() As String) As Boolean
         Try
+            ' The new window reads the global settings from their file, so this window's (a substitute font chosen
+            ' on the Global page) are written there first.
+            RalveLin.Settings.SaveGlobalSettings()
             ' Disposing the Process object only frees this handle; the new window keeps running.
             Using newProcess = Process.Start(CreateDocumentProcessStartInfo(arguments))
                 If newProcess Is Nothing Then
