@@ -487,7 +487,7 @@ namespace RalveLin
                 {
                     parameter = candidate.Curve.PositionOf(target);
                     error = linesOnly
-                        ? candidate.Curve.Distance(target)
+                        ? Math.Abs(candidate.Curve.Distance(target))
                         : candidate.Curve.MinDistance(target);
                 }
                 catch

@@ -1432,6 +1432,33 @@ public class FrameworkTests
         Assert.Equal(270, Degrees("MenuId.Constr.Angle.Dimension.Objects", 70, -30, 30, 0, 78, 8), 6);
     }
 
+    // a three point angle clicked on the front view's bottom left corner (70, 180), its bottom edge and its left edge, placed
+    // inside the corner (90) and outside it (270), is linked to those two edges: with the box moved by -20 along X the
+    // linked dimensions, brought up to date, have their vertex at the new corner (50, 180) and keep their side
+    [Fact]
+    public void An_angle_dimension_placed_on_a_drawing_view_follows_its_edges()
+    {
+        (FrameWithControlCenter frame, LayoutView sheet) = Sheet();
+        frame.Project.AddLayout(sheet.Layout);
+        frame.OnCommand("MenuId.ViewBase");
+        ClickPaper(sheet, 120, 200);
+        Enter(frame);
+        foreach ((double x, double y) in new[] { (85.0, 195.0), (60.0, 170.0) })
+        {
+            frame.OnCommand("MenuId.Constr.Angle.Dimension.3p");
+            ClickPaper(sheet, 70, 180);
+            ClickPaper(sheet, 120, 180);
+            ClickPaper(sheet, 70, 200);
+            ClickPaper(sheet, x, y);
+        }
+
+        frame.Project.GetActiveModel().OfType<Solid>().Single().Modify(ModOp.Translate(-20, 0, 0));
+        sheet.UpdateAssociativeDimensionsForPatch(sheet.Layout.Patches.Single(), false);
+        Dimension[] dimensions = sheet.Layout.PaperModel.OfType<Dimension>().ToArray();
+        Assert.All(dimensions, d => Assert.Equal(0, d.GetPoint(0) | new GeoPoint(50, 180, 0), 6));
+        Assert.Equal(new[] { 90.0, 270.0 }, dimensions.Select(d => Math.Round(d.Decompose().OfType<Ellipse>().Single().SweepParameter * 180 / Math.PI, 6)));
+    }
+
     // the box with a through hole along Z and its top edge at x = 100 chamfered 20/20: Export 2D of its front, top and right
     // views keeps each edge once where edges meet or fall on the same place on paper (the top view's long edges beside the
     // chamfer, the right view's outline pieces), the top view's hole circle and both hole lines of the front view
