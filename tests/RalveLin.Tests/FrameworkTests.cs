@@ -1030,6 +1030,35 @@ public class FrameworkTests
         }
     }
 
+    // the Block Manager's exploded insert of a file shows at once the layers its parts bring in
+    [Fact]
+    public void The_block_managers_exploded_insert_shows_at_once_the_layers_its_parts_bring_in()
+    {
+        string drawing = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".jdc");
+        Project blockFile = Project.CreateSimpleProject();
+        Line walls = Line.TwoPoints(GeoPoint.Origin, new GeoPoint(30, 0, 0));
+        walls.Layer = blockFile.LayerList.CreateOrFind("WALLS");
+        blockFile.GetActiveModel().Add(walls);
+        Assert.True(blockFile.WriteToFile(drawing));
+        try
+        {
+            (FrameImpl frame, ModelView view) = Frame(new FrameWithControlCenter(Project.CreateSimpleProject()));
+            view.SetLayerVisibility(frame.Project.LayerList.Current, true);
+            frame.SnapMode = 0;
+            frame.SetAction(new Actions.ConstructBlockManagerInsert(frame.Project, new Actions.BlockManagerInsertionOptions { FileName = drawing, Explode = true, AngleOnScreen = false }));
+            Click(view, 50, 50);
+            Line line = Assert.IsType<Line>(Assert.Single(view.Model.AllObjects));
+            Assert.Equal("WALLS", line.Layer.Name);
+            Assert.True(view.IsLayerVisible(line.Layer));
+            frame.OnCommand("MenuId.Edit.Undo");
+            Assert.Empty(view.Model.AllObjects);
+        }
+        finally
+        {
+            File.Delete(drawing);
+        }
+    }
+
     // an SVG file has no layers: opened, its objects are on the new drawing's current layer; imported, on the current layer
     // of the drawing they go into
     [Fact]

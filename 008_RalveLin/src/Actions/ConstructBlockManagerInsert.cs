@@ -26,6 +26,8 @@ namespace RalveLin.Actions
 
         private readonly Project targetProject;
         private readonly BlockManagerInsertionOptions options;
+        // the layers the project had before the command; the file's definition adds those it brings in as it is read
+        private readonly int knownLayers;
         private Block sourceDefinition;
         private BlockRef previewReference;
         private GeoPoint insertionPoint;
@@ -38,6 +40,7 @@ namespace RalveLin.Actions
         {
             this.targetProject = targetProject ?? throw new ArgumentNullException(nameof(targetProject));
             this.options = options ?? throw new ArgumentNullException(nameof(options));
+            knownLayers = targetProject.LayerList.Count;
 
             // A missing or blank file name is rejected here rather than when the definition is
             // resolved, so the command is never started for a file that cannot be read.
@@ -322,6 +325,7 @@ namespace RalveLin.Actions
                         }
                         BlockImportOperations.RegisterReferences(targetProject, created);
                         DrawingImportOperations.UpdateAttributes(created, targetProject);
+                        DrawingImportOperations.ShowNewLayers(Frame, knownLayers);
                         foreach (IGeoObject obj in created)
                         {
                             if (obj is BlockRef reference)

@@ -79,8 +79,7 @@ namespace RalveLin.Actions {
 					BlockImportOperations.RegisterReferences(Frame.Project, importedObjects);
 					int known = Frame.Project.LayerList.Count;
 					DrawingImportOperations.UpdateAttributes(importedObjects, Frame.Project);
-					// a layer the import brings in is not yet among the visible layers of the views
-					for (int i = known; i < Frame.Project.LayerList.Count; i++) foreach (IView view in Frame.AllViews) (view as ModelView)?.SetLayerVisibility(Frame.Project.LayerList[i], true);
+					DrawingImportOperations.ShowNewLayers(Frame, known);
 					this.targetModel.Import(importedObjects, this.fileName);
 				}
 				// The preview is cleared before finishing so it is not drawn after the command

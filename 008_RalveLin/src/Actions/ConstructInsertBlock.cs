@@ -439,8 +439,7 @@ namespace RalveLin.Actions
                         // registered here instead of the outer one.
                         BlockImportOperations.RegisterReferences(Frame.Project, objects);
                         DrawingImportOperations.UpdateAttributes(objects, Frame.Project);
-                        // a layer the parts bring in is not yet among the visible layers of the views
-                        for (int i = knownLayers; i < Frame.Project.LayerList.Count; i++) foreach (IView shown in Frame.AllViews) (shown as ModelView)?.SetLayerVisibility(Frame.Project.LayerList[i], true);
+                        DrawingImportOperations.ShowNewLayers(Frame, knownLayers);
                         foreach (IGeoObject item in objects)
                         {
                             if (item is BlockRef nested)

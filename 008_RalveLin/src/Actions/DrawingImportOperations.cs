@@ -8,6 +8,14 @@ namespace RalveLin.Actions {
 	/// </summary>
 	static class DrawingImportOperations {
 		/// <summary>
+		/// The layers from index <paramref name="known"/> on, which objects brought in from another file added to the
+		/// project, are not yet among the visible layers of the frame's model views; they are made visible there.
+		/// </summary>
+		internal static void ShowNewLayers(IFrame frame, int known) {
+			for (int i = known; i < frame.Project.LayerList.Count; i++) foreach (IView view in frame.AllViews) (view as ModelView)?.SetLayerVisibility(frame.Project.LayerList[i], true);
+		}
+
+		/// <summary>
 		/// Prefers the model of the active view and falls back to the project's active model;
 		/// returns null when neither exists.
 		/// </summary>
