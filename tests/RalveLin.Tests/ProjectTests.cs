@@ -456,12 +456,7 @@ public class ProjectTests
     public void Saving_a_dynamic_block_with_an_added_visibility_gives_its_reference_the_visibility_also_after_reopening()
     {
         Project project = Project.CreateSimpleProject();
-        Model model = project.GetActiveModel();
-        Line line = Line.TwoPoints(GeoPoint.Origin, new GeoPoint(500, 0, 0));
-        model.Add(line);
-        DynamicBlockEditSession create = new DynamicBlockEditSession(project, null, new GeoObjectList(line), model);
-        create.PutParameter(new DynamicParameterSettings { Kind = DynamicParameterKind.Distance, Label = "D", Second = new GeoPoint(500, 0, 0) });
-        BlockRef placed = create.PrepareSave().Apply();
+        BlockRef placed = PlacedDistanceBlock(project);
         DynamicBlockEditSession session = new DynamicBlockEditSession(project, placed.ReferencedBlock);
         int v = session.PutParameter(new DynamicParameterSettings { Kind = DynamicParameterKind.Visibility, Label = "V", First = new GeoPoint(0, 100, 0) });
         session.SetVisibilityState(v, "A", session.Geometry.ToArray());
@@ -480,18 +475,24 @@ public class ProjectTests
     public void Writing_a_dynamic_block_reference_as_a_drawing_brings_its_definition_once()
     {
         Project project = Project.CreateSimpleProject();
-        Model model = project.GetActiveModel();
-        Line line = Line.TwoPoints(GeoPoint.Origin, new GeoPoint(500, 0, 0));
-        model.Add(line);
-        DynamicBlockEditSession create = new DynamicBlockEditSession(project, null, new GeoObjectList(line), model);
-        create.PutParameter(new DynamicParameterSettings { Kind = DynamicParameterKind.Distance, Label = "D", Second = new GeoPoint(500, 0, 0) });
-        BlockRef placed = create.PrepareSave().Apply();
+        BlockRef placed = PlacedDistanceBlock(project);
 
-        Project written = Actions.BlockCommandOperations.CreateWBlockProject(model, new GeoObjectList(placed), GeoPoint.Origin, null);
+        Project written = Actions.BlockCommandOperations.CreateWBlockProject(project.GetActiveModel(), new GeoObjectList(placed), GeoPoint.Origin, null);
 
         BlockRef copy = written.GetActiveModel().OfType<BlockRef>().Single();
         Assert.Equal(new[] { placed.ReferencedBlock.Name }, written.SymbolList.OfType<Block>().Select(b => b.Name).ToArray());
         Assert.Same(copy.ReferencedBlock, copy.DynamicSourceDefinition);
         Assert.Equal("D=500 ()", Values(copy));
+    }
+
+    // a dynamic block of a line with a distance D (500), made in the block editor, and its one reference
+    private static BlockRef PlacedDistanceBlock(Project project)
+    {
+        Model model = project.GetActiveModel();
+        Line line = Line.TwoPoints(GeoPoint.Origin, new GeoPoint(500, 0, 0));
+        model.Add(line);
+        DynamicBlockEditSession create = new DynamicBlockEditSession(project, null, new GeoObjectList(line), model);
+        create.PutParameter(new DynamicParameterSettings { Kind = DynamicParameterKind.Distance, Label = "D", Second = new GeoPoint(500, 0, 0) });
+        return create.PrepareSave().Apply();
     }
 }
