@@ -43,6 +43,8 @@ namespace RalveLin.Actions
         }
 
         private int CurveCount => mode == TangentMode.ThreeTangents ? 3 : mode == TangentMode.TangentPointRadius ? 1 : 2;
+        /// <summary>Not all the curves are picked yet.</summary>
+        private bool CurvesMissing => curves.Take(CurveCount).Contains(null);
 
         public override void OnSetAction()
         {
@@ -80,15 +82,15 @@ namespace RalveLin.Actions
                     double old = radius;
                     radius = r;
                     // before the curves are picked the radius is kept for them
-                    if (Update() || curves.Take(CurveCount).Contains(null)) return true;
+                    if (Update() || CurvesMissing) return true;
                     radius = old;
                     Update();
                     return false;
                 };
                 radiusInput.GetLengthEvent += () => radius;
                 // the mouse gives no radius before the curves are picked (0 is refused), only a typed one is kept for them
-                if (mode != TangentMode.TangentPointRadius) radiusInput.CalculateLengthEvent += p => curves.Take(CurveCount).Contains(null) ? 0.0 : Math.Max(Distance(ActiveDrawingPlane, 0, p), Precision.eps * 10);
-                else radiusInput.CalculateLengthEvent += p => curves.Take(CurveCount).Contains(null) ? 0.0 : Math.Max((p | point) / 2.0, Precision.eps * 10);
+                if (mode != TangentMode.TangentPointRadius) radiusInput.CalculateLengthEvent += p => CurvesMissing ? 0.0 : Math.Max(Distance(ActiveDrawingPlane, 0, p), Precision.eps * 10);
+                else radiusInput.CalculateLengthEvent += p => CurvesMissing ? 0.0 : Math.Max((p | point) / 2.0, Precision.eps * 10);
                 inputs.Add(radiusInput);
             }
             SetInput(inputs.ToArray());
