@@ -386,17 +386,16 @@ namespace RalveLin.DXF
             if (style.ExtendedData.TryGet("ACAD", out ExtendedData data) && data.Records.OfType<ExtendedDataString>().FirstOrDefault() is ExtendedDataString family)
                 font = DxfDwgSubstituteFontSetting.FindInstalledFontName(family.Value);
             string name = System.IO.Path.GetFileName(style.Filename ?? string.Empty);
-            foreach (string folder in new[] { Environment.GetFolderPath(Environment.SpecialFolder.Fonts), "/usr/share/fonts", "/usr/local/share/fonts" })
+            string file = font != null || name.Length == 0 ? null
+                : new[] { Environment.GetFolderPath(Environment.SpecialFolder.Fonts), "/usr/share/fonts", "/usr/local/share/fonts" }.Where(Directory.Exists)
+                    .SelectMany(folder => Directory.EnumerateFiles(folder, "*", SearchOption.AllDirectories)).FirstOrDefault(f => string.Equals(System.IO.Path.GetFileName(f), name, StringComparison.OrdinalIgnoreCase));
+            if (file != null)
             {
-                string file = font != null || name.Length == 0 || !Directory.Exists(folder) ? null
-                    : Directory.EnumerateFiles(folder, "*", SearchOption.AllDirectories).FirstOrDefault(f => string.Equals(System.IO.Path.GetFileName(f), name, StringComparison.OrdinalIgnoreCase));
-                if (file == null) continue;
                 using (System.Drawing.Text.PrivateFontCollection fonts = new System.Drawing.Text.PrivateFontCollection())
                 {
                     fonts.AddFontFile(file);
                     font = fonts.Families.Length == 0 ? null : DxfDwgSubstituteFontSetting.FindInstalledFontName(fonts.Families[0].Name);
                 }
-                break;
             }
             return styleFonts[style] = font;
         }
