@@ -100,6 +100,10 @@ namespace ACadSharp.IO
                 {
                     throw new InvalidDataException("DXF record " + type + " has a value that is not a number: " + ex.Message, ex);
                 }
+                catch (ArgumentException ex)
+                {
+                    throw new InvalidDataException("DXF record " + type + " cannot be read: " + ex.Message, ex);
+                }
             }
             foreach (Action a in fixups) a();
             return document;

@@ -1030,6 +1030,31 @@ public class FrameworkTests
         }
     }
 
+    // Import CAD of a DXF cut off within its tables gives the program's message and leaves the drawing as it was; one with
+    // lines of colour index 255 and 250 brings them in white and in the darkest grey
+    [Fact]
+    public void Import_cad_refuses_a_cut_off_dxf_with_a_message_and_reads_colour_index_255()
+    {
+        string dxf = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".dxf");
+        FrameWithControlCenter withDialogs = new(Project.CreateSimpleProject()) { Dialogs = new FileDialogs { FileName = dxf } };
+        (FrameImpl frame, ModelView view) = Frame(withDialogs);
+        frame.SnapMode = 0;
+        try
+        {
+            File.WriteAllText(dxf, "0\nSECTION\n2\nTABLES\n0\nTABLE\n2\nLAYER\n0\nLAYER\n");
+            Assert.Contains("LAYER", Assert.Throws<InvalidOperationException>(() => frame.OnCommand("MenuId.Import")).Message);
+            Assert.Empty(view.Model.AllObjects);
+            File.WriteAllText(dxf, "0\nSECTION\n2\nENTITIES\n0\nLINE\n8\n0\n62\n255\n10\n0\n20\n0\n11\n30\n21\n0\n0\nLINE\n8\n0\n62\n250\n10\n0\n20\n5\n11\n30\n21\n5\n0\nENDSEC\n0\nEOF\n");
+            frame.OnCommand("MenuId.Import");
+            Click(view, 50, 50);
+            Assert.Equal(new[] { 255, 51 }, view.Model.AllObjects.OfType<Line>().Select(line => (int)line.ColorDef.Color.G));
+        }
+        finally
+        {
+            File.Delete(dxf);
+        }
+    }
+
     // the Block Manager's exploded insert of a file shows at once the layers its parts bring in
     [Fact]
     public void The_block_managers_exploded_insert_shows_at_once_the_layers_its_parts_bring_in()

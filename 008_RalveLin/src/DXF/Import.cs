@@ -130,7 +130,7 @@ namespace RalveLin.DXF
             if (index >= 0 && index < BasicColors.Length) return BasicColors[index];
             if (index >= 250 && index <= 255)
             {
-                int g = 51 + (index - 250) * 41;
+                int g = Math.Min(255, 51 + (index - 250) * 41);
                 return System.Drawing.Color.FromArgb(g, g, g);
             }
             if (index < 10 || index > 255) return BasicColors[7];
