@@ -230,3 +230,26 @@ public class DxfTests
         }
     }
 }
+
+    // a style naming a font file installed in the user's own font folder keeps that font's family
+    [Fact]
+    public void A_dxf_text_whose_style_names_a_font_file_of_the_users_own_font_folder_opens_in_its_family()
+    {
+        UserInterface.MultipleChoiceProperty setting = Assert.IsAssignableFrom<UserInterface.MultipleChoiceProperty>(
+            Settings.GlobalSettings.GetShowProperties().Single(entry => entry.Label == "DXF/DWG の代替フォント"));
+        setting.EndEdit(false, true, setting.Choices.First(name => !name.StartsWith("DejaVu")));
+        string folder = System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "fonts");
+        string font = System.IO.Path.Combine(Directory.CreateDirectory(folder).FullName, "e17a_" + Guid.NewGuid().ToString("N") + ".ttf"), file = TempFile(".dxf");
+        File.Copy(Directory.EnumerateFiles("/usr/share/fonts", "DejaVuSerif.ttf", SearchOption.AllDirectories).First(), font);
+        File.WriteAllText(file, "0\nSECTION\n2\nTABLES\n0\nTABLE\n2\nSTYLE\n0\nSTYLE\n2\nA\n3\n" + System.IO.Path.GetFileName(font)
+            + "\n0\nENDTAB\n0\nENDSEC\n0\nSECTION\n2\nENTITIES\n0\nTEXT\n8\n0\n10\n0\n20\n0\n40\n5\n1\na\n7\nA\n0\nENDSEC\n0\nEOF\n");
+        try
+        {
+            Assert.Equal("DejaVu Serif", Assert.Single(Of<Text>(Project.ReadFromFile(file))).Font);
+        }
+        finally
+        {
+            File.Delete(file);
+            File.Delete(font);
+        }
+    }

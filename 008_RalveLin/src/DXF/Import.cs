@@ -387,7 +387,10 @@ namespace RalveLin.DXF
                 font = DxfDwgSubstituteFontSetting.FindInstalledFontName(family.Value);
             string name = System.IO.Path.GetFileName(style.Filename ?? string.Empty);
             string file = font != null || name.Length == 0 ? null
-                : new[] { Environment.GetFolderPath(Environment.SpecialFolder.Fonts), "/usr/share/fonts", "/usr/local/share/fonts" }.Where(Directory.Exists)
+                : new[] { Environment.GetFolderPath(Environment.SpecialFolder.Fonts), "/usr/share/fonts", "/usr/local/share/fonts",
+                    // the user's own fonts (Linux, and Windows for fonts installed without administrator rights)
+                    System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "fonts"),
+                    System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Microsoft", "Windows", "Fonts") }.Where(Directory.Exists)
                     .SelectMany(folder => Directory.EnumerateFiles(folder, "*", SearchOption.AllDirectories)).FirstOrDefault(f => string.Equals(System.IO.Path.GetFileName(f), name, StringComparison.OrdinalIgnoreCase));
             if (file != null)
             {
