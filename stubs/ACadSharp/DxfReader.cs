@@ -315,7 +315,7 @@ namespace ACadSharp.IO
                         {
                             i++;
                             // mesh/face records (flag 128 without a location) are not vertices of the line
-                            if ((Int(records[i], 70) & 128) == 0) pl.Vertices.Add(Xyz(records[i], 10));
+                            if ((Int(records[i], 70) & 128) == 0) { pl.Vertices.Add(Xyz(records[i], 10)); pl.Bulges.Add(Dbl(records[i], 42)); }
                         }
                         if (i + 1 < records.Count && records[i + 1][0].Value.Trim() == "SEQEND") i++;
                         e = pl;

@@ -102,6 +102,8 @@ namespace ACadSharp.Entities
         }
         public bool IsClosed { get; set; }
         public List<XYZ> Vertices { get; } = new List<XYZ>();
+        /// <summary>The bulge (42) of each vertex, in step with Vertices.</summary>
+        public List<double> Bulges { get; } = new List<double>();
     }
 
     public class Spline : Entity

@@ -136,17 +136,58 @@ public class DxfTests
         }
     }
 
-    // a polyline with a bulge (half circle) is read as its arc, not as the straight chord
+    // bulges of an LWPOLYLINE (a half circle r25), of an old POLYLINE's VERTEX (-1) and of a hatch boundary come in as true
+    // arcs; a SPLINE given by its fit points only as a curve through them
     [Fact]
-    public void BulgedPolylineIsReadAlongItsArc()
+    public void BulgesAreReadAsTrueArcsAndFitPointSplinesAsCurves()
     {
         string file = TempFile(".dxf");
-        File.WriteAllText(file, "0\nSECTION\n2\nENTITIES\n0\nLWPOLYLINE\n5\n2A\n8\n0\n90\n2\n70\n0\n10\n0\n20\n0\n42\n1\n10\n10\n20\n0\n0\nENDSEC\n0\nEOF\n");
+        File.WriteAllText(file, "0\nSECTION\n2\nENTITIES\n0\nLWPOLYLINE\n8\n0\n90\n2\n70\n0\n10\n0\n20\n0\n42\n1\n10\n50\n20\n0\n"
+            + "0\nPOLYLINE\n8\n0\n66\n1\n70\n0\n0\nVERTEX\n8\n0\n10\n0\n20\n100\n42\n-1\n0\nVERTEX\n8\n0\n10\n50\n20\n100\n0\nSEQEND\n"
+            + "0\nHATCH\n8\n0\n2\nSOLID\n70\n1\n91\n1\n92\n3\n72\n1\n73\n1\n93\n2\n10\n0\n20\n200\n42\n1\n10\n50\n20\n200\n42\n0\n97\n0\n75\n0\n76\n1\n98\n0\n"
+            + "0\nSPLINE\n8\n0\n70\n8\n71\n3\n11\n0\n21\n400\n11\n20\n21\n420\n11\n40\n21\n400\n11\n60\n21\n420\n0\nENDSEC\n0\nEOF\n");
         try
         {
-            GeoObject.Polyline read = Assert.IsType<GeoObject.Polyline>(Project.ReadFromFile(file).GetActiveModel().Single());
-            Assert.All(read.Vertices, v => Assert.Equal(5, v | new GeoPoint(5, 0, 0), 6));
-            Assert.Equal(9, read.PointCount);
+            IGeoObject[] read = Project.ReadFromFile(file).GetActiveModel().ToArray();
+            foreach ((IGeoObject path, GeoPoint center, GeoPoint middle) in new[] { (read[0], new GeoPoint(25, 0, 0), new GeoPoint(25, -25, 0)), (read[1], new GeoPoint(25, 100, 0), new GeoPoint(25, 125, 0)) })
+            {
+                GeoObject.Ellipse arc = Assert.IsType<GeoObject.Ellipse>(Assert.Single(Assert.IsType<GeoObject.Path>(path).Curves));
+                Assert.True(arc.IsCircle);
+                Assert.Equal(25, arc.Radius, 9);
+                Assert.Equal(0, arc.Center | center, 9);
+                Assert.Equal(0, arc.PointAt(0.5) | middle, 9);
+            }
+            Curve2D.Arc2D boundary = Assert.Single(Assert.IsType<Hatch>(read[2]).CompoundShape.SimpleShapes.Single().Outline.Segments.OfType<Curve2D.Arc2D>());
+            Assert.Equal(25, boundary.Radius, 9);
+            Assert.Equal(0, boundary.Center | new GeoPoint2D(25, 200), 9);
+            BSpline spline = Assert.IsType<BSpline>(read[3]);
+            Assert.All(new[] { new GeoPoint(0, 400, 0), new GeoPoint(20, 420, 0), new GeoPoint(40, 400, 0), new GeoPoint(60, 420, 0) }, p => Assert.Equal(0, ((ICurve)spline).DistanceTo(p), 6));
+        }
+        finally
+        {
+            File.Delete(file);
+        }
+    }
+
+    // an Aligned (72 = 3) and a Fit (72 = 5) text run from the first point to the second; an MText loses its underline,
+    // overline and strike-through switches and keeps a stacked fraction as its text
+    [Fact]
+    public void AlignedAndFitTextsRunBetweenTheirPointsAndMTextSwitchesAreDropped()
+    {
+        string file = TempFile(".dxf");
+        File.WriteAllText(file, "0\nSECTION\n2\nENTITIES\n0\nTEXT\n8\n0\n10\n0\n20\n320\n40\n5\n1\nAligned\n72\n3\n11\n50\n21\n320\n"
+            + "0\nTEXT\n8\n0\n10\n0\n20\n340\n40\n5\n1\nFit\n72\n5\n11\n50\n21\n340\n"
+            + "0\nMTEXT\n8\n0\n10\n0\n20\n450\n40\n5\n71\n1\n1\n{\\fArial|b1;Bold} text\\Pline2 \\Lunder\\l \\Oover\\o \\Kout\\k x\\S1/2;\n0\nENDSEC\n0\nEOF\n");
+        try
+        {
+            Text[] texts = Of<Text>(Project.ReadFromFile(file));
+            foreach ((Text text, double y, double height) in new[] { (texts[0], 320.0, texts[0].LineDirection.Length), (texts[1], 340.0, 5.0) })
+            {
+                Assert.Equal(0, text.Location | new GeoPoint(0, y, 0), 9);
+                Assert.Equal(50, text.FourPoints[1].x, 9);
+                Assert.Equal(height, text.TextSize, 9);
+            }
+            Assert.Equal("Bold text\nline2 under over out x1/2", texts[2].TextString);
         }
         finally
         {
@@ -229,7 +270,6 @@ public class DxfTests
             File.Delete(file);
         }
     }
-}
 
     // a style naming a font file installed in the user's own font folder keeps that font's family
     [Fact]
@@ -253,3 +293,4 @@ public class DxfTests
             File.Delete(font);
         }
     }
+}

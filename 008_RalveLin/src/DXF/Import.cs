@@ -8,6 +8,7 @@ using ACadSharp.Tables;
 using ACadSharp.XData;
 using CSMath;
 using RalveLin.Attribute;
+using RalveLin.Curve2D;
 using RalveLin.GeoObject;
 using RalveLin.Shapes;
 using Cad = ACadSharp.Entities;
@@ -269,6 +270,12 @@ namespace RalveLin.DXF
                 case Cad.Polyline3D p3:
                     {
                         if (p3.Vertices.Count < 2) return null;
+                        // a polyline with bulges lies in its plane at the elevation of its vertices: lines and arcs
+                        if (p3.Bulges.Any(b => b != 0))
+                        {
+                            res = PolylineOf(p3.Vertices.Select((v, i) => new Cad.LwPolylineVertex { Location = new XY(v.X, v.Y), Bulge = p3.Bulges[i] }).ToList(), p3.IsClosed, p3.Vertices[0].Z, p3.Normal);
+                            break;
+                        }
                         GeoObject.Polyline polyline = GeoObject.Polyline.Construct();
                         if (!polyline.TrySetPoints(p3.Vertices.Select(Point).ToArray(), p3.IsClosed)) return null;
                         res = polyline;
@@ -280,7 +287,10 @@ namespace RalveLin.DXF
                 case Cad.TextEntity t:
                     {
                         if (t is Cad.AttributeEntity && !(t is Cad.AttributeDefinition)) return null;
-                        Text text = TextOf(t.Value, t.HorizontalAlignment == 0 && t.VerticalAlignment == 0 ? t.InsertPoint : t.AlignmentPoint, t.Height, t.Rotation, t.WidthFactor, t.Normal, t.Style);
+                        // Aligned (3) and Fit (5) run from the first point to the second
+                        bool fitted = t.HorizontalAlignment == 3 || t.HorizontalAlignment == 5;
+                        Text text = TextOf(t.Value, t.HorizontalAlignment == 0 && t.VerticalAlignment == 0 || fitted ? t.InsertPoint : t.AlignmentPoint, t.Height, t.Rotation, t.WidthFactor, t.Normal, t.Style);
+                        if (fitted) FitBetween(text, Ocs(t.InsertPoint, t.Normal), Ocs(t.AlignmentPoint, t.Normal), t.HorizontalAlignment == 3);
                         text.LineAlignment = t.HorizontalAlignment == 1 || t.HorizontalAlignment == 4 ? Text.LineAlignMode.Center : t.HorizontalAlignment == 2 ? Text.LineAlignMode.Right : Text.LineAlignMode.Left;
                         text.Alignment = t.HorizontalAlignment == 4 ? Text.AlignMode.Center : (Text.AlignMode)Math.Max(0, Math.Min(3, (int)t.VerticalAlignment));
                         if (t is Cad.AttributeDefinition d) text.SetBlockAttributeDefinition(d.Tag, d.Prompt, d.Value, (BlockAttributeFlags)d.Flags);
@@ -310,34 +320,48 @@ namespace RalveLin.DXF
             return res;
         }
 
-        private static GeoPoint[] Bulged(IList<Cad.LwPolylineVertex> vertices, bool closed, Func<XY, GeoPoint> map)
+        /// <summary>The segments of a polyline in its plane: a line to the next vertex, or an arc where the vertex has a bulge (tan(sweep/4)).</summary>
+        private static ICurve2D[] Bulged(IList<Cad.LwPolylineVertex> vertices, bool closed)
         {
-            // an arc segment (bulge = tan(sweep/4)) goes in as 8 straight pieces
-            List<GeoPoint> points = new List<GeoPoint>();
-            for (int i = 0; i < vertices.Count; i++)
+            List<ICurve2D> segments = new List<ICurve2D>();
+            for (int i = 0; i < (closed ? vertices.Count : vertices.Count - 1); i++)
             {
-                XY a = vertices[i].Location;
-                points.Add(map(a));
-                double bulge = vertices[i].Bulge;
-                if (bulge == 0 || (!closed && i == vertices.Count - 1)) continue;
-                XY b = vertices[(i + 1) % vertices.Count].Location;
-                double sweep = 4 * Math.Atan(bulge), dx = b.X - a.X, dy = b.Y - a.Y, chord = Math.Sqrt(dx * dx + dy * dy);
+                XY a = vertices[i].Location, b = vertices[(i + 1) % vertices.Count].Location;
+                double bulge = vertices[i].Bulge, sweep = 4 * Math.Atan(bulge), dx = b.X - a.X, dy = b.Y - a.Y, chord = Math.Sqrt(dx * dx + dy * dy);
                 if (chord < 1e-12) continue;
+                if (bulge == 0) { segments.Add(new Line2D(new GeoPoint2D(a.X, a.Y), new GeoPoint2D(b.X, b.Y))); continue; }
                 double radius = chord / (2 * Math.Sin(Math.Abs(sweep) / 2));
                 double mx = (a.X + b.X) / 2, my = (a.Y + b.Y) / 2, h = radius * Math.Cos(sweep / 2) * Math.Sign(bulge);
                 double cx = mx - dy / chord * h, cy = my + dx / chord * h;
-                double start = Math.Atan2(a.Y - cy, a.X - cx);
-                for (int k = 1; k < 8; k++) points.Add(map(new XY(cx + radius * Math.Cos(start + sweep * k / 8), cy + radius * Math.Sin(start + sweep * k / 8))));
+                segments.Add(new Arc2D(new GeoPoint2D(cx, cy), radius, new Angle(a.X - cx, a.Y - cy), new SweepAngle(sweep)));
             }
-            return points.ToArray();
+            return segments.ToArray();
+        }
+
+        /// <summary>The arc of the polyline's plane in the world (a clockwise arc as the counterclockwise one about the reversed minor axis).</summary>
+        private static ICurve ArcOf(Arc2D arc, Func<GeoPoint2D, GeoPoint> map)
+        {
+            GeoPoint center = map(arc.Center);
+            GeoVector ax = map(arc.Center + arc.Radius * GeoVector2D.XAxis) - center, ay = map(arc.Center + arc.Radius * GeoVector2D.YAxis) - center;
+            double start = arc.StartParameter, sweep = arc.SweepAngle.Radian;
+            if (sweep < 0) { ay = -ay; start = -start; sweep = -sweep; }
+            GeoObject.Ellipse e = GeoObject.Ellipse.Construct();
+            e.SetEllipseArcCenterAxis(center, ax, ay, start, sweep);
+            return e;
         }
 
         private IGeoObject PolylineOf(IList<Cad.LwPolylineVertex> vertices, bool closed, double elevation, XYZ normal)
         {
             if (vertices.Count < 2) return null;
-            GeoPoint[] points = Bulged(vertices, closed, v => Ocs(new XYZ(v.X, v.Y, elevation), normal));
+            Func<GeoPoint2D, GeoPoint> map = v => Ocs(new XYZ(v.x, v.y, elevation), normal);
+            if (vertices.Any(v => v.Bulge != 0))
+            {
+                // bulges make a path of lines and true arcs
+                GeoObject.Path path = GeoObject.Path.Construct();
+                return path.Set(Bulged(vertices, closed).Select(c => c is Arc2D arc ? ArcOf(arc, map) : GeoObject.Line.TwoPoints(map(c.StartPoint), map(c.EndPoint))).ToArray()) ? path : null;
+            }
             GeoObject.Polyline polyline = GeoObject.Polyline.Construct();
-            return polyline.TrySetPoints(points, closed) ? polyline : null;
+            return polyline.TrySetPoints(vertices.Select(v => map(new GeoPoint2D(v.Location.X, v.Location.Y))).ToArray(), closed) ? polyline : null;
         }
 
         private static IGeoObject SplineOf(Cad.Spline s)
@@ -345,8 +369,9 @@ namespace RalveLin.DXF
             if (s.ControlPoints.Count < 2)
             {
                 if (s.FitPoints.Count < 2) return null;
-                GeoObject.Polyline polyline = GeoObject.Polyline.Construct();
-                return polyline.TrySetPoints(s.FitPoints.Select(Point).ToArray(), false) ? polyline : null;
+                // given by its fit points only: the curve through them
+                BSpline through = BSpline.Construct();
+                return through.ThroughPoints(s.FitPoints.Select(Point).ToArray(), s.Degree, false) ? through : null;
             }
             List<double> knots = new List<double>();
             List<int> multiplicities = new List<int>();
@@ -375,6 +400,15 @@ namespace RalveLin.DXF
             glyph.Length = height;
             text.Set(line, glyph, Ocs(location, normal), font, value ?? string.Empty, System.Drawing.FontStyle.Regular, Text.AlignMode.Baseline, Text.LineAlignMode.Left);
             return text;
+        }
+
+        /// <summary>An Aligned text (its height scaled alike) or a Fit text stretched to run from its first point to its second.</summary>
+        private static void FitBetween(Text text, GeoPoint first, GeoPoint second, bool aligned)
+        {
+            double length = text.Length;
+            if ((second | first) < Precision.eps || length <= 0) return;
+            double f = (second | first) / length;
+            text.SetDirections(f * text.LineDirection.Length * (second - first).Normalized, aligned ? f * text.GlyphDirection : text.GlyphDirection);
         }
 
         /// <summary>The installed family of a style: the family its extended data names (ACAD, first 1000), else the family
@@ -408,6 +442,9 @@ namespace RalveLin.DXF
         {
             if (string.IsNullOrEmpty(value)) return string.Empty;
             string res = value.Replace("\\P", "\n");
+            // underline, overline and strike-through switch without a ';'; a stacked text keeps its parts
+            res = System.Text.RegularExpressions.Regex.Replace(res, @"\\[LlOoKk]", string.Empty);
+            res = System.Text.RegularExpressions.Regex.Replace(res, @"\\S([^;]*);", "$1");
             res = System.Text.RegularExpressions.Regex.Replace(res, @"\\[A-Za-z][^;\\{}]*;", string.Empty);
             return res.Replace("{", string.Empty).Replace("}", string.Empty);
         }
@@ -459,10 +496,9 @@ namespace RalveLin.DXF
             List<Border> outer = new List<Border>(), holes = new List<Border>();
             foreach (Cad.Hatch.BoundaryPath path in h.Paths)
             {
-                GeoPoint2D[] points = Bulged(path.Vertices, true, v => new GeoPoint(v.X, v.Y, 0)).Select(p => new GeoPoint2D(p.x, p.y)).ToArray();
-                if (points.Length < 3) continue;
-                if ((points[0] | points[points.Length - 1]) > Precision.eps) points = points.Concat(new[] { points[0] }).ToArray();
-                Border border = new Border(points);
+                ICurve2D[] segments = Bulged(path.Vertices, true);
+                if (segments.Length < (segments.Any(c => c is Arc2D) ? 2 : 3)) continue;
+                Border border = new Border(segments);
                 (path.IsOuter ? outer : holes).Add(border);
             }
             if (outer.Count == 0 && holes.Count > 0) { outer.Add(holes[0]); holes.RemoveAt(0); }

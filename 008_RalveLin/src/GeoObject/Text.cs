@@ -202,7 +202,7 @@ namespace RalveLin.GeoObject
         private int FontAttributes => (bold ? 1 : 0) | (italic ? 2 : 0) | (underline ? 4 : 0) | (strikeout ? 8 : 0);
 
         /// <summary>The advance width of the text along the baseline (of its longest line) in world units.</summary>
-        public double Length => Lines.Max(LineLength) * TextSize;
+        public double Length => Lines.Max(LineLength) * lineDirection.Length;
 
         /// <summary>The lines of the text (a text without line breaks has one).</summary>
         private string[] Lines => textString.Replace("\r\n", "\n").Replace('\r', '\n').Split('\n');
