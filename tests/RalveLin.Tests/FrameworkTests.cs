@@ -495,6 +495,29 @@ public class FrameworkTests
         Assert.Equal(6, paintedWith);
     }
 
+    // nothing selected: the rectangle 600..700 x -100..-40 is measured, not a balloon at the origin nor a text beside it,
+    // and run again not the dimensions of the first run either; a drawing of annotations alone gets none
+    [Fact]
+    public void Auto_dimension_with_nothing_selected_leaves_the_annotations_out()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        Text text = Text.Construct();
+        text.Location = new GeoPoint(900, 50, 0);
+        text.TextString = "A";
+        using (frame.Project.Undo.UndoFrame) view.Model.Add(new GeoObjectList(Balloon("1"), text));
+        Assert.True(frame.OnCommand("MenuId.Constr.Automatic.Dimension"));
+        Assert.Equal(2, view.Model.Count);
+        GeoPoint[] corners = { new(600, -100, 0), new(700, -100, 0), new(700, -40, 0), new(600, -40, 0) };
+        using (frame.Project.Undo.UndoFrame) for (int i = 0; i < 4; i++) view.Model.Add(Line.TwoPoints(corners[i], corners[(i + 1) % 4]));
+
+        frame.OnCommand("MenuId.Constr.Automatic.Dimension");
+        frame.OnCommand("MenuId.Constr.Automatic.Dimension");
+
+        Assert.All(view.Model.AllObjects.OfType<Dimension>().Where(d => d.DimType == Dimension.EDimType.DimLinear),
+            d => Assert.Contains((d.GetPoint(0) | d.GetPoint(1)), new[] { 100.0, 60.0 }));
+        Assert.Equal(4, view.Model.AllObjects.OfType<Dimension>().Count(d => d.DimType == Dimension.EDimType.DimLinear));
+    }
+
     [Fact]
     public void A_geometric_tolerance_frame_hangs_on_a_leader_from_the_picked_feature_as_one_block()
     {
