@@ -549,7 +549,7 @@ namespace RalveLin
                 case "MenuId.Edit.SelectAll":
                     if (view?.Model == null) return false;
                     ReturnToSelection();
-                    SelectedObjects = new GeoObjectList(view.Model.Where(go => go.IsVisible && (go.Layer == null || view.IsLayerVisible(go.Layer))));
+                    SelectedObjects = new GeoObjectList(view.Model.Where(go => go.IsVisible && (go.Layer == null || view.IsLayerVisible(go.Layer)) && (project.FilterList?.Accept(go) ?? !FilterList.IsOnLockedLayer(go))));
                     return true;
                 case "MenuId.Object.Delete":
                     {

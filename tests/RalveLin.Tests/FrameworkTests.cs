@@ -338,6 +338,30 @@ public class FrameworkTests
         Assert.Equal(2, frame.SelectedObjects.Count);
     }
 
+    // a line on the locked layer LK is left out by a click, a window, a crossing and select all; unlocked, a click selects it
+    [Fact]
+    public void Objects_on_a_locked_layer_are_not_selected()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        Line locked = Line.TwoPoints(new GeoPoint(10, 10, 0), new GeoPoint(20, 10, 0));
+        Line free = Line.TwoPoints(new GeoPoint(10, 20, 0), new GeoPoint(20, 20, 0));
+        locked.Layer = frame.Project.LayerList.CreateOrFind("LK");
+        locked.Layer.Locked = true;
+        using (frame.Project.Undo.UndoFrame) { view.Model.Add(locked); view.Model.Add(free); }
+
+        Click(view, 15, 10);
+        Assert.Empty(frame.SelectedObjects);
+        Drag(view, 0, 30, 40, 0);
+        Assert.Equal(new IGeoObject[] { free }, frame.SelectedObjects.ToArray());
+        Drag(view, 40, 30, 15, 0);
+        Assert.Equal(new IGeoObject[] { free }, frame.SelectedObjects.ToArray());
+        frame.OnCommand("MenuId.Edit.SelectAll");
+        Assert.Equal(new IGeoObject[] { free }, frame.SelectedObjects.ToArray());
+        locked.Layer.Locked = false;
+        Click(view, 15, 10);
+        Assert.Equal(new IGeoObject[] { locked }, frame.SelectedObjects.ToArray());
+    }
+
     static void Drag(IView view, double x0, double y0, double x1, double y1)
     {
         MouseEventArgs Args(MouseButtons b, double x, double y) => new MouseEventArgs(b, 1, (int)Math.Round(100 + x), (int)Math.Round(100 - y), 0);

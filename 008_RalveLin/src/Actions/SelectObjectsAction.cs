@@ -313,7 +313,7 @@ namespace RalveLin.Actions
             dragStart = null;
             if (drag) vw.Canvas?.ClearRubberBand();
             if (Filter(MouseAction.Up, e, vw) || e.Button != Substitutes.MouseButtons.Left) return;
-            GeoObjectList picked = drag ? InRectangle(vw, band, crossing) : vw.PickObjects(new System.Drawing.Point(e.X, e.Y), PickMode);
+            GeoObjectList picked = new GeoObjectList((drag ? InRectangle(vw, band, crossing) : vw.PickObjects(new System.Drawing.Point(e.X, e.Y), PickMode)).Where(go => CanSelect(go, vw)));
             Substitutes.Keys modifiers = Frame?.UIService != null ? Frame.UIService.ModifierKeys : Substitutes.Keys.None;
             if (!drag && picked.Count > 1) picked = new GeoObjectList(picked[0]);
             if ((modifiers & (Substitutes.Keys.Shift | Substitutes.Keys.Control)) == 0)
