@@ -1077,6 +1077,43 @@ public class FrameworkTests
         }
     }
 
+    // a file with a line on WALLS inserted as a block (Insert block, and the Block Manager) into a drawing whose view shows
+    // layer 0 only, then exploded: the line is shown at once on WALLS; one undo gives the reference back
+    [Fact]
+    public void A_file_inserted_as_a_block_and_exploded_shows_its_parts_on_the_layers_it_brings_in()
+    {
+        string drawing = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".jdc");
+        Project blockFile = Project.CreateSimpleProject();
+        Line walls = Line.TwoPoints(GeoPoint.Origin, new GeoPoint(30, 0, 0));
+        walls.Layer = blockFile.LayerList.CreateOrFind("WALLS");
+        blockFile.GetActiveModel().Add(walls);
+        Assert.True(blockFile.WriteToFile(drawing));
+        try
+        {
+            foreach (bool blockManager in new[] { false, true })
+            {
+                FrameWithControlCenter withDialogs = new(Project.CreateSimpleProject()) { Dialogs = new FileDialogs { FileName = drawing } };
+                (FrameImpl frame, ModelView view) = Frame(withDialogs);
+                view.SetLayerVisibility(frame.Project.LayerList.Current, true);
+                frame.SnapMode = 0;
+                if (blockManager) frame.SetAction(new Actions.ConstructBlockManagerInsert(frame.Project, new Actions.BlockManagerInsertionOptions { FileName = drawing, AngleOnScreen = false }));
+                else frame.OnCommand("MenuId.Insert");
+                Click(view, 50, 50);
+                BlockRef reference = Assert.IsType<BlockRef>(Assert.Single(view.Model.AllObjects));
+                frame.SelectedObjects = new GeoObjectList(reference);
+                frame.OnCommand("MenuId.SelectedObjects.Decompose");
+                Line line = Assert.IsType<Line>(Assert.Single(view.Model.AllObjects));
+                Assert.True(view.IsLayerVisible(line.Layer), line.Layer.Name + " is shown");
+                frame.OnCommand("MenuId.Edit.Undo");
+                Assert.Same(reference, Assert.Single(view.Model.AllObjects));
+            }
+        }
+        finally
+        {
+            File.Delete(drawing);
+        }
+    }
+
     // the Block Manager's exploded insert of a file shows at once the layers its parts bring in
     [Fact]
     public void The_block_managers_exploded_insert_shows_at_once_the_layers_its_parts_bring_in()

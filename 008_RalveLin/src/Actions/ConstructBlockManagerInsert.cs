@@ -325,7 +325,6 @@ namespace RalveLin.Actions
                         }
                         BlockImportOperations.RegisterReferences(targetProject, created);
                         DrawingImportOperations.UpdateAttributes(created, targetProject);
-                        DrawingImportOperations.ShowNewLayers(Frame, knownLayers);
                         foreach (IGeoObject obj in created)
                         {
                             if (obj is BlockRef reference)
@@ -366,6 +365,7 @@ namespace RalveLin.Actions
                         targetModel.Add(preparedReference);
                         created = new GeoObjectList(preparedReference);
                     }
+                    DrawingImportOperations.ShowNewLayers(Frame, knownLayers);
                 }
 
                 // The preview is cleared before base.OnDone so the placed objects are not shown

@@ -439,7 +439,6 @@ namespace RalveLin.Actions
                         // registered here instead of the outer one.
                         BlockImportOperations.RegisterReferences(Frame.Project, objects);
                         DrawingImportOperations.UpdateAttributes(objects, Frame.Project);
-                        DrawingImportOperations.ShowNewLayers(Frame, knownLayers);
                         foreach (IGeoObject item in objects)
                         {
                             if (item is BlockRef nested)
@@ -452,6 +451,7 @@ namespace RalveLin.Actions
                         // name if its name collides.
                         BlockImportOperations.RegisterDefinition(Frame.Project, definition);
                     }
+                    DrawingImportOperations.ShowNewLayers(Frame, knownLayers);
 
                     ComponentNumbering.PrepareInsertion(model, objects);
                     model.Add(objects);
