@@ -1838,6 +1838,29 @@ public class FrameworkTests
         Assert.All(view.Model.AllObjects, go => { Assert.Same(layer, go.Layer); Assert.Same(red, ((Dimension)go).ColorDef); });
     }
 
+    // a point distance's result text and a box's centroid point are placed on the current layer in the current colour
+    [Fact]
+    public void Measuring_results_take_the_current_layer_and_colour()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        frame.SnapMode = 0;
+        Solid box = Make3D.MakeBox(new GeoPoint(200, 200, 0), 10 * GeoVector.XAxis, 10 * GeoVector.YAxis, 10 * GeoVector.ZAxis);
+        Add(view, box);
+        (RalveLin.Attribute.Layer layer, RalveLin.Attribute.ColorDef red) = PartsLayerInRed(frame);
+
+        Assert.True(frame.OnCommand("MenuId.Measure.Calculate.Distance3D"));
+        Click(view, 10, 10);
+        Click(view, 40, 50);
+        Enter(frame);
+        frame.SelectedObjects = new GeoObjectList(box);
+        Assert.True(frame.OnCommand("MenuId.Measure.Calculate.SolidMassProperties"));
+        Enter(frame);
+
+        IGeoObject[] results = view.Model.AllObjects.Where(go => go is Text || go is RalveLin.GeoObject.Point).ToArray();
+        Assert.Equal(2, results.Length);
+        Assert.All(results, go => { Assert.Same(layer, go.Layer); Assert.Same(red, ((RalveLin.Attribute.IColorDef)go).ColorDef); });
+    }
+
     // a chamfer dimension, a datum identifier, an attribute definition (and the text of its exploded reference) and a block
     // count table are placed on the current layer
     [Fact]

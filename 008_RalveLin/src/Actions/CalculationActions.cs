@@ -41,6 +41,7 @@ namespace RalveLin.Actions
             if (Frame.Project != null)
             {
                 Frame.Project.ApplyDefaultTextSettings(resultText);
+                Frame.Project.SetDefaults(resultText);
             }
             else
             {
