@@ -1861,6 +1861,41 @@ public class FrameworkTests
         Assert.All(results, go => { Assert.Same(layer, go.Layer); Assert.Same(red, ((RalveLin.Attribute.IColorDef)go).ColorDef); });
     }
 
+    // a red line and a red circle on layer 0 clipped by a rectangle over the line's left half and the circle's left half, L3
+    // current in green: the line piece and the arc are added on 0 in red, the outline on L3 in green, each a separate object,
+    // and one undo takes them all back
+    [Fact]
+    public void A_rectangular_clip_adds_its_pieces_as_separate_objects_keeping_their_attributes()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        frame.SnapMode = 0;
+        RalveLin.Attribute.Layer layer0 = frame.Project.LayerList.Current;
+        RalveLin.Attribute.ColorDef red = frame.Project.ColorList.CreateOrFind("赤", Color.Red);
+        Line line = Line.TwoPoints(GeoPoint.Origin, new GeoPoint(100, 0, 0));
+        Ellipse circle = Ellipse.Construct();
+        circle.SetCirclePlaneCenterRadius(Plane.XYPlane, new GeoPoint(50, -40, 0), 20);
+        line.ColorDef = circle.ColorDef = red;
+        line.Layer = circle.Layer = layer0;
+        view.SetLayerVisibility(layer0, true);
+        Add(view, line, circle);
+        frame.Project.LayerList.Current = frame.Project.LayerList.CreateOrFind("L3");
+        frame.Project.ColorList.Current = frame.Project.ColorList.CreateOrFind("緑", Color.Green);
+
+        Assert.True(frame.OnCommand("MenuId.IxviTo.ClipCopy.Rectangle"));
+        Click(view, -10, 10);
+        Click(view, 50, -70);
+        Click(view, 150, -30);
+
+        IGeoObject[] added = view.Model.AllObjects.Except(new IGeoObject[] { line, circle }).ToArray();
+        Assert.Equal(3, added.Length);
+        Assert.All(added.Take(2), go => { Assert.Same(layer0, go.Layer); Assert.Same(red, ((RalveLin.Attribute.IColorDef)go).ColorDef); });
+        Assert.Equal(new[] { typeof(Line), typeof(Ellipse) }, added.Take(2).Select(go => go.GetType()));
+        Assert.Same(frame.Project.LayerList.Current, added[2].Layer);
+        Assert.Same(frame.Project.ColorList.Current, ((RalveLin.Attribute.IColorDef)added[2]).ColorDef);
+        frame.OnCommand("MenuId.Edit.Undo");
+        Assert.Equal(2, view.Model.Count);
+    }
+
     // a chamfer dimension, a datum identifier, an attribute definition (and the text of its exploded reference) and a block
     // count table are placed on the current layer
     [Fact]

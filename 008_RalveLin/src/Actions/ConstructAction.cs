@@ -62,7 +62,7 @@ namespace RalveLin.Actions
         public bool AutoCursor { get; set; }
         public bool UseFilter { get; set; }
         public bool ChangeTabInControlCenter { get; set; }
-        /// <summary>Blocks are taken apart into their children when picked.</summary>
+        /// <summary>An active object that is a block is added by <see cref="OnDone"/> as its children, each a separate object.</summary>
         public bool DisassembleBlock { get; set; }
         public virtual bool WorksOnLayoutView => false;
         internal virtual bool AllowObjectSnapProjectionToDrawingPlane => true;
@@ -277,7 +277,8 @@ namespace RalveLin.Actions
                 ActiveObject = null;
                 using (Frame.Project.Undo.UndoFrame)
                 {
-                    model.Add(toAdd);
+                    if (DisassembleBlock && toAdd is Block block) model.Add(block.Clear());
+                    else model.Add(toAdd);
                 }
                 KeepAsLastStyle(toAdd);
             }
