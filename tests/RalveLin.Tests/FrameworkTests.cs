@@ -338,6 +338,30 @@ public class FrameworkTests
         Assert.Equal(2, frame.SelectedObjects.Count);
     }
 
+    // a line on the locked layer LK is left out by a click, a window, a crossing and select all; unlocked, a click selects it
+    [Fact]
+    public void Objects_on_a_locked_layer_are_not_selected()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        Line locked = Line.TwoPoints(new GeoPoint(10, 10, 0), new GeoPoint(20, 10, 0));
+        Line free = Line.TwoPoints(new GeoPoint(10, 20, 0), new GeoPoint(20, 20, 0));
+        locked.Layer = frame.Project.LayerList.CreateOrFind("LK");
+        locked.Layer.Locked = true;
+        using (frame.Project.Undo.UndoFrame) { view.Model.Add(locked); view.Model.Add(free); }
+
+        Click(view, 15, 10);
+        Assert.Empty(frame.SelectedObjects);
+        Drag(view, 0, 30, 40, 0);
+        Assert.Equal(new IGeoObject[] { free }, frame.SelectedObjects.ToArray());
+        Drag(view, 40, 30, 15, 0);
+        Assert.Equal(new IGeoObject[] { free }, frame.SelectedObjects.ToArray());
+        frame.OnCommand("MenuId.Edit.SelectAll");
+        Assert.Equal(new IGeoObject[] { free }, frame.SelectedObjects.ToArray());
+        locked.Layer.Locked = false;
+        Click(view, 15, 10);
+        Assert.Equal(new IGeoObject[] { locked }, frame.SelectedObjects.ToArray());
+    }
+
     static void Drag(IView view, double x0, double y0, double x1, double y1)
     {
         MouseEventArgs Args(MouseButtons b, double x, double y) => new MouseEventArgs(b, 1, (int)Math.Round(100 + x), (int)Math.Round(100 - y), 0);
@@ -493,6 +517,29 @@ public class FrameworkTests
 
         Assert.Equal(2, view.Model.AllObjects.OfType<Dimension>().Count());
         Assert.Equal(6, paintedWith);
+    }
+
+    // nothing selected: the rectangle 600..700 x -100..-40 is measured, not a balloon at the origin nor a text beside it,
+    // and run again not the dimensions of the first run either; a drawing of annotations alone gets none
+    [Fact]
+    public void Auto_dimension_with_nothing_selected_leaves_the_annotations_out()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        Text text = Text.Construct();
+        text.Location = new GeoPoint(900, 50, 0);
+        text.TextString = "A";
+        using (frame.Project.Undo.UndoFrame) view.Model.Add(new GeoObjectList(Balloon("1"), text));
+        Assert.True(frame.OnCommand("MenuId.Constr.Automatic.Dimension"));
+        Assert.Equal(2, view.Model.Count);
+        GeoPoint[] corners = { new(600, -100, 0), new(700, -100, 0), new(700, -40, 0), new(600, -40, 0) };
+        using (frame.Project.Undo.UndoFrame) for (int i = 0; i < 4; i++) view.Model.Add(Line.TwoPoints(corners[i], corners[(i + 1) % 4]));
+
+        frame.OnCommand("MenuId.Constr.Automatic.Dimension");
+        frame.OnCommand("MenuId.Constr.Automatic.Dimension");
+
+        Assert.All(view.Model.AllObjects.OfType<Dimension>().Where(d => d.DimType == Dimension.EDimType.DimLinear),
+            d => Assert.Contains((d.GetPoint(0) | d.GetPoint(1)), new[] { 100.0, 60.0 }));
+        Assert.Equal(4, view.Model.AllObjects.OfType<Dimension>().Count(d => d.DimType == Dimension.EDimType.DimLinear));
     }
 
     [Fact]
@@ -1052,6 +1099,43 @@ public class FrameworkTests
         finally
         {
             File.Delete(dxf);
+        }
+    }
+
+    // a file with a line on WALLS inserted as a block (Insert block, and the Block Manager) into a drawing whose view shows
+    // layer 0 only, then exploded: the line is shown at once on WALLS; one undo gives the reference back
+    [Fact]
+    public void A_file_inserted_as_a_block_and_exploded_shows_its_parts_on_the_layers_it_brings_in()
+    {
+        string drawing = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".jdc");
+        Project blockFile = Project.CreateSimpleProject();
+        Line walls = Line.TwoPoints(GeoPoint.Origin, new GeoPoint(30, 0, 0));
+        walls.Layer = blockFile.LayerList.CreateOrFind("WALLS");
+        blockFile.GetActiveModel().Add(walls);
+        Assert.True(blockFile.WriteToFile(drawing));
+        try
+        {
+            foreach (bool blockManager in new[] { false, true })
+            {
+                FrameWithControlCenter withDialogs = new(Project.CreateSimpleProject()) { Dialogs = new FileDialogs { FileName = drawing } };
+                (FrameImpl frame, ModelView view) = Frame(withDialogs);
+                view.SetLayerVisibility(frame.Project.LayerList.Current, true);
+                frame.SnapMode = 0;
+                if (blockManager) frame.SetAction(new Actions.ConstructBlockManagerInsert(frame.Project, new Actions.BlockManagerInsertionOptions { FileName = drawing, AngleOnScreen = false }));
+                else frame.OnCommand("MenuId.Insert");
+                Click(view, 50, 50);
+                BlockRef reference = Assert.IsType<BlockRef>(Assert.Single(view.Model.AllObjects));
+                frame.SelectedObjects = new GeoObjectList(reference);
+                frame.OnCommand("MenuId.SelectedObjects.Decompose");
+                Line line = Assert.IsType<Line>(Assert.Single(view.Model.AllObjects));
+                Assert.True(view.IsLayerVisible(line.Layer), line.Layer.Name + " is shown");
+                frame.OnCommand("MenuId.Edit.Undo");
+                Assert.Same(reference, Assert.Single(view.Model.AllObjects));
+            }
+        }
+        finally
+        {
+            File.Delete(drawing);
         }
     }
 
@@ -1777,6 +1861,64 @@ public class FrameworkTests
 
         Assert.Equal(2, view.Model.AllObjects.OfType<Dimension>().Count());
         Assert.All(view.Model.AllObjects, go => { Assert.Same(layer, go.Layer); Assert.Same(red, ((Dimension)go).ColorDef); });
+    }
+
+    // a point distance's result text and a box's centroid point are placed on the current layer in the current colour
+    [Fact]
+    public void Measuring_results_take_the_current_layer_and_colour()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        frame.SnapMode = 0;
+        Solid box = Make3D.MakeBox(new GeoPoint(200, 200, 0), 10 * GeoVector.XAxis, 10 * GeoVector.YAxis, 10 * GeoVector.ZAxis);
+        Add(view, box);
+        (RalveLin.Attribute.Layer layer, RalveLin.Attribute.ColorDef red) = PartsLayerInRed(frame);
+
+        Assert.True(frame.OnCommand("MenuId.Measure.Calculate.Distance3D"));
+        Click(view, 10, 10);
+        Click(view, 40, 50);
+        Enter(frame);
+        frame.SelectedObjects = new GeoObjectList(box);
+        Assert.True(frame.OnCommand("MenuId.Measure.Calculate.SolidMassProperties"));
+        Enter(frame);
+
+        IGeoObject[] results = view.Model.AllObjects.Where(go => go is Text || go is RalveLin.GeoObject.Point).ToArray();
+        Assert.Equal(2, results.Length);
+        Assert.All(results, go => { Assert.Same(layer, go.Layer); Assert.Same(red, ((RalveLin.Attribute.IColorDef)go).ColorDef); });
+    }
+
+    // a red line and a red circle on layer 0 clipped by a rectangle over the line's left half and the circle's left half, L3
+    // current in green: the line piece and the arc are added on 0 in red, the outline on L3 in green, each a separate object,
+    // and one undo takes them all back
+    [Fact]
+    public void A_rectangular_clip_adds_its_pieces_as_separate_objects_keeping_their_attributes()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        frame.SnapMode = 0;
+        RalveLin.Attribute.Layer layer0 = frame.Project.LayerList.Current;
+        RalveLin.Attribute.ColorDef red = frame.Project.ColorList.CreateOrFind("赤", Color.Red);
+        Line line = Line.TwoPoints(GeoPoint.Origin, new GeoPoint(100, 0, 0));
+        Ellipse circle = Ellipse.Construct();
+        circle.SetCirclePlaneCenterRadius(Plane.XYPlane, new GeoPoint(50, -40, 0), 20);
+        line.ColorDef = circle.ColorDef = red;
+        line.Layer = circle.Layer = layer0;
+        view.SetLayerVisibility(layer0, true);
+        Add(view, line, circle);
+        frame.Project.LayerList.Current = frame.Project.LayerList.CreateOrFind("L3");
+        frame.Project.ColorList.Current = frame.Project.ColorList.CreateOrFind("緑", Color.Green);
+
+        Assert.True(frame.OnCommand("MenuId.IxviTo.ClipCopy.Rectangle"));
+        Click(view, -10, 10);
+        Click(view, 50, -70);
+        Click(view, 150, -30);
+
+        IGeoObject[] added = view.Model.AllObjects.Except(new IGeoObject[] { line, circle }).ToArray();
+        Assert.Equal(3, added.Length);
+        Assert.All(added.Take(2), go => { Assert.Same(layer0, go.Layer); Assert.Same(red, ((RalveLin.Attribute.IColorDef)go).ColorDef); });
+        Assert.Equal(new[] { typeof(Line), typeof(Ellipse) }, added.Take(2).Select(go => go.GetType()));
+        Assert.Same(frame.Project.LayerList.Current, added[2].Layer);
+        Assert.Same(frame.Project.ColorList.Current, ((RalveLin.Attribute.IColorDef)added[2]).ColorDef);
+        frame.OnCommand("MenuId.Edit.Undo");
+        Assert.Equal(2, view.Model.Count);
     }
 
     // a chamfer dimension, a datum identifier, an attribute definition (and the text of its exploded reference) and a block
