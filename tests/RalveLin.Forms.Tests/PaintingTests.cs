@@ -102,6 +102,28 @@ namespace RalveLin.Forms.Tests
         }
 
         [Fact]
+        public void ATextOfADrawingPrintedInDraftingQualityIsFilledAtItsSizeBesideItsLine()
+        {
+            // an "H" 10 high at the origin and a line 100 long at y -20, printed as a planar drawing is (wireframe) at one
+            // pixel per mm: the middle of the model's extent (0, -5) in the middle of 200 x 200 pixels
+            Project project = Project.CreateSimpleProject();
+            Text text = Text.Construct();
+            text.TextSize = 10;
+            text.TextString = "H";
+            project.GetActiveModel().Add(text);
+            project.GetActiveModel().Add(Line.MakeLine(new GeoPoint(-50, -20, 0), new GeoPoint(50, -20, 0)));
+            ModelView view = new ModelView(project, new ProjectedModel(project.GetActiveModel(), new Projection(Projection.StandardProjection.FromTop)));
+            Bitmap page = new Bitmap(200, 200);
+            new Controls.PrintToGDI(page).PrintToBitmap(project.GetActiveModel(), view.CreatePreviewProjection(new Rectangle(0, 0, 200, 200), -1.05, 1.0, 0, 0, false), null, false, true);
+
+            bool Ink(int x, int y) => page.GetPixel(x, y).GetBrightness() < 0.6;
+            // the H's left stem: inked from the baseline (row 95) 10 rows up, filled across its width
+            int rows = Enumerable.Range(75, 30).Count(y => Enumerable.Range(100, 3).Any(x => Ink(x, y)));
+            Assert.InRange(rows, 9, 11);
+            Assert.InRange(Enumerable.Range(0, 200).Count(x => Ink(x, 115)), 99, 102);
+        }
+
+        [Fact]
         public void ACircleDrawnWithTheByLayerPatternOnADashedLayerIsDashedAndSolidWhenTheLayerIsMadeSolid()
         {
             Project project = WithDashedLayer(out Layer walls);

@@ -539,6 +539,9 @@ namespace RalveLin.GeoObject
             }
             GeoVector normal = lineDirection ^ glyphDirection;
             normal = normal.IsNullVector() ? GeoVector.ZAxis : normal.Normalized;
+            // the glyphs are the text's strokes: filled also where only curves are painted (a wireframe print)
+            paintTo3D.PushState();
+            paintTo3D.PaintFaces(RalveLin.PaintTo3D.PaintMode.All);
             foreach (List<GeoPoint2D[]> loops in glyphs)
             {
                 // a loop inside an even number of others is an outline, the holes belong to the smallest outline around them
@@ -560,6 +563,7 @@ namespace RalveLin.GeoObject
                     paintTo3D.Triangle(uv.Select(ToWorld).ToArray(), normals, indices);
                 }
             }
+            paintTo3D.PopState();
         }
 
         /// <summary>Whether the point lies inside the closed polygon (crossing count).</summary>
