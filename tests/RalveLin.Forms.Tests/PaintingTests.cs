@@ -124,6 +124,22 @@ namespace RalveLin.Forms.Tests
         }
 
         [Fact]
+        public void EveryCharacterOfATextInASynthesisedBoldFaceIsDrawn()
+        {
+            // IPAGothic has no bold face: the system emboldens its outlines, and the one of "ス" crosses itself
+            Text text = Text.Construct();
+            text.Set(10 * GeoVector.XAxis, 10 * GeoVector.YAxis, GeoPoint.Origin, "IPAGothic", "テキスト", FontStyle.Bold, Text.AlignMode.Baseline, Text.LineAlignMode.Left);
+            Project project = Project.CreateSimpleProject();
+            project.GetActiveModel().Add(text);
+
+            Bitmap painted = PaintAtScale1(project);
+            // four characters of about 14 pixels: no gap of a character's width between the first and the last ink
+            int[] inked = Enumerable.Range(0, 200).Where(x => Enumerable.Range(0, 200).Any(y => painted.GetPixel(x, y).GetBrightness() < 0.6)).ToArray();
+            Assert.InRange(inked.Last() - inked.First(), 50, 60);
+            Assert.True(inked.Zip(inked.Skip(1), (a, b) => b - a).Max() < 7);
+        }
+
+        [Fact]
         public void ACircleDrawnWithTheByLayerPatternOnADashedLayerIsDashedAndSolidWhenTheLayerIsMadeSolid()
         {
             Project project = WithDashedLayer(out Layer walls);

@@ -557,7 +557,12 @@ namespace RalveLin.GeoObject
                         if (depth[j] == depth[i] + 1 && Inside(loops[j][0], loops[i])) region.Add(loops[j]);
                     Triangulation triangulation = new Triangulation(region.ToArray(), null, 1e-6, Angle.A45);
                     triangulation.GetSimpleTriangles(out GeoPoint2D[] uv, out GeoPoint[] _, out int[] indices, true);
-                    if (indices.Length == 0) continue;
+                    if (indices.Length == 0)
+                    {
+                        // an outline that crosses itself (a synthesised bold face) gives no triangles: drawn as its outline
+                        foreach (GeoPoint2D[] loop in region) paintTo3D.Polyline(loop.Select(ToWorld).ToArray());
+                        continue;
+                    }
                     GeoVector[] normals = new GeoVector[uv.Length];
                     for (int k = 0; k < normals.Length; k++) normals[k] = normal;
                     paintTo3D.Triangle(uv.Select(ToWorld).ToArray(), normals, indices);
