@@ -1396,6 +1396,54 @@ public class FrameworkTests
         }
     }
 
+    // the section through the middle of the front view (model x 50, looking toward -X) of the box and a small box at x 70..90:
+    // the view shows the box cut at x 50, its cut face 60 x 40 (scale 1) hatched at the stored angle, and nothing of the small
+    // box on the side the cut takes away; on the sheet as in Export 2D, and after save and reopen
+    [Fact]
+    public void A_section_view_shows_the_part_cut_at_its_cutting_line_with_the_cut_face_hatched()
+    {
+        string fileName = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".jdc");
+        (FrameWithControlCenter frame, LayoutView sheet) = Sheet(fileName);
+        using (frame.Project.Undo.UndoFrame) frame.Project.GetActiveModel().Add(Make3D.MakeBox(new GeoPoint(70, -15, 0), 20 * GeoVector.XAxis, 10 * GeoVector.YAxis, 20 * GeoVector.ZAxis));
+        frame.OnCommand("MenuId.ViewBase");
+        ClickPaper(sheet, 120, 200);
+        Enter(frame);
+        frame.OnCommand("MenuId.ViewSection");
+        ClickPaper(sheet, 100, 195);
+        ClickPaper(sheet, 120, 228);
+        ClickPaper(sheet, 120, 172);
+        Enter(frame);
+        ClickPaper(sheet, 250, 200);
+        LayoutPatch section = sheet.Layout.Patches[1];
+        frame.Project.AddLayout(sheet.Layout);
+        string saved = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".jdc");
+        try
+        {
+            Assert.True(frame.Project.WriteToFile(saved));
+            Project reopened = Project.ReadFromFile(saved);
+            Assert.True(frame.OnCommand("MenuId.LayoutView.Export2D"));
+            foreach (Project drawing in new[] { Project.ReadFromFile(fileName), Actions.Layout2DExportOperations.CreateProject(new LayoutView(reopened.GetLayout(0), reopened), out _) })
+            {
+                IGeoObject[] exported = drawing.GetActiveModel().AllObjects.ToArray();
+                Hatch hatch = Assert.Single(exported.OfType<Hatch>());
+                BoundingRect face = hatch.CompoundShape.GetExtent();
+                Assert.Equal(60.0, face.Width, 6);
+                Assert.Equal(40.0, face.Height, 6);
+                Assert.Equal(section.SectionHatchAngle.Radian, Assert.IsType<RalveLin.Attribute.HatchStyleTripleLines>(hatch.HatchStyle).LineAngle.Radian, 9);
+                BoundingRect area = section.Area.Extent, near = face;
+                near.Inflate(1e-6);
+                ICurve[] inView = exported.OfType<ICurve>().Where(c => area.Contains(((IGeoObject)c).GetExtent(0.0).GetExtent(Projection.FromTop))).ToArray();
+                Assert.NotEmpty(inView);
+                Assert.All(inView, c => Assert.True(near.Contains(((IGeoObject)c).GetExtent(0.0).GetExtent(Projection.FromTop)), ((IGeoObject)c).GetExtent(0.0).ToString()));
+            }
+        }
+        finally
+        {
+            File.Delete(fileName);
+            File.Delete(saved);
+        }
+    }
+
     // a horizontal dimension clicked near the ends of the front view's bottom edge (paper y 180, x 70..170) is taken onto them
     // and linked to that edge: after the box's +X face is offset by 20 (as Offset faces applies it) it ends at the new corner,
     // and undo puts it back

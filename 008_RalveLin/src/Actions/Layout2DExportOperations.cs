@@ -30,6 +30,8 @@ namespace RalveLin.Actions
     {
         private const double CurveParameterTolerance = 1e-10;
         private const int MaximumRecursionDepth = 32;
+        /// <summary>The distance on the paper (mm) between the hatch lines of a section view's cut faces.</summary>
+        private const double SectionHatchDistance = 3.0;
 
         /// <summary>
         /// Builds a new single-model project holding the layout flattened to paper coordinates.
@@ -158,19 +160,99 @@ namespace RalveLin.Actions
                     PaperTolerance = Math.Max(0.002, Math.Max(Math.Abs(layout.PaperWidth), Math.Abs(layout.PaperHeight)) * 1e-6)
                 };
 
-                foreach (IGeoObject source in patch.Model)
-                    AddPatchObject(source, null, context, target, statistics, 0);
-                // Silhouettes are only added in hidden-line display; their layer is checked
-                // directly because they lie outside the patch model.
-                if (patch.Projection.Display == Projection.DisplayMode.HiddenLines)
+                if (patch.SectionCenters == null || patch.SectionCenters.Length == 0)
                 {
-                    foreach (DrawingSilhouetteCurve silhouette in patch.GetDrawingSilhouettes())
+                    AddPatchContent(context, target, statistics);
+                    return;
+                }
+                // A section view: each leg of the cutting line shows, in its slice of the view, the
+                // material beyond the leg's plane (seen as the arrows look), its cut faces hatched,
+                // moved by the leg's slice transform.
+                for (int leg = 0; leg < patch.SectionCenters.Length; leg++)
+                {
+                    LayoutPatch slice = new LayoutPatch(SectionSliceModel(patch, leg), patch.Projection, patch.Area);
+                    slice.CopyDrawingViewDisplayFrom(patch);
+                    // the outer slices reach to the frame, the inner ones end where the stored limits lie
+                    BoundingRect strip = clipBorder.Extent;
+                    double start = scale * patch.SectionSliceStarts[leg] + (patch.SectionSlicesAlongY ? offsetY : offsetX);
+                    double end = scale * patch.SectionSliceEnds[leg] + (patch.SectionSlicesAlongY ? offsetY : offsetX);
+                    if (patch.SectionSlicesAlongY)
                     {
-                        if (silhouette?.Curve == null || silhouette.Layer != null && !patch.IsLayerVisible(silhouette.Layer)) continue;
-                        AddProjectedCurve(silhouette.Curve, silhouette.Curve as IGeoObject, silhouette.Layer, context, target, statistics);
+                        if (leg > 0) strip.Bottom = Math.Max(strip.Bottom, Math.Min(start, end));
+                        if (leg < patch.SectionCenters.Length - 1) strip.Top = Math.Min(strip.Top, Math.Max(start, end));
                     }
+                    else
+                    {
+                        if (leg > 0) strip.Left = Math.Max(strip.Left, Math.Min(start, end));
+                        if (leg < patch.SectionCenters.Length - 1) strip.Right = Math.Min(strip.Right, Math.Max(start, end));
+                    }
+                    if (strip.Width <= 0.0 || strip.Height <= 0.0) continue;
+                    AddPatchContent(new PatchContext { Patch = slice, ClipBorder = Border.MakeRectangle(strip), Placement = context.Placement, PaperTolerance = context.PaperTolerance }, target, statistics);
                 }
             }
+        }
+
+        private static void AddPatchContent(PatchContext context, Model target, Layout2DExportStatistics statistics)
+        {
+            LayoutPatch patch = context.Patch;
+            foreach (IGeoObject source in patch.Model)
+                AddPatchObject(source, null, context, target, statistics, 0);
+            // Silhouettes are only added in hidden-line display; their layer is checked
+            // directly because they lie outside the patch model.
+            if (patch.Projection.Display == Projection.DisplayMode.HiddenLines)
+            {
+                foreach (DrawingSilhouetteCurve silhouette in patch.GetDrawingSilhouettes())
+                {
+                    if (silhouette?.Curve == null || silhouette.Layer != null && !patch.IsLayerVisible(silhouette.Layer)) continue;
+                    AddProjectedCurve(silhouette.Curve, silhouette.Curve as IGeoObject, silhouette.Layer, context, target, statistics);
+                }
+            }
+        }
+
+        /// <summary>
+        /// The model of one leg of a section view: each solid cut at the leg's plane, keeping what lies on the side its
+        /// normal points to, and its cut faces (the live section's caps) as hatches at the section's hatch angle; other
+        /// objects as they are; all moved by the leg's slice transform.
+        /// </summary>
+        private static Model SectionSliceModel(LayoutPatch patch, int leg)
+        {
+            Plane cut = new Plane(patch.SectionCenters[leg], patch.SectionNormals[leg]);
+            ModOp move = patch.SectionSliceTransforms != null && leg < patch.SectionSliceTransforms.Length ? patch.SectionSliceTransforms[leg] : ModOp.Identity;
+            double size = Math.Max(1.0, patch.Model.Extent.Size) * 2.0;
+            // the material before the plane, which the cut takes away
+            Solid removed = Make3D.MakeBox(cut.Location - size * cut.DirectionX - size * cut.DirectionY - size * cut.Normal, 2.0 * size * cut.DirectionX, 2.0 * size * cut.DirectionY, size * cut.Normal);
+            HatchStyleTripleLines style = new HatchStyleTripleLines { LineCount = 1, GroupDistance = SectionHatchDistance, LineAngle = patch.SectionHatchAngle };
+            Model result = new Model();
+            foreach (IGeoObject go in patch.Model)
+            {
+                if (!go.IsVisible) continue;
+                if (!(go is Solid solid))
+                {
+                    result.Add(go.Clone());
+                    continue;
+                }
+                Solid[] kept;
+                try { kept = solid.Subtract(removed); }
+                catch { kept = new Solid[0]; }
+                foreach (Solid piece in kept)
+                {
+                    piece.CopyAttributes(solid);
+                    result.Add(piece);
+                }
+                Model single = new Model();
+                single.Add(solid.Clone());
+                foreach (Face cap in SectionPlaneIntersection.CreateLiveCaps(single, cut))
+                {
+                    Hatch hatch = Hatch.Construct();
+                    hatch.Plane = cut;
+                    hatch.CompoundShape = new CompoundShape(cap.Area);
+                    hatch.HatchStyle = style;
+                    hatch.CopyAttributes(solid);
+                    result.Add(hatch);
+                }
+            }
+            foreach (IGeoObject go in result) go.Modify(move);
+            return result;
         }
 
         /// <summary>
