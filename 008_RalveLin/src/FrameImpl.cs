@@ -853,9 +853,11 @@ namespace RalveLin
             string title = StringTable.GetString(svg ? "MenuId.Import.SVG" : "MenuId.Import");
             if (UIService.ShowOpenFileDlg(svg ? "MenuId.Import.SVG" : "MenuId.Import", title, svg ? Filter("File.Svg.Filter", "SVG (*.svg)|*.svg") : DrawingFilter(), ref filterIndex, out string fileName) != Substitutes.DialogResult.OK || string.IsNullOrEmpty(fileName)) return true;
             GeoObjectList objects;
+            Project source = null;
             try
             {
-                objects = svg ? SvgCadExchange.Read(fileName, project) : Project.ReadFromFile(fileName)?.GetActiveModel()?.AllObjects;
+                if (!svg) source = Project.ReadFromFile(fileName);
+                objects = svg ? SvgCadExchange.Read(fileName, project) : source?.GetActiveModel()?.AllObjects;
                 // an SVG file has no layers: its objects go on the current layer, as those of the other formats read without one
                 if (svg) foreach (IGeoObject go in objects) if (go.Layer == null) go.Layer = project.LayerList.Current;
             }
@@ -869,7 +871,7 @@ namespace RalveLin
                 UIService.ShowMessageBox(StringTable.GetFormattedString("ImportDrawing.Error.Empty", fileName), title, Substitutes.MessageBoxButtons.OK);
                 return true;
             }
-            SetAction(new ConstructImportDrawing(DrawingImportOperations.ResolveTargetModel(view, project), objects, fileName));
+            SetAction(new ConstructImportDrawing(DrawingImportOperations.ResolveTargetModel(view, project), objects, fileName, source?.GetProjectedModel()));
             return true;
         }
 

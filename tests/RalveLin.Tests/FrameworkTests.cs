@@ -1030,6 +1030,33 @@ public class FrameworkTests
         }
     }
 
+    // a DXF with a line on L_OFF, a layer switched off in the file (colour -3), and one on L_ON: opened, and brought in by
+    // Import CAD, the line on L_OFF is hidden in the views (its layer green), the one on L_ON shown
+    [Fact]
+    public void A_dxf_layer_switched_off_in_the_file_comes_in_hidden()
+    {
+        string dxf = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".dxf");
+        File.WriteAllText(dxf, "0\nSECTION\n2\nTABLES\n0\nTABLE\n2\nLAYER\n0\nLAYER\n2\nL_OFF\n70\n0\n62\n-3\n0\nLAYER\n2\nL_ON\n70\n0\n62\n1\n0\nENDTAB\n0\nENDSEC\n"
+            + "0\nSECTION\n2\nENTITIES\n0\nLINE\n8\nL_OFF\n10\n0\n20\n0\n11\n30\n21\n0\n0\nLINE\n8\nL_ON\n10\n0\n20\n9\n11\n30\n21\n9\n0\nENDSEC\n0\nEOF\n");
+        try
+        {
+            Project opened = Project.ReadFromFile(dxf);
+            Assert.Equal(Color.FromArgb(0, 255, 0).ToArgb(), opened.LayerList.Find("L_OFF").ColorDef.Color.ToArgb());
+            Assert.Equal(new[] { false, true, true }, new[] { "L_OFF", "L_ON", "0" }.Select(name => opened.GetProjectedModel().IsLayerVisible(opened.LayerList.Find(name))));
+            FrameWithControlCenter withDialogs = new(Project.CreateSimpleProject()) { Dialogs = new FileDialogs { FileName = dxf } };
+            (FrameImpl frame, ModelView view) = Frame(withDialogs);
+            view.SetLayerVisibility(frame.Project.LayerList.Current, true);
+            frame.SnapMode = 0;
+            frame.OnCommand("MenuId.Import");
+            Click(view, 50, 50);
+            Assert.Equal(new[] { ("L_OFF", false), ("L_ON", true) }, view.Model.AllObjects.Select(line => (line.Layer.Name, view.IsLayerVisible(line.Layer))));
+        }
+        finally
+        {
+            File.Delete(dxf);
+        }
+    }
+
     // the Block Manager's exploded insert of a file shows at once the layers its parts bring in
     [Fact]
     public void The_block_managers_exploded_insert_shows_at_once_the_layers_its_parts_bring_in()

@@ -11,17 +11,19 @@ namespace RalveLin.Actions {
 		readonly Model targetModel;
 		readonly string fileName;
 		readonly Block previewDefinition;
+		readonly ProjectedModel sourceView;
 		BlockRef previewReference;
 		GeoPoint insertionPoint;
 		Plane insertionPlane;
 		GeoPointInput insertionPointInput;
 
-		internal ConstructImportDrawing(Model targetModel, GeoObjectList sourceObjects, string fileName) {
+		internal ConstructImportDrawing(Model targetModel, GeoObjectList sourceObjects, string fileName, ProjectedModel sourceView = null) {
 			if (targetModel == null) {
 				throw new ArgumentNullException(nameof(targetModel));
 			}
 			this.targetModel = targetModel;
 			this.fileName = fileName;
+			this.sourceView = sourceView;
 			this.previewDefinition = DrawingImportOperations.CreatePreviewDefinition(sourceObjects);
 			this.ChangeTabInControlCenter = true;
 		}
@@ -79,7 +81,7 @@ namespace RalveLin.Actions {
 					BlockImportOperations.RegisterReferences(Frame.Project, importedObjects);
 					int known = Frame.Project.LayerList.Count;
 					DrawingImportOperations.UpdateAttributes(importedObjects, Frame.Project);
-					DrawingImportOperations.ShowNewLayers(Frame, known);
+					DrawingImportOperations.ShowNewLayers(Frame, known, this.sourceView);
 					this.targetModel.Import(importedObjects, this.fileName);
 				}
 				// The preview is cleared before finishing so it is not drawn after the command

@@ -9,10 +9,11 @@ namespace RalveLin.Actions {
 	static class DrawingImportOperations {
 		/// <summary>
 		/// The layers from index <paramref name="known"/> on, which objects brought in from another file added to the
-		/// project, are not yet among the visible layers of the frame's model views; they are made visible there.
+		/// project, are not yet among the visible layers of the frame's model views; they are made visible there, except
+		/// those hidden in the <paramref name="source"/> view of the file they came from.
 		/// </summary>
-		internal static void ShowNewLayers(IFrame frame, int known) {
-			for (int i = known; i < frame.Project.LayerList.Count; i++) foreach (IView view in frame.AllViews) (view as ModelView)?.SetLayerVisibility(frame.Project.LayerList[i], true);
+		internal static void ShowNewLayers(IFrame frame, int known, ProjectedModel source = null) {
+			for (int i = known; i < frame.Project.LayerList.Count; i++) if (source == null || source.IsLayerVisible(frame.Project.LayerList[i])) foreach (IView view in frame.AllViews) (view as ModelView)?.SetLayerVisibility(frame.Project.LayerList[i], true);
 		}
 
 		/// <summary>

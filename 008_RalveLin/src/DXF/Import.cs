@@ -180,6 +180,15 @@ namespace RalveLin.DXF
             LineWidth width = WidthOf(layer.LineWeight);
             if (width != null) res.LineWidth = width;
             res.Locked = (layer.Flags & 4) != 0;
+            // a layer switched off in the file (negative colour) is hidden in the views; the views show every layer
+            // until one is hidden, then each layer that is on is added to them
+            for (int i = 0; i < project.ModelViewCount; i++)
+            {
+                ProjectedModel view = project.GetProjectedModel(i);
+                if (!layer.IsOn && !view.LayerVisibilityInitialized) foreach (Attribute.Layer known in project.LayerList) view.AddVisibleLayer(known);
+                if (!layer.IsOn) view.RemoveVisibleLayer(res);
+                else if (view.LayerVisibilityInitialized) view.AddVisibleLayer(res);
+            }
             return res;
         }
 
