@@ -150,6 +150,27 @@ public class ExchangeTests
         Assert.Equal(text.FourPoints[2], readText.FourPoints[2], new PointComparer());
     }
 
+    // a hand-written SXF file with texts "B1".."B9" at (100,100), each with its base point code b_pnt 1..9: the matching
+    // corner, edge middle or centre of the text box (1..3 along the bottom, 4..6 the middle, 7..9 the top) lies on the point
+    [Theory]
+    [InlineData(".p21")]
+    [InlineData(".sfc")]
+    public void SxfTextIsPlacedByItsBasePoint(string extension)
+    {
+        string[] features = new[] { "#10=LAYER_FEATURE('L1',1)", "#20=PRE_DEFINED_COLOUR_FEATURE('black')", "#30=TEXT_FONT_FEATURE('Arial')", "#100=DRAWING_SHEET_FEATURE('S',3,1,0,0)" }
+            .Concat(Enumerable.Range(1, 9).Select(b => "#" + (200 + b) + "=TEXT_STRING_FEATURE(10,20,30,'B" + b + "',100.,100.,10.,20.,0.,0.,0.," + b + ",1)")).ToArray();
+        string file = TempFile(extension);
+        File.WriteAllText(file, "ISO-10303-21;\nHEADER;\nENDSEC;\nDATA;\n" + string.Concat(features.Select(f => extension == ".sfc" ? "/*SXF\n" + f + "\nSXF*/\n" : f + ";\n")) + "ENDSEC;\nEND-ISO-10303-21;\n");
+        Project read = RalveLin.Sxf.SxfProjectConverter.ToProject(RalveLin.Sxf.SxfNativeReader.ReadAsync(file, default, SxfWorkerDirectory()).GetAwaiter().GetResult());
+        Text[] texts = read.GetActiveModel().OfType<Text>().ToArray();
+        Assert.Equal(9, texts.Length);
+        for (int b = 0; b < 9; b++)
+        {
+            GeoPoint[] box = texts[b].FourPoints;
+            Assert.Equal(new GeoPoint(100, 100, 0), box[0] + b % 3 / 2.0 * (box[1] - box[0]) + b / 3 / 2.0 * (box[3] - box[0]), new PointComparer());
+        }
+    }
+
     private sealed class PointComparer : System.Collections.Generic.IEqualityComparer<GeoPoint>
     {
         public bool Equals(GeoPoint a, GeoPoint b) => (a | b) < 1e-6;

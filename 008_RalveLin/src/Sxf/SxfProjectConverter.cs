@@ -178,9 +178,11 @@ public static class SxfProjectConverter
         text.TextString = r.S("str");
         text.SetDirections(height * u, height * v + height * Math.Tan(slant) * u);
         if (text.Length > 0 && r.N("width") > 0) text.SetDirections(r.N("width") / text.Length * text.LineDirection, text.GlyphDirection);
-        // the record's point is the first corner of the text box (see SxfProjectExporter)
-        GeoPoint corner = P(r, "text_x", "text_y");
-        text.Location += corner - text.FourPoints[0];
+        // the record's point is the corner, edge middle or centre of the text box that b_pnt names: 1..3 along the
+        // bottom, 4..6 along the middle, 7..9 along the top, each from left to right (see SxfProjectExporter)
+        int b = (r.Has("b_pnt") ? Math.Max(1, Math.Min(9, r.I("b_pnt"))) : 1) - 1;
+        GeoPoint[] box = text.FourPoints;
+        text.Location += P(r, "text_x", "text_y") - (box[0] + b % 3 / 2.0 * (box[1] - box[0]) + b / 3 / 2.0 * (box[3] - box[0]));
         return text;
     }
 
