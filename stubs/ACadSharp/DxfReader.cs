@@ -452,13 +452,23 @@ namespace ACadSharp.IO
                             if (!ccw && sweep >= 0) sweep -= 2 * Math.PI;
                             double rot = edge == 3 ? Math.Atan2(my, mx) : 0;
                             XY At(double a) { double x = radius * Math.Cos(a), y = radius * ratio * Math.Sin(a); return new XY(cx + x * Math.Cos(rot) - y * Math.Sin(rot), cy + x * Math.Sin(rot) + y * Math.Cos(rot)); }
-                            if (edge == 2) path.Vertices.Add(new LwPolylineVertex { Location = At(start), Bulge = Math.Tan(sweep / 4) });
+                            // a full circle goes in as two half arcs (one vertex with its bulge would close on itself)
+                            int halves = Math.Abs(sweep) > 2 * Math.PI - 1e-9 ? 2 : 1;
+                            if (edge == 2) for (int s = 0; s < halves; s++) path.Vertices.Add(new LwPolylineVertex { Location = At(start + sweep * s / halves), Bulge = Math.Tan(sweep / halves / 4) });
                             else for (int s = 0; s < 16; s++) path.Vertices.Add(new LwPolylineVertex { Location = At(start + sweep * s / 16) });
                         }
                         else return null; // spline edges are not read
                     }
                 }
                 h.Paths.Add(path);
+            }
+            // the pattern's lines (group 78), each with its angle, base point, offset and dashes
+            int lines = h.IsSolid ? 0 : Next(78);
+            for (int n = 0; n < lines; n++)
+            {
+                Hatch.PatternLine line = new Hatch.PatternLine { Angle = Radians(D(53)), BasePoint = new XY(D(43), D(44)), Offset = new XY(D(45), D(46)) };
+                for (int dashes = Next(79); line.DashLengths.Count < dashes; ) line.DashLengths.Add(D(49));
+                h.PatternLines.Add(line);
             }
             h.PatternAngle = Radians(Dbl(r, 52));
             h.PatternScale = Dbl(r, 41, 1);

@@ -218,6 +218,15 @@ namespace ACadSharp.Entities
             public List<LwPolylineVertex> Vertices { get; } = new List<LwPolylineVertex>();
         }
 
+        /// <summary>A line of the pattern (groups 53, 43/44, 45/46, 49), as the file gives it: scaled and turned.</summary>
+        public class PatternLine
+        {
+            public double Angle { get; set; }
+            public XY BasePoint { get; set; }
+            public XY Offset { get; set; }
+            public List<double> DashLengths { get; } = new List<double>();
+        }
+
         public override string ObjectName { get { return "HATCH"; } }
         public override string SubclassMarker { get { return "AcDbHatch"; } }
         public string PatternName { get; set; } = "SOLID";
@@ -226,6 +235,7 @@ namespace ACadSharp.Entities
         public double PatternAngle { get; set; }
         public double PatternScale { get; set; } = 1.0;
         public List<BoundaryPath> Paths { get; } = new List<BoundaryPath>();
+        public List<PatternLine> PatternLines { get; } = new List<PatternLine>();
     }
 
     /// <summary>

@@ -490,8 +490,20 @@ namespace RalveLin.DXF
                 if (h.IsSolid ? style is HatchStyleSolid : string.Equals(style.Name, h.PatternName, StringComparison.OrdinalIgnoreCase)) { found = style; break; }
             }
             if (found != null) return found;
-            // a pattern the project does not know is drawn solid under its own name
-            HatchStyleSolid res = new HatchStyleSolid { Name = h.IsSolid ? "SOLID" : h.PatternName };
+            // a pattern the project does not know is drawn with the lines of its first pattern line (at its angle and
+            // spacing, the offset across the lines), else solid, under its own name
+            Cad.Hatch.PatternLine line = h.IsSolid ? null : h.PatternLines.FirstOrDefault();
+            double spacing = line == null ? 0 : Math.Abs(-Math.Sin(line.Angle) * line.Offset.X + Math.Cos(line.Angle) * line.Offset.Y);
+            HatchStyle res = spacing > Precision.eps ? new HatchStyleTripleLines() : (HatchStyle)new HatchStyleSolid();
+            if (res is HatchStyleTripleLines lines)
+            {
+                lines.Init(project);
+                lines.LineCount = 1;
+                lines.InnerDistance = 0;
+                lines.GroupDistance = spacing;
+                lines.LineAngle = new Angle(line.Angle);
+            }
+            res.Name = h.IsSolid ? "SOLID" : h.PatternName;
             project.HatchStyleList.Add(res);
             return res;
         }

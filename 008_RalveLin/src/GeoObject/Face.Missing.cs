@@ -1444,7 +1444,9 @@ namespace RalveLin.GeoObject
                     GeoPoint2D p = poly[pi];
                     bool blocked = false;
                     for (int i = 0; i < poly.Count && !blocked; i++) blocked = SegmentsCross(m, p, poly[i], poly[(i + 1) % poly.Count]);
-                    for (int i = 0; i < hole.Count && !blocked; i++) blocked = SegmentsCross(m, p, hole[i], hole[(i + 1) % hole.Count]);
+                    // a bridge through another vertex of its hole runs inside the hole (or along its border) up to there
+                    for (int i = 0; i < hole.Count && !blocked; i++) blocked = SegmentsCross(m, p, hole[i], hole[(i + 1) % hole.Count])
+                        || i != hm && Math.Abs(Cross(m, p, hole[i])) <= 1e-12 * ((p - m) * (p - m)) && (hole[i] - m) * (p - m) > 0.0 && (hole[i] - p) * (m - p) > 0.0;
                     foreach (List<GeoPoint2D> other in pending)
                     {
                         for (int i = 0; i < other.Count && !blocked; i++) blocked = SegmentsCross(m, p, other[i], other[(i + 1) % other.Count]);
