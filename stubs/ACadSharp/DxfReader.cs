@@ -354,7 +354,7 @@ namespace ACadSharp.IO
                         {
                             DimensionType = (DimensionType)(Int(r, 70) & 7), DefinitionPoint = Xyz(r, 10), TextMiddlePoint = Xyz(r, 11),
                             FirstPoint = Xyz(r, 13), SecondPoint = Xyz(r, 14), CurvePoint = Xyz(r, 15), Rotation = Radians(Dbl(r, 50)),
-                            Text = Str(r, 1, string.Empty), Style = Str(r, 3, "Standard")
+                            Text = Str(r, 1, string.Empty), Style = Str(r, 3, "Standard"), IsOrdinateTypeX = (Int(r, 70) & 64) != 0
                         };
                         string blockName = Str(r, 2);
                         if (blockName != null) fixups.Add(() => { if (document.BlockRecords.Contains(blockName)) d.Block = document.BlockRecords[blockName]; });
@@ -363,6 +363,19 @@ namespace ACadSharp.IO
                     }
                 case "HATCH":
                     e = ReadHatch(r);
+                    break;
+                case "LEADER":
+                    {
+                        Leader leader = new Leader { ArrowHeadEnabled = Int(r, 71, 1) != 0 };
+                        leader.Vertices.AddRange(Points(r, 10));
+                        e = leader;
+                        break;
+                    }
+                case "SOLID":
+                    e = new Solid { FirstCorner = Xyz(r, 10), SecondCorner = Xyz(r, 11), ThirdCorner = Xyz(r, 12), FourthCorner = Xyz(r, 13, Xyz(r, 12)) };
+                    break;
+                case "3DFACE":
+                    e = new Face3D { FirstCorner = Xyz(r, 10), SecondCorner = Xyz(r, 11), ThirdCorner = Xyz(r, 12), FourthCorner = Xyz(r, 13, Xyz(r, 12)) };
                     break;
                 case "INSERT":
                     {

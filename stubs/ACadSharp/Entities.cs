@@ -206,6 +206,41 @@ namespace ACadSharp.Entities
         public double Rotation { get; set; }
         /// <summary>The text override (group 1); empty for the measurement, "&lt;&gt;" marks it inside.</summary>
         public string Text { get; set; } = string.Empty;
+        /// <summary>An ordinate dimension of the x coordinate (bit 64 of group 70), else of the y coordinate.</summary>
+        public bool IsOrdinateTypeX { get; set; }
+    }
+
+    /// <summary>A leader (LEADER): its vertices (groups 10) from the arrow on.</summary>
+    public class Leader : Entity
+    {
+        public override string ObjectName { get { return "LEADER"; } }
+        public override string SubclassMarker { get { return "AcDbLeader"; } }
+        public List<XYZ> Vertices { get; } = new List<XYZ>();
+        /// <summary>Group 71: the arrow is drawn.</summary>
+        public bool ArrowHeadEnabled { get; set; } = true;
+    }
+
+    /// <summary>A filled triangle or quadrilateral (SOLID), its corners (groups 10..13) in the object coordinate system;
+    /// the outline runs first, second, fourth, third corner.</summary>
+    public class Solid : Entity
+    {
+        public override string ObjectName { get { return "SOLID"; } }
+        public override string SubclassMarker { get { return "AcDbTrace"; } }
+        public XYZ FirstCorner { get; set; }
+        public XYZ SecondCorner { get; set; }
+        public XYZ ThirdCorner { get; set; }
+        public XYZ FourthCorner { get; set; }
+    }
+
+    /// <summary>A three or four sided face (3DFACE), its corners (groups 10..13) in world coordinates in their order.</summary>
+    public class Face3D : Entity
+    {
+        public override string ObjectName { get { return "3DFACE"; } }
+        public override string SubclassMarker { get { return "AcDbFace"; } }
+        public XYZ FirstCorner { get; set; }
+        public XYZ SecondCorner { get; set; }
+        public XYZ ThirdCorner { get; set; }
+        public XYZ FourthCorner { get; set; }
     }
 
     /// <summary>A hatch: closed boundary paths (polylines with bulges) and a pattern or solid fill.</summary>

@@ -57,6 +57,33 @@ public class DxfEntityImportTests
         Assert.All(lines, l => Assert.True((l.StartPoint + Math.Max(0, Math.Min(1, (center - l.StartPoint) * (l.EndPoint - l.StartPoint) / (l.Length * l.Length))) * (l.EndPoint - l.StartPoint) | center) >= 19.5));
     }
 
+    // a 3-point angular DIMENSION (70 = 37: vertex (0,0), legs to (100,0) and (50,86.6), arc through (40,30)), an ordinate
+    // one of x (70 = 102: origin (0,0), feature (150,20), leader end (150,−30)), a LEADER of three vertices, a SOLID of four
+    // corners (its outline 1, 2, 4, 3) and a 3DFACE come in as an angle and a coordinate dimension, a leader, a solid filled
+    // area and a plane face
+    [Fact]
+    public void Angular_and_ordinate_dimensions_leaders_solids_and_3d_faces_come_in()
+    {
+        IGeoObject[] read = Open("0 DIMENSION 8 0 10 40 20 30 70 37 13 100 23 0 14 50 24 86.6025403784 15 0 25 0"
+            + " 0 DIMENSION 8 0 10 0 20 0 70 102 13 150 23 20 14 150 24 -30 0 LEADER 8 0 71 1 76 3 10 250 20 0 10 280 20 40 10 320 20 40"
+            + " 0 SOLID 8 0 10 250 20 -80 11 330 21 -80 12 250 22 -40 13 330 23 -40 0 3DFACE 8 0 10 350 20 0 30 0 11 420 21 0 31 0 12 420 22 50 32 0 13 350 23 50 33 0").GetActiveModel().ToArray();
+        Assert.Equal(5, read.Length);
+        Dimension angle = Assert.IsType<Dimension>(read[0]), ordinate = Assert.IsType<Dimension>(read[1]), leader = Assert.IsType<Dimension>(read[2]);
+        Assert.Equal(Dimension.EDimType.DimAngle, angle.DimType);
+        Assert.Equal(new GeoPoint(0, 0, 0), angle.GetPoint(0));
+        Assert.Contains(angle.Decompose().OfType<Text>(), t => t.TextString == "60°");
+        Assert.Equal(Dimension.EDimType.DimCoord, ordinate.DimType);
+        Assert.Contains(ordinate.Decompose().OfType<Text>(), t => t.TextString == "150");
+        Assert.Equal(Dimension.EDimType.DimLeader, leader.DimType);
+        Assert.Equal(new[] { new GeoPoint(250, 0, 0), new GeoPoint(280, 40, 0) }, new[] { leader.GetPoint(0), leader.GetPoint(1) });
+        Assert.Equal(new GeoPoint(320, 40, 0), leader.DimLineRef);
+        Hatch solid = Assert.IsType<Hatch>(read[3]);
+        Assert.IsType<HatchStyleSolid>(solid.HatchStyle);
+        Assert.Equal(80 * 40, solid.CompoundShape.Area, 6);
+        Face face = Assert.IsType<Face>(read[4]);
+        Assert.Equal(70 * 50, face.Area.Area, 6);
+    }
+
     private sealed class Rounded : System.Collections.Generic.IEqualityComparer<double>
     {
         public bool Equals(double a, double b) => Math.Abs(a - b) < 1e-6;

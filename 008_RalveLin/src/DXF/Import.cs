@@ -314,6 +314,43 @@ namespace RalveLin.DXF
                 case Cad.Insert ins:
                     res = ReferenceOf(ins);
                     break;
+                case Cad.Leader leader:
+                    {
+                        // a leader without text along its vertices: the last one is where its text would stand
+                        if (leader.Vertices.Count < 2) return null;
+                        Dimension dimension = Dimension.Construct();
+                        dimension.DimensionStyle = project.DimensionStyleList.Current;
+                        dimension.DimType = Dimension.EDimType.DimLeader;
+                        dimension.Normal = Vector(leader.Normal);
+                        dimension.DimLineDirection = GeoVector.XAxis;
+                        foreach (XYZ v in leader.Vertices.Take(leader.Vertices.Count - 1)) dimension.AddPoint(Point(v));
+                        dimension.DimLineRef = Point(leader.Vertices[leader.Vertices.Count - 1]);
+                        dimension.ExplicitCalloutText = string.Empty;
+                        dimension.SuppressTerminalSymbol1 = !leader.ArrowHeadEnabled;
+                        res = dimension;
+                        break;
+                    }
+                case Cad.Solid solid:
+                    {
+                        // a solid filled area of the corners in the order 1, 2, 4, 3 (a triangle when the fourth is the third)
+                        Cad.Hatch h = new Cad.Hatch { Normal = solid.Normal, Elevation = solid.FirstCorner.Z };
+                        Cad.Hatch.BoundaryPath path = new Cad.Hatch.BoundaryPath();
+                        foreach (XYZ c in new[] { solid.FirstCorner, solid.SecondCorner, solid.FourthCorner, solid.ThirdCorner }.Distinct())
+                            path.Vertices.Add(new Cad.LwPolylineVertex { Location = new XY(c.X, c.Y) });
+                        h.Paths.Add(path);
+                        res = HatchOf(h);
+                        break;
+                    }
+                case Cad.Face3D face:
+                    {
+                        // a plane face through the first three corners, bounded by the corners in their order
+                        GeoPoint[] corners = new[] { face.FirstCorner, face.SecondCorner, face.ThirdCorner, face.FourthCorner }.Select(Point).ToArray();
+                        corners = corners.Where((c, i) => (c | corners[(i + 1) % corners.Length]) > Precision.eps).ToArray();
+                        if (corners.Length < 3 || ((corners[1] - corners[0]) ^ (corners[2] - corners[0])).Length < Precision.eps) return null;
+                        Plane plane = new Plane(corners[0], corners[1] - corners[0], corners[2] - corners[0]);
+                        res = Face.MakeFace(new PlaneSurface(plane), new SimpleShape(new Border(corners.Concat(new[] { corners[0] }).Select(plane.Project).ToArray())));
+                        break;
+                    }
             }
             if (res != null) Common(entity, res);
             return res;
@@ -448,8 +485,36 @@ namespace RalveLin.DXF
                         dimension.DimLineRef = Point(d.TextMiddlePoint);
                         break;
                     }
+                case Cad.DimensionType.Angular3Point:
+                    {
+                        // the vertex (15), the legs through 13 and 14 and the arc through 10: the program measures the
+                        // counter-clockwise sweep from its first leg to its second, so the legs go in the order whose sweep holds the arc
+                        GeoPoint vertex = Point(d.CurvePoint), a = Point(d.FirstPoint), b = Point(d.SecondPoint), place = Point(d.DefinitionPoint);
+                        if ((a | vertex) < Precision.eps || (b | vertex) < Precision.eps) return null;
+                        Plane plane = new Plane(vertex, a - vertex, Vector(d.Normal) ^ (a - vertex));
+                        GeoPoint2D toB = plane.Project(b), toPlace = plane.Project(place);
+                        double sweep = Math.Atan2(toB.y, toB.x), at = Math.Atan2(toPlace.y, toPlace.x);
+                        bool swap = (at < 0.0 ? at + 2.0 * Math.PI : at) > (sweep < 0.0 ? sweep + 2.0 * Math.PI : sweep);
+                        dimension.DimType = Dimension.EDimType.DimAngle;
+                        dimension.Normal = Vector(d.Normal);
+                        dimension.AddPoint(vertex);
+                        dimension.AddPoint(swap ? b : a);
+                        dimension.AddPoint(swap ? a : b);
+                        dimension.DimLineRef = place;
+                        break;
+                    }
+                case Cad.DimensionType.Ordinate:
+                    {
+                        // the distance of the feature (13) from the origin (10) along x or y, its dimension line through the leader's end (14)
+                        dimension.DimType = Dimension.EDimType.DimCoord;
+                        dimension.DimLineDirection = d.IsOrdinateTypeX ? GeoVector.XAxis : GeoVector.YAxis;
+                        dimension.AddPoint(Point(d.DefinitionPoint));
+                        dimension.AddPoint(Point(d.FirstPoint));
+                        dimension.DimLineRef = Point(d.SecondPoint);
+                        break;
+                    }
                 default:
-                    return null; // angular and ordinate dimensions are not read
+                    return null; // angular dimensions of two lines are not read
             }
             if (!string.IsNullOrEmpty(d.Text) && d.Text != "<>") dimension.SetDimText(0, d.Text);
             return dimension;
