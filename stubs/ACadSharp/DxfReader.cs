@@ -358,7 +358,7 @@ namespace ACadSharp.IO
                         {
                             DimensionType = (DimensionType)(Int(r, 70) & 7), DefinitionPoint = Xyz(r, 10), TextMiddlePoint = Xyz(r, 11),
                             FirstPoint = Xyz(r, 13), SecondPoint = Xyz(r, 14), CurvePoint = Xyz(r, 15), Rotation = Radians(Dbl(r, 50)),
-                            Text = Str(r, 1, string.Empty), Style = Str(r, 3, "Standard")
+                            Text = Str(r, 1, string.Empty), Style = Str(r, 3, "Standard"), IsOrdinateTypeX = (Int(r, 70) & 64) != 0
                         };
                         string blockName = Str(r, 2);
                         if (blockName != null) fixups.Add(() => { if (document.BlockRecords.Contains(blockName)) d.Block = document.BlockRecords[blockName]; });
@@ -367,6 +367,19 @@ namespace ACadSharp.IO
                     }
                 case "HATCH":
                     e = ReadHatch(r);
+                    break;
+                case "LEADER":
+                    {
+                        Leader leader = new Leader { ArrowHeadEnabled = Int(r, 71, 1) != 0 };
+                        leader.Vertices.AddRange(Points(r, 10));
+                        e = leader;
+                        break;
+                    }
+                case "SOLID":
+                    e = new Solid { FirstCorner = Xyz(r, 10), SecondCorner = Xyz(r, 11), ThirdCorner = Xyz(r, 12), FourthCorner = Xyz(r, 13, Xyz(r, 12)) };
+                    break;
+                case "3DFACE":
+                    e = new Face3D { FirstCorner = Xyz(r, 10), SecondCorner = Xyz(r, 11), ThirdCorner = Xyz(r, 12), FourthCorner = Xyz(r, 13, Xyz(r, 12)) };
                     break;
                 case "INSERT":
                     {
@@ -456,13 +469,23 @@ namespace ACadSharp.IO
                             if (!ccw && sweep >= 0) sweep -= 2 * Math.PI;
                             double rot = edge == 3 ? Math.Atan2(my, mx) : 0;
                             XY At(double a) { double x = radius * Math.Cos(a), y = radius * ratio * Math.Sin(a); return new XY(cx + x * Math.Cos(rot) - y * Math.Sin(rot), cy + x * Math.Sin(rot) + y * Math.Cos(rot)); }
-                            if (edge == 2) path.Vertices.Add(new LwPolylineVertex { Location = At(start), Bulge = Math.Tan(sweep / 4) });
+                            // a full circle goes in as two half arcs (one vertex with its bulge would close on itself)
+                            int halves = Math.Abs(sweep) > 2 * Math.PI - 1e-9 ? 2 : 1;
+                            if (edge == 2) for (int s = 0; s < halves; s++) path.Vertices.Add(new LwPolylineVertex { Location = At(start + sweep * s / halves), Bulge = Math.Tan(sweep / halves / 4) });
                             else for (int s = 0; s < 16; s++) path.Vertices.Add(new LwPolylineVertex { Location = At(start + sweep * s / 16) });
                         }
                         else return null; // spline edges are not read
                     }
                 }
                 h.Paths.Add(path);
+            }
+            // the pattern's lines (group 78), each with its angle, base point, offset and dashes
+            int lines = h.IsSolid ? 0 : Next(78);
+            for (int n = 0; n < lines; n++)
+            {
+                Hatch.PatternLine line = new Hatch.PatternLine { Angle = Radians(D(53)), BasePoint = new XY(D(43), D(44)), Offset = new XY(D(45), D(46)) };
+                for (int dashes = Next(79); line.DashLengths.Count < dashes; ) line.DashLengths.Add(D(49));
+                h.PatternLines.Add(line);
             }
             h.PatternAngle = Radians(Dbl(r, 52));
             h.PatternScale = Dbl(r, 41, 1);
