@@ -1538,6 +1538,8 @@ namespace RalveLin
         {
             // the closed smooth path runs counterclockwise about the normal of the common planar face (about the reversed normal)
             if (!TryOrderClosedSmoothCurvePathByGeometry(edges, out path, allowPersistedLooseTangency)) return false;
+            // an arc left on a cylinder as a line of fixed v (as a subtract leaves a pocket's floor) is taken for its circle, as the fillets expect
+            path.Set(path.Curves.Select(c => c is SurfaceCurve s && s.TryGetCenterLineEllipse(out Ellipse e) ? e : c).ToArray());
             if (!TryGetCommonPlanarFace(edges, out Face planeFace, out PlaneSurface planeSurface)) return true;
             double area = 0.0;
             GeoPoint2D previous = planeSurface.PositionOf(path.StartPoint);

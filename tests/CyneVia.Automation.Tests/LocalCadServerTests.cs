@@ -617,5 +617,34 @@ namespace CyneVia.Automation.Tests
             EditResult thinner = await Committed("face.offset", new FaceOffsetParameters(chamfered, new[] { plusX.Reference }, -5));
             Assert.Equal(178925.24, (await Measured(Assert.Single(thinner.Entities).Id)).GetProperty("volume").GetDouble(), 2);
         }
+
+        // a box 80 x 60 x 40 less a cylinder r 12 flush with its top and bottom: its +X face offset by 10 adds 10 x 2400, undo brings
+        // it back; a box 100 x 60 x 40 less a cylinder r 10 from z 20 up through its top: the pocket's floor raised by 5 and the
+        // floor's circle rounded (r 2) adds the ring r² (1 - π/4) about the axis at 10 - 2 (10 - 3π) / (3 (4 - π))
+        [Fact]
+        public async Task TheFacesOfABoxWithAFlushHoleOrAPocketAreOffsetAndThePocketFloorIsRounded()
+        {
+            async Task<TopologyItem[]> Topology(string id, string kind) { DocumentInfo d = await Client.GetDocumentAsync(); return (await Client.GetTopologyAsync(new TopologyRequest(d.Id, d.Revision, id, kind))).Items; }
+            async Task<string> Cut(Point3 origin, Point3 size, Point3 center, Point3 axis, double radius) => Assert.Single((await Committed("solid.boolean", new BooleanParameters(new[] {
+                Assert.Single((await Committed("solid.primitive", new PrimitiveParameters("box", origin, size))).Entities).Id,
+                Assert.Single((await Committed("solid.primitive", new PrimitiveParameters("cylinder", center, Axis: axis, Radius: radius))).Entities).Id }, "subtract"))).Entities).Id;
+            string holed = await Cut(new Point3(800, 0, 0), new Point3(80, 60, 40), new Point3(840, 30, 0), new Point3(0, 0, 40), 12);
+
+            EditResult thicker = await Committed("face.offset", new FaceOffsetParameters(holed, new[] { (await Topology(holed, "face")).Single(f => f.Normal == new Point3(1, 0, 0)).Reference }, 10));
+            Assert.Equal(197904.4263, (await Measured(Assert.Single(thicker.Entities).Id)).GetProperty("volume").GetDouble(), 4);
+            DocumentInfo document = await Client.GetDocumentAsync();
+            await Client.UndoAsync(new HistoryRequest(document.Id, document.Revision, NewId()));
+            Assert.Equal(173904.4263, (await Measured(holed)).GetProperty("volume").GetDouble(), 4);
+
+            string pocket = await Cut(new Point3(900, 200, 0), new Point3(100, 60, 40), new Point3(950, 230, 20), new Point3(0, 0, 30), 10);
+            TopologyItem floor = (await Topology(pocket, "face")).Single(f => f.Normal == new Point3(0, 0, 1) && f.Bounds.Maximum.Z < 21);
+            EditResult raised = await Committed("face.offset", new FaceOffsetParameters(pocket, new[] { floor.Reference }, 5));
+            Assert.Equal(235287.6110, (await Measured(Assert.Single(raised.Entities).Id)).GetProperty("volume").GetDouble(), 4);
+            document = await Client.GetDocumentAsync();
+            await Client.UndoAsync(new HistoryRequest(document.Id, document.Revision, NewId()));
+            TopologyItem[] circle = (await Topology(pocket, "edge")).Where(e => e.Bounds.Minimum.Z > 19 && e.Bounds.Maximum.Z < 21).ToArray();
+            EditResult rounded = await Committed("solid.fillet", new FilletParameters(pocket, circle.Select(e => e.Reference).ToArray(), 2));
+            Assert.Equal(233768.3405, (await Measured(Assert.Single(rounded.Entities).Id)).GetProperty("volume").GetDouble(), 4);
+        }
     }
 }

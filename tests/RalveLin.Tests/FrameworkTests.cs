@@ -571,6 +571,28 @@ public class FrameworkTests
         Assert.Equal(190871.59, Assert.IsType<Solid>(Assert.Single(view.Model.AllObjects)).Volume(1e-6), 2);
     }
 
+    // a box 80 x 60 x 40 at (800, 0, 0) less a cylinder r 12 flush with its top and bottom, seen from the right: its +X face clicked
+    // and 10 typed adds 10 times the face's area 2400 (the hole's halves stay where they are); undo brings it back
+    [Fact]
+    public void Offset_faces_offsets_the_plus_x_face_of_a_box_with_a_flush_hole()
+    {
+        FrameWithControlCenter withExplorer = new(Project.CreateSimpleProject());
+        (FrameImpl frame, ModelView view) = Frame(withExplorer);
+        Solid box = Make3D.MakeBox(new GeoPoint(800, 0, 0), 80 * GeoVector.XAxis, 60 * GeoVector.YAxis, 40 * GeoVector.ZAxis);
+        using (frame.Project.Undo.UndoFrame) view.Model.Add(Assert.Single(box.Subtract(Make3D.MakeCylinder(new GeoPoint(840, 30, 0), 12 * GeoVector.XAxis, 40 * GeoVector.ZAxis))));
+        view.Projection = new Projection(Projection.StandardProjection.FromRight);
+        GeoPoint2D middle = view.Projection.ProjectUnscaled(new GeoPoint(880, 30, 20));
+        view.Projection.SetPlacement(1.0, 100 - middle.x, 100 + middle.y);
+
+        Assert.True(frame.OnCommand("MenuId.Face.Offset"));
+        Click(view, 0, 0);
+        withExplorer.Explorer.Pages["Action"].Entries[1].EndEdit(false, true, "10");
+
+        Assert.Equal(197904.4263, Assert.IsType<Solid>(Assert.Single(view.Model.AllObjects)).Volume(1e-6), 4);
+        frame.OnCommand("MenuId.Edit.Undo");
+        Assert.Equal(173904.4263, Assert.IsType<Solid>(Assert.Single(view.Model.AllObjects)).Volume(1e-6), 4);
+    }
+
     // the tops of two boxes side by side, at z 40 and z 30: the line joins their nearest edges and the distance is told
     [Fact]
     public void Face_distance_adds_the_line_between_the_faces_and_shows_the_distance()

@@ -874,8 +874,9 @@ namespace RalveLin.GeoObject
                     ICurve2D c2d = surface.GetProjectedCurve(loops[i][j], Precision.eps);
                     if (surface.IsUPeriodic || surface.IsVPeriodic)
                     {
-                        if (reference.IsEmpty()) reference = c2d.GetExtent();
-                        else SurfaceHelper.AdjustPeriodic(surface, reference, c2d);
+                        // near the curves so far: a seam at half a period from the first curve is taken on the face's side
+                        SurfaceHelper.AdjustPeriodic(surface, reference, c2d);
+                        reference.MinMax(c2d.GetExtent());
                     }
                     edges[i][j] = new Edge(res, loops[i][j].Clone(), res, c2d, true);
                 }
