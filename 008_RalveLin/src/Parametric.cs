@@ -216,6 +216,7 @@ namespace RalveLin
                 else if (SameMovement(around, out ModOp common)) positions[vertex] = common * vertex.Position;
                 else if (MovedWithOneFace(around, surfaces, vertex.Position, precision * 100.0, out GeoPoint q)) positions[vertex] = q;
                 else if (IntersectPlanes(around.Select(f => surfaces[f]).ToArray(), vertex.Position, out GeoPoint p)) positions[vertex] = p;
+                else if (CutOfSphere(around, surfaces, out ModOp cut)) positions[vertex] = cut * vertex.Position;
                 else return false;
             }
             // the edges: moved with their faces, or the straight line between the new vertices
@@ -242,6 +243,29 @@ namespace RalveLin
                     {
                         ICurve candidate = curve.CloneModified(faceMovements[face]);
                         if (faces.All(f => OnSurface(candidate, surfaces[f], precision * 100.0))) moved = candidate;
+                    }
+                    if (moved == null && CutOfSphere(faces, surfaces, out ModOp cut))
+                    {   // the circle where a moved plane cuts an unchanged sphere: the moved plane's cut
+                        ICurve candidate = curve.CloneModified(cut);
+                        if (faces.All(f => OnSurface(candidate, surfaces[f], precision * 100.0))) moved = candidate;
+                        // it stays on its side of the other planes, neither leaving nor crossing them (they would have to be cut anew)
+                        foreach (Face other in original.Faces.Where(f => !faces.Contains(f) && f.Surface is PlaneSurface))
+                        {
+                            Plane before = ((PlaneSurface)other.Surface).Plane, after = ((PlaneSurface)surfaces[other]).Plane;
+                            double side = before.Distance(curve.PointAt(0.5));
+                            if (Math.Abs(side) > precision && (after.Distance(candidate.PointAt(0.5)) * side <= 0.0 ||
+                                candidate.GetPlaneIntersection(after).Any(t => t > 1e-6 && t < 1.0 - 1e-6 && Math.Abs(after.Distance(candidate.PointAt(t))) < precision * 100.0))) return false;
+                        }
+                    }
+                    else if (moved == null && faces.Length == 2 && !faces.Any(Changed) && SameSphere(faces[0].Surface, faces[1].Surface) && edge.Curve2D(faces[0]) is Line2D seam)
+                    {   // a seam between two faces of an unchanged sphere whose ends move: the line in (u,v) between the new ends
+                        ISurface sphere = faces[0].Surface;
+                        GeoPoint2D s = seam.StartPoint, e = seam.EndPoint;
+                        if ((sphere.PointAt(s) | curve.StartPoint) > (sphere.PointAt(e) | curve.StartPoint)) (s, e) = (e, s);
+                        GeoPoint2D newStart = sphere.PositionOf(start), newEnd = sphere.PositionOf(end);
+                        SurfaceHelper.AdjustPeriodicStartPoint(sphere, s, ref newStart);
+                        SurfaceHelper.AdjustPeriodicStartPoint(sphere, e, ref newEnd);
+                        moved = sphere.Make3dCurve(new Line2D(newStart, newEnd));
                     }
                     if (moved == null) return false;
                 }
@@ -330,6 +354,31 @@ namespace RalveLin
             }
             point = position;
             return false;
+        }
+
+        /// <summary>
+        /// For faces of which one plane is moved (along its normal) and the others lie on one unchanged sphere: the scaling
+        /// that takes the circle where the plane cuts the sphere to the circle where the moved plane cuts it.
+        /// </summary>
+        private bool CutOfSphere(Face[] faces, Dictionary<Face, ISurface> surfaces, out ModOp cut)
+        {
+            cut = ModOp.Identity;
+            Face[] moved = faces.Where(f => faceMovements.ContainsKey(f)).ToArray();
+            if (moved.Length != 1 || faces.Length < 2 || offsetSurfaces.Keys.Any(faces.Contains) || !(moved[0].Surface is PlaneSurface plane) || !(surfaces[moved[0]] is PlaneSurface newPlane)) return false;
+            if (!(faces.First(f => f != moved[0]).Surface is SphericalSurface sphere) || !sphere.IsRealSphere || !faces.All(f => f == moved[0] || SameSphere(f.Surface, sphere))) return false;
+            GeoVector n = plane.Normal.Normalized;
+            if (!Precision.SameDirection(n, newPlane.Normal, false)) return false;
+            double d = (sphere.Location - plane.Location) * n, newD = (sphere.Location - newPlane.Location) * n, r = sphere.RadiusX;
+            // a plane that no longer cuts the sphere leaves no circle
+            if (r * r - d * d <= Precision.eps * r || r * r - newD * newD <= Precision.eps * r) return false;
+            GeoPoint center = sphere.Location - d * n, newCenter = sphere.Location - newD * n;
+            cut = ModOp.Translate(newCenter - center) * ModOp.Scale(center, Math.Sqrt((r * r - newD * newD) / (r * r - d * d)));
+            return true;
+        }
+
+        private static bool SameSphere(ISurface a, ISurface b)
+        {
+            return a is SphericalSurface s && b is SphericalSurface t && (s.Location | t.Location) < Precision.eps && Math.Abs(s.RadiusX - t.RadiusX) < Precision.eps;
         }
 
         /// <summary>The point common to the planes (least squares, if there are more than three).</summary>

@@ -646,5 +646,26 @@ namespace CyneVia.Automation.Tests
             EditResult rounded = await Committed("solid.fillet", new FilletParameters(pocket, circle.Select(e => e.Reference).ToArray(), 2));
             Assert.Equal(233768.3405, (await Measured(Assert.Single(rounded.Entities).Id)).GetProperty("volume").GetDouble(), 4);
         }
+
+        // a box 100 x 60 x 40 at (1500, 200, 0) cut by a sphere r 35 about (1550, 230, 20): its top raised by 5 gives the sphere's
+        // slab from 20 below to 25 above its centre within the box; raised by 20 the top would leave the sphere and is refused
+        [Fact]
+        public async Task TheTopOfABoxCutByASphereIsRaisedAndRefusedBeyondTheSphere()
+        {
+            string cut = Assert.Single((await Committed("solid.boolean", new BooleanParameters(new[] {
+                Assert.Single((await Committed("solid.primitive", new PrimitiveParameters("box", new Point3(1500, 200, 0), new Point3(100, 60, 40)))).Entities).Id,
+                Assert.Single((await Committed("solid.primitive", new PrimitiveParameters("sphere", new Point3(1550, 230, 20), Radius: 35))).Entities).Id }, "intersect"))).Entities).Id;
+            DocumentInfo document = await Client.GetDocumentAsync();
+            SubobjectRef top = (await Client.GetTopologyAsync(new TopologyRequest(document.Id, document.Revision, cut, "face"))).Items.Single(f => f.Normal == new Point3(0, 0, 1)).Reference;
+
+            EditResult raised = await Committed("face.offset", new FaceOffsetParameters(cut, new[] { top }, 5));
+            Assert.Equal(143204.2651, (await Measured(Assert.Single(raised.Entities).Id)).GetProperty("volume").GetDouble(), 4);
+            document = await Client.GetDocumentAsync();
+            await Client.UndoAsync(new HistoryRequest(document.Id, document.Revision, NewId()));
+            document = await Client.GetDocumentAsync();
+            top = (await Client.GetTopologyAsync(new TopologyRequest(document.Id, document.Revision, cut, "face"))).Items.Single(f => f.Normal == new Point3(0, 0, 1)).Reference;
+            JobInfo beyond = await Finished(await Client.StartOperationAsync(new StartOperationRequest(Operation(document, "face.offset", new FaceOffsetParameters(cut, new[] { top }, 20)))));
+            Assert.Equal(("failed", "The selected faces cannot be offset by this distance."), (beyond.State, beyond.Message));
+        }
     }
 }
