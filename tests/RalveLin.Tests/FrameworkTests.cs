@@ -1809,4 +1809,26 @@ public class FrameworkTests
             File.Delete(fileName);
         }
     }
+
+    // the offset of a closed polyline (a 40 x 30 rectangle), 10 outside and 10 inside, is a closed polyline of four vertices
+    [Fact]
+    public void The_offset_of_a_closed_polyline_is_closed()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        frame.SnapMode = 0;
+        Polyline rectangle = Polyline.Construct();
+        rectangle.SetPoints(new GeoPoint[] { new(0, 0, 0), new(40, 0, 0), new(40, 30, 0), new(0, 30, 0) }, true);
+        Add(view, rectangle);
+        foreach ((double y, double min, double max) in new[] { (-10.0, -10.0, 50.0), (10.0, 10.0, 30.0) })
+        {
+            frame.OnCommand("MenuId.Aequidist");
+            Click(view, 20, 0);
+            Click(view, 20, y);
+            Polyline offset = Assert.IsType<Polyline>(view.Model.AllObjects.Last());
+            Assert.True(offset.IsClosed);
+            Assert.Equal(4, offset.PointCount);
+            Assert.Equal(min, offset.GetBoundingCube().Xmin, 9);
+            Assert.Equal(max, offset.GetBoundingCube().Xmax, 9);
+        }
+    }
 }

@@ -182,10 +182,12 @@ namespace RalveLin.Curve2D
         }
         public override IGeoObject MakeGeoObject(Plane p)
         {
-            GeoPoint[] pts = new GeoPoint[vertex.Length];
+            // a closed chain repeats its first vertex at its end (as Polyline.GetProjectedCurve gives it)
+            bool closed = vertex.Length > 3 && (vertex[0] | vertex[vertex.Length - 1]) <= Precision.eps;
+            GeoPoint[] pts = new GeoPoint[closed ? vertex.Length - 1 : vertex.Length];
             for (int i = 0; i < pts.Length; i++) pts[i] = p.ToGlobal(vertex[i]);
             Polyline res = Polyline.Construct();
-            res.SetPoints(pts, false);
+            res.SetPoints(pts, closed);
             return res;
         }
     }
