@@ -1831,4 +1831,24 @@ public class FrameworkTests
             Assert.Equal(max, offset.GetBoundingCube().Xmax, 9);
         }
     }
+
+    // a datum identifier's leader from (0, 0) ends on the edge of its box that faces that point: the top edge for a datum
+    // placed below it, the left edge for one placed to its right, the bottom edge for one placed above
+    [Fact]
+    public void A_datum_identifiers_leader_ends_on_the_box_edge_facing_the_datum_point()
+    {
+        foreach ((double x, double y) in new[] { (0.0, -42.0), (50.0, 0.0), (0.0, 42.0) })
+        {
+            (FrameImpl frame, ModelView view) = Frame();
+            frame.SnapMode = 0;
+            frame.OnCommand("MenuId.Constr.DatumIdentifier");
+            Click(view, 0, 0);
+            Click(view, x, y);
+            GeoObjectList parts = view.Model.AllObjects.OfType<Dimension>().Single().Decompose();
+            BoundingCube box = parts.OfType<Polyline>().Single(p => p.PointCount == 4).GetBoundingCube();
+            GeoPoint end = parts.OfType<Line>().Single(l => (l.StartPoint | GeoPoint.Origin) < 1e-9).EndPoint;
+            GeoPoint facing = y < 0 ? new GeoPoint(0, box.Ymax, 0) : y > 0 ? new GeoPoint(0, box.Ymin, 0) : new GeoPoint(box.Xmin, 0, 0);
+            Assert.True((end | facing) < 1e-9, $"{end} for {facing}");
+        }
+    }
 }

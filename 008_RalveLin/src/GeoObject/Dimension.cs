@@ -580,7 +580,10 @@ namespace RalveLin.GeoObject
                     Polyline frame = Polyline.Construct();
                     frame.SetPoints(box, true);
                     result.Add(frame);
-                    leaderEnd = dimLineRef - half * side;
+                    // the leader ends on the box's edge that faces the source
+                    GeoVector toSource = points[0] - dimLineRef;
+                    double a = toSource * along, s = toSource * side;
+                    leaderEnd = Math.Abs(a) > Math.Abs(s) ? dimLineRef + Math.Sign(a) * half * along : dimLineRef + (s > 0 ? half : -half) * side;
                 }
             }
             else
