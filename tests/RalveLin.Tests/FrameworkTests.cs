@@ -1462,6 +1462,9 @@ public class FrameworkTests
         Assert.Equal(315, Degrees("MenuId.Constr.Angle.Dimension.3p", 0, 0, 40, 0, 30, -30, -20, 0), 6);
         Assert.Equal(90, Degrees("MenuId.Constr.Angle.Dimension.4p", 70, 0, 70, -40, 0, 0, 40, 0, 62, -8), 6);
         Assert.Equal(270, Degrees("MenuId.Constr.Angle.Dimension.4p", 70, 0, 70, -40, 0, 0, 40, 0, 78, 8), 6);
+        // the first line's points clicked ending at the corner
+        Assert.Equal(90, Degrees("MenuId.Constr.Angle.Dimension.4p", 70, -40, 70, 0, 0, 0, 40, 0, 62, -8), 6);
+        Assert.Equal(270, Degrees("MenuId.Constr.Angle.Dimension.4p", 70, -40, 70, 0, 0, 0, 40, 0, 78, 8), 6);
         Assert.Equal(90, Degrees("MenuId.Constr.Angle.Dimension.Objects", 70, -30, 30, 0, 62, -8), 6);
         Assert.Equal(270, Degrees("MenuId.Constr.Angle.Dimension.Objects", 70, -30, 30, 0, 78, 8), 6);
     }

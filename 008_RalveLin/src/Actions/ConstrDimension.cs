@@ -256,6 +256,9 @@ namespace RalveLin.Actions
             GeoPoint vertex = plane.ToGlobal(a1 + t * d1);
             // the legs point from the vertex towards the picked parts
             GeoVector leg1 = plane.ToGlobal(b1) - plane.ToGlobal(a1), leg2 = plane.ToGlobal(b2) - plane.ToGlobal(a2);
+            // a pick on the vertex tells no side: the line's other point does
+            if ((pick1 - vertex).Length < Precision.eps) pick1 = s1;
+            if ((pick2 - vertex).Length < Precision.eps) pick2 = s2;
             if ((pick1 - vertex) * leg1 < 0.0) leg1 = -leg1;
             if ((pick2 - vertex) * leg2 < 0.0) leg2 = -leg2;
             SetAngleLegs(vertex, vertex + leg1, vertex + leg2);
