@@ -1854,4 +1854,37 @@ public class FrameworkTests
             Assert.True((end | facing) < 1e-9, $"{end} for {facing}");
         }
     }
+
+    // a radius typed while the second tangent line is not yet accepted is kept, though the mouse passed over a parallel
+    // line that gives no circle; the crossing line then makes the circle at once. With a tangent point, a radius typed
+    // after the line and before the point is kept and the point makes the circle
+    [Fact]
+    public void A_radius_typed_before_the_last_curve_or_the_point_is_kept()
+    {
+        FrameWithControlCenter withExplorer = new(Project.CreateSimpleProject());
+        (FrameImpl frame, ModelView view) = Frame(withExplorer);
+        GeoPoint[] ends = { new(0, 0, 0), new(100, 0, 0), new(0, -50, 0), new(100, -50, 0), new(80, 10, 0), new(80, -60, 0) };
+        using (frame.Project.Undo.UndoFrame) for (int i = 0; i < ends.Length; i += 2) view.Model.Add(Line.TwoPoints(ends[i], ends[i + 1]));
+        frame.SnapMode = 0;
+        static void Move(IView view, double x, double y) => view.OnMouseMove(new MouseEventArgs(MouseButtons.None, 0, (int)Math.Round(100 + x), (int)Math.Round(100 - y), 0));
+
+        Assert.True(frame.OnCommand("MenuId.Constr.Circle.TwoTangentsRadius"));
+        Click(view, 20, 0);
+        Move(view, 20, -50);
+        Move(view, 20, -25);
+        IPropertyEntry radius = withExplorer.Explorer.Pages["Action"].Entries[2];
+        radius.EndEdit(false, true, "10");
+        Assert.Equal(10.0, double.Parse(radius.Value), 6);
+        Click(view, 80, -30);
+        Ellipse circle = Assert.Single(view.Model.AllObjects.OfType<Ellipse>());
+        Assert.True(Precision.IsEqual(new GeoPoint(70, -10, 0), circle.Center) && Math.Abs(circle.Radius - 10) < 1e-6);
+
+        Assert.True(frame.OnCommand("MenuId.Constr.Circle.TangentPointRadius"));
+        Click(view, 20, 0);
+        Move(view, 60, -30);
+        withExplorer.Explorer.Pages["Action"].Entries[2].EndEdit(false, true, "10");
+        withExplorer.Explorer.Pages["Action"].Entries[1].EndEdit(false, true, "40; -10; 0");
+        circle = view.Model.AllObjects.OfType<Ellipse>().Last();
+        Assert.True(Precision.IsEqual(new GeoPoint(30, -10, 0), circle.Center) && Math.Abs(circle.Radius - 10) < 1e-6);
+    }
 }

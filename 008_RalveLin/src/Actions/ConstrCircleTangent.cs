@@ -65,7 +65,8 @@ namespace RalveLin.Actions
                     bool wasGiven = pointGiven;
                     point = p;
                     pointGiven = true;
-                    if (Update() || mode == TangentMode.TangentPointRadius) return true;
+                    // with a radius given before it the point must give a circle
+                    if (Update() || mode == TangentMode.TangentPointRadius && !Inputs.All(i => i.Fixed || ReferenceEquals(i, pointInput))) return true;
                     point = old;
                     pointGiven = wasGiven;
                     return false;
@@ -81,8 +82,8 @@ namespace RalveLin.Actions
                     if (r <= Precision.eps) return false;
                     double old = radius;
                     radius = r;
-                    // before the curves are picked the radius is kept for them
-                    if (Update() || CurvesMissing) return true;
+                    // before the curves are picked (and the point given) the radius is kept for them
+                    if (Update() || !Inputs.All(i => i.Fixed || ReferenceEquals(i, radiusInput))) return true;
                     radius = old;
                     Update();
                     return false;
