@@ -1647,7 +1647,7 @@ namespace RalveLin
 
             internal ICurve ExtendSpineCurve(ICurve spine, double p1, ref PlaneLinearLocalFilletContext context)
             {
-                // Curves that cannot be extended (only lines can) are kept as they are.
+                // Curves that cannot be extended (only lines and arcs can) are kept as they are.
                 ICurve extended = spine.Clone();
                 if (extended.Extend(p1, p1)) return extended;
                 if (context.traceLocal)

@@ -1887,4 +1887,58 @@ public class FrameworkTests
         circle = view.Model.AllObjects.OfType<Ellipse>().Last();
         Assert.True(Precision.IsEqual(new GeoPoint(30, -10, 0), circle.Center) && Math.Abs(circle.Radius - 10) < 1e-6);
     }
+
+    // Extend: the arc about the origin r 50 from 0° to 90°, clicked near its 90° end, runs on to the line x = -30 (126.87°)
+    [Fact]
+    public void Extend_lengthens_an_arc_to_its_boundary()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        frame.SnapMode = 0;
+        Ellipse arc = Ellipse.Construct();
+        arc.SetArcPlaneCenterRadiusAngles(Plane.XYPlane, GeoPoint.Origin, 50, 0, Math.PI / 2);
+        Add(view, arc, Line.TwoPoints(new GeoPoint(-30, 70, 0), new GeoPoint(-30, 10, 0)));
+
+        frame.OnCommand("MenuId.Expand");
+        Click(view, 9, 49);
+
+        Ellipse extended = view.Model.AllObjects.OfType<Ellipse>().Single();
+        Assert.True((extended.EndPoint | new GeoPoint(-30, 40, 0)) < 1e-6);
+        Assert.True((extended.StartPoint | new GeoPoint(50, 0, 0)) < 1e-6);
+        // its other end, clicked near (50, 0), runs back to the line y = -30
+        Add(view, Line.TwoPoints(new GeoPoint(30, -30, 0), new GeoPoint(60, -30, 0)));
+        Click(view, 50, 1);
+        extended = view.Model.AllObjects.OfType<Ellipse>().Single();
+        Assert.True((extended.StartPoint | new GeoPoint(40, -30, 0)) < 1e-6 && (extended.EndPoint | new GeoPoint(-30, 40, 0)) < 1e-6);
+    }
+
+    // Round r 10 of the line (0, 0)-(100, 0) and the arc about (180, 0) r 60 from 90° to 180° that it does not reach,
+    // picked in either order: the line runs on to the fillet arc about (110.718, 10), the arc is trimmed at the fillet's
+    // other end, one undo step; Chamfer 10 of them: the line runs on to (110, 0), the chamfer line joins it to the arc
+    [Fact]
+    public void Round_and_chamfer_lengthen_a_line_that_does_not_reach_the_arc()
+    {
+        foreach ((string command, bool lineFirst) in new[] { ("MenuId.Round.Off", true), ("MenuId.Round.Off", false), ("MenuId.Cut.Off", true) })
+        {
+            FrameWithControlCenter withExplorer = new(Project.CreateSimpleProject());
+            (FrameImpl frame, ModelView view) = Frame(withExplorer);
+            frame.SnapMode = 0;
+            Ellipse arc = Ellipse.Construct();
+            arc.SetArcPlaneCenterRadiusAngles(Plane.XYPlane, new GeoPoint(180, 0, 0), 60, Math.PI / 2, Math.PI / 2);
+            Line line = Line.TwoPoints(GeoPoint.Origin, new GeoPoint(100, 0, 0));
+            Add(view, line, arc);
+
+            frame.OnCommand(command);
+            withExplorer.Explorer.Pages["Action"].Entries[2].EndEdit(false, true, "10");
+            Click(view, lineFirst ? 80 : 137.57, lineFirst ? 0 : 42.43);
+            Click(view, lineFirst ? 137.57 : 80, lineFirst ? 42.43 : 0);
+
+            ICurve corner = (ICurve)Assert.Single(view.Model.AllObjects.Where(go => go != line && go != arc));
+            if (corner is Ellipse fillet) Assert.True((fillet.Center | new GeoPoint(110.718, 10, 0)) < 1e-3 && Math.Abs(fillet.Radius - 10) < 1e-6);
+            Assert.Equal(corner is Ellipse ? 110.718 : 110.0, line.EndPoint.x, 3);
+            Assert.True((corner.StartPoint | line.EndPoint) + (corner.EndPoint | arc.EndPoint) < 1e-6 || (corner.EndPoint | line.EndPoint) + (corner.StartPoint | arc.EndPoint) < 1e-6);
+            frame.OnCommand("MenuId.Edit.Undo");
+            Assert.Equal(2, view.Model.AllObjects.Count());
+            Assert.True(Precision.IsEqual(new GeoPoint(100, 0, 0), line.EndPoint));
+        }
+    }
 }

@@ -85,27 +85,37 @@ namespace RalveLin.Actions
             ICurve2D c1 = first.GetProjectedCurve(plane), c2 = second.GetProjectedCurve(plane);
             GeoPoint2D pick1 = plane.Project(firstPick), pick2 = plane.Project(secondPick);
             double pos1 = c1.PositionOf(pick1), pos2 = c2.PositionOf(pick2);
+            // a corner beyond the ends of the curves is sought on them lengthened (its positions are taken on the curves)
+            double length = first.Length + second.Length + (first.StartPoint | second.StartPoint) + size;
+            ICurve2D e1 = Lengthened(first, length).GetProjectedCurve(plane), e2 = Lengthened(second, length).GetProjectedCurve(plane);
             double t1, t2;
             if (chamfer)
             {
                 // the corner point, then the points at the distance from it towards the picks
                 GeoPoint2DWithParameter[] crossings = c1.Intersect(c2);
+                if (crossings.Length == 0) crossings = e1.Intersect(e2);
                 if (crossings.Length == 0) return false;
-                GeoPoint2DWithParameter x = crossings.OrderBy(c => (c.p | pick1) + (c.p | pick2)).First();
-                t1 = x.par1 + Math.Sign(pos1 - x.par1) * size / Math.Max(c1.Length, Precision.eps);
-                t2 = x.par2 + Math.Sign(pos2 - x.par2) * size / Math.Max(c2.Length, Precision.eps);
+                GeoPoint x = plane.ToGlobal(crossings.OrderBy(c => (c.p | pick1) + (c.p | pick2)).First().p);
+                double x1 = first.PositionOf(x), x2 = second.PositionOf(x);
+                t1 = x1 + Math.Sign(pos1 - x1) * size / Math.Max(c1.Length, Precision.eps);
+                t2 = x2 + Math.Sign(pos2 - x2) * size / Math.Max(c2.Length, Precision.eps);
                 corner = Line.TwoPoints(plane.ToGlobal(c1.PointAt(t1)), plane.ToGlobal(c2.PointAt(t2)));
             }
             else
             {
                 // the centre: where the parallels at the radius on the picks' sides cross
-                ICurve2D p1 = c1.Parallel(Side(c1, pos1, pick2) * size, false, Precision.eps, 0.0);
-                ICurve2D p2 = c2.Parallel(Side(c2, pos2, pick1) * size, false, Precision.eps, 0.0);
-                GeoPoint2DWithParameter[] centers = p1 == null || p2 == null ? new GeoPoint2DWithParameter[0] : p1.Intersect(p2);
+                GeoPoint2DWithParameter[] Centers(ICurve2D on1, ICurve2D on2)
+                {
+                    ICurve2D p1 = on1.Parallel(Side(c1, pos1, pick2) * size, false, Precision.eps, 0.0);
+                    ICurve2D p2 = on2.Parallel(Side(c2, pos2, pick1) * size, false, Precision.eps, 0.0);
+                    return p1 == null || p2 == null ? new GeoPoint2DWithParameter[0] : p1.Intersect(p2);
+                }
+                GeoPoint2DWithParameter[] centers = Centers(c1, c2);
+                if (centers.Length == 0) centers = Centers(e1, e2);
                 if (centers.Length == 0) return false;
                 GeoPoint2D center = centers.OrderBy(c => (c.p | pick1) + (c.p | pick2)).First().p;
-                t1 = c1.PositionOf(center);
-                t2 = c2.PositionOf(center);
+                t1 = first.PositionOf(plane.ToGlobal(e1.PointAt(e1.PositionOf(center))));
+                t2 = second.PositionOf(plane.ToGlobal(e2.PointAt(e2.PositionOf(center))));
                 GeoPoint2D a = c1.PointAt(t1), b = c2.PointAt(t2);
                 Ellipse arc = Ellipse.Construct();
                 bool ccw = ((a.x - center.x) * (b.y - center.y) - (a.y - center.y) * (b.x - center.x)) > 0.0;
@@ -125,6 +135,14 @@ namespace RalveLin.Actions
             GeoPoint2D p = curve.PointAt(Math.Max(0.0, Math.Min(1.0, position)));
             GeoVector2D d = curve.DirectionAt(Math.Max(0.0, Math.Min(1.0, position)));
             return d.x * (towards.y - p.y) - d.y * (towards.x - p.x) >= 0.0 ? 1 : -1;
+        }
+
+        /// <summary>A copy of the curve lengthened at both ends by <paramref name="length"/> where it can be.</summary>
+        private static ICurve Lengthened(ICurve curve, double length)
+        {
+            ICurve res = curve.Clone();
+            res.Extend(length, length);
+            return res;
         }
 
         /// <summary>The curve from <paramref name="cut"/> to its end on the side of <paramref name="keep"/>.</summary>

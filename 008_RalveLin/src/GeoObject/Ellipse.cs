@@ -200,6 +200,19 @@ namespace RalveLin.GeoObject
             return new ICurve[] { e1, e2 };
         }
         /// <summary>
+        /// Lengthens an arc along its ellipse (the lengths taken at the major radius, exact for a circle), never to a full turn.
+        /// </summary>
+        public override bool Extend(double atStart, double atEnd)
+        {
+            if (!IsArc) return false;
+            double s = atStart / MajorRadius, e = atEnd / MajorRadius, sign = Math.Sign(sweepParameter);
+            double room = Math.Min(1.0, (2.0 * Math.PI - Math.Abs(sweepParameter) - 1e-6) / (s + e));
+            s *= room;
+            e *= room;
+            SetData(center, majorAxis, minorAxis, startParameter - sign * s, sweepParameter + sign * (s + e));
+            return true;
+        }
+        /// <summary>
         /// The snap points of a curve and the center.
         /// </summary>
         public override void FindSnapPoint(SnapPointFinder spf)
