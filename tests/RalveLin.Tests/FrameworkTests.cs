@@ -1668,6 +1668,9 @@ public class FrameworkTests
         Assert.Equal(315, Degrees("MenuId.Constr.Angle.Dimension.3p", 0, 0, 40, 0, 30, -30, -20, 0), 6);
         Assert.Equal(90, Degrees("MenuId.Constr.Angle.Dimension.4p", 70, 0, 70, -40, 0, 0, 40, 0, 62, -8), 6);
         Assert.Equal(270, Degrees("MenuId.Constr.Angle.Dimension.4p", 70, 0, 70, -40, 0, 0, 40, 0, 78, 8), 6);
+        // the first line's points clicked ending at the corner
+        Assert.Equal(90, Degrees("MenuId.Constr.Angle.Dimension.4p", 70, -40, 70, 0, 0, 0, 40, 0, 62, -8), 6);
+        Assert.Equal(270, Degrees("MenuId.Constr.Angle.Dimension.4p", 70, -40, 70, 0, 0, 0, 40, 0, 78, 8), 6);
         Assert.Equal(90, Degrees("MenuId.Constr.Angle.Dimension.Objects", 70, -30, 30, 0, 62, -8), 6);
         Assert.Equal(270, Degrees("MenuId.Constr.Angle.Dimension.Objects", 70, -30, 30, 0, 78, 8), 6);
     }
@@ -2071,6 +2074,135 @@ public class FrameworkTests
         finally
         {
             File.Delete(fileName);
+        }
+    }
+
+    // the offset of a closed polyline (a 40 x 30 rectangle), 10 outside and 10 inside, is a closed polyline of four vertices
+    [Fact]
+    public void The_offset_of_a_closed_polyline_is_closed()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        frame.SnapMode = 0;
+        Polyline rectangle = Polyline.Construct();
+        rectangle.SetPoints(new GeoPoint[] { new(0, 0, 0), new(40, 0, 0), new(40, 30, 0), new(0, 30, 0) }, true);
+        Add(view, rectangle);
+        foreach ((double y, double min, double max) in new[] { (-10.0, -10.0, 50.0), (10.0, 10.0, 30.0) })
+        {
+            frame.OnCommand("MenuId.Aequidist");
+            Click(view, 20, 0);
+            Click(view, 20, y);
+            Polyline offset = Assert.IsType<Polyline>(view.Model.AllObjects.Last());
+            Assert.True(offset.IsClosed);
+            Assert.Equal(4, offset.PointCount);
+            Assert.Equal(min, offset.GetBoundingCube().Xmin, 9);
+            Assert.Equal(max, offset.GetBoundingCube().Xmax, 9);
+        }
+    }
+
+    // a datum identifier's leader from (0, 0) ends on the edge of its box that faces that point: the top edge for a datum
+    // placed below it, the left edge for one placed to its right, the bottom edge for one placed above
+    [Fact]
+    public void A_datum_identifiers_leader_ends_on_the_box_edge_facing_the_datum_point()
+    {
+        foreach ((double x, double y) in new[] { (0.0, -42.0), (50.0, 0.0), (0.0, 42.0) })
+        {
+            (FrameImpl frame, ModelView view) = Frame();
+            frame.SnapMode = 0;
+            frame.OnCommand("MenuId.Constr.DatumIdentifier");
+            Click(view, 0, 0);
+            Click(view, x, y);
+            GeoObjectList parts = view.Model.AllObjects.OfType<Dimension>().Single().Decompose();
+            BoundingCube box = parts.OfType<Polyline>().Single(p => p.PointCount == 4).GetBoundingCube();
+            GeoPoint end = parts.OfType<Line>().Single(l => (l.StartPoint | GeoPoint.Origin) < 1e-9).EndPoint;
+            GeoPoint facing = y < 0 ? new GeoPoint(0, box.Ymax, 0) : y > 0 ? new GeoPoint(0, box.Ymin, 0) : new GeoPoint(box.Xmin, 0, 0);
+            Assert.True((end | facing) < 1e-9, $"{end} for {facing}");
+        }
+    }
+
+    // a radius typed while the second tangent line is not yet accepted is kept, though the mouse passed over a parallel
+    // line that gives no circle; the crossing line then makes the circle at once. With a tangent point, a radius typed
+    // after the line and before the point is kept and the point makes the circle
+    [Fact]
+    public void A_radius_typed_before_the_last_curve_or_the_point_is_kept()
+    {
+        FrameWithControlCenter withExplorer = new(Project.CreateSimpleProject());
+        (FrameImpl frame, ModelView view) = Frame(withExplorer);
+        GeoPoint[] ends = { new(0, 0, 0), new(100, 0, 0), new(0, -50, 0), new(100, -50, 0), new(80, 10, 0), new(80, -60, 0) };
+        using (frame.Project.Undo.UndoFrame) for (int i = 0; i < ends.Length; i += 2) view.Model.Add(Line.TwoPoints(ends[i], ends[i + 1]));
+        frame.SnapMode = 0;
+        static void Move(IView view, double x, double y) => view.OnMouseMove(new MouseEventArgs(MouseButtons.None, 0, (int)Math.Round(100 + x), (int)Math.Round(100 - y), 0));
+
+        Assert.True(frame.OnCommand("MenuId.Constr.Circle.TwoTangentsRadius"));
+        Click(view, 20, 0);
+        Move(view, 20, -50);
+        Move(view, 20, -25);
+        IPropertyEntry radius = withExplorer.Explorer.Pages["Action"].Entries[2];
+        radius.EndEdit(false, true, "10");
+        Assert.Equal(10.0, double.Parse(radius.Value), 6);
+        Click(view, 80, -30);
+        Ellipse circle = Assert.Single(view.Model.AllObjects.OfType<Ellipse>());
+        Assert.True(Precision.IsEqual(new GeoPoint(70, -10, 0), circle.Center) && Math.Abs(circle.Radius - 10) < 1e-6);
+
+        Assert.True(frame.OnCommand("MenuId.Constr.Circle.TangentPointRadius"));
+        Click(view, 20, 0);
+        Move(view, 60, -30);
+        withExplorer.Explorer.Pages["Action"].Entries[2].EndEdit(false, true, "10");
+        withExplorer.Explorer.Pages["Action"].Entries[1].EndEdit(false, true, "40; -10; 0");
+        circle = view.Model.AllObjects.OfType<Ellipse>().Last();
+        Assert.True(Precision.IsEqual(new GeoPoint(30, -10, 0), circle.Center) && Math.Abs(circle.Radius - 10) < 1e-6);
+    }
+
+    // Extend: the arc about the origin r 50 from 0° to 90°, clicked near its 90° end, runs on to the line x = -30 (126.87°)
+    [Fact]
+    public void Extend_lengthens_an_arc_to_its_boundary()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        frame.SnapMode = 0;
+        Ellipse arc = Ellipse.Construct();
+        arc.SetArcPlaneCenterRadiusAngles(Plane.XYPlane, GeoPoint.Origin, 50, 0, Math.PI / 2);
+        Add(view, arc, Line.TwoPoints(new GeoPoint(-30, 70, 0), new GeoPoint(-30, 10, 0)));
+
+        frame.OnCommand("MenuId.Expand");
+        Click(view, 9, 49);
+
+        Ellipse extended = view.Model.AllObjects.OfType<Ellipse>().Single();
+        Assert.True((extended.EndPoint | new GeoPoint(-30, 40, 0)) < 1e-6);
+        Assert.True((extended.StartPoint | new GeoPoint(50, 0, 0)) < 1e-6);
+        // its other end, clicked near (50, 0), runs back to the line y = -30
+        Add(view, Line.TwoPoints(new GeoPoint(30, -30, 0), new GeoPoint(60, -30, 0)));
+        Click(view, 50, 1);
+        extended = view.Model.AllObjects.OfType<Ellipse>().Single();
+        Assert.True((extended.StartPoint | new GeoPoint(40, -30, 0)) < 1e-6 && (extended.EndPoint | new GeoPoint(-30, 40, 0)) < 1e-6);
+    }
+
+    // Round r 10 of the line (0, 0)-(100, 0) and the arc about (180, 0) r 60 from 90° to 180° that it does not reach,
+    // picked in either order: the line runs on to the fillet arc about (110.718, 10), the arc is trimmed at the fillet's
+    // other end, one undo step; Chamfer 10 of them: the line runs on to (110, 0), the chamfer line joins it to the arc
+    [Fact]
+    public void Round_and_chamfer_lengthen_a_line_that_does_not_reach_the_arc()
+    {
+        foreach ((string command, bool lineFirst) in new[] { ("MenuId.Round.Off", true), ("MenuId.Round.Off", false), ("MenuId.Cut.Off", true) })
+        {
+            FrameWithControlCenter withExplorer = new(Project.CreateSimpleProject());
+            (FrameImpl frame, ModelView view) = Frame(withExplorer);
+            frame.SnapMode = 0;
+            Ellipse arc = Ellipse.Construct();
+            arc.SetArcPlaneCenterRadiusAngles(Plane.XYPlane, new GeoPoint(180, 0, 0), 60, Math.PI / 2, Math.PI / 2);
+            Line line = Line.TwoPoints(GeoPoint.Origin, new GeoPoint(100, 0, 0));
+            Add(view, line, arc);
+
+            frame.OnCommand(command);
+            withExplorer.Explorer.Pages["Action"].Entries[2].EndEdit(false, true, "10");
+            Click(view, lineFirst ? 80 : 137.57, lineFirst ? 0 : 42.43);
+            Click(view, lineFirst ? 137.57 : 80, lineFirst ? 42.43 : 0);
+
+            ICurve corner = (ICurve)Assert.Single(view.Model.AllObjects.Where(go => go != line && go != arc));
+            if (corner is Ellipse fillet) Assert.True((fillet.Center | new GeoPoint(110.718, 10, 0)) < 1e-3 && Math.Abs(fillet.Radius - 10) < 1e-6);
+            Assert.Equal(corner is Ellipse ? 110.718 : 110.0, line.EndPoint.x, 3);
+            Assert.True((corner.StartPoint | line.EndPoint) + (corner.EndPoint | arc.EndPoint) < 1e-6 || (corner.EndPoint | line.EndPoint) + (corner.StartPoint | arc.EndPoint) < 1e-6);
+            frame.OnCommand("MenuId.Edit.Undo");
+            Assert.Equal(2, view.Model.AllObjects.Count());
+            Assert.True(Precision.IsEqual(new GeoPoint(100, 0, 0), line.EndPoint));
         }
     }
 }
