@@ -57,7 +57,7 @@ namespace RalveLin
 			double[] values = new double[12];
 			for (int r = 0; r < 3; r++)
 				for (int c = 0; c < 4; c++) values[4 * r + c] = matrix[r, c];
-			solid.UserData[TransformKey] = values;
+			solid.SetUserDataValue(TransformKey, values);
 		}
 
 		/// <summary>

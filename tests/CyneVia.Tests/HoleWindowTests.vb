@@ -166,6 +166,41 @@ Public Class HoleWindowTests
         End Try
     End Sub
 
+    ' The holed box moved by (0, 200, 0) in one undo step, as the move command and the automation's translate do: a double
+    ' click on the hole at its new place opens the window on it, and an edit to a bore of 8 cuts it there. Undo of the
+    ' edit and of the move brings the hole back to where a double click opens it again.
+    <Fact>
+    Public Sub A_moved_holed_solid_opens_the_hole_window_on_its_hole_at_the_new_place()
+        Dim window As fmMain = Nothing, box As Solid = Nothing
+        Try
+            Dim form = PlaceCounterbores(window, box, False)
+            Dim full = box.Volume(0.000001)
+            UiThread.Run(Sub()
+                             Find(Of Button)(form, "CloseButton").PerformClick()
+                             Dim holed = MdGlobal.myFrame.Project.GetActiveModel().OfType(Of Solid)().Single()
+                             Using MdGlobal.myFrame.Project.Undo.UndoFrame
+                                 holed.Modify(ModOp.Translate(0, 200, 0))
+                             End Using
+                             MdGlobal.myFrame.ActiveView.Projection.SetDirection(-GeoVector.ZAxis, GeoVector.YAxis, holed.GetBoundingCube(), True)
+                         End Sub)
+            Dim edit = OpenHoleWindow(window, New GeoPoint(34, 230, 13.5))
+            Assert.True(UiThread.Run(Function() edit.Action.IsEditing))
+            UiThread.Run(Sub() Find(Of NumericUpDown)(edit.Form, "DiameterInput").Value = 8)
+            Dim message = Apply(edit.Form, edit.Action)
+            Assert.True(Math.Abs(full - Counterbore(8) - TheSolid().Volume(0.000001)) < 0.001, message)
+            Assert.Equal(200, TheSolid().GetBoundingCube().Ymin, 6)
+            UiThread.Run(Sub()
+                             Find(Of Button)(edit.Form, "CloseButton").PerformClick()
+                             MdGlobal.myFrame.OnCommand("MenuId.Edit.Undo")
+                             MdGlobal.myFrame.OnCommand("MenuId.Edit.Undo")
+                             MdGlobal.myFrame.ActiveView.Projection.SetDirection(-GeoVector.ZAxis, GeoVector.YAxis, box.GetBoundingCube(), True)
+                         End Sub)
+            Assert.True(UiThread.Run(Function() OpenHoleWindow(window, New GeoPoint(34, 30, 13.5)).Action.IsEditing))
+        Finally
+            UiThread.CloseAll()
+        End Try
+    End Sub
+
     ''' <summary>A blind hole of bore d, 10 deep, with the 118° drill tip (a cone of height d / 2 / tan 59°).</summary>
     Private Shared Function Blind(d As Double) As Double
         Return Math.PI / 4 * d * d * (10 + d / 2 / Math.Tan(59 * Math.PI / 180) / 3)

@@ -395,6 +395,7 @@ namespace RalveLin.GeoObject
             {
                 foreach (Shell shell in shells) shell.Modify(m);
             }
+            HoleEditing.Transform(this, m);
         }
 
         public override BoundingCube GetBoundingCube()
