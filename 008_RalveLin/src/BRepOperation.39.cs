@@ -923,6 +923,14 @@ namespace RalveLin
                 return Fail("matching plane hole not found");
             }
 
+            // The fillet's footprint on the plane (the enlarged hole) must stay within the plane face: a radius that
+            // runs past the face's outline or into another of its holes is rejected.
+            double fitTolerance = Math.Max(boreRadius * 0.000001, Precision.eps * 1000.0);
+            if (holes.Where((hole, i) => i != boreHoleIndex).Prepend(oldShape.Outline).Any(border => border.GetMinDistance(boreCenter2D) < boreRadius + radius - fitTolerance))
+            {
+                return Fail("fillet runs past the plane face");
+            }
+
             Border[] newHoles = new Border[holes.Length];
             for (int i = 0; i < holes.Length; i++)
             {

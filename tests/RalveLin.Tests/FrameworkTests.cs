@@ -1585,6 +1585,25 @@ public class FrameworkTests
         Assert.Equal(113660.47, FilletClicked(holed, "MenuId.Fillet", "2", 50, 40).Volume(1e-6), 2);
     }
 
+    // a box 100 x 60 x 40 with a hole r10 through it; the hole's top rim rounded r30 would reach 10 past the box's long
+    // sides (the top face is 20 wide beside the hole): refused with the fillet message, the solid stays as it was; r2 rounds
+    // the rim
+    [Fact]
+    public void Fillet_of_a_hole_rim_that_would_run_past_the_faces_beside_it_is_refused()
+    {
+        Solid Holed() => Solid.Subtract(Make3D.MakeBox(new GeoPoint(0, 0, -40), 100 * GeoVector.XAxis, 60 * GeoVector.YAxis, 40 * GeoVector.ZAxis),
+            Make3D.MakeCylinder(new GeoPoint(50, 30, -50), 10 * GeoVector.XAxis, 60 * GeoVector.ZAxis))[0];
+        FrameWithControlCenter withExplorer = new(Project.CreateSimpleProject()) { Dialogs = new FileDialogs() };
+        (FrameImpl frame, ModelView view) = Frame(withExplorer);
+        using (frame.Project.Undo.UndoFrame) view.Model.Add(Holed());
+        Assert.True(frame.OnCommand("MenuId.Fillet"));
+        withExplorer.Explorer.Pages["Action"].Entries[1].EndEdit(false, true, "30");
+        Click(view, 50, 40);
+        Assert.Contains("フィレットを作成できませんでした", Assert.Throws<InvalidOperationException>(() => Enter(frame)).Message);
+        Assert.Equal(227433.62939, Assert.IsType<Solid>(Assert.Single(view.Model.AllObjects)).Volume(1e-6), 5);
+        Assert.Equal(227377.28458, FilletClicked(Holed(), "MenuId.Fillet", "2", 50, 40).Volume(1e-6), 5);
+    }
+
     // the rim fillet r5 of the cylinder r20 h50 (two torus halves), one half clicked with Change radius and 3 typed: the
     // whole rim gets the radius 3
     [Fact]

@@ -124,7 +124,12 @@ namespace RalveLin.Actions
                         IGeoObject[] chamfered = Make3D.MakeChamfer(group.First().PrimaryFace, group.ToArray(), size, size, out _);
                         rounded = chamfered?.OfType<Shell>().FirstOrDefault();
                     }
-                    if (rounded == null) return;
+                    if (rounded == null)
+                    {
+                        // refused with the program's fillet message; the drawing stays as it was
+                        if (kind == FilletKind.Fillet) Frame.UIService?.ShowMessageBox("指定した半径・エッジではフィレットを作成できませんでした。元の形状は変更していません。", UserInterface.StringTable.GetString("MenuId.Fillet"), Substitutes.MessageBoxButtons.OK);
+                        return;
+                    }
                     results.Add(new FaceEditResult { Original = group.Key, Replacement = rounded });
                 }
             }
