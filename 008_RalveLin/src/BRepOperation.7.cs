@@ -511,10 +511,12 @@ namespace RalveLin
             uMin = 0.0;
             uMax = 0.0;
             if (edge == null || cylinderFace == null) return false;
+            // The circle's curve on the cylinder runs at one height; its ends give the interval, whatever kind of curve
+            // carries it (a boolean's edge has a projected one, not a line).
             ICurve2D p = edge.Curve2D(cylinderFace);
-            if (!(p is Line2D l2)) return false;
-            double a = l2.StartPoint.x;
-            double b = l2.EndPoint.x;
+            if (p == null) return false;
+            double a = p.StartPoint.x;
+            double b = p.EndPoint.x;
             if (double.IsNaN(a) || double.IsNaN(b) || double.IsInfinity(a) || double.IsInfinity(b)) return false;
             // A span near 2π is a full-turn pcurve. Taking min and max would be wrong if the seam
             // is shifted, so the whole [0, 2π] is returned.
@@ -663,6 +665,13 @@ namespace RalveLin
                     if ((circle.Center | center) > acceptance) return false;
                     if (Math.Abs(circle.Radius - sourceRadius) > acceptance) return false;
                     curves[i] = new Circle2D(center, targetRadius);
+                }
+                else if (source[i] is EllipseArc2D e)
+                {
+                    // an arc of the circle given as an ellipse arc (a boolean's edge): scaled about the centre
+                    if ((e.Center | center) > acceptance) return false;
+                    if (Math.Abs(e.MajorAxis.Length - sourceRadius) > acceptance || Math.Abs(e.MinorAxis.Length - sourceRadius) > acceptance) return false;
+                    curves[i] = e.GetModified(ModOp2D.Scale(center, targetRadius / sourceRadius));
                 }
                 else return false;
             }

@@ -1604,6 +1604,31 @@ public class FrameworkTests
         Assert.Equal(227377.28458, FilletClicked(Holed(), "MenuId.Fillet", "2", 50, 40).Volume(1e-6), 5);
     }
 
+    // the box 100 x 60 x 40 minus a cylinder r10 standing through it: Chamfer 2 with both halves of the hole's top rim
+    // clicked gives one solid of 227433.6294 - 2π(10 + 2/3)·2 and one undo gives the holed box back; the bottom rim with
+    // the bottom face as reference likewise
+    [Fact]
+    public void Chamfer_of_a_hole_rim_after_a_subtract_cuts_the_ring()
+    {
+        Solid holed = Solid.Subtract(Make3D.MakeBox(new GeoPoint(0, 0, -40), 100 * GeoVector.XAxis, 60 * GeoVector.YAxis, 40 * GeoVector.ZAxis),
+            Make3D.MakeCylinder(new GeoPoint(50, 30, -50), 10 * GeoVector.XAxis, 60 * GeoVector.ZAxis))[0];
+        double chamfered = 227433.62939 - 2 * Math.PI * (10 + 2.0 / 3) * 2;
+        FrameWithControlCenter withExplorer = new(Project.CreateSimpleProject());
+        (FrameImpl frame, ModelView view) = Frame(withExplorer);
+        using (frame.Project.Undo.UndoFrame) view.Model.Add(holed);
+        Assert.True(frame.OnCommand("MenuId.Chamfer"));
+        withExplorer.Explorer.Pages["Action"].Entries[1].EndEdit(false, true, "2");
+        Click(view, 50, 40);
+        Click(view, 50, 20);
+        Enter(frame);
+        Assert.Equal(chamfered, Assert.IsType<Solid>(Assert.Single(view.Model.AllObjects)).Volume(1e-6), 4);
+        frame.Project.Undo.UndoLastStep();
+        Assert.Same(holed, Assert.Single(view.Model.AllObjects));
+        Face bottom = holed.Shells[0].Faces.Single(f => f.Surface is PlaneSurface && f.GetExtent(0).Zmax < -39);
+        Edge[] rim = holed.Shells[0].Edges.Where(e => e.Curve3D is Ellipse && e.Curve3D.StartPoint.z < -39).ToArray();
+        Assert.Equal(chamfered, ((Shell)Make3D.MakeChamfer(bottom, rim, 2, 2, out _).Single()).Volume(1e-6), 4);
+    }
+
     // the rim fillet r5 of the cylinder r20 h50 (two torus halves), one half clicked with Change radius and 3 typed: the
     // whole rim gets the radius 3
     [Fact]

@@ -210,6 +210,9 @@ namespace RalveLin.GeoObject
         }
         public bool UseEdge(Edge edge)
         {
+            // an open edge of a neighbouring face along an open edge of this face takes that edge's place, as
+            // Shell.ConnectFaces joins them; true if this face uses the edge
+            if (edge?.PrimaryFace != null && edge.SecondaryFace == null && edge.PrimaryFace != this) Shell.ConnectFaces(new[] { edge.PrimaryFace, this }, Precision.eps);
             return Array.IndexOf(AllEdges, edge) >= 0;
         }
         internal bool IxviToOwnsLoopReference(Edge[] loop)

@@ -80,6 +80,12 @@ namespace RalveLin.GeoObject
         public virtual ICurve Make3dCurve(ICurve2D curve2d)
         {
             if (curve2d == null) return null;
+            // a line of constant u or v is the surface's own curve there (a line or circle on a cylinder or cone)
+            if ((this is CylindricalSurface || this is ConicalSurface) && curve2d is Curve2D.Line2D line)
+            {
+                if (line.StartPoint.x == line.EndPoint.x) return FixedU(line.StartPoint.x, line.StartPoint.y, line.EndPoint.y);
+                if (line.StartPoint.y == line.EndPoint.y) return FixedV(line.StartPoint.y, line.StartPoint.x, line.EndPoint.x);
+            }
             return new SurfaceCurve(this, curve2d);
         }
         /// <summary>

@@ -129,6 +129,8 @@ namespace RalveLin.GeoObject
         }
         public void RemoveFace(Face face)
         {
+            // as ReplaceFace and AddAndRemoveFaces: the neighbours' edges along the face become open
+            face.DisconnectAllEdges();
             faces = faces.Where(f => f != face).ToArray();
             edges = null;
             openEdges = null;
