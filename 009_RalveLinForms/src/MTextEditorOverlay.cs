@@ -140,12 +140,15 @@ internal sealed class MTextEditorOverlay : UserControl
 
     /// <summary>
     /// Mono's RichTextBox drops the formats of the text it was given before it had a handle, so the spans
-    /// are loaded again once the editor is created.
+    /// are loaded again once the editor is created; unwrapped meanwhile, because it fails on the alignment of wrapped
+    /// lines, and here it still has its default width.
     /// </summary>
     protected override void OnCreateControl()
     {
         base.OnCreateControl();
+        editor.WordWrap = false;
         LoadSpans();
+        editor.WordWrap = true;
     }
 
     internal string BuildRawContent()

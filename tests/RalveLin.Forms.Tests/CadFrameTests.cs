@@ -256,6 +256,38 @@ namespace RalveLin.Forms.Tests
             Assert.Equal("{\\H2x;big} text", undone);
         }
 
+        // a double click on an MText of two paragraphs, a bold word and the second line centred, shown large, opens its
+        // editor with them, and a word changed there is kept (issue 133: loaded again at the editor's first width, its
+        // lines wrapped and Mono's alignment threw)
+        [Fact]
+        public void ADoubleClickedLargeMultilineTextOfTwoAlignedParagraphsOpensInItsEditor()
+        {
+            var (text, bold, centred, raw) = ui.Invoke(() =>
+            {
+                MText mText = MText.Construct();
+                mText.Location = new GeoPoint(200, 60, 0);
+                mText.TextSize = 30;
+                mText.RawContent = "\\pql;Alpha {\\fDejaVu Sans|b1|i0;bold}\\P\\pqc;second line";
+                using (frame.Project.Undo.UndoFrame) frame.Project.GetActiveModel().Add(mText);
+                IView view = canvas.GetView();
+                Click(view, new GeoPoint(205, 50, 0));
+                Click(view, new GeoPoint(205, 50, 0), 2);
+                var (box, bar) = Editor();
+                box.Select(7, 1);
+                bool b = box.SelectionFont.Bold;
+                box.Select(13, 0);
+                HorizontalAlignment alignment = box.SelectionAlignment;
+                box.Select(11, 6);
+                box.SelectedText = "other";
+                ((ToolStripButton)bar("OK")).PerformClick();
+                return (mText.TextString, b, alignment, mText.RawContent);
+            });
+            Assert.Equal("Alpha bold\nother line", text);
+            Assert.True(bold);
+            Assert.Equal(HorizontalAlignment.Center, centred);
+            Assert.Contains("\\pqc;", raw);
+        }
+
         // a double click on an MText near the canvas's bottom right corner opens its editor wholly inside the canvas
         [Fact]
         public void TheMultilineTextEditorOfATextNearTheCornerLiesInsideTheCanvas()
