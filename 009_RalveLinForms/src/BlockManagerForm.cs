@@ -177,7 +177,16 @@ namespace RalveLin.Forms
 			for (int i = 0; i < images.Length && i < files.Items.Count; i++)
 			{
 				if (images[i] == null) continue;
-				previews.Images.Add(images[i]);
+				// drawn into the list's size with its shape kept: the list would stretch a 16:9 picture to 4:3
+				Size size = previews.ImageSize;
+				float scale = Math.Min((float)size.Width / images[i].Width, (float)size.Height / images[i].Height);
+				Bitmap fitted = new Bitmap(size.Width, size.Height);
+				using (Graphics g = Graphics.FromImage(fitted))
+				{
+					g.InterpolationMode = System.Drawing.Drawing2D.InterpolationMode.HighQualityBicubic;
+					g.DrawImage(images[i], (size.Width - images[i].Width * scale) / 2, (size.Height - images[i].Height * scale) / 2, images[i].Width * scale, images[i].Height * scale);
+				}
+				previews.Images.Add(fitted);
 				files.Items[i].ImageIndex = previews.Images.Count - 1;
 			}
 		}
