@@ -13,7 +13,8 @@ namespace RalveLin.Forms
 
 		/// <summary>
 		/// A key goes to <see cref="ShortcutHandler"/> while the main window is active, unless it is typed into a
-		/// text field; Delete and Escape only when the frame has not taken them.
+		/// text field (a drop-down list, with no text of its own, is none); Delete and Escape only when the frame has
+		/// not taken them.
 		/// </summary>
 		private bool PreFilterShortcut(ref Message m, Keys key)
 		{
@@ -21,7 +22,7 @@ namespace RalveLin.Forms
 			Form form = getForm?.Invoke();
 			if (form == null || form.IsDisposed || !(isActive?.Invoke() ?? false)) return false;
 			Control focused = Control.FromHandle(m.HWnd);
-			if (focused is TextBoxBase || focused is ComboBox || focused is NumericUpDown || focused is DataGridView || focused?.Parent is DataGridView) return false;
+			if (focused is TextBoxBase || focused is ComboBox { DropDownStyle: not ComboBoxStyle.DropDownList } || focused is NumericUpDown || focused is DataGridView || focused?.Parent is DataGridView) return false;
 			return ShortcutHandler(key | Control.ModifierKeys, repeated);
 		}
 	}

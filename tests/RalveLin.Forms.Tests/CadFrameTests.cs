@@ -557,6 +557,29 @@ namespace RalveLin.Forms.Tests
             Assert.Equal(new GeoPoint(200, 200, 0), made.GetPoint(1));
         }
 
+        // a shortcut key pressed with the focus on a drop-down list (the toolbar's colour box after a pick) goes to the
+        // shortcuts; in an editable combo it stays with the box (issue 112)
+        [Fact]
+        public void AShortcutKeyOnADropDownListGoesToTheShortcuts()
+        {
+            var got = ui.Invoke(() =>
+            {
+                var keys = new List<string>();
+                var filter = new CadKeyMessageFilter(() => form, () => true, frame, explorer) { ShortcutHandler = (key, held) => { keys.Add(key.ToString()); return true; } };
+                var list = new ComboBox { DropDownStyle = ComboBoxStyle.DropDownList };
+                var editable = new ComboBox { DropDownStyle = ComboBoxStyle.DropDown };
+                form.Controls.Add(list);
+                form.Controls.Add(editable);
+                foreach (ComboBox box in new[] { list, editable })
+                {
+                    Message m = Message.Create(box.Handle, 0x100, (IntPtr)(int)Keys.Z, (IntPtr)0x00000001);
+                    filter.PreFilterMessage(ref m);
+                }
+                return keys;
+            });
+            Assert.Equal(new[] { "Z" }, got);
+        }
+
         // Escape with the focus on the action page: on its tree it ends the running command; in the value box the first
         // gives back the shown value and the second ends the command, also with no entry selected
         [Fact]
