@@ -595,8 +595,12 @@ namespace RalveLin
                         Model model = view?.Model ?? project.GetActiveModel();
                         if (clipboard == null || clipboard.Count == 0 || model == null) return true;
                         GeoObjectList pasted = ClipboardWorkPlanePlacement.CreatePasteObjects(clipboard, view?.Projection.DrawingPlane ?? Plane.XYPlane);
-                        foreach (IGeoObject go in pasted) go.UpdateAttributes(project);
-                        using (project.Undo.UndoFrame) model.Add(pasted);
+                        using (project.Undo.UndoFrame)
+                        {
+                            // a layer the pasted objects bring is added in the paste's undo step
+                            foreach (IGeoObject go in pasted) go.UpdateAttributes(project);
+                            model.Add(pasted);
+                        }
                         ReturnToSelection();
                         SelectedObjects = pasted;
                         return true;
@@ -697,7 +701,7 @@ namespace RalveLin
                 case "MenuId.Layer.ShowAll":
                 case "MenuId.Layer.ShowCurrentOnly":
                     if (!(view is ModelView modelView) || project.LayerList == null) return false;
-                    foreach (Attribute.Layer layer in project.LayerList) modelView.SetLayerVisibility(layer, menuId == "MenuId.Layer.ShowAll" || ReferenceEquals(layer, project.LayerList.Current));
+                    using (project.Undo.UndoFrame) foreach (Attribute.Layer layer in project.LayerList) modelView.SetLayerVisibility(layer, menuId == "MenuId.Layer.ShowAll" || ReferenceEquals(layer, project.LayerList.Current));
                     return true;
                 case "MenuId.Constr.Labeling.PartsList":
                     PartsListOperations.Execute(this);

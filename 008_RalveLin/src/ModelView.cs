@@ -46,6 +46,7 @@ namespace RalveLin
 
         public void SetLayerVisibility(Layer l, bool visible)
         {
+            Project?.Undo.AddUndoStep(new ReversibleChange(this, nameof(SetLayerVisibility), l, IsLayerVisible(l)));
             if (visible) projectedModel.AddVisibleLayer(l);
             else projectedModel.RemoveVisibleLayer(l);
             LayerVisibilityChangedEvent?.Invoke(this, l, visible);

@@ -91,6 +91,7 @@ namespace RalveLin
             Model model = new Model();
             res.AddModel(model);
             res.projectedModels.Add(new ProjectedModel(model, new Projection(Projection.StandardProjection.FromTop)));
+            res.NoteAttributeChanges();
             res.isModified = false;
             return res;
         }
@@ -107,6 +108,19 @@ namespace RalveLin
             Undo = new UndoRedoSystem();
             foreach (Model model in models) model.OwnerProject = this;
             foreach (Layout layout in layouts) layout.project = this;
+            NoteAttributeChanges();
+        }
+
+        /// <summary>The changes of the attribute lists (and of the layers) are undo steps of the project, as those of its models.</summary>
+        private void NoteAttributeChanges()
+        {
+            LayerList?.Undo = Undo;
+            ColorList?.Undo = Undo;
+            LineWidthList?.Undo = Undo;
+            LinePatternList?.Undo = Undo;
+            HatchStyleList?.Undo = Undo;
+            DimensionStyleList?.Undo = Undo;
+            StyleList?.Undo = Undo;
         }
 
         public UserData UserData { get; set; }

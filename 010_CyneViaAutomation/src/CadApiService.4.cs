@@ -118,9 +118,8 @@ public sealed partial class CadApiService
             Locked=p.Locked??layer.Locked, Transparency=p.Transparency??layer.Transparency,
             Current=p.MakeCurrent?layer:project.LayerList.Current};
         var undo=new LayerChange(project,layer);
-        Atomic(()=>undo.Apply(state));
-        // a new layer is shown in the model views at once, as one made in the layer manager
-        if(original==null)foreach(var view in frameAccessor()?.AllViews.OfType<ModelView>()??[])view.SetLayerVisibility(layer,true);
+        // a new layer is shown in the model views at once, as one made in the layer manager (in the same undo step)
+        Atomic(()=>{undo.Apply(state);if(original==null)foreach(var view in frameAccessor()?.AllViews.OfType<ModelView>()??[])view.SetLayerVisibility(layer,true);});
         // The revision advances even though no geometry is returned, so layer changes still
         // register as a new state.
         revision++;

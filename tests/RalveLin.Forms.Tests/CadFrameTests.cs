@@ -557,6 +557,44 @@ namespace RalveLin.Forms.Tests
             Assert.Equal(new GeoPoint(200, 200, 0), made.GetPoint(1));
         }
 
+        // the layer manager's changes, each made in its own undo frame as the dialog makes them (new layer shown, hidden,
+        // locked, renamed with a colour, made current), and the layer bar's current-only, are each one undo step that a
+        // redo makes again (issue 111: the layer lists, layers and views noted no undo)
+        [Fact]
+        public void EachLayerChangeIsOneUndoStep()
+        {
+            var states = ui.Invoke(() =>
+            {
+                Project project = frame.Project;
+                ModelView view = Assert.IsType<ModelView>(canvas.GetView());
+                Attribute.Layer zero = project.LayerList.Current;
+                var layer = new Attribute.Layer("L1");
+                string State() => string.Join(",", project.LayerList.Select(l => l.Name + (view.IsLayerVisible(l) ? "+" : "-") + (l.Locked ? "L" : "") + (l.ColorDef?.Name ?? "") + (ReferenceEquals(l, project.LayerList.Current) ? "*" : "")));
+                var changes = new Action[]
+                {
+                    () => { project.LayerList.Add(layer); view.SetLayerVisibility(layer, true); },
+                    () => view.SetLayerVisibility(layer, false),
+                    () => layer.Locked = true,
+                    () => { layer.Name = "LG1"; layer.ColorDef = project.ColorList.GetCadForegroundColor(); },
+                    () => { project.LayerList.Current = layer; view.SetLayerVisibility(layer, true); layer.Locked = false; },
+                    () => frame.OnCommand("MenuId.Layer.ShowCurrentOnly"),
+                };
+                var result = new List<string>();
+                foreach (Action change in changes)
+                {
+                    string before = State();
+                    using (project.Undo.UndoFrame) change();
+                    string after = State();
+                    project.Undo.UndoLastStep();
+                    result.Add(before + " | " + State());
+                    project.Undo.RedoLastStep();
+                    result.Add(after + " | " + State());
+                }
+                return result;
+            });
+            Assert.All(states, pair => Assert.Equal(pair.Split(" | ")[0], pair.Split(" | ")[1]));
+        }
+
         // a shortcut key pressed with the focus on a drop-down list (the toolbar's colour box after a pick) goes to the
         // shortcuts; in an editable combo it stays with the box (issue 112)
         [Fact]

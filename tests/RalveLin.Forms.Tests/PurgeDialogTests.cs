@@ -17,7 +17,7 @@ namespace RalveLin.Forms.Tests
         public PurgeDialogTests(UiThread ui) => this.ui = ui;
 
         [Fact]
-        public void PurgeListsAnUnusedLayerAndAnUnusedBlockAndRemovesThem()
+        public void PurgeListsAnUnusedLayerAndAnUnusedBlockAndRemovesThemAsOneUndoStep()
         {
             Project project = Project.CreateSimpleProject();
             project.LayerList.CreateOrFind("Unused");
@@ -48,6 +48,11 @@ namespace RalveLin.Forms.Tests
             Assert.True(removed);
             Assert.Null(project.LayerList.Get("Unused"));
             Assert.Null(project.FindBlockDefinition("Spare"));
+            // one undo gives back all it removed (issue 111)
+            Assert.True(project.Undo.UndoLastStep());
+            Assert.NotNull(project.LayerList.Get("Unused"));
+            Assert.NotNull(project.FindBlockDefinition("Spare"));
+            Assert.Contains(project.LinePatternList, p => p.Name == "破線");
         }
     }
 }

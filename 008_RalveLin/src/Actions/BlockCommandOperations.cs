@@ -208,10 +208,14 @@ namespace RalveLin.Actions
             definition.Name = BlockImportOperations.UniqueName(targetProject, name, null);
             definition.RefPoint = source.DrawingInsertionBase ?? GeoPoint.Origin;
             BlockImportOperations import = new BlockImportOperations();
-            foreach (IGeoObject item in sourceModel)
+            // read, not drawn: the layers the file brings into the project are no undo step of their own
+            targetProject.Undo.UpdateDerivedData(() =>
             {
-                AddSourceToDefinition(definition, item, targetProject, import);
-            }
+                foreach (IGeoObject item in sourceModel)
+                {
+                    AddSourceToDefinition(definition, item, targetProject, import);
+                }
+            });
 
             // Keeps the source project on the definition so its parts-list data can be imported.
             PartsListProjectImportOperations.AttachSourceProject(definition, source);

@@ -1511,7 +1511,8 @@ namespace RalveLin.Actions
 		{
 			Line line = Line.Construct();
 			SetLinePoints(line, center, direction);
-			ApplyDraftAttributes(line);
+			// the draft layer and its attributes are made as the lines need them, with no undo step of their own
+			Frame.Project.Undo.UpdateDerivedData(() => ApplyDraftAttributes(line));
 			return line;
 		}
 
@@ -1869,8 +1870,12 @@ namespace RalveLin.Actions
 			Model model = CurrentMouseView?.Model ?? Frame?.ActiveView?.Model ?? Frame?.Project?.GetActiveModel();
 			if (model != null)
 			{
-				model.Add(toAdd);
-				EnsureDraftLineVisible(Frame);
+				// the draft layer is shown in the lines' undo step
+				using (model.Undo.UndoFrame)
+				{
+					model.Add(toAdd);
+					EnsureDraftLineVisible(Frame);
+				}
 			}
 		}
 

@@ -13,11 +13,29 @@ namespace RalveLin.Attribute
     {
         protected readonly List<T> items = new List<T>();
         private T current;
+        [NonSerialized]
+        private UndoRedoSystem undo;
 
         [field: NonSerialized]
         public event EventHandler DidModifyEvent;
 
         public int Count => items.Count;
+
+        /// <summary>
+        /// The undo system of the project that holds the list: its additions, removals and current entry, and the
+        /// changes of its layers, are noted there.
+        /// </summary>
+        public UndoRedoSystem Undo
+        {
+            get => undo;
+            set
+            {
+                undo = value;
+                foreach (T item in items) if (item is Layer layer) { layer.ChangingEvent -= NoteChange; layer.ChangingEvent += NoteChange; }
+            }
+        }
+
+        private void NoteChange(ReversibleChange change) => undo?.AddUndoStep(change);
 
         public T this[int index] => items[index];
 
@@ -29,7 +47,8 @@ namespace RalveLin.Attribute
             get => current != null && items.Contains(current) ? current : (items.Count > 0 ? items[0] : null);
             set
             {
-                if (value != null && !items.Contains(value)) items.Add(value);
+                undo?.AddUndoStep(new ReversibleChange(this, nameof(Current), current));
+                if (value != null && !items.Contains(value)) Add(value);
                 current = value;
                 OnDidModify();
             }
@@ -51,14 +70,26 @@ namespace RalveLin.Attribute
         public void Add(T item)
         {
             if (item == null || items.Contains(item)) return;
-            items.Add(item);
+            Insert(items.Count, item);
+        }
+
+        internal void Insert(int index, T item)
+        {
+            undo?.AddUndoStep(new ReversibleChange(this, nameof(Remove), item));
+            items.Insert(index, item);
+            if (item is Layer layer) layer.ChangingEvent += NoteChange;
             OnDidModify();
         }
 
         public void Remove(T item)
         {
-            if (!items.Remove(item)) return;
-            if (ReferenceEquals(current, item)) current = null;
+            int index = items.IndexOf(item);
+            if (index < 0) return;
+            // the current entry is noted first, so that an undo puts the entry back before it makes it current again
+            if (ReferenceEquals(current, item)) Current = null;
+            undo?.AddUndoStep(new ReversibleChange(this, nameof(Insert), index, item));
+            items.RemoveAt(index);
+            if (item is Layer layer) layer.ChangingEvent -= NoteChange;
             OnDidModify();
         }
 

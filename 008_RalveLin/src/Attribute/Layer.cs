@@ -23,6 +23,13 @@ namespace RalveLin.Attribute
         [NonSerialized]
         private int? displayTransparencyOverride;
 
+        /// <summary>
+        /// Raised before a property is set, with the change that sets it back: the layer lists holding the layer note it
+        /// in their projects' undo systems.
+        /// </summary>
+        [field: NonSerialized]
+        public event Action<ReversibleChange> ChangingEvent;
+
         public Layer(string name)
         {
             this.name = name ?? string.Empty;
@@ -42,38 +49,62 @@ namespace RalveLin.Attribute
         public string Name
         {
             get => name;
-            set => name = value ?? string.Empty;
+            set
+            {
+                ChangingEvent?.Invoke(new ReversibleChange(this, nameof(Name), name));
+                name = value ?? string.Empty;
+            }
         }
 
         public ColorDef ColorDef
         {
             get => colorDef;
-            set => colorDef = value;
+            set
+            {
+                ChangingEvent?.Invoke(new ReversibleChange(this, nameof(ColorDef), colorDef));
+                colorDef = value;
+            }
         }
 
         public LineWidth LineWidth
         {
             get => lineWidth;
-            set => lineWidth = value;
+            set
+            {
+                ChangingEvent?.Invoke(new ReversibleChange(this, nameof(LineWidth), lineWidth));
+                lineWidth = value;
+            }
         }
 
         public LinePattern LinePattern
         {
             get => linePattern;
-            set => linePattern = value;
+            set
+            {
+                ChangingEvent?.Invoke(new ReversibleChange(this, nameof(LinePattern), linePattern));
+                linePattern = value;
+            }
         }
 
         public bool Locked
         {
             get => locked;
-            set => locked = value;
+            set
+            {
+                ChangingEvent?.Invoke(new ReversibleChange(this, nameof(Locked), locked));
+                locked = value;
+            }
         }
 
         /// <summary>0 (opaque) to 255 (invisible).</summary>
         public int Transparency
         {
             get => transparency;
-            set => transparency = Math.Max(0, Math.Min(255, value));
+            set
+            {
+                ChangingEvent?.Invoke(new ReversibleChange(this, nameof(Transparency), transparency));
+                transparency = Math.Max(0, Math.Min(255, value));
+            }
         }
 
         /// <summary>The transparency used for display: the override when one is set, else Transparency.</summary>
@@ -89,7 +120,11 @@ namespace RalveLin.Attribute
         public int DisplayOrder
         {
             get => displayOrder;
-            set => displayOrder = value;
+            set
+            {
+                ChangingEvent?.Invoke(new ReversibleChange(this, nameof(DisplayOrder), displayOrder));
+                displayOrder = value;
+            }
         }
 
         public bool IsZeroLayer => name == ZeroLayerName;
