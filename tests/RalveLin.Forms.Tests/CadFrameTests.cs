@@ -256,6 +256,38 @@ namespace RalveLin.Forms.Tests
             Assert.Equal("{\\H2x;big} text", undone);
         }
 
+        // a double click on an MText of two paragraphs, a bold word and the second line centred, shown large, opens its
+        // editor with them, and a word changed there is kept (issue 133: loaded again at the editor's first width, its
+        // lines wrapped and Mono's alignment threw)
+        [Fact]
+        public void ADoubleClickedLargeMultilineTextOfTwoAlignedParagraphsOpensInItsEditor()
+        {
+            var (text, bold, centred, raw) = ui.Invoke(() =>
+            {
+                MText mText = MText.Construct();
+                mText.Location = new GeoPoint(200, 60, 0);
+                mText.TextSize = 30;
+                mText.RawContent = "\\pql;Alpha {\\fDejaVu Sans|b1|i0;bold}\\P\\pqc;second line";
+                using (frame.Project.Undo.UndoFrame) frame.Project.GetActiveModel().Add(mText);
+                IView view = canvas.GetView();
+                Click(view, new GeoPoint(205, 50, 0));
+                Click(view, new GeoPoint(205, 50, 0), 2);
+                var (box, bar) = Editor();
+                box.Select(7, 1);
+                bool b = box.SelectionFont.Bold;
+                box.Select(13, 0);
+                HorizontalAlignment alignment = box.SelectionAlignment;
+                box.Select(11, 6);
+                box.SelectedText = "other";
+                ((ToolStripButton)bar("OK")).PerformClick();
+                return (mText.TextString, b, alignment, mText.RawContent);
+            });
+            Assert.Equal("Alpha bold\nother line", text);
+            Assert.True(bold);
+            Assert.Equal(HorizontalAlignment.Center, centred);
+            Assert.Contains("\\pqc;", raw);
+        }
+
         // a double click on an MText near the canvas's bottom right corner opens its editor wholly inside the canvas
         [Fact]
         public void TheMultilineTextEditorOfATextNearTheCornerLiesInsideTheCanvas()
@@ -523,6 +555,67 @@ namespace RalveLin.Forms.Tests
             Assert.NotNull(made);
             Assert.Equal(GeoPoint.Origin, made.GetPoint(0));
             Assert.Equal(new GeoPoint(200, 200, 0), made.GetPoint(1));
+        }
+
+        // the layer manager's changes, each made in its own undo frame as the dialog makes them (new layer shown, hidden,
+        // locked, renamed with a colour, made current), and the layer bar's current-only, are each one undo step that a
+        // redo makes again (issue 111: the layer lists, layers and views noted no undo)
+        [Fact]
+        public void EachLayerChangeIsOneUndoStep()
+        {
+            var states = ui.Invoke(() =>
+            {
+                Project project = frame.Project;
+                ModelView view = Assert.IsType<ModelView>(canvas.GetView());
+                Attribute.Layer zero = project.LayerList.Current;
+                var layer = new Attribute.Layer("L1");
+                string State() => string.Join(",", project.LayerList.Select(l => l.Name + (view.IsLayerVisible(l) ? "+" : "-") + (l.Locked ? "L" : "") + (l.ColorDef?.Name ?? "") + (ReferenceEquals(l, project.LayerList.Current) ? "*" : "")));
+                var changes = new Action[]
+                {
+                    () => { project.LayerList.Add(layer); view.SetLayerVisibility(layer, true); },
+                    () => view.SetLayerVisibility(layer, false),
+                    () => layer.Locked = true,
+                    () => { layer.Name = "LG1"; layer.ColorDef = project.ColorList.GetCadForegroundColor(); },
+                    () => { project.LayerList.Current = layer; view.SetLayerVisibility(layer, true); layer.Locked = false; },
+                    () => frame.OnCommand("MenuId.Layer.ShowCurrentOnly"),
+                };
+                var result = new List<string>();
+                foreach (Action change in changes)
+                {
+                    string before = State();
+                    using (project.Undo.UndoFrame) change();
+                    string after = State();
+                    project.Undo.UndoLastStep();
+                    result.Add(before + " | " + State());
+                    project.Undo.RedoLastStep();
+                    result.Add(after + " | " + State());
+                }
+                return result;
+            });
+            Assert.All(states, pair => Assert.Equal(pair.Split(" | ")[0], pair.Split(" | ")[1]));
+        }
+
+        // a shortcut key pressed with the focus on a drop-down list (the toolbar's colour box after a pick) goes to the
+        // shortcuts; in an editable combo it stays with the box (issue 112)
+        [Fact]
+        public void AShortcutKeyOnADropDownListGoesToTheShortcuts()
+        {
+            var got = ui.Invoke(() =>
+            {
+                var keys = new List<string>();
+                var filter = new CadKeyMessageFilter(() => form, () => true, frame, explorer) { ShortcutHandler = (key, held) => { keys.Add(key.ToString()); return true; } };
+                var list = new ComboBox { DropDownStyle = ComboBoxStyle.DropDownList };
+                var editable = new ComboBox { DropDownStyle = ComboBoxStyle.DropDown };
+                form.Controls.Add(list);
+                form.Controls.Add(editable);
+                foreach (ComboBox box in new[] { list, editable })
+                {
+                    Message m = Message.Create(box.Handle, 0x100, (IntPtr)(int)Keys.Z, (IntPtr)0x00000001);
+                    filter.PreFilterMessage(ref m);
+                }
+                return keys;
+            });
+            Assert.Equal(new[] { "Z" }, got);
         }
 
         // Escape with the focus on the action page: on its tree it ends the running command; in the value box the first
