@@ -248,13 +248,13 @@ namespace RalveLin
                     {   // the circle where a moved plane cuts an unchanged sphere: the moved plane's cut
                         ICurve candidate = curve.CloneModified(cut);
                         if (faces.All(f => OnSurface(candidate, surfaces[f], precision * 100.0))) moved = candidate;
-                        // it stays on its side of the other planes, neither leaving nor crossing them (they would have to be cut anew)
+                        // where it would leave or cross another plane, the faces there are cut anew: the shell is cut by the moved plane
                         foreach (Face other in original.Faces.Where(f => !faces.Contains(f) && f.Surface is PlaneSurface))
                         {
                             Plane before = ((PlaneSurface)other.Surface).Plane, after = ((PlaneSurface)surfaces[other]).Plane;
                             double side = before.Distance(curve.PointAt(0.5));
                             if (Math.Abs(side) > precision && (after.Distance(candidate.PointAt(0.5)) * side <= 0.0 ||
-                                candidate.GetPlaneIntersection(after).Any(t => t > 1e-6 && t < 1.0 - 1e-6 && Math.Abs(after.Distance(candidate.PointAt(t))) < precision * 100.0))) return false;
+                                candidate.GetPlaneIntersection(after).Any(t => t > 1e-6 && t < 1.0 - 1e-6 && Math.Abs(after.Distance(candidate.PointAt(t))) < precision * 100.0))) return CutByMovedPlane(faces.First(faceMovements.ContainsKey), surfaces);
                         }
                     }
                     else if (moved == null && faces.Length == 2 && !faces.Any(Changed) && SameSphere(faces[0].Surface, faces[1].Surface) && edge.Curve2D(faces[0]) is Line2D seam)
@@ -373,6 +373,21 @@ namespace RalveLin
             if (r * r - d * d <= Precision.eps * r || r * r - newD * newD <= Precision.eps * r) return false;
             GeoPoint center = sphere.Location - d * n, newCenter = sphere.Location - newD * n;
             cut = ModOp.Translate(newCenter - center) * ModOp.Scale(center, Math.Sqrt((r * r - newD * newD) / (r * r - d * d)));
+            return true;
+        }
+
+        /// <summary>
+        /// The shell cut by the moved plane of the only changed face, keeping the side the face moved to: the face moved inward
+        /// and cuts the faces there anew (moved outward, nothing lies on that side and it is refused).
+        /// </summary>
+        private bool CutByMovedPlane(Face face, Dictionary<Face, ISurface> surfaces)
+        {
+            if (faceMovements.Count + offsetSurfaces.Count != 1) return false;
+            Plane moved = ((PlaneSurface)surfaces[face]).Plane;
+            (Shell[] positive, Shell[] negative) = BRepOperation.SplitByPlane(original, moved);
+            Shell[] kept = moved.Distance(face.Vertices[0].Position) > 0.0 ? negative : positive;
+            if (kept == null || kept.Length != 1) return false;
+            result = kept[0];
             return true;
         }
 

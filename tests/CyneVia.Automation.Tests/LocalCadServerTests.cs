@@ -667,5 +667,27 @@ namespace CyneVia.Automation.Tests
             JobInfo beyond = await Finished(await Client.StartOperationAsync(new StartOperationRequest(Operation(document, "face.offset", new FaceOffsetParameters(cut, new[] { top }, 20)))));
             Assert.Equal(("failed", "The selected faces cannot be offset by this distance."), (beyond.State, beyond.Message));
         }
+
+        // the same solid with its top lowered by 5 (the disc at z 35 reaches past y 200 and y 260) and its y 260 face moved to
+        // y 255 (the disc there past z 0 and z 40): the faces there are cut anew, the sphere's slab up to z 35 and up to y 255
+        [Fact]
+        public async Task TheTopAndASideOfABoxCutByASphereAreMovedInwardAcrossTheOtherFaces()
+        {
+            string cut = Assert.Single((await Committed("solid.boolean", new BooleanParameters(new[] {
+                Assert.Single((await Committed("solid.primitive", new PrimitiveParameters("box", new Point3(1500, 200, 0), new Point3(100, 60, 40)))).Entities).Id,
+                Assert.Single((await Committed("solid.primitive", new PrimitiveParameters("sphere", new Point3(1550, 230, 20), Radius: 35))).Entities).Id }, "intersect"))).Entities).Id;
+            DocumentInfo document = await Client.GetDocumentAsync();
+            SubobjectRef top = (await Client.GetTopologyAsync(new TopologyRequest(document.Id, document.Revision, cut, "face"))).Items.Single(f => f.Normal == new Point3(0, 0, 1)).Reference;
+
+            EditResult lowered = await Committed("face.offset", new FaceOffsetParameters(cut, new[] { top }, -5));
+            Assert.Equal(117603.0210, (await Measured(Assert.Single(lowered.Entities).Id)).GetProperty("volume").GetDouble(), 4);
+            document = await Client.GetDocumentAsync();
+            await Client.UndoAsync(new HistoryRequest(document.Id, document.Revision, NewId()));
+            Assert.Equal(131946.8915, (await Measured(cut)).GetProperty("volume").GetDouble(), 4);
+            document = await Client.GetDocumentAsync();
+            SubobjectRef side = (await Client.GetTopologyAsync(new TopologyRequest(document.Id, document.Revision, cut, "face"))).Items.Single(f => f.Normal == new Point3(0, 1, 0)).Reference;
+            EditResult moved = await Committed("face.move", new FaceMoveParameters(cut, new[] { side }, new Point3(0, -5, 0)));
+            Assert.Equal(124887.7233, (await Measured(Assert.Single(moved.Entities).Id)).GetProperty("volume").GetDouble(), 4);
+        }
     }
 }

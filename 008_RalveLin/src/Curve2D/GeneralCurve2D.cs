@@ -309,15 +309,20 @@ namespace RalveLin.Curve2D
                 if (!s1.Interferes(e2)) continue;
                 for (int j = 1; j < p2.Length; j++)
                 {
+                    bool beyond = false;
                     if (!Line2D.SegmentIntersection(p1[i - 1], p1[i], p2[j - 1], p2[j], out double a, out double b))
                     {
-                        // touching within eps at segment ends
-                        continue;
+                        // a curve ending just across the other one crosses it within the sag of its polyline, where the
+                        // segments' lines meet just beyond the first or last segment: refined too, kept if really crossing
+                        if (!Line2D.IntersectLines(p1[i - 1], p1[i], p2[j - 1], p2[j], out a, out b) || a < (i == 1 ? -0.5 : 0.0) || a > (i == p1.Length - 1 ? 1.5 : 1.0)
+                            || b < (j == 1 ? -0.5 : 0.0) || b > (j == p2.Length - 1 ? 1.5 : 1.0)) continue;
+                        beyond = true;
                     }
-                    double u = t1[i - 1] + a * (t1[i] - t1[i - 1]);
-                    double v = t2[j - 1] + b * (t2[j] - t2[j - 1]);
+                    double u = t1[i - 1] + Math.Max(0.0, Math.Min(1.0, a)) * (t1[i] - t1[i - 1]);
+                    double v = t2[j - 1] + Math.Max(0.0, Math.Min(1.0, b)) * (t2[j] - t2[j - 1]);
                     NewtonIntersection(c1, c2, ref u, ref v);
                     GeoPoint2D ip = c1.PointAt(u);
+                    if (beyond && (u < 0.0 || u > 1.0 || v < 0.0 || v > 1.0 || (ip | c2.PointAt(v)) > Precision.eps)) continue;
                     bool dupl = false;
                     for (int k = 0; k < res.Count; k++)
                     {
