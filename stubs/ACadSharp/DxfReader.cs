@@ -367,6 +367,7 @@ namespace ACadSharp.IO
                     }
                 case "HATCH":
                     e = ReadHatch(r);
+                    if (e == null) return i; // a hatch whose boundary cannot be read (spline edges, cut off) is left out
                     break;
                 case "LEADER":
                     {

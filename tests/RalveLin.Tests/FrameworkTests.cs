@@ -1100,7 +1100,8 @@ public class FrameworkTests
     }
 
     // Import CAD of a DXF cut off within its tables gives the program's message and leaves the drawing as it was; one with
-    // lines of colour index 255 and 250 brings them in white and in the darkest grey
+    // lines of colour index 255 and 250 brings them in white and in the darkest grey; one cut off within a hatch's
+    // boundary brings in the line before it
     [Fact]
     public void Import_cad_refuses_a_cut_off_dxf_with_a_message_and_reads_colour_index_255()
     {
@@ -1117,6 +1118,10 @@ public class FrameworkTests
             frame.OnCommand("MenuId.Import");
             Click(view, 50, 50);
             Assert.Equal(new[] { 255, 51 }, view.Model.AllObjects.OfType<Line>().Select(line => (int)line.ColorDef.Color.G));
+            File.WriteAllText(dxf, "0\nSECTION\n2\nENTITIES\n0\nLINE\n8\n0\n10\n0\n20\n0\n11\n30\n21\n0\n0\nHATCH\n8\n0\n2\nSOLID\n70\n1\n91\n1\n92\n0\n93\n1\n");
+            frame.OnCommand("MenuId.Import");
+            Click(view, 50, 50);
+            Assert.Equal(3, view.Model.AllObjects.OfType<Line>().Count());
         }
         finally
         {
