@@ -235,6 +235,7 @@ Partial Public Class fmMain
         ' inside this Try.
         interferenceCheckRunning = True
         MdGlobal.myFrame.UIService.ShowProgressBar(True, 0, RalveLin.UserInterface.DialogText.Get("干渉チェック"))
+        Dim resultFrame As IDisposable = Nothing
         Try
             Dim result = Await Task.Run(Function()
                                             Return RalveLin.GeoObject.Solid.CheckInterferences(clones)
@@ -246,6 +247,8 @@ Partial Public Class fmMain
                 Return
             End If
 
+            ' The layers and colours a first run adds go into the run's undo step.
+            resultFrame = project.Undo.UndoFrame
             Dim interferenceLayer = project.LayerList.CreateOrFind(interferenceLayerName)
             Dim contactLayer = project.LayerList.CreateOrFind(contactLayerName)
             Dim interferenceColor = GetInterferenceCheckSettingColor("InterferenceCheck.InterferenceColor", Drawing.Color.Red)
@@ -285,14 +288,12 @@ Partial Public Class fmMain
 
             If resultObjects.Count > 0 OrElse removedPreviousResultCount > 0 Then
                 ' Removing the old results and adding the new ones share one undo frame, so a
-                ' single undo reverts both. The frame is opened only when something changes, so a
-                ' run with nothing to change leaves no empty undo step.
-                Using project.Undo.UndoFrame
-                    If removedPreviousResultCount > 0 Then model.Remove(previousResults)
-                    If resultObjects.Count > 0 Then model.Add(resultObjects)
-                End Using
+                ' single undo reverts both.
+                If removedPreviousResultCount > 0 Then model.Remove(previousResults)
+                If resultObjects.Count > 0 Then model.Add(resultObjects)
                 InvalidateAfterSelectedAttributeChange()
             End If
+            resultFrame.Dispose()
             Dim message As String = RalveLin.UserInterface.DialogText.Get("交差ソリッド: ") &
                 result.InterferenceSolids.Length.ToString() &
                 RalveLin.UserInterface.DialogText.Get(" 件") & Environment.NewLine &
@@ -321,6 +322,7 @@ Partial Public Class fmMain
                     RalveLin.Substitutes.MessageBoxButtons.OK)
             End If
         Finally
+            resultFrame?.Dispose()
             interferenceCheckRunning = False
             If MdGlobal.myFrame IsNot Nothing Then MdGlobal.myFrame.UIService.ShowProgressBar(False, 0, Nothing)
         End Try

@@ -87,4 +87,46 @@ Public Class DrawingAttributeTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub An_interference_check_with_the_layer_it_adds_is_one_undo_step()
+        Dim window = UiThread.StartOnNewDrawing()
+        Try
+            Dim project = UiThread.Run(Function() MdGlobal.myFrame.Project)
+            UiThread.Run(
+                Sub()
+                    Dim boxes As New GeoObjectList(Make3D.MakeBox(New GeoPoint(0, 0, 0), New GeoVector(100, 0, 0), New GeoVector(0, 100, 0), New GeoVector(0, 0, 100)),
+                                                   Make3D.MakeBox(New GeoPoint(50, 50, 50), New GeoVector(100, 0, 0), New GeoVector(0, 100, 0), New GeoVector(0, 0, 100)))
+                    Using project.Undo.UndoFrame
+                        project.GetActiveModel().Add(boxes)
+                    End Using
+                    DirectCast(MdGlobal.myFrame.ActiveAction, Actions.SelectObjectsAction).SetSelectedObjects(boxes)
+                    GetType(fmMain).GetMethod("TryExecuteMenuCommand", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(window, {"MenuId.Constr.Solid.InterferenceCheck"})
+                End Sub)
+            ' the result's message box is closed once it shows
+            Dim closed = False
+            Dim deadline = Date.UtcNow.AddSeconds(60)
+            Do Until closed OrElse Date.UtcNow > deadline
+                Threading.Thread.Sleep(200)
+                closed = UiThread.Run(
+                    Function()
+                        Dim box = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Modal)
+                        box?.Close()
+                        Return box IsNot Nothing
+                    End Function)
+            Loop
+            Assert.True(closed)
+            Threading.Thread.Sleep(500)
+            UiThread.Run(
+                Sub()
+                    Assert.Equal(3, project.GetActiveModel().Count)
+                    Assert.NotNull(project.LayerList.Find("干渉チェック"))
+                    project.Undo.UndoLastStep()
+                    Assert.Equal(2, project.GetActiveModel().Count)
+                    Assert.Null(project.LayerList.Find("干渉チェック"))
+                End Sub)
+        Finally
+            UiThread.CloseAll()
+        End Try
+    End Sub
+
 End Class
