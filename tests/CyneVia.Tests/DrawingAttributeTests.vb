@@ -129,4 +129,24 @@ Public Class DrawingAttributeTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub A_new_colour_from_the_colour_dialog_made_current_is_one_undo_step()
+        Dim window = UiThread.StartOnNewDrawing()
+        Try
+            UiThread.Run(
+                Sub()
+                    Dim colors = MdGlobal.myFrame.Project.ColorList
+                    Dim count = colors.Count
+                    Dim before = colors.Current
+                    GetType(fmMain).GetMethod("SetProjectCurrentColorFromDialogColor", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(window, {0, System.Drawing.Color.FromArgb(12, 34, 56)})
+                    Assert.Equal(count + 1, colors.Count)
+                    MdGlobal.myFrame.Project.Undo.UndoLastStep()
+                    Assert.Equal(count, colors.Count)
+                    Assert.Same(before, colors.Current)
+                End Sub)
+        Finally
+            UiThread.CloseAll()
+        End Try
+    End Sub
+
 End Class
