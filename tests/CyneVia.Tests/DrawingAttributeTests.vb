@@ -149,4 +149,31 @@ Public Class DrawingAttributeTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub Hiding_the_draft_lines_in_a_split_viewport_is_one_undo_step()
+        Dim window = UiThread.StartOnNewDrawing()
+        Try
+            UiThread.Run(Function() GetType(fmMain).GetMethod("TryExecuteMenuCommand", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(window, {"MenuId.View.ModelViewport.TwoVertical"}))
+            UiThread.Run(
+                Sub()
+                    Dim project = MdGlobal.myFrame.Project
+                    Dim views = MdGlobal.myFrame.AllViews.OfType(Of ModelView)().ToList()
+                    Dim layer As RalveLin.Attribute.Layer
+                    Using project.Undo.UndoFrame
+                        layer = project.LayerList.CreateOrFind("下書き線")
+                        For Each view In views
+                            view.SetLayerVisibility(layer, True)
+                        Next
+                    End Using
+                    MdGlobal.myFrame.OnCommand("MenuId.Constr.DraftLine.ToggleVisible")
+                    Assert.Equal(2, views.Count)
+                    Assert.All(views, Sub(view) Assert.False(view.IsLayerVisible(layer)))
+                    project.Undo.UndoLastStep()
+                    Assert.All(views, Sub(view) Assert.True(view.IsLayerVisible(layer)))
+                End Sub)
+        Finally
+            UiThread.CloseAll()
+        End Try
+    End Sub
+
 End Class

@@ -1926,7 +1926,8 @@ namespace RalveLin.Actions
 			// Visibility is read from the active view only and then applied to every view and
 			// layout, so views that differed all end up the same.
 			bool next = !IsDraftLayerVisible(frame, layer);
-			SetDraftLayerVisibility(frame, layer, next);
+			// one undo step for all the views
+			using (frame.Project.Undo.UndoFrame) SetDraftLayerVisibility(frame, layer, next);
 			InvalidateAllViews(frame);
 			return true;
 		}
