@@ -115,7 +115,6 @@ Public Class DrawingAttributeTests
                     End Function)
             Loop
             Assert.True(closed)
-            Threading.Thread.Sleep(500)
             UiThread.Run(
                 Sub()
                     Assert.Equal(3, project.GetActiveModel().Count)
