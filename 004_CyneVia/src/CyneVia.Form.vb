@@ -288,9 +288,12 @@ Partial Public Class fmMain
 
             If resultObjects.Count > 0 OrElse removedPreviousResultCount > 0 Then
                 ' Removing the old results and adding the new ones share one undo frame, so a
-                ' single undo reverts both.
-                If removedPreviousResultCount > 0 Then model.Remove(previousResults)
-                If resultObjects.Count > 0 Then model.Add(resultObjects)
+                ' single undo reverts both. The frame is opened only when something changes, so a
+                ' run with nothing to change leaves no empty undo step.
+                Using project.Undo.UndoFrame
+                    If removedPreviousResultCount > 0 Then model.Remove(previousResults)
+                    If resultObjects.Count > 0 Then model.Add(resultObjects)
+                End Using
                 InvalidateAfterSelectedAttributeChange()
             End If
             resultFrame.Dispose()

@@ -416,25 +416,25 @@ Partial Public Class fmMain
         ' Alpha is forced to 255 so the lookup and any new entry use the opaque color.
         Dim displayColor As Color = Color.FromArgb(255, dialogColor.R, dialogColor.G, dialogColor.B)
         ' A colour the pick adds and its making current are one undo step.
-        Using Me.hookedColorList.Undo?.UndoFrame
-            Dim existingColor As RalveLin.Attribute.ColorDef = Me.hookedColorList.FindColor(displayColor)
-            Dim colorIndex As Integer = -1
-            If existingColor IsNot Nothing Then
-                colorIndex = Me.hookedColorList.FindIndex(existingColor)
-            Else
-                Dim newColorName As String = FixedColorName(colorNumber, displayColor)
-                colorIndex = Me.hookedColorList.AddColor(newColorName, displayColor)
-            End If
-            ' A negative index leaves the current color unchanged, but the combo is still refreshed
-            ' and the running command updated.
-            If colorIndex >= 0 Then
-                ' Both flags are cleared first because RefreshColorCombo checks CurrentByLayer and
-                ' CurrentByBlock before CurrentIndex. A flag left set would hide the new index.
-                Me.hookedColorList.CurrentByBlock = False
-                Me.hookedColorList.CurrentByLayer = False
-                Me.hookedColorList.CurrentIndex = colorIndex
-            End If
-        End Using
+        Dim colorFrame As IDisposable = Me.hookedColorList.Undo?.UndoFrame
+        Dim existingColor As RalveLin.Attribute.ColorDef = Me.hookedColorList.FindColor(displayColor)
+        Dim colorIndex As Integer = -1
+        If existingColor IsNot Nothing Then
+            colorIndex = Me.hookedColorList.FindIndex(existingColor)
+        Else
+            Dim newColorName As String = FixedColorName(colorNumber, displayColor)
+            colorIndex = Me.hookedColorList.AddColor(newColorName, displayColor)
+        End If
+        ' A negative index leaves the current color unchanged, but the combo is still refreshed
+        ' and the running command updated.
+        If colorIndex >= 0 Then
+            ' Both flags are cleared first because RefreshColorCombo checks CurrentByLayer and
+            ' CurrentByBlock before CurrentIndex. A flag left set would hide the new index.
+            Me.hookedColorList.CurrentByBlock = False
+            Me.hookedColorList.CurrentByLayer = False
+            Me.hookedColorList.CurrentIndex = colorIndex
+        End If
+        colorFrame?.Dispose()
         RefreshColorCombo()
         ApplyCurrentColorToRunningCommand()
         If CadCanvas1 IsNot Nothing Then CadCanvas1.Invalidate()
