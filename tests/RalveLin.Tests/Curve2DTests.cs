@@ -114,4 +114,19 @@ public class Curve2DTests
         Assert.Equal(2.5 * Math.PI + 5, offset.Length, 9);
         Assert.True((offset.SubCurves[1].EndPoint | new GeoPoint2D(-1, 5)) < 1e-9);
     }
+    // an arc starting 0.5e-6 inside an ellipse (touching it within eps) and leaving it at 30°: one crossing, its start,
+    // not also the crossing just past its start found beyond the first segment of its polyline (issue 118's mend)
+    [Fact]
+    public void A_curve_starting_within_eps_inside_an_ellipse_meets_it_once()
+    {
+        Ellipse2D ellipse = new Ellipse2D(GeoPoint2D.Origin, new GeoVector2D(10, 0), new GeoVector2D(0, 5));
+        GeoVector2D normal = new GeoVector2D(Math.Cos(Math.PI / 6) / 10, Math.Sin(Math.PI / 6) / 5);
+        normal.Norm();
+        GeoPoint2D start = new GeoPoint2D(10 * Math.Cos(Math.PI / 6), 5 * Math.Sin(Math.PI / 6)) - 0.5e-6 * normal;
+        GeoPoint2D center = start + 5 * (0.5 * normal + Math.Sqrt(0.75) * normal.ToLeft()).ToLeft();
+        Arc2D arc = new Arc2D(center, 5, new Angle(Math.Atan2(start.y - center.y, start.x - center.x)), new SweepAngle(1.0));
+
+        Assert.True((Assert.Single(arc.Intersect(ellipse)).p | start) < 1e-6);
+        Assert.Single(ellipse.Intersect(arc));
+    }
 }

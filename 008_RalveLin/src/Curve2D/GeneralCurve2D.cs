@@ -310,6 +310,7 @@ namespace RalveLin.Curve2D
                 for (int j = 1; j < p2.Length; j++)
                 {
                     bool beyond = false;
+                    GeoPoint2D end = GeoPoint2D.Origin; ICurve2D other = null;
                     if (!Line2D.SegmentIntersection(p1[i - 1], p1[i], p2[j - 1], p2[j], out double a, out double b))
                     {
                         // a curve ending just across the other one crosses it within the sag of its polyline, where the
@@ -317,12 +318,16 @@ namespace RalveLin.Curve2D
                         if (!Line2D.IntersectLines(p1[i - 1], p1[i], p2[j - 1], p2[j], out a, out b) || a < (i == 1 ? -0.5 : 0.0) || a > (i == p1.Length - 1 ? 1.5 : 1.0)
                             || b < (j == 1 ? -0.5 : 0.0) || b > (j == p2.Length - 1 ? 1.5 : 1.0)) continue;
                         beyond = true;
+                        // the end it lies beyond: where that end touches the other curve within eps, AddTouching below takes it
+                        (end, other) = a < 0.0 ? (c1.StartPoint, c2) : a > 1.0 ? (c1.EndPoint, c2) : b < 0.0 ? (c2.StartPoint, c1) : (c2.EndPoint, c1);
+                        a = Math.Max(0.0, Math.Min(1.0, a));
+                        b = Math.Max(0.0, Math.Min(1.0, b));
                     }
-                    double u = t1[i - 1] + Math.Max(0.0, Math.Min(1.0, a)) * (t1[i] - t1[i - 1]);
-                    double v = t2[j - 1] + Math.Max(0.0, Math.Min(1.0, b)) * (t2[j] - t2[j - 1]);
+                    double u = t1[i - 1] + a * (t1[i] - t1[i - 1]);
+                    double v = t2[j - 1] + b * (t2[j] - t2[j - 1]);
                     NewtonIntersection(c1, c2, ref u, ref v);
                     GeoPoint2D ip = c1.PointAt(u);
-                    if (beyond && (u < 0.0 || u > 1.0 || v < 0.0 || v > 1.0 || (ip | c2.PointAt(v)) > Precision.eps)) continue;
+                    if (beyond && (u < 0.0 || u > 1.0 || v < 0.0 || v > 1.0 || (ip | c2.PointAt(v)) > Precision.eps || ((ip | end) >= Precision.eps && other.PositionOf(end) is double oe && oe >= -1e-8 && oe <= 1.0 + 1e-8 && (other.PointAt(oe) | end) < Precision.eps))) continue;
                     bool dupl = false;
                     for (int k = 0; k < res.Count; k++)
                     {
