@@ -1061,17 +1061,24 @@ public class FrameworkTests
         }
     }
 
-    // into a drawing whose view shows layer 0 only: a file with a line on WALLS inserted exploded, and a DXF with a line on
-    // WALL brought in by Import CAD, show their line at once on the layer it brings in; one undo takes each back
-    [Fact]
-    public void Objects_brought_in_from_another_file_show_at_once_on_the_layers_they_bring_in()
+    // a drawing file holding a line on layer WALLS
+    private static string WallsFile()
     {
-        string drawing = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".jdc"), dxf = Path.ChangeExtension(drawing, ".dxf");
+        string drawing = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".jdc");
         Project blockFile = Project.CreateSimpleProject();
         Line walls = Line.TwoPoints(GeoPoint.Origin, new GeoPoint(30, 0, 0));
         walls.Layer = blockFile.LayerList.CreateOrFind("WALLS");
         blockFile.GetActiveModel().Add(walls);
         Assert.True(blockFile.WriteToFile(drawing));
+        return drawing;
+    }
+
+    // into a drawing whose view shows layer 0 only: a file with a line on WALLS inserted exploded, and a DXF with a line on
+    // WALL brought in by Import CAD, show their line at once on the layer it brings in; one undo takes each back
+    [Fact]
+    public void Objects_brought_in_from_another_file_show_at_once_on_the_layers_they_bring_in()
+    {
+        string drawing = WallsFile(), dxf = Path.ChangeExtension(drawing, ".dxf");
         File.WriteAllText(dxf, "0\nSECTION\n2\nENTITIES\n0\nLINE\n8\nWALL\n10\n0\n20\n0\n30\n0\n11\n30\n21\n0\n31\n0\n0\nENDSEC\n0\nEOF\n");
         try
         {
@@ -1161,12 +1168,7 @@ public class FrameworkTests
     [Fact]
     public void A_file_inserted_as_a_block_and_exploded_shows_its_parts_on_the_layers_it_brings_in()
     {
-        string drawing = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".jdc");
-        Project blockFile = Project.CreateSimpleProject();
-        Line walls = Line.TwoPoints(GeoPoint.Origin, new GeoPoint(30, 0, 0));
-        walls.Layer = blockFile.LayerList.CreateOrFind("WALLS");
-        blockFile.GetActiveModel().Add(walls);
-        Assert.True(blockFile.WriteToFile(drawing));
+        string drawing = WallsFile();
         try
         {
             foreach (bool blockManager in new[] { false, true })
@@ -1197,12 +1199,7 @@ public class FrameworkTests
     [Fact]
     public void The_block_managers_exploded_insert_shows_at_once_the_layers_its_parts_bring_in()
     {
-        string drawing = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".jdc");
-        Project blockFile = Project.CreateSimpleProject();
-        Line walls = Line.TwoPoints(GeoPoint.Origin, new GeoPoint(30, 0, 0));
-        walls.Layer = blockFile.LayerList.CreateOrFind("WALLS");
-        blockFile.GetActiveModel().Add(walls);
-        Assert.True(blockFile.WriteToFile(drawing));
+        string drawing = WallsFile();
         try
         {
             (FrameImpl frame, ModelView view) = Frame(new FrameWithControlCenter(Project.CreateSimpleProject()));
