@@ -257,8 +257,10 @@ namespace RalveLin
                                 candidate.GetPlaneIntersection(after).Any(t => t > 1e-6 && t < 1.0 - 1e-6 && Math.Abs(after.Distance(candidate.PointAt(t))) < precision * 100.0))) return CutByMovedPlane(faces.First(faceMovements.ContainsKey), surfaces);
                         }
                     }
-                    else if (moved == null && faces.Length == 2 && !faces.Any(Changed) && SameSphere(faces[0].Surface, faces[1].Surface) && edge.Curve2D(faces[0]) is Line2D seam)
+                    else if (moved == null && faces.Length == 2 && !faces.Any(Changed) && SameSphere(faces[0].Surface, faces[1].Surface) && edge.Curve2D(faces[0]) is Line2D seam
+                        && !faces[0].Surface.GetVSingularities().Any(v => Math.Abs(seam.StartPoint.y - v) < 1e-6 || Math.Abs(seam.EndPoint.y - v) < 1e-6))
                     {   // a seam between two faces of an unchanged sphere whose ends move: the line in (u,v) between the new ends
+                        // (not from a pole: the faces' edge there is a point in 3d, which their (u,v) can't be made anew from)
                         ISurface sphere = faces[0].Surface;
                         GeoPoint2D s = seam.StartPoint, e = seam.EndPoint;
                         if ((sphere.PointAt(s) | curve.StartPoint) > (sphere.PointAt(e) | curve.StartPoint)) (s, e) = (e, s);

@@ -666,6 +666,15 @@ namespace CyneVia.Automation.Tests
             top = (await Client.GetTopologyAsync(new TopologyRequest(document.Id, document.Revision, cut, "face"))).Items.Single(f => f.Normal == new Point3(0, 0, 1)).Reference;
             JobInfo beyond = await Finished(await Client.StartOperationAsync(new StartOperationRequest(Operation(document, "face.offset", new FaceOffsetParameters(cut, new[] { top }, 20)))));
             Assert.Equal(("failed", "The selected faces cannot be offset by this distance."), (beyond.State, beyond.Message));
+
+            // a box less a sphere r 15 about (1550, 230, 35), its pocket's two faces meeting at the sphere's pole: refused alike
+            string pocket = Assert.Single((await Committed("solid.boolean", new BooleanParameters(new[] {
+                Assert.Single((await Committed("solid.primitive", new PrimitiveParameters("box", new Point3(1500, 200, 0), new Point3(100, 60, 40)))).Entities).Id,
+                Assert.Single((await Committed("solid.primitive", new PrimitiveParameters("sphere", new Point3(1550, 230, 35), Radius: 15))).Entities).Id }, "subtract"))).Entities).Id;
+            document = await Client.GetDocumentAsync();
+            top = (await Client.GetTopologyAsync(new TopologyRequest(document.Id, document.Revision, pocket, "face"))).Items.Single(f => f.Normal == new Point3(0, 0, 1)).Reference;
+            JobInfo pole = await Finished(await Client.StartOperationAsync(new StartOperationRequest(Operation(document, "face.offset", new FaceOffsetParameters(pocket, new[] { top }, 5)))));
+            Assert.Equal(("failed", "The selected faces cannot be offset by this distance."), (pole.State, pole.Message));
         }
 
         // the same solid with its top lowered by 5 (the disc at z 35 reaches past y 200 and y 260) and its y 260 face moved to
