@@ -221,7 +221,7 @@ namespace RalveLin.Actions
                     break;
                 case DimensionKind.Angle3Points:
                     if (!given[2]) break;
-                    SetAngleLegs(points[0], points[1], points[2]);
+                    dimension.SetAngleLegs(points[0], points[1], points[2], place);
                     ok = true;
                     break;
                 default:
@@ -261,24 +261,9 @@ namespace RalveLin.Actions
             if ((pick2 - vertex).Length < Precision.eps) pick2 = s2;
             if ((pick1 - vertex) * leg1 < 0.0) leg1 = -leg1;
             if ((pick2 - vertex) * leg2 < 0.0) leg2 = -leg2;
-            SetAngleLegs(vertex, vertex + leg1, vertex + leg2);
+            dimension.SetAngleLegs(vertex, vertex + leg1, vertex + leg2, place);
             return true;
         }
 
-        /// <summary>The angle at the vertex between the legs through a and b, measured on the side where the dimension is
-        /// placed: the dimension draws the counter-clockwise sweep from its first leg to its second, so the legs are
-        /// given in the order whose sweep holds the position.</summary>
-        private void SetAngleLegs(GeoPoint vertex, GeoPoint a, GeoPoint b)
-        {
-            Plane plane = new Plane(vertex, a - vertex, dimension.Normal ^ (a - vertex));
-            GeoPoint2D toB = plane.Project(b), toPlace = plane.Project(place);
-            double sweep = Math.Atan2(toB.y, toB.x), at = Math.Atan2(toPlace.y, toPlace.x);
-            bool swap = (at < 0.0 ? at + 2.0 * Math.PI : at) > (sweep < 0.0 ? sweep + 2.0 * Math.PI : sweep);
-            dimension.DimType = Dimension.EDimType.DimAngle;
-            dimension.AddPoint(vertex);
-            dimension.AddPoint(swap ? b : a);
-            dimension.AddPoint(swap ? a : b);
-            dimension.DimLineRef = place;
-        }
     }
 }

@@ -531,16 +531,8 @@ namespace RalveLin.DXF
                         // counter-clockwise sweep from its first leg to its second, so the legs go in the order whose sweep holds the arc
                         GeoPoint vertex = Point(d.CurvePoint), a = Point(d.FirstPoint), b = Point(d.SecondPoint), place = Point(d.DefinitionPoint);
                         if ((a | vertex) < Precision.eps || (b | vertex) < Precision.eps) return null;
-                        Plane plane = new Plane(vertex, a - vertex, Vector(d.Normal) ^ (a - vertex));
-                        GeoPoint2D toB = plane.Project(b), toPlace = plane.Project(place);
-                        double sweep = Math.Atan2(toB.y, toB.x), at = Math.Atan2(toPlace.y, toPlace.x);
-                        bool swap = (at < 0.0 ? at + 2.0 * Math.PI : at) > (sweep < 0.0 ? sweep + 2.0 * Math.PI : sweep);
-                        dimension.DimType = Dimension.EDimType.DimAngle;
                         dimension.Normal = Vector(d.Normal);
-                        dimension.AddPoint(vertex);
-                        dimension.AddPoint(swap ? b : a);
-                        dimension.AddPoint(swap ? a : b);
-                        dimension.DimLineRef = place;
+                        dimension.SetAngleLegs(vertex, a, b, place);
                         break;
                     }
                 case Cad.DimensionType.Ordinate:

@@ -259,6 +259,22 @@ namespace RalveLin.GeoObject
             }
         }
 
+        /// <summary>An angle dimension at the vertex between the legs through a and b, measured on the side of the position:
+        /// it draws the counter-clockwise sweep (about its normal) from its first leg to its second, so the legs are given
+        /// in the order whose sweep holds the position.</summary>
+        internal void SetAngleLegs(GeoPoint vertex, GeoPoint a, GeoPoint b, GeoPoint position)
+        {
+            Plane plane = new Plane(vertex, a - vertex, Normal ^ (a - vertex));
+            GeoPoint2D toB = plane.Project(b), toPlace = plane.Project(position);
+            double sweep = Math.Atan2(toB.y, toB.x), at = Math.Atan2(toPlace.y, toPlace.x);
+            bool swap = (at < 0.0 ? at + 2.0 * Math.PI : at) > (sweep < 0.0 ? sweep + 2.0 * Math.PI : sweep);
+            DimType = EDimType.DimAngle;
+            AddPoint(vertex);
+            AddPoint(swap ? b : a);
+            AddPoint(swap ? a : b);
+            DimLineRef = position;
+        }
+
         public void RemovePoint(int index)
         {
             using (new Changing(this, "RemovePoint"))
