@@ -22,8 +22,15 @@ namespace RalveLin.Forms
 			Form form = getForm?.Invoke();
 			if (form == null || form.IsDisposed || !(isActive?.Invoke() ?? false)) return false;
 			Control focused = Control.FromHandle(m.HWnd);
-			if (focused is TextBoxBase || focused is ComboBox { DropDownStyle: not ComboBoxStyle.DropDownList } || focused is NumericUpDown || focused is DataGridView || focused?.Parent is DataGridView) return false;
+			if (IsTextField(focused)) return false;
 			return ShortcutHandler(key | Control.ModifierKeys, repeated);
+		}
+
+		/// <summary>A control that keeps the keys typed into it: a text field (a drop-down list, with no text of its own,
+		/// is none), a number box or a grid and its cell editor.</summary>
+		private static bool IsTextField(Control focused)
+		{
+			return focused is TextBoxBase || focused is ComboBox { DropDownStyle: not ComboBoxStyle.DropDownList } || focused is NumericUpDown || focused is DataGridView || focused?.Parent is DataGridView;
 		}
 	}
 }

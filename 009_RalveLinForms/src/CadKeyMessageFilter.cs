@@ -50,7 +50,7 @@ namespace RalveLin.Forms
 			Form form = getForm?.Invoke();
 			if (form == null || form.IsDisposed || !(isActive?.Invoke() ?? false)) return false;
 			Control focused = Control.FromHandle(m.HWnd);
-			if (focused is TextBoxBase || focused is ComboBox { DropDownStyle: not ComboBoxStyle.DropDownList } || focused is NumericUpDown || focused is DataGridView || focused?.Parent is DataGridView) return false;
+			if (IsTextField(focused)) return false;
 			if (focused is CadCanvas) return PreFilterShortcut(ref m, key); // the canvas hands its other keys to the frame itself
 			Substitutes.KeyEventArgs e = new Substitutes.KeyEventArgs((Substitutes.Keys)(int)(key | Control.ModifierKeys));
 			return frame != null && frame.PreProcessKeyDown(e) || PreFilterShortcut(ref m, key);
