@@ -549,7 +549,7 @@ namespace RalveLin
                 case "MenuId.Edit.SelectAll":
                     if (view?.Model == null) return false;
                     ReturnToSelection();
-                    SelectedObjects = new GeoObjectList(view.Model.Where(go => go.IsVisible && (go.Layer == null || view.IsLayerVisible(go.Layer)) && (project.FilterList?.Accept(go) ?? !FilterList.IsOnLockedLayer(go))));
+                    SelectedObjects = new GeoObjectList(view.Model.Where(go => go.IsVisible && RalveLin.Actions.Action.CanSelect(go, view, project)));
                     return true;
                 case "MenuId.Object.Delete":
                     {

@@ -45,10 +45,13 @@ namespace RalveLin.Actions
         /// True if the object may be picked in the view: its layer is shown there and the
         /// project's filter accepts it.
         /// </summary>
-        protected bool CanSelect(IGeoObject go, IView view)
+        protected bool CanSelect(IGeoObject go, IView view) => CanSelect(go, view, Frame?.Project);
+
+        /// <summary>The same for the project's own filter, where no action asks (select all).</summary>
+        internal static bool CanSelect(IGeoObject go, IView view, Project project)
         {
             if (go == null || (go.Layer != null && view != null && !view.IsLayerVisible(go.Layer))) return false;
-            FilterList filter = Frame?.Project?.FilterList;
+            FilterList filter = project?.FilterList;
             return filter == null ? !FilterList.IsOnLockedLayer(go) : filter.Accept(go);
         }
 
