@@ -437,6 +437,18 @@ namespace CyneVia.Automation.Tests
             Assert.Equal((255, RalveLin.Attribute.HatchGradientPattern.Linear, 100), (fill.ColorDef.Color.B, fill.GradientPattern, fill.Transparency));
         }
 
+        /// <summary>The faces or edges of a solid as the document is now.</summary>
+        private async Task<TopologyItem[]> Topology(string id, string kind)
+        {
+            DocumentInfo document = await Client.GetDocumentAsync();
+            return (await Client.GetTopologyAsync(new TopologyRequest(document.Id, document.Revision, id, kind))).Items;
+        }
+
+        /// <summary>A box with the other primitive subtracted from it or intersected with it, committed.</summary>
+        private async Task<string> BoxWith(string operation, Point3 origin, Point3 size, PrimitiveParameters other) => Assert.Single((await Committed("solid.boolean", new BooleanParameters(new[] {
+            Assert.Single((await Committed("solid.primitive", new PrimitiveParameters("box", origin, size))).Entities).Id,
+            Assert.Single((await Committed("solid.primitive", other)).Entities).Id }, operation))).Entities).Id;
+
         /// <summary>Runs the worker operation and commits its result.</summary>
         private async Task<EditResult> Committed(string operation, object parameters)
         {
@@ -600,7 +612,6 @@ namespace CyneVia.Automation.Tests
         public async Task ThePlusXFaceOfABoxWithFilletsAndAChamferIsOffsetAndUndone()
         {
             string box = Assert.Single((await Committed("solid.primitive", new PrimitiveParameters("box", new Point3(900, 500, 0), new Point3(80, 60, 40)))).Entities).Id;
-            async Task<TopologyItem[]> Topology(string id, string kind) { DocumentInfo d = await Client.GetDocumentAsync(); return (await Client.GetTopologyAsync(new TopologyRequest(d.Id, d.Revision, id, kind))).Items; }
             TopologyItem[] edges = await Topology(box, "edge");
             string filleted = Assert.Single((await Committed("solid.fillet", new FilletParameters(box, edges.Where(e => e.Bounds.Minimum.Z > 39 && e.Bounds.Maximum.X - e.Bounds.Minimum.X > 79).Select(e => e.Reference).ToArray(), 5))).Entities).Id;
             TopologyItem bottom = (await Topology(filleted, "face")).Single(f => f.Normal == new Point3(0, 0, -1));
@@ -624,11 +635,7 @@ namespace CyneVia.Automation.Tests
         [Fact]
         public async Task TheFacesOfABoxWithAFlushHoleOrAPocketAreOffsetAndThePocketFloorIsRounded()
         {
-            async Task<TopologyItem[]> Topology(string id, string kind) { DocumentInfo d = await Client.GetDocumentAsync(); return (await Client.GetTopologyAsync(new TopologyRequest(d.Id, d.Revision, id, kind))).Items; }
-            async Task<string> Cut(Point3 origin, Point3 size, Point3 center, Point3 axis, double radius) => Assert.Single((await Committed("solid.boolean", new BooleanParameters(new[] {
-                Assert.Single((await Committed("solid.primitive", new PrimitiveParameters("box", origin, size))).Entities).Id,
-                Assert.Single((await Committed("solid.primitive", new PrimitiveParameters("cylinder", center, Axis: axis, Radius: radius))).Entities).Id }, "subtract"))).Entities).Id;
-            string holed = await Cut(new Point3(800, 0, 0), new Point3(80, 60, 40), new Point3(840, 30, 0), new Point3(0, 0, 40), 12);
+            string holed = await BoxWith("subtract", new Point3(800, 0, 0), new Point3(80, 60, 40), new PrimitiveParameters("cylinder", new Point3(840, 30, 0), Axis: new Point3(0, 0, 40), Radius: 12));
 
             EditResult thicker = await Committed("face.offset", new FaceOffsetParameters(holed, new[] { (await Topology(holed, "face")).Single(f => f.Normal == new Point3(1, 0, 0)).Reference }, 10));
             Assert.Equal(197904.4263, (await Measured(Assert.Single(thicker.Entities).Id)).GetProperty("volume").GetDouble(), 4);
@@ -636,7 +643,7 @@ namespace CyneVia.Automation.Tests
             await Client.UndoAsync(new HistoryRequest(document.Id, document.Revision, NewId()));
             Assert.Equal(173904.4263, (await Measured(holed)).GetProperty("volume").GetDouble(), 4);
 
-            string pocket = await Cut(new Point3(900, 200, 0), new Point3(100, 60, 40), new Point3(950, 230, 20), new Point3(0, 0, 30), 10);
+            string pocket = await BoxWith("subtract", new Point3(900, 200, 0), new Point3(100, 60, 40), new PrimitiveParameters("cylinder", new Point3(950, 230, 20), Axis: new Point3(0, 0, 30), Radius: 10));
             TopologyItem floor = (await Topology(pocket, "face")).Single(f => f.Normal == new Point3(0, 0, 1) && f.Bounds.Maximum.Z < 21);
             EditResult raised = await Committed("face.offset", new FaceOffsetParameters(pocket, new[] { floor.Reference }, 5));
             Assert.Equal(235287.6110, (await Measured(Assert.Single(raised.Entities).Id)).GetProperty("volume").GetDouble(), 4);
@@ -652,27 +659,22 @@ namespace CyneVia.Automation.Tests
         [Fact]
         public async Task TheTopOfABoxCutByASphereIsRaisedAndRefusedBeyondTheSphere()
         {
-            string cut = Assert.Single((await Committed("solid.boolean", new BooleanParameters(new[] {
-                Assert.Single((await Committed("solid.primitive", new PrimitiveParameters("box", new Point3(1500, 200, 0), new Point3(100, 60, 40)))).Entities).Id,
-                Assert.Single((await Committed("solid.primitive", new PrimitiveParameters("sphere", new Point3(1550, 230, 20), Radius: 35))).Entities).Id }, "intersect"))).Entities).Id;
-            DocumentInfo document = await Client.GetDocumentAsync();
-            SubobjectRef top = (await Client.GetTopologyAsync(new TopologyRequest(document.Id, document.Revision, cut, "face"))).Items.Single(f => f.Normal == new Point3(0, 0, 1)).Reference;
+            string cut = await BoxWith("intersect", new Point3(1500, 200, 0), new Point3(100, 60, 40), new PrimitiveParameters("sphere", new Point3(1550, 230, 20), Radius: 35));
+            SubobjectRef top = (await Topology(cut, "face")).Single(f => f.Normal == new Point3(0, 0, 1)).Reference;
 
             EditResult raised = await Committed("face.offset", new FaceOffsetParameters(cut, new[] { top }, 5));
             Assert.Equal(143204.2651, (await Measured(Assert.Single(raised.Entities).Id)).GetProperty("volume").GetDouble(), 4);
-            document = await Client.GetDocumentAsync();
+            DocumentInfo document = await Client.GetDocumentAsync();
             await Client.UndoAsync(new HistoryRequest(document.Id, document.Revision, NewId()));
+            top = (await Topology(cut, "face")).Single(f => f.Normal == new Point3(0, 0, 1)).Reference;
             document = await Client.GetDocumentAsync();
-            top = (await Client.GetTopologyAsync(new TopologyRequest(document.Id, document.Revision, cut, "face"))).Items.Single(f => f.Normal == new Point3(0, 0, 1)).Reference;
             JobInfo beyond = await Finished(await Client.StartOperationAsync(new StartOperationRequest(Operation(document, "face.offset", new FaceOffsetParameters(cut, new[] { top }, 20)))));
             Assert.Equal(("failed", "The selected faces cannot be offset by this distance."), (beyond.State, beyond.Message));
 
             // a box less a sphere r 15 about (1550, 230, 35), its pocket's two faces meeting at the sphere's pole: refused alike
-            string pocket = Assert.Single((await Committed("solid.boolean", new BooleanParameters(new[] {
-                Assert.Single((await Committed("solid.primitive", new PrimitiveParameters("box", new Point3(1500, 200, 0), new Point3(100, 60, 40)))).Entities).Id,
-                Assert.Single((await Committed("solid.primitive", new PrimitiveParameters("sphere", new Point3(1550, 230, 35), Radius: 15))).Entities).Id }, "subtract"))).Entities).Id;
+            string pocket = await BoxWith("subtract", new Point3(1500, 200, 0), new Point3(100, 60, 40), new PrimitiveParameters("sphere", new Point3(1550, 230, 35), Radius: 15));
+            top = (await Topology(pocket, "face")).Single(f => f.Normal == new Point3(0, 0, 1)).Reference;
             document = await Client.GetDocumentAsync();
-            top = (await Client.GetTopologyAsync(new TopologyRequest(document.Id, document.Revision, pocket, "face"))).Items.Single(f => f.Normal == new Point3(0, 0, 1)).Reference;
             JobInfo pole = await Finished(await Client.StartOperationAsync(new StartOperationRequest(Operation(document, "face.offset", new FaceOffsetParameters(pocket, new[] { top }, 5)))));
             Assert.Equal(("failed", "The selected faces cannot be offset by this distance."), (pole.State, pole.Message));
         }
@@ -682,19 +684,15 @@ namespace CyneVia.Automation.Tests
         [Fact]
         public async Task TheTopAndASideOfABoxCutByASphereAreMovedInwardAcrossTheOtherFaces()
         {
-            string cut = Assert.Single((await Committed("solid.boolean", new BooleanParameters(new[] {
-                Assert.Single((await Committed("solid.primitive", new PrimitiveParameters("box", new Point3(1500, 200, 0), new Point3(100, 60, 40)))).Entities).Id,
-                Assert.Single((await Committed("solid.primitive", new PrimitiveParameters("sphere", new Point3(1550, 230, 20), Radius: 35))).Entities).Id }, "intersect"))).Entities).Id;
-            DocumentInfo document = await Client.GetDocumentAsync();
-            SubobjectRef top = (await Client.GetTopologyAsync(new TopologyRequest(document.Id, document.Revision, cut, "face"))).Items.Single(f => f.Normal == new Point3(0, 0, 1)).Reference;
+            string cut = await BoxWith("intersect", new Point3(1500, 200, 0), new Point3(100, 60, 40), new PrimitiveParameters("sphere", new Point3(1550, 230, 20), Radius: 35));
+            SubobjectRef top = (await Topology(cut, "face")).Single(f => f.Normal == new Point3(0, 0, 1)).Reference;
 
             EditResult lowered = await Committed("face.offset", new FaceOffsetParameters(cut, new[] { top }, -5));
             Assert.Equal(117603.0210, (await Measured(Assert.Single(lowered.Entities).Id)).GetProperty("volume").GetDouble(), 4);
-            document = await Client.GetDocumentAsync();
+            DocumentInfo document = await Client.GetDocumentAsync();
             await Client.UndoAsync(new HistoryRequest(document.Id, document.Revision, NewId()));
             Assert.Equal(131946.8915, (await Measured(cut)).GetProperty("volume").GetDouble(), 4);
-            document = await Client.GetDocumentAsync();
-            SubobjectRef side = (await Client.GetTopologyAsync(new TopologyRequest(document.Id, document.Revision, cut, "face"))).Items.Single(f => f.Normal == new Point3(0, 1, 0)).Reference;
+            SubobjectRef side = (await Topology(cut, "face")).Single(f => f.Normal == new Point3(0, 1, 0)).Reference;
             EditResult moved = await Committed("face.move", new FaceMoveParameters(cut, new[] { side }, new Point3(0, -5, 0)));
             Assert.Equal(124887.7233, (await Measured(Assert.Single(moved.Entities).Id)).GetProperty("volume").GetDouble(), 4);
         }
