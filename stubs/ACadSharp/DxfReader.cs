@@ -357,7 +357,7 @@ namespace ACadSharp.IO
                         Dimension d = new Dimension
                         {
                             DimensionType = (DimensionType)(Int(r, 70) & 7), DefinitionPoint = Xyz(r, 10), TextMiddlePoint = Xyz(r, 11),
-                            FirstPoint = Xyz(r, 13), SecondPoint = Xyz(r, 14), CurvePoint = Xyz(r, 15), Rotation = Radians(Dbl(r, 50)),
+                            FirstPoint = Xyz(r, 13), SecondPoint = Xyz(r, 14), CurvePoint = Xyz(r, 15), ArcPoint = Xyz(r, 16), Rotation = Radians(Dbl(r, 50)),
                             Text = Str(r, 1, string.Empty), Style = Str(r, 3, "Standard"), IsOrdinateTypeX = (Int(r, 70) & 64) != 0
                         };
                         string blockName = Str(r, 2);

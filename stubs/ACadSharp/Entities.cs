@@ -204,6 +204,8 @@ namespace ACadSharp.Entities
         public XYZ SecondPoint { get; set; }
         /// <summary>Group 15: the point on the curve (radius, diameter).</summary>
         public XYZ CurvePoint { get; set; }
+        /// <summary>Group 16: the point on the arc of an angular dimension of two lines.</summary>
+        public XYZ ArcPoint { get; set; }
         /// <summary>The rotation of a linear dimension in radians (group 50 in degrees).</summary>
         public double Rotation { get; set; }
         /// <summary>The text override (group 1); empty for the measurement, "&lt;&gt;" marks it inside.</summary>

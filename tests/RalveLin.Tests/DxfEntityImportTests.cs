@@ -84,6 +84,19 @@ public class DxfEntityImportTests
         Assert.Equal(70 * 50, face.Area.Area, 6);
     }
 
+    // 2-line angular DIMENSIONs (70 = 34: lines 13-14 (20,0)-(100,0) and 15-10 (10,10)-(50,50), arc through 16) measure the
+    // sector of the arc's point at the lines' crossing; one of parallel lines is left out
+    [Fact]
+    public void Angular_dimensions_of_two_lines_measure_the_sector_of_their_arc_point()
+    {
+        const string lines = " 13 20 23 0 14 100 24 0 15 10 25 10 10 50 20 50";
+        Dimension[] read = Open("0 DIMENSION 8 0 70 34" + lines + " 16 40 26 10 0 DIMENSION 8 0 70 34" + lines + " 16 -40 26 10"
+            + " 0 DIMENSION 8 0 70 34 13 0 23 0 14 100 24 0 15 0 25 10 10 100 20 10 16 50 26 5").GetActiveModel().Cast<Dimension>().ToArray();
+        Assert.Equal(2, read.Length);
+        Assert.All(read, d => Assert.Equal(new GeoPoint(0, 0, 0), d.GetPoint(0)));
+        Assert.Equal(new[] { "45°", "135°" }, read.Select(d => d.Decompose().OfType<Text>().Single().TextString));
+    }
+
     private sealed class Rounded : System.Collections.Generic.IEqualityComparer<double>
     {
         public bool Equals(double a, double b) => Math.Abs(a - b) < 1e-6;

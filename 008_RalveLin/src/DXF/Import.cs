@@ -535,6 +535,18 @@ namespace RalveLin.DXF
                         dimension.SetAngleLegs(vertex, a, b, place);
                         break;
                     }
+                case Cad.DimensionType.Angular:
+                    {
+                        // the lines 13-14 and 15-10 meet at the vertex; each leg runs along its line to the side of the arc's point (16)
+                        GeoPoint s1 = Point(d.FirstPoint), s2 = Point(d.CurvePoint), place = Point(d.ArcPoint);
+                        GeoVector u1 = Point(d.SecondPoint) - s1, u2 = Point(d.DefinitionPoint) - s2;
+                        GeoPoint vertex = Geometry.IntersectLL(s1, u1, s2, u2);
+                        if (!vertex.IsValid) return null;
+                        GeoVector2D side = Geometry.Dir2D(u1, u2, place - vertex);
+                        dimension.Normal = Vector(d.Normal);
+                        dimension.SetAngleLegs(vertex, vertex + (side.x < 0 ? -u1 : u1), vertex + (side.y < 0 ? -u2 : u2), place);
+                        break;
+                    }
                 case Cad.DimensionType.Ordinate:
                     {
                         // the distance of the feature (13) from the origin (10) along x or y, its dimension line through the leader's end (14)
@@ -546,7 +558,7 @@ namespace RalveLin.DXF
                         break;
                     }
                 default:
-                    return null; // angular dimensions of two lines are not read
+                    return null;
             }
             if (!string.IsNullOrEmpty(d.Text) && d.Text != "<>") dimension.SetDimText(0, d.Text);
             return dimension;
