@@ -1136,6 +1136,36 @@ public class FrameworkTests
         }
     }
 
+    // Import CAD of a DXF whose LTYPE table holds DASHED (used by layer LD) and DASHDOT2 (used by a line), twice: both
+    // patterns join the drawing's pattern list once, and the lines and the layer use those entries
+    [Fact]
+    public void Import_cad_adds_the_line_patterns_the_file_brings_in_once()
+    {
+        string dxf = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".dxf");
+        File.WriteAllText(dxf, ("0 SECTION 2 TABLES 0 TABLE 2 LTYPE 0 LTYPE 2 DASHED 70 0 73 2 40 6 49 4 49 -2 0 LTYPE 2 DASHDOT2 70 0 73 4 40 6 49 3 49 -1 49 0 49 -2"
+            + " 0 ENDTAB 0 TABLE 2 LAYER 0 LAYER 2 LD 70 0 62 7 6 DASHED 0 ENDTAB 0 ENDSEC 0 SECTION 2 ENTITIES 0 LINE 8 LD 10 0 20 0 11 30 21 0"
+            + " 0 LINE 8 0 6 DASHDOT2 10 0 20 5 11 30 21 5 0 ENDSEC 0 EOF").Replace(' ', '\n') + "\n");
+        FrameWithControlCenter withDialogs = new(Project.CreateSimpleProject()) { Dialogs = new FileDialogs { FileName = dxf } };
+        (FrameImpl frame, ModelView view) = Frame(withDialogs);
+        frame.SnapMode = 0;
+        try
+        {
+            for (int i = 0; i < 2; i++)
+            {
+                frame.OnCommand("MenuId.Import");
+                Click(view, 50, 50);
+            }
+            var patterns = frame.Project.LinePatternList;
+            Assert.Equal(new[] { 1, 1 }, new[] { "DASHED", "DASHDOT2" }.Select(name => patterns.Count(p => p.Name == name)));
+            Assert.Same(patterns.Find("DASHED"), frame.Project.LayerList.Find("LD").LinePattern);
+            Assert.All(view.Model.AllObjects.OfType<Line>().Where(l => l.Layer.Name == "0"), l => Assert.Same(patterns.Find("DASHDOT2"), l.LinePattern));
+        }
+        finally
+        {
+            File.Delete(dxf);
+        }
+    }
+
     // a DXF with a line on L_OFF, a layer switched off in the file (colour -3), and one on L_ON: opened, and brought in by
     // Import CAD, the line on L_OFF is hidden in the views (its layer green), the one on L_ON shown
     [Fact]

@@ -401,7 +401,7 @@ namespace RalveLin.GeoObject
         public virtual bool HasValidData() => true;
 
         /// <summary>Points the attributes at the entries of the container's lists with the same names; a layer the container
-        /// lacks is added to its layer list (not to the visible layers of its views).</summary>
+        /// lacks is added to its layer list (not to the visible layers of its views), a line pattern it lacks to its pattern list.</summary>
         public virtual void UpdateAttributes(IAttributeListContainer alc)
         {
             if (alc == null) return;
@@ -409,7 +409,13 @@ namespace RalveLin.GeoObject
             {
                 Layer own = alc.LayerList.Find(layer.Name);
                 if (own != null) layer = own;
-                else alc.LayerList.Add(layer);
+                else
+                {
+                    alc.LayerList.Add(layer);
+                    if (layer.LinePattern != null && !LinePattern.IsByLayer(layer.LinePattern) && alc.LinePatternList.Find(layer.LinePattern.Name) == null)
+                        alc.LinePatternList.Add(layer.LinePattern);
+                    layer.EnsureAttributeReferences(alc);
+                }
             }
             if (style != null) style = alc.StyleList.Find(style.Name) ?? style;
             if (this is IColorDef colorDef && colorDef.ColorDef != null && colorDef.ColorDef.Source == ColorDef.ColorSource.fromObject)
@@ -417,7 +423,11 @@ namespace RalveLin.GeoObject
             if (this is ILineWidth lineWidth && lineWidth.LineWidth != null && !LineWidth.IsByLayer(lineWidth.LineWidth))
                 lineWidth.LineWidth = alc.LineWidthList.Find(lineWidth.LineWidth.Name) ?? lineWidth.LineWidth;
             if (this is ILinePattern linePattern && linePattern.LinePattern != null && !LinePattern.IsByLayer(linePattern.LinePattern))
-                linePattern.LinePattern = alc.LinePatternList.Find(linePattern.LinePattern.Name) ?? linePattern.LinePattern;
+            {
+                LinePattern own = alc.LinePatternList.Find(linePattern.LinePattern.Name);
+                if (own != null) linePattern.LinePattern = own;
+                else alc.LinePatternList.Add(linePattern.LinePattern);
+            }
             for (int i = 0; i < NumChildren; i++) Child(i).UpdateAttributes(alc);
         }
 
