@@ -149,6 +149,60 @@ Public Class DrawingAttributeTests
     End Sub
 
     <Fact>
+    Public Sub The_layer_box_shows_the_current_layer_after_an_undo_and_a_redo_of_making_it_current()
+        Dim window = UiThread.StartOnNewDrawing()
+        Try
+            UiThread.Run(
+                Sub()
+                    Dim layers = MdGlobal.myFrame.Project.LayerList
+                    Dim shown = GetType(fmMain).GetField("toolbarLayerDisplayName", BindingFlags.Instance Or BindingFlags.NonPublic)
+                    layers.Current = layers.CreateOrFind("LK")
+                    window.SetLayer_Now()
+                    MdGlobal.myFrame.Project.Undo.UndoLastStep()
+                    Assert.Equal("0", shown.GetValue(window))
+                    MdGlobal.myFrame.Project.Undo.RedoLastStep()
+                    Assert.Equal("LK", shown.GetValue(window))
+                End Sub)
+        Finally
+            UiThread.CloseAll()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub A_ByLayer_pick_in_the_colour_box_is_one_undo_step()
+        Dim window = UiThread.StartOnNewDrawing()
+        Try
+            UiThread.Run(
+                Sub()
+                    Dim colors = MdGlobal.myFrame.Project.ColorList
+                    window.CB2.SelectedIndex = 0
+                    MdGlobal.myFrame.Project.Undo.UndoLastStep()
+                    Assert.False(colors.CurrentByLayer)
+                    Assert.Equal(colors.CurrentIndex + 2, window.CB2.SelectedIndex)
+                End Sub)
+        Finally
+            UiThread.CloseAll()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub A_colour_picked_after_ByBlock_is_shown_and_drawn_with()
+        Dim window = UiThread.StartOnNewDrawing()
+        Try
+            UiThread.Run(
+                Sub()
+                    window.CB2.SelectedIndex = 1
+                    window.CB2.SelectedIndex = 2
+                    Assert.Equal(2, window.CB2.SelectedIndex)
+                End Sub)
+            Dim line = DrawLine(window, New GeoPoint(0, 0, 0), New GeoPoint(50, 0, 0))
+            Assert.Same(MdGlobal.myFrame.Project.ColorList(0), line.ColorDef)
+        Finally
+            UiThread.CloseAll()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub Hiding_the_draft_lines_in_a_split_viewport_is_one_undo_step()
         Dim window = UiThread.StartOnNewDrawing()
         Try

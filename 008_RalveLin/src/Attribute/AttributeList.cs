@@ -47,12 +47,20 @@ namespace RalveLin.Attribute
             get => current != null && items.Contains(current) ? current : (items.Count > 0 ? items[0] : null);
             set
             {
-                undo?.AddUndoStep(new ReversibleChange(this, nameof(Current), current));
-                if (value != null && !items.Contains(value)) Add(value);
-                current = value;
+                using (undo?.UndoFrame)
+                {
+                    OnCurrentChanging();
+                    undo?.AddUndoStep(new ReversibleChange(this, nameof(Current), current));
+                    if (value != null && !items.Contains(value)) Add(value);
+                    current = value;
+                }
                 OnDidModify();
+                (this as LayerList)?.OnLayerStateChanged(null);
             }
         }
+
+        /// <summary>Called before the current entry is set, within the undo step of that change.</summary>
+        protected virtual void OnCurrentChanging() { }
 
         public int CurrentIndex
         {

@@ -16,13 +16,27 @@ namespace RalveLin.Attribute
         public bool CurrentByLayer
         {
             get => currentByLayer;
-            set { currentByLayer = value; if (value) currentByBlock = false; OnDidModify(); }
+            set => SetCurrentBy(value, !value && currentByBlock);
         }
 
         public bool CurrentByBlock
         {
             get => currentByBlock;
-            set { currentByBlock = value; if (value) currentByLayer = false; OnDidModify(); }
+            set => SetCurrentBy(!value && currentByLayer, value);
+        }
+
+        // a pick of ByLayer or ByBlock is an undo step; a colour made current takes the place of both
+        private void SetCurrentBy(bool byLayer, bool byBlock)
+        {
+            Undo?.AddUndoStep(new ReversibleChange(this, nameof(SetCurrentBy), currentByLayer, currentByBlock));
+            currentByLayer = byLayer;
+            currentByBlock = byBlock;
+            OnDidModify();
+        }
+
+        protected override void OnCurrentChanging()
+        {
+            if (currentByLayer || currentByBlock) SetCurrentBy(false, false);
         }
 
         /// <summary>The first colour with the same ARGB value, or null.</summary>
