@@ -1195,6 +1195,43 @@ public class FrameworkTests
         }
     }
 
+    // the same, inserted, taken back by undo and inserted again before it is exploded; one undo more leaves the drawing empty
+    [Fact]
+    public void A_file_inserted_as_a_block_again_after_an_undo_and_exploded_shows_its_parts_on_the_layers_it_brings_in()
+    {
+        string drawing = WallsFile();
+        try
+        {
+            foreach (bool blockManager in new[] { false, true })
+            {
+                FrameWithControlCenter withDialogs = new(Project.CreateSimpleProject()) { Dialogs = new FileDialogs { FileName = drawing } };
+                (FrameImpl frame, ModelView view) = Frame(withDialogs);
+                view.SetLayerVisibility(frame.Project.LayerList.Current, true);
+                frame.SnapMode = 0;
+                void Insert()
+                {
+                    if (blockManager) frame.SetAction(new Actions.ConstructBlockManagerInsert(frame.Project, new Actions.BlockManagerInsertionOptions { FileName = drawing, AngleOnScreen = false }));
+                    else frame.OnCommand("MenuId.Insert");
+                    Click(view, 50, 50);
+                }
+                Insert();
+                frame.OnCommand("MenuId.Edit.Undo");
+                Insert();
+                frame.SelectedObjects = new GeoObjectList(Assert.Single(view.Model.AllObjects));
+                frame.OnCommand("MenuId.SelectedObjects.Decompose");
+                Line line = Assert.IsType<Line>(Assert.Single(view.Model.AllObjects));
+                Assert.True(view.IsLayerVisible(line.Layer), line.Layer.Name + " is shown");
+                frame.OnCommand("MenuId.Edit.Undo");
+                frame.OnCommand("MenuId.Edit.Undo");
+                Assert.Empty(view.Model.AllObjects);
+            }
+        }
+        finally
+        {
+            File.Delete(drawing);
+        }
+    }
+
     // the Block Manager's exploded insert of a file shows at once the layers its parts bring in
     [Fact]
     public void The_block_managers_exploded_insert_shows_at_once_the_layers_its_parts_bring_in()

@@ -365,7 +365,8 @@ namespace RalveLin.Actions
                         targetModel.Add(preparedReference);
                         created = new GeoObjectList(preparedReference);
                     }
-                    DrawingImportOperations.ShowNewLayers(Frame, knownLayers);
+                    // the layers the file brought in stay in the project after an undo (see CreateBlockDefinitionFromFile), and so shown
+                    targetProject.Undo.UpdateDerivedData(() => DrawingImportOperations.ShowNewLayers(Frame, knownLayers));
                 }
 
                 // The preview is cleared before base.OnDone so the placed objects are not shown

@@ -451,7 +451,8 @@ namespace RalveLin.Actions
                         // name if its name collides.
                         BlockImportOperations.RegisterDefinition(Frame.Project, definition);
                     }
-                    DrawingImportOperations.ShowNewLayers(Frame, knownLayers);
+                    // the layers the file brought in stay in the project after an undo (see CreateBlockDefinitionFromFile), and so shown
+                    Frame.Project.Undo.UpdateDerivedData(() => DrawingImportOperations.ShowNewLayers(Frame, knownLayers));
 
                     ComponentNumbering.PrepareInsertion(model, objects);
                     model.Add(objects);
