@@ -938,14 +938,14 @@ namespace RalveLin
             return true;
         }
 
-        /// <summary>The overall width and height of the selected objects (all shown objects but dimensions, leaders, balloons and texts when nothing is selected) in the
+        /// <summary>The overall width and height of the selected objects (all shown objects but dimensions, leaders, balloons, texts, geometric tolerance frames and surface finish symbols when nothing is selected) in the
         /// drawing plane as a horizontal dimension below and a vertical one to the left of them, one undo step.</summary>
         private bool AutomaticDimensions(IView view)
         {
             Model model = view?.Model ?? project.GetActiveModel();
             if (model == null) return false;
             Plane plane = view?.Projection.DrawingPlane ?? Plane.XYPlane;
-            GeoObjectList objects = SelectedObjects.Count > 0 ? SelectedObjects : new GeoObjectList(model.Where(go => go.IsVisible && !(go is Dimension || go is Text) && (go.Layer == null || view == null || view.IsLayerVisible(go.Layer))));
+            GeoObjectList objects = SelectedObjects.Count > 0 ? SelectedObjects : new GeoObjectList(model.Where(go => go.IsVisible && !(go is Dimension || go is Text || go is Block { Name: "GeometricTolerance" or "SurfaceFinish" }) && (go.Layer == null || view == null || view.IsLayerVisible(go.Layer))));
             BoundingRect extent = BoundingRect.EmptyBoundingRect;
             foreach (IGeoObject go in objects)
             {

@@ -542,6 +542,27 @@ public class FrameworkTests
         Assert.Equal(4, view.Model.AllObjects.OfType<Dimension>().Count(d => d.DimType == Dimension.EDimType.DimLinear));
     }
 
+    // nothing selected: a geometric tolerance frame and a surface finish symbol alone get no dimension, a user's block beside them is measured
+    [Fact]
+    public void Auto_dimension_with_nothing_selected_leaves_tolerance_frames_and_surface_finish_symbols_out()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        frame.SnapMode = 0;
+        frame.OnCommand("MenuId.Constr.GeometricTolerance");
+        Click(view, 10, 10);
+        Click(view, 40, 30);
+        frame.OnCommand("MenuId.Constr.SurfaceFinish");
+        Click(view, 80, 0);
+        Assert.True(frame.OnCommand("MenuId.Constr.Automatic.Dimension"));
+        Assert.Empty(view.Model.AllObjects.OfType<Dimension>());
+
+        Block own = Block.Construct();
+        own.Add(Line.TwoPoints(new GeoPoint(-50, -20, 0), new GeoPoint(150, 60, 0)));
+        using (frame.Project.Undo.UndoFrame) view.Model.Add(own);
+        frame.OnCommand("MenuId.Constr.Automatic.Dimension");
+        Assert.Equal(new[] { 80.0, 200.0 }, view.Model.AllObjects.OfType<Dimension>().Select(d => Math.Round(d.GetPoint(0) | d.GetPoint(1), 6)).OrderBy(l => l));
+    }
+
     [Fact]
     public void A_geometric_tolerance_frame_hangs_on_a_leader_from_the_picked_feature_as_one_block()
     {
