@@ -1625,6 +1625,57 @@ public class FrameworkTests
         }
     }
 
+    // the same two boxes made into one block and inserted: cut and hatched as they are outside a block, the block left as it was
+    [Fact]
+    public void A_section_view_cuts_and_hatches_the_solids_inside_a_block()
+    {
+        (FrameWithControlCenter frame, LayoutView sheet) = Sheet();
+        Model model = frame.Project.GetActiveModel();
+        Block block = Block.Construct();
+        using (frame.Project.Undo.UndoFrame)
+        {
+            block.Add(new GeoObjectList(model[0], Make3D.MakeBox(new GeoPoint(70, -15, 0), 20 * GeoVector.XAxis, 10 * GeoVector.YAxis, 20 * GeoVector.ZAxis)));
+            model.Add(BlockRef.Construct(block));
+        }
+        frame.OnCommand("MenuId.ViewBase");
+        ClickPaper(sheet, 120, 200);
+        Enter(frame);
+        frame.OnCommand("MenuId.ViewSection");
+        ClickPaper(sheet, 100, 195);
+        ClickPaper(sheet, 120, 228);
+        ClickPaper(sheet, 120, 172);
+        Enter(frame);
+        ClickPaper(sheet, 250, 200);
+
+        IGeoObject[] exported = Actions.Layout2DExportOperations.CreateProject(sheet, out _).GetActiveModel().AllObjects.ToArray();
+        BoundingRect face = Assert.Single(exported.OfType<Hatch>()).CompoundShape.GetExtent(), near = face, area = sheet.Layout.Patches[1].Area.Extent;
+        Assert.Equal(60.0, face.Width, 6);
+        Assert.Equal(40.0, face.Height, 6);
+        near.Inflate(1e-6);
+        Assert.All(exported.OfType<ICurve>().Select(c => ((IGeoObject)c).GetExtent(0.0).GetExtent(Projection.FromTop)).Where(area.Contains), e => Assert.True(near.Contains(e), e.ToString()));
+        Assert.Equal(new[] { 4000.0, 240000.0 }, block.Children.OfType<Solid>().Select(b => Math.Round(b.Volume(1e-6), 3)).OrderBy(v => v));
+    }
+
+    // the cutting points typed into the action page make the same section as the clicked ones
+    [Fact]
+    public void A_section_view_takes_typed_cutting_points()
+    {
+        (FrameWithControlCenter frame, LayoutView sheet) = Sheet();
+        frame.OnCommand("MenuId.ViewBase");
+        ClickPaper(sheet, 120, 200);
+        Enter(frame);
+        frame.OnCommand("MenuId.ViewSection");
+        ClickPaper(sheet, 100, 195);
+        frame.Explorer.Pages["Action"].Entries[1].EndEdit(false, true, "120; 228; 0");
+        frame.Explorer.Pages["Action"].Entries[1].EndEdit(false, true, "120; 172; 0");
+        Enter(frame);
+        ClickPaper(sheet, 250, 200);
+
+        BoundingRect face = Assert.Single(Actions.Layout2DExportOperations.CreateProject(sheet, out _).GetActiveModel().AllObjects.OfType<Hatch>()).CompoundShape.GetExtent();
+        Assert.Equal(60.0, face.Width, 6);
+        Assert.Equal(40.0, face.Height, 6);
+    }
+
     // a horizontal dimension clicked near the ends of the front view's bottom edge (paper y 180, x 70..170) is taken onto them
     // and linked to that edge: after the box's +X face is offset by 20 (as Offset faces applies it) it ends at the new corner,
     // and undo puts it back

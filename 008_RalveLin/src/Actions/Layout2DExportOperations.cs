@@ -211,8 +211,8 @@ namespace RalveLin.Actions
 
         /// <summary>
         /// The model of one leg of a section view: each solid cut at the leg's plane, keeping what lies on the side its
-        /// normal points to, and its cut faces (the live section's caps) as hatches at the section's hatch angle; other
-        /// objects as they are; all moved by the leg's slice transform.
+        /// normal points to, and its cut faces (the live section's caps) as hatches at the section's hatch angle, also inside
+        /// blocks and block references; other objects as they are; all moved by the leg's slice transform.
         /// </summary>
         private static Model SectionSliceModel(LayoutPatch patch, int leg)
         {
@@ -223,13 +223,28 @@ namespace RalveLin.Actions
             Solid removed = Make3D.MakeBox(cut.Location - size * cut.DirectionX - size * cut.DirectionY - size * cut.Normal, 2.0 * size * cut.DirectionX, 2.0 * size * cut.DirectionY, size * cut.Normal);
             HatchStyleTripleLines style = new HatchStyleTripleLines { LineCount = 1, GroupDistance = SectionHatchDistance, LineAngle = patch.SectionHatchAngle };
             Model result = new Model();
-            foreach (IGeoObject go in patch.Model)
+            foreach (IGeoObject go in patch.Model) result.Add(Slice(go));
+            foreach (IGeoObject go in result) go.Modify(move);
+            return result;
+
+            // a block or a block reference as a new block of its children sliced, so that its layer is still passed on to them
+            GeoObjectList Slice(IGeoObject go)
             {
-                if (!go.IsVisible) continue;
+                GeoObjectList sliced = new GeoObjectList();
+                if (!go.IsVisible) return sliced;
+                if (go is Block || go is BlockRef)
+                {
+                    Block source = go as Block ?? ((BlockRef)go).Flattened, block = Block.Construct();
+                    block.Name = source.Name;
+                    block.CopyAttributes(go);
+                    foreach (IGeoObject child in source.Children) block.Add(Slice(child));
+                    sliced.Add(block);
+                    return sliced;
+                }
                 if (!(go is Solid solid))
                 {
-                    result.Add(go.Clone());
-                    continue;
+                    sliced.Add(go.Clone());
+                    return sliced;
                 }
                 Solid[] kept;
                 try { kept = solid.Subtract(removed); }
@@ -237,7 +252,7 @@ namespace RalveLin.Actions
                 foreach (Solid piece in kept)
                 {
                     piece.CopyAttributes(solid);
-                    result.Add(piece);
+                    sliced.Add(piece);
                 }
                 Model single = new Model();
                 single.Add(solid.Clone());
@@ -248,11 +263,10 @@ namespace RalveLin.Actions
                     hatch.CompoundShape = new CompoundShape(cap.Area);
                     hatch.HatchStyle = style;
                     hatch.CopyAttributes(solid);
-                    result.Add(hatch);
+                    sliced.Add(hatch);
                 }
+                return sliced;
             }
-            foreach (IGeoObject go in result) go.Modify(move);
-            return result;
         }
 
         /// <summary>

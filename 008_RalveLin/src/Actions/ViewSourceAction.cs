@@ -6,7 +6,7 @@ namespace RalveLin.Actions
     /// <summary>
     /// The start of the drawing-view commands that work from a view on the sheet: a click picks the source view (a base
     /// or projected view, see <see cref="ViewBaseAction.CanProjectFrom"/>), then the projected or auxiliary view action
-    /// starts on it. For a section view the next clicks are the cutting points on the sheet, which Enter ends, and the
+    /// starts on it. For a section view the next clicks (or typed points) are the cutting points on the sheet, which Enter ends, and the
     /// section placement starts with them.
     /// </summary>
     internal sealed class ViewSourceAction : ConstructPointChain
@@ -15,6 +15,7 @@ namespace RalveLin.Actions
         private readonly string menuId;
         private GeoPointInput sourceInput;
         private LayoutPatch source;
+        private bool typed;
 
         internal ViewSourceAction(LayoutView layoutView, string menuId)
         {
@@ -38,6 +39,7 @@ namespace RalveLin.Actions
             sourceInput = new GeoPointInput("ViewSource.Source");
             sourceInput.MouseClickEvent += OnSourceClick;
             pointInput = new GeoPointInput("ViewSection.CuttingPoint");
+            pointInput.SetGeoPointExEvent += (p, didSnap) => { typed = didSnap == SnapPointFinder.DidSnapModes.KeyboardInput; return true; };
             pointInput.MouseClickEvent += (up, p, view) =>
             {
                 if (!up || !pointInput.Fixed) return;
@@ -67,6 +69,15 @@ namespace RalveLin.Actions
 
         public override void OnDone()
         {
+            // a typed cutting point fixed the input: it is added as after a click, and the chain goes on
+            if (typed && pointInput.Fixed)
+            {
+                typed = false;
+                points.Add(pointInput.Value);
+                BasePoint = pointInput.Value;
+                pointInput.Fixed = false;
+                return;
+            }
             if (menuId == "MenuId.ViewSection") Frame.SetAction(new ViewSectionPlacementAction(layoutView, layoutView.Layout, Frame.Project, source, points.ToArray()));
             else if (menuId == "MenuId.ViewAuxiliary") Frame.SetAction(new ViewAuxiliaryAction(layoutView, layoutView.Layout, Frame.Project, source));
             else Frame.SetAction(new ViewBaseAction(layoutView, layoutView.Layout, Frame.Project, source));
