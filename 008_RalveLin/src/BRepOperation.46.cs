@@ -178,6 +178,8 @@ namespace RalveLin
 
             if (primaryFace == null || edges == null || edges.Length == 0) return null;
             if (primaryDist <= 0 || secondaryDist <= 0) return null;
+            // one edge of a closed circular rim (one half of a cylinder's or a hole's rim): the whole rim
+            edges = TryExpandSingleCircularPlaneCylinderEdge(shell, edges);
 
             // Loops of three or more edges try the special prism and capsule chains first. The
             // rolling-topology route is last and applies only when both distances are equal.

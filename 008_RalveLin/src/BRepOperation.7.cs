@@ -618,6 +618,13 @@ namespace RalveLin
                         Math.Abs(circle.Radius - sourceRadiusInPlane) > acceptance) return false;
                     hadCircularBoundary = true;
                 }
+                else if (b is EllipseArc2D e)
+                {
+                    // an arc of the circle given as an ellipse arc (the halves of the program's own cylinder's cap)
+                    if ((e.Center | center) > acceptance || Math.Abs(e.MajorAxis.Length - sourceRadiusInPlane) > acceptance ||
+                        Math.Abs(e.MinorAxis.Length - sourceRadiusInPlane) > acceptance) return false;
+                    hadCircularBoundary = true;
+                }
                 else if (b is Line2D)
                 {
                     // Straight outline pieces are allowed only if both ends lie on the centre or

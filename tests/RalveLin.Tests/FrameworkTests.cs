@@ -1840,6 +1840,28 @@ public class FrameworkTests
         Assert.Equal(chamfered, ((Shell)Make3D.MakeChamfer(bottom, rim, 2, 2, out _).Single()).Volume(1e-6), 4);
     }
 
+    // the cylinder r30 h50 made by the program: Chamfer 3 on one half of its top rim clicked chamfers the whole rim
+    // (141371.6694 - 2π·29·4.5, Pappus); the bottom rim with the bottom disc as reference likewise
+    [Fact]
+    public void Chamfer_of_a_cylinder_rim_cuts_the_whole_rim()
+    {
+        Solid cylinder = Make3D.MakeCylinder(new GeoPoint(0, 0, -50), 30 * GeoVector.XAxis, 50 * GeoVector.ZAxis);
+        Face bottom = cylinder.Shells[0].Faces.Single(f => f.Surface is PlaneSurface && f.GetExtent(0).Zmax < -49);
+        Edge[] rim = cylinder.Shells[0].Edges.Where(e => e.Curve3D is Ellipse && e.Curve3D.StartPoint.z < -49).ToArray();
+        Assert.Equal(140551.71372, ((Shell)Make3D.MakeChamfer(bottom, rim, 3, 3, out _).Single()).Volume(1e-6), 4);
+        Assert.Equal(140551.71372, FilletClicked(cylinder, "MenuId.Chamfer", "3", 0, 30).Volume(1e-6), 4);
+    }
+
+    // the box 100 x 60 x 40 with a hole r10 through it: one half of the hole's top rim clicked, Chamfer 2 cuts the whole
+    // ring, as both halves clicked do
+    [Fact]
+    public void Chamfer_of_one_half_of_a_hole_rim_clicked_cuts_the_whole_rim()
+    {
+        Solid holed = Solid.Subtract(Make3D.MakeBox(new GeoPoint(0, 0, -40), 100 * GeoVector.XAxis, 60 * GeoVector.YAxis, 40 * GeoVector.ZAxis),
+            Make3D.MakeCylinder(new GeoPoint(50, 30, -50), 10 * GeoVector.XAxis, 60 * GeoVector.ZAxis))[0];
+        Assert.Equal(227433.62939 - 2 * Math.PI * (10 + 2.0 / 3) * 2, FilletClicked(holed, "MenuId.Chamfer", "2", 50, 40).Volume(1e-6), 4);
+    }
+
     // the rim fillet r5 of the cylinder r20 h50 (two torus halves), one half clicked with Change radius and 3 typed: the
     // whole rim gets the radius 3
     [Fact]

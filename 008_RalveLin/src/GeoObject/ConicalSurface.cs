@@ -66,8 +66,9 @@ namespace RalveLin.GeoObject
         public override GeoPoint2D PositionOf(GeoPoint p)
         {
             GeoVector d = p - location;
-            double z = d * zAxis;
-            double u = Math.Atan2(d * yAxis, d * xAxis);
+            double z = d * zAxis, sign = z < 0 ? -1.0 : 1.0;
+            // a point beyond the apex lies on the other half of the cone (v < 0), on the surface line of the opposite u
+            double u = Math.Atan2(sign * (d * yAxis), sign * (d * xAxis));
             // nearest point on the surface line of angle u
             GeoVector line = VDirection(new GeoPoint2D(u, 0.0));
             double v = (d * line) / (line * line);
