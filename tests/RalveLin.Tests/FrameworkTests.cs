@@ -1862,6 +1862,20 @@ public class FrameworkTests
         Assert.Equal(227433.62939 - 2 * Math.PI * (10 + 2.0 / 3) * 2, FilletClicked(holed, "MenuId.Chamfer", "2", 50, 40).Volume(1e-6), 4);
     }
 
+    // a chamfer of 30 does not fit the rim of the cylinder r20: refused with the chamfer message, the cylinder stays
+    [Fact]
+    public void Chamfer_the_kernel_refuses_shows_the_message_and_keeps_the_solid()
+    {
+        FrameWithControlCenter withExplorer = new(Project.CreateSimpleProject()) { Dialogs = new FileDialogs() };
+        (FrameImpl frame, ModelView view) = Frame(withExplorer);
+        using (frame.Project.Undo.UndoFrame) view.Model.Add(Make3D.MakeCylinder(new GeoPoint(0, 0, -50), 20 * GeoVector.XAxis, 50 * GeoVector.ZAxis));
+        Assert.True(frame.OnCommand("MenuId.Chamfer"));
+        withExplorer.Explorer.Pages["Action"].Entries[1].EndEdit(false, true, "30");
+        Click(view, 0, 20);
+        Assert.Contains("面取りを作成できませんでした", Assert.Throws<InvalidOperationException>(() => Enter(frame)).Message);
+        Assert.Equal(62831.85307, Assert.IsType<Solid>(Assert.Single(view.Model.AllObjects)).Volume(1e-6), 5);
+    }
+
     // the rim fillet r5 of the cylinder r20 h50 (two torus halves), one half clicked with Change radius and 3 typed: the
     // whole rim gets the radius 3
     [Fact]

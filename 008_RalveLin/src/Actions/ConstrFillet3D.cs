@@ -126,8 +126,9 @@ namespace RalveLin.Actions
                     }
                     if (rounded == null)
                     {
-                        // refused with the program's fillet message; the drawing stays as it was
-                        if (kind == FilletKind.Fillet) Frame.UIService?.ShowMessageBox("指定した半径・エッジではフィレットを作成できませんでした。元の形状は変更していません。", UserInterface.StringTable.GetString("MenuId.Fillet"), Substitutes.MessageBoxButtons.OK);
+                        // refused with the program's fillet (or chamfer) message; the drawing stays as it was
+                        Frame.UIService?.ShowMessageBox(kind == FilletKind.Fillet ? "指定した半径・エッジではフィレットを作成できませんでした。元の形状は変更していません。" : "指定した距離・エッジでは面取りを作成できませんでした。元の形状は変更していません。",
+                            UserInterface.StringTable.GetString(kind == FilletKind.Fillet ? "MenuId.Fillet" : "MenuId.Chamfer"), Substitutes.MessageBoxButtons.OK);
                         return;
                     }
                     results.Add(new FaceEditResult { Original = group.Key, Replacement = rounded });
