@@ -131,6 +131,9 @@ internal sealed class MTextEditorOverlay : UserControl
         fontBox.KeyDown += FontBoxKeyDown;
         sizeBox.SelectedIndexChanged += (_, _) => ApplyFontSize(sizeBox.Text);
         sizeBox.KeyDown += SizeBoxKeyDown;
+        // Mono's RichTextBox reads SelectionFont over the length last selected by code (as the format setters select
+        // again) also after the caret has moved on, and throws on a new line; the length is set again once nothing is selected.
+        editor.SelectionChanged += (_, _) => { if (editor.SelectionLength == 0) editor.SelectionLength = 0; };
         // Every caret move refreshes the toolbar so it shows the format at the caret.
         editor.SelectionChanged += (_, _) => RefreshToolbar();
         editor.TextChanged += EditorTextChanged;
@@ -244,6 +247,9 @@ internal sealed class MTextEditorOverlay : UserControl
         {
             string content = span.Text ?? string.Empty;
             int start = editor.TextLength;
+            // Mono's RichTextBox leaves its caret in the format before the span just formatted and counts appended text
+            // into it, which moves that span's format along; the caret is put at the end first.
+            editor.Select(start, 0);
             editor.AppendText(content);
             for (int i = 0; i < content.Length; i++)
             {
@@ -300,7 +306,9 @@ internal sealed class MTextEditorOverlay : UserControl
             for (int i = 0; i < editor.TextLength; i++)
             {
                 editor.Select(i, 1);
-                Font font = editor.SelectionFont ?? editor.Font;
+                // Mono's RichTextBox reports a line end in the format of the character before it, so a line end is read
+                // in the text's own format.
+                Font font = (editor.Text[i] == '\n' ? null : editor.SelectionFont) ?? editor.Font;
                 var span = new MText.EditorSpan
                 {
                     Text = editor.Text[i].ToString(),

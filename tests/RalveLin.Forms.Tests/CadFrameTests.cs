@@ -288,6 +288,56 @@ namespace RalveLin.Forms.Tests
             Assert.Contains("\\pqc;", raw);
         }
 
+        // in the editor a word made bold with the bar, then End and Enter: a new line, typed on in bold (issue 136: Mono kept
+        // the length selected again by the bar after the caret moved on, and its SelectionFont threw on the new line)
+        [Fact]
+        public void EnterAfterAWordMadeBoldInTheMultilineTextEditorStartsANewLine()
+        {
+            string raw = ui.Invoke(() =>
+            {
+                frame.SnapMode = 0;
+                IView view = canvas.GetView();
+                frame.OnCommand("MenuId.Constr.Text.MText");
+                Click(view, new GeoPoint(200, 60, 0));
+                Click(view, new GeoPoint(300, 30, 0));
+                var (text, bar) = Editor();
+                text.Text = "Alpha bold";
+                text.Select(6, 4);
+                ((ToolStripButton)bar("B")).PerformClick();
+                // End pressed, then Enter and "next" typed, as the message loop hands them to the text box
+                void Send(int message, int key) => typeof(RichTextBox).GetMethod("WndProc", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic)
+                    .Invoke(text, new object[] { Message.Create(text.Handle, message, new IntPtr(key), IntPtr.Zero) });
+                Send(0x100, (int)Keys.End);
+                foreach (char typed in "\rnext") Send(0x102, typed);
+                ((ToolStripButton)bar("OK")).PerformClick();
+                return frame.Project.GetActiveModel().OfType<MText>().Single().RawContent;
+            });
+            Assert.Equal("\\pql;Alpha {\\fDejaVu Sans|b1|i0;bold}\\P{\\fDejaVu Sans|b1|i0;next}", raw);
+        }
+
+        // an MText whose content was typed on its property page, opened in the editor and closed with OK, keeps it (issue 136:
+        // its bold had moved one letter on, and the line end was read bold)
+        [Fact]
+        public void AMultilineTextOpenedInItsEditorAndClosedWithOkKeepsItsContent()
+        {
+            const string content = "\\pql;Beta {\\fDejaVu Sans|b1|i0;bold}\\P\\pqc;third row";
+            string raw = ui.Invoke(() =>
+            {
+                MText mText = MText.Construct();
+                mText.Location = new GeoPoint(200, 60, 0);
+                mText.TextSize = 5;
+                mText.Font = "DejaVu Sans";
+                mText.RawContent = content;
+                using (frame.Project.Undo.UndoFrame) frame.Project.GetActiveModel().Add(mText);
+                IView view = canvas.GetView();
+                Click(view, new GeoPoint(203, 58, 0));
+                Click(view, new GeoPoint(203, 58, 0), 2);
+                ((ToolStripButton)Editor().bar("OK")).PerformClick();
+                return mText.RawContent;
+            });
+            Assert.Equal(content, raw);
+        }
+
         // a double click on an MText near the canvas's bottom right corner opens its editor wholly inside the canvas
         [Fact]
         public void TheMultilineTextEditorOfATextNearTheCornerLiesInsideTheCanvas()
