@@ -135,10 +135,9 @@ namespace RalveLin
             // preferred name even though it is not installed.
             try
             {
-                if (FontFamily.Families.Length != 0)
-                {
-                    return FontFamily.Families[0].Name;
-                }
+                // Without a preferred font the system's sans-serif face is taken: the first installed family may be a
+                // symbol font, which draws letters and digits as other signs.
+                return FontFamily.GenericSansSerif.Name;
             }
             catch
             {

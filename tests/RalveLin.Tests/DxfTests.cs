@@ -250,6 +250,24 @@ public class DxfTests
         }
     }
 
+    // with no substitute font chosen before, a DXF text whose style names no font opens in the system's sans-serif face
+    // where none of the preferred faces is installed, not in the first installed family (a symbol face here) (issue 148)
+    [Fact]
+    public void With_no_substitute_font_chosen_a_dxf_text_of_a_style_without_a_font_opens_in_the_sans_serif_face()
+    {
+        Settings.ReloadGlobalSettings();
+        string file = TempFile(".dxf");
+        File.WriteAllText(file, "0\nSECTION\n2\nENTITIES\n0\nTEXT\n8\n0\n10\n0\n20\n0\n40\n5\n1\nSUBST abc\n7\nSTANDARD\n0\nENDSEC\n0\nEOF\n");
+        try
+        {
+            Assert.Equal(FontFamily.GenericSansSerif.Name, Assert.Single(Of<Text>(Project.ReadFromFile(file))).Font);
+        }
+        finally
+        {
+            File.Delete(file);
+        }
+    }
+
     // a DXF style names its font by the file (group 3) and may carry the family in its extended data (ACAD, 1000):
     // an installed file or family opens in that font's family, not in the substitute font
     [Fact]
