@@ -324,6 +324,37 @@ public class FrameworkTests
         Assert.Contains(trimmed, view.Model.AllObjects);
     }
 
+    // a circle cut by the line x 30 (crossings at ±53.13°): each click leaves the rest as one arc, also where the clicked
+    // piece holds the circle's start point (0°)
+    [Fact]
+    public void Trimming_a_circle_leaves_one_arc_between_the_crossings()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        Ellipse circle = Ellipse.Construct();
+        circle.SetCirclePlaneCenterRadius(Plane.XYPlane, GeoPoint.Origin, 50);
+        using (frame.Project.Undo.UndoFrame)
+        {
+            view.Model.Add(circle);
+            view.Model.Add(Line.TwoPoints(new GeoPoint(30, -70, 0), new GeoPoint(30, 70, 0)));
+        }
+        frame.SnapMode = 0;
+        frame.OnCommand("MenuId.Trim");
+        double crossing = Math.Atan2(40, 30);
+
+        Click(view, 49, -10);
+        Ellipse left = Assert.Single(view.Model.AllObjects.OfType<Ellipse>());
+        Assert.Equal(50 * (2 * Math.PI - 2 * crossing), left.Length, 6);
+        Assert.True((left.PointAt(0.5) | new GeoPoint(-50, 0, 0)) < 1e-6);
+        frame.OnCommand("MenuId.Edit.Undo");
+        Assert.Contains(circle, view.Model.AllObjects);
+
+        frame.OnCommand("MenuId.Trim");
+        Click(view, -49, -10);
+        Ellipse right = Assert.Single(view.Model.AllObjects.OfType<Ellipse>());
+        Assert.Equal(50 * 2 * crossing, right.Length, 6);
+        Assert.True((right.PointAt(0.5) | new GeoPoint(50, 0, 0)) < 1e-6);
+    }
+
     [Fact]
     public void A_rectangle_dragged_to_the_right_selects_what_is_inside_dragged_to_the_left_what_it_touches()
     {

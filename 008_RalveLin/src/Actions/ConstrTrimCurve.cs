@@ -90,8 +90,18 @@ namespace RalveLin.Actions
                 case TrimMode.Trim:
                     {
                         List<double> crossings = Crossings(curve, model);
-                        double from = crossings.Where(p => p < position - 1e-9).DefaultIfEmpty(0.0).Max();
-                        double to = crossings.Where(p => p > position + 1e-9).DefaultIfEmpty(1.0).Min();
+                        // a closed circle or ellipse crossed twice or more: the pieces go round through the start point
+                        bool round = curve is Ellipse && curve.IsClosed && crossings.Count > 1 && crossings[crossings.Count - 1] - crossings[0] > 1e-9;
+                        double from = crossings.Where(p => p < position - 1e-9).DefaultIfEmpty(round ? crossings[crossings.Count - 1] : 0.0).Max();
+                        double to = crossings.Where(p => p > position + 1e-9).DefaultIfEmpty(round ? crossings[0] : 1.0).Min();
+                        if (round)
+                        {
+                            // what stays is one arc from the clicked piece's end round to its start
+                            ICurve rest = curve.Clone();
+                            rest.Trim(to, from < to ? from + 1.0 : from);
+                            replacement.Add((IGeoObject)rest);
+                            break;
+                        }
                         if (from > 1e-9)
                         {
                             ICurve before = curve.Clone();
