@@ -503,6 +503,44 @@ public class FrameworkTests
         Assert.Equal("Constr.Hatch.Inside", frame.ActiveAction.GetID());
     }
 
+    // Boundary keeps the region's lines and arc as they are: three lines closed by a half circle, a closed polyline rectangle,
+    // and the cap of a circle cut by a line, the cap holding the circle's start point
+    [Fact]
+    public void A_boundary_keeps_the_lines_and_arcs_of_its_region()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        Ellipse arc = Ellipse.Construct(), circle = Ellipse.Construct();
+        arc.SetArcPlaneCenterRadiusAngles(Plane.XYPlane, new GeoPoint(100, 0, 0), 50, Math.PI / 2, -Math.PI);
+        circle.SetCirclePlaneCenterRadius(Plane.XYPlane, new GeoPoint(220, -100, 0), 40);
+        using (frame.Project.Undo.UndoFrame)
+        {
+            view.Model.Add(Line.TwoPoints(new GeoPoint(0, 50, 0), new GeoPoint(100, 50, 0)));
+            view.Model.Add(Line.TwoPoints(new GeoPoint(100, -50, 0), new GeoPoint(0, -50, 0)));
+            view.Model.Add(Line.TwoPoints(new GeoPoint(0, -50, 0), new GeoPoint(0, 50, 0)));
+            view.Model.Add(arc);
+            view.Model.Add(Polyline.FromPoints(new[] { new GeoPoint(0, -150, 0), new GeoPoint(100, -150, 0), new GeoPoint(100, -100, 0), new GeoPoint(0, -100, 0) }, true));
+            view.Model.Add(circle);
+            view.Model.Add(Line.TwoPoints(new GeoPoint(240, -150, 0), new GeoPoint(240, -50, 0)));
+        }
+        frame.SnapMode = 0;
+
+        frame.OnCommand("MenuId.Constr.Boundary");
+        Click(view, 50, 0);
+        Click(view, 50, -125);
+        Click(view, 250, -100);
+        frame.PreProcessKeyDown(new Substitutes.KeyEventArgs(Substitutes.Keys.Escape));
+
+        ICurve[][] parts = view.Model.AllObjects.OfType<GeoObject.Path>().Select(p => p.Curves).ToArray();
+        Assert.Equal(3, parts.Length);
+        Assert.Equal(3, parts[0].OfType<Line>().Count());
+        Ellipse side = Assert.Single(parts[0].OfType<Ellipse>());
+        Assert.True(side.IsCircle && (side.Center | arc.Center) < 1e-6 && Math.Abs(side.Radius - 50) < 1e-6);
+        Assert.Equal(4, parts[0].Length);
+        Assert.All(parts[1].SelectMany(c => c is Polyline pl ? pl.Vertices : new[] { c.StartPoint, c.EndPoint }), p => Assert.True(p.x % 100 == 0 && (p.y == -150 || p.y == -100)));
+        Assert.Single(parts[2].OfType<Ellipse>());
+        Assert.Equal(2, parts[2].Length);
+    }
+
     // the hatch's content made when it is first drawn is no undo step of its own
     [Fact]
     public void One_undo_takes_back_a_hatch_that_was_drawn()

@@ -19,7 +19,7 @@ namespace RalveLin.Shapes
         }
         /// <summary>
         /// Projects the curves into <paramref name="plane"/> and splits them where they meet; with
-        /// <paramref name="approximateSplines"/> curves other than lines and arcs are replaced by polylines.
+        /// <paramref name="approximateSplines"/> paths and polylines are taken piece by piece, and curves other than lines and arcs are replaced by polylines.
         /// </summary>
         public static CurveGraph CrackCurves(GeoObjectList curves, Plane plane, double precision, bool approximateSplines)
         {
@@ -27,15 +27,38 @@ namespace RalveLin.Shapes
             foreach (IGeoObject go in curves)
             {
                 if (!(go is ICurve c)) continue;
-                ICurve2D p = c.GetProjectedCurve(plane);
-                if (p == null || p.Length <= precision) continue;
-                if (approximateSplines && !(p is Line2D) && !(p is Circle2D) && p is GeneralCurve2D g)
+                // the pieces of a path or a polyline are taken each on its own
+                Stack<ICurve2D> parts = new Stack<ICurve2D>();
+                parts.Push(c.GetProjectedCurve(plane));
+                while (parts.Count > 0)
                 {
-                    g.GetTriangulationPoints(out GeoPoint2D[] pts, out double[] _);
-                    Polyline2D pl = Polyline2D.MakePolyline2D(pts);
-                    if (pl != null) p = pl;
+                    ICurve2D p = parts.Pop();
+                    if (p == null || p.Length <= precision) continue;
+                    if (approximateSplines && (p is Path2D || p is Polyline2D))
+                    {
+                        foreach (ICurve2D part in p is Path2D path ? path.SubCurves : ((Polyline2D)p).GetSubCurves()) parts.Push(part);
+                        continue;
+                    }
+                    // a circle or circular arc projects as an ellipse arc: taken as the arc it is
+                    if (approximateSplines && p is EllipseArc2D e && Math.Abs(e.MajorAxis.Length - e.MinorAxis.Length) < Precision.eps && Math.Abs(e.MajorAxis * e.MinorAxis) < Precision.eps * e.MajorAxis.Length)
+                    {
+                        p = e.IsClosed ? new Circle2D(e.Center, e.MajorAxis.Length) : new Arc2D(e.Center, e.MajorAxis.Length, e.StartPoint, e.EndPoint, (e.MajorAxis ^ e.MinorAxis) * e.Sweep > 0);
+                    }
+                    if (approximateSplines && !(p is Line2D) && !(p is Circle2D) && p is GeneralCurve2D g)
+                    {
+                        g.GetTriangulationPoints(out GeoPoint2D[] pts, out double[] _);
+                        Polyline2D pl = Polyline2D.MakePolyline2D(pts);
+                        if (pl != null) p = pl;
+                    }
+                    c2d.Add(p);
                 }
-                c2d.Add(p);
+            }
+            // a full circle begins where another curve meets it, so that its own start point is no node of the graph
+            for (int i = 0; i < c2d.Count; i++)
+            {
+                if (!(c2d[i] is Circle2D circle) || !circle.IsClosed) continue;
+                List<ICurve2D> pieces = CompoundShape.SplitAt(new List<ICurve2D> { circle }, c2d, precision);
+                if (pieces.Count > 1) c2d[i] = new Arc2D(circle.Center, circle.Radius, pieces[0].EndPoint, pieces[0].EndPoint, true);
             }
             return new CurveGraph(CompoundShape.SplitAt(c2d, c2d, precision), precision);
         }
