@@ -324,6 +324,37 @@ public class FrameworkTests
         Assert.Contains(trimmed, view.Model.AllObjects);
     }
 
+    // a circle cut by the line x 30 (crossings at ±53.13°): each click leaves the rest as one arc, also where the clicked
+    // piece holds the circle's start point (0°)
+    [Fact]
+    public void Trimming_a_circle_leaves_one_arc_between_the_crossings()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        Ellipse circle = Ellipse.Construct();
+        circle.SetCirclePlaneCenterRadius(Plane.XYPlane, GeoPoint.Origin, 50);
+        using (frame.Project.Undo.UndoFrame)
+        {
+            view.Model.Add(circle);
+            view.Model.Add(Line.TwoPoints(new GeoPoint(30, -70, 0), new GeoPoint(30, 70, 0)));
+        }
+        frame.SnapMode = 0;
+        frame.OnCommand("MenuId.Trim");
+        double crossing = Math.Atan2(40, 30);
+
+        Click(view, 49, -10);
+        Ellipse left = Assert.Single(view.Model.AllObjects.OfType<Ellipse>());
+        Assert.Equal(50 * (2 * Math.PI - 2 * crossing), left.Length, 6);
+        Assert.True((left.PointAt(0.5) | new GeoPoint(-50, 0, 0)) < 1e-6);
+        frame.OnCommand("MenuId.Edit.Undo");
+        Assert.Contains(circle, view.Model.AllObjects);
+
+        frame.OnCommand("MenuId.Trim");
+        Click(view, -49, -10);
+        Ellipse right = Assert.Single(view.Model.AllObjects.OfType<Ellipse>());
+        Assert.Equal(50 * 2 * crossing, right.Length, 6);
+        Assert.True((right.PointAt(0.5) | new GeoPoint(50, 0, 0)) < 1e-6);
+    }
+
     [Fact]
     public void A_rectangle_dragged_to_the_right_selects_what_is_inside_dragged_to_the_left_what_it_touches()
     {
@@ -470,6 +501,44 @@ public class FrameworkTests
         Assert.Single(view.Model.AllObjects.OfType<Hatch>());
         Assert.Equal(5, paintedWith);
         Assert.Equal("Constr.Hatch.Inside", frame.ActiveAction.GetID());
+    }
+
+    // Boundary keeps the region's lines and arc as they are: three lines closed by a half circle, a closed polyline rectangle,
+    // and the cap of a circle cut by a line, the cap holding the circle's start point
+    [Fact]
+    public void A_boundary_keeps_the_lines_and_arcs_of_its_region()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        Ellipse arc = Ellipse.Construct(), circle = Ellipse.Construct();
+        arc.SetArcPlaneCenterRadiusAngles(Plane.XYPlane, new GeoPoint(100, 0, 0), 50, Math.PI / 2, -Math.PI);
+        circle.SetCirclePlaneCenterRadius(Plane.XYPlane, new GeoPoint(220, -100, 0), 40);
+        using (frame.Project.Undo.UndoFrame)
+        {
+            view.Model.Add(Line.TwoPoints(new GeoPoint(0, 50, 0), new GeoPoint(100, 50, 0)));
+            view.Model.Add(Line.TwoPoints(new GeoPoint(100, -50, 0), new GeoPoint(0, -50, 0)));
+            view.Model.Add(Line.TwoPoints(new GeoPoint(0, -50, 0), new GeoPoint(0, 50, 0)));
+            view.Model.Add(arc);
+            view.Model.Add(Polyline.FromPoints(new[] { new GeoPoint(0, -150, 0), new GeoPoint(100, -150, 0), new GeoPoint(100, -100, 0), new GeoPoint(0, -100, 0) }, true));
+            view.Model.Add(circle);
+            view.Model.Add(Line.TwoPoints(new GeoPoint(240, -150, 0), new GeoPoint(240, -50, 0)));
+        }
+        frame.SnapMode = 0;
+
+        frame.OnCommand("MenuId.Constr.Boundary");
+        Click(view, 50, 0);
+        Click(view, 50, -125);
+        Click(view, 250, -100);
+        frame.PreProcessKeyDown(new Substitutes.KeyEventArgs(Substitutes.Keys.Escape));
+
+        ICurve[][] parts = view.Model.AllObjects.OfType<GeoObject.Path>().Select(p => p.Curves).ToArray();
+        Assert.Equal(3, parts.Length);
+        Assert.Equal(3, parts[0].OfType<Line>().Count());
+        Ellipse side = Assert.Single(parts[0].OfType<Ellipse>());
+        Assert.True(side.IsCircle && (side.Center | arc.Center) < 1e-6 && Math.Abs(side.Radius - 50) < 1e-6);
+        Assert.Equal(4, parts[0].Length);
+        Assert.All(parts[1].SelectMany(c => c is Polyline pl ? pl.Vertices : new[] { c.StartPoint, c.EndPoint }), p => Assert.True(p.x % 100 == 0 && (p.y == -150 || p.y == -100)));
+        Assert.Single(parts[2].OfType<Ellipse>());
+        Assert.Equal(2, parts[2].Length);
     }
 
     // the hatch's content made when it is first drawn is no undo step of its own
