@@ -124,6 +124,38 @@ namespace RalveLin.Forms.Tests
         }
 
         [Fact]
+        public void TheArrowheadsOfADimensionAndASolidHatchOfADrawingArePrintedFilled()
+        {
+            // a dimension of (0,0)-(40,0) with its line at y -10 and a red solid hatch over 0..40 x 10..30, printed as a
+            // planar drawing is (wireframe) at 10 pixels per mm: x 0 at pixel 100, y 0 at row 300
+            Project project = Project.CreateSimpleProject();
+            Dimension dimension = Dimension.Construct();
+            dimension.DimType = Dimension.EDimType.Linear;
+            dimension.Normal = GeoVector.ZAxis;
+            dimension.DimLineDirection = GeoVector.XAxis;
+            dimension.DimLineRef = new GeoPoint(20, -10, 0);
+            dimension.AddPoint(GeoPoint.Origin);
+            dimension.AddPoint(new GeoPoint(40, 0, 0));
+            project.SetDefaults(dimension);
+            Hatch hatch = Hatch.Construct();
+            hatch.Plane = Plane.XYPlane;
+            hatch.CompoundShape = new Shapes.CompoundShape(new Shapes.SimpleShape(Shapes.Border.MakeRectangle(new BoundingRect(0, 10, 40, 30))));
+            hatch.HatchStyle = project.HatchStyleList.Current;
+            hatch.ColorDef = new ColorDef("red", Color.Red);
+            project.GetActiveModel().Add(dimension);
+            project.GetActiveModel().Add(hatch);
+            Projection projection = new Projection(Projection.StandardProjection.FromTop);
+            projection.SetPlacement(10, 100, 300);
+            Bitmap page = new Bitmap(600, 600);
+            new Controls.PrintToGDI(page).PrintToBitmap(project.GetActiveModel(), projection, null, false, true);
+
+            // the left arrowhead (tip at x 0, 2.5 mm long, 1.67 mm wide): inked 2 rows under the line, 1.5 mm from the tip
+            Assert.True(page.GetPixel(115, 402).GetBrightness() < 0.6, page.GetPixel(115, 402).ToString());
+            Color middle = page.GetPixel(300, 100);
+            Assert.True(middle.R > 200 && middle.G < 60 && middle.B < 60, middle.ToString());
+        }
+
+        [Fact]
         public void EveryCharacterOfATextInASynthesisedBoldFaceIsDrawn()
         {
             // IPAGothic has no bold face: the system emboldens its outlines, and the one of "ス" crosses itself
@@ -197,6 +229,31 @@ namespace RalveLin.Forms.Tests
             bool Ink(int x) => Enumerable.Range(2 * x - 1, 3).Any(px => sheet.GetPixel(px, 100).GetBrightness() < 0.5);
             Assert.True(Ink(90) && Ink(110));
             Assert.False(Ink(100));
+        }
+
+        [Fact]
+        public void ASheetPrintsTheArrowheadsOfADimensionInItsViewFilled()
+        {
+            // a dimension of (0,0)-(40,0) with its line at y -10 in the top view (hidden lines, scale 4): model (0,0) at paper (20, 50)
+            Project project = Project.CreateSimpleProject();
+            Dimension dimension = Dimension.Construct();
+            dimension.DimType = Dimension.EDimType.Linear;
+            dimension.Normal = GeoVector.ZAxis;
+            dimension.DimLineDirection = GeoVector.XAxis;
+            dimension.DimLineRef = new GeoPoint(20, -10, 0);
+            dimension.AddPoint(GeoPoint.Origin);
+            dimension.AddPoint(new GeoPoint(40, 0, 0));
+            project.SetDefaults(dimension);
+            project.GetActiveModel().Add(dimension);
+            Layout layout = new Layout(project) { PaperWidth = 200, PaperHeight = 100 };
+            Projection top = new Projection(Projection.StandardProjection.FromTop) { Display = Projection.DisplayMode.HiddenLines };
+            top.SetPlacement(4.0, 20, 50);
+            layout.AddPatchAndGet(project.GetActiveModel(), top, Shapes.Border.MakeRectangle(0, 200, 0, 100), null);
+
+            Bitmap sheet = new LayoutView(layout, project).CreatePreviewBitmap(800, 400);
+
+            // 4 pixels per mm, the left arrowhead's tip at pixel (80, 360), 10 mm long, 6.7 mm wide: inked 4 rows under the line, 6 mm from the tip
+            Assert.True(sheet.GetPixel(104, 364).GetBrightness() < 0.6, sheet.GetPixel(104, 364).ToString());
         }
 
         [Fact]

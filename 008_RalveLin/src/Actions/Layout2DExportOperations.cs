@@ -303,6 +303,16 @@ namespace RalveLin.Actions
                 AddEdges(face.AllEdges, layer, context, target, statistics);
                 return;
             }
+            if (source.UserData["RalveLin.Dimension.Filled"] != null && source is ICurve symbol && symbol.IsClosed && symbol.GetPlanarState() == PlanarState.Planar)
+            {
+                // a filled symbol of a dimension (an arrowhead) is filled here too, as the dimension paints it
+                Hatch fill = Hatch.Construct();
+                fill.Plane = symbol.GetPlane();
+                fill.CompoundShape = new CompoundShape(new SimpleShape(new Border(symbol.GetProjectedCurve(fill.Plane))));
+                fill.HatchStyle = new HatchStyleSolid();
+                fill.CopyAttributes(source);
+                AddProjectedHatch(fill, layer, context, target, statistics);
+            }
             if (source is ICurve curve)
             {
                 AddProjectedCurve(curve, source, layer, context, target, statistics);

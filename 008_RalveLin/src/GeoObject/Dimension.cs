@@ -697,7 +697,11 @@ namespace RalveLin.GeoObject
                 for (int i = 1; i + 1 < outline.Length; i++) indices.AddRange(new[] { 0, i, i + 1 });
                 GeoVector[] normals = new GeoVector[outline.Length];
                 for (int i = 0; i < normals.Length; i++) normals[i] = up;
+                // filled also where only curves are painted (a wireframe print), as texts are
+                paintTo3D.PushState();
+                paintTo3D.PaintFaces(RalveLin.PaintTo3D.PaintMode.All);
                 paintTo3D.Triangle(outline, normals, indices.ToArray());
+                paintTo3D.PopState();
             }
         }
 

@@ -237,7 +237,11 @@ namespace RalveLin.GeoObject
         public override void PaintTo3D(IPaintTo3D paintTo3D)
         {
             ConditionalRecalc();
+            // a solid fill is filled also where only curves are painted (a wireframe print), as texts are
+            paintTo3D.PushState();
+            paintTo3D.PaintFaces(RalveLin.PaintTo3D.PaintMode.All);
             base.PaintTo3D(paintTo3D);
+            paintTo3D.PopState();
         }
 
         public override void PaintTo3DList(IPaintTo3D paintTo3D, ICategorizedDislayLists lists)
