@@ -87,6 +87,23 @@ namespace RalveLin.Forms.Tests
         }
 
         [Fact]
+        public void ABoxWhoseColourIsByLayerIsPaintedInItsLayersColour()
+        {
+            Project project = Project.CreateSimpleProject();
+            Layer prof = project.LayerList.CreateOrFind("PROF");
+            prof.ColorDef = new ColorDef("blue", Color.Blue);
+            project.LayerList.Current = prof;
+            project.ColorList.CurrentByLayer = true;
+            Solid box = Make3D.MakeBox(GeoPoint.Origin, 100 * GeoVector.XAxis, 100 * GeoVector.YAxis, 100 * GeoVector.ZAxis);
+            project.SetDefaults(box);
+            project.GetActiveModel().Add(box);
+            ModelView view = new ModelView(project, new ProjectedModel(project.GetActiveModel(), new Projection(Projection.StandardProjection.FromTop)));
+
+            Color middle = PaintToOpenGL.PaintToBitmap(view, 200, 200, 1.0, 0.0, Color.White, 0.0, 0.0, 0.0, 0.0, false, 0.0, 0.25).GetPixel(100, 100);
+            Assert.True(middle.B > 200 && middle.R < 60 && middle.G < 60, middle.ToString());
+        }
+
+        [Fact]
         public void TheLinesOfATextLieOneBelowTheOther()
         {
             Text text = Text.Construct();

@@ -338,6 +338,17 @@ namespace RalveLin.GeoObject
             foreach (Face face in faces) res.Add(face.Clone());
             return res;
         }
+        /// <summary>
+        /// Paints the copies of the faces as parts of this shell, so that a colour by layer or by block is resolved through it.
+        /// </summary>
+        public override void PaintTo3D(IPaintTo3D paintTo3D)
+        {
+            foreach (IGeoObject face in Decompose())
+            {
+                face.Owner = this;
+                face.PaintTo3D(paintTo3D);
+            }
+        }
         public bool CloseOpenEdges(Edge[] toClose)
         {
             if (toClose == null || toClose.Length == 0) return false;
