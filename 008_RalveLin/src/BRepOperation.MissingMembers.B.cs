@@ -1634,12 +1634,49 @@ namespace RalveLin
             foreach (Edge selected in edges)
             {
                 Edge edge = current == toRound ? selected : current.Edges.FirstOrDefault(e => e.Curve3D != null && selected.Curve3D != null && SameCurveSegment(e.Curve3D, selected.Curve3D, Math.Max(Precision.eps * 1000.0, radius * 1e-6)));
-                if (edge == null) return null;
+                // an edge shortened by the rounding before it (edges meeting at corners of a box): the box is rounded octant by octant
+                if (edge == null) return edges.Length > 3 ? RoundBoxEdgesByOctants(toRound, edges, radius) : null;
                 Shell rounded = TryRoundConvexPlanePlaneEdgeByDifference(current, edge, radius);
                 if (rounded == null) return null;
                 current = rounded;
             }
             return current;
+        }
+
+        /// <summary>
+        /// Rounds edges of a box that meet at several corners (all twelve, or those of a face and the four across it): the box
+        /// is cut into its eight octants, the selected edges at each octant's outer corner are rounded there by the cases above
+        /// (a sphere where three meet, a mitre where two do), and the octants are united again. Null if the shell is no box
+        /// or an octant is not rounded.
+        /// </summary>
+        private static Shell RoundBoxEdgesByOctants(Shell toRound, Edge[] edges, double radius)
+        {
+            if (toRound.Faces.Length != 6 || toRound.Vertices.Length != 8 || toRound.Faces.Any(f => !(f.Surface is PlaneSurface))) return null;
+            Vertex first = toRound.Vertices[0];
+            GeoPoint origin = first.Position;
+            GeoVector[] half = first.Edges.Select(e => 0.5 * ((e.Vertex1 == first ? e.Vertex2 : e.Vertex1).Position - origin)).ToArray();
+            if (half.Length != 3) return null;
+            double tolerance = Math.Max(Precision.eps * 1000.0, radius * 1e-6);
+            List<Solid> octants = new List<Solid>();
+            for (int i = 0; i < 8; i++)
+            {
+                GeoVector offset = (i & 1) * half[0] + ((i >> 1) & 1) * half[1] + ((i >> 2) & 1) * half[2];
+                Shell octant = Make3D.MakeBox(origin + offset, half[0], half[1], half[2]).Shells[0];
+                GeoPoint corner = origin + 2.0 * offset;
+                // the octant's edges from its outer corner halfway along the selected edges
+                Edge[] selected = octant.Edges.Where(e => new[] { e.Vertex1, e.Vertex2 }.Any(v => (v.Position | corner) < tolerance) &&
+                    edges.Any(s => (new GeoPoint(corner, s.Curve3D.PointAt(0.5)) | e.Curve3D.PointAt(0.5)) < tolerance)).ToArray();
+                Shell rounded = selected.Length == 0 ? octant : RoundEdges(octant, selected, radius);
+                if (rounded == null) return null;
+                octants.Add(Solid.MakeSolid(rounded));
+            }
+            // neighbours united in pairs, then the pairs, then the halves: quicker than adding one octant after the other
+            while (octants.Count > 1)
+            {
+                octants = Enumerable.Range(0, octants.Count / 2).Select(j => Solid.Unite(octants[2 * j], octants[2 * j + 1])).ToList();
+                if (octants.Contains(null)) return null;
+            }
+            return octants[0].Shells[0];
         }
     }
 }
