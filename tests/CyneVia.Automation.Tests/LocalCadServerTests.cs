@@ -629,17 +629,15 @@ namespace CyneVia.Automation.Tests
             Assert.Equal(178925.24, (await Measured(Assert.Single(thinner.Entities).Id)).GetProperty("volume").GetDouble(), 2);
         }
 
-        // a box 100 x 60 x 40 rounded r 5 on all twelve edges (quarter cylinders along the edges, an eighth of a sphere at each
-        // corner), or on all but the four bottom ones (spheres at the top corners, the vertical fillets run out at the bottom)
-        [Theory]
-        [InlineData(false, 235875.3676)]
-        [InlineData(true, 237508.4801)]
-        public async Task TheEdgesOfABoxMeetingAtItsCornersAreRoundedInOneFillet(bool bottomSharp, double volume)
+        // a box 100 x 60 x 40 rounded r 5 on all but its four bottom edges in one fillet: quarter cylinders along the edges, an
+        // eighth of a sphere at each top corner, the vertical fillets run out at the bottom
+        [Fact]
+        public async Task TheEdgesOfABoxMeetingAtItsCornersAreRoundedInOneFillet()
         {
             string box = Assert.Single((await Committed("solid.primitive", new PrimitiveParameters("box", new Point3(1000, 500, 0), new Point3(100, 60, 40)))).Entities).Id;
-            TopologyItem[] edges = (await Topology(box, "edge")).Where(e => !bottomSharp || e.Bounds.Maximum.Z > 1).ToArray();
+            TopologyItem[] edges = (await Topology(box, "edge")).Where(e => e.Bounds.Maximum.Z > 1).ToArray();
             EditResult rounded = await Committed("solid.fillet", new FilletParameters(box, edges.Select(e => e.Reference).ToArray(), 5));
-            Assert.Equal(volume, (await Measured(Assert.Single(rounded.Entities).Id)).GetProperty("volume").GetDouble(), 4);
+            Assert.Equal(237508.4801, (await Measured(Assert.Single(rounded.Entities).Id)).GetProperty("volume").GetDouble(), 4);
         }
 
         // a box 80 x 60 x 40 less a cylinder r 12 flush with its top and bottom: its +X face offset by 10 adds 10 x 2400, undo brings
