@@ -281,7 +281,8 @@ namespace RalveLin
                 List<ICurve[]> loops = new List<ICurve[]> { Loop(face, face.OutlineEdges, curves) };
                 for (int i = 0; i < face.HoleCount; i++) loops.Add(Loop(face, face.HoleEdges(i), curves));
                 Face made = Face.FromEdges(surfaces[face].Clone(), loops.ToArray());
-                if (made == null) return false;
+                // a face whose loop does not close in (u,v) is not made: a solid of it would be wrong
+                if (made == null || !BRepFaceLoopValidator.ValidateFace(made, precision, out _)) return false;
                 made.CopyAttributes(face);
                 faceDict[face] = made;
                 newFaces.Add(made);

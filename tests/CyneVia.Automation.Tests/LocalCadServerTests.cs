@@ -654,6 +654,21 @@ namespace CyneVia.Automation.Tests
             Assert.Equal(233768.3405, (await Measured(Assert.Single(rounded.Entities).Id)).GetProperty("volume").GetDouble(), 4);
         }
 
+        // a box 100 x 60 x 40 at (1700, 0, 0) less a sphere r 15 about the middle of its top (a dimple whose two faces meet at the
+        // sphere's pole): its -X and -Y faces offset by 10 and its bottom by 5 add 10 x 2400, 10 x 4000 and 5 x 6000, the dimple unchanged
+        [Fact]
+        public async Task TheSidesAndTheBottomOfABoxWithASphericalDimpleAreOffset()
+        {
+            string dimpled = await BoxWith("subtract", new Point3(1700, 0, 0), new Point3(100, 60, 40), new PrimitiveParameters("sphere", new Point3(1750, 30, 40), Radius: 15));
+            foreach ((Point3 normal, double distance, double volume) in new[] { (new Point3(-1, 0, 0), 10.0, 256931.4165), (new Point3(0, -1, 0), 10.0, 272931.4165), (new Point3(0, 0, -1), 5.0, 262931.4165) })
+            {
+                EditResult offset = await Committed("face.offset", new FaceOffsetParameters(dimpled, new[] { (await Topology(dimpled, "face")).Single(f => f.Normal == normal).Reference }, distance));
+                Assert.Equal(volume, (await Measured(Assert.Single(offset.Entities).Id)).GetProperty("volume").GetDouble(), 4);
+                DocumentInfo document = await Client.GetDocumentAsync();
+                await Client.UndoAsync(new HistoryRequest(document.Id, document.Revision, NewId()));
+            }
+        }
+
         // a box 100 x 60 x 40 at (1500, 200, 0) cut by a sphere r 35 about (1550, 230, 20): its top raised by 5 gives the sphere's
         // slab from 20 below to 25 above its centre within the box; raised by 20 the top would leave the sphere and is refused
         [Fact]

@@ -640,6 +640,29 @@ public class FrameworkTests
         Assert.Equal(173904.4263, Assert.IsType<Solid>(Assert.Single(view.Model.AllObjects)).Volume(1e-6), 4);
     }
 
+    // a box 100 x 60 x 40 at (1700, 0, 0) with a sphere r 15 about the middle of its top subtracted (a dimple) or added (a cap), seen
+    // from the right, its +X face clicked and 10 typed: the dimple's solid gains 10 times the face's area 2400; the cap's halves are not
+    // made anew, so the offset is refused and the solid kept
+    [Theory]
+    [InlineData(true, 256931.4165)]
+    [InlineData(false, 247068.5835)]
+    public void Offset_faces_offsets_the_plus_x_face_of_a_box_with_a_spherical_dimple_and_keeps_a_solid_it_cannot_remake(bool dimple, double volume)
+    {
+        FrameWithControlCenter withExplorer = new(Project.CreateSimpleProject());
+        (FrameImpl frame, ModelView view) = Frame(withExplorer);
+        Solid box = Make3D.MakeBox(new GeoPoint(1700, 0, 0), 100 * GeoVector.XAxis, 60 * GeoVector.YAxis, 40 * GeoVector.ZAxis), sphere = Make3D.MakeSphere(new GeoPoint(1750, 30, 40), 15);
+        using (frame.Project.Undo.UndoFrame) view.Model.Add(dimple ? Assert.Single(box.Subtract(sphere)) : Solid.Unite(box, sphere));
+        view.Projection = new Projection(Projection.StandardProjection.FromRight);
+        GeoPoint2D middle = view.Projection.ProjectUnscaled(new GeoPoint(1800, 30, 20));
+        view.Projection.SetPlacement(1.0, 100 - middle.x, 100 + middle.y);
+
+        Assert.True(frame.OnCommand("MenuId.Face.Offset"));
+        Click(view, 0, 0);
+        withExplorer.Explorer.Pages["Action"].Entries[1].EndEdit(false, true, "10");
+
+        Assert.Equal(volume, Assert.IsType<Solid>(Assert.Single(view.Model.AllObjects)).Volume(1e-6), 4);
+    }
+
     // the tops of two boxes side by side, at z 40 and z 30: the line joins their nearest edges and the distance is told
     [Fact]
     public void Face_distance_adds_the_line_between_the_faces_and_shows_the_distance()

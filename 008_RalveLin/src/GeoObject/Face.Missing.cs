@@ -883,6 +883,9 @@ namespace RalveLin.GeoObject
                     }
                     edges[i][j] = new Edge(res, loops[i][j].Clone(), res, c2d, true);
                 }
+                // a curve that is a point in 3d (a sphere's pole) runs in (u,v) from the end of the curve before it to the start of the one after it
+                int n = loops[i].Length;
+                for (int j = 0; j < n; j++) if (loops[i][j].Length < Precision.eps) edges[i][j].PrimaryCurve2D = new Line2D(edges[i][(j + n - 1) % n].PrimaryCurve2D.EndPoint, edges[i][(j + 1) % n].PrimaryCurve2D.StartPoint);
             }
             res.Set(surface, edges[0], edges.Skip(1).ToArray(), false, true);
             return res;
