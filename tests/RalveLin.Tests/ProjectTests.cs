@@ -485,6 +485,24 @@ public class ProjectTests
         Assert.Equal("D=500 ()", Values(copy));
     }
 
+    // a line on a layer drawn 破線 written as a drawing (WBlock): the drawing's layer keeps its own pattern entry, which Purge
+    // does not offer as unused
+    [Fact]
+    public void Writing_a_selection_as_a_drawing_leaves_the_pattern_of_its_layer_in_the_source()
+    {
+        Project project = Project.CreateSimpleProject();
+        Layer layer = project.LayerList.CreateOrFind("L");
+        layer.LinePattern = project.LinePatternList.Find("破線");
+        Line line = Line.TwoPoints(GeoPoint.Origin, new GeoPoint(50, 0, 0));
+        line.Layer = layer;
+        project.GetActiveModel().Add(line);
+
+        Actions.BlockCommandOperations.CreateWBlockProject(project.GetActiveModel(), new GeoObjectList(line), GeoPoint.Origin, null);
+
+        Assert.Same(project.LinePatternList.Find("破線"), layer.LinePattern);
+        Assert.DoesNotContain("破線", PurgeOperations.GetUnusedItems(project).Select(item => item.Name));
+    }
+
     // a dynamic block of a line with a distance D (500), made in the block editor, and its one reference
     private static BlockRef PlacedDistanceBlock(Project project)
     {

@@ -414,7 +414,6 @@ namespace RalveLin.GeoObject
                     alc.LayerList.Add(layer);
                     if (layer.LinePattern != null && !LinePattern.IsByLayer(layer.LinePattern) && alc.LinePatternList.Find(layer.LinePattern.Name) == null)
                         alc.LinePatternList.Add(layer.LinePattern);
-                    layer.EnsureAttributeReferences(alc);
                 }
             }
             if (style != null) style = alc.StyleList.Find(style.Name) ?? style;
