@@ -503,6 +503,25 @@ public class FrameworkTests
         Assert.Equal("Constr.Hatch.Inside", frame.ActiveAction.GetID());
     }
 
+    // a circle touching the square's top side from inside: a click in it hatches the circle, a click beside it the square
+    // without the circle (at the touching point the side goes on straight, the circle bends away)
+    [Fact]
+    public void Hatch_by_a_click_beside_a_circle_touching_a_side_fills_the_square_without_the_circle()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        SquareOfLines(frame, view);
+        Ellipse circle = Ellipse.Construct();
+        circle.SetCirclePlaneCenterRadius(Plane.XYPlane, new GeoPoint(25, 35, 0), 15);
+        using (frame.Project.Undo.UndoFrame) view.Model.Add(circle);
+
+        frame.OnCommand("MenuId.Constr.Hatch.Inside");
+        Click(view, 25, 35);
+        Click(view, 5, 5);
+
+        double[] areas = view.Model.AllObjects.OfType<Hatch>().Select(h => Math.Round(h.CompoundShape.Area, 6)).ToArray();
+        Assert.Equal(new[] { Math.Round(Math.PI * 225, 6), Math.Round(2500 - Math.PI * 225, 6) }, areas);
+    }
+
     // Boundary keeps the region's lines and arc as they are: three lines closed by a half circle, a closed polyline rectangle,
     // and the cap of a circle cut by a line, the cap holding the circle's start point
     [Fact]

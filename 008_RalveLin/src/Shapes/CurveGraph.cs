@@ -86,14 +86,16 @@ namespace RalveLin.Shapes
                 while ((loop[loop.Count - 1].EndPoint | start) > precision)
                 {
                     ICurve2D last = loop[loop.Count - 1];
-                    GeoVector2D din = last.EndDirection;
+                    // directions taken a little inside the pieces: where pieces touch (a circle touching a line), the one that bends away turns less
+                    GeoVector2D din = last.DirectionAt(1.0 - 1e-6);
                     int best = -1;
                     double bestTurn = double.MinValue;
                     for (int i = 0; i < rest.Count; i++)
                     {
                         if ((rest[i].StartPoint | last.EndPoint) > precision) continue;
                         // going back along the same piece is the last choice (dead ends)
-                        double turn = Math.Atan2(din ^ rest[i].StartDirection, din * rest[i].StartDirection);
+                        GeoVector2D dout = rest[i].DirectionAt(1e-6);
+                        double turn = Math.Atan2(din ^ dout, din * dout);
                         if ((rest[i].EndPoint | last.StartPoint) <= precision && (rest[i].PointAt(0.5) | last.PointAt(0.5)) <= precision) turn = -Math.PI - 1;
                         if (turn > bestTurn)
                         {
