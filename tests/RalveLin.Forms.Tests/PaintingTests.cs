@@ -274,6 +274,30 @@ namespace RalveLin.Forms.Tests
         }
 
         [Fact]
+        public void ASheetPrintsTheArrowheadsOfAnExplodedDimensionOpenAsTheModelShowsThem()
+        {
+            // the dimension of the test above exploded (its parts put into the model, as the Explode command does)
+            Project project = Project.CreateSimpleProject();
+            Dimension dimension = Dimension.Construct();
+            dimension.DimType = Dimension.EDimType.Linear;
+            dimension.Normal = GeoVector.ZAxis;
+            dimension.DimLineDirection = GeoVector.XAxis;
+            dimension.DimLineRef = new GeoPoint(20, -10, 0);
+            dimension.AddPoint(GeoPoint.Origin);
+            dimension.AddPoint(new GeoPoint(40, 0, 0));
+            project.SetDefaults(dimension);
+            project.GetActiveModel().Add(dimension.Decompose());
+            Layout layout = new Layout(project) { PaperWidth = 200, PaperHeight = 100 };
+            Projection top = new Projection(Projection.StandardProjection.FromTop) { Display = Projection.DisplayMode.HiddenLines };
+            top.SetPlacement(4.0, 20, 50);
+            layout.AddPatchAndGet(project.GetActiveModel(), top, Shapes.Border.MakeRectangle(0, 200, 0, 100), null);
+
+            Bitmap sheet = new LayoutView(layout, project).CreatePreviewBitmap(800, 400);
+
+            Assert.True(sheet.GetPixel(104, 364).GetBrightness() > 0.6, sheet.GetPixel(104, 364).ToString());
+        }
+
+        [Fact]
         public void ALabelOnTheTopFaceOfABoxIsPaintedOnItAtItsPlaceAndSize()
         {
             // a box 100 x 60 x 40 seen from the top at 2 pixels per mm (its top face fills 200 x 120 pixels), the label

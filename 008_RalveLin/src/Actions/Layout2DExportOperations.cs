@@ -317,9 +317,10 @@ namespace RalveLin.Actions
                 AddEdges(face.AllEdges, layer, context, target, statistics);
                 return;
             }
-            if (source.UserData["RalveLin.Dimension.Filled"] != null && source is ICurve symbol && symbol.IsClosed && symbol.GetPlanarState() == PlanarState.Planar)
+            if (source.UserData["RalveLin.Dimension.Filled"] != null && source.Owner == null && source is ICurve symbol && symbol.IsClosed && symbol.GetPlanarState() == PlanarState.Planar)
             {
-                // a filled symbol of a dimension (an arrowhead) is filled here too, as the dimension paints it
+                // a filled symbol of a dimension (an arrowhead) is filled here too, as the dimension paints it; the symbol
+                // of an exploded dimension (a part of the drawing, with an owner) stays an outline, as the model shows it
                 Hatch fill = Hatch.Construct();
                 fill.Plane = symbol.GetPlane();
                 fill.CompoundShape = new CompoundShape(new SimpleShape(new Border(symbol.GetProjectedCurve(fill.Plane))));
