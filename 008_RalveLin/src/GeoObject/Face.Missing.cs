@@ -1210,7 +1210,7 @@ namespace RalveLin.GeoObject
                 if (!HasDrawableTriangulationNoLock()) return;
                 IStructuredTriangulationEvaluator evaluator = CreateDisplayNormalEvaluator();
                 AssureDisplayNormalsNoLock(evaluator);
-                if (colorDef != null && !paintTo3D.SelectMode) paintTo3D.SetColor(LayerAttributeResolver.ResolveColor(this, colorDef).Color);
+                if (colorDef != null && !paintTo3D.SelectMode) paintTo3D.SetColor((LayerAttributeResolver.ResolveColor(this, colorDef) ?? colorDef).Color);
                 paintTo3D.Triangle(trianglePoint, triangleNormal, GetDisplayTriangleIndexNoLock(evaluator));
                 if (withLabels) SurfaceLabels?.Paint(this, paintTo3D, trianglePoint, triangleUVPoint, triangleIndex);
             }
