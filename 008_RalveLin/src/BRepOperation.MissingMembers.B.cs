@@ -1663,6 +1663,8 @@ namespace RalveLin
                 GeoVector offset = (i & 1) * half[0] + ((i >> 1) & 1) * half[1] + ((i >> 2) & 1) * half[2];
                 Shell octant = Make3D.MakeBox(origin + offset, half[0], half[1], half[2]).Shells[0];
                 GeoPoint corner = origin + 2.0 * offset;
+                // each octant's outer corner is a corner of the shell (no prism of a trapezoid, which has six planes and eight vertices too)
+                if (!toRound.Vertices.Any(v => (v.Position | corner) < tolerance)) return null;
                 // the octant's edges from its outer corner halfway along the selected edges
                 Edge[] selected = octant.Edges.Where(e => new[] { e.Vertex1, e.Vertex2 }.Any(v => (v.Position | corner) < tolerance) &&
                     edges.Any(s => (new GeoPoint(corner, s.Curve3D.PointAt(0.5)) | e.Curve3D.PointAt(0.5)) < tolerance)).ToArray();

@@ -373,6 +373,15 @@ namespace RalveLin.Tests
             Assert.Null(Make3D.MakeFillet(edges, 11.0, out Shell filletFaces));
         }
 
+        // a prism of a right trapezoid has six planes and eight vertices as a box has: all its twelve edges rounded in one command
+        // are refused as before, not rounded as the box spanned by the edges at one right-angled corner
+        [Fact]
+        public void FilletOfAllEdgesOfATrapezoidPrismGivesNoResult()
+        {
+            Face trapezoid = Make3D.MakeFace(Polyline.FromPoints(new[] { new GeoPoint(0, 0, 0), new GeoPoint(10, 0, 0), new GeoPoint(8, 6, 0), new GeoPoint(0, 6, 0) }, true), null);
+            Assert.Null(Make3D.MakeFillet(Make3D.MakePrism(trapezoid, 4 * GeoVector.ZAxis).Edges, 0.5, out Shell filletFaces));
+        }
+
         // the inner edge of an L (a 10 x 10 square without its 5 x 5 quarter, extruded 10) rounded with radius 1: the corner
         // square r² outside the quarter circle is added along the edge
         [Fact]
