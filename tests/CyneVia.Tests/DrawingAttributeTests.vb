@@ -169,7 +169,7 @@ Public Class DrawingAttributeTests
     End Sub
 
     <Fact>
-    Public Sub A_ByLayer_pick_in_the_colour_box_is_one_undo_step()
+    Public Sub A_ByLayer_pick_in_the_colour_box_is_one_undo_step_and_a_colour_picked_after_ByBlock_is_drawn_with()
         Dim window = UiThread.StartOnNewDrawing()
         Try
             UiThread.Run(
@@ -179,18 +179,6 @@ Public Class DrawingAttributeTests
                     MdGlobal.myFrame.Project.Undo.UndoLastStep()
                     Assert.False(colors.CurrentByLayer)
                     Assert.Equal(colors.CurrentIndex + 2, window.CB2.SelectedIndex)
-                End Sub)
-        Finally
-            UiThread.CloseAll()
-        End Try
-    End Sub
-
-    <Fact>
-    Public Sub A_colour_picked_after_ByBlock_is_shown_and_drawn_with()
-        Dim window = UiThread.StartOnNewDrawing()
-        Try
-            UiThread.Run(
-                Sub()
                     window.CB2.SelectedIndex = 1
                     window.CB2.SelectedIndex = 2
                     Assert.Equal(2, window.CB2.SelectedIndex)

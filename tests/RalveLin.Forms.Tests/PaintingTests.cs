@@ -249,52 +249,33 @@ namespace RalveLin.Forms.Tests
         }
 
         [Fact]
-        public void ASheetPrintsTheArrowheadsOfADimensionInItsViewFilled()
+        public void ASheetPrintsTheArrowheadsOfADimensionInItsViewFilledAndThoseOfAnExplodedOneOpen()
         {
-            // a dimension of (0,0)-(40,0) with its line at y -10 in the top view (hidden lines, scale 4): model (0,0) at paper (20, 50)
-            Project project = Project.CreateSimpleProject();
-            Dimension dimension = Dimension.Construct();
-            dimension.DimType = Dimension.EDimType.Linear;
-            dimension.Normal = GeoVector.ZAxis;
-            dimension.DimLineDirection = GeoVector.XAxis;
-            dimension.DimLineRef = new GeoPoint(20, -10, 0);
-            dimension.AddPoint(GeoPoint.Origin);
-            dimension.AddPoint(new GeoPoint(40, 0, 0));
-            project.SetDefaults(dimension);
-            project.GetActiveModel().Add(dimension);
-            Layout layout = new Layout(project) { PaperWidth = 200, PaperHeight = 100 };
-            Projection top = new Projection(Projection.StandardProjection.FromTop) { Display = Projection.DisplayMode.HiddenLines };
-            top.SetPlacement(4.0, 20, 50);
-            layout.AddPatchAndGet(project.GetActiveModel(), top, Shapes.Border.MakeRectangle(0, 200, 0, 100), null);
+            // a dimension of (0,0)-(40,0) with its line at y -10 in the top view (hidden lines, scale 4): model (0,0) at paper (20, 50);
+            // 4 pixels per mm, the left arrowhead's tip at pixel (80, 360), 10 mm long, 6.7 mm wide: 4 rows under the line, 6 mm from the tip
+            Assert.True(ArrowheadInk(false).GetBrightness() < 0.6);
+            // exploded (its parts put into the model, as the Explode command does), the arrowheads stay open, as the model shows them
+            Assert.True(ArrowheadInk(true).GetBrightness() > 0.6);
 
-            Bitmap sheet = new LayoutView(layout, project).CreatePreviewBitmap(800, 400);
-
-            // 4 pixels per mm, the left arrowhead's tip at pixel (80, 360), 10 mm long, 6.7 mm wide: inked 4 rows under the line, 6 mm from the tip
-            Assert.True(sheet.GetPixel(104, 364).GetBrightness() < 0.6, sheet.GetPixel(104, 364).ToString());
-        }
-
-        [Fact]
-        public void ASheetPrintsTheArrowheadsOfAnExplodedDimensionOpenAsTheModelShowsThem()
-        {
-            // the dimension of the test above exploded (its parts put into the model, as the Explode command does)
-            Project project = Project.CreateSimpleProject();
-            Dimension dimension = Dimension.Construct();
-            dimension.DimType = Dimension.EDimType.Linear;
-            dimension.Normal = GeoVector.ZAxis;
-            dimension.DimLineDirection = GeoVector.XAxis;
-            dimension.DimLineRef = new GeoPoint(20, -10, 0);
-            dimension.AddPoint(GeoPoint.Origin);
-            dimension.AddPoint(new GeoPoint(40, 0, 0));
-            project.SetDefaults(dimension);
-            project.GetActiveModel().Add(dimension.Decompose());
-            Layout layout = new Layout(project) { PaperWidth = 200, PaperHeight = 100 };
-            Projection top = new Projection(Projection.StandardProjection.FromTop) { Display = Projection.DisplayMode.HiddenLines };
-            top.SetPlacement(4.0, 20, 50);
-            layout.AddPatchAndGet(project.GetActiveModel(), top, Shapes.Border.MakeRectangle(0, 200, 0, 100), null);
-
-            Bitmap sheet = new LayoutView(layout, project).CreatePreviewBitmap(800, 400);
-
-            Assert.True(sheet.GetPixel(104, 364).GetBrightness() > 0.6, sheet.GetPixel(104, 364).ToString());
+            static Color ArrowheadInk(bool exploded)
+            {
+                Project project = Project.CreateSimpleProject();
+                Dimension dimension = Dimension.Construct();
+                dimension.DimType = Dimension.EDimType.Linear;
+                dimension.Normal = GeoVector.ZAxis;
+                dimension.DimLineDirection = GeoVector.XAxis;
+                dimension.DimLineRef = new GeoPoint(20, -10, 0);
+                dimension.AddPoint(GeoPoint.Origin);
+                dimension.AddPoint(new GeoPoint(40, 0, 0));
+                project.SetDefaults(dimension);
+                if (exploded) project.GetActiveModel().Add(dimension.Decompose());
+                else project.GetActiveModel().Add(dimension);
+                Layout layout = new Layout(project) { PaperWidth = 200, PaperHeight = 100 };
+                Projection top = new Projection(Projection.StandardProjection.FromTop) { Display = Projection.DisplayMode.HiddenLines };
+                top.SetPlacement(4.0, 20, 50);
+                layout.AddPatchAndGet(project.GetActiveModel(), top, Shapes.Border.MakeRectangle(0, 200, 0, 100), null);
+                return new LayoutView(layout, project).CreatePreviewBitmap(800, 400).GetPixel(104, 364);
+            }
         }
 
         [Fact]

@@ -1326,38 +1326,8 @@ public class FrameworkTests
     }
 
     // a file with a line on WALLS inserted as a block (Insert block, and the Block Manager) into a drawing whose view shows
-    // layer 0 only, then exploded: the line is shown at once on WALLS; one undo gives the reference back
-    [Fact]
-    public void A_file_inserted_as_a_block_and_exploded_shows_its_parts_on_the_layers_it_brings_in()
-    {
-        string drawing = WallsFile();
-        try
-        {
-            foreach (bool blockManager in new[] { false, true })
-            {
-                FrameWithControlCenter withDialogs = new(Project.CreateSimpleProject()) { Dialogs = new FileDialogs { FileName = drawing } };
-                (FrameImpl frame, ModelView view) = Frame(withDialogs);
-                view.SetLayerVisibility(frame.Project.LayerList.Current, true);
-                frame.SnapMode = 0;
-                if (blockManager) frame.SetAction(new Actions.ConstructBlockManagerInsert(frame.Project, new Actions.BlockManagerInsertionOptions { FileName = drawing, AngleOnScreen = false }));
-                else frame.OnCommand("MenuId.Insert");
-                Click(view, 50, 50);
-                BlockRef reference = Assert.IsType<BlockRef>(Assert.Single(view.Model.AllObjects));
-                frame.SelectedObjects = new GeoObjectList(reference);
-                frame.OnCommand("MenuId.SelectedObjects.Decompose");
-                Line line = Assert.IsType<Line>(Assert.Single(view.Model.AllObjects));
-                Assert.True(view.IsLayerVisible(line.Layer), line.Layer.Name + " is shown");
-                frame.OnCommand("MenuId.Edit.Undo");
-                Assert.Same(reference, Assert.Single(view.Model.AllObjects));
-            }
-        }
-        finally
-        {
-            File.Delete(drawing);
-        }
-    }
-
-    // the same, inserted, taken back by undo and inserted again before it is exploded; one undo more leaves the drawing empty
+    // layer 0 only, taken back by undo and inserted again, then exploded: the line is shown at once on WALLS; one undo gives
+    // the reference back, one more leaves the drawing empty
     [Fact]
     public void A_file_inserted_as_a_block_again_after_an_undo_and_exploded_shows_its_parts_on_the_layers_it_brings_in()
     {
@@ -1379,11 +1349,13 @@ public class FrameworkTests
                 Insert();
                 frame.OnCommand("MenuId.Edit.Undo");
                 Insert();
-                frame.SelectedObjects = new GeoObjectList(Assert.Single(view.Model.AllObjects));
+                BlockRef reference = Assert.IsType<BlockRef>(Assert.Single(view.Model.AllObjects));
+                frame.SelectedObjects = new GeoObjectList(reference);
                 frame.OnCommand("MenuId.SelectedObjects.Decompose");
                 Line line = Assert.IsType<Line>(Assert.Single(view.Model.AllObjects));
                 Assert.True(view.IsLayerVisible(line.Layer), line.Layer.Name + " is shown");
                 frame.OnCommand("MenuId.Edit.Undo");
+                Assert.Same(reference, Assert.Single(view.Model.AllObjects));
                 frame.OnCommand("MenuId.Edit.Undo");
                 Assert.Empty(view.Model.AllObjects);
             }
