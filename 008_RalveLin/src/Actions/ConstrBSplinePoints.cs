@@ -12,7 +12,6 @@ namespace RalveLin.Actions
     {
         private BSpline spline;
         private GeoPoint mousePoint;
-        private bool typed;
 
         public override string GetID()
         {
@@ -30,26 +29,18 @@ namespace RalveLin.Actions
             {
                 if (points.Count > 0 && Precision.IsEqual(p, points[points.Count - 1])) return false;
                 mousePoint = p;
-                typed = didSnap == SnapPointFinder.DidSnapModes.KeyboardInput;
+                NoteTyped(didSnap);
                 Show(new List<GeoPoint>(points) { p });
                 return true;
             };
             pointInput.MouseClickEvent += (up, p, view) =>
             {
-                if (up && pointInput.Fixed) AddPoint();
+                if (up && pointInput.Fixed) AddPoint(mousePoint);
             };
             SetInput(pointInput);
             ActiveObject = spline;
             ShowActiveObject = false;
             base.OnSetAction();
-        }
-
-        /// <summary>Adds the point the input holds to the chain and opens the input for the next one.</summary>
-        private void AddPoint()
-        {
-            points.Add(mousePoint);
-            BasePoint = mousePoint;
-            pointInput.Fixed = false;
         }
 
         private bool Show(List<GeoPoint> through)
@@ -60,13 +51,7 @@ namespace RalveLin.Actions
 
         public override void OnDone()
         {
-            // a typed point fixed the input: it is added as after a click, and the chain goes on
-            if (typed && pointInput.Fixed)
-            {
-                typed = false;
-                AddPoint();
-                return;
-            }
+            if (AddTypedPoint(mousePoint)) return;
             if (!Show(points)) return;
             base.OnDone();
         }

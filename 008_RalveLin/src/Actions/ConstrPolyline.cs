@@ -13,7 +13,6 @@ namespace RalveLin.Actions
         private readonly bool asPolyline;
         private Polyline polyline;
         private GeoPoint mousePoint;
-        private bool typed;
 
         public ConstrPolyline(bool asPolyline)
         {
@@ -44,7 +43,7 @@ namespace RalveLin.Actions
         {
             if (points.Count > 0 && Precision.IsEqual(p, points[points.Count - 1])) return false;
             mousePoint = p;
-            typed = didSnap == SnapPointFinder.DidSnapModes.KeyboardInput;
+            NoteTyped(didSnap);
             if (points.Count > 0)
             {
                 List<GeoPoint> shown = new List<GeoPoint>(points) { p };
@@ -56,22 +55,13 @@ namespace RalveLin.Actions
 
         private void OnMouseClick(bool up, GeoPoint p, IView view)
         {
-            if (!up || !pointInput.Fixed) return;
             // a click adds the point; the input stays open for the next one
-            points.Add(mousePoint);
-            BasePoint = mousePoint;
-            pointInput.Fixed = false;
+            if (up && pointInput.Fixed) AddPoint(mousePoint);
         }
 
         public override void OnDone()
         {
-            // a typed point fixed the input: it is added as after a click, and the chain goes on
-            if (typed && pointInput.Fixed)
-            {
-                typed = false;
-                OnMouseClick(true, mousePoint, null);
-                return;
-            }
+            if (AddTypedPoint(mousePoint)) return;
             if (points.Count < 2) return;
             polyline.SetPoints(points.ToArray(), false);
             if (asPolyline)

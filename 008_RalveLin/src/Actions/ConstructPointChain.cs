@@ -10,6 +10,28 @@ namespace RalveLin.Actions
     {
         protected readonly List<GeoPoint> points = new List<GeoPoint>();
         protected GeoPointInput pointInput;
+        private bool typed;
+
+        /// <summary>Notes whether the point the input was given last is typed (see <see cref="AddTypedPoint"/>).</summary>
+        protected void NoteTyped(SnapPointFinder.DidSnapModes didSnap) => typed = didSnap == SnapPointFinder.DidSnapModes.KeyboardInput;
+
+        /// <summary>Adds the point to the chain and opens the input for the next one, as a click does.</summary>
+        protected void AddPoint(GeoPoint p)
+        {
+            points.Add(p);
+            BasePoint = p;
+            pointInput.Fixed = false;
+        }
+
+        /// <summary>Where a typed point fixed the input (and so the action is done), adds it as a click does and returns
+        /// true: the chain goes on.</summary>
+        protected bool AddTypedPoint(GeoPoint p)
+        {
+            if (!typed || !pointInput.Fixed) return false;
+            typed = false;
+            AddPoint(p);
+            return true;
+        }
 
         public override bool OnEnter(object sender)
         {

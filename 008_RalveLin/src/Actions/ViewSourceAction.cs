@@ -15,7 +15,6 @@ namespace RalveLin.Actions
         private readonly string menuId;
         private GeoPointInput sourceInput;
         private LayoutPatch source;
-        private bool typed;
 
         internal ViewSourceAction(LayoutView layoutView, string menuId)
         {
@@ -39,15 +38,9 @@ namespace RalveLin.Actions
             sourceInput = new GeoPointInput("ViewSource.Source");
             sourceInput.MouseClickEvent += OnSourceClick;
             pointInput = new GeoPointInput("ViewSection.CuttingPoint");
-            pointInput.SetGeoPointExEvent += (p, didSnap) => { typed = didSnap == SnapPointFinder.DidSnapModes.KeyboardInput; return true; };
-            pointInput.MouseClickEvent += (up, p, view) =>
-            {
-                if (!up || !pointInput.Fixed) return;
-                // a click adds the point; the input stays open for the next one
-                points.Add(p);
-                BasePoint = p;
-                pointInput.Fixed = false;
-            };
+            pointInput.SetGeoPointExEvent += (p, didSnap) => { NoteTyped(didSnap); return true; };
+            // a click adds the point; the input stays open for the next one
+            pointInput.MouseClickEvent += (up, p, view) => { if (up && pointInput.Fixed) AddPoint(p); };
             if (menuId == "MenuId.ViewSection") SetInput(sourceInput, pointInput);
             else SetInput(sourceInput);
             base.OnSetAction();
@@ -69,15 +62,7 @@ namespace RalveLin.Actions
 
         public override void OnDone()
         {
-            // a typed cutting point fixed the input: it is added as after a click, and the chain goes on
-            if (typed && pointInput.Fixed)
-            {
-                typed = false;
-                points.Add(pointInput.Value);
-                BasePoint = pointInput.Value;
-                pointInput.Fixed = false;
-                return;
-            }
+            if (AddTypedPoint(pointInput.Value)) return;
             if (menuId == "MenuId.ViewSection") Frame.SetAction(new ViewSectionPlacementAction(layoutView, layoutView.Layout, Frame.Project, source, points.ToArray()));
             else if (menuId == "MenuId.ViewAuxiliary") Frame.SetAction(new ViewAuxiliaryAction(layoutView, layoutView.Layout, Frame.Project, source));
             else Frame.SetAction(new ViewBaseAction(layoutView, layoutView.Layout, Frame.Project, source));
