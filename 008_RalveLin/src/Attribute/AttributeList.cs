@@ -55,12 +55,15 @@ namespace RalveLin.Attribute
                     current = value;
                 }
                 OnDidModify();
-                (this as LayerList)?.OnLayerStateChanged(null);
+                OnCurrentChanged();
             }
         }
 
         /// <summary>Called before the current entry is set, within the undo step of that change.</summary>
         protected virtual void OnCurrentChanging() { }
+
+        /// <summary>Called after the current entry was set (also by its undo and redo).</summary>
+        protected virtual void OnCurrentChanged() { }
 
         public int CurrentIndex
         {

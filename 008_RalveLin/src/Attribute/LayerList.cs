@@ -31,5 +31,8 @@ namespace RalveLin.Attribute
         public Layer EnsureZeroLayer() => CreateOrFind(Layer.ZeroLayerName);
 
         public void OnLayerStateChanged(Layer layer) => LayerStateChangedEvent?.Invoke(this, layer);
+
+        /// <summary>A change of the current layer (also by undo and redo) is a change of the layers' state.</summary>
+        protected override void OnCurrentChanged() => OnLayerStateChanged(null);
     }
 }
