@@ -191,6 +191,37 @@ Public Class DrawingAttributeTests
     End Sub
 
     <Fact>
+    Public Sub A_ByLayer_or_ByBlock_pick_in_the_width_and_pattern_boxes_is_one_undo_step_and_an_entry_picked_after_it_is_drawn_with()
+        Dim window = UiThread.StartOnNewDrawing()
+        Try
+            UiThread.Run(
+                Sub()
+                    Dim project = MdGlobal.myFrame.Project
+                    window.CB1.SelectedIndex = 1
+                    window.CB3.SelectedIndex = 0
+                    project.Undo.UndoLastStep()
+                    Assert.False(project.LinePatternList.CurrentByLayer)
+                    Assert.Equal("実線", window.CB3.SelectedItem.ToString())
+                    project.Undo.UndoLastStep()
+                    Assert.False(project.LineWidthList.CurrentByBlock)
+                    project.Undo.RedoLastStep()
+                    Assert.Equal(1, window.CB1.SelectedIndex)
+                    window.CB1.SelectedIndex = 0
+                    window.CB1.SelectedIndex = ItemIndex(window.CB1, "0.35mm")
+                    window.CB3.SelectedIndex = 1
+                    window.CB3.SelectedIndex = ItemIndex(window.CB3, "破線")
+                    Assert.Equal("0.35mm", window.CB1.SelectedItem.ToString())
+                    Assert.Equal("破線", window.CB3.SelectedItem.ToString())
+                End Sub)
+            Dim line = DrawLine(window, New GeoPoint(0, 0, 0), New GeoPoint(50, 0, 0))
+            Assert.Equal(0.35, line.LineWidth.Width)
+            Assert.Equal("破線", line.LinePattern.Name)
+        Finally
+            UiThread.CloseAll()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub Hiding_the_draft_lines_in_a_split_viewport_is_one_undo_step()
         Dim window = UiThread.StartOnNewDrawing()
         Try

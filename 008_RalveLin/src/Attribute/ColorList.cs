@@ -8,37 +8,8 @@ namespace RalveLin.Attribute
     /// their colour "by layer" or "by block".
     /// </summary>
     [Serializable]
-    public class ColorList : AttributeList<ColorDef>
+    public class ColorList : ByLayerAttributeList<ColorDef>
     {
-        private bool currentByLayer;
-        private bool currentByBlock;
-
-        public bool CurrentByLayer
-        {
-            get => currentByLayer;
-            set => SetCurrentBy(value, !value && currentByBlock);
-        }
-
-        public bool CurrentByBlock
-        {
-            get => currentByBlock;
-            set => SetCurrentBy(!value && currentByLayer, value);
-        }
-
-        // a pick of ByLayer or ByBlock is an undo step; a colour made current takes the place of both
-        private void SetCurrentBy(bool byLayer, bool byBlock)
-        {
-            Undo?.AddUndoStep(new ReversibleChange(this, nameof(SetCurrentBy), currentByLayer, currentByBlock));
-            currentByLayer = byLayer;
-            currentByBlock = byBlock;
-            OnDidModify();
-        }
-
-        protected override void OnCurrentChanging()
-        {
-            if (currentByLayer || currentByBlock) SetCurrentBy(false, false);
-        }
-
         /// <summary>The first colour with the same ARGB value, or null.</summary>
         public ColorDef FindColor(Color color) => items.Find(item => item.Color.ToArgb() == color.ToArgb());
 

@@ -6,23 +6,8 @@ namespace RalveLin.Attribute
     /// The project's line patterns.
     /// </summary>
     [Serializable]
-    public class LinePatternList : AttributeList<LinePattern>
+    public class LinePatternList : ByLayerAttributeList<LinePattern>
     {
-        private bool currentByLayer;
-        private bool currentByBlock;
-
-        public bool CurrentByLayer
-        {
-            get => currentByLayer;
-            set { currentByLayer = value; if (value) currentByBlock = false; OnDidModify(); }
-        }
-
-        public bool CurrentByBlock
-        {
-            get => currentByBlock;
-            set { currentByBlock = value; if (value) currentByLayer = false; OnDidModify(); }
-        }
-
         /// <summary>
         /// The line patterns of a new drawing, in mm on paper: the solid line "細線" (the program shows it as 実線),
         /// current, then the dashed, chain, two-dot chain and dotted lines (a zero stroke is a dot).

@@ -7,23 +7,8 @@ namespace RalveLin.Attribute
     /// The project's line widths.
     /// </summary>
     [Serializable]
-    public class LineWidthList : AttributeList<LineWidth>
+    public class LineWidthList : ByLayerAttributeList<LineWidth>
     {
-        private bool currentByLayer;
-        private bool currentByBlock;
-
-        public bool CurrentByLayer
-        {
-            get => currentByLayer;
-            set { currentByLayer = value; if (value) currentByBlock = false; OnDidModify(); }
-        }
-
-        public bool CurrentByBlock
-        {
-            get => currentByBlock;
-            set { currentByBlock = value; if (value) currentByLayer = false; OnDidModify(); }
-        }
-
         /// <summary>
         /// The line widths of a new drawing: the default width "細線" (zero: the program shows it as 規定値 and
         /// draws it with the default width), current, then the widths of drawings in mm on paper.
