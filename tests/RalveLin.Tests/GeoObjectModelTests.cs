@@ -23,6 +23,7 @@ public class GeoObjectModelTests
         Recorded recording;
         public int Polylines, Triangles, ListsReplayed;
         public readonly List<Color> Colors = new();
+        public readonly List<GeoPoint> PolylinePoints = new();
 
         void Do(Action<CountingPaint> call) { if (recording != null) recording.Calls.Add(call); else call(this); }
         public bool PaintSurfaces => true;
@@ -36,7 +37,7 @@ public class GeoObjectModelTests
         public void SetColor(Color color, int lockColor = 0) => Do(p => p.Colors.Add(color));
         public void SetLineWidth(LineWidth lineWidth) { }
         public void SetLinePattern(LinePattern pattern, int lockLinePattern = 0) { }
-        public void Polyline(params GeoPoint[] points) => Do(p => p.Polylines++);
+        public void Polyline(params GeoPoint[] points) => Do(p => { p.Polylines++; p.PolylinePoints.AddRange(points); });
         public void Line2D(int sx, int sy, int ex, int ey) { }
         public void Line2D(PointF p1, PointF p2) { }
         public void Points(GeoPoint[] points, float size, PointSymbol pointSymbol) { }
@@ -249,6 +250,36 @@ public class GeoObjectModelTests
         CountingPaint paint = new CountingPaint { TriangulateText = false };
         text.PaintTo3D(paint);
         Assert.Equal(4, paint.Polylines);
+    }
+
+    // multiline texts 100 wide, 5 high (lines 6 apart): a paragraph's first line is placed by the codes after the \P that
+    // starts it (issue 154: it took the codes of the paragraph before), its wrapped lines too
+    [Fact]
+    public void Each_paragraph_of_a_multiline_text_is_drawn_with_its_own_alignment_and_indent()
+    {
+        (double left, double right) Drawn(string content, int line)
+        {
+            MText text = MText.Construct();
+            text.Font = "DejaVu Sans";
+            text.TextSize = 5;
+            text.RectangleWidth = 100;
+            text.RawContent = content;
+            CountingPaint paint = new CountingPaint { TriangulateText = false };
+            text.PaintTo3D(paint);
+            double[] xs = paint.PolylinePoints.Where(p => p.y < -6.0 * line && p.y > -6.0 * (line + 1)).Select(p => p.x).ToArray();
+            return (xs.Min(), xs.Max());
+        }
+
+        (double left, double right) centred = Drawn("\\pql;Beta {\\fDejaVu Sans|b1|i0;bold}\\P\\pqc;third row", 1);
+        Assert.Equal(100, centred.left + centred.right, 0);
+        Assert.InRange(Drawn("\\pql;Beta\\P\\pqr;third row", 1).right, 98, 100);
+        Assert.InRange(Drawn("\\pqc;Beta\\P\\pql;third row", 1).left, 0, 1);
+        Assert.InRange(Drawn("\\pql;Beta\\P\\pxi3,l10;third row", 1).left, 13, 14);
+        foreach (int line in new[] { 1, 2 })
+        {
+            (double left, double right) wrapped = Drawn("\\pql;Beta\\P\\pqc;third row and the fourth one of this centred block", line);
+            Assert.Equal(100, wrapped.left + wrapped.right, 0);
+        }
     }
 
     [Fact]

@@ -546,7 +546,9 @@ namespace RalveLin.GeoObject
             int lastBreak = -1;
             foreach (StyledCharacter item in source)
             {
-                if (item.Value == '\n') { FinalizeLine(current); result.Add(current); current = NewLine(item.Paragraph); lastBreak = -1; continue; }
+                // A paragraph's first line takes the state of the character after the break, since
+                // the paragraph's own \p code follows the \P that starts it.
+                if (item.Value == '\n') { FinalizeLine(current); result.Add(current); current = NewLine((source.ElementAtOrDefault(source.IndexOf(item) + 1) ?? item).Paragraph); lastBreak = -1; continue; }
                 double advance = CharacterWidth(item, baseHeight, current.LastCharacter, current.Width);
                 // The wrap limit is the box width minus the indents, never less than eps. A width
                 // of 0 means no wrapping at all.
