@@ -10,10 +10,12 @@ namespace RalveLin.Actions {
 		/// <summary>
 		/// The layers from index <paramref name="known"/> on, which objects brought in from another file added to the
 		/// project, are not yet among the visible layers of the frame's model views; they are made visible there, except
-		/// those hidden in the <paramref name="source"/> view of the file they came from.
+		/// those hidden in the <paramref name="source"/> view of the file they came from (looked up by name: the project
+		/// holds copies of the file's layers).
 		/// </summary>
 		internal static void ShowNewLayers(IFrame frame, int known, ProjectedModel source = null) {
-			for (int i = known; i < frame.Project.LayerList.Count; i++) if (source == null || source.IsLayerVisible(frame.Project.LayerList[i])) foreach (IView view in frame.AllViews) (view as ModelView)?.SetLayerVisibility(frame.Project.LayerList[i], true);
+			for (int i = known; i < frame.Project.LayerList.Count; i++) if (source == null || !source.LayerVisibilityInitialized
+				|| Array.Exists(source.GetVisibleLayers(), layer => layer.Name == frame.Project.LayerList[i].Name)) foreach (IView view in frame.AllViews) (view as ModelView)?.SetLayerVisibility(frame.Project.LayerList[i], true);
 		}
 
 		/// <summary>

@@ -400,8 +400,8 @@ namespace RalveLin.GeoObject
 
         public virtual bool HasValidData() => true;
 
-        /// <summary>Points the attributes at the entries of the container's lists with the same names; a layer the container
-        /// lacks is added to its layer list (not to the visible layers of its views), a line pattern it lacks to its pattern list.</summary>
+        /// <summary>Points the attributes at the entries of the container's lists with the same names; a copy of a layer the
+        /// container lacks is added to its layer list (not to the visible layers of its views), a line pattern it lacks to its pattern list.</summary>
         public virtual void UpdateAttributes(IAttributeListContainer alc)
         {
             if (alc == null) return;
@@ -411,9 +411,12 @@ namespace RalveLin.GeoObject
                 if (own != null) layer = own;
                 else
                 {
+                    // a copy, pointed at the container's entries: the layer may belong to the drawing the object was copied from
+                    layer = layer.Clone();
                     alc.LayerList.Add(layer);
                     if (layer.LinePattern != null && !LinePattern.IsByLayer(layer.LinePattern) && alc.LinePatternList.Find(layer.LinePattern.Name) == null)
                         alc.LinePatternList.Add(layer.LinePattern);
+                    layer.EnsureAttributeReferences(alc);
                 }
             }
             if (style != null) style = alc.StyleList.Find(style.Name) ?? style;
