@@ -324,6 +324,30 @@ public class FrameworkTests
         Assert.Contains(trimmed, view.Model.AllObjects);
     }
 
+    // a line trimmed at a crossing line: the view is painted again once the piece is off, while the command waits for the
+    // next click; undo paints the whole line back
+    [Fact]
+    public void A_trim_is_painted_right_after_its_click_while_the_command_goes_on()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        Line trimmed = Line.TwoPoints(new GeoPoint(0, 0, 0), new GeoPoint(90, 0, 0));
+        using (frame.Project.Undo.UndoFrame)
+        {
+            view.Model.Add(trimmed);
+            view.Model.Add(Line.TwoPoints(new GeoPoint(30, -20, 0), new GeoPoint(30, 20, 0)));
+        }
+        frame.SnapMode = 0;
+        bool paintedWhole = true;
+        ((ScreenlessCanvas)view.Canvas).Invalidated = () => paintedWhole = view.Model.AllObjects.Contains(trimmed);
+
+        frame.OnCommand("MenuId.Trim");
+        Click(view, 60, 0);
+        Assert.False(paintedWhole);
+        Assert.Equal("Trim", frame.ActiveAction.GetID());
+        frame.OnCommand("MenuId.Edit.Undo");
+        Assert.True(paintedWhole);
+    }
+
     // a circle cut by the line x 30 (crossings at ±53.13°): each click leaves the rest as one arc, also where the clicked
     // piece holds the circle's start point (0°)
     [Fact]

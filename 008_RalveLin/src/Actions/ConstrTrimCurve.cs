@@ -148,6 +148,8 @@ namespace RalveLin.Actions
                 model.Remove(go);
                 model.Add(replacement);
             }
+            // the action goes on, so nothing else repaints the view
+            (CurrentMouseView ?? Frame.ActiveView)?.InvalidateAll();
             return true;
         }
     }
