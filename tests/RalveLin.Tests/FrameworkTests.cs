@@ -1826,6 +1826,69 @@ public class FrameworkTests
         Assert.Equal(40.0, face.Height, 6);
     }
 
+    // Return pressed again in the value box after the typed cutting points adds no second point: Escape then ends the chain
+    // and the section is placed where clicked, its cutting line drawn as after clicked points (one chain line, a 5 mm thick
+    // mark at each end)
+    [Fact]
+    public void A_typed_cutting_point_confirmed_again_is_not_added_a_second_time()
+    {
+        (FrameWithControlCenter frame, LayoutView sheet) = Sheet();
+        frame.OnCommand("MenuId.ViewBase");
+        ClickPaper(sheet, 120, 200);
+        Enter(frame);
+        frame.OnCommand("MenuId.ViewSection");
+        ClickPaper(sheet, 100, 195);
+        frame.Explorer.Pages["Action"].Entries[1].EndEdit(false, true, "120; 228; 0");
+        frame.Explorer.Pages["Action"].Entries[1].EndEdit(false, true, "120; 172; 0");
+        frame.Explorer.Pages["Action"].Entries[1].EndEdit(false, true, "120; 172; 0");
+        frame.PreProcessKeyDown(new Substitutes.KeyEventArgs(Substitutes.Keys.Escape));
+        ClickPaper(sheet, 250, 200);
+
+        AssertArea(sheet.Layout.Patches[1], 250, 200, 60, 40);
+        Line[] lines = Assert.Single(sheet.Layout.PaperModel.OfType<Block>()).Children.OfType<Line>().ToArray();
+        Assert.Single(lines, line => Precision.IsEqual(line.StartPoint, new GeoPoint(120, 228, 0)) && Precision.IsEqual(line.EndPoint, new GeoPoint(120, 172, 0)));
+        Assert.DoesNotContain(lines, line => Precision.IsEqual(line.StartPoint, line.EndPoint));
+        Assert.Contains(lines, line => Precision.IsEqual(line.StartPoint, new GeoPoint(120, 172, 0)) && Precision.IsEqual(line.EndPoint, new GeoPoint(120, 177, 0)));
+    }
+
+    // a source view typed into the action page is picked as a click there is: a point on the bare paper is refused with the
+    // message and the command waits; the front view typed gives the projected top view, the auxiliary view and, after the
+    // cutting points, the section view
+    [Fact]
+    public void A_source_view_typed_into_the_action_page_is_picked_as_a_click_there()
+    {
+        (FrameWithControlCenter frame, LayoutView sheet) = Sheet();
+        frame.OnCommand("MenuId.ViewBase");
+        ClickPaper(sheet, 120, 200);
+        Enter(frame);
+        void TypeSource(string point) => frame.Explorer.Pages["Action"].Entries[0].EndEdit(false, true, point);
+
+        frame.OnCommand("MenuId.ViewProject");
+        Actions.ConstructAction project = (Actions.ConstructAction)frame.ActiveAction;
+        TypeSource("300; 60; 0");
+        Assert.Same(project, frame.ActiveAction);
+        Assert.Equal(StringTable.GetString("ViewProject.Error.Source"), project.Inputs[0].ErrorText);
+        TypeSource("100; 195; 0");
+        ClickPaper(sheet, 120, 262);
+        Enter(frame);
+        frame.OnCommand("MenuId.ViewAuxiliary");
+        TypeSource("100; 195; 0");
+        ClickPaper(sheet, 170, 205);
+        ClickPaper(sheet, 330, 120);
+        frame.OnCommand("MenuId.ViewSection");
+        TypeSource("100; 195; 0");
+        ClickPaper(sheet, 120, 228);
+        ClickPaper(sheet, 120, 172);
+        Enter(frame);
+        ClickPaper(sheet, 250, 200);
+
+        LayoutPatch[] views = sheet.Layout.Patches;
+        AssertArea(views[1], 120, 262, 100, 60);
+        AssertArea(views[2], 330, 200, 60, 40);
+        AssertArea(views[3], 250, 200, 60, 40);
+        Assert.Equal(Actions.LayoutDrawingViewKind.Section, views[3].DrawingViewKind);
+    }
+
     // a horizontal dimension clicked near the ends of the front view's bottom edge (paper y 180, x 70..170) is taken onto them
     // and linked to that edge: after the box's +X face is offset by 20 (as Offset faces applies it) it ends at the new corner,
     // and undo puts it back

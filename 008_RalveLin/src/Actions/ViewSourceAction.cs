@@ -4,7 +4,7 @@ using RalveLin.UserInterface;
 namespace RalveLin.Actions
 {
     /// <summary>
-    /// The start of the drawing-view commands that work from a view on the sheet: a click picks the source view (a base
+    /// The start of the drawing-view commands that work from a view on the sheet: a click (or a typed point) picks the source view (a base
     /// or projected view, see <see cref="ViewBaseAction.CanProjectFrom"/>), then the projected or auxiliary view action
     /// starts on it. For a section view the next clicks (or typed points) are the cutting points on the sheet, which Enter ends, and the
     /// section placement starts with them.
@@ -36,9 +36,17 @@ namespace RalveLin.Actions
             TitleId = menuId;
             points.Clear();
             sourceInput = new GeoPointInput("ViewSource.Source");
-            sourceInput.MouseClickEvent += OnSourceClick;
+            sourceInput.MouseClickEvent += (up, p, view) => { if (up) PickSource(p); };
+            // a typed point picks the view as a click there does
+            sourceInput.SetGeoPointExEvent += (p, didSnap) => didSnap != SnapPointFinder.DidSnapModes.KeyboardInput || PickSource(p);
             pointInput = new GeoPointInput("ViewSection.CuttingPoint");
-            pointInput.SetGeoPointExEvent += (p, didSnap) => { NoteTyped(didSnap); return true; };
+            pointInput.SetGeoPointExEvent += (p, didSnap) =>
+            {
+                // a point on the previous one is refused, as in the polyline
+                if (points.Count > 0 && Precision.IsEqual(p, points[points.Count - 1])) return false;
+                NoteTyped(didSnap);
+                return true;
+            };
             // a click adds the point; the input stays open for the next one
             pointInput.MouseClickEvent += (up, p, view) => { if (up && pointInput.Fixed) AddPoint(p); };
             if (menuId == "MenuId.ViewSection") SetInput(sourceInput, pointInput);
@@ -46,18 +54,18 @@ namespace RalveLin.Actions
             base.OnSetAction();
         }
 
-        private void OnSourceClick(bool up, GeoPoint p, IView view)
+        private bool PickSource(GeoPoint p)
         {
-            if (!up) return;
-            // the topmost view whose frame holds the click
+            // the topmost view whose frame holds the point
             source = layoutView.Layout.Patches.LastOrDefault(patch => patch.ViewVisible && patch.Area != null && patch.Area.Extent.Contains(new GeoPoint2D(p.x, p.y)));
             if (ViewBaseAction.CanProjectFrom(source))
             {
                 sourceInput.SetError(null);
-                return;
+                return true;
             }
             sourceInput.Fixed = false;
             sourceInput.SetError(StringTable.GetString("ViewProject.Error.Source"));
+            return false;
         }
 
         public override void OnDone()
