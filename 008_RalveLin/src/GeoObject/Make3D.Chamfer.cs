@@ -32,6 +32,9 @@ namespace RalveLin.GeoObject
                         return t > -1e-6 && t < 1.0 + 1e-6 && (curve.PointAt(t) | p) < precision;
                     }
                     Edge edge = res.Edges.FirstOrDefault(e => e.Curve3D != null && OnSelected(e.Curve3D.StartPoint) && OnSelected(e.Curve3D.EndPoint) && OnSelected(e.Curve3D.PointAt(0.5)));
+                    // the other half of a rim that an earlier half was widened to (BRepOperation.ChamferEdges) is cut already
+                    if (edge == null && curve is Ellipse circle && edges.TakeWhile(o => o != selected).Any(o => o.Curve3D is Ellipse done &&
+                        (done.Center | circle.Center) < precision && System.Math.Abs(done.Radius - circle.Radius) < precision)) continue;
                     if (edge == null) return null;
                     Face primary = edge.Faces.FirstOrDefault(f => f.SameSurface(primaryFace)) ?? edge.PrimaryFace;
                     res = BRepOperation.ChamferEdges(primary, new Edge[] { edge }, primaryDist, secondaryDist);
