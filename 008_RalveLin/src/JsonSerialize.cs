@@ -474,7 +474,8 @@ namespace RalveLin
                         {
                             if (property.Name.StartsWith("$", StringComparison.Ordinal)) continue;
                             object value = ReadValue(property.Value);
-                            if (fields.TryGetValue(property.Name, out FieldInfo fi)) fi.SetValue(obj, ConvertTo(value, fi.FieldType));
+                            // a field moved into a base class since the file was written is found by its bare name
+                            if (fields.TryGetValue(property.Name, out FieldInfo fi) || (fi = FieldsOf(type).FirstOrDefault(f => f.Name == property.Name)) != null) fi.SetValue(obj, ConvertTo(value, fi.FieldType));
                         }
                         break;
                     }

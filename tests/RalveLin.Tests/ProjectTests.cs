@@ -158,6 +158,25 @@ public class ProjectTests
     }
 
     [Fact]
+    public void A_drawing_saved_while_the_lists_kept_their_own_by_layer_flags_reopens_with_them_current()
+    {
+        Project project = Project.CreateSimpleProject();
+        project.ColorList.CurrentByLayer = true;
+        project.LineWidthList.CurrentByLayer = true;
+        project.LinePatternList.CurrentByBlock = true;
+        string file = TempFile("図面.jdc.json");
+        Assert.True(project.WriteToFile(file));
+        // the keys as the colour, width and pattern lists wrote them when each declared the flags itself
+        File.WriteAllText(file, File.ReadAllText(file).Replace("\"ByLayerAttributeList`1.currentBy", "\"currentBy"));
+
+        Project read = Project.ReadFromFile(file);
+
+        Assert.Equal((true, false), (read.ColorList.CurrentByLayer, read.ColorList.CurrentByBlock));
+        Assert.Equal((true, false), (read.LineWidthList.CurrentByLayer, read.LineWidthList.CurrentByBlock));
+        Assert.Equal((false, true), (read.LinePatternList.CurrentByLayer, read.LinePatternList.CurrentByBlock));
+    }
+
+    [Fact]
     public void Undo_and_redo_of_an_add_and_a_modify()
     {
         Project project = Project.CreateSimpleProject();
