@@ -1299,7 +1299,8 @@ public class FrameworkTests
     }
 
     // Import CAD of a DXF with DASHED (layer LD on it) and DASHDOT2, then of one with DASHED again, CENTERX, a new layer LE on
-    // DASHED and LC on CENTERX: LE and LC use the drawing's entries, each name listed once
+    // DASHED, LC on CENTERX and a block holding a line on LE: LE and LC use the drawing's entries, each name listed once, and the
+    // block's line is on the drawing's LE, shown
     [Fact]
     public void A_layer_brought_in_by_import_cad_uses_the_drawings_entry_of_its_line_pattern()
     {
@@ -1307,8 +1308,9 @@ public class FrameworkTests
         File.WriteAllText(first, ("0 SECTION 2 TABLES 0 TABLE 2 LTYPE 0 LTYPE 2 DASHED 70 0 73 2 40 6 49 4 49 -2 0 LTYPE 2 DASHDOT2 70 0 73 4 40 6 49 3 49 -1 49 0 49 -2"
             + " 0 ENDTAB 0 TABLE 2 LAYER 0 LAYER 2 LD 70 0 62 7 6 DASHED 0 ENDTAB 0 ENDSEC 0 SECTION 2 ENTITIES 0 LINE 8 LD 10 0 20 0 11 30 21 0 0 ENDSEC 0 EOF").Replace(' ', '\n') + "\n");
         File.WriteAllText(second, ("0 SECTION 2 TABLES 0 TABLE 2 LTYPE 0 LTYPE 2 DASHED 70 0 73 2 40 6 49 4 49 -2 0 LTYPE 2 CENTERX 70 0 73 4 40 10 49 6 49 -2 49 0 49 -2"
-            + " 0 ENDTAB 0 TABLE 2 LAYER 0 LAYER 2 LE 70 0 62 7 6 DASHED 0 LAYER 2 LC 70 0 62 7 6 CENTERX 0 ENDTAB 0 ENDSEC 0 SECTION 2 ENTITIES"
-            + " 0 LINE 8 LE 10 0 20 10 11 30 21 10 0 LINE 8 LC 10 0 20 20 11 30 21 20 0 ENDSEC 0 EOF").Replace(' ', '\n') + "\n");
+            + " 0 ENDTAB 0 TABLE 2 LAYER 0 LAYER 2 LE 70 0 62 7 6 DASHED 0 LAYER 2 LC 70 0 62 7 6 CENTERX 0 ENDTAB 0 TABLE 2 BLOCK_RECORD 0 BLOCK_RECORD 2 BK 0 ENDTAB"
+            + " 0 ENDSEC 0 SECTION 2 BLOCKS 0 BLOCK 8 0 2 BK 70 0 10 0 20 0 30 0 3 BK 0 LINE 8 LE 10 0 20 0 11 30 21 5 0 ENDBLK 8 0 0 ENDSEC 0 SECTION 2 ENTITIES"
+            + " 0 LINE 8 LE 10 0 20 10 11 30 21 10 0 LINE 8 LC 10 0 20 20 11 30 21 20 0 INSERT 8 0 2 BK 10 0 20 30 30 0 0 ENDSEC 0 EOF").Replace(' ', '\n') + "\n");
         FileDialogs dialogs = new FileDialogs { FileName = first };
         (FrameImpl frame, ModelView view) = Frame(new FrameWithControlCenter(Project.CreateSimpleProject()) { Dialogs = dialogs });
         frame.SnapMode = 0;
@@ -1323,6 +1325,8 @@ public class FrameworkTests
             Assert.Equal(new[] { 1, 1 }, new[] { "DASHED", "CENTERX" }.Select(name => patterns.Count(p => p.Name == name)));
             Assert.Same(patterns.Find("DASHED"), frame.Project.LayerList.Find("LE").LinePattern);
             Assert.Same(patterns.Find("CENTERX"), frame.Project.LayerList.Find("LC").LinePattern);
+            Assert.Same(frame.Project.LayerList.Find("LE"), frame.Project.SymbolList.OfType<Block>().Single(block => block.Name == "BK").Child(0).Layer);
+            Assert.True(view.IsLayerVisible(frame.Project.LayerList.Find("LE")));
         }
         finally
         {

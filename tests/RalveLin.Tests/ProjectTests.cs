@@ -485,9 +485,10 @@ public class ProjectTests
         Assert.Equal("D=500 ()", Values(copy));
     }
 
-    // a line on a layer drawn 破線 written as a drawing (WBlock) and, on the sheet of a layout, by Layout to 2D export: in each
-    // written drawing the layer uses that drawing's 破線, which Purge there does not offer; the source's layer keeps its own
-    // pattern entry, which Purge does not offer as unused
+    // a line on a layer drawn 破線 written as a drawing (WBlock, with a reference to a block holding a line on that layer) and, on
+    // the sheet of a layout, by Layout to 2D export: in each written drawing the layer uses that drawing's 破線, which Purge there
+    // does not offer, and the written block's line is on the written layer; the source's layer keeps its own pattern entry, which
+    // Purge does not offer as unused
     [Fact]
     public void Writing_a_selection_or_a_layout_as_a_drawing_points_its_layers_at_its_own_patterns_and_leaves_the_source()
     {
@@ -497,14 +498,21 @@ public class ProjectTests
         Line line = Line.TwoPoints(GeoPoint.Origin, new GeoPoint(50, 0, 0));
         line.Layer = layer;
         project.GetActiveModel().Add(line);
+        Block block = Block.Construct();
+        block.Name = "B";
+        block.Add(line.Clone());
+        project.AddBlockDefinition(block);
+        BlockRef reference = BlockRef.Construct(block);
+        project.GetActiveModel().Add(reference);
         Layout layout = new Layout(project) { PaperWidth = 420, PaperHeight = 297 };
         layout.PaperModel.Add(line.Clone());
 
-        foreach (Project written in new[] { Actions.BlockCommandOperations.CreateWBlockProject(project.GetActiveModel(), new GeoObjectList(line), GeoPoint.Origin, null),
+        foreach (Project written in new[] { Actions.BlockCommandOperations.CreateWBlockProject(project.GetActiveModel(), new GeoObjectList(line, reference), GeoPoint.Origin, null),
             RalveLin.Actions.Layout2DExportOperations.CreateProject(new LayoutView(layout, project), out _) })
         {
             Assert.Same(written.LinePatternList.Find("破線"), written.LayerList.Find("L").LinePattern);
             Assert.DoesNotContain("破線", PurgeOperations.GetUnusedItems(written).Select(item => item.Name));
+            Assert.All(written.SymbolList.OfType<Block>(), definition => Assert.Same(written.LayerList.Find("L"), definition.Child(0).Layer));
         }
         Assert.Same(project.LinePatternList.Find("破線"), layer.LinePattern);
         Assert.DoesNotContain("破線", PurgeOperations.GetUnusedItems(project).Select(item => item.Name));

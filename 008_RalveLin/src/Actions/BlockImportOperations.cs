@@ -110,7 +110,8 @@ namespace RalveLin.Actions
                 Visit(item);
 
             // Names are compared ignoring case, and names chosen in this batch are reserved
-            // because none are in the project yet.
+            // because none are in the project yet. The objects of a new definition are pointed at
+            // the project's layers and patterns, as those placed in the model are.
             var reserved = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
             foreach (Block definition in collected)
             {
@@ -118,6 +119,7 @@ namespace RalveLin.Actions
                 {
                     definition.Name = UniqueName(project, definition.Name, reserved);
                     reserved.Add(definition.Name);
+                    definition.UpdateAttributes(project);
                 }
             }
             // Definitions are added only after all names are fixed, so renaming never sees a

@@ -78,8 +78,8 @@ namespace RalveLin.Actions {
 				// References, attributes and the import share one undo frame, so a single undo
 				// removes the whole import.
 				using (Frame.Project.Undo.UndoFrame) {
-					BlockImportOperations.RegisterReferences(Frame.Project, importedObjects);
 					int known = Frame.Project.LayerList.Count;
+					BlockImportOperations.RegisterReferences(Frame.Project, importedObjects);
 					DrawingImportOperations.UpdateAttributes(importedObjects, Frame.Project);
 					DrawingImportOperations.ShowNewLayers(Frame, known, this.sourceView);
 					this.targetModel.Import(importedObjects, this.fileName);
