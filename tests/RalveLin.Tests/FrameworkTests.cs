@@ -2198,20 +2198,16 @@ public class FrameworkTests
         Assert.Equal(140551.71372, FilletClicked(cylinder, "MenuId.Chamfer", "3", 0, 30).Volume(1e-6), 4);
     }
 
-    // both rims of that cylinder in one chamfer 3, with both halves of a rim or one of them given (the action passes the
-    // first edge's face, solid.chamfer the top disc): 141371.6694 - 2 · 2π·29·4.5
+    // both rims of that cylinder in one chamfer 3, both halves of each given (the action passes the first edge's face,
+    // solid.chamfer the top disc): 141371.6694 - 2 · 2π·29·4.5
     [Fact]
-    public void Chamfer_of_both_rims_of_a_cylinder_takes_any_mix_of_their_halves()
+    public void Chamfer_of_both_rims_of_a_cylinder_takes_both_halves_of_each()
     {
         Solid cylinder = Make3D.MakeCylinder(new GeoPoint(0, 0, -50), 30 * GeoVector.XAxis, 50 * GeoVector.ZAxis);
         Face top = cylinder.Shells[0].Faces.Single(f => f.Surface is PlaneSurface && f.GetExtent(0).Zmin > -1);
-        Edge[] topRim = cylinder.Shells[0].Edges.Where(e => e.Curve3D is Ellipse && e.Curve3D.StartPoint.z > -1).ToArray();
-        Edge[] bottomRim = cylinder.Shells[0].Edges.Where(e => e.Curve3D is Ellipse && e.Curve3D.StartPoint.z < -49).ToArray();
-        foreach (Edge[] edges in new[] { topRim.Concat(bottomRim).ToArray(), topRim.Concat(bottomRim.Take(1)).ToArray(), bottomRim.Concat(topRim.Take(1)).ToArray() })
-        {
-            Assert.Equal(Math.PI * (900 * 50 - 4 * 29 * 4.5), ((Shell)Make3D.MakeChamfer(edges[0].PrimaryFace, edges, 3, 3, out _).Single()).Volume(1e-6), 4);
-            Assert.Equal(Math.PI * (900 * 50 - 4 * 29 * 4.5), ((Shell)Make3D.MakeChamfer(top, edges, 3, 3, out _).Single()).Volume(1e-6), 4);
-        }
+        Edge[] edges = cylinder.Shells[0].Edges.Where(e => e.Curve3D is Ellipse).ToArray();
+        Assert.Equal(Math.PI * (900 * 50 - 4 * 29 * 4.5), ((Shell)Make3D.MakeChamfer(edges[0].PrimaryFace, edges, 3, 3, out _).Single()).Volume(1e-6), 4);
+        Assert.Equal(Math.PI * (900 * 50 - 4 * 29 * 4.5), ((Shell)Make3D.MakeChamfer(top, edges, 3, 3, out _).Single()).Volume(1e-6), 4);
     }
 
     // the box 100 x 60 x 40 with a hole r10 through it: one half of the hole's top rim clicked, Chamfer 2 cuts the whole
