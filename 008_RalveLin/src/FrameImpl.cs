@@ -597,7 +597,8 @@ namespace RalveLin
                         GeoObjectList pasted = ClipboardWorkPlanePlacement.CreatePasteObjects(clipboard, view?.Projection.DrawingPlane ?? Plane.XYPlane);
                         using (project.Undo.UndoFrame)
                         {
-                            // a layer the pasted objects bring is added in the paste's undo step
+                            // the block definitions the pasted objects bring from another drawing are registered, and a layer they bring is added, in the paste's undo step
+                            BlockImportOperations.RegisterReferences(project, pasted);
                             foreach (IGeoObject go in pasted) go.UpdateAttributes(project);
                             model.Add(pasted);
                         }

@@ -1551,6 +1551,30 @@ public class FrameworkTests
         Assert.True(Precision.SameDirection(GeoVector.ZAxis, inXY.Plane.Normal, true));
     }
 
+    // a line on layer L and a reference to a block holding a line on L, copied and pasted into a new drawing: the block's line is
+    // on that drawing's L, as the pasted line is
+    [Fact]
+    public void Paste_into_a_new_drawing_puts_the_pasted_blocks_objects_on_its_layers()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        Line line = Line.TwoPoints(GeoPoint.Origin, new GeoPoint(50, 0, 0));
+        line.Layer = frame.Project.LayerList.CreateOrFind("L");
+        Block block = Block.Construct();
+        block.Name = "B";
+        block.Add(line.Clone());
+        frame.Project.AddBlockDefinition(block);
+        BlockRef reference = BlockRef.Construct(block);
+        Add(view, line, reference);
+        frame.SelectedObjects = new GeoObjectList(line, reference);
+        frame.OnCommand("MenuId.Edit.Copy");
+
+        (FrameImpl target, _) = Frame();
+        target.OnCommand("MenuId.Edit.Paste");
+        RalveLin.Attribute.Layer layer = target.Project.LayerList.Find("L");
+        Assert.Same(layer, target.SelectedObjects.OfType<Line>().Single().Layer);
+        Assert.Same(layer, target.SelectedObjects.OfType<BlockRef>().Single().ReferencedBlock.Child(0).Layer);
+    }
+
     [Fact]
     public void Explode_turns_a_closed_polyline_into_its_segments()
     {
