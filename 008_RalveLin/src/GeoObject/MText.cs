@@ -544,11 +544,12 @@ namespace RalveLin.GeoObject
             List<LayoutLine> result = new List<LayoutLine>();
             LayoutLine current = NewLine(source.Count > 0 ? source[0].Paragraph : ParagraphState.Default);
             int lastBreak = -1;
-            foreach (StyledCharacter item in source)
+            for (int i = 0; i < source.Count; i++)
             {
+                StyledCharacter item = source[i];
                 // A paragraph's first line takes the state of the character after the break, since
                 // the paragraph's own \p code follows the \P that starts it.
-                if (item.Value == '\n') { FinalizeLine(current); result.Add(current); current = NewLine((source.ElementAtOrDefault(source.IndexOf(item) + 1) ?? item).Paragraph); lastBreak = -1; continue; }
+                if (item.Value == '\n') { FinalizeLine(current); result.Add(current); current = NewLine((i + 1 < source.Count ? source[i + 1] : item).Paragraph); lastBreak = -1; continue; }
                 double advance = CharacterWidth(item, baseHeight, current.LastCharacter, current.Width);
                 // The wrap limit is the box width minus the indents, never less than eps. A width
                 // of 0 means no wrapping at all.
