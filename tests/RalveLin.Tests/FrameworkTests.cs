@@ -2669,4 +2669,31 @@ public class FrameworkTests
             Assert.True(Precision.IsEqual(new GeoPoint(100, 0, 0), line.EndPoint));
         }
     }
+
+    // Round of a corner and Divide of a line into 4 change the drawing at a click while the command waits for the next: the view
+    // is painted with the result at once (Chamfer ends in Round's OnDone); undo paints the drawing back without it
+    [Fact]
+    public void Round_and_divide_are_painted_right_after_their_click_while_the_command_goes_on()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        frame.SnapMode = 0;
+        Add(view, Line.TwoPoints(GeoPoint.Origin, new GeoPoint(90, 0, 0)), Line.TwoPoints(new GeoPoint(90, 0, 0), new GeoPoint(90, -90, 0)));
+        int painted = 0;
+        ((ScreenlessCanvas)view.Canvas).Invalidated = () => painted = view.Model.Count;
+
+        frame.OnCommand("MenuId.Round.Off");
+        Click(view, 45, 0);
+        Click(view, 90, -45);
+        Assert.Equal(3, painted);
+        Assert.Equal("Round.Off", frame.ActiveAction.GetID());
+        frame.OnCommand("MenuId.Edit.Undo");
+        Assert.Equal(2, painted);
+
+        frame.SetAction(new RalveLin.Actions.ConstrDivide());
+        Click(view, 45, 0);
+        Assert.Equal(7, painted);
+        Assert.Equal("Constr.Point.Divide", frame.ActiveAction.GetID());
+        frame.OnCommand("MenuId.Edit.Undo");
+        Assert.Equal(2, painted);
+    }
 }

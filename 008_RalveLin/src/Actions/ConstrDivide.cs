@@ -72,6 +72,7 @@ namespace RalveLin.Actions
                     model.Add(point);
                 }
             }
+            (CurrentMouseView ?? Frame.ActiveView)?.InvalidateAll();
         }
 
         public override bool AutoRepeat()

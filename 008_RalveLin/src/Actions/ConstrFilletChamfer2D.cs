@@ -164,6 +164,7 @@ namespace RalveLin.Actions
                 ((IGeoObject)second).CopyGeometry((IGeoObject)secondTrimmed);
                 model.Add(corner);
             }
+            (CurrentMouseView ?? Frame.ActiveView)?.InvalidateAll();
         }
     }
 }
