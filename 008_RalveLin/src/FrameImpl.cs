@@ -595,6 +595,9 @@ namespace RalveLin
                         Model model = view?.Model ?? project.GetActiveModel();
                         if (clipboard == null || clipboard.Count == 0 || model == null) return true;
                         GeoObjectList pasted = ClipboardWorkPlanePlacement.CreatePasteObjects(clipboard, view?.Projection.DrawingPlane ?? Plane.XYPlane);
+                        // a reference to a block of another drawing gets copies of its definitions, so registering them leaves the clipboard's as they are
+                        BlockImportOperations import = new BlockImportOperations();
+                        pasted = new GeoObjectList(pasted.Select(go => go is BlockRef reference && !project.SymbolList.Contains(reference.ReferencedBlock) ? import.CloneObject(go) : go));
                         using (project.Undo.UndoFrame)
                         {
                             // the block definitions the pasted objects bring from another drawing are registered, and a layer they bring is added, in the paste's undo step

@@ -1575,6 +1575,41 @@ public class FrameworkTests
         Assert.Same(layer, target.SelectedObjects.OfType<BlockRef>().Single().ReferencedBlock.Child(0).Layer);
     }
 
+    // a line on red L and a reference to block B holding a line on L, copied; pasted into a drawing with its own B, whose L is
+    // then made green, and into a new drawing: the first lists B and "B (2)", the second only B, its L and the block's line red
+    [Fact]
+    public void Paste_into_another_drawing_leaves_the_copied_block_definition_as_it_was()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        Line line = Line.TwoPoints(GeoPoint.Origin, new GeoPoint(50, 0, 0));
+        line.Layer = frame.Project.LayerList.CreateOrFind("L");
+        line.Layer.ColorDef = new RalveLin.Attribute.ColorDef("red", Color.Red);
+        Block block = Block.Construct();
+        block.Name = "B";
+        block.Add(line.Clone());
+        frame.Project.AddBlockDefinition(block);
+        BlockRef reference = BlockRef.Construct(block);
+        Add(view, line, reference);
+        frame.SelectedObjects = new GeoObjectList(line, reference);
+        frame.OnCommand("MenuId.Edit.Copy");
+
+        (FrameImpl second, _) = Frame();
+        Block own = Block.Construct();
+        own.Name = "B";
+        second.Project.AddBlockDefinition(own);
+        second.OnCommand("MenuId.Edit.Paste");
+        Assert.Equal(new[] { "B", "B (2)" }, second.Project.SymbolList.OfType<Block>().Select(b => b.Name));
+        second.Project.LayerList.Find("L").ColorDef = new RalveLin.Attribute.ColorDef("green", Color.Green);
+
+        (FrameImpl third, _) = Frame();
+        third.OnCommand("MenuId.Edit.Paste");
+        Block pasted = Assert.IsType<Block>(Assert.Single(third.Project.SymbolList));
+        Assert.Equal("B", pasted.Name);
+        RalveLin.Attribute.Layer layer = third.Project.LayerList.Find("L");
+        Assert.Equal(Color.Red, layer.ColorDef.Color);
+        Assert.Same(layer, pasted.Child(0).Layer);
+    }
+
     [Fact]
     public void Explode_turns_a_closed_polyline_into_its_segments()
     {
