@@ -1974,6 +1974,40 @@ public class FrameworkTests
         Assert.Equal(Actions.LayoutDrawingViewKind.Section, views[3].DrawingViewKind);
     }
 
+    // a bare-paper point typed into the 元の図 row after the front view was taken is refused with the message and leaves the
+    // view taken: Enter twice after clicked cutting points, or Escape twice after typed ones, starts the placement (A-A, B-B)
+    [Fact]
+    public void A_source_refused_after_the_view_was_taken_leaves_the_section_its_view()
+    {
+        (FrameWithControlCenter frame, LayoutView sheet) = Sheet();
+        frame.OnCommand("MenuId.ViewBase");
+        ClickPaper(sheet, 120, 200);
+        Enter(frame);
+        void Type(int row, string point) => frame.Explorer.Pages["Action"].Entries[row].EndEdit(false, true, point);
+
+        frame.OnCommand("MenuId.ViewSection");
+        Type(0, "100; 195; 0");
+        Type(0, "300; 60; 0");
+        Assert.Equal(StringTable.GetString("ViewProject.Error.Source"), ((Actions.ConstructAction)frame.ActiveAction).Inputs[0].ErrorText);
+        ClickPaper(sheet, 120, 228);
+        ClickPaper(sheet, 120, 172);
+        Enter(frame);
+        Enter(frame);
+        ClickPaper(sheet, 250, 200);
+        frame.OnCommand("MenuId.ViewSection");
+        ClickPaper(sheet, 100, 195);
+        Type(1, "110; 228; 0");
+        Type(1, "110; 172; 0");
+        Type(0, "300; 60; 0");
+        frame.PreProcessKeyDown(new Substitutes.KeyEventArgs(Substitutes.Keys.Escape));
+        frame.PreProcessKeyDown(new Substitutes.KeyEventArgs(Substitutes.Keys.Escape));
+        ClickPaper(sheet, 250, 120);
+
+        Assert.All(sheet.Layout.Patches.Skip(1), view => Assert.Equal(Actions.LayoutDrawingViewKind.Section, view.DrawingViewKind));
+        AssertArea(sheet.Layout.Patches[1], 250, 200, 60, 40);
+        AssertArea(sheet.Layout.Patches[2], 250, 120, 60, 40);
+    }
+
     // a horizontal dimension clicked near the ends of the front view's bottom edge (paper y 180, x 70..170) is taken onto them
     // and linked to that edge: after the box's +X face is offset by 20 (as Offset faces applies it) it ends at the new corner,
     // and undo puts it back

@@ -56,10 +56,11 @@ namespace RalveLin.Actions
 
         private bool PickSource(GeoPoint p)
         {
-            // the topmost view whose frame holds the point
-            source = layoutView.Layout.Patches.LastOrDefault(patch => patch.ViewVisible && patch.Area != null && patch.Area.Extent.Contains(new GeoPoint2D(p.x, p.y)));
-            if (ViewBaseAction.CanProjectFrom(source))
+            // the topmost view whose frame holds the point; a refused point keeps the view taken before (Enter takes it)
+            LayoutPatch picked = layoutView.Layout.Patches.LastOrDefault(patch => patch.ViewVisible && patch.Area != null && patch.Area.Extent.Contains(new GeoPoint2D(p.x, p.y)));
+            if (ViewBaseAction.CanProjectFrom(picked))
             {
+                source = picked;
                 sourceInput.SetError(null);
                 return true;
             }
