@@ -238,8 +238,8 @@ namespace RalveLin
 
         /// <summary>
         /// Checks are made in order: not null, closed except at poles, faces present, more faces
-        /// than before, and volume not below 55% of the original. Any exception in the closedness
-        /// check rejects the result.
+        /// than before, and volume not below 55% of the original nor equal to it (nothing cut).
+        /// Any exception in the closedness check rejects the result.
         /// </summary>
         private static bool IsReasonableCylinderChamferResult(int originalFaceCount, double originalVolume, GeoObject.Shell result)
         {
@@ -268,8 +268,8 @@ namespace RalveLin
                 if (!double.IsNaN(originalVolume) && !double.IsNaN(resultVolume) && originalVolume > Precision.eps)
                 {
                     // 面取り量が大きい場合は相当量の材料を除去するため、
-                    // 元の体積の55%未満になった場合のみ失敗として捨てる。
-                    if (resultVolume < originalVolume * 0.55)
+                    // 元の体積の55%未満になった場合と、体積が変わらない（何も削れていない）場合を失敗として捨てる。
+                    if (resultVolume < originalVolume * 0.55 || Math.Abs(resultVolume - originalVolume) <= originalVolume * 1e-9)
                     {
                         return false;
                     }

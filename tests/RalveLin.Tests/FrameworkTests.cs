@@ -2234,6 +2234,20 @@ public class FrameworkTests
         Assert.Equal(Math.PI * (900 * 50 - 4 * 29 * 4.5), ((Shell)Make3D.MakeChamfer(top, edges, 3, 3, out _).Single()).Volume(1e-6), 4);
     }
 
+    // the cylinder r30 h50 at the origin: one half of each rim chamfered 20 in one command (the action's face) cuts both
+    // rims, each 2π(30 − 20/3)·20²/2; the bottom half chamfered 23 on the cylinder whose top rim is chamfered 23 is refused
+    // (null: the chamfer message); neither comes back as the solid with nothing cut
+    [Fact]
+    public void Chamfer_of_cylinder_rims_gives_the_cut_solid_or_none_but_not_the_solid_uncut()
+    {
+        Shell cylinder = Make3D.MakeCylinder(GeoPoint.Origin, 30 * GeoVector.XAxis, 50 * GeoVector.ZAxis).Shells[0];
+        Edge[] edges = { cylinder.Edges.First(e => e.Curve3D is Ellipse && e.Curve3D.StartPoint.z > 49), cylinder.Edges.First(e => e.Curve3D is Ellipse && e.Curve3D.StartPoint.z < 1) };
+        Assert.Equal(Math.PI * (900 * 50 - 2 * (30 - 20.0 / 3) * 400), ((Shell)Make3D.MakeChamfer(edges[0].PrimaryFace, edges, 20, 20, out _).Single()).Volume(1e-6), 4);
+        Shell chamfered = (Shell)Make3D.MakeChamfer(edges[0].PrimaryFace, new[] { edges[0] }, 23, 23, out _).Single();
+        Edge bottom = chamfered.Edges.First(e => e.Curve3D is Ellipse && e.Curve3D.StartPoint.z < 1);
+        Assert.Null(Make3D.MakeChamfer(bottom.PrimaryFace, new[] { bottom }, 23, 23, out _));
+    }
+
     // the box 100 x 60 x 40 with a hole r10 through it: one half of the hole's top rim clicked, Chamfer 2 cuts the whole
     // ring, as both halves clicked do
     [Fact]
