@@ -2043,6 +2043,30 @@ public class FrameworkTests
         AssertArea(sheet.Layout.Patches[2], 250, 120, 60, 40);
     }
 
+    // no source taken: Tab to the cutting points, two clicked, Enter, Enter (then Escape) fix the 元の図 row at the bare paper
+    // it shows, which is refused with the message; the command waits, and the front view clicked then starts the placement
+    [Fact]
+    public void Enter_or_Escape_without_a_source_view_refuses_the_source_and_waits_for_one()
+    {
+        (FrameWithControlCenter frame, LayoutView sheet) = Sheet();
+        frame.OnCommand("MenuId.ViewBase");
+        ClickPaper(sheet, 120, 200);
+        Enter(frame);
+        frame.OnCommand("MenuId.ViewSection");
+        frame.PreProcessKeyDown(new Substitutes.KeyEventArgs(Substitutes.Keys.Tab));
+        ClickPaper(sheet, 120, 228);
+        ClickPaper(sheet, 120, 172);
+        Enter(frame);
+        Enter(frame);
+        frame.PreProcessKeyDown(new Substitutes.KeyEventArgs(Substitutes.Keys.Escape));
+
+        Assert.Equal(StringTable.GetString("ViewProject.Error.Source"), ((Actions.ConstructAction)frame.ActiveAction).Inputs[0].ErrorText);
+        ClickPaper(sheet, 100, 195);
+        ClickPaper(sheet, 250, 200);
+        Assert.Equal(Actions.LayoutDrawingViewKind.Section, sheet.Layout.Patches[1].DrawingViewKind);
+        AssertArea(sheet.Layout.Patches[1], 250, 200, 60, 40);
+    }
+
     // a horizontal dimension clicked near the ends of the front view's bottom edge (paper y 180, x 70..170) is taken onto them
     // and linked to that edge: after the box's +X face is offset by 20 (as Offset faces applies it) it ends at the new corner,
     // and undo puts it back

@@ -72,6 +72,8 @@ namespace RalveLin.Actions
         public override void OnDone()
         {
             if (AddTypedPoint(pointInput.Value)) return;
+            // Enter fixed the 元の図 row without a view taken: the point it shows picks the view or is refused, as a typed one
+            if (source == null && !PickSource(sourceInput.Value)) return;
             if (menuId == "MenuId.ViewSection") Frame.SetAction(new ViewSectionPlacementAction(layoutView, layoutView.Layout, Frame.Project, source, points.ToArray()));
             else if (menuId == "MenuId.ViewAuxiliary") Frame.SetAction(new ViewAuxiliaryAction(layoutView, layoutView.Layout, Frame.Project, source));
             else Frame.SetAction(new ViewBaseAction(layoutView, layoutView.Layout, Frame.Project, source));
