@@ -144,11 +144,13 @@ internal sealed class MTextEditorOverlay : UserControl
     /// <summary>
     /// Mono's RichTextBox drops the formats of the text it was given before it had a handle, so the spans
     /// are loaded again once the editor is created; unwrapped meanwhile, because it fails on the alignment of wrapped
-    /// lines, and here it still has its default width.
+    /// lines, and here it still has its default width. That text is cleared first: Mono has wrapped it with a dropped
+    /// format left as an empty tag at a line's start, and unwrapping it throws in Mono's kerning cache.
     /// </summary>
     protected override void OnCreateControl()
     {
         base.OnCreateControl();
+        editor.Clear();
         editor.WordWrap = false;
         LoadSpans();
         editor.WordWrap = true;
@@ -305,7 +307,9 @@ internal sealed class MTextEditorOverlay : UserControl
         {
             for (int i = 0; i < editor.TextLength; i++)
             {
-                editor.Select(i, 1);
+                // Mono's RichTextBox reports a selected line end in the alignment of both paragraphs it joins (Left where
+                // they differ), so a line end is read at the caret before it, in its own paragraph's alignment.
+                editor.Select(i, editor.Text[i] == '\n' ? 0 : 1);
                 // Mono's RichTextBox reports a line end in the format of the character before it, so a line end is read
                 // in the text's own format.
                 Font font = (editor.Text[i] == '\n' ? null : editor.SelectionFont) ?? editor.Font;

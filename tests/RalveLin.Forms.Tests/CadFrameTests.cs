@@ -338,6 +338,73 @@ namespace RalveLin.Forms.Tests
             Assert.Equal(content, raw);
         }
 
+        // an MText whose line starts with a bold word before a long run, shown at 18 pt, opens in its editor with the word bold
+        // at every double click (issue 161: the text loaded before the editor had a handle lay wrapped with the bold as an
+        // empty tag at the line's start, and unwrapping it threw in Mono's kerning cache)
+        [Fact]
+        public void AMultilineTextWithABoldWordBeforeALongRunOpensInItsEditorAtEveryDoubleClick()
+        {
+            bool[] bold = ui.Invoke(() =>
+            {
+                IView view = canvas.GetView();
+                MText mText = MText.Construct();
+                mText.Location = new GeoPoint(200, 60, 0);
+                mText.TextSize = 18 / (0.75 * view.Projection.WorldToDeviceFactor);
+                mText.Font = "DejaVu Sans";
+                mText.RawContent = "{\\fDejaVu Sans|b1|i0;Bold} indented paragraph that wraps onto a second line here";
+                using (frame.Project.Undo.UndoFrame) frame.Project.GetActiveModel().Add(mText);
+                return Enumerable.Range(0, 3).Select(_ =>
+                {
+                    Click(view, new GeoPoint(201, 59, 0));
+                    Click(view, new GeoPoint(201, 59, 0), 2);
+                    var (box, bar) = Editor();
+                    box.Select(0, 4);
+                    bool b = box.SelectionFont.Bold;
+                    ((ToolStripButton)bar("X")).PerformClick();
+                    return b;
+                }).ToArray();
+            });
+            Assert.Equal(new[] { true, true, true }, bold);
+        }
+
+        // a text typed in the editor with its lines left, right, centred and left keeps them after OK and after two opens
+        // closed with OK (issue 161: Mono read each line end between paragraphs of different alignments as Left, and that
+        // Left, written before the paragraph break, set the paragraph before it to Left when opened again)
+        [Fact]
+        public void AMultilineTextOfDifferentlyAlignedLinesKeepsThemThroughItsEditor()
+        {
+            var (raws, shown) = ui.Invoke(() =>
+            {
+                frame.SnapMode = 0;
+                IView view = canvas.GetView();
+                frame.OnCommand("MenuId.Constr.Text.MText");
+                Click(view, new GeoPoint(200, 60, 0));
+                Click(view, new GeoPoint(300, 30, 0));
+                var (text, bar) = Editor();
+                text.Text = "Left line\nRight line\nMid line\nBack left";
+                text.Select(12, 0);
+                ((ToolStripButton)bar("R")).PerformClick();
+                text.Select(23, 0);
+                ((ToolStripButton)bar("C")).PerformClick();
+                ((ToolStripButton)bar("OK")).PerformClick();
+                MText mText = frame.Project.GetActiveModel().OfType<MText>().Single();
+                var result = new List<string> { mText.RawContent };
+                HorizontalAlignment[] alignments = null;
+                for (int cycle = 0; cycle < 2; cycle++)
+                {
+                    Click(view, new GeoPoint(201, 59, 0));
+                    Click(view, new GeoPoint(201, 59, 0), 2);
+                    (text, bar) = Editor();
+                    alignments = new[] { 0, 12, 23, 33 }.Select(i => { text.Select(i, 0); return text.SelectionAlignment; }).ToArray();
+                    ((ToolStripButton)bar("OK")).PerformClick();
+                    result.Add(mText.RawContent);
+                }
+                return (result, alignments);
+            });
+            Assert.All(raws, raw => Assert.Equal("\\pql;Left line\\P\\pqr;Right line\\P\\pqc;Mid line\\P\\pql;Back left", raw));
+            Assert.Equal(new[] { HorizontalAlignment.Left, HorizontalAlignment.Right, HorizontalAlignment.Center, HorizontalAlignment.Left }, shown);
+        }
+
         // a double click on an MText near the canvas's bottom right corner opens its editor wholly inside the canvas
         [Fact]
         public void TheMultilineTextEditorOfATextNearTheCornerLiesInsideTheCanvas()
