@@ -446,6 +446,8 @@ namespace RalveLin
 
         /// <summary>Copies of the objects of the last copy or cut, for paste (within this program).</summary>
         private static GeoObjectList clipboard;
+        /// <summary>Per drawing, the copies of the clipboard's block definitions its pastes brought, so a later paste there uses them again.</summary>
+        private static System.Runtime.CompilerServices.ConditionalWeakTable<Project, BlockImportOperations> pastedDefinitions = new System.Runtime.CompilerServices.ConditionalWeakTable<Project, BlockImportOperations>();
 
         private string lastCommandId;
         private Actions.Action lastCommandAction;
@@ -587,6 +589,7 @@ namespace RalveLin
                         GeoObjectList selected = SelectedObjects;
                         if (selected.Count == 0) return true;
                         clipboard = ClipboardWorkPlanePlacement.CreateClipboardPayload(new GeoObjectList(selected.Select(go => go.Clone())), view?.Projection.DrawingPlane ?? Plane.XYPlane);
+                        pastedDefinitions = new System.Runtime.CompilerServices.ConditionalWeakTable<Project, BlockImportOperations>();
                         if (menuId == "MenuId.Edit.Cut") OnFrameCommand("MenuId.Object.Delete");
                         return true;
                     }
@@ -595,8 +598,9 @@ namespace RalveLin
                         Model model = view?.Model ?? project.GetActiveModel();
                         if (clipboard == null || clipboard.Count == 0 || model == null) return true;
                         GeoObjectList pasted = ClipboardWorkPlanePlacement.CreatePasteObjects(clipboard, view?.Projection.DrawingPlane ?? Plane.XYPlane);
-                        // a reference to a block of another drawing gets copies of its definitions, so registering them leaves the clipboard's as they are
-                        BlockImportOperations import = new BlockImportOperations();
+                        // a reference to a block of another drawing gets copies of its definitions, so registering them leaves the clipboard's as they are;
+                        // the copies made for this drawing by an earlier paste of the same clipboard are used again
+                        BlockImportOperations import = pastedDefinitions.GetOrCreateValue(project);
                         pasted = new GeoObjectList(pasted.Select(go => go is BlockRef reference && !project.SymbolList.Contains(reference.ReferencedBlock) ? import.CloneObject(go) : go));
                         using (project.Undo.UndoFrame)
                         {

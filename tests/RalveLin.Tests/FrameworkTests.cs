@@ -1576,7 +1576,8 @@ public class FrameworkTests
     }
 
     // a line on red L and a reference to block B holding a line on L, copied; pasted into a drawing with its own B, whose L is
-    // then made green, and into a new drawing: the first lists B and "B (2)", the second only B, its L and the block's line red
+    // then made green, and twice into a new drawing: the first lists B and "B (2)", the second only B (both references to it),
+    // its L and the block's line red
     [Fact]
     public void Paste_into_another_drawing_leaves_the_copied_block_definition_as_it_was()
     {
@@ -1601,9 +1602,11 @@ public class FrameworkTests
         Assert.Equal(new[] { "B", "B (2)" }, second.Project.SymbolList.OfType<Block>().Select(b => b.Name));
         second.Project.LayerList.Find("L").ColorDef = new RalveLin.Attribute.ColorDef("green", Color.Green);
 
-        (FrameImpl third, _) = Frame();
+        (FrameImpl third, ModelView thirdView) = Frame();
+        third.OnCommand("MenuId.Edit.Paste");
         third.OnCommand("MenuId.Edit.Paste");
         Block pasted = Assert.IsType<Block>(Assert.Single(third.Project.SymbolList));
+        Assert.Equal(2, thirdView.Model.AllObjects.OfType<BlockRef>().Count(r => r.ReferencedBlock == pasted));
         Assert.Equal("B", pasted.Name);
         RalveLin.Attribute.Layer layer = third.Project.LayerList.Find("L");
         Assert.Equal(Color.Red, layer.ColorDef.Color);
