@@ -1551,33 +1551,9 @@ public class FrameworkTests
         Assert.True(Precision.SameDirection(GeoVector.ZAxis, inXY.Plane.Normal, true));
     }
 
-    // a line on layer L and a reference to a block holding a line on L, copied and pasted into a new drawing: the block's line is
-    // on that drawing's L, as the pasted line is
-    [Fact]
-    public void Paste_into_a_new_drawing_puts_the_pasted_blocks_objects_on_its_layers()
-    {
-        (FrameImpl frame, ModelView view) = Frame();
-        Line line = Line.TwoPoints(GeoPoint.Origin, new GeoPoint(50, 0, 0));
-        line.Layer = frame.Project.LayerList.CreateOrFind("L");
-        Block block = Block.Construct();
-        block.Name = "B";
-        block.Add(line.Clone());
-        frame.Project.AddBlockDefinition(block);
-        BlockRef reference = BlockRef.Construct(block);
-        Add(view, line, reference);
-        frame.SelectedObjects = new GeoObjectList(line, reference);
-        frame.OnCommand("MenuId.Edit.Copy");
-
-        (FrameImpl target, _) = Frame();
-        target.OnCommand("MenuId.Edit.Paste");
-        RalveLin.Attribute.Layer layer = target.Project.LayerList.Find("L");
-        Assert.Same(layer, target.SelectedObjects.OfType<Line>().Single().Layer);
-        Assert.Same(layer, target.SelectedObjects.OfType<BlockRef>().Single().ReferencedBlock.Child(0).Layer);
-    }
-
     // a line on red L and a reference to block B holding a line on L, copied; pasted into a drawing with its own B, whose L is
     // then made green, and twice into a new drawing: the first lists B and "B (2)", the second only B (both references to it),
-    // its L and the block's line red
+    // its L red, and the pasted line and the block's line on it
     [Fact]
     public void Paste_into_another_drawing_leaves_the_copied_block_definition_as_it_was()
     {
@@ -1611,6 +1587,7 @@ public class FrameworkTests
         RalveLin.Attribute.Layer layer = third.Project.LayerList.Find("L");
         Assert.Equal(Color.Red, layer.ColorDef.Color);
         Assert.Same(layer, pasted.Child(0).Layer);
+        Assert.Same(layer, third.SelectedObjects.OfType<Line>().Single().Layer);
     }
 
     [Fact]
