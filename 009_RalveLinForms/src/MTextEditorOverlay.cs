@@ -307,12 +307,13 @@ internal sealed class MTextEditorOverlay : UserControl
         {
             for (int i = 0; i < editor.TextLength; i++)
             {
+                bool lineEnd = editor.Text[i] == '\n';
                 // Mono's RichTextBox reports a selected line end in the alignment of both paragraphs it joins (Left where
                 // they differ), so a line end is read at the caret before it, in its own paragraph's alignment.
-                editor.Select(i, editor.Text[i] == '\n' ? 0 : 1);
+                editor.Select(i, lineEnd ? 0 : 1);
                 // Mono's RichTextBox reports a line end in the format of the character before it, so a line end is read
                 // in the text's own format.
-                Font font = (editor.Text[i] == '\n' ? null : editor.SelectionFont) ?? editor.Font;
+                Font font = (lineEnd ? null : editor.SelectionFont) ?? editor.Font;
                 var span = new MText.EditorSpan
                 {
                     Text = editor.Text[i].ToString(),
