@@ -546,6 +546,28 @@ public class FrameworkTests
         Assert.Equal(new[] { Math.Round(Math.PI * 225, 6), Math.Round(2500 - Math.PI * 225, 6) }, areas);
     }
 
+    // Hatch (with holes) in the square around a circle r 8 holding a circle r 4: a click beside them leaves the ring between
+    // them open and fills the inner disk again; a click in the ring fills the ring alone
+    [Fact]
+    public void Hatch_with_holes_leaves_the_hole_open_and_fills_the_part_inside_it()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        SquareOfLines(frame, view);
+        foreach (double r in new[] { 8.0, 4.0 })
+        {
+            Ellipse circle = Ellipse.Construct();
+            circle.SetCirclePlaneCenterRadius(Plane.XYPlane, new GeoPoint(25, 25, 0), r);
+            using (frame.Project.Undo.UndoFrame) view.Model.Add(circle);
+        }
+
+        frame.OnCommand("MenuId.Constr.Hatch.WithHoles");
+        Click(view, 5, 5);
+        Click(view, 25, 31);
+
+        double[] areas = view.Model.AllObjects.OfType<Hatch>().Select(h => Math.Round(h.CompoundShape.Area, 6)).ToArray();
+        Assert.Equal(new[] { Math.Round(2500 - Math.PI * 48, 6), Math.Round(Math.PI * 48, 6) }, areas);
+    }
+
     // Boundary keeps the region's lines and arc as they are: three lines closed by a half circle, a closed polyline rectangle,
     // and the cap of a circle cut by a line, the cap holding the circle's start point
     [Fact]

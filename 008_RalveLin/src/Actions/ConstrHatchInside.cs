@@ -5,7 +5,7 @@ namespace RalveLin.Actions
 {
     /// <summary>
     /// Hatching the region around a point: a click finds the region of the drawing plane that the shown
-    /// curves enclose around it (the smallest one with its inner regions as holes; with holes, regions inside those holes are filled again) and fills it
+    /// curves enclose around it (the smallest one with its inner regions as holes; with holes, parts lying inside those holes are filled again) and fills it
     /// with the current hatch style; as boundary, the outlines of the region become paths instead. A click
     /// outside every region is refused. The action repeats until Escape.
     /// </summary>

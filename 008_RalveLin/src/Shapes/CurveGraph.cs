@@ -65,7 +65,7 @@ namespace RalveLin.Shapes
         /// <summary>
         /// The regions of the graph. Without <paramref name="useInnerPoint"/>: all regions, or (mode hull) the outer outlines
         /// of the connected parts. With it: the region around <paramref name="innerPoint"/> (mode excludeHoles: without its
-        /// islands; with <paramref name="partInPart"/> the regions inside its holes are added). Null if no region is found.
+        /// islands; with <paramref name="partInPart"/> the regions lying inside its holes without touching them are added). Null if no region is found.
         /// </summary>
         public CompoundShape CreateCompoundShape(bool useInnerPoint, GeoPoint2D innerPoint, RalveLin.Actions.ConstrHatchInside.HatchMode mode, bool partInPart)
         {
@@ -147,7 +147,7 @@ namespace RalveLin.Shapes
                     if (s == found) continue;
                     foreach (Border h in found.Holes)
                     {
-                        if (h.GetPosition(s.GetSomeInnerPoint(), precision) == Border.Position.Inside)
+                        if (Array.TrueForAll(s.Outline.Vertices, v => h.GetPosition(v, precision) == Border.Position.Inside))
                         {
                             res.Add(s);
                             break;
