@@ -604,9 +604,11 @@ namespace RalveLin
                         pasted = new GeoObjectList(pasted.Select(go => go is BlockRef reference && !project.SymbolList.Contains(reference.ReferencedBlock) ? import.CloneObject(go) : go));
                         using (project.Undo.UndoFrame)
                         {
-                            // the block definitions the pasted objects bring from another drawing are registered, and a layer they bring is added, in the paste's undo step
+                            // the block definitions the pasted objects bring from another drawing are registered, and a layer they bring is added and shown, in the paste's undo step
+                            int known = project.LayerList.Count;
                             BlockImportOperations.RegisterReferences(project, pasted);
                             foreach (IGeoObject go in pasted) go.UpdateAttributes(project);
+                            DrawingImportOperations.ShowNewLayers(this, known);
                             model.Add(pasted);
                         }
                         ReturnToSelection();

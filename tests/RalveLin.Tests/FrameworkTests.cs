@@ -1551,9 +1551,9 @@ public class FrameworkTests
         Assert.True(Precision.SameDirection(GeoVector.ZAxis, inXY.Plane.Normal, true));
     }
 
-    // a line on red L and a reference to block B holding a line on L, copied; pasted into a drawing with its own B, whose L is
-    // then made green, and twice into a new drawing: the first lists B and "B (2)", the second only B (both references to it),
-    // its L red, and the pasted line and the block's line on it
+    // a line on red L and a reference to block B holding a line and an attribute text on L, copied; pasted into a drawing with its own B,
+    // whose L is then made green, and twice into a new drawing: the first lists B and "B (2)", the second only B (both references to it),
+    // its L red and shown, and the pasted line, the block's line and the attribute texts on it; two undo steps take it all back
     [Fact]
     public void Paste_into_another_drawing_leaves_the_copied_block_definition_as_it_was()
     {
@@ -1564,6 +1564,9 @@ public class FrameworkTests
         Block block = Block.Construct();
         block.Name = "B";
         block.Add(line.Clone());
+        Text tag = Text.Construct();
+        tag.Layer = line.Layer;
+        block.AddAttributeDefinition(new BlockAttributeDefinition { Tag = "T", TextTemplate = tag });
         frame.Project.AddBlockDefinition(block);
         BlockRef reference = BlockRef.Construct(block);
         Add(view, line, reference);
@@ -1579,6 +1582,7 @@ public class FrameworkTests
         second.Project.LayerList.Find("L").ColorDef = new RalveLin.Attribute.ColorDef("green", Color.Green);
 
         (FrameImpl third, ModelView thirdView) = Frame();
+        thirdView.SetLayerVisibility(third.Project.LayerList.Current, true);
         third.OnCommand("MenuId.Edit.Paste");
         third.OnCommand("MenuId.Edit.Paste");
         Block pasted = Assert.IsType<Block>(Assert.Single(third.Project.SymbolList));
@@ -1588,6 +1592,14 @@ public class FrameworkTests
         Assert.Equal(Color.Red, layer.ColorDef.Color);
         Assert.Same(layer, pasted.Child(0).Layer);
         Assert.Same(layer, third.SelectedObjects.OfType<Line>().Single().Layer);
+        Assert.Same(layer, pasted.AttributeDefinitions[0].TextTemplate.Layer);
+        Assert.Same(layer, third.SelectedObjects.OfType<BlockRef>().Single().BlockAttributes[0].TextTemplate.Layer);
+        Assert.True(thirdView.IsLayerVisible(layer));
+        third.OnCommand("MenuId.Edit.Undo");
+        third.OnCommand("MenuId.Edit.Undo");
+        Assert.Empty(thirdView.Model.AllObjects);
+        Assert.Empty(third.Project.SymbolList);
+        Assert.Null(third.Project.LayerList.Find("L"));
     }
 
     [Fact]
