@@ -1607,6 +1607,31 @@ public class FrameworkTests
         Assert.Equal(4, frame.SelectedObjects.Count);
     }
 
+    // the first and last segment of an open polyline belong to one corner only: a fillet may take all of the first one (r 10 of
+    // 15 mm), not more (r 20 leaves the corner sharp)
+    [Fact]
+    public void Fillet_all_corners_rounds_a_corner_beside_a_short_first_segment_that_it_does_not_share()
+    {
+        FrameWithControlCenter withExplorer = new(Project.CreateSimpleProject());
+        (FrameImpl frame, ModelView view) = Frame(withExplorer);
+        frame.SnapMode = 0;
+        Polyline polyline = Polyline.FromPoints(new[] { new GeoPoint(0, 0, 0), new GeoPoint(15, 0, 0), new GeoPoint(15, 60, 0) }, false);
+        Add(view, polyline);
+
+        foreach (string radius in new[] { "20", "10" })
+        {
+            frame.OnCommand("MenuId.RoundMultiple");
+            withExplorer.Explorer.Pages["Action"].Entries[1].EndEdit(false, true, radius);
+            Click(view, 15, 30);
+        }
+
+        Ellipse arc = Assert.Single(Assert.IsType<GeoObject.Path>(Assert.Single(view.Model.AllObjects)).Curves.OfType<Ellipse>());
+        Assert.True(Precision.IsEqual(new GeoPoint(5, 10, 0), arc.Center) && Precision.IsEqual(new GeoPoint(5, 0, 0), arc.StartPoint));
+        Assert.Equal(10.0, arc.Radius, 9);
+        frame.OnCommand("MenuId.Edit.Undo");
+        Assert.Same(polyline, Assert.Single(view.Model.AllObjects));
+    }
+
     [Fact]
     public void The_offset_of_a_circle_is_the_concentric_circle()
     {

@@ -84,7 +84,9 @@ namespace RalveLin.Actions
                 double angle = Math.Acos(Math.Max(-1.0, Math.Min(1.0, d1.Normalized * d2.Normalized)));
                 if (angle < 1e-6 || Math.PI - angle < 1e-6) continue;
                 double cut = chamfer ? size : size / Math.Tan(angle / 2.0);
-                if (cut > d1.Length / 2.0 + Precision.eps || cut > d2.Length / 2.0 + Precision.eps) continue;
+                // a segment shared with the next corner gives it half its length; an open polyline's first and last segment all of it
+                double share1 = !closed && i == 1 ? 1.0 : 2.0, share2 = !closed && i == n - 2 ? 1.0 : 2.0;
+                if (cut > d1.Length / share1 + Precision.eps || cut > d2.Length / share2 + Precision.eps) continue;
                 GeoPoint t1 = corner + cut * d1.Normalized, t2 = corner + cut * d2.Normalized;
                 if (chamfer)
                 {
