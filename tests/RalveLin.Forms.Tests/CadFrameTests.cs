@@ -557,7 +557,8 @@ namespace RalveLin.Forms.Tests
         [Fact]
         public void PointsTypedIntoTheActionPageMakeAPolylineAndASplineThroughThem()
         {
-            var (polyline, spline) = ui.Invoke(() =>
+            string[] square = { "0;0;0", "100;0;0", "100;60;0", "0;60;0", "0;0;0" };
+            var (polyline, closed, line, spline) = ui.Invoke(() =>
             {
                 IGeoObject Make(string command, string entry, params string[] typed)
                 {
@@ -566,11 +567,17 @@ namespace RalveLin.Forms.Tests
                     frame.ActiveAction.OnEnter(frame);
                     return frame.Project.GetActiveModel().Last();
                 }
-                // the point typed again on the previous one is refused
+                // the point typed again on the previous one is refused; a chain back to its first point is closed, as a polyline, not as lines
                 return (Make("MenuId.Constr.Polyline", "Polyline.Point", "0;0;0", "100;0;0", "100;0;0", "100;50;0"),
+                        Make("MenuId.Constr.Polyline", "Polyline.Point", square), Make("MenuId.Constr.Line.RPoint", "Polyline.Point", square),
                         Make("MenuId.Constr.BSpline.Points", "BSpline.Point", "0;0;0", "30;20;0", "60;-10;0", "90;10;0"));
             });
             Assert.Equal(new[] { GeoPoint.Origin, new GeoPoint(100, 0, 0), new GeoPoint(100, 50, 0) }, Assert.IsType<Polyline>(polyline).Vertices);
+            Assert.False(((Polyline)polyline).IsClosed);
+            Assert.Equal(new[] { GeoPoint.Origin, new GeoPoint(100, 0, 0), new GeoPoint(100, 60, 0), new GeoPoint(0, 60, 0) }, Assert.IsType<Polyline>(closed).Vertices);
+            Assert.True(((Polyline)closed).IsClosed);
+            Line last = Assert.IsType<Line>(line);
+            Assert.Equal((new GeoPoint(0, 60, 0), GeoPoint.Origin), (last.StartPoint, last.EndPoint));
             foreach (GeoPoint p in new[] { GeoPoint.Origin, new GeoPoint(30, 20, 0), new GeoPoint(60, -10, 0), new GeoPoint(90, 10, 0) })
                 Assert.InRange(Assert.IsType<BSpline>(spline).DistanceTo(p), 0, 1e-6);
         }

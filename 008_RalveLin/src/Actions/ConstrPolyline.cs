@@ -5,7 +5,8 @@ namespace RalveLin.Actions
 {
     /// <summary>
     /// A chain of points clicked one after the other, finished by Enter (or Escape, or the finish
-    /// command) once it has two points: one polyline, or (for the line command) one line per segment.
+    /// command) once it has two points: one polyline (closed where the chain ends on its first point), or (for the
+    /// line command) one line per segment.
     /// A typed point is added as a clicked one is; a point on the previous one is refused.
     /// </summary>
     internal class ConstrPolyline : ConstructPointChain
@@ -63,7 +64,8 @@ namespace RalveLin.Actions
         {
             if (AddTypedPoint(mousePoint)) return;
             if (points.Count < 2) return;
-            polyline.SetPoints(points.ToArray(), false);
+            bool closed = asPolyline && points.Count > 3 && Precision.IsEqual(points[0], points[points.Count - 1]);
+            polyline.SetPoints(points.GetRange(0, closed ? points.Count - 1 : points.Count).ToArray(), closed);
             if (asPolyline)
             {
                 base.OnDone();
