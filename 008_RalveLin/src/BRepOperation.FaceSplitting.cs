@@ -236,9 +236,10 @@ namespace RalveLin
             if (splitting.Count > 0 || borderPoints.Count > 0) res = SplitArea(face.Area, splitting, borderPoints, precision);
             if (inner.Count > 0)
             {
-                foreach (SimpleShape loop in CompoundShape.CreateFromList(inner.ToArray(), precision * 10.0).SimpleShapes)
+                // a loop lying inside another one comes as a hole of it: it cuts out its region too
+                foreach (Border loop in CompoundShape.CreateFromList(inner.ToArray(), precision * 10.0).SimpleShapes.SelectMany(s => s.Holes.Prepend(s.Outline)))
                 {
-                    CompoundShape region = new CompoundShape(new SimpleShape(loop.Outline, new Border[0], true));
+                    CompoundShape region = new CompoundShape(new SimpleShape(loop, new Border[0], true));
                     List<SimpleShape> next = new List<SimpleShape>();
                     foreach (SimpleShape piece in res)
                     {

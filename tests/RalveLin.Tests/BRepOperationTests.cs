@@ -190,7 +190,8 @@ namespace RalveLin.Tests
             return solid.Shells[0].Faces.Single(f => !(f.Surface is PlaneSurface));
         }
 
-        // the action cuts the solid with a box beyond the plane and keeps both the intersection and the difference
+        // the action cuts the solid with a box beyond the plane and keeps both the intersection and the difference; a hole
+        // through the solid is cut across: the box's face keeps the hole, whose rim lies wholly inside the face
         [Fact]
         public void SplitByPlaneOfAFaceGivesBothParts()
         {
@@ -198,6 +199,9 @@ namespace RalveLin.Tests
             Solid halfSpace = Make3D.MakeBox(new GeoPoint(-20, -20, 4), 50 * GeoVector.XAxis, 50 * GeoVector.YAxis, 50 * GeoVector.ZAxis);
             AssertOneClosedSolid(Solid.Intersect(box, halfSpace), 600.0);
             AssertOneClosedSolid(Solid.Subtract(box, halfSpace), 400.0);
+            Solid holed = Assert.Single(Solid.Subtract(box, Make3D.MakeCylinder(new GeoPoint(5, 5, -1), 2.0 * GeoVector.XAxis, 12.0 * GeoVector.ZAxis)));
+            AssertOneClosedSolid(Solid.Intersect(holed, halfSpace), 600.0 - Math.PI * 4.0 * 6.0);
+            AssertOneClosedSolid(Solid.Subtract(holed, halfSpace), 400.0 - Math.PI * 4.0 * 4.0);
         }
 
         [Fact]
