@@ -250,8 +250,9 @@ internal sealed class MTextEditorOverlay : UserControl
             string content = span.Text ?? string.Empty;
             int start = editor.TextLength;
             // Mono's RichTextBox leaves its caret in the format before the span just formatted and counts appended text
-            // into it, which moves that span's format along; the caret is put at the end first.
-            editor.Select(start, 0);
+            // into it, which moves that span's format along. The caret is put at the start, so that AppendText moves it
+            // to the end in the last format: put at the end by Select, it takes the format before a one-character span.
+            editor.Select(0, 0);
             editor.AppendText(content);
             for (int i = 0; i < content.Length; i++)
             {
@@ -303,6 +304,7 @@ internal sealed class MTextEditorOverlay : UserControl
         var result = new List<MText.EditorSpan>();
         int originalStart = editor.SelectionStart;
         int originalLength = editor.SelectionLength;
+        HorizontalAlignment alignment = HorizontalAlignment.Left;
         try
         {
             for (int i = 0; i < editor.TextLength; i++)
@@ -311,6 +313,11 @@ internal sealed class MTextEditorOverlay : UserControl
                 // Mono's RichTextBox reports a selected line end in the alignment of both paragraphs it joins (Left where
                 // they differ), so a line end is read at the caret before it, in its own paragraph's alignment.
                 editor.Select(i, lineEnd ? 0 : 1);
+                // A paragraph's alignment is read at its first character, on its first line (StartsOnWrappedFirstParagraph).
+                if (i == 0 || editor.Text[i - 1] == '\n')
+                {
+                    alignment = editor.SelectionAlignment;
+                }
                 // Mono's RichTextBox reports a line end in the format of the character before it, so a line end is read
                 // in the text's own format.
                 Font font = (lineEnd ? null : editor.SelectionFont) ?? editor.Font;
@@ -325,7 +332,7 @@ internal sealed class MTextEditorOverlay : UserControl
                     Strikeout = font.Strikeout,
                     HeightFactor = Math.Max(0.1, font.SizeInPoints / basePointSize),
                     WidthFactor = 1.0,
-                    Alignment = FromHorizontalAlignment(editor.SelectionAlignment),
+                    Alignment = FromHorizontalAlignment(alignment),
                 };
                 if (result.Count > 0 && SameFormat(result[^1], span))
                 {
@@ -511,10 +518,32 @@ internal sealed class MTextEditorOverlay : UserControl
 
     private void ApplyAlignment(HorizontalAlignment alignment)
     {
+        int start = editor.SelectionStart;
+        int length = editor.SelectionLength;
+        bool wrapped = StartsOnWrappedFirstParagraph();
+        if (wrapped)
+        {
+            editor.Select(0, start + length);
+        }
         editor.SelectionAlignment = alignment;
         dirty = true;
         editor.Focus();
         RefreshToolbar();
+        if (wrapped)
+        {
+            editor.Select(start, length);
+        }
+    }
+
+    /// <summary>
+    /// Whether the selection starts on a wrapped line of the first paragraph, where Mono's RichTextBox throws on the
+    /// alignment (it looks for a line before the first). There the alignment is read and set with the selection taken
+    /// from the text's start, which covers the same paragraphs.
+    /// </summary>
+    private bool StartsOnWrappedFirstParagraph()
+    {
+        int start = editor.SelectionStart;
+        return editor.GetLineFromCharIndex(start) > 0 && editor.Text.LastIndexOf('\n', start - 1) < 0;
     }
 
     /// <summary>
@@ -540,9 +569,26 @@ internal sealed class MTextEditorOverlay : UserControl
             // millimetres, not editor points.
             double drawingTextHeight = mtext.TextSize * font.SizeInPoints / basePointSize;
             sizeBox.Text = drawingTextHeight.ToString("0.###", System.Globalization.CultureInfo.CurrentCulture);
-            alignLeftButton.Checked = editor.SelectionAlignment == HorizontalAlignment.Left;
-            alignCenterButton.Checked = editor.SelectionAlignment == HorizontalAlignment.Center;
-            alignRightButton.Checked = editor.SelectionAlignment == HorizontalAlignment.Right;
+            // A selection on a wrapped line of the first paragraph leaves the buttons as they are: selected again to read
+            // them, it would have its caret at its end, and the keys that extend it backwards would shrink it.
+            int start = editor.SelectionStart;
+            bool wrapped = StartsOnWrappedFirstParagraph();
+            if (wrapped && editor.SelectionLength > 0)
+            {
+                return;
+            }
+            if (wrapped)
+            {
+                editor.Select(0, start);
+            }
+            HorizontalAlignment alignment = editor.SelectionAlignment;
+            if (wrapped)
+            {
+                editor.Select(start, 0);
+            }
+            alignLeftButton.Checked = alignment == HorizontalAlignment.Left;
+            alignCenterButton.Checked = alignment == HorizontalAlignment.Center;
+            alignRightButton.Checked = alignment == HorizontalAlignment.Right;
         }
         finally
         {

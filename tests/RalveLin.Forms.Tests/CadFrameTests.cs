@@ -316,26 +316,30 @@ namespace RalveLin.Forms.Tests
         }
 
         // an MText whose content was typed on its property page, opened in the editor and closed with OK, keeps it (issue 136:
-        // its bold had moved one letter on, and the line end was read bold)
+        // its bold had moved one letter on, and the line end was read bold; issue 170: the plain space between two underlined
+        // words took the underline of the word before it)
         [Fact]
         public void AMultilineTextOpenedInItsEditorAndClosedWithOkKeepsItsContent()
         {
-            const string content = "\\pql;Beta {\\fDejaVu Sans|b1|i0;bold}\\P\\pqc;third row";
-            string raw = ui.Invoke(() =>
+            string[] contents = { "\\pql;Beta {\\fDejaVu Sans|b1|i0;bold}\\P\\pqc;third row", "\\pql;{\\Lunder\\l} {\\Lline\\l}" };
+            string[] raws = ui.Invoke(() =>
             {
                 MText mText = MText.Construct();
                 mText.Location = new GeoPoint(200, 60, 0);
                 mText.TextSize = 5;
                 mText.Font = "DejaVu Sans";
-                mText.RawContent = content;
                 using (frame.Project.Undo.UndoFrame) frame.Project.GetActiveModel().Add(mText);
                 IView view = canvas.GetView();
-                Click(view, new GeoPoint(203, 58, 0));
-                Click(view, new GeoPoint(203, 58, 0), 2);
-                ((ToolStripButton)Editor().bar("OK")).PerformClick();
-                return mText.RawContent;
+                return contents.Select(content =>
+                {
+                    mText.RawContent = content;
+                    Click(view, new GeoPoint(203, 58, 0));
+                    Click(view, new GeoPoint(203, 58, 0), 2);
+                    ((ToolStripButton)Editor().bar("OK")).PerformClick();
+                    return mText.RawContent;
+                }).ToArray();
             });
-            Assert.Equal(content, raw);
+            Assert.Equal(contents, raws);
         }
 
         // an MText whose line starts with a bold word before a long run, shown at 18 pt, opens in its editor with the word bold
@@ -403,6 +407,46 @@ namespace RalveLin.Forms.Tests
             });
             Assert.All(raws, raw => Assert.Equal("\\pql;Left line\\P\\pqr;Right line\\P\\pqc;Mid line\\P\\pql;Back left", raw));
             Assert.Equal(new[] { HorizontalAlignment.Left, HorizontalAlignment.Right, HorizontalAlignment.Center, HorizontalAlignment.Left }, shown);
+        }
+
+        // an MText whose centred first paragraph wraps in its editor at 12 pt: a click on the wrapped line, Down, Up, End, a
+        // word typed there and C, OK, then an open closed with OK: the word is in, the paragraphs keep their alignments (issue
+        // 170: Mono's RichTextBox threw on the alignment of a selection on a wrapped line of the first paragraph)
+        [Fact]
+        public void AMultilineTextWhoseFirstParagraphWrapsInItsEditorIsEditedThere()
+        {
+            const string head = "\\pqc;First paragraph of ordinary plain text, long enough to need a second line in the editor";
+            string[] raws = ui.Invoke(() =>
+            {
+                IView view = canvas.GetView();
+                MText mText = MText.Construct();
+                mText.Location = new GeoPoint(200, 60, 0);
+                mText.TextSize = 12 / (0.75 * view.Projection.WorldToDeviceFactor);
+                mText.RectangleWidth = 20;
+                mText.Font = "DejaVu Sans";
+                mText.RawContent = head + "\\P\\pql;Second paragraph";
+                using (frame.Project.Undo.UndoFrame) frame.Project.GetActiveModel().Add(mText);
+                return Enumerable.Range(0, 2).Select(cycle =>
+                {
+                    Click(view, new GeoPoint(201, 59, 0));
+                    Click(view, new GeoPoint(201, 59, 0), 2);
+                    var (text, bar) = Editor();
+                    if (cycle == 0)
+                    {
+                        // keys handed to the text box's WndProc as the message loop does
+                        void Send(int message, int key) => typeof(RichTextBox).GetMethod("WndProc", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic)
+                            .Invoke(text, new object[] { Message.Create(text.Handle, message, new IntPtr(key), IntPtr.Zero) });
+                        Assert.True(text.GetLineFromCharIndex(80) > 0);
+                        text.Select(80, 0);
+                        foreach (Keys key in new[] { Keys.Down, Keys.Up, Keys.End }) Send(0x100, (int)key);
+                        foreach (char typed in " word") Send(0x102, typed);
+                        ((ToolStripButton)bar("C")).PerformClick();
+                    }
+                    ((ToolStripButton)bar("OK")).PerformClick();
+                    return mText.RawContent;
+                }).ToArray();
+            });
+            Assert.All(raws, raw => Assert.Equal(head + " word\\P\\pql;Second paragraph", raw));
         }
 
         // a double click on an MText near the canvas's bottom right corner opens its editor wholly inside the canvas
