@@ -1926,6 +1926,27 @@ public class FrameworkTests
         Assert.Equal(40.0, face.Height, 6);
     }
 
+    // cutting points typed before the source view is taken are each kept: the front view clicked once then asks for the
+    // next cutting point, and Enter places the section seen from the right, as after the points typed after the source
+    [Fact]
+    public void Cutting_points_typed_before_the_source_view_are_each_kept()
+    {
+        (FrameWithControlCenter frame, LayoutView sheet) = Sheet();
+        frame.OnCommand("MenuId.ViewBase");
+        ClickPaper(sheet, 120, 200);
+        Enter(frame);
+        frame.OnCommand("MenuId.ViewSection");
+        frame.Explorer.Pages["Action"].Entries[1].EndEdit(false, true, "120; 228; 0");
+        frame.Explorer.Pages["Action"].Entries[1].EndEdit(false, true, "120; 172; 0");
+        ClickPaper(sheet, 100, 195);
+        Assert.Equal("ViewSection.CuttingPoint", ((Actions.ConstructAction)frame.ActiveAction).CurrentInputResourceId);
+        Enter(frame);
+        ClickPaper(sheet, 250, 200);
+
+        AssertArea(sheet.Layout.Patches[1], 250, 200, 60, 40);
+        Assert.Equal(-1.0, sheet.Layout.Patches[1].Projection.Direction.x, 6);
+    }
+
     // Return pressed again in the value box after the typed cutting points adds no second point: Escape then ends the chain
     // and the section is placed where clicked, its cutting line drawn as after clicked points (one chain line, a 5 mm thick
     // mark at each end)

@@ -69,6 +69,12 @@ namespace RalveLin.Actions
             return false;
         }
 
+        // a cutting point typed while no view is taken moves the focus to the 元の図 row, and OnDone is not called: it is added now
+        internal override void InputChanged(object activeInput)
+        {
+            if (activeInput == sourceInput) AddTypedPoint(pointInput.Value);
+        }
+
         public override void OnDone()
         {
             if (AddTypedPoint(pointInput.Value)) return;
