@@ -674,6 +674,45 @@ namespace RalveLin.Forms.Tests
             Assert.Equal(new GeoPoint(200, 200, 0), made.GetPoint(1));
         }
 
+        // a value typed into the box below the tree with no row clicked goes to the command's current input: a point, and
+        // after the command repeats another; the circle's centre, then its radius; a construction line's angle, then the point
+        // it goes through; Fillet's first curve takes no typed value
+        [Fact]
+        public void AValueTypedWithNoRowClickedGoesToTheCommandsCurrentInput()
+        {
+            var (points, circle, draft, filletBoxReadOnly) = ui.Invoke(() =>
+            {
+                TextBox box = ((PropertyPage)explorer.GetPropertyPage("Action")).Controls.OfType<TextBox>().Single();
+                void Type(string text)
+                {
+                    box.Text = text;
+                    typeof(Control).GetMethod("OnKeyDown", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).Invoke(box, new object[] { new KeyEventArgs(Keys.Enter) });
+                }
+                Assert.True(frame.OnCommand("MenuId.Constr.Point"));
+                Type("700; -300; 0");
+                Type("800; -300; 0");
+                frame.ActiveAction.OnEscape(frame);
+                Assert.True(frame.OnCommand("MenuId.Constr.Circle.CenterRadius"));
+                Type("500; -400; 0");
+                Type("30");
+                Assert.True(frame.OnCommand("MenuId.Constr.DraftLine.Angle"));
+                Type("30");
+                Type("300; -300; 0");
+                frame.ActiveAction.OnEscape(frame);
+                Assert.True(frame.OnCommand("MenuId.Fillet"));
+                Model model = frame.Project.GetActiveModel();
+                return (model.OfType<RalveLin.GeoObject.Point>().Select(p => p.Location).ToArray(), model.OfType<Ellipse>().SingleOrDefault(), model.OfType<Line>().Skip(1).SingleOrDefault(), box.ReadOnly);
+            });
+            Assert.Equal(new[] { new GeoPoint(700, -300, 0), new GeoPoint(800, -300, 0) }, points);
+            Assert.NotNull(circle);
+            Assert.Equal(new GeoPoint(500, -400, 0), circle.Center);
+            Assert.Equal(30.0, circle.Radius, 9);
+            Assert.NotNull(draft);
+            Assert.Equal(0.0, draft.DistanceTo(new GeoPoint(300, -300, 0)), 6);
+            Assert.Equal(Math.Tan(Math.PI / 6), (draft.EndPoint.y - draft.StartPoint.y) / (draft.EndPoint.x - draft.StartPoint.x), 9);
+            Assert.True(filletBoxReadOnly);
+        }
+
         // the layer manager's changes, each made in its own undo frame as the dialog makes them (new layer shown, hidden,
         // locked, renamed with a colour, made current), and the layer bar's current-only, are each one undo step that a
         // redo makes again (issue 111: the layer lists, layers and views noted no undo)

@@ -1757,7 +1757,7 @@ namespace RalveLin.Actions
 				return;
 			}
 
-			if (!addPointFromMouseClick)
+			if (!addPointFromMouseClick && !draftPointEnteredFromCoordinateInput)
 			{
 				base.OnDone();
 				return;

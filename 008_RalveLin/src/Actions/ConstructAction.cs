@@ -182,6 +182,7 @@ namespace RalveLin.Actions
                 // the error of an input stands right below it
                 if (input.ErrorText != null) inputPage.Add(new InputErrorEntry(input.ErrorText), false);
             }
+            FocusCurrentInputEditor();
             if (ChangeTabInControlCenter) controlCenter.ShowPropertyPage(InputPageTitle);
         }
 
@@ -256,6 +257,7 @@ namespace RalveLin.Actions
         /// <summary>Puts the text cursor into the editor of the current input.</summary>
         public bool FocusCurrentInputEditor()
         {
+            if (CurrentInput is InputObject input && inputEntries.TryGetValue(input, out IPropertyEntry entry)) entry.SetFocus();
             return CurrentInput != null;
         }
 
@@ -496,6 +498,7 @@ namespace RalveLin.Actions
         {
             if (index == currentIndex) return;
             currentIndex = index;
+            FocusCurrentInputEditor();
             InputChanged(CurrentInput);
             CurrentInputChanged?.Invoke(this, EventArgs.Empty);
         }
