@@ -2757,6 +2757,49 @@ public class FrameworkTests
         }
     }
 
+    // Chamfer 10 of a polyline of unequal segments cuts 10 along it; of a circle, picked at 30° or 330° on the piece right of
+    // the line x = 25, cuts on that piece and keeps all the circle but 300°..311.46°, though its start point (0°) lies on the
+    // piece; Round 20 of a circle picked on its top, where it turns away from the corner, lies outside it, tangent to both
+    [Fact]
+    public void Round_and_chamfer_cut_along_a_polyline_and_keep_the_picked_part_of_a_circle()
+    {
+        FrameWithControlCenter withExplorer = new(Project.CreateSimpleProject());
+        (FrameImpl frame, ModelView view) = Frame(withExplorer);
+        frame.SnapMode = 0;
+        Ellipse chamfered = Ellipse.Construct(), rounded = Ellipse.Construct();
+        chamfered.SetCirclePlaneCenterRadius(Plane.XYPlane, new GeoPoint(0, -100, 0), 50);
+        rounded.SetCirclePlaneCenterRadius(Plane.XYPlane, new GeoPoint(200, -100, 0), 50);
+        Add(view, Polyline.FromPoints(new[] { new GeoPoint(-100, 60, 0), new GeoPoint(100, 60, 0), new GeoPoint(100, 10, 0), new GeoPoint(300, 10, 0) }, false),
+            Line.TwoPoints(new GeoPoint(0, 110, 0), new GeoPoint(0, -10, 0)), chamfered, Line.TwoPoints(new GeoPoint(25, 20, 0), new GeoPoint(25, -220, 0)),
+            rounded, Line.TwoPoints(new GeoPoint(100, -110, 0), new GeoPoint(370, -110, 0)));
+        static bool At(GeoPoint p, double x, double y) => (p | new GeoPoint(x, y, 0)) < 0.01;
+
+        frame.OnCommand("MenuId.Cut.Off");
+        withExplorer.Explorer.Pages["Action"].Entries[2].EndEdit(false, true, "10");
+        Click(view, 50, 60);
+        Click(view, 0, 90);
+        Line cut = (Line)view.Model.AllObjects.Last();
+        Assert.True(At(cut.StartPoint, 10, 60) && At(cut.EndPoint, 0, 70), $"{cut.StartPoint} {cut.EndPoint}");
+        foreach (double y in new[] { -75.0, -125.0 })
+        {
+            frame.OnCommand("MenuId.Cut.Off");
+            Click(view, 43.3, y);
+            Click(view, 25, -190);
+            cut = (Line)view.Model.AllObjects.Last();
+            Assert.True(At(cut.StartPoint, 33.10, -137.47) && At(cut.EndPoint, 25, -153.30), $"{cut.StartPoint} {cut.EndPoint}");
+            Assert.Equal(348.54, chamfered.SweepParameter * 180 / Math.PI, 2);
+            frame.OnCommand("MenuId.Edit.Undo");
+        }
+
+        frame.OnCommand("MenuId.Round.Off");
+        withExplorer.Explorer.Pages["Action"].Entries[2].EndEdit(false, true, "20");
+        Click(view, 200, -50);
+        Click(view, 310, -110);
+        Ellipse fillet = (Ellipse)view.Model.AllObjects.Last();
+        Assert.True(At(fillet.Center, 269.28, -90), $"{fillet.Center}");
+        Assert.Equal(340.25, rounded.SweepParameter * 180 / Math.PI, 2);
+    }
+
     // Round of a corner and Divide of a line into 4 change the drawing at a click while the command waits for the next: the view
     // is painted with the result at once (Chamfer ends in Round's OnDone); undo paints the drawing back without it
     [Fact]

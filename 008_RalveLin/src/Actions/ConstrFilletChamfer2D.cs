@@ -89,25 +89,35 @@ namespace RalveLin.Actions
             double length = first.Length + second.Length + (first.StartPoint | second.StartPoint) + size;
             ICurve2D e1 = Lengthened(first, length).GetProjectedCurve(plane), e2 = Lengthened(second, length).GetProjectedCurve(plane);
             double t1, t2;
+            // the corner: where the curves (or, if they do not cross, the curves lengthened) cross nearest to the picks, and the
+            // way (+1 forwards, -1 backwards) each runs from it towards its pick
+            GeoPoint2DWithParameter[] crossings = c1.Intersect(c2);
+            if (crossings.Length == 0) crossings = e1.Intersect(e2);
+            GeoPoint2D x = crossings.OrderBy(c => (c.p | pick1) + (c.p | pick2)).FirstOrDefault().p;
+            GeoPoint[] others = crossings.Where(c => (c.p | x) > Precision.eps).Select(c => plane.ToGlobal(c.p)).ToArray();
+            double x1 = first.PositionOf(plane.ToGlobal(x)), x2 = second.PositionOf(plane.ToGlobal(x));
+            int s1 = Towards(first, x1, pos1, others), s2 = Towards(second, x2, pos2, others);
             if (chamfer)
             {
-                // the corner point, then the points at the distance from it towards the picks
-                GeoPoint2DWithParameter[] crossings = c1.Intersect(c2);
-                if (crossings.Length == 0) crossings = e1.Intersect(e2);
+                // the points at the distance from the corner along the curves towards the picks
                 if (crossings.Length == 0) return false;
-                GeoPoint x = plane.ToGlobal(crossings.OrderBy(c => (c.p | pick1) + (c.p | pick2)).First().p);
-                double x1 = first.PositionOf(x), x2 = second.PositionOf(x);
-                t1 = x1 + Math.Sign(pos1 - x1) * size / Math.Max(c1.Length, Precision.eps);
-                t2 = x2 + Math.Sign(pos2 - x2) * size / Math.Max(c2.Length, Precision.eps);
+                t1 = Along(first, x1, s1 * size);
+                t2 = Along(second, x2, s2 * size);
                 corner = Line.TwoPoints(plane.ToGlobal(c1.PointAt(t1)), plane.ToGlobal(c2.PointAt(t2)));
             }
             else
             {
-                // the centre: where the parallels at the radius on the picks' sides cross
+                // the centre: where the parallels at the radius cross, each on the side where the other curve runs from the corner
+                // towards its pick (a curve may turn between its pick and the corner); at the picks where the curves only touch or
+                // do not cross
+                GeoVector2D d1 = c1.DirectionAt(x1), d2 = c2.DirectionAt(x2);
+                bool atCorner = crossings.Length > 0 && Math.Abs(d1.Normalized ^ d2.Normalized) > Precision.eps;
+                int side1 = atCorner ? ((d1 ^ (s2 * d2)) >= 0.0 ? 1 : -1) : Side(c1, pos1, pick2);
+                int side2 = atCorner ? ((d2 ^ (s1 * d1)) >= 0.0 ? 1 : -1) : Side(c2, pos2, pick1);
                 GeoPoint2DWithParameter[] Centers(ICurve2D on1, ICurve2D on2)
                 {
-                    ICurve2D p1 = on1.Parallel(Side(c1, pos1, pick2) * size, false, Precision.eps, 0.0);
-                    ICurve2D p2 = on2.Parallel(Side(c2, pos2, pick1) * size, false, Precision.eps, 0.0);
+                    ICurve2D p1 = on1.Parallel(side1 * size, false, Precision.eps, 0.0);
+                    ICurve2D p2 = on2.Parallel(side2 * size, false, Precision.eps, 0.0);
                     return p1 == null || p2 == null ? new GeoPoint2DWithParameter[0] : p1.Intersect(p2);
                 }
                 GeoPoint2DWithParameter[] centers = Centers(c1, c2);
@@ -121,10 +131,11 @@ namespace RalveLin.Actions
                 bool ccw = ((a.x - center.x) * (b.y - center.y) - (a.y - center.y) * (b.x - center.x)) > 0.0;
                 arc.SetArcPlaneCenterStartEndPoint(plane, center, a, b, plane, ccw);
                 corner = arc;
+                if (crossings.Length == 0) (x1, x2) = (t1, t2); // a closed curve with no corner loses nothing
             }
             if (!double.IsFinite(t1) || !double.IsFinite(t2)) return false;
-            firstTrimmed = TrimTowards(first, t1, pos1);
-            secondTrimmed = TrimTowards(second, t2, pos2);
+            firstTrimmed = TrimTowards(first, t1, pos1, x1, s1);
+            secondTrimmed = TrimTowards(second, t2, pos2, x2, s2);
             corner.CopyAttributes((IGeoObject)first);
             return firstTrimmed != null && secondTrimmed != null;
         }
@@ -145,11 +156,39 @@ namespace RalveLin.Actions
             return res;
         }
 
-        /// <summary>The curve from <paramref name="cut"/> to its end on the side of <paramref name="keep"/>.</summary>
-        private static ICurve TrimTowards(ICurve curve, double cut, double keep)
+        /// <summary>The way (+1 forwards, -1 backwards) along the curve from the corner at <paramref name="x"/> to the pick at
+        /// <paramref name="pick"/>; round a closed circle or ellipse, the way on which none of the <paramref name="others"/>
+        /// crossings comes first (else the shorter way), whichever side its start point lies on.</summary>
+        private static int Towards(ICurve curve, double x, double pick, GeoPoint[] others)
+        {
+            if (!(curve is Ellipse && curve.IsClosed)) return Math.Sign(pick - x);
+            double Ahead(double p) => p - x - Math.Floor(p - x);
+            bool blockedAhead = others.Any(o => Ahead(curve.PositionOf(o)) < Ahead(pick));
+            bool blockedBehind = others.Any(o => Ahead(curve.PositionOf(o)) > Ahead(pick));
+            return blockedAhead == blockedBehind ? (Ahead(pick) <= 0.5 ? 1 : -1) : blockedAhead ? -1 : 1;
+        }
+
+        /// <summary>The position at <paramref name="distance"/> along the curve from <paramref name="from"/> (backwards where
+        /// negative): the position need not grow evenly with the length (a polyline gives each segment an equal share).</summary>
+        private static double Along(ICurve curve, double from, double distance)
+        {
+            ICurve part = curve.Clone();
+            part.Trim(0.0, from);
+            return curve.PositionAtLength(Math.Sign(from) * part.Length + distance);
+        }
+
+        /// <summary>The curve from <paramref name="cut"/> to its end on the side of <paramref name="keep"/>; a closed circle or
+        /// ellipse from the cut the <paramref name="way"/> round to the <paramref name="corner"/> (a full turn where that is the cut).</summary>
+        private static ICurve TrimTowards(ICurve curve, double cut, double keep, double corner, int way)
         {
             ICurve res = curve.Clone();
-            if (keep > cut) res.Trim(cut, Math.Max(1.0, keep));
+            if (curve is Ellipse && curve.IsClosed)
+            {
+                double round = way * (corner - cut);
+                round -= Math.Ceiling(round) - 1.0;
+                res.Trim(Math.Min(cut, cut + way * round), Math.Max(cut, cut + way * round));
+            }
+            else if (keep > cut) res.Trim(cut, Math.Max(1.0, keep));
             else res.Trim(Math.Min(0.0, keep), cut);
             return res.Length > Precision.eps ? res : null;
         }
