@@ -2878,6 +2878,16 @@ public class FrameworkTests
         Ellipse fillet = (Ellipse)view.Model.AllObjects.Last();
         Assert.True(At(fillet.Center, 269.28, -90), $"{fillet.Center}");
         Assert.Equal(340.25, rounded.SweepParameter * 180 / Math.PI, 2);
+
+        // chamfer 10 of an ellipse crossed once just before its start point goes on round past it
+        Ellipse tip = Ellipse.Construct();
+        tip.SetEllipseCenterAxis(new GeoPoint(0, -400, 0), new GeoVector(150, 0, 0), new GeoVector(0, 50, 0));
+        Add(view, tip, Line.TwoPoints(new GeoPoint(100, -402, 0), new GeoPoint(250, -398, 0)));
+        frame.OnCommand("MenuId.Cut.Off");
+        Click(view, 129.9, -375);
+        Click(view, 220, -398.8);
+        cut = (Line)view.Model.AllObjects.Last();
+        Assert.True((cut.StartPoint | new GeoPoint(147.60, -391.08, 0)) < 0.1 && At(cut.EndPoint, 159.98, -400.40), $"{cut.StartPoint} {cut.EndPoint}");
     }
 
     // Round of a corner and Divide of a line into 4 change the drawing at a click while the command waits for the next: the view

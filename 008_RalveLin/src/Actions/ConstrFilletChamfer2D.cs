@@ -169,12 +169,15 @@ namespace RalveLin.Actions
         }
 
         /// <summary>The position at <paramref name="distance"/> along the curve from <paramref name="from"/> (backwards where
-        /// negative): the position need not grow evenly with the length (a polyline gives each segment an equal share).</summary>
+        /// negative): the position need not grow evenly with the length (a polyline gives each segment an equal share); round a
+        /// closed curve past its start point.</summary>
         private static double Along(ICurve curve, double from, double distance)
         {
             ICurve part = curve.Clone();
             part.Trim(0.0, from);
-            return curve.PositionAtLength(Math.Sign(from) * part.Length + distance);
+            double length = Math.Sign(from) * part.Length + distance;
+            if (curve.IsClosed) length -= Math.Floor(length / curve.Length) * curve.Length;
+            return curve.PositionAtLength(length);
         }
 
         /// <summary>The curve from <paramref name="cut"/> to its end on the side of <paramref name="keep"/>; a closed circle or
