@@ -192,6 +192,13 @@ namespace RalveLin.GeoObject
             if (toCopyFrom is IColorDef other) colorDef = other.ColorDef;
         }
 
+        /// <summary>Also points the attribute definitions' text templates at the container's lists.</summary>
+        public override void UpdateAttributes(IAttributeListContainer alc)
+        {
+            base.UpdateAttributes(alc);
+            foreach (BlockAttributeDefinition definition in AttributeDefinitions) definition.TextTemplate?.UpdateAttributes(alc);
+        }
+
         public override void Modify(ModOp m)
         {
             using (new Changing(this, "Modify"))

@@ -312,6 +312,13 @@ namespace RalveLin.GeoObject
             if (toCopyFrom is ILinePattern otherPattern) linePattern = otherPattern.LinePattern;
         }
 
+        /// <summary>Also points the attribute instances' text templates at the container's lists.</summary>
+        public override void UpdateAttributes(IAttributeListContainer alc)
+        {
+            base.UpdateAttributes(alc);
+            foreach (BlockAttributeInstance attribute in BlockAttributes) attribute.TextTemplate?.UpdateAttributes(alc);
+        }
+
         public override void Modify(ModOp m)
         {
             using (new Changing(this, "Modify")) { insertion = m * insertion; }

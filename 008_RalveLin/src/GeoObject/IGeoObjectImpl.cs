@@ -400,7 +400,7 @@ namespace RalveLin.GeoObject
 
         public virtual bool HasValidData() => true;
 
-        /// <summary>Points the attributes (and those of the children and of a block's or reference's attribute text templates) at the entries of the container's lists with the same names; a copy of a layer the
+        /// <summary>Points the attributes (and those of the children) at the entries of the container's lists with the same names; a copy of a layer the
         /// container lacks is added to its layer list (not to the visible layers of its views), a line pattern it lacks to its pattern list.</summary>
         public virtual void UpdateAttributes(IAttributeListContainer alc)
         {
@@ -431,8 +431,6 @@ namespace RalveLin.GeoObject
                 else alc.LinePatternList.Add(linePattern.LinePattern);
             }
             for (int i = 0; i < NumChildren; i++) Child(i).UpdateAttributes(alc);
-            if (this is Block block) foreach (BlockAttributeDefinition definition in block.AttributeDefinitions) definition.TextTemplate?.UpdateAttributes(alc);
-            if (this is BlockRef reference) foreach (BlockAttributeInstance attribute in reference.BlockAttributes) attribute.TextTemplate?.UpdateAttributes(alc);
         }
 
         public virtual void PrePaintTo3D(IPaintTo3D paintTo3D)
