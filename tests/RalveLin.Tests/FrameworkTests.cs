@@ -568,6 +568,26 @@ public class FrameworkTests
         Assert.Equal(new[] { Math.Round(2500 - Math.PI * 48, 6), Math.Round(Math.PI * 48, 6) }, areas);
     }
 
+    // Hatch (with holes) in the square around circles r 8, 4, 2 and 1: islands in islands alternate, the ring between
+    // r 4 and r 2 and the r 1 disk are filled again, the ring between r 2 and r 1 stays open (issue 180)
+    [Fact]
+    public void Hatch_with_holes_alternates_islands_in_islands()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        SquareOfLines(frame, view);
+        foreach (double r in new[] { 8.0, 4.0, 2.0, 1.0 })
+        {
+            Ellipse circle = Ellipse.Construct();
+            circle.SetCirclePlaneCenterRadius(Plane.XYPlane, new GeoPoint(25, 25, 0), r);
+            using (frame.Project.Undo.UndoFrame) view.Model.Add(circle);
+        }
+
+        frame.OnCommand("MenuId.Constr.Hatch.WithHoles");
+        Click(view, 5, 5);
+
+        Assert.Equal(Math.Round(2500 - Math.PI * 51, 6), Math.Round(view.Model.AllObjects.OfType<Hatch>().Single().CompoundShape.Area, 6));
+    }
+
     // Boundary keeps the region's lines and arc as they are: three lines closed by a half circle, a closed polyline rectangle,
     // and the cap of a circle cut by a line, the cap holding the circle's start point
     [Fact]

@@ -65,7 +65,7 @@ namespace RalveLin.Shapes
         /// <summary>
         /// The regions of the graph. Without <paramref name="useInnerPoint"/>: all regions, or (mode hull) the outer outlines
         /// of the connected parts. With it: the region around <paramref name="innerPoint"/> (mode excludeHoles: without its
-        /// islands; with <paramref name="partInPart"/> the regions lying inside its holes without touching them are added). Null if no region is found.
+        /// islands; with <paramref name="partInPart"/> the regions lying inside its holes without touching them are added, islands in islands alternating). Null if no region is found.
         /// </summary>
         public CompoundShape CreateCompoundShape(bool useInnerPoint, GeoPoint2D innerPoint, RalveLin.Actions.ConstrHatchInside.HatchMode mode, bool partInPart)
         {
@@ -149,7 +149,16 @@ namespace RalveLin.Shapes
                     {
                         if (Array.TrueForAll(s.Outline.Vertices, v => h.GetPosition(v, precision) == Border.Position.Inside))
                         {
-                            res.Add(s);
+                            // islands in islands alternate: filled where it lies in the holes of an even number of the regions inside h
+                            int around = 0;
+                            foreach (SimpleShape t in regions.SimpleShapes)
+                            {
+                                foreach (Border th in t.Holes)
+                                {
+                                    if (Array.TrueForAll(s.Outline.Vertices, v => th.GetPosition(v, precision) == Border.Position.Inside) && Array.TrueForAll(th.Vertices, v => h.GetPosition(v, precision) == Border.Position.Inside)) around++;
+                                }
+                            }
+                            if (around % 2 == 0) res.Add(s);
                             break;
                         }
                     }
