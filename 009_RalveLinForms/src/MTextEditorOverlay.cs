@@ -305,9 +305,16 @@ internal sealed class MTextEditorOverlay : UserControl
         int originalStart = editor.SelectionStart;
         int originalLength = editor.SelectionLength;
         HorizontalAlignment alignment = HorizontalAlignment.Left;
+        // Mono's RichTextBox reports the text's last character in the format of the one before it (its lookup is clamped
+        // to the last line's last character but one), so a space stands after it while the text is read; appended with the
+        // caret at the start, as in PopulateEditor, so that it does not move the last format along.
+        int textLength = editor.TextLength;
+        loading = true;
+        editor.Select(0, 0);
+        editor.AppendText(" ");
         try
         {
-            for (int i = 0; i < editor.TextLength; i++)
+            for (int i = 0; i < textLength; i++)
             {
                 bool lineEnd = editor.Text[i] == '\n';
                 // Mono's RichTextBox reports a selected line end in the alignment of both paragraphs it joins (Left where
@@ -346,6 +353,9 @@ internal sealed class MTextEditorOverlay : UserControl
         }
         finally
         {
+            editor.Select(textLength, 1);
+            editor.SelectedText = string.Empty;
+            loading = false;
             editor.Select(Math.Min(originalStart, editor.TextLength), Math.Min(originalLength, editor.TextLength - Math.Min(originalStart, editor.TextLength)));
         }
         return result;

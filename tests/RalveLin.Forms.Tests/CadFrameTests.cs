@@ -317,11 +317,11 @@ namespace RalveLin.Forms.Tests
 
         // an MText whose content was typed on its property page, opened in the editor and closed with OK, keeps it (issue 136:
         // its bold had moved one letter on, and the line end was read bold; issue 170: the plain space between two underlined
-        // words took the underline of the word before it)
+        // words took the underline of the word before it; issue 181: the bold last letter was read plain)
         [Fact]
         public void AMultilineTextOpenedInItsEditorAndClosedWithOkKeepsItsContent()
         {
-            string[] contents = { "\\pql;Beta {\\fDejaVu Sans|b1|i0;bold}\\P\\pqc;third row", "\\pql;{\\Lunder\\l} {\\Lline\\l}" };
+            string[] contents = { "\\pql;Beta {\\fDejaVu Sans|b1|i0;bold}\\P\\pqc;third row", "\\pql;{\\Lunder\\l} {\\Lline\\l}", "\\pql;abc{\\fDejaVu Sans|b1|i0;d}" };
             string[] raws = ui.Invoke(() =>
             {
                 MText mText = MText.Construct();
