@@ -699,6 +699,34 @@ namespace RalveLin.Forms.Tests
             Assert.InRange(inserted.GetExtent(0.0).Xmin, 59, 61);
         }
 
+        // a typed insertion point goes on to the block still to be chosen, not into the optional scale rows (issue 183)
+        [Fact]
+        public void InsertWithATypedPointAsksForTheBlockAndInsertsItThere()
+        {
+            var (asked, inserted) = ui.Invoke(() =>
+            {
+                Block block = Block.Construct();
+                block.Name = "PLATE";
+                block.Add(Line.TwoPoints(GeoPoint.Origin, new GeoPoint(10, 0, 0)));
+                frame.Project.AddBlockDefinition(block);
+                Assert.True(frame.OnCommand("MenuId.Insert"));
+                var page = (PropertyPage)explorer.GetPropertyPage("Action");
+                TreeView tree = page.Controls.OfType<TreeView>().Single();
+                tree.SelectedNode = tree.Nodes.Cast<TreeNode>().Single(n => ((IPropertyEntry)n.Tag).ResourceId == "Insert.InsertionPoint");
+                TextBox box = page.Controls.OfType<TextBox>().Single();
+                box.Text = "850; -650; 0";
+                typeof(Control).GetMethod("OnKeyDown", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).Invoke(box, new object[] { new KeyEventArgs(Keys.Enter) });
+                string current = ((IPropertyEntry)tree.SelectedNode.Tag).ResourceId;
+                ComboBox list = page.Controls.OfType<ComboBox>().Single();
+                list.SelectedIndex = 0;
+                typeof(ComboBox).GetMethod("OnSelectionChangeCommitted", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).Invoke(list, new object[] { EventArgs.Empty });
+                return (current, frame.Project.GetActiveModel().OfType<BlockRef>().SingleOrDefault());
+            });
+            Assert.Equal("Insert.Block", asked);
+            Assert.NotNull(inserted);
+            Assert.Equal(new GeoPoint(850, -650, 0), inserted.Insertion * GeoPoint.Origin);
+        }
+
         [Fact]
         public void AValueConfirmedWithEnterIsTakenAlsoWhenItIsTheValueShown()
         {

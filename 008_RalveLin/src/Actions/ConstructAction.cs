@@ -503,11 +503,13 @@ namespace RalveLin.Actions
             CurrentInputChanged?.Invoke(this, EventArgs.Empty);
         }
 
-        private bool SetFocusToNext(int start)
+        /// <summary>Selects the next open input from <paramref name="start"/>; <paramref name="skipManual"/>: an optional one that is
+        /// only selected by hand (a list, a scale) is passed over, as the mouse passes it.</summary>
+        private bool SetFocusToNext(int start, bool skipManual = false)
         {
             for (int i = start; i < inputDefinitions.Length; i++)
             {
-                if (!inputDefinitions[i].Fixed && !inputDefinitions[i].ReadOnly && !(inputDefinitions[i] is InputContainer))
+                if (!inputDefinitions[i].Fixed && !inputDefinitions[i].ReadOnly && !(inputDefinitions[i] is InputContainer) && !(skipManual && inputDefinitions[i].Optional && inputDefinitions[i].ManualSelectionOnly))
                 {
                     SetCurrentIndex(i);
                     return true;
@@ -523,7 +525,7 @@ namespace RalveLin.Actions
             if (inputDefinitions.Any(input => !input.Fixed && !input.Optional && !input.ReadOnly && !(input is InputContainer)))
             {
                 if (keepFocus && CurrentInput is InputObject current && !current.Fixed) return;
-                if (!SetFocusToNext(currentIndex + 1)) SetFocusToNext(0);
+                if (!SetFocusToNext(currentIndex + 1, true)) SetFocusToNext(0, true);
                 return;
             }
             inputRefused = false;
