@@ -727,6 +727,37 @@ namespace RalveLin.Forms.Tests
             Assert.Equal(new GeoPoint(850, -650, 0), inserted.Insertion * GeoPoint.Origin);
         }
 
+        // once a face or an edge is picked, the box below the tree takes the typed distance or radius (issue 184): the box's top
+        // face offset by 5, then an edge rounded by 4
+        [Fact]
+        public void OffsetFacesAndFilletTakeTheValueTypedAfterThePick()
+        {
+            var (offset, rounded) = ui.Invoke(() =>
+            {
+                TextBox box = ((PropertyPage)explorer.GetPropertyPage("Action")).Controls.OfType<TextBox>().Single();
+                IView view = canvas.GetView();
+                void PickAndType(GeoPoint p, string text)
+                {
+                    PointF at = view.Projection.ProjectF(p);
+                    var click = new RalveLin.Substitutes.MouseEventArgs(RalveLin.Substitutes.MouseButtons.Left, 1, (int)at.X, (int)at.Y, 0);
+                    view.OnMouseMove(click);
+                    view.OnMouseUp(click);
+                    box.Text = text;
+                    typeof(Control).GetMethod("OnKeyDown", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).Invoke(box, new object[] { new KeyEventArgs(Keys.Enter) });
+                }
+                Model model = frame.Project.GetActiveModel();
+                Assert.True(frame.OnCommand("MenuId.Face.Offset"));
+                PickAndType(new GeoPoint(30, 30, 20), "5");
+                double v = model.OfType<Solid>().Single().Volume(1e-6);
+                Assert.True(frame.OnCommand("MenuId.Fillet"));
+                PickAndType(new GeoPoint(30, 20, 25), "4");
+                frame.ActiveAction.OnEnter(frame);
+                return (v, model.OfType<Solid>().Single().Volume(1e-6));
+            });
+            Assert.Equal(10000, offset, 6);
+            Assert.Equal(10000 - (1 - Math.PI / 4) * 16 * 20, rounded, 6);
+        }
+
         [Fact]
         public void AValueConfirmedWithEnterIsTakenAlsoWhenItIsTheValueShown()
         {

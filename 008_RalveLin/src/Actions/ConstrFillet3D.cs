@@ -24,6 +24,7 @@ namespace RalveLin.Actions
         private readonly List<Edge> edges = new List<Edge>();
         private readonly List<Face> faces = new List<Face>();
         private GeoObjectInput pickInput;
+        private LengthInput sizeInput;
         private double size;
 
         public ConstrFillet3D(FilletKind kind)
@@ -47,7 +48,7 @@ namespace RalveLin.Actions
             edges.Clear();
             faces.Clear();
             size = lastSize;
-            LengthInput sizeInput = new LengthInput(kind == FilletKind.Chamfer ? "Chamfer.Distance" : "Fillet.Radius") { Optional = true };
+            sizeInput = new LengthInput(kind == FilletKind.Chamfer ? "Chamfer.Distance" : "Fillet.Radius") { Optional = true };
             sizeInput.SetLengthEvent += l =>
             {
                 if (l <= Precision.eps) return false;
@@ -84,7 +85,8 @@ namespace RalveLin.Actions
                 FeedBack.AddSelected(edges.Select(e => e.Curve3D).OfType<IGeoObject>());
             }
             sender.SetGeoObject(FeedBack.SelectedObjects.ToArray(), null);
-            // the input stays open for more; Enter ends it
+            // the input stays open for more, Enter ends it; meanwhile the radius or distance is typed
+            SetFocus(sizeInput, false);
             return false;
         }
 

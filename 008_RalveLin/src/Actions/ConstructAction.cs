@@ -344,10 +344,18 @@ namespace RalveLin.Actions
             InputObject target = MouseInputTarget();
             if (target == null) return;
             int focused = currentIndex;
+            bool required = !target.Optional;
             target.OnMouse(e, true, vw);
             RefreshInputs();
             // an open input that the action gave the focus to on this click keeps it
             if (target.Fixed) AdvanceOrFinish(currentIndex != focused);
+            // a pick that made an open input optional (faces chosen) hands the focus on to a value that is only typed, while the
+            // mouse still picks for that input
+            else if (required && target.Optional)
+            {
+                InputObject next = inputDefinitions.Skip(Array.IndexOf(inputDefinitions, target) + 1).FirstOrDefault(input => !input.Fixed && !input.ReadOnly && !(input is InputContainer) && !(input.Optional && input.ManualSelectionOnly));
+                if (next != null && !next.AcceptsMouseInput) SetFocus(next, false);
+            }
         }
 
         public override void OnMouseLeave(EventArgs e, IView vw) { }
