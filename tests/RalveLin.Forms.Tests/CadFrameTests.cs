@@ -699,6 +699,65 @@ namespace RalveLin.Forms.Tests
             Assert.InRange(inserted.GetExtent(0.0).Xmin, 59, 61);
         }
 
+        // a typed insertion point goes on to the block still to be chosen, not into the optional scale rows (issue 183)
+        [Fact]
+        public void InsertWithATypedPointAsksForTheBlockAndInsertsItThere()
+        {
+            var (asked, inserted) = ui.Invoke(() =>
+            {
+                Block block = Block.Construct();
+                block.Name = "PLATE";
+                block.Add(Line.TwoPoints(GeoPoint.Origin, new GeoPoint(10, 0, 0)));
+                frame.Project.AddBlockDefinition(block);
+                Assert.True(frame.OnCommand("MenuId.Insert"));
+                var page = (PropertyPage)explorer.GetPropertyPage("Action");
+                TreeView tree = page.Controls.OfType<TreeView>().Single();
+                tree.SelectedNode = tree.Nodes.Cast<TreeNode>().Single(n => ((IPropertyEntry)n.Tag).ResourceId == "Insert.InsertionPoint");
+                TextBox box = page.Controls.OfType<TextBox>().Single();
+                box.Text = "850; -650; 0";
+                typeof(Control).GetMethod("OnKeyDown", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).Invoke(box, new object[] { new KeyEventArgs(Keys.Enter) });
+                string current = ((IPropertyEntry)tree.SelectedNode.Tag).ResourceId;
+                ComboBox list = page.Controls.OfType<ComboBox>().Single();
+                list.SelectedIndex = 0;
+                typeof(ComboBox).GetMethod("OnSelectionChangeCommitted", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).Invoke(list, new object[] { EventArgs.Empty });
+                return (current, frame.Project.GetActiveModel().OfType<BlockRef>().SingleOrDefault());
+            });
+            Assert.Equal("Insert.Block", asked);
+            Assert.NotNull(inserted);
+            Assert.Equal(new GeoPoint(850, -650, 0), inserted.Insertion * GeoPoint.Origin);
+        }
+
+        // once a face or an edge is picked, the box below the tree takes the typed distance or radius (issue 184): the box's top
+        // face offset by 5, then an edge rounded by 4
+        [Fact]
+        public void OffsetFacesAndFilletTakeTheValueTypedAfterThePick()
+        {
+            var (offset, rounded) = ui.Invoke(() =>
+            {
+                TextBox box = ((PropertyPage)explorer.GetPropertyPage("Action")).Controls.OfType<TextBox>().Single();
+                IView view = canvas.GetView();
+                void PickAndType(GeoPoint p, string text)
+                {
+                    PointF at = view.Projection.ProjectF(p);
+                    var click = new RalveLin.Substitutes.MouseEventArgs(RalveLin.Substitutes.MouseButtons.Left, 1, (int)at.X, (int)at.Y, 0);
+                    view.OnMouseMove(click);
+                    view.OnMouseUp(click);
+                    box.Text = text;
+                    typeof(Control).GetMethod("OnKeyDown", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).Invoke(box, new object[] { new KeyEventArgs(Keys.Enter) });
+                }
+                Model model = frame.Project.GetActiveModel();
+                Assert.True(frame.OnCommand("MenuId.Face.Offset"));
+                PickAndType(new GeoPoint(30, 30, 20), "5");
+                double v = model.OfType<Solid>().Single().Volume(1e-6);
+                Assert.True(frame.OnCommand("MenuId.Fillet"));
+                PickAndType(new GeoPoint(30, 20, 25), "4");
+                frame.ActiveAction.OnEnter(frame);
+                return (v, model.OfType<Solid>().Single().Volume(1e-6));
+            });
+            Assert.Equal(10000, offset, 6);
+            Assert.Equal(10000 - (1 - Math.PI / 4) * 16 * 20, rounded, 6);
+        }
+
         [Fact]
         public void AValueConfirmedWithEnterIsTakenAlsoWhenItIsTheValueShown()
         {

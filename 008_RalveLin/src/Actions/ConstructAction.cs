@@ -344,10 +344,18 @@ namespace RalveLin.Actions
             InputObject target = MouseInputTarget();
             if (target == null) return;
             int focused = currentIndex;
+            bool required = !target.Optional;
             target.OnMouse(e, true, vw);
             RefreshInputs();
             // an open input that the action gave the focus to on this click keeps it
             if (target.Fixed) AdvanceOrFinish(currentIndex != focused);
+            // a pick that made an open input optional (faces chosen) hands the focus on to a value that is only typed, while the
+            // mouse still picks for that input
+            else if (required && target.Optional)
+            {
+                InputObject next = inputDefinitions.Skip(Array.IndexOf(inputDefinitions, target) + 1).FirstOrDefault(input => !input.Fixed && !input.ReadOnly && !(input is InputContainer) && !(input.Optional && input.ManualSelectionOnly));
+                if (next != null && !next.AcceptsMouseInput) SetFocus(next, false);
+            }
         }
 
         public override void OnMouseLeave(EventArgs e, IView vw) { }
@@ -503,11 +511,13 @@ namespace RalveLin.Actions
             CurrentInputChanged?.Invoke(this, EventArgs.Empty);
         }
 
-        private bool SetFocusToNext(int start)
+        /// <summary>Selects the next open input from <paramref name="start"/>; <paramref name="skipManual"/>: an optional one that is
+        /// only selected by hand (a list, a scale) is passed over, as the mouse passes it.</summary>
+        private bool SetFocusToNext(int start, bool skipManual = false)
         {
             for (int i = start; i < inputDefinitions.Length; i++)
             {
-                if (!inputDefinitions[i].Fixed && !inputDefinitions[i].ReadOnly && !(inputDefinitions[i] is InputContainer))
+                if (!inputDefinitions[i].Fixed && !inputDefinitions[i].ReadOnly && !(inputDefinitions[i] is InputContainer) && !(skipManual && inputDefinitions[i].Optional && inputDefinitions[i].ManualSelectionOnly))
                 {
                     SetCurrentIndex(i);
                     return true;
@@ -523,7 +533,7 @@ namespace RalveLin.Actions
             if (inputDefinitions.Any(input => !input.Fixed && !input.Optional && !input.ReadOnly && !(input is InputContainer)))
             {
                 if (keepFocus && CurrentInput is InputObject current && !current.Fixed) return;
-                if (!SetFocusToNext(currentIndex + 1)) SetFocusToNext(0);
+                if (!SetFocusToNext(currentIndex + 1, true)) SetFocusToNext(0, true);
                 return;
             }
             inputRefused = false;
