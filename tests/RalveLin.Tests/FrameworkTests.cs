@@ -2916,4 +2916,25 @@ public class FrameworkTests
         frame.OnCommand("MenuId.Edit.Undo");
         Assert.Equal(2, painted);
     }
+
+    // Chamfer 10 of (0, 0)-(90, 0) and (90, 0)-(90, -90), the first line clicked 5 from the corner, between it and the cut,
+    // with the click snapping onto the corner and without: it keeps (0, 0)-(80, 0) as a click further along does
+    [Fact]
+    public void Chamfer_picked_between_the_corner_and_the_cut_keeps_the_picked_side()
+    {
+        foreach (SnapPointFinder.SnapModes snap in new[] { SnapPointFinder.SnapModes.SNAP_POINT, default })
+        {
+            FrameWithControlCenter withExplorer = new(Project.CreateSimpleProject());
+            (FrameImpl frame, ModelView view) = Frame(withExplorer);
+            frame.SnapMode = snap;
+            Line first = Line.TwoPoints(GeoPoint.Origin, new GeoPoint(90, 0, 0)), second = Line.TwoPoints(new GeoPoint(90, 0, 0), new GeoPoint(90, -90, 0));
+            Add(view, first, second);
+            frame.OnCommand("MenuId.Cut.Off");
+            withExplorer.Explorer.Pages["Action"].Entries[2].EndEdit(false, true, "10");
+            Click(view, 85, 0);
+            Click(view, 90, -45);
+            Assert.True(Precision.IsEqual(GeoPoint.Origin, first.StartPoint) && Precision.IsEqual(new GeoPoint(80, 0, 0), first.EndPoint), $"{snap}: {first.StartPoint} {first.EndPoint}");
+            Assert.True(Precision.IsEqual(new GeoPoint(90, -10, 0), second.StartPoint), $"{snap}: {second.StartPoint}");
+        }
+    }
 }

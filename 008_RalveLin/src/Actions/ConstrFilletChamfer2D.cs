@@ -64,11 +64,11 @@ namespace RalveLin.Actions
                 if (isFirst)
                 {
                     first = curve;
-                    firstPick = CurrentMousePosition;
+                    firstPick = CurrentMouseView.Projection.DrawingPlanePoint(CurrentMousePoint); // where clicked, not snapped
                     return true;
                 }
                 second = curve;
-                secondPick = CurrentMousePosition;
+                secondPick = CurrentMouseView.Projection.DrawingPlanePoint(CurrentMousePoint);
                 if (Corner(out _, out _, out _)) return true;
                 second = null;
                 return false;
@@ -180,7 +180,7 @@ namespace RalveLin.Actions
             return curve.PositionAtLength(length);
         }
 
-        /// <summary>The curve from <paramref name="cut"/> to its end on the side of <paramref name="keep"/>; a closed circle or
+        /// <summary>The curve from <paramref name="cut"/> to its end on the side of the <paramref name="corner"/> where <paramref name="keep"/> is; a closed circle or
         /// ellipse from the cut the <paramref name="way"/> round to the <paramref name="corner"/> (a full turn where that is the cut).</summary>
         private static ICurve TrimTowards(ICurve curve, double cut, double keep, double corner, int way)
         {
@@ -191,7 +191,7 @@ namespace RalveLin.Actions
                 round -= Math.Ceiling(round) - 1.0;
                 res.Trim(Math.Min(cut, cut + way * round), Math.Max(cut, cut + way * round));
             }
-            else if (keep > cut) res.Trim(cut, Math.Max(1.0, keep));
+            else if (keep > corner) res.Trim(cut, Math.Max(1.0, keep));
             else res.Trim(Math.Min(0.0, keep), cut);
             return res.Length > Precision.eps ? res : null;
         }
