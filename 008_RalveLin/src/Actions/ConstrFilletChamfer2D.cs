@@ -180,8 +180,8 @@ namespace RalveLin.Actions
             return curve.PositionAtLength(length);
         }
 
-        /// <summary>The curve from <paramref name="cut"/> to its end on the side of the <paramref name="corner"/> where <paramref name="keep"/> is; a closed circle or
-        /// ellipse from the cut the <paramref name="way"/> round to the <paramref name="corner"/> (a full turn where that is the cut).</summary>
+        /// <summary>The curve from <paramref name="cut"/> to its end on the side of the <paramref name="corner"/> where <paramref name="keep"/>
+        /// is; a closed circle or ellipse from the cut the <paramref name="way"/> round to the corner (a full turn where that is the cut).</summary>
         private static ICurve TrimTowards(ICurve curve, double cut, double keep, double corner, int way)
         {
             ICurve res = curve.Clone();
