@@ -180,7 +180,8 @@ namespace RalveLin
                 bool consistent = false;
                 try
                 {
-                    openEdgeCount = candidate.OpenEdges.Length;
+                    // Pole edges of a spherical face have no second face and leave the solid closed.
+                    openEdgeCount = candidate.OpenEdgesExceptPoles.Length;
                     isClosed = candidate.IsClosed;
                     consistent = candidate.CheckConsistency();
                     isClosedSolid = openEdgeCount == 0 && isClosed && consistent;

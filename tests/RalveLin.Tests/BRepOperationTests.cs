@@ -439,6 +439,19 @@ namespace RalveLin.Tests
             Assert.True(result[0].Contains(new GeoPoint(1, 1, 1)));
         }
 
+        // a box 100 x 60 x 20 with a half-sphere dimple (r 10) in its top, whose pole edges stay open: a top edge far from it
+        // is rounded r 5 as on the plain box, the corner square r*r minus the quarter circle taken along the edge of length 100
+        [Fact]
+        public void FilletOnAnEdgeOfABoxWithASphericalDimpleRemovesTheCornerOutsideTheArc()
+        {
+            Solid dimpled = Assert.Single(Solid.Subtract(Make3D.MakeBox(GeoPoint.Origin, 100.0 * GeoVector.XAxis, 60.0 * GeoVector.YAxis, 20.0 * GeoVector.ZAxis),
+                Make3D.MakeSphere(new GeoPoint(50, 30, 20), 10.0)));
+            Edge edge = dimpled.Edges.First(e => (e.Curve3D.PointAt(0.5) | new GeoPoint(50, 0, 20)) < 1e-9);
+            Shell rounded = Make3D.MakeFillet(new[] { edge }, 5.0, out Shell filletFaces);
+            Assert.NotNull(rounded);
+            Assert.Equal(dimpled.Volume(1e-6) - (25.0 - Math.PI * 25.0 / 4.0) * 100.0, rounded.Volume(1e-6), 3);
+        }
+
         // a rounded slot (4 x 8, its ends half circles of radius 2) standing 5 high on a 20 x 20 x 10 box, and the four edges of its root
         private static Edge[] SlotBossRoot()
         {
