@@ -2783,7 +2783,7 @@ public class FrameworkTests
         Assert.True(Precision.IsEqual(new GeoPoint(30, -10, 0), circle.Center) && Math.Abs(circle.Radius - 10) < 1e-6);
     }
 
-    // Extend: the arc about the origin r 50 from 0° to 90°, clicked near its 90° end, runs on to the line x = -30 (126.87°)
+    // Extend (its row names the 延長する曲線, issue 179): the arc about the origin r 50 from 0° to 90°, clicked near its 90° end, runs on to the line x = -30 (126.87°)
     [Fact]
     public void Extend_lengthens_an_arc_to_its_boundary()
     {
@@ -2794,6 +2794,7 @@ public class FrameworkTests
         Add(view, arc, Line.TwoPoints(new GeoPoint(-30, 70, 0), new GeoPoint(-30, 10, 0)));
 
         frame.OnCommand("MenuId.Expand");
+        Assert.Equal("延長する曲線", ((RalveLin.Actions.ConstructAction)frame.ActiveAction).Inputs[0].LabelText);
         Click(view, 9, 49);
 
         Ellipse extended = view.Model.AllObjects.OfType<Ellipse>().Single();

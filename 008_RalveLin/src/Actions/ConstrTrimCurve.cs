@@ -45,7 +45,7 @@ namespace RalveLin.Actions
         public override void OnSetAction()
         {
             TitleId = GetID();
-            CurveInput input = new CurveInput("Trim.Curve");
+            CurveInput input = new CurveInput(GetID() + ".Curve");
             input.MouseOverCurvesEvent += (sender, curves, up) =>
             {
                 ICurve curve = curves.FirstOrDefault(c => ((IGeoObject)c).Owner is Model);
