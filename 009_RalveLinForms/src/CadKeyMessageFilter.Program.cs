@@ -13,7 +13,7 @@ namespace RalveLin.Forms
 
 		/// <summary>
 		/// A key goes to <see cref="ShortcutHandler"/> while the main window is active, unless it is typed into a
-		/// text field (a drop-down list, with no text of its own, is none); Delete and Escape only when the frame has
+		/// text field (a drop-down list, with no text of its own, is none unless it is dropped down); Delete and Escape only when the frame has
 		/// not taken them.
 		/// </summary>
 		private bool PreFilterShortcut(ref Message m, Keys key)
@@ -27,10 +27,10 @@ namespace RalveLin.Forms
 		}
 
 		/// <summary>A control that keeps the keys typed into it: a text field (a drop-down list, with no text of its own,
-		/// is none), a number box or a grid and its cell editor.</summary>
+		/// is none unless it is dropped down), a number box or a grid and its cell editor.</summary>
 		private static bool IsTextField(Control focused)
 		{
-			return focused is TextBoxBase || focused is ComboBox { DropDownStyle: not ComboBoxStyle.DropDownList } || focused is NumericUpDown || focused is DataGridView || focused?.Parent is DataGridView;
+			return focused is TextBoxBase || focused is ComboBox { DropDownStyle: not ComboBoxStyle.DropDownList } or ComboBox { DroppedDown: true } || focused is NumericUpDown || focused is DataGridView || focused?.Parent is DataGridView;
 		}
 	}
 }

@@ -35,6 +35,12 @@ namespace RalveLin.Forms
 			valueBox.Dock = DockStyle.Bottom;
 			valueBox.KeyDown += OnValueKeyDown;
 			choiceBox.SelectionChangeCommitted += (s, e) => Accept(choiceBox.SelectedItem as string);
+			// Mono commits no choice changed with the keys: one changed in the shown, closed list (not the value put in
+			// by Select or Refresh) is taken at once, and Return takes the shown one
+			choiceBox.SelectedIndexChanged += (s, e) => { if (choiceBox.Visible && !choiceBox.DroppedDown && choiceBox.SelectedItem as string != selected?.Value) Accept(choiceBox.SelectedItem as string); };
+			// a list dropped down by a click takes the keys (Mono leaves the focus where it was, nowhere once the box that had it was hidden)
+			choiceBox.DropDown += (s, e) => choiceBox.Focus();
+			choiceBox.KeyDown += (s, e) => { if (choiceBox.Visible && e.KeyCode == Keys.Enter) Accept(choiceBox.SelectedItem as string); };
 			Controls.Add(tree);
 			Controls.Add(valueBox);
 			Controls.Add(choiceBox);

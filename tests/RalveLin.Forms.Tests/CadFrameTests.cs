@@ -663,7 +663,7 @@ namespace RalveLin.Forms.Tests
                 frame.SnapMode = 0;
                 Assert.True(frame.OnCommand("MenuId.Insert"));
                 // as a user: select the entry on the action page, open the list below the tree and pick a choice
-                string[] Pick(string resourceId, int choice)
+                string[] Pick(string resourceId, int choice, bool withReturn = false)
                 {
                     var page = (PropertyPage)explorer.GetPropertyPage("Action");
                     TreeView tree = page.Controls.OfType<TreeView>().Single();
@@ -671,7 +671,8 @@ namespace RalveLin.Forms.Tests
                     ComboBox list = page.Controls.OfType<ComboBox>().Single();
                     string[] offered = list.Items.Cast<string>().ToArray();
                     list.SelectedIndex = choice;
-                    typeof(ComboBox).GetMethod("OnSelectionChangeCommitted", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).Invoke(list, new object[] { EventArgs.Empty });
+                    if (withReturn) typeof(Control).GetMethod("OnKeyDown", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).Invoke(list, new object[] { new KeyEventArgs(Keys.Enter) });
+                    else typeof(ComboBox).GetMethod("OnSelectionChangeCommitted", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).Invoke(list, new object[] { EventArgs.Empty });
                     return offered;
                 }
                 // a file chosen as the source is kept for the next Insert, which asks for the file at once (cancelled
@@ -684,7 +685,8 @@ namespace RalveLin.Forms.Tests
                 try { Assert.True(frame.OnCommand("MenuId.Insert")); }
                 finally { timer.Dispose(); }
                 Pick("Insert.Source", 0);
-                string[] offeredBlocks = Pick("Insert.Block", 0);
+                // the block shown in the list is taken with Return (issue 179)
+                string[] offeredBlocks = Pick("Insert.Block", 0, true);
                 IView view = canvas.GetView();
                 PointF at = view.Projection.ProjectF(new GeoPoint(60, -40, 0));
                 var click = new RalveLin.Substitutes.MouseEventArgs(RalveLin.Substitutes.MouseButtons.Left, 1, (int)at.X, (int)at.Y, 0);
@@ -697,6 +699,33 @@ namespace RalveLin.Forms.Tests
             Assert.NotNull(inserted);
             Assert.Equal("B1", inserted.ReferencedBlock.Name);
             Assert.InRange(inserted.GetExtent(0.0).Xmin, 59, 61);
+        }
+
+        // Mirror's copy changed with the keys in the closed list (Mono commits no such change) is taken, and the page goes on
+        // to the axis: the points typed into the box next make it, the circle is copied (issue 179)
+        [Fact]
+        public void ACopyChosenWithTheKeysIsTakenAndThePointsTypedNextMakeTheAxis()
+        {
+            Ellipse[] circles = ui.Invoke(() =>
+            {
+                Ellipse circle = Ellipse.Construct();
+                circle.SetCirclePlaneCenterRadius(Plane.XYPlane, new GeoPoint(40, 100, 0), 15);
+                frame.Project.GetActiveModel().Add(circle);
+                frame.SelectedObjects = new GeoObjectList(circle);
+                Assert.True(frame.OnCommand("MenuId.Object.Reflect"));
+                var page = (PropertyPage)explorer.GetPropertyPage("Action");
+                TreeView tree = page.Controls.OfType<TreeView>().Single();
+                tree.SelectedNode = tree.Nodes.Cast<TreeNode>().Single(n => ((IPropertyEntry)n.Tag).ResourceId == "Transform.Copy");
+                page.Controls.OfType<ComboBox>().Single().SelectedIndex = 1; // Down: する
+                TextBox box = page.Controls.OfType<TextBox>().Single();
+                foreach (string point in new[] { "60; 0; 0", "60; 10; 0" })
+                {
+                    box.Text = point;
+                    typeof(Control).GetMethod("OnKeyDown", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).Invoke(box, new object[] { new KeyEventArgs(Keys.Enter) });
+                }
+                return frame.Project.GetActiveModel().OfType<Ellipse>().ToArray();
+            });
+            Assert.Equal(new[] { 40.0, 80.0 }, circles.Select(c => Math.Round(c.Center.x, 6)).OrderBy(x => x));
         }
 
         [Fact]
@@ -820,9 +849,20 @@ namespace RalveLin.Forms.Tests
                     Message m = Message.Create(box.Handle, 0x100, (IntPtr)(int)Keys.Z, (IntPtr)0x00000001);
                     filter.PreFilterMessage(ref m);
                 }
+                // a dropped-down list keeps its keys, Escape too, which closes it and leaves the command (issue 179)
+                list.Items.Add("a");
+                list.DroppedDown = true;
+                Assert.True(frame.OnCommand("MenuId.Constr.Circle.CenterRadius"));
+                foreach (Keys key in new[] { Keys.Z, Keys.Escape })
+                {
+                    Message m = Message.Create(list.Handle, 0x100, (IntPtr)(int)key, (IntPtr)0x00000001);
+                    filter.PreFilterMessage(ref m);
+                }
+                list.DroppedDown = false;
+                keys.Add(frame.ActiveAction.GetID());
                 return keys;
             });
-            Assert.Equal(new[] { "Z" }, got);
+            Assert.Equal(new[] { "Z", "Constr.Circle.CenterRadius" }, got);
         }
 
         // Escape with the focus on the action page: on its tree it ends the running command; in the value box the first

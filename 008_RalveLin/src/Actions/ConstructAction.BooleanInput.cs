@@ -37,11 +37,17 @@ namespace RalveLin.Actions
                 SetBooleanEvent?.Invoke(val);
             }
 
+            /// <summary>A chosen value fixes the input like a click.</summary>
             internal override UserInterface.IPropertyEntry GetPropertyEntry()
             {
                 UserInterface.BooleanProperty res = new UserInterface.BooleanProperty(resourceId, resourceIdValues) { LabelText = LabelText, ReadOnly = ReadOnly };
                 res.GetBooleanEvent += () => Value;
-                res.SetBooleanEvent += ForceValue;
+                res.SetBooleanEvent += val =>
+                {
+                    ForceValue(val);
+                    Fixed = true;
+                    constructAction?.KeyboardInputDone(this);
+                };
                 return res;
             }
 
