@@ -236,10 +236,12 @@ namespace RalveLin
             if (splitting.Count > 0 || borderPoints.Count > 0) res = SplitArea(face.Area, splitting, borderPoints, precision);
             if (inner.Count > 0)
             {
-                // a loop lying inside another one comes as a hole of it: it cuts out its region too
+                // a loop lying inside another one comes as a hole of it: it cuts out its region too. Its curves are split
+                // where another cut ends on them (a hole's wall touching the face along a line ends on its rim), as the
+                // edges of the faces beside it are
                 foreach (Border loop in CompoundShape.CreateFromList(inner.ToArray(), precision * 10.0).SimpleShapes.SelectMany(s => s.Holes.Prepend(s.Outline)))
                 {
-                    CompoundShape region = new CompoundShape(new SimpleShape(loop, new Border[0], true));
+                    CompoundShape region = new CompoundShape(SplitArea(new SimpleShape(loop, new Border[0], true), new List<ICurve2D>(), inner.SelectMany(c => new[] { c.StartPoint, c.EndPoint }).ToList(), precision).ToArray());
                     List<SimpleShape> next = new List<SimpleShape>();
                     foreach (SimpleShape piece in res)
                     {
@@ -276,7 +278,8 @@ namespace RalveLin
                 for (int j = 0; j < cuts.Count; j++) if (j != i) others.Add(cuts[j]);
                 foreach (ICurve2D piece in CompoundShape.SplitAt(new List<ICurve2D> { cuts[i] }, others, precision))
                 {
-                    if (shape.GetPosition(piece.PointAt(0.5), precision) != Border.Position.Inside) continue;
+                    // a piece of no length (where a cut reaches a hair beyond another, its parameter running slowly there) is no cut
+                    if (piece.Length <= precision || shape.GetPosition(piece.PointAt(0.5), precision) != Border.Position.Inside) continue;
                     pieces.Add(piece);
                     pieces.Add(piece.CloneReverse(true));
                 }

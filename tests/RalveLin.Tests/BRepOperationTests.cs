@@ -204,6 +204,21 @@ namespace RalveLin.Tests
             AssertOneClosedSolid(Solid.Subtract(holed, halfSpace), 400.0 - Math.PI * 4.0 * 4.0);
         }
 
+        // the block 100 x 60 x 20 with a hole of radius 5 at (50, 30): a cylinder of radius 5 at (55, 30) crossing the hole
+        // (they share the lens 25π - 30.709 for r = d = 5), and a box whose face x = 55 touches the hole along one line
+        [Fact]
+        public void BooleanWithAToolCrossingOrTouchingAThroughHole()
+        {
+            Solid holed = Assert.Single(Solid.Subtract(Make3D.MakeBox(GeoPoint.Origin, 100 * GeoVector.XAxis, 60 * GeoVector.YAxis, 20 * GeoVector.ZAxis),
+                Make3D.MakeCylinder(new GeoPoint(50, 30, -5), 5.0 * GeoVector.XAxis, 30.0 * GeoVector.ZAxis)));
+            Solid touching = Make3D.MakeBox(new GeoPoint(55, -10, -5), 55 * GeoVector.XAxis, 80 * GeoVector.YAxis, 35 * GeoVector.ZAxis);
+            AssertOneClosedSolid(Solid.Subtract(holed, touching), 66000.0 - 500.0 * Math.PI);
+            AssertOneClosedSolid(Solid.Intersect(holed, touching), 54000.0);
+            double lens = 50.0 * Math.PI / 3.0 - 25.0 * Math.Sqrt(3.0) / 2.0;
+            AssertOneClosedSolid(Solid.Subtract(holed, Make3D.MakeCylinder(new GeoPoint(55, 30, -5), 5.0 * GeoVector.XAxis, 30.0 * GeoVector.ZAxis)),
+                120000.0 - 500.0 * Math.PI - 20.0 * (25.0 * Math.PI - lens));
+        }
+
         [Fact]
         public void RemoveFilletRestoresTheSharpEdge()
         {
