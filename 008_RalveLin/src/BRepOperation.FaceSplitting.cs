@@ -239,9 +239,10 @@ namespace RalveLin
                 // a loop lying inside another one comes as a hole of it: it cuts out its region too. Its curves are split
                 // where another cut ends on them (a hole's wall touching the face along a line ends on its rim), as the
                 // edges of the faces beside it are
+                List<GeoPoint2D> innerEnds = inner.SelectMany(c => new[] { c.StartPoint, c.EndPoint }).ToList();
                 foreach (Border loop in CompoundShape.CreateFromList(inner.ToArray(), precision * 10.0).SimpleShapes.SelectMany(s => s.Holes.Prepend(s.Outline)))
                 {
-                    CompoundShape region = new CompoundShape(SplitArea(new SimpleShape(loop, new Border[0], true), new List<ICurve2D>(), inner.SelectMany(c => new[] { c.StartPoint, c.EndPoint }).ToList(), precision).ToArray());
+                    CompoundShape region = new CompoundShape(SplitArea(new SimpleShape(loop, new Border[0], true), new List<ICurve2D>(), innerEnds, precision).ToArray());
                     List<SimpleShape> next = new List<SimpleShape>();
                     foreach (SimpleShape piece in res)
                     {

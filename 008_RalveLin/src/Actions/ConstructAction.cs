@@ -353,7 +353,7 @@ namespace RalveLin.Actions
             // mouse still picks for that input
             else if (required && target.Optional)
             {
-                InputObject next = inputDefinitions.Skip(Array.IndexOf(inputDefinitions, target) + 1).FirstOrDefault(input => !input.Fixed && !input.ReadOnly && !(input is InputContainer) && !(input.Optional && input.ManualSelectionOnly));
+                InputObject next = inputDefinitions.Skip(Array.IndexOf(inputDefinitions, target) + 1).FirstOrDefault(input => IsOpen(input, true));
                 if (next != null && !next.AcceptsMouseInput) SetFocus(next, false);
             }
         }
@@ -511,13 +511,17 @@ namespace RalveLin.Actions
             CurrentInputChanged?.Invoke(this, EventArgs.Empty);
         }
 
-        /// <summary>Selects the next open input from <paramref name="start"/>; <paramref name="skipManual"/>: an optional one that is
-        /// only selected by hand (a list, a scale) is passed over, as the mouse passes it.</summary>
+        /// <summary>An input still to be given that can be selected; <paramref name="skipManual"/>: an optional one that is only
+        /// selected by hand (a list, a scale) is passed over, as the mouse passes it.</summary>
+        private static bool IsOpen(InputObject input, bool skipManual) =>
+            !input.Fixed && !input.ReadOnly && !(input is InputContainer) && !(skipManual && input.Optional && input.ManualSelectionOnly);
+
+        /// <summary>Selects the next open input from <paramref name="start"/> (<see cref="IsOpen"/>).</summary>
         private bool SetFocusToNext(int start, bool skipManual = false)
         {
             for (int i = start; i < inputDefinitions.Length; i++)
             {
-                if (!inputDefinitions[i].Fixed && !inputDefinitions[i].ReadOnly && !(inputDefinitions[i] is InputContainer) && !(skipManual && inputDefinitions[i].Optional && inputDefinitions[i].ManualSelectionOnly))
+                if (IsOpen(inputDefinitions[i], skipManual))
                 {
                     SetCurrentIndex(i);
                     return true;

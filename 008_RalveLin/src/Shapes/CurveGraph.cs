@@ -142,12 +142,13 @@ namespace RalveLin.Shapes
             List<SimpleShape> res = new List<SimpleShape> { found };
             if (partInPart)
             {
+                bool Within(Border inner, Border outer) => Array.TrueForAll(inner.Vertices, v => outer.GetPosition(v, precision) == Border.Position.Inside);
                 foreach (SimpleShape s in regions.SimpleShapes)
                 {
                     if (s == found) continue;
                     foreach (Border h in found.Holes)
                     {
-                        if (Array.TrueForAll(s.Outline.Vertices, v => h.GetPosition(v, precision) == Border.Position.Inside))
+                        if (Within(s.Outline, h))
                         {
                             // islands in islands alternate: filled where it lies in the holes of an even number of the regions inside h
                             int around = 0;
@@ -155,7 +156,7 @@ namespace RalveLin.Shapes
                             {
                                 foreach (Border th in t.Holes)
                                 {
-                                    if (Array.TrueForAll(s.Outline.Vertices, v => th.GetPosition(v, precision) == Border.Position.Inside) && Array.TrueForAll(th.Vertices, v => h.GetPosition(v, precision) == Border.Position.Inside)) around++;
+                                    if (Within(s.Outline, th) && Within(th, h)) around++;
                                 }
                             }
                             if (around % 2 == 0) res.Add(s);
