@@ -27,10 +27,10 @@ namespace RalveLin.Forms
 		}
 
 		/// <summary>A control that keeps the keys typed into it: a text field (a drop-down list, with no text of its own,
-		/// is none unless it is dropped down), a number box or a grid and its cell editor.</summary>
+		/// is none unless it is dropped down, nor is a page's value box with no entry selected), a number box or a grid and its cell editor.</summary>
 		private static bool IsTextField(Control focused)
 		{
-			return focused is TextBoxBase || focused is ComboBox { DropDownStyle: not ComboBoxStyle.DropDownList } or ComboBox { DroppedDown: true } || focused is NumericUpDown || focused is DataGridView || focused?.Parent is DataGridView;
+			return focused is TextBoxBase && !(focused.Parent is PropertyPage page && page.GetCurrentSelection() == null) || focused is ComboBox { DropDownStyle: not ComboBoxStyle.DropDownList } or ComboBox { DroppedDown: true } || focused is NumericUpDown || focused is DataGridView || focused?.Parent is DataGridView;
 		}
 	}
 }

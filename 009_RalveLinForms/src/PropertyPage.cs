@@ -105,6 +105,7 @@ namespace RalveLin.Forms
 			tree.Nodes.Clear();
 			selected = null;
 			valueBox.Text = string.Empty;
+			valueBox.ReadOnly = true;
 			choiceBox.Visible = false;
 			valueBox.Visible = true;
 		}

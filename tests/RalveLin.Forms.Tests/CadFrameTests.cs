@@ -924,6 +924,30 @@ namespace RalveLin.Forms.Tests
             Assert.Equal(new[] { "Z", "Constr.Circle.CenterRadius" }, got);
         }
 
+        // after a command ended on a value typed into the action page's box, a shortcut key pressed there goes to the
+        // shortcuts, and the emptied box takes no text (issue 189)
+        [Fact]
+        public void AShortcutKeyInTheValueBoxAfterTheCommandEndedGoesToTheShortcuts()
+        {
+            var got = ui.Invoke(() =>
+            {
+                var keys = new List<string>();
+                var filter = new CadKeyMessageFilter(() => form, () => true, frame, explorer) { ShortcutHandler = (key, held) => { keys.Add(key.ToString()); return true; } };
+                TextBox box = ((PropertyPage)explorer.GetPropertyPage("Action")).Controls.OfType<TextBox>().Single();
+                Assert.True(frame.OnCommand("MenuId.Constr.Circle.CenterRadius"));
+                foreach (string text in new[] { "300; -50; 0", "15" })
+                {
+                    box.Text = text;
+                    typeof(Control).GetMethod("OnKeyDown", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).Invoke(box, new object[] { new KeyEventArgs(Keys.Enter) });
+                }
+                Message m = Message.Create(box.Handle, 0x100, (IntPtr)(int)Keys.Z, (IntPtr)0x00000001);
+                filter.PreFilterMessage(ref m);
+                keys.Add(frame.ActiveAction.GetID() + "|" + box.ReadOnly);
+                return keys;
+            });
+            Assert.Equal(new[] { "Z", "SelectObjects|True" }, got);
+        }
+
         // Escape with the focus on the action page: on its tree it ends the running command; in the value box the first
         // gives back the shown value and the second ends the command, also with no entry selected
         [Fact]
