@@ -106,6 +106,17 @@ public class GeoObjectModelTests
     }
 
     [Fact]
+    public void A_models_extent_takes_in_the_text_of_a_dimension()
+    {
+        Model model = new Model();
+        Dimension dimension = Linear(null, GeoPoint.Origin, new GeoPoint(30, 0, 0));
+        model.Add(dimension);
+
+        BoundingCube text = Assert.Single(dimension.Decompose().OfType<Text>()).GetBoundingCube();
+        Assert.True(model.Extent.Ymax >= text.Ymax && text.Ymax > 10);
+    }
+
+    [Fact]
     public void A_chain_dimension_measures_each_step_a_coordinate_dimension_from_the_first_point()
     {
         GeoPoint[] points = { new GeoPoint(0, 0, 0), new GeoPoint(10, 0, 0), new GeoPoint(30, 0, 0) };

@@ -397,12 +397,13 @@ namespace RalveLin.GeoObject
             }
         }
 
-        /// <summary>The box of the measured points and the dimension line reference (without texts).</summary>
+        /// <summary>The box of the measured points, the dimension line reference and the parts (lines, symbols, texts).</summary>
         public override BoundingCube GetBoundingCube()
         {
             BoundingCube result = BoundingCube.EmptyBoundingCube;
             foreach (GeoPoint p in points) result.MinMax(p);
             result.MinMax(dimLineRef);
+            foreach (IGeoObject part in Decompose()) result.MinMax(part.GetBoundingCube());
             return result;
         }
 
