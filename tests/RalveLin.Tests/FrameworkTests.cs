@@ -769,6 +769,22 @@ public class FrameworkTests
         Assert.Equal(300000.0, offset.Volume(1e-6), 3);
     }
 
+    // Enter with no face picked keeps the face input open: the top face clicked next is offset
+    [Fact]
+    public void Offset_faces_takes_the_face_clicked_after_an_Enter_with_no_face_picked()
+    {
+        FrameWithControlCenter withExplorer = new(Project.CreateSimpleProject());
+        (FrameImpl frame, ModelView view) = Frame(withExplorer);
+        using (frame.Project.Undo.UndoFrame) view.Model.Add(Make3D.MakeBox(GeoPoint.Origin, 100 * GeoVector.XAxis, 60 * GeoVector.YAxis, 40 * GeoVector.ZAxis));
+
+        Assert.True(frame.OnCommand("MenuId.Face.Offset"));
+        frame.ActiveAction.OnEnter(frame);
+        Click(view, 50, 30);
+        withExplorer.Explorer.Pages["Action"].Entries[1].EndEdit(false, true, "10");
+
+        Assert.Equal(300000.0, Assert.IsType<Solid>(Assert.Single(view.Model.AllObjects)).Volume(1e-6), 3);
+    }
+
     // a box 80 x 60 x 40 at (900, 500, 0) with its two top edges along x rounded (r 5) and its bottom edge at x 900 chamfered (3 x 3),
     // seen from the right: its +X face clicked and 10 typed adds 10 times the face's area 2400 - 2 (1 - π/4) 25; undo brings it back
     [Fact]

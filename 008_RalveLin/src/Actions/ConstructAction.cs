@@ -363,6 +363,8 @@ namespace RalveLin.Actions
         public override bool OnEnter(object sender)
         {
             InputObject current = CurrentInput as InputObject;
+            // a required face or edge pick that holds nothing stays open for the click
+            if (current is BRepObjectInput picks && !picks.Optional && !picks.Fixed && picks.GetBRepObjects().Length == 0) return true;
             if (current != null && !current.Optional && !current.Fixed) current.Fixed = true;
             AdvanceOrFinish();
             return true;
