@@ -131,10 +131,13 @@ namespace RalveLin
             bool single = pickMode == PickMode.single || pickMode == PickMode.singleFace || pickMode == PickMode.singleEdge;
             if ((single || faces || pickMode == PickMode.normal) && res.Count > 1)
             {
-                // nearest to the viewer first, along the viewing ray through the mouse
+                // nearest to the viewer first, along the viewing ray through the mouse; of those as near (one plane seen square
+                // on), the curves nearest to the ray (on the screen, to the mouse) first
                 Axis beam = Projection.PointBeam(MousePoint);
                 double precision = Projection.DeviceToWorldFactor * r;
-                res = new GeoObjectList(System.Linq.Enumerable.OrderBy(res, go => go.Position(beam.Location, beam.Direction, precision)));
+                Plane plane = Projection.ProjectionPlane;
+                res = new GeoObjectList(System.Linq.Enumerable.ThenBy(System.Linq.Enumerable.OrderBy(res, go => go.Position(beam.Location, beam.Direction, precision)),
+                    go => go is ICurve curve ? Geometry.DistPL(curve.PointAt(Math.Max(0.0, Math.Min(1.0, curve.PositionOf(beam.Location, plane)))), beam) : double.MaxValue));
                 if (single) res = new GeoObjectList(res[0]);
             }
             return res;

@@ -324,6 +324,23 @@ public class FrameworkTests
         Assert.Contains(trimmed, view.Model.AllObjects);
     }
 
+    // a click 4 mm from a corner, both lines in the pick square: the line under the mouse is cut, not the one drawn first (issue 188)
+    [Fact]
+    public void Trimming_beside_a_corner_cuts_the_line_under_the_mouse()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        using (frame.Project.Undo.UndoFrame)
+        {
+            view.Model.Add(Line.TwoPoints(new GeoPoint(20, 0, 0), new GeoPoint(20, -40, 0)));
+            view.Model.Add(Line.TwoPoints(new GeoPoint(-20, 0, 0), new GeoPoint(20, 0, 0)));
+            view.Model.Add(Line.TwoPoints(new GeoPoint(0, 10, 0), new GeoPoint(0, -10, 0)));
+        }
+        frame.SnapMode = 0;
+        frame.OnCommand("MenuId.Trim");
+        Click(view, 16, 0);
+        Assert.Equal(new[] { 20.0, 20.0, 40.0 }, view.Model.AllObjects.OfType<Line>().Select(l => Math.Round(l.Length, 6)).OrderBy(l => l));
+    }
+
     // a line trimmed at a crossing line: the view is painted again once the piece is off, while the command waits for the
     // next click; undo paints the whole line back
     [Fact]
