@@ -32,6 +32,7 @@ namespace RalveLin
         public delegate void GeoObjectDidChangeDelegate(IGeoObject sender, GeoObjectChange change);
 
         private readonly List<IGeoObject> geoObjects = new List<IGeoObject>();
+        [NonSerialized]
         private BoundingCube? extent;
 
         [field: NonSerialized]

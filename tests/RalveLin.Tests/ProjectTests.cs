@@ -95,6 +95,23 @@ public class ProjectTests
     }
 
     [Fact]
+    public void A_drawing_reopens_with_the_extent_of_its_objects_not_the_one_its_file_was_saved_with()
+    {
+        Project project = Project.CreateSimpleProject();
+        Dimension dimension = Dimension.Construct();
+        dimension.DimType = Dimension.EDimType.DimLinear;
+        dimension.AddPoint(GeoPoint.Origin);
+        dimension.AddPoint(new GeoPoint(30, 0, 0));
+        dimension.DimLineRef = new GeoPoint(0, 10, 0);
+        project.GetActiveModel().Add(dimension);
+        project.GetActiveModel().Extent = new BoundingCube(0, 30, 0, 10, 0, 0); // as saved while a dimension's box left out its text
+        string file = TempFile("寸法.jdc");
+        Assert.True(project.WriteToFile(file));
+
+        Assert.Equal(dimension.GetBoundingCube().Ymax, Project.ReadFromFile(file).GetActiveModel().Extent.Ymax, 9);
+    }
+
+    [Fact]
     public void A_sphere_saves_at_the_same_size_after_a_hover_has_triangulated_it_and_reads_back_whole()
     {
         Project project = Project.CreateSimpleProject();
