@@ -32,12 +32,13 @@ for dir in tests/*/; do
         counters=$(grep -o '<Counters [^>]*' "$results/$name.trx" 2>/dev/null)
         p=$(attr passed "$counters"); f=$(attr failed "$counters")
     else
-        # Rarely, libgdiplus's native memory is found damaged and Mono aborts (a signal, no results): such an assembly
-        # is run once more. A failed test or a time-out is never run again.
+        # Rarely, libgdiplus's native memory is found damaged and Mono aborts (a signal, no results), or Mono's timer
+        # thread, aborted while the runner unloads the tests' domain, throws after the tests finished (no results): such
+        # an assembly is run once more. A failed test or a time-out is never run again.
         for try in 1 2; do
             timeout 1200 "${display[@]}" mono "$runner" "$assembly" -noshadow -xml "$results/$name.xml"; rc=$?
-            [ -f "$results/$name.xml" ] || [ "$rc" -le 128 ] || [ "$try" -eq 2 ] && break
-            echo "$name: mono crashed (exit $rc); running it once more"
+            [ -f "$results/$name.xml" ] || [ "$rc" -eq 124 ] || [ "$try" -eq 2 ] && break
+            echo "$name: mono ended without results (exit $rc); running it once more"
         done
         counters=$(grep -o '<assembly [^>]*' "$results/$name.xml" 2>/dev/null)
         p=$(attr passed "$counters"); e=$(attr errors "$counters"); f=$(( $(attr failed "$counters") + ${e:-0} ))
