@@ -132,12 +132,16 @@ namespace RalveLin
             if ((single || faces || pickMode == PickMode.normal) && res.Count > 1)
             {
                 // nearest to the viewer first, along the viewing ray through the mouse; of those as near (one plane seen square
-                // on), the curves nearest to the ray (on the screen, to the mouse) first
+                // on), the places of curves go to the curves nearest to the ray (on the screen, to the mouse) first, other objects
+                // keep theirs
                 Axis beam = Projection.PointBeam(MousePoint);
                 double precision = Projection.DeviceToWorldFactor * r;
                 Plane plane = Projection.ProjectionPlane;
-                res = new GeoObjectList(System.Linq.Enumerable.ThenBy(System.Linq.Enumerable.OrderBy(res, go => go.Position(beam.Location, beam.Direction, precision)),
-                    go => go is ICurve curve ? Geometry.DistPL(curve.PointAt(Math.Max(0.0, Math.Min(1.0, curve.PositionOf(beam.Location, plane)))), beam) : double.MaxValue));
+                Func<IGeoObject, double> depth = go => go.Position(beam.Location, beam.Direction, precision);
+                res = new GeoObjectList(System.Linq.Enumerable.OrderBy(res, depth));
+                Queue<ICurve> curves = new Queue<ICurve>(System.Linq.Enumerable.ThenBy(System.Linq.Enumerable.OrderBy(System.Linq.Enumerable.OfType<ICurve>(res), go => depth((IGeoObject)go)),
+                    curve => Geometry.DistPL(curve.PointAt(Math.Max(0.0, Math.Min(1.0, curve.PositionOf(beam.Location, plane)))), beam)));
+                res = new GeoObjectList(System.Linq.Enumerable.Select(res, go => go is ICurve ? (IGeoObject)curves.Dequeue() : go));
                 if (single) res = new GeoObjectList(res[0]);
             }
             return res;

@@ -341,6 +341,23 @@ public class FrameworkTests
         Assert.Equal(new[] { 20.0, 20.0, 40.0 }, view.Model.AllObjects.OfType<Line>().Select(l => Math.Round(l.Length, 6)).OrderBy(l => l));
     }
 
+    // a click on a block's line, a line 3 mm beside it drawn after: the block is taken as before; of objects as near only
+    // the curves are ordered by their distance to the mouse (issue 188)
+    [Fact]
+    public void A_click_on_a_block_beside_a_line_drawn_after_it_selects_the_block()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        Block block = Block.Construct();
+        block.Add(Line.TwoPoints(new GeoPoint(0, 0, 0), new GeoPoint(40, 0, 0)));
+        using (frame.Project.Undo.UndoFrame)
+        {
+            view.Model.Add(block);
+            view.Model.Add(Line.TwoPoints(new GeoPoint(0, -3, 0), new GeoPoint(40, -3, 0)));
+        }
+        Click(view, 20, 0);
+        Assert.Same(block, Assert.Single(frame.SelectedObjects));
+    }
+
     // a line trimmed at a crossing line: the view is painted again once the piece is off, while the command waits for the
     // next click; undo paints the whole line back
     [Fact]
