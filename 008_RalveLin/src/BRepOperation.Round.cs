@@ -43,10 +43,10 @@ public partial class BRepOperation
             GeoPoint primaryEnd = p1 + inset * primaryDir;
             GeoPoint secondaryStart = p0 + inset * secondaryDir;
             GeoPoint secondaryEnd = p1 + inset * secondaryDir;
-            _ = edge.PrimaryFace.Area.Contains(edge.PrimaryFace.Surface.PositionOf(primaryStart), true) &&
+            if (!(edge.PrimaryFace.Area.Contains(edge.PrimaryFace.Surface.PositionOf(primaryStart), true) &&
                 edge.PrimaryFace.Area.Contains(edge.PrimaryFace.Surface.PositionOf(primaryEnd), true) &&
                 edge.SecondaryFace.Area.Contains(edge.SecondaryFace.Surface.PositionOf(secondaryStart), true) &&
-                edge.SecondaryFace.Area.Contains(edge.SecondaryFace.Surface.PositionOf(secondaryEnd), true);
+                edge.SecondaryFace.Area.Contains(edge.SecondaryFace.Surface.PositionOf(secondaryEnd), true))) return null;
         }
         catch (Exception) { return null; }
 

@@ -392,6 +392,16 @@ namespace RalveLin.Tests
             Assert.Null(Make3D.MakeFillet(edges, 11.0, out Shell filletFaces));
         }
 
+        // a box 100 x 60 x 20, its top front edge with radius 50: the round's tangent line on the top face (y 50) lies inside it,
+        // the one on the front face (z -30) lies below the box, so no fillet is cut
+        [Fact]
+        public void FilletRadiusWiderThanAFaceBesideTheEdgeGivesNoResult()
+        {
+            Solid box = Make3D.MakeBox(GeoPoint.Origin, 100.0 * GeoVector.XAxis, 60.0 * GeoVector.YAxis, 20.0 * GeoVector.ZAxis);
+            Edge edge = box.Edges.First(e => (e.Curve3D.PointAt(0.5) | new GeoPoint(50, 0, 20)) < 1e-9);
+            Assert.Null(Make3D.MakeFillet(new[] { edge }, 50.0, out Shell filletFaces));
+        }
+
         // a prism of a right trapezoid has six planes and eight vertices as a box has: all its twelve edges rounded in one command
         // are refused as before, not rounded as the box spanned by the edges at one right-angled corner
         [Fact]
