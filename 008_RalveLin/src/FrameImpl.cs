@@ -865,7 +865,7 @@ namespace RalveLin
             if (UIService == null) return false;
             int filterIndex = 1;
             string title = StringTable.GetString(svg ? "MenuId.Import.SVG" : "MenuId.Import");
-            if (UIService.ShowOpenFileDlg(svg ? "MenuId.Import.SVG" : "MenuId.Import", title, svg ? Filter("File.Svg.Filter", "SVG (*.svg)|*.svg") : DrawingFilter(), ref filterIndex, out string fileName) != Substitutes.DialogResult.OK || string.IsNullOrEmpty(fileName)) return true;
+            if (UIService.ShowOpenFileDlg(svg ? "MenuId.Import.SVG" : "MenuId.Import", title, svg ? Filter("File.Svg.Filter", "SVG (*.svg)|*.svg") : DrawingFilter() + "|" + DialogText.Get("STEPモデル (*.step;*.stp)|*.step;*.stp|ACIS SATモデル (*.sat)|*.sat|STLモデル (*.stl)|*.stl|すべてのファイル (*.*)|*.*"), ref filterIndex, out string fileName) != Substitutes.DialogResult.OK || string.IsNullOrEmpty(fileName)) return true;
             GeoObjectList objects;
             Project source = null;
             try

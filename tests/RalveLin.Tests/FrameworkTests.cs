@@ -1568,6 +1568,32 @@ public class FrameworkTests
         }
     }
 
+    // Import CAD's dialog offers the STEP, SAT and STL files (and all files) that it reads: a 10 mm cube's STL file picked
+    // in it comes in as a solid of 1000
+    [Fact]
+    public void Import_cad_offers_step_sat_and_stl_files_and_brings_in_an_stl_cube()
+    {
+        string stl = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".stl");
+        Project cube = Project.CreateSimpleProject();
+        cube.GetActiveModel().Add(Make3D.MakeBox(GeoPoint.Origin, 10 * GeoVector.XAxis, 10 * GeoVector.YAxis, 10 * GeoVector.ZAxis));
+        cube.WriteDetachedFileOutput(stl, "stl", null, Color.White);
+        FrameWithControlCenter withDialogs = new(Project.CreateSimpleProject()) { Dialogs = new FileDialogs { FileName = stl } };
+        (FrameImpl frame, ModelView view) = Frame(withDialogs);
+        frame.SnapMode = 0;
+        try
+        {
+            frame.OnCommand("MenuId.Import");
+            string[] patterns = Assert.Single(withDialogs.Dialogs.Shown).filter.Split('|').Where((_, i) => i % 2 == 1).ToArray();
+            Assert.Equal(new[] { "*.step;*.stp", "*.sat", "*.stl", "*.*" }, patterns.Skip(4));
+            Click(view, 50, 50);
+            Assert.Equal(1000.0, Assert.IsType<Solid>(Assert.Single(view.Model.AllObjects)).Volume(1e-6), 6);
+        }
+        finally
+        {
+            File.Delete(stl);
+        }
+    }
+
     static Ellipse Circle(GeoPoint center, GeoVector normal, double radius)
     {
         Ellipse circle = Ellipse.Construct();
