@@ -263,6 +263,17 @@ public class GeoObjectModelTests
         Assert.Equal(4, paint.Polylines);
     }
 
+    // issue 196: the glyphs were placed by the font's cell ascent, which is not where the path's layout puts the baseline
+    // (IPAGothic: 0.07 of the height apart, the Arial substitute half of it)
+    [Fact]
+    public void A_text_stands_on_its_baseline_where_the_fonts_cell_ascent_is_not_the_layouts()
+    {
+        Text text = Text.Construct();
+        text.Set(10 * GeoVector.XAxis, 10 * GeoVector.YAxis, GeoPoint.Origin, "IPAGothic", "H", FontStyle.Regular, Text.AlignMode.Baseline, Text.LineAlignMode.Left);
+
+        Assert.InRange(text.GetOutline(true).GetExtent().Ymin, -0.2, 0.2);
+    }
+
     // multiline texts 100 wide, 5 high (lines 6 apart): a paragraph's first line is placed by the codes after the \P that
     // starts it (issue 154: it took the codes of the paragraph before), its wrapped lines too
     [Fact]

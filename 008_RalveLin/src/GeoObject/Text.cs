@@ -312,7 +312,9 @@ namespace RalveLin.GeoObject
                 if (!family.IsStyleAvailable(style)) style = FontStyle.Regular;
                 // the same scale as FontCache: the cap height (0.7 em) is one text size; y up from the baseline
                 double scale = 1.0 / (0.7 * em);
-                double ascent = em * family.GetCellAscent(style) / (double)family.GetEmHeight(style);
+                // AddString puts the baseline where its text layout's metrics say, not at GetCellAscent: where an H stands
+                double ascent;
+                using (GraphicsPath h = new GraphicsPath()) { h.AddString("H", family, (int)style, em, PointF.Empty, StringFormat.GenericTypographic); ascent = h.GetBounds().Bottom; }
                 for (int lineIndex = 0; lineIndex < lines.Length; lineIndex++)
                 {
                     double lineWidth = LineLength(lines[lineIndex]);
