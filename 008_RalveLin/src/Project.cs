@@ -571,7 +571,7 @@ namespace RalveLin
                     break;
                 case "sfc":
                 case "p21":
-                    res = Sxf.SxfProjectConverter.ReadAsync(fileName).GetAwaiter().GetResult();
+                    res = System.Threading.Tasks.Task.Run(() => Sxf.SxfProjectConverter.ReadAsync(fileName)).GetAwaiter().GetResult();
                     break;
                 case "dxf":
                 case "dwg":

@@ -171,6 +171,33 @@ public class ExchangeTests
         }
     }
 
+    // Import CAD reads the SXF file picked through its "all files" entry on the window's thread, which serves no posted work
+    // while it waits for the read: the read waited for that thread and the program hung; a line written to a .p21 file comes back
+    [Fact]
+    public void SxfFileIsReadOnAWindowThreadThatWaitsForIt()
+    {
+        string workers = System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SxfNative");
+        Directory.CreateDirectory(workers);
+        if (SxfWorkerDirectory() != workers) foreach (string f in Directory.GetFiles(SxfWorkerDirectory())) File.Copy(f, System.IO.Path.Combine(workers, System.IO.Path.GetFileName(f)), true);
+        Project project = Project.CreateSimpleProject();
+        project.GetActiveModel().Add(Line.TwoPoints(new GeoPoint(0, 0, 0), new GeoPoint(10, 10, 0)));
+        string file = TempFile(".p21");
+        RalveLin.Sxf.SxfProjectExporter.WriteAsync(file, project, default, SxfWorkerDirectory()).GetAwaiter().GetResult();
+        System.Threading.Tasks.Task<Project> reading = System.Threading.Tasks.Task.Factory.StartNew(() =>
+        {
+            System.Threading.SynchronizationContext.SetSynchronizationContext(new BusyWindow());
+            return Project.ReadFromFile(file);
+        }, System.Threading.Tasks.TaskCreationOptions.LongRunning);
+        Assert.True(reading.Wait(TimeSpan.FromSeconds(60)));
+        Assert.IsType<Line>(Assert.Single(reading.Result.GetActiveModel().AllObjects));
+    }
+
+    /// <summary>The context of a window thread that is busy: what is posted to it is not run.</summary>
+    private sealed class BusyWindow : System.Threading.SynchronizationContext
+    {
+        public override void Post(System.Threading.SendOrPostCallback d, object state) { }
+    }
+
     private sealed class PointComparer : System.Collections.Generic.IEqualityComparer<GeoPoint>
     {
         public bool Equals(GeoPoint a, GeoPoint b) => (a | b) < 1e-6;
