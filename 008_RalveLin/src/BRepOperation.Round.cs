@@ -39,10 +39,19 @@ public partial class BRepOperation
 
         try
         {
-            GeoPoint primaryStart = p0 + inset * primaryDir;
-            GeoPoint primaryEnd = p1 + inset * primaryDir;
-            GeoPoint secondaryStart = p0 + inset * secondaryDir;
-            GeoPoint secondaryEnd = p1 + inset * secondaryDir;
+            // A tangent line ends where it meets the face's edge at the vertex, which is not square to
+            // the edge on a face with a slanted corner (a trapezoid, a triangle).
+            GeoPoint TangentEnd(Face face, Vertex vertex, GeoVector inward)
+            {
+                Edge side = face.AllEdges.FirstOrDefault(e => e != edge && (e.Vertex1 == vertex || e.Vertex2 == vertex));
+                GeoVector along = side?.Curve3D is Line ? (side.Vertex1 == vertex ? side.Vertex2 : side.Vertex1).Position - vertex.Position : inward;
+                along.Norm();
+                return along * inward > 1e-6 ? vertex.Position + (inset / (along * inward)) * along : vertex.Position + inset * inward;
+            }
+            GeoPoint primaryStart = TangentEnd(edge.PrimaryFace, edge.Vertex1, primaryDir);
+            GeoPoint primaryEnd = TangentEnd(edge.PrimaryFace, edge.Vertex2, primaryDir);
+            GeoPoint secondaryStart = TangentEnd(edge.SecondaryFace, edge.Vertex1, secondaryDir);
+            GeoPoint secondaryEnd = TangentEnd(edge.SecondaryFace, edge.Vertex2, secondaryDir);
             if (!(edge.PrimaryFace.Area.Contains(edge.PrimaryFace.Surface.PositionOf(primaryStart), true) &&
                 edge.PrimaryFace.Area.Contains(edge.PrimaryFace.Surface.PositionOf(primaryEnd), true) &&
                 edge.SecondaryFace.Area.Contains(edge.SecondaryFace.Surface.PositionOf(secondaryStart), true) &&

@@ -402,6 +402,20 @@ namespace RalveLin.Tests
             Assert.Null(Make3D.MakeFillet(new[] { edge }, 50.0, out Shell filletFaces));
         }
 
+        // the top edge on y 0 of a prism of a right trapezoid: the top face's corner at (10, 0) is acute, so the round's tangent line
+        // there ends on the slanted side (x 10 - y / 3), not square to the edge; the round is cut along the edge up to that side
+        [Fact]
+        public void FilletOfAnEdgeAtAnAcuteCornerOfAFaceIsCutUpToTheSlantedSide()
+        {
+            Face trapezoid = Make3D.MakeFace(Polyline.FromPoints(new[] { new GeoPoint(0, 0, 0), new GeoPoint(10, 0, 0), new GeoPoint(8, 6, 0), new GeoPoint(0, 6, 0) }, true), null);
+            Solid prism = Make3D.MakePrism(trapezoid, 4 * GeoVector.ZAxis);
+            Edge edge = prism.Edges.First(e => (e.Curve3D.PointAt(0.5) | new GeoPoint(5, 0, 4)) < 1e-9);
+            Shell rounded = Make3D.MakeFillet(new[] { edge }, 1.0, out Shell filletFaces);
+            Assert.NotNull(rounded);
+            // the section 1 - pi / 4 along the length 10 - y / 3, whose moment in y is 5 / 6 - pi / 4
+            AssertOneClosedSolid(new[] { Solid.MakeSolid(rounded) }, 216.0 - 10.0 * (1.0 - Math.PI / 4.0) + (5.0 / 6.0 - Math.PI / 4.0) / 3.0);
+        }
+
         // a prism of a right trapezoid has six planes and eight vertices as a box has: all its twelve edges rounded in one command
         // are refused as before, not rounded as the box spanned by the edges at one right-angled corner
         [Fact]
