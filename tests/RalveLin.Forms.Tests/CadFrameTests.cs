@@ -626,6 +626,30 @@ namespace RalveLin.Forms.Tests
                 Assert.InRange(Assert.IsType<BSpline>(spline).DistanceTo(p), 0, 1e-6);
         }
 
+        // issue 203: each typed point keeps the Multiline going (it ended at the first with nothing), Enter makes the two
+        // polylines 10 apart along the points
+        [Fact]
+        public void PointsTypedIntoTheActionPageMakeAMultiline()
+        {
+            var (going, made) = ui.Invoke(() =>
+            {
+                Assert.True(frame.OnCommand("MenuId.Constr.MultiLine"));
+                var action = frame.ActiveAction;
+                bool stays = true;
+                foreach (string text in new[] { "1200;-300;0", "1400;-300;0", "1400;-400;0" })
+                {
+                    Nodes("Action").Select(n => (IPropertyEntry)n.Tag).Single(e => e.ResourceId == "MultiLine.Point").EndEdit(false, true, text);
+                    stays &= frame.ActiveAction == action;
+                }
+                frame.ActiveAction.OnEnter(frame);
+                return (stays, frame.Project.GetActiveModel().OfType<Polyline>().Select(p => p.Vertices).ToArray());
+            });
+            Assert.True(going);
+            Assert.Equal(2, made.Length);
+            Assert.Contains(new[] { new GeoPoint(1200, -295, 0), new GeoPoint(1405, -295, 0), new GeoPoint(1405, -400, 0) }, made);
+            Assert.Contains(new[] { new GeoPoint(1200, -305, 0), new GeoPoint(1395, -305, 0), new GeoPoint(1395, -400, 0) }, made);
+        }
+
         [Fact]
         public void TheStandardFourViewsLookAsTheViewDirectionCommandsFrontTopRightAndIsometric()
         {

@@ -30,6 +30,7 @@ namespace RalveLin.Actions
             {
                 if (points.Count > 0 && Precision.IsEqual(p, points[points.Count - 1])) return false;
                 mousePoint = p;
+                NoteTyped(didSnap);
                 Build(new List<GeoPoint>(points) { p });
                 return true;
             };
@@ -75,6 +76,7 @@ namespace RalveLin.Actions
 
         public override void OnDone()
         {
+            if (AddTypedPoint(mousePoint)) return;
             if (!Build(points)) return;
             FeedBack.ClearAll();
             Model model = (CurrentMouseView ?? Frame.ActiveView)?.Model;
