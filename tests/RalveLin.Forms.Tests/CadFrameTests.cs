@@ -650,6 +650,23 @@ namespace RalveLin.Forms.Tests
             Assert.Contains(new[] { new GeoPoint(1200, -305, 0), new GeoPoint(1395, -305, 0), new GeoPoint(1395, -400, 0) }, made);
         }
 
+        // issue 203: two typed points make the construction line through both (the command ended with none)
+        [Fact]
+        public void TwoTypedPointsMakeATwoPointConstructionLine()
+        {
+            Line made = ui.Invoke(() =>
+            {
+                Assert.True(frame.OnCommand("MenuId.Constr.DraftLine.TwoPointAngle"));
+                Nodes("Action").Select(n => (IPropertyEntry)n.Tag).Single(e => e.ResourceId == "DraftLine.StartPoint").EndEdit(false, true, "100;-980;0");
+                Nodes("Action").Select(n => (IPropertyEntry)n.Tag).Single(e => e.ResourceId == "DraftLine.SecondPoint").EndEdit(false, true, "200;-880;0");
+                return frame.Project.GetActiveModel().OfType<Line>().Skip(1).SingleOrDefault();
+            });
+            Assert.NotNull(made);
+            // the line is cut at the view's edges: both its ends lie on y = x - 1080
+            Assert.Equal(-1080.0, made.StartPoint.y - made.StartPoint.x, 6);
+            Assert.Equal(-1080.0, made.EndPoint.y - made.EndPoint.x, 6);
+        }
+
         [Fact]
         public void TheStandardFourViewsLookAsTheViewDirectionCommandsFrontTopRightAndIsometric()
         {

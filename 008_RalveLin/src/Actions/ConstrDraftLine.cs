@@ -104,6 +104,7 @@ namespace RalveLin.Actions
 				firstPointInput.DefinesBasePoint = true;
 				firstPointInput.SetGeoPointEvent += OnSetFirstPoint;
 				secondPointInput = new GeoPointInput("DraftLine.SecondPoint");
+				secondPointInput.SetGeoPointExEvent += OnSetDraftPointEx;
 				secondPointInput.SetGeoPointEvent += OnSetSecondPoint;
 				secondPointInput.MouseClickEvent += OnMouseClickSecondPoint;
 				SetInput(new object[] { firstPointInput, secondPointInput });
@@ -1740,7 +1741,7 @@ namespace RalveLin.Actions
 
 			if (mode == DraftLineMode.TwoPointAngle)
 			{
-				if (!addTwoPointFromMouseClick)
+				if (!addTwoPointFromMouseClick && !draftPointEnteredFromCoordinateInput)
 				{
 					base.OnDone();
 					return;
