@@ -272,6 +272,13 @@ var data=PartsListOperations.ReadData(table);
 // Hand-entered rows are carried over from the table and mixed with fresh totals before sorting.
 var rows=totals.Values.Select(row=>row.Clone()).Concat(
 data.Rows.Where(row=>row.IsManual).Select(row=>row.Clone())).ToList();
+// Values typed into a counted row are kept from the table's first row of that item where the totals
+// leave them blank, so user edits survive as in a re-count.
+foreach(var row in rows.Where(row=>!row.IsManual)) {
+var saved=data.Rows.FirstOrDefault(old=>string.Equals(old.Item,row.Item,System.StringComparison.OrdinalIgnoreCase));
+foreach(var key in componentVariables.Where(key=>saved!=null&&key!=nameof(PartsListRow.Item)&&string.IsNullOrWhiteSpace(row.GetValue(key))))
+row.SetValue(key,saved.GetValue(key));
+}
 rows.Sort(PartsListOperations.CompareRows);
 // Rows that are unchanged leave the block untouched, avoiding needless redraws and undo entries.
 if(SameRows(data.Rows,rows)) continue;

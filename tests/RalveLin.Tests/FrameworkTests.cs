@@ -2583,6 +2583,21 @@ public class FrameworkTests
         Assert.Single(PartsListOperations.ReadData(unticked).Rows);
     }
 
+    // P-100 / BRACKET typed into balloon 1's row of a parts list with バルーンと同期 ticked stay when the program is next idle
+    [Fact]
+    public void Values_typed_into_a_balloons_row_stay_in_a_parts_list_in_step_with_the_balloons()
+    {
+        FileDialogs dialogs = new();
+        FrameWithControlCenter frame = new(null) { Dialogs = dialogs };
+        frame.Project = Project.CreateSimpleProject();
+        Model model = frame.Project.GetActiveModel();
+        Block table = PartsListOperations.CreateBlock(new PartsListData { Rows = { new PartsListRow { Item = "1", PartNumber = "P-100", Description = "BRACKET" } } }, model);
+        model.Add(new GeoObjectList(Balloon("1"), table));
+        dialogs.Idle?.Invoke(null, EventArgs.Empty);
+        PartsListRow row = Assert.Single(PartsListOperations.ReadData(table).Rows);
+        Assert.Equal(("P-100", "BRACKET"), (row.PartNumber, row.Description));
+    }
+
     // the table rewritten when the program is idle after a balloon is deleted is painted again, not left as it was drawn
     [Fact]
     public void A_parts_list_rewritten_after_a_balloon_is_deleted_is_painted_again()
