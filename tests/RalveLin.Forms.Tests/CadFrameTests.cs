@@ -787,6 +787,22 @@ namespace RalveLin.Forms.Tests
             Assert.Equal(new[] { 40.0, 80.0 }, circles.Select(c => Math.Round(c.Center.x, 6)).OrderBy(x => x));
         }
 
+        // a tag typed into an attribute definition goes on to the optional prompt row, not past it to the position (issue 201)
+        [Fact]
+        public void AttributeDefinitionTypedInTurnGoesOnFromTheTagToThePrompt()
+        {
+            string asked = ui.Invoke(() =>
+            {
+                Assert.True(frame.OnCommand("MenuId.Constr.Block.AttributeDefinition"));
+                var page = (PropertyPage)explorer.GetPropertyPage("Action");
+                TextBox box = page.Controls.OfType<TextBox>().Single();
+                box.Text = "PARTNO";
+                typeof(Control).GetMethod("OnKeyDown", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).Invoke(box, new object[] { new KeyEventArgs(Keys.Enter) });
+                return ((IPropertyEntry)page.Controls.OfType<TreeView>().Single().SelectedNode.Tag).ResourceId;
+            });
+            Assert.Equal("Block.Attribute.Prompt", asked);
+        }
+
         [Fact]
         public void AValueConfirmedWithEnterIsTakenAlsoWhenItIsTheValueShown()
         {

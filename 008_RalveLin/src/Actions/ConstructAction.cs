@@ -514,9 +514,9 @@ namespace RalveLin.Actions
         }
 
         /// <summary>An input still to be given that can be selected; <paramref name="skipManual"/>: an optional one that is only
-        /// selected by hand (a list, a scale) is passed over, as the mouse passes it.</summary>
+        /// selected by hand (a list, a scale; not a text, which is typed in turn) is passed over, as the mouse passes it.</summary>
         private static bool IsOpen(InputObject input, bool skipManual) =>
-            !input.Fixed && !input.ReadOnly && !(input is InputContainer) && !(skipManual && input.Optional && input.ManualSelectionOnly);
+            !input.Fixed && !input.ReadOnly && !(input is InputContainer) && !(skipManual && input.Optional && input.ManualSelectionOnly && !(input is StringInput));
 
         /// <summary>Selects the next open input from <paramref name="start"/> (<see cref="IsOpen"/>).</summary>
         private bool SetFocusToNext(int start, bool skipManual = false)
