@@ -74,11 +74,12 @@ namespace RalveLin
             Canvas?.Invalidate();
         }
 
-        /// <summary>Shows the whole model, <paramref name="factor"/> times the tight fit (1.1: 10 % margin).</summary>
+        /// <summary>Shows the whole model, <paramref name="factor"/> times the tight fit (1.1: 10 % margin); an empty one with the origin in the middle.</summary>
         public virtual void ZoomTotal(double factor)
         {
             BoundingRect extent = ProjectedExtent(Model?.Extent ?? BoundingCube.EmptyBoundingCube);
-            if (extent.IsEmpty()) return;
+            PointF origin = Projection.ProjectF(GeoPoint.Origin);
+            if (extent.IsEmpty()) { Scroll(DisplayRectangle.Left + DisplayRectangle.Width / 2.0 - origin.X, DisplayRectangle.Top + DisplayRectangle.Height / 2.0 - origin.Y); return; }
             ZoomToRect(extent, factor);
         }
 
@@ -300,7 +301,8 @@ namespace RalveLin
             PaintHandlers(PaintBuffer.DrawingAspect.UserInterface, extent, paintTo3D);
         }
 
-        public virtual void OnSizeChanged(Rectangle oldRectangle) { }
+        /// <summary>A canvas not painted yet (still being laid out) shows an empty model as <see cref="ZoomTotal"/> places it.</summary>
+        public virtual void OnSizeChanged(Rectangle oldRectangle) { if (oldRectangle.IsEmpty && Model?.Extent.IsEmpty == true) ZoomTotal(1.1); }
 
         private System.Drawing.Point? panStart;
 

@@ -51,4 +51,18 @@ Public Class MainWindowTests
         Assert.Equal(710, cIniFile.GetINIInt("SYSTEM", "HEIGHT", ini))
     End Sub
 
+    ' a new drawing's empty view shows the origin with the area to its right and above it: a line (0,0)-(200,100) lies on
+    ' the canvas without a pan or a zoom
+    <Fact>
+    Public Sub A_new_drawing_shows_the_origin_with_the_area_right_of_and_above_it()
+        Dim window = UiThread.StartOnNewDrawing()
+        Try
+            Dim onCanvas = UiThread.Run(Function() {New RalveLin.GeoPoint(0, 0, 0), New RalveLin.GeoPoint(200, 100, 0)}.All(
+                Function(p) window.CadCanvas1.ClientRectangle.Contains(Drawing.Point.Round(MdGlobal.myFrame.ActiveView.Projection.ProjectF(p)))))
+            Assert.True(onCanvas)
+        Finally
+            UiThread.CloseAll()
+        End Try
+    End Sub
+
 End Class
