@@ -844,6 +844,25 @@ namespace RalveLin.Forms.Tests
             Assert.Equal("Block.Attribute.Prompt", asked);
         }
 
+        // a base point typed before the name goes back to the name still to be given, not into the optional parts-list rows after it
+        [Fact]
+        public void CreateBlockWithTheBasePointTypedFirstAsksForTheName()
+        {
+            string asked = ui.Invoke(() =>
+            {
+                frame.SelectedObjects = new GeoObjectList(frame.Project.GetActiveModel().OfType<Line>().First());
+                Assert.True(frame.OnCommand("MenuId.Block"));
+                var page = (PropertyPage)explorer.GetPropertyPage("Action");
+                TreeView tree = page.Controls.OfType<TreeView>().Single();
+                tree.SelectedNode = tree.Nodes.Cast<TreeNode>().Single(n => ((IPropertyEntry)n.Tag).ResourceId == "Block.Command.BasePoint");
+                TextBox box = page.Controls.OfType<TextBox>().Single();
+                box.Text = "600; -550; 0";
+                typeof(Control).GetMethod("OnKeyDown", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic).Invoke(box, new object[] { new KeyEventArgs(Keys.Enter) });
+                return ((IPropertyEntry)tree.SelectedNode.Tag).ResourceId;
+            });
+            Assert.Equal("Block.Command.Name", asked);
+        }
+
         [Fact]
         public void AValueConfirmedWithEnterIsTakenAlsoWhenItIsTheValueShown()
         {

@@ -514,16 +514,18 @@ namespace RalveLin.Actions
         }
 
         /// <summary>An input still to be given that can be selected; <paramref name="skipManual"/>: an optional one that is only
-        /// selected by hand (a list, a scale; not a text, which is typed in turn) is passed over, as the mouse passes it.</summary>
+        /// selected by hand (a list, a scale) is passed over, as the mouse passes it.</summary>
         private static bool IsOpen(InputObject input, bool skipManual) =>
-            !input.Fixed && !input.ReadOnly && !(input is InputContainer) && !(skipManual && input.Optional && input.ManualSelectionOnly && !(input is StringInput));
+            !input.Fixed && !input.ReadOnly && !(input is InputContainer) && !(skipManual && input.Optional && input.ManualSelectionOnly);
 
-        /// <summary>Selects the next open input from <paramref name="start"/> (<see cref="IsOpen"/>).</summary>
+        /// <summary>Selects the next open input from <paramref name="start"/> (<see cref="IsOpen"/>); a text on the way to a
+        /// required input still to be given is typed in turn, not passed over.</summary>
         private bool SetFocusToNext(int start, bool skipManual = false)
         {
             for (int i = start; i < inputDefinitions.Length; i++)
             {
-                if (IsOpen(inputDefinitions[i], skipManual))
+                bool typedInTurn = inputDefinitions[i] is StringInput && inputDefinitions.Skip(i + 1).Any(input => IsOpen(input, false) && !input.Optional);
+                if (IsOpen(inputDefinitions[i], skipManual && !typedInTurn))
                 {
                     SetCurrentIndex(i);
                     return true;
