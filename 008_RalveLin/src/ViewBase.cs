@@ -79,7 +79,7 @@ namespace RalveLin
         {
             BoundingRect extent = ProjectedExtent(Model?.Extent ?? BoundingCube.EmptyBoundingCube);
             PointF origin = Projection.ProjectF(GeoPoint.Origin);
-            if (extent.IsEmpty()) { Scroll(DisplayRectangle.Left + DisplayRectangle.Width / 2.0 - origin.X, DisplayRectangle.Top + DisplayRectangle.Height / 2.0 - origin.Y); return; }
+            if (extent.IsEmpty()) { centredEmpty = true; Scroll(DisplayRectangle.Left + DisplayRectangle.Width / 2.0 - origin.X, DisplayRectangle.Top + DisplayRectangle.Height / 2.0 - origin.Y); return; }
             ZoomToRect(extent, factor);
         }
 
@@ -301,8 +301,10 @@ namespace RalveLin
             PaintHandlers(PaintBuffer.DrawingAspect.UserInterface, extent, paintTo3D);
         }
 
-        /// <summary>A canvas not painted yet (still being laid out) shows an empty model as <see cref="ZoomTotal"/> places it.</summary>
-        public virtual void OnSizeChanged(Rectangle oldRectangle) { if (oldRectangle.IsEmpty && Model?.Extent.IsEmpty == true) ZoomTotal(1.1); }
+        private bool centredEmpty;
+
+        /// <summary>A canvas not painted yet (still being laid out) places an empty model again that <see cref="ZoomTotal"/> placed (a view read with its drawing keeps its saved placement).</summary>
+        public virtual void OnSizeChanged(Rectangle oldRectangle) { if (centredEmpty && oldRectangle.IsEmpty && Model?.Extent.IsEmpty == true) ZoomTotal(1.1); }
 
         private System.Drawing.Point? panStart;
 

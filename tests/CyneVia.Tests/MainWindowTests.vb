@@ -65,4 +65,29 @@ Public Class MainWindowTests
         End Try
     End Sub
 
+    ' an empty drawing opens with the view it was saved with, also after the window was resized on the file screen (the
+    ' canvas then gets its size while the drawing is shown, before it has painted)
+    <Fact>
+    Public Sub An_empty_drawing_opened_after_resizing_the_file_screen_keeps_its_saved_view()
+        Dim file = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName() & ".jdc")
+        Dim saved = RalveLin.Project.CreateSimpleProject()
+        saved.GetProjectedModel().Projection.SetPlacement(2, 50, 70)
+        Assert.True(saved.WriteToFile(file))
+        Dim window = UiThread.StartOnFileScreen()
+        Try
+            Dim placement = UiThread.Run(
+                Function()
+                    window.Size = New Drawing.Size(1200, 800)
+                    GetType(fmMain).GetMethod("OpenDocumentFromFileScreen", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(window, {file})
+                    Dim f, x, y As Double
+                    MdGlobal.myFrame.ActiveView.Projection.GetPlacement(f, x, y)
+                    Return {f, x, y}
+                End Function)
+            Assert.Equal({2.0, 50.0, 70.0}, placement)
+        Finally
+            UiThread.CloseAll()
+            IO.File.Delete(file)
+        End Try
+    End Sub
+
 End Class

@@ -40,8 +40,8 @@ Friend Module UiThread
         marshal.Invoke(work)
     End Sub
 
-    ''' <summary>The main window on a new drawing (the file screen's first button).</summary>
-    Public Function StartOnNewDrawing() As CyneVia.fmMain
+    ''' <summary>The main window on its file screen.</summary>
+    Public Function StartOnFileScreen() As CyneVia.fmMain
         Dim window = Run(
             Function()
                 Dim created As New CyneVia.fmMain()
@@ -61,6 +61,12 @@ Friend Module UiThread
                 End Function)
         Loop
         Assert.True(ready)
+        Return window
+    End Function
+
+    ''' <summary>The main window on a new drawing (the file screen's first button).</summary>
+    Public Function StartOnNewDrawing() As CyneVia.fmMain
+        Dim window = StartOnFileScreen()
         Run(Sub() GetType(CyneVia.fmMain).GetMethod("Button1_Click", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(window, {window, EventArgs.Empty}))
         Return window
     End Function
