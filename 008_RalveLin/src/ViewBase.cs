@@ -79,7 +79,7 @@ namespace RalveLin
         {
             BoundingRect extent = ProjectedExtent(Model?.Extent ?? BoundingCube.EmptyBoundingCube);
             PointF origin = Projection.ProjectF(GeoPoint.Origin);
-            if (extent.IsEmpty()) { centredEmpty = true; Scroll(DisplayRectangle.Left + DisplayRectangle.Width / 2.0 - origin.X, DisplayRectangle.Top + DisplayRectangle.Height / 2.0 - origin.Y); return; }
+            if (extent.IsEmpty()) { centredEmpty = true; Scroll(DisplayRectangle.Left + DisplayRectangle.Width / 2 - origin.X, DisplayRectangle.Top + DisplayRectangle.Height / 2 - origin.Y); return; }
             ZoomToRect(extent, factor);
         }
 
