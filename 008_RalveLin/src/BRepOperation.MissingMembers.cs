@@ -544,9 +544,35 @@ namespace RalveLin
                     if (curves == null) continue;
                     List<ICurve> pieces = new List<ICurve>();
                     foreach (ICurve curve in curves) pieces.AddRange(ClipToFaces(curve, face1, face2));
+                    // a traced curve ending where the surfaces touch (rounds meeting on their tangent lines) ends there only within
+                    // the tracing's accuracy: an end beside the border of either face is moved onto it
+                    foreach (ICurve piece in pieces)
+                    {
+                        foreach (Face face in new[] { face1, face2, face1 })
+                        {
+                            GeoPoint start = OntoBorder(face, piece.StartPoint), end = OntoBorder(face, piece.EndPoint);
+                            if ((start | piece.StartPoint) > 0.0) piece.StartPoint = start;
+                            if ((end | piece.EndPoint) > 0.0) piece.EndPoint = end;
+                        }
+                    }
                     AddIntersectionCurves(key, pieces);
                 }
             }
+        }
+
+        /// <summary>
+        /// The nearest point of the face's edges if the point lies beside them within the tolerance of the vertices, else the point.
+        /// </summary>
+        private GeoPoint OntoBorder(Face face, GeoPoint p)
+        {
+            GeoPoint nearest = p;
+            double distance = double.MaxValue;
+            foreach (Edge edge in face.AllEdges.Where(e => e.Curve3D != null))
+            {
+                GeoPoint q = edge.Curve3D.PointAt(Math.Max(0.0, Math.Min(1.0, edge.Curve3D.PositionOf(p))));
+                if ((q | p) < distance) { distance = q | p; nearest = q; }
+            }
+            return distance > BooleanPrecision && distance < BooleanPrecision * 100.0 ? nearest : p;
         }
 
         /// <summary>

@@ -402,6 +402,20 @@ namespace RalveLin.Tests
             Assert.Null(Make3D.MakeFillet(new[] { edge }, 50.0, out Shell filletFaces));
         }
 
+        // a box 100 x 60 x 20 rounded r 10 along its top front edge, then its top right edge (now from (100, 10, 20)) r 5: the
+        // corner square r*r minus the quarter circle along the 50 of the edge, and its part under the first round (21.39319)
+        [Fact]
+        public void FilletBesideALargerRoundEndsOnItsTangentLine()
+        {
+            Solid box = Make3D.MakeBox(GeoPoint.Origin, 100.0 * GeoVector.XAxis, 60.0 * GeoVector.YAxis, 20.0 * GeoVector.ZAxis);
+            Solid first = Solid.MakeSolid(Make3D.MakeFillet(new[] { box.Edges.First(e => (e.Curve3D.PointAt(0.5) | new GeoPoint(50, 0, 20)) < 1e-9) }, 10.0, out Shell firstFaces));
+            Edge edge = first.Edges.First(e => (e.Curve3D.PointAt(0.5) | new GeoPoint(100, 35, 20)) < 1e-9);
+            Shell rounded = Make3D.MakeFillet(new[] { edge }, 5.0, out Shell filletFaces);
+            Assert.NotNull(rounded);
+            Assert.Empty(rounded.OpenEdges);
+            Assert.Equal(first.Volume(1e-6) - (25.0 - Math.PI * 25.0 / 4.0) * 50.0 - 21.39319, rounded.Volume(1e-6), 2);
+        }
+
         // the top edge on y 0 of a prism of a right trapezoid: the top face's corner at (10, 0) is acute, so the round's tangent line
         // there ends on the slanted side (x 10 - y / 3), not square to the edge; the round is cut along the edge up to that side
         [Fact]
