@@ -48,7 +48,7 @@ public sealed partial class PortPickAction : RalveLin.Actions.Action
     }
     private bool CanUse(Face candidate,IView view)
     {
-        var pickedRoot=false;
+        var pickedRoot=blockFaces.Values.Any(cached=>cached.Contains(candidate));
         for(IGeoObject? object3d=candidate;object3d!=null;object3d=object3d.Owner as IGeoObject)
         {
             // Any hidden or locked ancestor, or one on a layer hidden in this view, excludes the
@@ -56,7 +56,8 @@ public sealed partial class PortPickAction : RalveLin.Actions.Action
             if(!object3d.IsVisible||object3d.Layer?.Locked==true||(object3d.Layer!=null&&view.ProjectedModel!=null&&!view.ProjectedModel.IsLayerVisible(object3d.Layer)))return false;
             if(roots.Contains(object3d))pickedRoot=true;
         }
-        // The face counts only if some owner in its chain is one of the objects chosen for export.
+        // The face counts only if it is a cached block face or some owner in its chain is one of
+        // the objects chosen for export.
         return pickedRoot;
     }
     private (Face? Face,GeoPoint Point) PickFace(MouseEventArgs e,IView view)

@@ -103,6 +103,51 @@ namespace CyneVia.Ifc.Tests
             Assert.Equal(new[] { 0.0, 0.0, -1.0 }, Numbers(e[parts[1]].Args));
         }
 
+        private sealed class ScreenlessCanvas : ICanvas
+        {
+            public ScreenlessCanvas(IFrame frame) { Frame = frame; }
+            public System.Drawing.Rectangle ClientRectangle => new System.Drawing.Rectangle(0, 0, 400, 300);
+            public IFrame Frame { get; }
+            public string Cursor { get; set; } = "";
+            public IPaintTo3D PaintTo3D => null!;
+            public void ShowView(IView toShow) => toShow.Connect(this);
+            public IView GetView() => null!;
+            public System.Drawing.Point PointToClient(System.Drawing.Point mousePosition) => mousePosition;
+            public void Invalidate() { }
+            public void SetRubberBand(System.Drawing.Rectangle rectangle, bool crossing) { }
+            public void ClearRubberBand() { }
+            public void ShowContextMenu(MenuWithHandler[] contextMenu, System.Drawing.Point viewPosition, Action<int>? collapsed = null) { }
+        }
+
+        // the box inserted through a block reference, seen from above with its corner at pixel (100, 100): a click on its top
+        // takes that face and asks for the port's outline
+        [Fact]
+        public void PortPickTakesAFaceOfASelectedBlockReference()
+        {
+            Project project = Project.CreateSimpleProject();
+            FrameImpl frame = new FrameImpl(project);
+            Projection projection = new Projection(Projection.StandardProjection.FromTop);
+            projection.SetPlacement(1.0, 100.0, 100.0);
+            ModelView view = new ModelView(project, new ProjectedModel(project.GetActiveModel(), projection));
+            view.Connect(new ScreenlessCanvas(frame));
+            frame.AddView(view);
+            Block block = Block.Construct();
+            block.Name = "B";
+            block.Add(Box());
+            project.AddBlockDefinition(block);
+            BlockRef reference = BlockRef.Construct(block);
+            using (project.Undo.UndoFrame) view.Model.Add(reference);
+
+            var pick = new PortPickAction(new IGeoObject[] { reference }, view.Model);
+            frame.SetAction(pick);
+            var click = new RalveLin.Substitutes.MouseEventArgs(RalveLin.Substitutes.MouseButtons.Left, 1, 105, 90, 0);
+            view.OnMouseMove(click);
+            view.OnMouseDown(click);
+            view.OnMouseUp(click);
+
+            Assert.Equal(DialogText.Get("② 選択面にある円形開口の縁、または矩形の辺をクリックしてください。"), pick.Message);
+        }
+
         [Fact]
         public void SelectionWithoutASolidIsRefused()
         {
