@@ -76,7 +76,8 @@ public static class ToolGeometry
             var closedPlanar = "対象外";
             var area = "対象外";
             // Any entry without a finite numeric length counts as unsupported.
-            if (e.TryGetProperty("length", out var len) && len.TryGetDouble(out var l) && double.IsFinite(l))
+            if (e.TryGetProperty("length", out var len) && len.ValueKind == JsonValueKind.Number &&
+                len.TryGetDouble(out var l) && double.IsFinite(l))
             {
                 totalLength += l; measured++; closedPlanar = l.ToString("G12");
             }
