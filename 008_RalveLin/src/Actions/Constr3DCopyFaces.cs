@@ -1353,7 +1353,7 @@ namespace RalveLin.Actions
                     if (!BoundingCube.Disjoint(sourceEnvelope, copiedFeature.GetExtent(0.0)))
                     {
                         Solid old = Solid.MakeSolid(cachedOriginalFeatureShell.Clone() as Shell);
-                        Solid keep = Solid.Unite(old, copiedFeatureObject);
+                        Solid keep = Solid.Unite(old, Solid.MakeSolid(copiedFeature.Clone() as Shell));
                         // Only a merge giving a single shell is used. Otherwise the code falls
                         // back to a plain union with the full body.
                         if (GetSingleShell(keep) != null)
