@@ -1836,6 +1836,26 @@ public class FrameworkTests
         Assert.IsType<Actions.SelectObjectsAction>(frame.ActiveAction);
     }
 
+    // a square of four lines at z 50 picked as a section and picked again is taken out: the loft runs between the circles only
+    [Fact]
+    public void A_section_chained_from_lines_and_picked_again_is_taken_out_of_the_loft()
+    {
+        (FrameImpl frame, ModelView view) = Frame();
+        Ellipse lower = Circle(GeoPoint.Origin, GeoVector.ZAxis, 40), upper = Circle(new GeoPoint(30, 0, 100), GeoVector.ZAxis, 30);
+        GeoPoint[] corners = { new(-100, -100, 50), new(100, -100, 50), new(100, 100, 50), new(-100, 100, 50) };
+        Add(view, lower, upper);
+        Add(view, Enumerable.Range(0, 4).Select(i => (IGeoObject)Line.TwoPoints(corners[i], corners[(i + 1) % 4])).ToArray());
+
+        frame.SelectedObjects = new GeoObjectList(lower, upper);
+        frame.OnCommand("MenuId.Constr.Solid.Loft");
+        Click(view, 100, 0);
+        Click(view, 100, 0);
+        Assert.True(frame.PreProcessKeyDown(new Substitutes.KeyEventArgs(Substitutes.Keys.Enter)));
+
+        Solid loft = Assert.Single(view.Model.AllObjects.OfType<Solid>());
+        Assert.Equal(100.0 * Math.PI / 3.0 * (40 * 40 + 40 * 30 + 30 * 30), loft.Volume(1e-3), 3);
+    }
+
     [Fact]
     public void A_path_loft_of_one_circle_along_a_polyline_sweeps_it_to_a_pipe()
     {

@@ -232,6 +232,11 @@ namespace RalveLin.Actions
                 return true;
             }
             int selectionIndex = this.FindSelection(candidate);
+            if (selectionIndex < 0)
+            {
+                selectionIndex = this.FindAssembledSelection(
+                    candidate, this.Frame.ActiveView.Model);
+            }
             if (selectionIndex >= 0)
             {
                 this.sections.RemoveAt(selectionIndex);
@@ -468,6 +473,45 @@ namespace RalveLin.Actions
             {
                 if (ReferenceEquals(
                     this.sections[i].Original, source))
+                {
+                    return i;
+                }
+            }
+            return -1;
+        }
+        private int FindAssembledSelection(IGeoObject source, Model model)
+        {
+            Path path = FindPath(source, model, out bool createdFromModel);
+            if (path == null || !createdFromModel)
+            {
+                return -1;
+            }
+            for (int i = 0; i < this.sections.Count; ++i)
+            {
+                Path existing = this.sections[i].CreatedFromModel;
+                if (existing == null ||
+                    existing.IsClosed != path.IsClosed)
+                {
+                    continue;
+                }
+                double sameDirection = 0.0;
+                double reverseDirection = 0.0;
+                for (int sample = 0; sample <= 12; ++sample)
+                {
+                    double t = sample / 12.0;
+                    sameDirection = Math.Max(
+                        sameDirection,
+                        existing.PointAt(t) | path.PointAt(t));
+                    reverseDirection = Math.Max(
+                        reverseDirection,
+                        existing.PointAt(t) |
+                            path.PointAt(1.0 - t));
+                }
+                double tolerance = Math.Max(
+                    Precision.eps * 100.0,
+                    Math.Max(1.0, path.GetExtent(0.0).Size) * 1e-9);
+                if (Math.Min(
+                    sameDirection, reverseDirection) <= tolerance)
                 {
                     return i;
                 }
