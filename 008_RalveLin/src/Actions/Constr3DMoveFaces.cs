@@ -1115,7 +1115,7 @@ namespace RalveLin.Actions {
             if (validResult && ActiveObject as Shell is Shell movedShell) {
                 // In feature mode a single result is added here, because UpdateResult prepares
                 // only resize results.
-                if (MovesSurfaceFeature) preparedResults.Add(new FaceEditResult { Original = targetShell, Replacement = movedShell, HoleResult = holeFeatureResult });
+                if (MovesSurfaceFeature) { preparedResults.Clear(); preparedResults.Add(new FaceEditResult { Original = targetShell, Replacement = movedShell, HoleResult = holeFeatureResult }); }
                 if (!FaceEditResult.ApplyAll(Frame, preparedResults)) return;
             } else if (!(GetConstrainedTargetPoint(GetProjectedTargetPoint(targetPoint)) - basePoint).IsNullVector()) {
                 targetPointInput.SetError(sheetMetalEditError ?? "選択した面を移動できません。移動量または選択面を確認してください。図形は変更していません。");
