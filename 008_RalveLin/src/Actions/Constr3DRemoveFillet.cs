@@ -221,7 +221,7 @@ namespace RalveLin.Actions
                         }
                         // A spherical corner is joined when its radius equals the arc radius,
                         // which covers the ball at a three-way blend corner.
-                        if (otherFace.Surface is SphericalSurface sphere && Precision.IsEqual(sphere.RadiusX, arcSurface.Radius))
+                        if (edge.IsTangentialEdge() && otherFace.Surface is SphericalSurface sphere && Precision.IsEqual(sphere.RadiusX, arcSurface.Radius))
                         {
                             CollectConnectedFillets(otherFace, connectedFillets);
                         }
