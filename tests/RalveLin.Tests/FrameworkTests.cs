@@ -956,6 +956,28 @@ public class FrameworkTests
         Assert.Equal(239400.0, rotated.Volume(1e-6), 3);
     }
 
+    // the same slot beside a through hole r5 at (50, 44): turned 90 degrees its end would run into the hole, off the top
+    // face, so the rotation is refused and the slot stays
+    [Fact]
+    public void Rotate_features_refuses_to_turn_the_slot_into_a_hole_of_the_top_face()
+    {
+        FrameWithControlCenter withExplorer = new(Project.CreateSimpleProject());
+        (FrameImpl frame, ModelView view) = Frame(withExplorer);
+        Solid box = Make3D.MakeBox(GeoPoint.Origin, 100 * GeoVector.XAxis, 60 * GeoVector.YAxis, 40 * GeoVector.ZAxis);
+        Solid pierced = Solid.Subtract(box, Make3D.MakeCylinder(new GeoPoint(50, 44, 0), 5 * GeoVector.XAxis, 40 * GeoVector.ZAxis))[0];
+        Solid slotted = Solid.Subtract(pierced, Make3D.MakeBox(new GeoPoint(40, 27, 35), 20 * GeoVector.XAxis, 6 * GeoVector.YAxis, 5 * GeoVector.ZAxis))[0];
+        using (frame.Project.Undo.UndoFrame) view.Model.Add(slotted);
+
+        Assert.True(frame.OnCommand("MenuId.Face.Rotate"));
+        Click(view, 50, 30);
+        withExplorer.Explorer.Pages["Action"].Entries[1].EndEdit(false, true, "50; 30; 40");
+        withExplorer.Explorer.Pages["Action"].Entries[2].EndEdit(false, true, "90");
+
+        Solid kept = Assert.IsType<Solid>(Assert.Single(view.Model.AllObjects));
+        Face floor = Assert.Single(kept.Shells[0].Faces, f => Math.Abs(f.GetExtent(0.0).Zmax - 35) < 1e-6);
+        Assert.Equal(40.0, floor.GetExtent(0.0).Xmin, 6);
+    }
+
     // a round pocket r8 x 10 in the top of a box 100 x 60 x 40, its floor clicked from above, taken from (30, 30, 40) to
     // (70, 30, 40) by a feature command: the floor alone closed on the wall around it, so it was taken for the feature
     static Solid PocketTakenBy(string command)

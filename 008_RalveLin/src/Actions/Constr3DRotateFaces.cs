@@ -313,9 +313,9 @@ namespace RalveLin.Actions
 			if (!centerPointFixed)
 				ClearFeatureCache();
 			centerPoint = p;
+			PrepareRotationPlane();
 			if (feedbackLine != null)
 				feedbackLine.SetTwoPoints(centerPoint, GetAngleFeedbackPoint());
-			PrepareRotationPlane();
 		}
 
 		private void CenterPointMouseClick(bool up, GeoPoint mousePosition, IView view)
@@ -1093,15 +1093,25 @@ namespace RalveLin.Actions
 						continue;
 					if (face.Contains(ref uv, true))
 						return true;
-					// A point just outside the trimmed area, within an inflated uv bounding box,
-					// still counts, so points on the boundary edge are not rejected.
+					// A point just outside the trimmed area, within an inflated uv bounding box and
+					// within tolerance of a face edge, still counts, so points on the boundary edge
+					// are not rejected.
 					if (face.Area != null)
 					{
 						BoundingRect extent = face.Area.GetExtent();
 						double inflate = Math.Max(tolerance, extent.Size * 1e-7);
 						extent.Inflate(inflate);
 						if (extent.Contains(uv))
-							return true;
+						{
+							foreach (Edge edge in face.Edges)
+							{
+								if (edge?.Curve3D == null)
+									continue;
+								double pos = Math.Max(0.0, Math.Min(1.0, edge.Curve3D.PositionOf(point)));
+								if ((edge.Curve3D.PointAt(pos) | point) <= tolerance)
+									return true;
+							}
+						}
 					}
 				}
 				catch
