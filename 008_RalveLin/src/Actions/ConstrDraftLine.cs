@@ -910,11 +910,11 @@ namespace RalveLin.Actions
 			{
 				return left.Score.CompareTo(right.Score);
 			});
-			// Math.Abs plus modulo keeps a counter that has been stepped below zero or past the
-			// count inside the list. Example: with 3 candidates, index -4 selects 4 % 3 = 1 and
-			// index 5 selects 2. Solution 0 is always the lowest score, which is the tangent
+			// A wrapping modulo keeps a counter that has been stepped below zero or past the
+			// count inside the list. Example: with 3 candidates, index -1 selects 2, index -4
+			// selects 2 and index 5 selects 2. Solution 0 is always the lowest score, which is the tangent
 			// closest to the pick point(s).
-			int solutionIndex = Math.Abs(tangentSolutionIndex) % candidates.Count;
+			int solutionIndex = ((tangentSolutionIndex % candidates.Count) + candidates.Count) % candidates.Count;
 			TangentDraftCandidate selected = candidates[solutionIndex];
 			tangentDraftPoint = selected.PointOnLine;
 			tangentDraftDirection = selected.Direction;
