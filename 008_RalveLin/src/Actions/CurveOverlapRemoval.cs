@@ -54,11 +54,14 @@ namespace RalveLin.Actions
 
             Dictionary<CurveJoinOperations.AttributeKey, List<Candidate>> groups =
                 new Dictionary<CurveJoinOperations.AttributeKey, List<Candidate>>();
+            HashSet<IGeoObject> seenSources =
+                new HashSet<IGeoObject>(ReferenceEqualityComparer.Instance);
             for (int i = 0; i < selection.Count; ++i)
             {
                 IGeoObject source = selection[i];
                 Candidate candidate;
-                if (!TryCreateCandidate(model, source, i, out candidate))
+                if (source == null || !seenSources.Add(source) ||
+                    !TryCreateCandidate(model, source, i, out candidate))
                     continue;
 
                 // Only curves with equal attribute keys are ever merged.
@@ -120,7 +123,7 @@ namespace RalveLin.Actions
             {
                 IGeoObject source = selection[selected];
                 IGeoObject replacement;
-                if (replacementBySource.TryGetValue(source, out replacement))
+                if (source != null && replacementBySource.TryGetValue(source, out replacement))
                 {
                     if (addedResults.Add(replacement))
                         resultSelection.Add(replacement);
