@@ -636,9 +636,9 @@ namespace RalveLin.Actions
                 for (int i = 0; i < stretchDeviceRectangles.Count; ++i)
                 {
                     // Stored rectangles already carry the tolerance from
-                    // GetStretchDeviceRectangle. Inflating them again here makes the margin 6
-                    // pixels per side instead of 3.
-                    Rectangle rr = InflateDeviceRectangle(stretchDeviceRectangles[i], (int)Math.Ceiling(DeviceTolerance));
+                    // GetStretchDeviceRectangle, so they are only normalised here and the
+                    // margin stays 3 pixels per side.
+                    Rectangle rr = InflateDeviceRectangle(stretchDeviceRectangles[i], 0);
                     if (dp.X >= rr.Left && dp.X <= rr.Right && dp.Y >= rr.Top && dp.Y <= rr.Bottom)
                     {
                         return true;
