@@ -256,10 +256,10 @@ public static class AnalysisWorkerProcess
 		}
 		else
 		{
-			// Other elements are tested at the 3-point Gauss abscissae, ±0.8611 and 0, in each
+			// Other elements are tested at the 3-point Gauss abscissae, ±0.7746 and 0, in each
 			// direction; 2D uses a single dummy z loop.
 			foreach (var e in direct.Elements)
-				foreach (var z in new[] { -0.8611363115940526, 0, 0.8611363115940526 }) foreach (var y in new[] { -0.8611363115940526, 0, 0.8611363115940526 }) foreach (var x in dimension == 3 ? new[] { -0.8611363115940526, 0, 0.8611363115940526 } : new double[1])
+				foreach (var z in new[] { -Math.Sqrt(0.6), 0, Math.Sqrt(0.6) }) foreach (var y in new[] { -Math.Sqrt(0.6), 0, Math.Sqrt(0.6) }) foreach (var x in dimension == 3 ? new[] { -Math.Sqrt(0.6), 0, Math.Sqrt(0.6) } : new double[1])
 							AnalysisSolver.Gradient(dimension, direct.Points, e, dimension == 2 ? new double[] { z, y } : new double[] { z, y, x }, out _);
 		}
 		File.WriteAllText(output, System.Text.Json.JsonSerializer.Serialize(direct));
