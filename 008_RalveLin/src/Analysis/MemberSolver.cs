@@ -32,7 +32,7 @@ public static class MemberSolver
   var p=problem; p.Material.Validate(); var c=p.Section;
   if (p.Dimension is not (2 or 3)) throw new ArgumentException("次元が不正です。");
   if (!double.IsFinite(c.Area)||c.Area<=0||!double.IsFinite(c.RotationDegrees)) throw new ArgumentException("断面積・回転角を確認してください。");
-  if (!p.Truss && (p.Dimension==2 ? new[]{c.Iz}:new[]{c.Iy,c.Iz,c.Torsion}).Any(v=>!double.IsFinite(v)||v<=0))
+  if ((!p.Truss || p.SimpleBeam) && (p.Dimension==2 ? new[]{c.Iz}:new[]{c.Iy,c.Iz,c.Torsion}).Any(v=>!double.IsFinite(v)||v<=0))
    throw new ArgumentException("断面二次モーメント・ねじり定数は正の数にしてください。");
   if (p.SimpleBeam)
   {
