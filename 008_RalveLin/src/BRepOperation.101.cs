@@ -563,6 +563,7 @@ namespace RalveLin
                     return false;
                 }
                 bool wasOriented = split.cylinderFace.OrientedOutward;
+                Edge[] savedOutline = split.cylinderFace.OutlineEdges.ToArray();
                 RalveLin.GeoObject.ISurface retainedSurface = split.cylinderFace.Surface;
                 // The moved face gets its own surface clone, so the two faces do not share one
                 // surface object.
@@ -579,6 +580,7 @@ namespace RalveLin
                     if (movedCurve is null || !edge.RemapFacePreservingCurve3D(split.cylinderFace, importedFace, movedCurve, movedForward))
                     {
                         gss.trace?.Invoke($"known closed-face cylinder {splitKind} remap failed faceIndex={split.cylinderFaceIndex}");
+                        RemapMovedEdgesBack(moved, i, importedFace, split.cylinderFace);
                         return false;
                     }
                 }
@@ -597,6 +599,9 @@ namespace RalveLin
                 if (!movedReportValid || (!retainedReportValid && !retainedNeedsAnotherSplit))
                 {
                     gss.trace?.Invoke($"known closed-face cylinder {splitKind} face validation failed retained={retainedFaceReport} moved={movedFaceReport}");
+                    RemapMovedEdgesBack(moved, moved.Length, importedFace, split.cylinderFace);
+                    split.cylinderFace.Set(retainedSurface, savedOutline, Array.Empty<Edge[]>(), false, true);
+                    split.cylinderFace.OrientedOutward = wasOriented;
                     return false;
                 }
                 List<RalveLin.GeoObject.Face> output = faces.ToList();
@@ -606,6 +611,16 @@ namespace RalveLin
                 committedFaces = output.ToArray();
                 gss.trace?.Invoke($"known closed-face cylinder {splitKind} faceIndex={split.cylinderFaceIndex} retainedEdges={retained.Length} movedEdges={moved.Length} retainedNeedsAnotherSplit={retainedNeedsAnotherSplit}");
                 return true;
+            }
+
+            private void RemapMovedEdgesBack(Edge[] edges, int count, RalveLin.GeoObject.Face from, RalveLin.GeoObject.Face to)
+            {
+                for (int j = 0; j < count; j++)
+                {
+                    RalveLin.Curve2D.ICurve2D? curve = edges[j].Curve2D(from)?.Clone();
+                    if (curve is not null)
+                        edges[j].RemapFacePreservingCurve3D(from, to, curve, edges[j].Forward(from));
+                }
             }
 
             internal bool TrySplitFigureEight(out RalveLin.GeoObject.Face[]? figureEightFaces, ref BRepOperation.abx split)
