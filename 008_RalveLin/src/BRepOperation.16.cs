@@ -1022,6 +1022,9 @@ public partial class BRepOperation : OctTree<BRepItem>
             {
                 continue;
             }
+            double[] candidateUKnots = candidate.UKnots;
+            double candidateUMin = candidateUKnots[0];
+            double candidateUMax = candidateUKnots[candidateUKnots.Length - 1];
             bool regular = true;
             // Regularity check on a 64 by 17 grid: the normal must exist everywhere. Between
             // neighbouring u columns its direction must not turn by more than about 84 degrees
@@ -1031,7 +1034,7 @@ public partial class BRepOperation : OctTree<BRepItem>
             {
                 for (int vIndex = 0; vIndex <= 16; vIndex++)
                 {
-                    GeoPoint2D uv = new GeoPoint2D((uIndex + 0.5) / 64.0, vIndex / 16.0);
+                    GeoPoint2D uv = new GeoPoint2D(candidateUMin + (candidateUMax - candidateUMin) * (uIndex + 0.5) / 64.0, vIndex / 16.0);
                     candidate.DerivationAt(uv, out GeoPoint _, out GeoVector uDerivative, out GeoVector vDerivative);
                     GeoVector normal = uDerivative ^ vDerivative;
                     if (normal.IsNullVector())
@@ -1059,10 +1062,10 @@ public partial class BRepOperation : OctTree<BRepItem>
             {
                 continue;
             }
-            ICurve upperEdge = candidate.FixedV(1.0, 0.0, 1.0);
-            ICurve lowerEdge = candidate.FixedV(0.0, 0.0, 1.0);
-            ICurve firstEdge = candidate.FixedU(0.0, 0.0, 1.0);
-            ICurve secondEdge = candidate.FixedU(1.0, 0.0, 1.0);
+            ICurve upperEdge = candidate.FixedV(1.0, candidateUMin, candidateUMax);
+            ICurve lowerEdge = candidate.FixedV(0.0, candidateUMin, candidateUMax);
+            ICurve firstEdge = candidate.FixedU(candidateUMin, 0.0, 1.0);
+            ICurve secondEdge = candidate.FixedU(candidateUMax, 0.0, 1.0);
             if (upperEdge == null || lowerEdge == null || firstEdge == null || secondEdge == null)
             {
                 continue;
