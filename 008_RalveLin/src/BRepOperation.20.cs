@@ -423,13 +423,11 @@ namespace RalveLin {
 					return fail("candidate topology mismatch faces=" + repairedShell.Faces.Length.ToString() + " edges=" + repairedShell.Edges.Length.ToString() + " open=" + repairedShell.OpenEdges.Length.ToString());
 				if (repairedShell.Faces.Count(face => face.Surface is GeoObject.PlaneSurface) != context.sourceFaces.Count(face => face.Surface is GeoObject.PlaneSurface) || repairedShell.Faces.Count(face => face.Surface is GeoObject.CylindricalSurface) != context.sourceFaces.Count(face => face.Surface is GeoObject.CylindricalSurface) + 1 || repairedShell.Faces.Count(face => face.Surface is TriangularBoundarySurface) != context.sourceFaces.Count(face => face.Surface is TriangularBoundarySurface) + 1)
 					return fail("candidate analytic surface counts mismatch");
-				HashSet<GeoObject.Face> changedSupports = new HashSet<GeoObject.Face>(context.sideFaces.Concat(context.cylinderFaces)) { context.bottomFace };
-				int[] unchangedIndices = Enumerable.Range(0, context.sourceFaces.Length).Where(index => !changedSupports.Contains(context.sourceFaces[index])).ToArray();
 				double tolerance = Math.Max(context.radius * 1.0e-4, componentTolerance);
-				// The volume is compared only over faces untouched by the rounding, plus the two
-				// new faces. The sign from materialSense makes the removed amount positive.
-				double sourceVolume = GeoObject.Shell.MakeShell(unchangedIndices.Select(context.sourceFaceForResult).ToArray(), false).Volume(tolerance);
-				double resultVolume = GeoObject.Shell.MakeShell(unchangedIndices.Concat(new[] { newCylinderFaceIndex, newCornerFaceIndex }).Select(index => context.resultFaces[index]).ToArray(), false).Volume(tolerance);
+				// The volume of the whole closed source shell is compared with that of the whole
+				// closed rebuilt shell. The sign from materialSense makes the removed amount positive.
+				double sourceVolume = toRound.Volume(tolerance);
+				double resultVolume = repairedShell.Volume(tolerance);
 				double removedVolume = materialSense * (sourceVolume - resultVolume);
 				double baseTangentArea = Math.Acos(cosine);
 				// The expected removal is the corner cross-section times height: r^2*(cot(angle/2)
