@@ -871,8 +871,8 @@ public partial class BRepOperation : OctTree<BRepItem>
                     // Each vertex parameter is moved to the periodic copy nearest the existing
                     // pcurve end, so that setting the endpoints cannot wrap the curve across a
                     // seam.
-                    start = IxviToAdjustPeriodicNear(face.Surface, pcurve.StartPoint, start);
-                    end = IxviToAdjustPeriodicNear(face.Surface, pcurve.EndPoint, end);
+                    start = IxviToAdjustPeriodicNear(face.Surface, isForward ? pcurve.StartPoint : pcurve.EndPoint, start);
+                    end = IxviToAdjustPeriodicNear(face.Surface, isForward ? pcurve.EndPoint : pcurve.StartPoint, end);
                 }
                 catch
                 {

@@ -583,5 +583,20 @@ namespace RalveLin.Tests
             double r = 0.5, section = r * r - Math.PI * r * r / 4.0, centroid = 2.0 + r - r / 6.0 / (1.0 - Math.PI / 4.0);
             AssertOneClosedSolid(new[] { Solid.MakeSolid(rounded) }, 1000.0 - Math.PI * 4.0 * 10.0 - section * 2.0 * Math.PI * centroid);
         }
+
+        // the two 270° arcs (radius 5) of a pac-man prism's round face rebuilt from their pcurves: the top arc runs backward on
+        // the face and must still pass through (-5/√2, 5/√2, 10), not round the other side of the seam
+        [Fact]
+        public void ArcsRebuiltFromTheirPCurvesStayOnTheirSideOfTheSeam()
+        {
+            Ellipse arc = Ellipse.Construct();
+            arc.SetArcPlaneCenterRadiusAngles(Plane.XYPlane, GeoPoint.Origin, 5.0, 0.0, 1.5 * Math.PI);
+            Path profile = Path.FromSegments(new ICurve[] { arc, Line.TwoPoints(arc.EndPoint, GeoPoint.Origin), Line.TwoPoints(GeoPoint.Origin, arc.StartPoint) }, false);
+            Face round = Make3D.MakePrism(Make3D.MakeFace(profile, null), 10.0 * GeoVector.ZAxis).Shells[0].Faces.Single(f => f.Surface is CylindricalSurface);
+            Edge[] arcs = round.AllEdges.Where(e => e.Curve3D is Ellipse).ToArray();
+            typeof(BRepOperation).GetMethod("SynchronizeEdges3DFromFacePCurveForIxviTo", System.Reflection.BindingFlags.Static | System.Reflection.BindingFlags.NonPublic).Invoke(null, new object[] { round, arcs, false, "test" });
+            foreach (Edge edge in arcs)
+                Assert.True((edge.Curve3D.PointAt(0.5) | new GeoPoint(-5.0 / Math.Sqrt(2.0), 5.0 / Math.Sqrt(2.0), edge.Vertex1.Position.z)) < 1e-6);
+        }
     }
 }
