@@ -813,16 +813,17 @@ namespace RalveLin
                     // When du x dv is close to zero (a degenerate point such as a pole), the
                     // orientation test is skipped for that edge.
                     GeoVector n = du ^ dv;
-                    if (n.Length > Precision.eps)
+                    if (n.Length > Precision.eps && edge.Curve3D != null)
                     {
                         int index = Array.IndexOf(outline, edge);
                         ModOp m = new ModOp(du, dv, n, p);
                         GeoVector d1 = m * new GeoVector(pcurve.StartDirection);
-                        GeoVector dr = m * new GeoVector(pcurve.StartDirection.ToRight());
-                        // This sign test uses the surface frame at the pcurve start. A negative
+                        GeoVector dr = edge.Forward(face) ? edge.Curve3D.StartDirection : -edge.Curve3D.EndDirection;
+                        // This sign test maps the pcurve start direction through the surface frame
+                        // and compares it with the 3D edge direction on this face. A negative
                         // value reports that edge as facing the wrong way. The index is -1 for
                         // edges in holes.
-                        double d = n * (dr ^ d1);
+                        double d = d1 * dr;
                         if (d < 0.0)
                         {
                             return "edge orientation negative index=" + index.ToString() + " d=" + d.ToString("G17");
