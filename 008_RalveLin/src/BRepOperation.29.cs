@@ -121,9 +121,10 @@ namespace RalveLin
                 GeoVector point0 = start0 - sphereCenter;
                 GeoVector point1 = start1 - sphereCenter;
                 if (xAxis.IsNullVector() || point0.IsNullVector() || point1.IsNullVector()) return null;
-                // The frame puts the y axis toward start1. The z axis is built from the apex and
-                // start0, with a cross product as fallback when the two coincide. The x axis is
-                // then recomputed so all three axes are perpendicular and have length radius.
+                // The frame starts the y axis toward start1. The z axis is built from the apex and
+                // start0, with a cross product as fallback when the two coincide. The x axis and
+                // then the y axis are recomputed so all three axes are perpendicular and have
+                // length radius; z keeps its direction.
                 GeoVector yAxis = point1;
                 GeoVector zAxis = xAxis - point0;
                 if (zAxis.IsNullVector()) zAxis = xAxis ^ point0;
@@ -133,6 +134,8 @@ namespace RalveLin
                 xAxis = zAxis ^ yAxis;
                 if (xAxis.IsNullVector()) return null;
                 xAxis.Length = radius;
+                yAxis = xAxis ^ zAxis;
+                yAxis.Length = radius;
 
                 RalveLin.GeoObject.SphericalSurface surface = new RalveLin.GeoObject.SphericalSurface(sphereCenter, yAxis, xAxis, zAxis);
                 RalveLin.GeoObject.ICurve[] boundaries = new RalveLin.GeoObject.ICurve[] { boundary, endBoundary, closingBoundary };
@@ -278,6 +281,8 @@ namespace RalveLin
                     xAxis = zAxis ^ yAxis;
                     if (xAxis.IsNullVector()) continue;
                     xAxis.Length = radius;
+                    yAxis = xAxis ^ zAxis;
+                    yAxis.Length = radius;
 
                     RalveLin.GeoObject.SphericalSurface surface = new RalveLin.GeoObject.SphericalSurface(sphereCenter, yAxis, xAxis, zAxis);
                     BoundingRect bounds = new BoundingRect(new GeoPoint2D[] { surface.PositionOf(planeP1) });

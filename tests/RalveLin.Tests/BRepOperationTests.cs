@@ -598,5 +598,22 @@ namespace RalveLin.Tests
             foreach (Edge edge in arcs)
                 Assert.True((edge.Curve3D.PointAt(0.5) | new GeoPoint(-5.0 / Math.Sqrt(2.0), 5.0 / Math.Sqrt(2.0), edge.Vertex1.Position.z)) < 1e-6);
         }
+
+        // the spherical corner between the bottom of a cylinder (radius 2) and a half of its rim, whose ends are a half turn
+        // apart: every point of the face lies on the sphere of radius 2 touching the bottom plane
+        [Fact]
+        public void SphereCornerOnAHalfRimLiesOnTheSphere()
+        {
+            Shell cylinder = Make3D.MakeCylinder(GeoPoint.Origin, 2.0 * GeoVector.XAxis, 10.0 * GeoVector.ZAxis).Shells[0];
+            Face side = cylinder.Faces.First(f => f.Surface is CylindricalSurface);
+            Face bottom = cylinder.Faces.Single(f => f.Surface is PlaneSurface && Math.Abs(f.Surface.PointAt(GeoPoint2D.Origin).z) < 1e-9);
+            Edge halfRim = side.AllEdges.Single(e => e.Curve3D is Ellipse && bottom.AllEdges.Contains(e));
+            Face corner = (Face)typeof(BRepOperation).GetMethod("MakeExistingFilletDegeneratePlaneCylinderSphereFaceForIxviTo", System.Reflection.BindingFlags.Static | System.Reflection.BindingFlags.NonPublic)
+                .Invoke(null, new object[] { bottom, halfRim, side, (ICylinder)side.Surface, 2.0, "test" });
+            Assert.NotNull(corner);
+            BoundingRect domain = corner.Domain;
+            for (int i = 0; i <= 4; ++i)
+                Assert.Equal(2.0, corner.Surface.PointAt(new GeoPoint2D(domain.Left + (domain.Right - domain.Left) * i / 4.0, (domain.Bottom + domain.Top) / 2.0)) | new GeoPoint(0, 0, 2), 6);
+        }
     }
 }
