@@ -26,14 +26,14 @@ namespace RalveLin
         {
             if (faces == null) return new Edge[0];
             List<Face> faceList = new List<Face>();
-            HashSet<int> faceIds = new HashSet<int>();
+            HashSet<Face> faceIds = new HashSet<Face>(IxviToIdentityComparer.Instance);
             foreach (Face face in faces)
             {
                 if (face == null) continue;
                 faceList.Add(face);
-                faceIds.Add(RuntimeHelpers.GetHashCode(face));
+                faceIds.Add(face);
             }
-            Dictionary<int, Edge> openEdges = new Dictionary<int, Edge>();
+            Dictionary<Edge, Edge> openEdges = new Dictionary<Edge, Edge>(IxviToIdentityComparer.Instance);
             foreach (Face face in faceList)
             {
                 IEnumerable<Edge> edges = null;
@@ -45,14 +45,20 @@ namespace RalveLin
                     if (edge == null) continue;
                     Face primary = edge.PrimaryFace;
                     Face secondary = edge.SecondaryFace;
-                    bool primaryInSet = primary != null && faceIds.Contains(RuntimeHelpers.GetHashCode(primary));
-                    bool secondaryInSet = secondary != null && faceIds.Contains(RuntimeHelpers.GetHashCode(secondary));
+                    bool primaryInSet = primary != null && faceIds.Contains(primary);
+                    bool secondaryInSet = secondary != null && faceIds.Contains(secondary);
                     if (primaryInSet && secondaryInSet) continue;
-                    int edgeId = RuntimeHelpers.GetHashCode(edge);
-                    if (!openEdges.ContainsKey(edgeId)) openEdges.Add(edgeId, edge);
+                    if (!openEdges.ContainsKey(edge)) openEdges.Add(edge, edge);
                 }
             }
             return openEdges.Values.ToArray();
+        }
+
+        private sealed class IxviToIdentityComparer : IEqualityComparer<object>
+        {
+            public static readonly IxviToIdentityComparer Instance = new IxviToIdentityComparer();
+            bool IEqualityComparer<object>.Equals(object x, object y) { return ReferenceEquals(x, y); }
+            int IEqualityComparer<object>.GetHashCode(object obj) { return RuntimeHelpers.GetHashCode(obj); }
         }
 
         private static bool IxviToHasOpenEdgesExceptPolesByReference(Shell shell, out Edge[] openEdges)
@@ -176,6 +182,12 @@ namespace RalveLin
                             projectedFromTrueCurve = geometricMatch;
                         }
                         if (!geometricMatch) continue;
+                        ICurve2D projected = null;
+                        if (projectedFromTrueCurve)
+                        {
+                            projected = edge2.PrimaryFace.Surface.GetProjectedCurve(edge1.Curve3D, tolerance);
+                            if (projected == null) continue;
+                        }
                         // Endpoints matched only by distance are merged first, so that both edges
                         // share the same Vertex objects before the replacement.
                         if (!direct && !reversed)
@@ -200,7 +212,6 @@ namespace RalveLin
                         // is stored on the edge instead.
                         if (projectedFromTrueCurve)
                         {
-                            ICurve2D projected = newlyAttachedFace.Surface.GetProjectedCurve(edge1.Curve3D, tolerance);
                             SurfaceHelper.AdjustPeriodic(newlyAttachedFace.Surface, newlyAttachedFace.Domain, projected);
                             if (!edge1.Forward(newlyAttachedFace)) projected.Reverse();
                             if (edge1.PrimaryFace == newlyAttachedFace) edge1.SetPrimary(newlyAttachedFace, projected, edge1.Forward(newlyAttachedFace));
