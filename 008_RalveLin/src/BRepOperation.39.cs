@@ -20,9 +20,9 @@ namespace RalveLin
         private static bool IxviToCanReconnectTrimmedEdges(Edge first, Edge second, double tolerance, out bool sameDirection)
         {
             sameDirection = false;
-            // Math.Min means a caller's tolerance can only tighten the test, never loosen it
-            // beyond Precision.eps.
-            tolerance = Math.Min(tolerance, Precision.eps);
+            // Math.Max means a caller's tolerance can loosen the test, but never tighten it
+            // below Precision.eps.
+            tolerance = Math.Max(tolerance, Precision.eps);
             if (first == null || second == null ||
                 first.Vertex1 == null || first.Vertex2 == null ||
                 second.Vertex1 == null || second.Vertex2 == null ||
