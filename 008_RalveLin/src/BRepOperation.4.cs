@@ -1080,7 +1080,7 @@ namespace RalveLin
             out double u)
         {
             u = IxviToClamp(initialU, uMin, uMax);
-            double bestU = u;
+            double bestU = uMin;
             double best = double.MaxValue;
             double previousU = uMin;
             GeoPoint previousSurfacePoint = swept.PointAt(new GeoPoint2D(previousU, v));
