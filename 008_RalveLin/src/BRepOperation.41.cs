@@ -532,12 +532,20 @@ namespace RalveLin
                 }
             }
 
-            // Both faces must accept the new edge. If only the first replacement succeeds, the
-            // method still returns false, and the shared edge stays in the first face.
+            // Both faces must accept the new edge. If only one replacement succeeds, it is
+            // undone, the method returns false, and both faces keep their old edges.
             bool replacedFirst = first.Face.IxviToReplaceBoundaryEdgeReference(first.Edge, shared);
             bool replacedSecond = second.Face.IxviToReplaceBoundaryEdgeReference(second.Edge, shared);
             if (!replacedFirst || !replacedSecond)
             {
+                if (replacedFirst)
+                {
+                    first.Face.IxviToReplaceBoundaryEdgeReference(shared, first.Edge);
+                }
+                if (replacedSecond)
+                {
+                    second.Face.IxviToReplaceBoundaryEdgeReference(shared, second.Edge);
+                }
                 reason = "boundary reference replacement failed";
                 return false;
             }
