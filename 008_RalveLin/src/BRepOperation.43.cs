@@ -55,7 +55,7 @@ public partial class BRepOperation : OctTree<BRepItem>
                 // candidate makes the match ambiguous, so it is rejected.
                 Face opposite = null;
                 foreach (Face face in source.Faces)
-                    if (!ReferenceEquals(face, plateFace) && face.Surface is PlaneSurface candidatePlane && Precision.SameDirection(candidatePlane.Plane.Normal, plane.Normal, false) && Math.Abs(Gap(candidatePlane.Plane.Location) - 2 * radius) <= precision)
+                    if (!ReferenceEquals(face, plateFace) && face.Surface is PlaneSurface candidatePlane && Precision.SameDirection(candidatePlane.Plane.Normal, inward, false) && Math.Abs(Gap(candidatePlane.Plane.Location) - 2 * radius) <= precision)
                     {
                         if (opposite != null) return null;
                         opposite = face;
