@@ -126,7 +126,7 @@ namespace RalveLin
             {
                 IxviToTraceBRepRepair("short segmented endpoint repair enter");
 
-                GeoObject.Shell clone = openResult;
+                GeoObject.Shell clone = openResult.Clone() as GeoObject.Shell;
                 Edge[] openEdges = clone.OpenEdges;
                 if (openEdges == null || openEdges.Length != 2)
                 {
