@@ -303,7 +303,7 @@ namespace RalveLin
                 RalveLin.GeoObject.Shell augmented;
                 if (repairedFaces.Count > 0)
                 {
-                    List<RalveLin.GeoObject.Face> allFaces = new List<RalveLin.GeoObject.Face>(openResult.Faces);
+                    List<RalveLin.GeoObject.Face> allFaces = new List<RalveLin.GeoObject.Face>((openResult.Clone() as RalveLin.GeoObject.Shell).Faces);
                     allFaces.AddRange(repairedFaces);
                     augmented = RalveLin.GeoObject.Shell.MakeShell(allFaces.ToArray(), false);
                 }
@@ -948,54 +948,54 @@ namespace RalveLin
                         augmented.ClearEdgeCache();
                         augmented.RecalcVertices();
                     }
-                    // Deferred reversals are applied to the first cylinder in the sewn shell whose
-                    // geometry matches the restored face. If none matches, that face is left as it
-                    // is.
-                    foreach (RalveLin.GeoObject.Face repairedFace in reorientedFaces)
+                }
+                // Deferred reversals are applied to the first cylinder in the sewn shell whose
+                // geometry matches the restored face. If none matches, that face is left as it
+                // is.
+                foreach (RalveLin.GeoObject.Face repairedFace in reorientedFaces)
+                {
+                    RalveLin.GeoObject.Face oppositeFace = null;
+                    foreach (RalveLin.GeoObject.Face candidateFace in augmented.Faces)
                     {
-                        RalveLin.GeoObject.Face oppositeFace = null;
-                        foreach (RalveLin.GeoObject.Face candidateFace in augmented.Faces)
-                        {
-                            if (!(candidateFace?.Surface is Geom.ICylinder))
-                                continue;
-                            try
-                            {
-                                if (candidateFace.Surface.SameGeometry(candidateFace.Domain,
-                                    repairedFace.Surface, repairedFace.Domain, sewValues.tolerance, out var surfaceTransform))
-                                {
-                                    oppositeFace = candidateFace;
-                                    break;
-                                }
-                            }
-                            catch
-                            {
-                            }
-                        }
-                        if (oppositeFace == null)
+                        if (!(candidateFace?.Surface is Geom.ICylinder))
                             continue;
-                        if (!oppositeFace.IxviToReverseSurfaceNormalKeepingValidatedTopology(
-                            out string reverseStatus))
+                        try
                         {
-                            IxviToTraceBRepRepair("sewn omitted cylinder surface-normal correction rejected: "
-                                + reverseStatus);
-                            return false;
+                            if (candidateFace.Surface.SameGeometry(candidateFace.Domain,
+                                repairedFace.Surface, repairedFace.Domain, sewValues.tolerance, out var surfaceTransform))
+                            {
+                                oppositeFace = candidateFace;
+                                break;
+                            }
                         }
-                        if (!oppositeFace.IxviToNormalizePeriodicBoundaryPCurves(
-                                sewValues.tolerance, out string reversedBoundaryFailure))
+                        catch
                         {
-                            IxviToTraceBRepRepair("reversed sewn omitted cylinder periodic boundary rejected: "
-                                + reversedBoundaryFailure);
-                            return false;
                         }
-                        augmented.UserData.Add("IxviTo.BRep.ExactSegmentedSheetMetalFillet.Oriented", true);
-                        IxviToTraceBRepRepair("reversed sewn omitted concave cylinder from validated tangent-normal proof");
                     }
-
-                    if (reorientedFaces.Count > 0)
+                    if (oppositeFace == null)
+                        continue;
+                    if (!oppositeFace.IxviToReverseSurfaceNormalKeepingValidatedTopology(
+                        out string reverseStatus))
                     {
-                        augmented.ClearEdgeCache();
-                        augmented.RecalcVertices();
+                        IxviToTraceBRepRepair("sewn omitted cylinder surface-normal correction rejected: "
+                            + reverseStatus);
+                        return false;
                     }
+                    if (!oppositeFace.IxviToNormalizePeriodicBoundaryPCurves(
+                            sewValues.tolerance, out string reversedBoundaryFailure))
+                    {
+                        IxviToTraceBRepRepair("reversed sewn omitted cylinder periodic boundary rejected: "
+                            + reversedBoundaryFailure);
+                        return false;
+                    }
+                    augmented.UserData.Add("IxviTo.BRep.ExactSegmentedSheetMetalFillet.Oriented", true);
+                    IxviToTraceBRepRepair("reversed sewn omitted concave cylinder from validated tangent-normal proof");
+                }
+
+                if (reorientedFaces.Count > 0)
+                {
+                    augmented.ClearEdgeCache();
+                    augmented.RecalcVertices();
                 }
                 if (augmented.OpenEdges.Length != 0)
                 {
