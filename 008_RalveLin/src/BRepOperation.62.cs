@@ -255,10 +255,21 @@ namespace RalveLin
                 }
                 // Edges are rebound to their new faces only after every check above has passed.
                 // Any earlier failure returns false while the source faces are still intact.
+                int reboundCount = 0;
+                bool RestoreSections()
+                {
+                    for(int index = reboundCount - 1; index >= 0; --index)
+                    {
+                        var done = sectionTransfers[index];
+                        done.edge.ReplaceFace(done.newFace, done.oldFace, done.oldToNew.GetInverse());
+                    }
+                    return false;
+                }
                 foreach(var transfer in sectionTransfers)
                 {
                     if(!transfer.edge.ReplaceFace(transfer.oldFace, transfer.newFace, transfer.oldToNew))
-                        return false;
+                        return RestoreSections();
+                    ++reboundCount;
                 }
                 foreach(Face replacement in replacements)
                 {
@@ -269,7 +280,7 @@ namespace RalveLin
                     Set<Edge> sourceBoundaryEdges = new Set<Edge>(sources.SelectMany(source => source.AllEdges));
                     sourceBoundaryEdges.AddMany(ownSectionEdges);
                     if(!IxviToSplitPlanarUnionBoundaryAtSectionEndpoints(replacement, sourceBoundaryEdges))
-                        return false;
+                        return RestoreSections();
                 }
                 foreach(Face replacement in replacements)
                 {
