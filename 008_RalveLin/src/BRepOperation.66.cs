@@ -108,11 +108,11 @@ namespace RalveLin
                     Math.Abs(Math.Abs(torus.MinorRadius) - Math.Abs(IxviToAdaptiveFilletSectionof.radius)) <= tolerance;
                 // Any edge that matches the locus but does not border a fillet of this radius
                 // rejects the whole side face. So does a second match, or a fillet that is already
-                // the common face or already being replaced.
+                // the common face or already being replaced without a cached support clone.
                 if (!isCylindricalFillet && !isToroidalFillet)
                     return false;
                 if (other == IxviToAdaptiveFilletSectionof.commonFace ||
-                    IxviToAdaptiveFilletSectionof.facesToReplace.Contains(other) ||
+                    (IxviToAdaptiveFilletSectionof.facesToReplace.Contains(other) && !IxviToAdaptiveFilletSectionof.consumedSupportClones.ContainsKey(other)) ||
                     oppositeConstantSideEdge != null)
                     return false;
                 oppositeConstantSideEdge = candidate;
@@ -537,15 +537,16 @@ namespace RalveLin
                     ++addedCount;
                 }
                 // The ordered-path fallback runs here only when every border produced no usable
-                // cap. Unlike the earlier fallback, this one adds the face even when the duplicate
-                // test matches.
+                // cap. Like the earlier fallback, a duplicate of an existing face cancels the
+                // cap.
                 if (addedCount == 0 && TryMakeClosedPathFromCurvesForIxviTo(closedCurves, IxviToAdaptiveFilletSectionozVar.planeTolerance, out Path orderedFallbackPath))
                 {
                     Face ordered = MakePlanarFaceFromPathExactOrderedBorderForIxviTo(orderedFallbackPath);
                     if (ordered != null)
                     {
                         SeedOrientCapPlaneNormal(ordered, ref IxviToAdaptiveFilletSectionozVar);
-                        IxviToFaceDuplicatesAny(targetFaces, ordered, IxviToAdaptiveFilletSectionozVar.planeTolerance);
+                        if (IxviToFaceDuplicatesAny(targetFaces, ordered, IxviToAdaptiveFilletSectionozVar.planeTolerance))
+                            return false;
                         targetFaces.Add(ordered);
                         addedCaps.Add(ordered);
                         ++addedCount;
