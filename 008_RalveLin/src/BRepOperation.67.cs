@@ -260,7 +260,7 @@ private static (Shell shell, double area) TryMakeCylindricalFilletCapShell(GeoVe
 						return ShellFailure("rebuilt cap projection failed");
 				}
 				Border stableOutline = Border.FromUnorientedList(stable2D, true);
-				if (stableOutline == null || stableOutline.Area <= Precision.eps)
+				if (stableOutline == null || Math.Abs(stableOutline.Area) <= Precision.eps)
 					return ShellFailure("rebuilt cap outline failed");
 				double stableArea = Math.Abs(stableOutline.Area);
 				// The same area limit as above, checked against the rebuilt outline.
