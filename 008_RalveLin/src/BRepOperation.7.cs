@@ -518,9 +518,10 @@ namespace RalveLin
             double a = p.StartPoint.x;
             double b = p.EndPoint.x;
             if (double.IsNaN(a) || double.IsNaN(b) || double.IsInfinity(a) || double.IsInfinity(b)) return false;
-            // A span near 2π is a full-turn pcurve. Taking min and max would be wrong if the seam
-            // is shifted, so the whole [0, 2π] is returned.
-            if (Math.Abs(b - a) > Math.PI * 1.5 && Math.Abs(b - a) < Math.PI * 2.5)
+            // A closed edge with a span near 2π is a full-turn pcurve. Taking min and max would be
+            // wrong if the seam is shifted, so the whole [0, 2π] is returned.
+            if (Math.Abs(b - a) > Math.PI * 1.5 && Math.Abs(b - a) < Math.PI * 2.5 &&
+                edge.Curve3D != null && (edge.Curve3D.StartPoint | edge.Curve3D.EndPoint) < Precision.eps)
             {
                 // A wrap-around pcurve must not be abs-min/max'ed by callers.
                 // The loop chamfer operates on a complete cylindrical corner.
