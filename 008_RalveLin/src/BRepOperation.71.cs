@@ -186,9 +186,13 @@ namespace RalveLin
                 resultFaces.Add(a.patchFace);
                 // The shell is rebuilt from resultFaces plus the patch. This holds only if
                 // resultFaces already contains the other faces of the shell.
-                shell = Shell.MakeShell(resultFaces.ToArray(), false);
-                if (shell == null)
+                Shell repaired = Shell.MakeShell(resultFaces.ToArray(), false);
+                if (repaired == null)
+                {
+                    resultFaces.RemoveAt(resultFaces.Count - 1);
                     return false;
+                }
+                shell = repaired;
 
                 frw("repaired exact tangent-overlap patch edges=" +
                     a.orderedOpenEdges.Count.ToString() +
