@@ -505,7 +505,7 @@ namespace RalveLin
                 }
                 edgeDirection.Norm();
                 Face best = null;
-                double bestAlignment = double.MaxValue;
+                double bestAlignment = 0.0;
                 for (int i = 0; i < faces.Length; ++i)
                 {
                     Face f = faces[i];
@@ -525,9 +525,9 @@ namespace RalveLin
                     normal.Norm();
                     double alignment = Math.Abs(normal * edgeDirection);
                     // Faces almost parallel to the edge (alignment ≤ 1e-6) are skipped. Among the
-                    // remaining planes through the corner, the one whose normal is least aligned
+                    // remaining planes through the corner, the one whose normal is most aligned
                     // with the edge direction is kept.
-                    if (alignment <= 1e-06 || alignment >= bestAlignment)
+                    if (alignment <= 1e-06 || alignment <= bestAlignment)
                     {
                         continue;
                     }
