@@ -557,9 +557,9 @@ namespace RalveLin
 					}
 					return combined;
 				}
-				catch (Exception)
+				catch (Exception ex)
 				{
-					return null;
+					return RejectAdditive("exception " + ex.GetType().Name + ": " + ex.Message);
 				}
 			}
 
