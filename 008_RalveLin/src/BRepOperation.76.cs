@@ -583,7 +583,7 @@ namespace RalveLin
                     }
                     if (plus != minus)
                     {
-                        if (!plus)
+                        if (plus)
                             direction = -direction;
                         return true;
                     }
