@@ -21,8 +21,8 @@ namespace RalveLin
             // below Precision.eps; both radii are later used as divisors.
             face = null;
             if (coneSurface == null || sourceEdge == null || planeFace == null || radius <= Precision.eps || capRadius <= Precision.eps) return false;
-            // The vertices are taken in the order of planeFace, so the rectangle's U span runs in
-            // the direction the edge runs on that face.
+            // The vertices are taken in the order of planeFace; the rectangle's U span is later
+            // oriented so that it covers the arc the edge itself spans.
             Vertex v0 = sourceEdge.StartVertex(planeFace);
             Vertex v1 = sourceEdge.EndVertex(planeFace);
             if (v0 == null || v1 == null) return false;
@@ -46,6 +46,14 @@ namespace RalveLin
             GeoPoint2D uvCircle = coneSurface.PositionOf(onCircle0);
             double u0 = uv0.x;
             double u1 = uv1.x;
+            if (sourceEdge.Curve3D != null)
+            {
+                GeoVector axisMid = (capRadius / radius) * (sourceEdge.Curve3D.PointAt(0.5) - centerOnCap);
+                double um = coneSurface.PositionOf(centerOnCap + axisMid).x;
+                double span = ((u1 - u0) % (Math.PI * 2.0) + Math.PI * 2.0) % (Math.PI * 2.0);
+                double toMid = ((um - u0) % (Math.PI * 2.0) + Math.PI * 2.0) % (Math.PI * 2.0);
+                if (toMid > span) { double t = u0; u0 = u1; u1 = t; }
+            }
             // U is periodic, so the interval is normalised before use; otherwise a span crossing
             // the seam would come out negative or nearly 2π too short.
             NormalizePeriodicInterval(ref u0, ref u1);
