@@ -166,6 +166,7 @@ namespace RalveLin
 						(middle.EndPoint | state.secondLiveContacts[i]) > corner.endpointTolerance*2.0)
 					{
 						middle = IxviToTrimCurveBetween(liveEdges[i].Curve3D!, state.secondLiveContacts[i], state.firstLiveContacts[i], corner.endpointTolerance);
+						middle?.Reverse();
 					}
 					if (middle == null ||
 						(middle.StartPoint | state.firstLiveContacts[i]) > corner.endpointTolerance*2.0 ||
@@ -340,7 +341,7 @@ namespace RalveLin
 				fyo("more-three symmetric composite corner committed patch=" + patch.GetHashCode().ToString() +
 					" edges=" + patch.AllEdges.Length.ToString() +
 					" stripes=" + state.firstStripe.StripeFace.GetHashCode().ToString() + "/" + state.secondStripe.StripeFace.GetHashCode().ToString() +
-					" raw=" + rawFillets[corner.firstSourceEdge].Item2.GetHashCode().ToString() + "/" + rawFillets[corner.secondSourceEdge].Item2.GetHashCode().ToString());
+					" raw=" + (rawFillets.TryGetValue(corner.firstSourceEdge, out var rawFirst) ? rawFirst.Item2.GetHashCode().ToString() : "none") + "/" + (rawFillets.TryGetValue(corner.secondSourceEdge, out var rawSecond) ? rawSecond.Item2.GetHashCode().ToString() : "none"));
 				return true;
 			}
 		}
