@@ -327,7 +327,6 @@ namespace RalveLin
                         reason="authoritative connector endpoints mismatch residual="+endpointResidual.ToString("G17");
                         return false;
                     }
-                    exactConnectorCurve3D=authoritativeCurve;
                     var projectedCurve=support.Surface.GetProjectedCurve(authoritativeCurve.Clone(),0.0);
                     if(projectedCurve==null)
                     {
@@ -376,6 +375,7 @@ namespace RalveLin
                             projectionEndpointError.ToString("G17")+" dense="+projectionDenseError.ToString("G17");
                         return false;
                     }
+                    exactConnectorCurve3D=authoritativeCurve;
                     exactConnectorPCurve=projectedCurve;
                     IxviToLogMoreThreeEdge("exact connector kept authoritative 3d interval="+
                         oldContactParameter.ToString("G17")+".."+b.bestAuthoritativeWorkingParameter.ToString("G17")+
@@ -386,6 +386,7 @@ namespace RalveLin
                 catch(Exception ex)
                 {
                     exactConnectorPCurve=null;
+                    exactConnectorCurve3D=null;
                     reason="exact connector trim "+ex.GetType().Name+": "+ex.Message;
                     return false;
                 }
