@@ -2684,6 +2684,7 @@ namespace RalveLin
                         string mixedMiterFailure = null;
                         Edge mixedMiterSharedEdge = null;
                         if (mixedMiterCommonEdge == null ||
+                            commonPCurve == null ||
                             !IxviToFilletReplaceEdgeToBoundary(mixedMiterCommonEdge,
                                 mixedMiterFace,
                                 commonFace,
