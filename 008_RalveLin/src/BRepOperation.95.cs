@@ -194,6 +194,7 @@ namespace RalveLin
                                 if (!transactionFaces.TryGetValue(supportFace,out Face transactionFace) || transactionFace==null)
                                         return false;
                                 int preserved=0;
+                                List<(Edge edge,ICurve2D curve,bool forward)> remapped=new List<(Edge edge,ICurve2D curve,bool forward)>();
                                 // Each unchanged original edge's transaction counterpart is
                                 // rebound to the new face, so neighbouring faces stay connected
                                 // through one shared edge.
@@ -244,17 +245,31 @@ namespace RalveLin
                                         if (!bestForward)
                                                 forward=!forward;
                                         // A failed remap or reference swap aborts the method.
-                                        // Remaps already made by earlier iterations are not undone
-                                        // here.
+                                        // Remaps already made are bound back to the transaction
+                                        // face first.
+                                        ICurve2D previousCurve=replacementEdge.Curve2D(transactionFace)?.Clone();
+                                        bool previousForward=replacementEdge.Forward(transactionFace);
                                         if (!replacementEdge.RemapFacePreservingCurve3D(transactionFace,face,replacementCurve,forward))
+                                        {
+                                                gnpRestore(remapped,transactionFace,face);
                                                 return false;
+                                        }
+                                        remapped.Add((replacementEdge,previousCurve,previousForward));
                                         if (!face.IxviToReplaceBoundaryEdgeReference(bestEdge,replacementEdge))
+                                        {
+                                                gnpRestore(remapped,transactionFace,face);
                                                 return false;
+                                        }
                                         preserved++;
                                 }
                                 replacementFace=face;
                                 trace?.Invoke("known-good closed selected-chain support replacement prepared surface="+supportFace.Surface.GetType().Name+" selected="+selectedEdgesForFace.Count+" edges="+face.OutlineEdges.Length+" preserved="+preserved);
                                 return true;
+                        }
+                        private static void gnpRestore(List<(Edge edge,ICurve2D curve,bool forward)> remapped,Face transactionFace,Face face)
+                        {
+                                for (int index=remapped.Count-1; index>=0; index--)
+                                        remapped[index].edge.RemapFacePreservingCurve3D(face,transactionFace,remapped[index].curve,remapped[index].forward);
                         }
                         /// <summary>
                         /// Returns the first tangent rail of the selected edge that is bound to
