@@ -125,9 +125,9 @@ Vertex chainStart = (flag ? edge2.Vertex1 : edge2.Vertex2);
 Vertex chainEnd = (flag ? edge2.Vertex2 : edge2.Vertex1);
 while (list.Count > 0)
 {
-    // Growth at the end only accepts rails whose Vertex1 meets chainEnd, so flag2 is always true
-    // here; a rail meeting with Vertex2 is only reached by the front search.
-    Edge edge3 = list.FirstOrDefault((Edge edge) => VerticesCoincide(edge.Vertex1, chainEnd));
+    // Growth at the end accepts rails meeting chainEnd with either vertex; flag2 records whether
+    // the rail keeps its stored direction.
+    Edge edge3 = list.FirstOrDefault((Edge edge) => VerticesCoincide(edge.Vertex1, chainEnd) || VerticesCoincide(edge.Vertex2, chainEnd));
     if (edge3 != null)
     {
         bool flag2 = VerticesCoincide(edge3.Vertex1, chainEnd);
@@ -136,9 +136,9 @@ while (list.Count > 0)
         list.Remove(edge3);
         continue;
     }
-    // Growth at the front only accepts rails whose Vertex2 meets chainStart, so the inserted rail
-    // keeps its stored direction.
-    Edge edge4 = list.FirstOrDefault((Edge edge) => VerticesCoincide(edge.Vertex2, chainStart));
+    // Growth at the front accepts rails meeting chainStart with either vertex; flag3 records
+    // whether the inserted rail keeps its stored direction.
+    Edge edge4 = list.FirstOrDefault((Edge edge) => VerticesCoincide(edge.Vertex2, chainStart) || VerticesCoincide(edge.Vertex1, chainStart));
     if (edge4 == null)
     {
         // No remaining rail touches either end, so the rails do not form one chain and the partial
