@@ -541,7 +541,7 @@ namespace RalveLin
                     // Each boundary piece is matched to an existing edge. A hole runs the opposite
                     // way to the counter-clockwise loop built above, so the pieces are walked in
                     // reverse order and each pcurve is cloned reversed.
-                    for (int holePoint = 0; holePoint < rawCorners.Count; holePoint++)
+                    for (int holePoint = 0; margin != null && holePoint < rawCorners.Count; holePoint++)
                     {
                         int rawIndex = hole >= 0
                             ? rawCorners.Count - 1 - holePoint
@@ -720,6 +720,9 @@ namespace RalveLin
                     {
                         var oldEdges = new System.Collections.Generic.List<RalveLin.GeoObject.Edge>(
                             plans.Count);
+                        var oldSupportCurves = new System.Collections.Generic.List<RalveLin.Curve2D.ICurve2D>(
+                            plans.Count);
+                        var oldSupportForward = new System.Collections.Generic.List<bool>(plans.Count);
                         trace?.Invoke("direct replacement exact hole commit begin");
                         for (int i = 0; i < plans.Count; i++)
                         {
@@ -729,6 +732,8 @@ namespace RalveLin
                             // The edge is detached from the support face and attached to the new
                             // face on whichever side becomes free. Its other neighbour face stays
                             // attached.
+                            oldSupportCurves.Add(edge.Curve2D(areaBuildOutParametersValue.supportFace));
+                            oldSupportForward.Add(edge.Forward(areaBuildOutParametersValue.supportFace));
                             if (ReferenceEquals(
                                     edge.SecondaryFace,
                                     areaBuildOutParametersValue.supportFace))
@@ -764,7 +769,8 @@ namespace RalveLin
                         trace?.Invoke("direct replacement exact hole face set begin");
                         margin.Set(surface, outlineEdges, holeEdges, false, false);
                         // Loops are reclassified only when they split into more than one. Zero
-                        // loops means the face is dropped. Any other result keeps the Set above.
+                        // loops means the face is dropped and the edges are returned to the
+                        // support face. Any other result keeps the Set above.
                         if (RalveLin.GeoObject.BRepWireBuilder2D.TryBuildFaceLoops(
                                 margin,
                                 oldEdges,
@@ -781,6 +787,20 @@ namespace RalveLin
                         {
                             trace?.Invoke("direct replacement exact boundary classification failed: " +
                                 (candidatePreparation != null ? candidatePreparation.ToString() : null));
+                            for (int i = 0; i < oldEdges.Count; i++)
+                            {
+                                var restoredEdge = oldEdges[i];
+                                if (ReferenceEquals(restoredEdge.SecondaryFace, margin))
+                                    restoredEdge.RemoveSecondaryFace();
+                                else
+                                    restoredEdge.RemovePrimaryFace();
+                                if (restoredEdge.PrimaryFace == null)
+                                    restoredEdge.SetPrimary(areaBuildOutParametersValue.supportFace,
+                                        oldSupportCurves[i], oldSupportForward[i]);
+                                else
+                                    restoredEdge.SetSecondary(areaBuildOutParametersValue.supportFace,
+                                        oldSupportCurves[i], oldSupportForward[i]);
+                            }
                             margin = null;
                         }
                         if (margin != null)
