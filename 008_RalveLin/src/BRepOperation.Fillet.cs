@@ -227,9 +227,9 @@ namespace RalveLin
             for (int i = 0; i < 4; ++i)
             {
                 int next = (i + 1) % 4;
-                // If the tangent points of neighbouring corners meet, the radius has used up the
-                // whole edge and the trimmed top outline would be degenerate.
-                if ((filletSide[i] | filletSide[next]) <= pointTolerance)
+                // If the tangent points of neighbouring corners meet or cross, the radius has used up
+                // the whole edge and the trimmed top outline would be degenerate.
+                if ((filletSide[next] - filletSide[i]) * topDir[i] <= pointTolerance)
                     return FailFilletTrace(trace, "radius consumes quadrilateral face boundary " + i + " length=" + edgeLength[i].ToString("G17"));
                 topFilletLine[i] = Line.TwoPoints(filletSide[i], filletSide[next]);
                 if (selectedEdge[i]) sideFilletLine[i] = Line.TwoPoints(filletTop[i], filletTop[next]);

@@ -392,6 +392,14 @@ namespace RalveLin.Tests
             Assert.Null(Make3D.MakeFillet(edges, 11.0, out Shell filletFaces));
         }
 
+        // three top edges rounded with radius 6: on the middle one the tangent points of its two corners pass each other
+        [Fact]
+        public void FilletRadiusOverHalfTheMiddleOfThreeEdgesGivesNoResult()
+        {
+            Edge[] edges = Box(0, 0, 0, 10).Edges.Where(e => Math.Abs(e.Curve3D.PointAt(0.5).z - 10.0) < 1e-9 && (e.Curve3D.PointAt(0.5) | new GeoPoint(5, 0, 10)) > 1e-9).ToArray();
+            Assert.Null(Make3D.MakeFillet(edges, 6.0, out Shell filletFaces));
+        }
+
         // a box 100 x 60 x 20, its top front edge with radius 50: the round's tangent line on the top face (y 50) lies inside it,
         // the one on the front face (z -30) lies below the box, so no fillet is cut
         [Fact]
