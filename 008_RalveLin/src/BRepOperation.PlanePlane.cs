@@ -870,7 +870,8 @@ namespace RalveLin
                     GeoPoint projectedEnd = this.fullFillet.Surface.PointAt(projectedBoundary.EndPoint);
                     double forwardError = (projectedStart | startPoint) + (projectedEnd | endPoint);
                     double reverseError = (projectedStart | endPoint) + (projectedEnd | startPoint);
-                    if (reverseError < forwardError)
+                    bool boundaryReversed = reverseError < forwardError;
+                    if (boundaryReversed)
                     {
                         projectedBoundary.Reverse();
                     }
@@ -892,7 +893,7 @@ namespace RalveLin
                     for (int i = 0; i < checkParameters.Length; i++)
                     {
                         double t = checkParameters[i];
-                        GeoPoint expected = boundary3D.PointAt(t);
+                        GeoPoint expected = boundary3D.PointAt(boundaryReversed ? 1.0 - t : t);
                         GeoPoint actual = this.fullFillet.Surface.PointAt(projectedBoundary.PointAt(t));
                         double error = expected | actual;
                         if (error > maxError)
