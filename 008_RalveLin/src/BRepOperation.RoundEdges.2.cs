@@ -301,9 +301,10 @@ namespace RalveLin {
                 } catch {
                     // A singular or failed solve ends the iteration. The current points are
                     // accepted only if they already coincide within tolerance.
+                    center=new GeoPoint(p1,p2,p3);
                     return residual<Precision.eps;
                 }
-                if (!delta.IsValid()) { return residual<Precision.eps; }
+                if (!delta.IsValid()) { center=new GeoPoint(p1,p2,p3); return residual<Precision.eps; }
                 uv1.x+=delta[0]; uv1.y+=delta[1]; uv2.x+=delta[2]; uv2.y+=delta[3]; uv3.x+=delta[4]; uv3.y+=delta[5];
                 GeoPoint next1=surface1.PointAt(uv1), next2=surface2.PointAt(uv2), next3=surface3.PointAt(uv3);
                 double nextResidual=(next1|next2)+(next2|next3)+(next3|next1);
