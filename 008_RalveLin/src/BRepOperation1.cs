@@ -721,7 +721,7 @@ namespace RalveLin
                 else
                 {
                     try { uv = face.PositionOf(scope.surfacePoint); }
-                    catch { break; }
+                    catch { continue; }
                 }
                 scope.crossingVertex.AddPositionOnFace(face, uv);
             }
