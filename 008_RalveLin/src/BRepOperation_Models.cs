@@ -297,6 +297,8 @@ public partial class BRepOperation : OctTree<BRepItem>
             secondPiece.UseVerticesForce(new Vertex[] { splitVertex, bestEdge.EndVertex(bestFace) });
             // The replacement is verified afterwards: the old edge must be gone and both pieces
             // must be present. Otherwise the method fails.
+            if (!junctionFaces.Contains(physicalRail.PrimaryFace) && !junctionFaces.Contains(physicalRail.SecondaryFace))
+                return false;
             bestFace.ReplaceEdge(bestEdge, new Edge[] { firstPiece, secondPiece }, true);
             if (bestFace.AllEdges.Any(edge => ReferenceEquals(edge, bestEdge)) || !bestFace.AllEdges.Any(edge => ReferenceEquals(edge, firstPiece)) || !bestFace.AllEdges.Any(edge => ReferenceEquals(edge, secondPiece)))
                 return false;
@@ -399,8 +401,8 @@ public partial class BRepOperation : OctTree<BRepItem>
 
             try
             {
-                int bestSample = 0;
                 const int sampleCount = 32;
+                int bestSample = parameter >= 1 ? sampleCount : 0;
                 // A coarse scan of 33 points finds the nearest sample. The search then narrows to
                 // the neighbouring intervals around it.
                 for (int i = 0; i <= sampleCount; i++)
