@@ -94,10 +94,10 @@ public static class BlockReferenceCounting
 								LookupParameter = parameter, LookupName = candidate, Count = 1
 							}
 						};
-						// The check reads `definition`, but the walk descends into
-						// `EvaluatedDefinition`, which reflects the dynamic state of this
+						// The check and the walk both read `EvaluatedDefinition`, which
+						// reflects the dynamic state of this
 						// reference.
-						if (includeNested && definition.Children.Any(child => child is Block or BlockRef))
+						if (includeNested && reference.EvaluatedDefinition.Children.Any(child => child is Block or BlockRef))
 						{
 							foreach (var child in reference.EvaluatedDefinition.Children)
 								Visit(child, result, depth + 1);
