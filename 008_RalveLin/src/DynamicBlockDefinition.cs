@@ -825,7 +825,7 @@ namespace RalveLin
                     case "BlockRotationParameter": Add(n, "Angle", Text(n, "Label"), ParameterAngle(n, Point(n, "SecondPoint") - Point(n, "FirstPoint")), "ValueSet", true); break;
                     case "BlockPolarParameter":
                         var vector = Point(n, "SecondPoint") - Point(n, "FirstPoint");
-                        Add(n, "Distance", Text(n, "Label"), vector.Length, "DistanceValueSet"); Add(n, "Angle", Text(n, "AngleName"), Math.Atan2(vector.y, vector.x), "AngleValueSet", true); break;
+                        Add(n, "Distance", Text(n, "Label"), vector.Length, "DistanceValueSet"); Add(n, "Angle", Text(n, "AngleName"), ParameterAngle(n, vector), "AngleValueSet", true); break;
                     case "BlockXYParameter":
                         Add(n, "X", Text(n, "LabelX"), (Point(n, "SecondPoint") - Point(n, "FirstPoint")).x, "ValueSetX"); Add(n, "Y", Text(n, "LabelY"), (Point(n, "SecondPoint") - Point(n, "FirstPoint")).y, "ValueSetY"); break;
                     case "BlockPointParameter":
