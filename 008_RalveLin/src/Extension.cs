@@ -46,10 +46,10 @@ namespace RalveLin
                 foreach(var e in aEdgeSet)
                 {
                     var find = false;
-                    // Only edges that join these two vertices are compared.
+                    // Only edges of the mapped faces that join these two vertices are compared.
                     foreach(var eedge in Vertex.ConnectingEdges(e.Vertex1, e.Vertex2))
                     {
-                        if(BRepOperation.SameEdge(e, eedge, precision))
+                        if(edgeS.Contains(eedge) && BRepOperation.SameEdge(e, eedge, precision))
                         {
                             find = true;
                             break;
