@@ -138,6 +138,9 @@ namespace RalveLin.GeoObject
             }
             catch (Exception e)
             {
+                // Candidates already built from earlier curves stay valid.
+                if (candidates.Count > 0)
+                    return true;
                 // The stack trace is flattened to one line so the reason stays a single log entry.
                 reason = "surface intersection threw " + e.GetType().Name + ": " + e.Message;
                 if (!String.IsNullOrEmpty(e.StackTrace))
@@ -251,10 +254,11 @@ namespace RalveLin.GeoObject
                 {
                     for (Int32 i = 0; i < curves.Length; ++i)
                     {
-                        // This indexes curvesOnFirst and curvesOnSecond directly, so it relies on
-                        // the intersector returning pcurve arrays at least as long as curves when
-                        // ok is true.
-                        AddSupportCandidate(firstFace, secondFace, curves[i], curvesOnFirst[i], curvesOnSecond[i],
+                        // The pcurve arrays may be null or shorter than curves. A missing entry
+                        // becomes null, and AddSupportCandidate then skips that curve.
+                        AddSupportCandidate(firstFace, secondFace, curves[i],
+                            curvesOnFirst != null && i < curvesOnFirst.Length ? curvesOnFirst[i] : null,
+                            curvesOnSecond != null && i < curvesOnSecond.Length ? curvesOnSecond[i] : null,
                             supportSeedPoints, precision, trace, candidates);
                     }
                 }
