@@ -73,7 +73,7 @@ internal static class BossRibJunctionFillet
 			{
 				return false;
 			}
-			return TryCreateCore(subdivided, new[] { original }, radius, out result);
+			return TryCreateCore(subdivided, new[] { original }, radius, out result) && result != null;
 		}
 		catch (Exception ex) when (ex is not OutOfMemoryException and not System.Threading.ThreadAbortException)
 		{
