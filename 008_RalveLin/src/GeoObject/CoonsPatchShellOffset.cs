@@ -111,9 +111,11 @@ namespace RalveLin.GeoObject
                         {
                             cylinder = oldSurface as CylindricalSurface ?? supportSurface as CylindricalSurface;
                             GeoPoint2D start = cylinder.PositionOf(p1), end = cylinder.PositionOf(p2);
-                            // Shifts end by whole periods so the arc takes the short way; for
-                            // example start 0.1 and end 6.2 moves end to about -0.08.
-                            end.x += Math.Round((start.x - end.x) / (2.0 * Math.PI)) * 2.0 * Math.PI;
+                            // Follows the original edge in small steps, unwrapping by whole periods,
+                            // so the arc keeps the span and direction of the original edge.
+                            double unwrapped = start.x;
+                            for (int step = 1; step <= 32; step++) { double u = cylinder.PositionOf(edge.Curve3D.PointAt(step / 32.0)).x; unwrapped = u + Math.Round((unwrapped - u) / (2.0 * Math.PI)) * 2.0 * Math.PI; }
+                            end.x = unwrapped;
                             // Equal heights on the cylinder, scaled by the axis length, give an
                             // exact circular arc instead of the straight chord.
                             if (Math.Abs(start.y - end.y) * cylinder.Axis.Length < 1e-6) offsetCurve = cylinder.FixedV(start.y, start.x, end.x);
