@@ -304,6 +304,16 @@ public class GeoObjectModelTests
         }
     }
 
+    // a multiline text pasted with Windows line ends: each CR LF is one line break, a lone CR still one
+    [Fact]
+    public void A_multiline_text_with_windows_line_ends_breaks_each_line_once()
+    {
+        MText text = MText.Construct();
+        text.RawContent = "A\r\nB\rC";
+
+        Assert.Equal("A\nB\nC", text.PlainText);
+    }
+
     [Fact]
     public void A_curve_is_picked_near_its_path_not_inside_its_extent_and_lies_where_the_ray_meets_it()
     {

@@ -701,9 +701,9 @@ namespace RalveLin.GeoObject
                     char symbol = char.ToLowerInvariant(raw[i + 2]) switch { 'c' => '\u2300', 'd' => '\u00B0', 'p' => '\u00B1', _ => '\0' };
                     if (symbol != '\0') { AddParsed(result, plain, symbol, state, paragraph); i += 2; continue; }
                 }
-                // A trailing lone backslash is kept as a literal character, and '\r' becomes a
-                // line break.
-                if (c != '\\' || i + 1 >= raw.Length) { AddParsed(result, plain, c == '\r' ? '\n' : c, state, paragraph); continue; }
+                // A trailing lone backslash is kept as a literal character, and a '\r' not followed
+                // by '\n' becomes a line break.
+                if (c != '\\' || i + 1 >= raw.Length) { AddParsed(result, plain, c == '\r' && (i + 1 >= raw.Length || raw[i + 1] != '\n') ? '\n' : c, state, paragraph); continue; }
                 char code = raw[i + 1];
                 if (code is '\\' or '{' or '}') { AddParsed(result, plain, code, state, paragraph); i++; continue; }
                 if (code == 'P' || code == 'N') { AddParsed(result, plain, '\n', state, paragraph); i++; continue; }
