@@ -359,7 +359,7 @@ internal static class NurbsIntersectionBranchTracer
                     // The parameter is based on the station index, with f giving the fraction
                     // inside the segment. With 11 stations, the segment from 3 to 4 and f=0.5 give
                     // 0.35.
-                    inserted.Add(((i - 1 + f) / (stations.Count - 1),
+                    inserted.Add(((i - 1 + f) / (candidates[index].Stations.Count - 1),
                         new Station(point, a.PositionOf(point), b.PositionOf(point))));
                     break;
                 }
