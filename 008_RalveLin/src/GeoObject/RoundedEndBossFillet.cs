@@ -384,7 +384,7 @@ namespace RalveLin.GeoObject
             Check(BRepOffsetTrim.ValidateShellCandidate(shell, Tol, "rounded boss ends", null, out var report), "invalid shell: " + report);
             result = shell; return true;
             }
-            catch (Exception ex) when (!(ex is OutOfMemoryException || ex is System.Threading.ThreadAbortException)) { Trace(step + ": " + ex.Message); return true; }
+            catch (Exception ex) when (!(ex is OutOfMemoryException || ex is System.Threading.ThreadAbortException)) { Trace(step + ": " + ex.Message); return false; }
         }
 
         private static void TrimPlaneBoundary(Face plane, Edge root, End[] ends, Edge tangent, Face strip,
