@@ -789,7 +789,7 @@ namespace RalveLin.GeoObject
                             int idx;
                             indices += faceIndex.TryGetValue(pair.Value[k], out idx) ? idx.ToString() : "?";
                         }
-                        TraceThick("ReassignSharedEdgeOwnership overused edge faces=" + pair.Value.Count + " indices=" + indices + " curve=" + (pair.Key.Curve3D?.GetType().Name ?? "null") + " start=" + pair.Key.Curve3D.StartPoint.ToString() + " end=" + pair.Key.Curve3D.EndPoint.ToString());
+                        TraceThick("ReassignSharedEdgeOwnership overused edge faces=" + pair.Value.Count + " indices=" + indices + " curve=" + (pair.Key.Curve3D?.GetType().Name ?? "null") + " start=" + (pair.Key.Curve3D?.StartPoint.ToString() ?? "null") + " end=" + (pair.Key.Curve3D?.EndPoint.ToString() ?? "null"));
                         overusedTraced++;
                     }
                     continue;
