@@ -17,8 +17,8 @@ namespace RalveLin.GeoObject {
         /// <summary>
         /// Splits a face that lies in a plane along a curve running inside it, returning at least
         /// two faces whose areas sum to the original. Returns false and leaves splitFaces null on
-        /// any failure. Faces whose surface is not a PlaneSurface try the projection-based variant
-        /// first.
+        /// any failure. Faces whose surface is not a PlaneSurface use the projection-based variant
+        /// only.
         /// </summary>
         private static bool TrySplitPlanarFaceByInternalCurve(Face face, ICurve curve, double precision, out List<Face> splitFaces)
         {
@@ -30,10 +30,10 @@ namespace RalveLin.GeoObject {
 
             // A non-PlaneSurface face has parameters that do not map to the fitted plane. Its Area
             // shape lives in its own uv space, so the edges are projected onto the plane instead.
-            // If that fails, the code falls through and uses face.Area.
+            // Such a face never uses face.Area.
             if (!(face.Surface is PlaneSurface))
             {
-                if (TrySplitPlanarFaceByInternalCurveOnPlane(face, curve, plane, precision, out splitFaces)) return true;
+                return TrySplitPlanarFaceByInternalCurveOnPlane(face, curve, plane, precision, out splitFaces);
             }
 
             PlaneSurface planeSurface = new PlaneSurface(plane);
