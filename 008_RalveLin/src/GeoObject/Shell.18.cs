@@ -539,7 +539,10 @@ namespace RalveLin.GeoObject
 			pathEdges.Add(edgeIndex);
 			pathForward.Add(forward);
 			if (depth == 0)
+			{
 				usedNodes[loopStartNode] = true;
+				usedNodes[currentNode] = true;
+			}
 			for (int nextEdge = 0; nextEdge < edges.Length; ++nextEdge)
 			{
 				if (usedEdges[nextEdge])
@@ -582,7 +585,10 @@ namespace RalveLin.GeoObject
 				}
 			}
 			if (depth == 0)
+			{
 				usedNodes[loopStartNode] = false;
+				usedNodes[currentNode] = false;
+			}
 			// Undo this edge's entries in reverse order of adding so the caller's path state is
 			// unchanged.
 			pathForward.RemoveAt(pathForward.Count - 1);
