@@ -163,10 +163,10 @@ namespace RalveLin.GeoObject
                     continue;
                 innerPlanarEdges.Add(edge);
             }
-            // At least three inner edges must lie in the rim plane, and at least one must leave
-            // it. If all inner edges lie in the plane, this outer-plane path does not apply and
-            // null is returned.
-            if (innerPlanarEdges.Count < 3 || innerPlanarEdges.Count == innerOpenEdges.Length)
+            // At least three inner edges must lie in the rim plane. If all inner edges lie in the
+            // plane and no release-plane section was inserted, this outer-plane path does not
+            // apply and null is returned.
+            if (innerPlanarEdges.Count < 3 || (insertedReleaseSections == 0 && innerPlanarEdges.Count == innerOpenEdges.Length))
                 return null;
             ICurve[] outerCurves = OrderOpenEdgeCurves(outerOpenEdges, rimPrecision);
             ICurve[] innerCurves = OrderOpenEdgeCurves(innerPlanarEdges.ToArray(), rimPrecision);
