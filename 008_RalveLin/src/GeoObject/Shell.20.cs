@@ -330,6 +330,15 @@ namespace RalveLin.GeoObject
             // does not undo this ownership.
             section.Owner = innerFace;
 
+            var preTrimVertex1 = section.Vertex1;
+            var preTrimVertex2 = section.Vertex2;
+            var preTrimCurve3D = section.Curve3D;
+            // The virtual trim also replaces the section's pcurves on both faces, so they are kept
+            // for the restore below as well.
+            var preTrimInnerCurve2D = section.Curve2D(innerFace);
+            bool preTrimInnerForward = preTrimInnerCurve2D != null && section.Forward(innerFace);
+            var preTrimSupportCurve2D = supportFace != null ? section.Curve2D(supportFace) : null;
+            bool preTrimSupportForward = preTrimSupportCurve2D != null && section.Forward(supportFace);
             string virtualTrimReason;
             if (TryAdoptReleasePlaneSectionByVirtualBoundaryTrim(innerFace, oldOpenEdge, section, supportFace, candidate, tolerance, out virtualTrimReason))
             {
@@ -337,6 +346,22 @@ namespace RalveLin.GeoObject
             }
 
             TraceThick("MakeThick rim outer-plane release section virtual trim skipped: " + virtualTrimReason);
+
+            try
+            {
+                section.Curve3D = preTrimCurve3D;
+                if (preTrimVertex1 != null && preTrimVertex2 != null)
+                {
+                    section.SetVertices(preTrimVertex1, preTrimVertex2);
+                }
+                if (preTrimInnerCurve2D != null && section.PrimaryFace == innerFace) section.SetPrimary(innerFace, preTrimInnerCurve2D, preTrimInnerForward);
+                else if (preTrimInnerCurve2D != null && section.SecondaryFace == innerFace) section.SetSecondary(innerFace, preTrimInnerCurve2D, preTrimInnerForward);
+                if (preTrimSupportCurve2D != null && section.PrimaryFace == supportFace) section.SetPrimary(supportFace, preTrimSupportCurve2D, preTrimSupportForward);
+                else if (preTrimSupportCurve2D != null && section.SecondaryFace == supportFace) section.SetSecondary(supportFace, preTrimSupportCurve2D, preTrimSupportForward);
+            }
+            catch
+            {
+            }
 
             bool outline;
             int holeIndex;
