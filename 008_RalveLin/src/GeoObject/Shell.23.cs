@@ -305,6 +305,13 @@ namespace RalveLin.GeoObject
 					reason = "rebuilt face2 pcurve endpoints " + reason2;
 					return false;
 				}
+				// The 3D curve follows the same start-to-end direction as the oriented pcurves.
+				double direct3d = (rebuilt3d.StartPoint | startPoint) + (rebuilt3d.EndPoint | endPoint);
+				double reversed3d = (rebuilt3d.StartPoint | endPoint) + (rebuilt3d.EndPoint | startPoint);
+				if(reversed3d < direct3d)
+				{
+					rebuilt3d.Reverse();
+				}
 				double gap1;
 				if(!IsPcurveConsistentWith3D(rebuilt3d, face1, firstPcurve, tolerance, out gap1))
 				{
