@@ -720,11 +720,11 @@ namespace RalveLin.GeoObject
             double tolerance)
         {
             parameter = Clamp01(parameter);
-            // A parameter that matches a pave on this edge returns the vertex already created for
-            // that pave. This keeps both sides of the cut on one vertex.
-            if (Math.Abs(parameter - Clamp01(paves.StartPave.BoundaryParameter)) <= 1e-7 && paves.StartPave.BoundaryEdge == source)
+            // A parameter or UV point that matches a pave on this edge returns the vertex already
+            // created for that pave. This keeps both sides of the cut on one vertex.
+            if ((Math.Abs(parameter - Clamp01(paves.StartPave.BoundaryParameter)) <= 1e-7 || (uv | paves.StartPave.FacePoint) <= 1e-4) && paves.StartPave.BoundaryEdge == source)
                 return paves.StartVertex;
-            if (Math.Abs(parameter - Clamp01(paves.EndPave.BoundaryParameter)) <= 1e-7 && paves.EndPave.BoundaryEdge == source)
+            if ((Math.Abs(parameter - Clamp01(paves.EndPave.BoundaryParameter)) <= 1e-7 || (uv | paves.EndPave.FacePoint) <= 1e-4) && paves.EndPave.BoundaryEdge == source)
                 return paves.EndVertex;
             if (parameter <= 1e-7)
                 return VirtualEndpointVertexFromPcurve(face, source.StartVertex(face), uv, point, tolerance);
