@@ -257,7 +257,7 @@ namespace RalveLin.GeoObject
                                 smpface.MakeInverseOrientation();
                                 oriented = smpface;
                             }
-                            else if (nv * dir < Precision.eps)
+                            else if (nv * dir < -Precision.eps)
                             {
                                 oriented = smpface;
                             }
