@@ -178,7 +178,7 @@ internal static class SlopingRibFillet
 						new(new GeoPoint2D(1, 0), new GeoPoint2D(1, 1)),
 						new(new GeoPoint2D(1, 0), new GeoPoint2D(0, 0)) };
 					var modifier = ModOp2D.Identity;
-					// The fitted surface has to face away from the ball centre, the same way as
+					// The fitted surface has to face towards the ball centre, the same way as
 					// the analytic strips. The returned 2D modification keeps the unit-square
 					// pcurves consistent with the reversed parameters.
 					if (fit.GetNormal(new GeoPoint2D(.5, .5)) * (g.Centre(.5) - g.Surface(.5, .5)) < 0)
@@ -412,6 +412,7 @@ internal static class SlopingRibFillet
 		catch (Exception ex) when (ex is not System.Threading.ThreadAbortException)
 		{
 			Trace(step + ": " + ex.Message);
+			return false;
 		}
 		return true;
 
