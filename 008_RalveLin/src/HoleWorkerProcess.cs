@@ -191,7 +191,11 @@ namespace RalveLin {
             HoleGroup group = new HoleGroup {
               Id = groupId, Definition = definition, Locations = owned
             };
-            edited = Cut(source, group, bounds[target]);
+            // The tool is sized from the base shape, as in Replay, so later replays reproduce it.
+            BoundingCube baseBounds = (JsonSerialize.FromString(baseline) as GeoObject.Solid
+                ?? throw new InvalidOperationException("穴の編集用形状を読み込めません。"))
+                .GetBoundingCube();
+            edited = Cut(source, group, baseBounds);
             history.Groups.Add(group);
           }
           edited.CopyAttributes(source);
