@@ -264,6 +264,20 @@ public class ExchangeTests
         Assert.Single(Project.ReadFromFile(file).GetActiveModel().OfType<Hatch>());
     }
 
+    // a group of one line from (10, 10) to (20, 10) with its reference point at (10, 10)
+    [Fact]
+    public void JwwGroupWithAReferencePointKeepsItsPlace()
+    {
+        Block group = Block.Construct();
+        group.Add(Line.TwoPoints(new GeoPoint(10, 10, 0), new GeoPoint(20, 10, 0)));
+        group.RefPoint = new GeoPoint(10, 10, 0);
+        string file = TempFile(".jww");
+        ProjectOf(group).WriteDetachedFileOutput(file, "jww", file, System.Drawing.Color.White);
+        BoundingCube read = Assert.Single(Project.ReadFromFile(file).GetActiveModel()).GetBoundingCube();
+        Assert.Equal(10.0, read.Xmin, 6);
+        Assert.Equal(10.0, read.Ymin, 6);
+    }
+
     /// <summary>A SAT (version 4.0) cube of edge 10 with planar faces, straight edges and shared coedges.</summary>
     private static string SatCube()
     {

@@ -604,9 +604,9 @@ public static class JwwProjectConverter
             {
                 var definition = EnsureBlockDefinition(block);
                 var scale = GetModelScale(source);
-                // A plain top-level Block exports as a definition plus an insert at its reference
-                // point, with no rotation or scale set.
-                var insert = new JwwBlockInsert { BlockNumber = (uint)definition.Number, X = block.RefPoint.x / scale, Y = block.RefPoint.y / scale };
+                // A plain top-level Block exports as a definition plus an insert at the origin,
+                // because its children keep world coordinates, with no rotation or scale set.
+                var insert = new JwwBlockInsert { BlockNumber = (uint)definition.Number, X = 0.0, Y = 0.0 };
                 ApplyAttributes(source, insert);
                 output.Add(insert);
                 return;
@@ -785,11 +785,13 @@ public static class JwwProjectConverter
                 if (points.All(point => Math.Abs(point.z - points[0].z) < 1e-7))
                 {
                     var solid = new JwwSolid();
-                    JwwSolidGeometry.SetBoundary(solid, points, modelScale);
-                    ApplyAttributes(owner, solid);
-                    (owner.UserData?[EntityMetadataKey] as JwwEntityMetadata)?.TryRestoreSolidGeometry(points, solid, modelScale);
-                    output.Add(solid);
-                    return;
+                    if (JwwSolidGeometry.SetBoundary(solid, points, modelScale))
+                    {
+                        ApplyAttributes(owner, solid);
+                        (owner.UserData?[EntityMetadataKey] as JwwEntityMetadata)?.TryRestoreSolidGeometry(points, solid, modelScale);
+                        output.Add(solid);
+                        return;
+                    }
                 }
             }
             foreach (var edge in edges)
@@ -928,14 +930,26 @@ public static class JwwProjectConverter
         /// </summary>
         private void CollectKnownLayerSlots(Model model)
         {
+            var visited = new HashSet<Block>();
             foreach (IGeoObject item in model)
+                CollectKnownLayerSlots(item, visited);
+        }
+
+        private void CollectKnownLayerSlots(IGeoObject item, HashSet<Block> visited)
+        {
+            if (item == null) return;
+            if (item.UserData?[EntityMetadataKey] is JwwEntityMetadata metadata)
             {
-                if (!(item.UserData?[EntityMetadataKey] is JwwEntityMetadata metadata)) continue;
                 var index = ClampLayerIndex(metadata.LayerGroup) * 16 + ClampLayerIndex(metadata.Layer);
                 usedLayerSlots.Add(index);
                 if (item.Layer != null)
                     layerSlots[item.Layer] = ((ushort)(index / 16), (ushort)(index % 16));
             }
+            if (item is BlockRef blockRef)
+                CollectKnownLayerSlots(blockRef.ReferencedBlock, visited);
+            else if (item is Block block && visited.Add(block))
+                for (var i = 0; i < block.Count; i++)
+                    CollectKnownLayerSlots(block.Item(i), visited);
         }
 
         private ushort FindNearestPenColor(Color color)
