@@ -13,9 +13,10 @@ namespace RalveLin
         {
             if( definition == null || sourceProject == null )
                 return;
-            // The source project's defaults are stored on the definition itself so they travel
-            // with the block into another project.
-            PartsListComponentData.Set( definition, sourceProject.PartsListComponentDefaults );
+            // The source project's defaults are stored on the definition itself, when it holds
+            // no data of its own, so they travel with the block into another project.
+            if( PartsListComponentData.GetOwn( definition ) == null )
+                PartsListComponentData.Set( definition, sourceProject.PartsListComponentDefaults );
             definition.UserData[SourceColumnsKey] = System.Text.Json.JsonSerializer.Serialize(
                 sourceProject.PartsListColumns );
         }
