@@ -249,7 +249,8 @@ namespace RalveLin
                 new AttributeListInfo(PurgeItemKind.LinePattern, project.LinePatternList),
                 new AttributeListInfo(PurgeItemKind.LineWidth, project.LineWidthList),
                 new AttributeListInfo(PurgeItemKind.HatchStyle, project.HatchStyleList),
-                new AttributeListInfo(PurgeItemKind.DimensionStyle, project.DimensionStyleList)
+                new AttributeListInfo(PurgeItemKind.DimensionStyle, project.DimensionStyleList),
+                new AttributeListInfo(PurgeItemKind.Style, project.StyleList)
             };
         }
 
@@ -402,6 +403,11 @@ namespace RalveLin
                 return;
             }
 
+            for (int index = 0; index < geoObject.NumChildren; index++)
+            {
+                AddObjectAttributes(geoObject.Child(index), attributes);
+            }
+
             INamedAttribute[] objectAttributes = geoObject.Attributes;
             if (objectAttributes == null)
             {
@@ -486,6 +492,19 @@ namespace RalveLin
             return false;
         }
 
+        private static int IndexOfReference(IAttributeList list, INamedAttribute attribute)
+        {
+            for (int index = 0; index < list.Count; index++)
+            {
+                if (ReferenceEquals(list.Item(index), attribute))
+                {
+                    return index;
+                }
+            }
+
+            return -1;
+        }
+
         private static bool MatchesKind(PurgeItemKind kind, object definition)
         {
             switch (kind)
@@ -519,10 +538,9 @@ namespace RalveLin
                     project.LayerList.Remove((RalveLin.Attribute.Layer)attribute);
                     break;
                 case PurgeItemKind.Color:
-                    // Colors are removed by name, so if two colors share a name the first one in
-                    // the list goes, which may not be the selected object; the check after removal
-                    // then reports that as skipped.
-                    int colorIndex = project.ColorList.IndexOf(attribute.Name);
+                    // Colors are removed by position, located by reference so that a same-named
+                    // color elsewhere in the list is left in place.
+                    int colorIndex = IndexOfReference(project.ColorList, attribute);
                     if (colorIndex >= 0 && colorIndex < project.ColorList.Count)
                     {
                         project.ColorList.RemoveAt(colorIndex);

@@ -554,6 +554,19 @@ public class ProjectTests
         Assert.DoesNotContain("破線", PurgeOperations.GetUnusedItems(project).Select(item => item.Name));
     }
 
+    // a line on layer "G" inside a group (a Block in the model, no definition): Purge does not offer "G"
+    [Fact]
+    public void Purge_does_not_offer_a_layer_used_only_inside_a_group()
+    {
+        Project project = Project.CreateSimpleProject();
+        Line line = Line.TwoPoints(GeoPoint.Origin, new GeoPoint(10, 0, 0));
+        line.Layer = project.LayerList.CreateOrFind("G");
+        Block group = Block.Construct();
+        group.Add(line);
+        project.GetActiveModel().Add(group);
+        Assert.DoesNotContain("G", PurgeOperations.GetUnusedItems(project).Select(item => item.Name));
+    }
+
     // a dynamic block of a line with a distance D (500), made in the block editor, and its one reference
     private static BlockRef PlacedDistanceBlock(Project project)
     {
