@@ -2229,8 +2229,9 @@ namespace RalveLin
                             if (filletFilletEdges[ii].PrimaryFace == fillet) supportFaces[ii] = filletFilletEdges[ii].SecondaryFace;
                             else supportFaces[ii] = filletFilletEdges[ii].PrimaryFace;
                         }
-                        Vertex pv0 = replacementVertices[filletBetweenCornerEdges[0]];
-                        Vertex pv1 = replacementVertices[filletBetweenCornerEdges[1]];
+                        if (!replacementVertices.TryGetValue(filletBetweenCornerEdges[0], out Vertex pv0) ||
+                            !replacementVertices.TryGetValue(filletBetweenCornerEdges[1], out Vertex pv1))
+                            return null;
                         // The parameter domains are widened to include the new corners, so that
                         // the intersection is computed over the extended region of both supports
                         // and not just their current boundary.
