@@ -453,7 +453,7 @@ internal sealed partial class RollingBallFilletSurface : GeneralSweptCurve, ISer
         GeoPoint2D generalPosition;
         try { generalPosition=base.PositionOf(point); }
         catch(SurfaceContinuationException) when(continueForOffset) { return newtonPosition; }
-        if(!generalPosition.IsValid) return generalPosition;
+        if(!generalPosition.IsValid) return newtonPosition.IsValid?newtonPosition:generalPosition;
         generalPosition=new GeoPoint2D(Math.Max(0,Math.Min(1,generalPosition.x)),
                                        Math.Clamp(generalPosition.y,vmin,vmax));
         GeoPoint2D generalPositionAfterNewton=Improve(generalPosition);
