@@ -560,8 +560,8 @@ namespace RalveLin.SheetMetal
                 var placement = region.Bend < 0 ? ModOp.Identity : region.Curved ? SheetMetalBending.ParentTransform(part, region.Bend) : SheetMetalBending.PanelTransform(part, region.Bend);
                 CompoundShape Exterior(bool outer)
                 {
-                    var faces = analysis.Shells[0].Faces.Where(face => MaterialFaceMap(face, PlanarMaterialFace(face), out _)).ToArray();
-                    foreach (var face in faces) face.Modify(placement);
+                    var faces = analysis.Shells[0].Faces.Where(face => MaterialFaceMap(face, PlanarMaterialFace(face), out _)).Select(face => (Face)face.Clone()).ToArray();
+                    foreach (var face in faces) face.Modify(placement.GetInverse());
                     CompoundShape area = faces.Aggregate(Empty(), (shape, face) => Union(shape, Area(Solid.Build(new[] { face }, Array.Empty<Edge>()), plane, t)));
                     return new(area.SimpleShapes.Where(s => Intersection(new CompoundShape(s), original).Area > 1e-8).ToArray());
                 }
