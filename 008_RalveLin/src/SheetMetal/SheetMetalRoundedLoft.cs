@@ -292,6 +292,8 @@ public static class SheetMetalRoundedLoft
                         faces.Add(Polygon(innerApex, outerApex, topOut, topIn));
                     }
                     faces.Add(Polygon(inner0, outer0b, outer1, inner1));
+                    if (i == 0) faces.Add(p.Upper == null ? Polygon(inner0, innerApex, outerApex, outer0b) : Polygon(inner0, p.Upper.StartPoint - k * thickness * n, p.Upper.StartPoint + (1 - k) * thickness * n, outer0b));
+                    if (i == chain.Count - 1) faces.Add(Polygon(inner1, innerApex, outerApex, outer1));
                     continue;
                 }
                 var ruled = new RuledSurface(p.Lower, p.Upper);
