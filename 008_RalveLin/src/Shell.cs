@@ -470,9 +470,9 @@ namespace RalveLin {
                         double b = currentEnd | edges[bestIndex].Curve3D.EndPoint;
                         currentEnd = a <= b ? edges[bestIndex].Curve3D.EndPoint : edges[bestIndex].Curve3D.StartPoint;
                     }
-                    // Closure is accepted at either end of the first edge, because its direction
-                    // was never fixed.
-                    if (!failed && Math.Min(currentEnd | first.Curve3D.StartPoint, currentEnd | first.Curve3D.EndPoint) <= precision * 20.0) {
+                    // Closure is accepted only at the start of the first edge, because the chain
+                    // began at its end point.
+                    if (!failed && (currentEnd | first.Curve3D.StartPoint) <= precision * 20.0) {
                         return ordered;
                     }
                 }
