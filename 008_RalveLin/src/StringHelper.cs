@@ -41,6 +41,7 @@ namespace RalveLin
                         {
                             input = input.Remove(i, stringToRemoveLength);
                             count--;
+                            i -= stringToRemoveLength - 1;
                         }
                     }
                 }
