@@ -168,6 +168,7 @@ namespace RalveLin
 			private HatchStyleSolid solidStyle;
 			private readonly Dictionary<int, ColorDef> colors = new Dictionary<int, ColorDef>();
 			private readonly HashSet<Uri> activeUseReferences = new HashSet<Uri>();
+			private SvgElement useTarget;
 
 			internal ImportContext(Project project, ModOp2D rootTransform)
 			{
@@ -182,7 +183,7 @@ namespace RalveLin
 			{
 				// The type is matched by name, so definition content such as gradients and symbol
 				// sources is never drawn directly. It is reached only through <use>.
-				if (element == null || string.Equals(element.GetType().Name, "SvgDefinitionList", StringComparison.Ordinal)) return;
+				if (element == null || string.Equals(element.GetType().Name, "SvgDefinitionList", StringComparison.Ordinal) || IsNotDrawnDirectly(element)) return;
 				if (element is SvgVisualElement visual)
 				{
 					if (!visual.Visible || string.Equals(visual.Display, "none", StringComparison.OrdinalIgnoreCase)) return;
@@ -205,10 +206,11 @@ namespace RalveLin
 							double x = UnitToPixels(use.X, 100.0), y = UnitToPixels(use.Y, 100.0);
 							// The x/y offset of a <use> goes after the element's own transform,
 							// matching SVG, where the offset is an extra translate.
+							useTarget = target;
 							ImportElement(target, global * ModOp2D.Translate(x, y));
 						}
 					}
-					finally { activeUseReferences.Remove(referenced); }
+					finally { activeUseReferences.Remove(referenced); useTarget = null; }
 					return;
 				}
 				if (element is SvgLine line)
@@ -250,6 +252,13 @@ namespace RalveLin
 				foreach (SvgElement child in element.Children) ImportElement(child, global);
 			}
 
+			private bool IsNotDrawnDirectly(SvgElement element)
+			{
+				string name = element.GetType().Name;
+				if (string.Equals(name, "SvgSymbol", StringComparison.Ordinal)) return !ReferenceEquals(element, useTarget);
+				return string.Equals(name, "SvgClipPath", StringComparison.Ordinal) || string.Equals(name, "SvgMask", StringComparison.Ordinal) || string.Equals(name, "SvgMarker", StringComparison.Ordinal);
+			}
+
 			private static GeoPoint2D Point(SvgUnit x, SvgUnit y) => new GeoPoint2D(UnitToPixels(x, 100.0), UnitToPixels(y, 100.0));
 
 			private static ICurve2D[] CreateRectangle(SvgRectangle rectangle)
@@ -271,8 +280,8 @@ namespace RalveLin
 					};
 				}
 				// If only one corner radius is given, SVG uses it for both axes.
-				if (rx <= Precision.eps) rx = ry;
-				if (ry <= Precision.eps) ry = rx;
+				if (rx <= Precision.eps) rx = Math.Min(ry, Math.Abs(width) / 2.0);
+				if (ry <= Precision.eps) ry = Math.Min(rx, Math.Abs(height) / 2.0);
 				GeoVector2D dirX = new GeoVector2D(rx, 0), dirY = new GeoVector2D(0, ry);
 				return new ICurve2D[]
 				{

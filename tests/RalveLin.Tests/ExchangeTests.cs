@@ -264,6 +264,14 @@ public class ExchangeTests
         Assert.Single(Project.ReadFromFile(file).GetActiveModel().OfType<Hatch>());
     }
 
+    [Fact]
+    public void SvgSymbolIsDrawnOnlyWhereItIsUsed()
+    {
+        string file = TempFile(".svg");
+        File.WriteAllText(file, "<svg xmlns=\"http://www.w3.org/2000/svg\" xmlns:xlink=\"http://www.w3.org/1999/xlink\"><symbol id=\"s\"><rect width=\"10\" height=\"10\" fill=\"none\" stroke=\"black\"/></symbol><use xlink:href=\"#s\" x=\"20\"/></svg>");
+        Assert.True(Assert.Single(Project.ReadFromFile(file).GetActiveModel()).GetBoundingCube().Xmin > 1.0);
+    }
+
     // a group of one line from (10, 10) to (20, 10) with its reference point at (10, 10)
     [Fact]
     public void JwwGroupWithAReferencePointKeepsItsPlace()
