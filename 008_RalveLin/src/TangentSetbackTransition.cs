@@ -348,7 +348,10 @@ namespace RalveLin
                 if ((common.Surface.PointAt(oriented.StartPoint)
                     | edgeB.StartVertex(common).Position) > 1e-6)
                     oriented.Reverse();
-                Face replacement = (Face)common.Clone();
+                Face trimBase = common;
+                if (replacements.TryGetValue(common, out Face trimmed))
+                    trimBase = trimmed;
+                Face replacement = (Face)trimBase.Clone();
                 // Finds the matching edge in the clone by its position in the outline, which
                 // relies on Clone keeping the outline order.
                 Edge old = replacement.OutlineEdges[Array.IndexOf(common.OutlineEdges, edgeB)];
