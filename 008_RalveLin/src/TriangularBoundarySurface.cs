@@ -199,18 +199,30 @@ namespace RalveLin
             bottom = (ICurve)info.GetValue("TriangleBottom", typeof(ICurve));
             diagonal = (ICurve)info.GetValue("TriangleDiagonal", typeof(ICurve));
             left = (ICurve)info.GetValue("TriangleLeft", typeof(ICurve));
-            // A stream without support keys raises SerializationException here; in that case all
-            // three supports become null.
+            // A missing support key raises SerializationException here; in that case only that
+            // support becomes null.
             try
             {
                 bottomSupport = (ISurface)info.GetValue("TriangleBottomSupport", typeof(ISurface));
-                diagonalSupport = (ISurface)info.GetValue("TriangleDiagonalSupport", typeof(ISurface));
-                leftSupport = (ISurface)info.GetValue("TriangleLeftSupport", typeof(ISurface));
             }
             catch (SerializationException)
             {
                 bottomSupport = null;
+            }
+            try
+            {
+                diagonalSupport = (ISurface)info.GetValue("TriangleDiagonalSupport", typeof(ISurface));
+            }
+            catch (SerializationException)
+            {
                 diagonalSupport = null;
+            }
+            try
+            {
+                leftSupport = (ISurface)info.GetValue("TriangleLeftSupport", typeof(ISurface));
+            }
+            catch (SerializationException)
+            {
                 leftSupport = null;
             }
             try
@@ -1706,14 +1718,14 @@ namespace RalveLin
         {
             const int n = 16;
             GeoPoint[,] poles = new GeoPoint[n + 1, n + 1];
-            double[] knots = new double[n + 1];
-            for (int i = 0; i <= n; ++i) knots[i] = i / 16.0;
+            double[] knots = new double[n + 5];
+            for (int i = 0; i < knots.Length; ++i) knots[i] = Clamp01((i - 3) / (double)(n - 2));
             for (int i = 0; i <= n; ++i)
             {
-                double u = knots[i];
+                double u = i / 16.0;
                 for (int j = 0; j <= n; ++j)
                 {
-                    double v = knots[j];
+                    double v = j / 16.0;
                     poles[i, j] = PointAt(new GeoPoint2D(u, v));
                 }
             }
