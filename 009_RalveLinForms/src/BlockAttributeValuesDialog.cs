@@ -63,6 +63,7 @@ namespace RalveLin.Forms
             AddHeader(table, 1, StringTable.GetString("Block.Attribute.Dialog.Tag"));
             AddHeader(table, 2, StringTable.GetString("Block.Attribute.Dialog.Value"));
 
+            table.RowStyles.Add(new RowStyle(SizeType.AutoSize));
             // Row 0 holds the column headers, so attribute rows start at 1.
             int rowIndex = 1;
             foreach (BlockAttributePromptValue value in promptValues)
