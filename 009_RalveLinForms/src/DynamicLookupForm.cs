@@ -95,8 +95,8 @@ public sealed class DynamicLookupForm : Form
         nameMatchList.Items.Clear();
         foreach (string key in keys)
         {
-            DynamicLookupInput input = inputList.Items.Cast<DynamicLookupInput>().First(i => i.Key == key);
-            nameMatchList.Items.Add(input, names.Contains(key));
+            DynamicLookupInput? input = inputList.Items.Cast<DynamicLookupInput>().FirstOrDefault(i => i.Key == key);
+            if (input != null) nameMatchList.Items.Add(input, names.Contains(key));
         }
         // Mono's list does not repaint an item put back at its place with its tick, so it looked unticked.
         nameMatchList.Invalidate();
@@ -138,11 +138,14 @@ public sealed class DynamicLookupForm : Form
             // saved together.
             if (!visibleKeys.SetEquals(columnKeys)) throw new ArgumentException(DialogText.Get("変更した入力項目を「入力項目を反映」で表に反映してください。"));
             DataGridViewRow[] rows = grid.Rows.Cast<DataGridViewRow>().Where(r => !r.IsNewRow).ToArray();
+            var names = rows.Select(r => Convert.ToString(r.Cells[0].Value)).ToArray();
+            var expressions = rows.Select(r => r.Cells.Cast<DataGridViewCell>().Skip(1).Select(c => Convert.ToString(c.Value)).ToArray()).ToArray();
+            var calculated = DynamicLookupExpressions.Calculate(expressions, columnKeys.Select(k => grid.Columns[k].HeaderText).ToArray(), columnKeys, out _);
             value.InputKeys = columnKeys;
             value.NameMatchKeys = nameMatchList.CheckedItems.Cast<DynamicLookupInput>().Select(i => i.Key).ToArray();
-            value.Names = rows.Select(r => Convert.ToString(r.Cells[0].Value)).ToArray();
-            value.Expressions = rows.Select(r => r.Cells.Cast<DataGridViewCell>().Skip(1).Select(c => Convert.ToString(c.Value)).ToArray()).ToArray();
-            value.Rows = DynamicLookupExpressions.Calculate(value.Expressions, columnKeys.Select(k => grid.Columns[k].HeaderText).ToArray(), columnKeys, out _);
+            value.Names = names;
+            value.Expressions = expressions;
+            value.Rows = calculated;
             value.ReadOnly = readOnlyCheck.Checked;
             value.UnmatchedName = customText.Text;
             apply!();

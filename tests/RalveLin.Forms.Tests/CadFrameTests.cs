@@ -1382,6 +1382,20 @@ namespace RalveLin.Forms.Tests
             Assert.Equal("60", value);
         }
 
+        // a stored lookup table whose input column names a parameter the block no longer has: its dialog opens, the column
+        // shown by its key
+        [Fact]
+        public void TheLookupTableOfAnInputTheBlockNoLongerHasOpens()
+        {
+            string header = ui.Invoke(() =>
+            {
+                var session = LineBlock();
+                using var dialog = new DynamicLookupForm(new DynamicLookupSettings { InputKeys = new[] { "99:Distance" } }, session.LookupInputs, () => { });
+                return UiThread.AllControls(dialog).OfType<DataGridView>().Single().Columns[1].HeaderText;
+            });
+            Assert.Equal("99:Distance", header);
+        }
+
         /// <summary>The session of a block made of the drawing's line, as the block editor opens it for the line selected.</summary>
         private DynamicBlockEditSession LineBlock() => new DynamicBlockEditSession(frame.Project, null, new GeoObjectList(frame.Project.GetActiveModel().OfType<Line>().First()), frame.Project.GetActiveModel());
 
