@@ -147,7 +147,7 @@ namespace RalveLin.Forms
                     .FirstOrDefault(o => o.Owner == view.Model && Frame.Project.FilterList.Accept(o));
                 // A plain click on an already selected target deselects it, so clicking toggles
                 // even without Control.
-                if (item != null) { if (toggle || selected.Contains(item)) Remove(item); else Add(item); }
+                if (item != null) { if (selected.Contains(item)) Remove(item); else Add(item); }
             }
             changed(selected.Count); view.Invalidate(PaintBuffer.DrawingAspect.UserInterface, view.DisplayRectangle);
         }
