@@ -23,6 +23,7 @@ internal sealed class MTextEditorOverlay : UserControl
     private readonly ToolStripComboBox sizeBox;
     private readonly HashSet<string> installedFonts;
     private readonly List<Color?> characterColorOverrides = new();
+    private readonly List<double> characterWidthFactors = new();
     private float basePointSize;
     private bool loading;
     private bool dirty;
@@ -244,6 +245,7 @@ internal sealed class MTextEditorOverlay : UserControl
     {
         editor.Clear();
         characterColorOverrides.Clear();
+        characterWidthFactors.Clear();
         editor.Font = CreateFont(ResolveFont(mtext.Font), basePointSize, BaseFontStyle());
         foreach (MText.EditorSpan span in spans)
         {
@@ -257,6 +259,7 @@ internal sealed class MTextEditorOverlay : UserControl
             for (int i = 0; i < content.Length; i++)
             {
                 characterColorOverrides.Add(span.Color);
+                characterWidthFactors.Add(span.WidthFactor);
             }
             int length = editor.TextLength - start;
             // Empty spans add no text. They are skipped so nothing is selected with zero length
@@ -338,7 +341,7 @@ internal sealed class MTextEditorOverlay : UserControl
                     Underline = font.Underline,
                     Strikeout = font.Strikeout,
                     HeightFactor = Math.Max(0.1, font.SizeInPoints / basePointSize),
-                    WidthFactor = 1.0,
+                    WidthFactor = i < characterWidthFactors.Count ? characterWidthFactors[i] : 1.0,
                     Alignment = FromHorizontalAlignment(alignment),
                 };
                 if (result.Count > 0 && SameFormat(result[^1], span))
@@ -399,6 +402,11 @@ internal sealed class MTextEditorOverlay : UserControl
                 characterColorOverrides.Add(null);
             }
         }
+        if (characterWidthFactors.Count != oldText.Length)
+        {
+            characterWidthFactors.Clear();
+            characterWidthFactors.AddRange(Enumerable.Repeat(1.0, oldText.Length));
+        }
 
         int prefix = 0;
         int prefixLimit = Math.Min(oldText.Length, newText.Length);
@@ -423,13 +431,16 @@ internal sealed class MTextEditorOverlay : UserControl
         // Must run before RemoveRange, because the candidates include the characters about to be
         // removed.
         Color? inheritedColor = FindInheritedColorOverride(prefix, removedCount);
+        double inheritedWidth = prefix > 0 ? characterWidthFactors[prefix - 1] : (prefix < characterWidthFactors.Count ? characterWidthFactors[prefix] : 1.0);
         if (removedCount > 0)
         {
             characterColorOverrides.RemoveRange(prefix, removedCount);
+            characterWidthFactors.RemoveRange(prefix, removedCount);
         }
         if (insertedCount > 0)
         {
             characterColorOverrides.InsertRange(prefix, Enumerable.Repeat(inheritedColor, insertedCount));
+            characterWidthFactors.InsertRange(prefix, Enumerable.Repeat(inheritedWidth, insertedCount));
         }
         trackedText = newText;
     }
@@ -487,6 +498,41 @@ internal sealed class MTextEditorOverlay : UserControl
 
     private void ApplyStyle(FontStyle flag, bool enabled)
     {
+        int selectionStart = editor.SelectionStart;
+        // Mono's RichTextBox counts each selected line end twice in SelectionLength (as CR LF), while Select and Text count
+        // it once, so the selection's length in the text is that of the selected text.
+        int selectionLength = editor.SelectedText.Length;
+        // Each selected character keeps its own font and size: Mono's RichTextBox reports one font for a selection of
+        // several (after SelectAll), so the fonts are read character by character, and each run of one font is set at once.
+        if (selectionLength > 0)
+        {
+            string text = editor.Text;
+            var fonts = new List<Font>();
+            for (int i = selectionStart; i < selectionStart + selectionLength; i++)
+            {
+                // A line end goes with the character before it, as Mono's RichTextBox reports it in that format.
+                if (text[i] == '\n' && fonts.Count > 0)
+                {
+                    fonts.Add(fonts[^1]);
+                    continue;
+                }
+                editor.Select(i, text[i] == '\n' ? 0 : 1);
+                fonts.Add(editor.SelectionFont ?? editor.Font);
+            }
+            for (int run = 0, next; run < fonts.Count; run = next)
+            {
+                for (next = run + 1; next < fonts.Count && fonts[next].Equals(fonts[run]); next++)
+                {
+                }
+                editor.Select(selectionStart + run, next - run);
+                FontStyle runStyle = enabled ? fonts[run].Style | flag : fonts[run].Style & ~flag;
+                editor.SelectionFont = CreateFont(fonts[run].FontFamily.Name, fonts[run].SizeInPoints, runStyle);
+            }
+            editor.Select(selectionStart, selectionLength);
+            dirty = true;
+            editor.Focus();
+            return;
+        }
         Font font = editor.SelectionFont ?? editor.Font;
         FontStyle style = enabled ? font.Style | flag : font.Style & ~flag;
         editor.SelectionFont = CreateFont(font.FontFamily.Name, font.SizeInPoints, style);
@@ -511,7 +557,7 @@ internal sealed class MTextEditorOverlay : UserControl
 
     private void ApplyFontSize(string value)
     {
-        if (loading || !float.TryParse(value, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.CurrentCulture, out float drawingTextHeight) || drawingTextHeight <= 0f)
+        if (loading || (!float.TryParse(value, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.CurrentCulture, out float drawingTextHeight) && !float.TryParse(value, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, out drawingTextHeight)) || drawingTextHeight <= 0f)
         {
             return;
         }

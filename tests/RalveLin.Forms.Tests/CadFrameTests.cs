@@ -342,6 +342,78 @@ namespace RalveLin.Forms.Tests
             Assert.Equal(contents, raws);
         }
 
+        // an MText of a narrowed word, a letter added in its editor: the word stays narrowed
+        [Fact]
+        public void ANarrowedWordKeepsItsWidthThroughTheMultilineTextEditor()
+        {
+            string raw = ui.Invoke(() =>
+            {
+                MText mText = MText.Construct();
+                mText.Location = new GeoPoint(200, 60, 0);
+                mText.TextSize = 5;
+                mText.RawContent = "{\\W0.5x;narrow} text";
+                using (frame.Project.Undo.UndoFrame) frame.Project.GetActiveModel().Add(mText);
+                IView view = canvas.GetView();
+                Click(view, new GeoPoint(201, 58, 0));
+                Click(view, new GeoPoint(201, 58, 0), 2);
+                var (text, bar) = Editor();
+                text.Select(1, 0);
+                text.SelectedText = "a";
+                ((ToolStripButton)bar("OK")).PerformClick();
+                return mText.RawContent;
+            });
+            Assert.Contains("\\W0.5x;naarrow}", raw);
+        }
+
+        // an MText of a 2x high word and a plain one, opened in its editor (all selected) and made bold: the first stays 2x high
+        [Fact]
+        public void TextOfTwoSizesMadeBoldInTheMultilineTextEditorKeepsItsSizes()
+        {
+            string raw = ui.Invoke(() =>
+            {
+                MText mText = MText.Construct();
+                mText.Location = new GeoPoint(200, 60, 0);
+                mText.TextSize = 5;
+                mText.RawContent = "{\\H2x;big} text";
+                using (frame.Project.Undo.UndoFrame) frame.Project.GetActiveModel().Add(mText);
+                IView view = canvas.GetView();
+                Click(view, new GeoPoint(203, 58, 0));
+                Click(view, new GeoPoint(203, 58, 0), 2);
+                var bar = Editor().bar;
+                ((ToolStripButton)bar("B")).PerformClick();
+                ((ToolStripButton)bar("OK")).PerformClick();
+                return mText.RawContent;
+            });
+            Assert.Contains("\\H2x;big}", raw);
+            Assert.DoesNotContain("b0", raw);
+        }
+
+        // an MText of a 2x high word over two plain lines, opened in its editor (all selected) and made bold: each line is
+        // made bold in its own size (Mono's RichTextBox counts each selected line end twice in SelectionLength)
+        [Fact]
+        public void TextOfThreeLinesMadeBoldInTheMultilineTextEditorKeepsItsLinesAndSizes()
+        {
+            var (raw, plain) = ui.Invoke(() =>
+            {
+                MText mText = MText.Construct();
+                mText.Location = new GeoPoint(200, 60, 0);
+                mText.TextSize = 5;
+                mText.RawContent = "{\\H2x;big}\\Pline two\\Pthree";
+                using (frame.Project.Undo.UndoFrame) frame.Project.GetActiveModel().Add(mText);
+                IView view = canvas.GetView();
+                Click(view, new GeoPoint(203, 58, 0));
+                Click(view, new GeoPoint(203, 58, 0), 2);
+                var bar = Editor().bar;
+                ((ToolStripButton)bar("B")).PerformClick();
+                ((ToolStripButton)bar("OK")).PerformClick();
+                return (mText.RawContent, mText.PlainText);
+            });
+            Assert.Equal("big\nline two\nthree", plain);
+            Assert.Contains("b1|i0;\\H2x;big}", raw);
+            Assert.Contains("b1|i0;line two}", raw);
+            Assert.Contains("b1|i0;three}", raw);
+        }
+
         // an MText whose line starts with a bold word before a long run, shown at 18 pt, opens in its editor with the word bold
         // at every double click (issue 161: the text loaded before the editor had a handle lay wrapped with the bold as an
         // empty tag at the line's start, and unwrapping it threw in Mono's kerning cache)
