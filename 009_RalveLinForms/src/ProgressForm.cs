@@ -58,7 +58,7 @@ namespace RalveLin.Forms
 		{
 			// Escape cancels only while a callback is set; otherwise the key goes through normal
 			// handling.
-			if (keyData == Keys.Escape && cancel != null)
+			if (keyData == Keys.Escape && cancel != null && cancelButton.Enabled)
 			{
 				CancelOperation();
 				return true;
@@ -125,6 +125,12 @@ namespace RalveLin.Forms
 			double percent,
 			string? title)
 		{
+			if (InvokeRequired)
+			{
+				BeginInvoke(() => ShowProgressBar(show, percent, title));
+				return;
+			}
+
 			// Hiding also clears the callback, so Escape no longer cancels a finished operation.
 			if (!show)
 			{
