@@ -223,7 +223,7 @@ public sealed partial class CadApiService : ICadApi, ICadModelApi, ICadWorkspace
             // Each requested pair is checked on its own, so one failing pair only marks that pair
             // "failed" and the other pairs still report. The status order is failed, then
             // interference, then contact, then clear.
-            var result=SolidInterferenceChecker.Check(new[]{solids[i],solids[j]},p.Tolerance);
+            var result=SolidInterferenceChecker.Check(new[]{solids[i],solids[j]},tolerance);
             var status=result.FailedPairCount>0?"failed":result.InterferenceSolids.Length>0?"interference":result.ContactFaces.Length>0?"contact":"clear";
             if(status=="failed")failed++;
             if(result.InterferenceSolids.Length>0)interfering++;
