@@ -42,9 +42,9 @@ public sealed partial class CadApiService
             GeoVector axis = (p.Axis ?? new Point3(0, 0, 1)).ToModel();
             GeoVector oldAxis = (drive as AxisDrive)?.Direction ?? axis;
             double oldNull = (drive as CurveDrive)?.NullPosition ?? p.NullPosition;
-            // When no curve id is given, the current path of an AxisDrive is kept. An unknown
+            // When no curve id is given, the current path of a CurveDrive is kept. An unknown
             // curve id gives null rather than an error.
-            ICurve? curve = p.MoveAlongId is null ? (drive as AxisDrive)?.MoveAlong : doc.CurveGeometries.FirstOrDefault(value => value.GlobalID == p.MoveAlongId);
+            ICurve? curve = p.MoveAlongId is null ? (drive as CurveDrive)?.MoveAlong : doc.CurveGeometries.FirstOrDefault(value => value.GlobalID == p.MoveAlongId);
             ICurve? oldCurve = (drive as CurveDrive)?.MoveAlong ?? curve;
             bool oldTangent = (drive as CurveDrive)?.Tangential ?? p.Tangential;
             CurveDrive? first = p.FirstDriveId is null ? null : drives.OfType<CurveDrive>().FirstOrDefault(value => value.GlobalId == p.FirstDriveId);
@@ -76,7 +76,7 @@ public sealed partial class CadApiService
             }
             // Rejects a curve drive that would share a point with this request. On create, it also
             // rejects one whose path intersects the first driven object's path.
-            if (drives.OfType<CurveDrive>().Any(k => (!objects.Contains(k.ActuatingPoint) && DrivesAny(p, k)) || (existing is null && DrivesAny(p, k) && PathsIntersect(k.Path, objects[0].Path))))
+            if (drives.OfType<CurveDrive>().Any(k => (k != existing && objects.Contains(k.ActuatingPoint) && DrivesAny(p, k)) || (existing is null && DrivesAny(p, k) && PathsIntersect(k.Path, objects[0].Path))))
                 Fail("curve_conflict", "A curve drive is already active on that point/path.");
             // Each object may have only one actuator. The drive being edited may keep the objects
             // it already drives.
