@@ -497,6 +497,21 @@ namespace CyneVia.Automation.Tests
             Assert.Empty(model.AllDrives);
         }
 
+        // a dual-curve drive between two curve drives: removing one of them is refused, as for a drive that depends on it
+        [Fact]
+        public async Task ACurveDriveOfADualCurveDriveIsNotRemoved()
+        {
+            async Task<EditResult> Op(string operation, object parameters) => await Client.ExecuteOperationAsync(Operation(await Client.GetDocumentAsync(), operation, parameters));
+            DocumentInfo document = await Client.GetDocumentAsync();
+            string box = (await Client.GetEntitiesAsync(new EntityQuery(document.Id, document.Revision))).Entities[0].Id;
+            EditResult paths = await Client.CreateCurvesAsync(new(document.Id, document.Revision, NewId(), new[] { new PolylineDefinition(new[] { new Point3(0, -20, 0), new Point3(50, -20, 0) }, false), new PolylineDefinition(new[] { new Point3(0, 40, 0), new Point3(50, 40, 0) }, false) }, Array.Empty<ArcDefinition>()));
+            await Op("animation.drive", new AnimationDriveParameters("C1", "curve", Array.Empty<string>(), CurveId: paths.Entities[0].Id));
+            await Op("animation.drive", new AnimationDriveParameters("C2", "curve", Array.Empty<string>(), CurveId: paths.Entities[1].Id));
+            await Op("animation.drive", new AnimationDriveParameters("D", "dualCurve", new[] { box }, FirstDrive: "C1", SecondDrive: "C2"));
+            Assert.Equal("Remove dependent drives and schedule tracks first.", (await Refused(() => Op("animation.drive", new AnimationDriveParameters("C1", "curve", Array.Empty<string>(), Mode: "remove")))).Message);
+            Assert.Equal(3, cad.Frame.Project.GetActiveModel().AllDrives.Count);
+        }
+
         [Fact]
         public async Task AValueOutOfRangeIsRefusedWithItsHintAndTheInputKeepsWaitingForTheNext()
         {
