@@ -163,24 +163,24 @@ public sealed class LocalCadServer : IDisposable
             case "file_cancel":
                 return await Files(request).CancelFileOperationAsync(Parameters<string>(request), ct);
             case "interactive_commands":
-                return await ((ICadInteractionApi)api).GetInteractiveCommandsAsync(ct);
+                return await Interaction(request).GetInteractiveCommandsAsync(ct);
             case "input_start":
-                return await ((ICadInputApi)api).StartInputAsync(Parameters<CadInputRequest>(request), ct);
+                return await Input(request).StartInputAsync(Parameters<CadInputRequest>(request), ct);
             case "input_status":
-                return await ((ICadInputApi)api).GetInputAsync(Parameters<string>(request), ct);
+                return await Input(request).GetInputAsync(Parameters<string>(request), ct);
             case "input_cancel":
-                return await ((ICadInputApi)api).CancelInputAsync(Parameters<string>(request), ct);
+                return await Input(request).CancelInputAsync(Parameters<string>(request), ct);
             case "input_preview":
-                return await ((ICadInputApi)api).UpdateInputPreviewAsync(Parameters<InputPreviewRequest>(request), ct);
+                return await Input(request).UpdateInputPreviewAsync(Parameters<InputPreviewRequest>(request), ct);
             case "selection_region":
-                return await ((ICadInputApi)api).SelectRegionAsync(Parameters<SelectionRegionRequest>(request), ct);
+                return await Input(request).SelectRegionAsync(Parameters<SelectionRegionRequest>(request), ct);
             case "interactive_launch":
-                return await ((ICadInteractionApi)api).LaunchInteractiveCommandAsync(
+                return await Interaction(request).LaunchInteractiveCommandAsync(
                     Parameters<InteractiveCommandRequest>(request), ct);
             case "query":
-                return await ((ICadWorkspaceApi)api).QueryAsync(Parameters<QueryRequest>(request), ct);
+                return await Workspace(request).QueryAsync(Parameters<QueryRequest>(request), ct);
             case "job_data":
-                return await ((ICadWorkspaceApi)api).GetJobDataAsync(Parameters<JobDataRequest>(request), ct);
+                return await Workspace(request).GetJobDataAsync(Parameters<JobDataRequest>(request), ct);
             case "capabilities":
                 return await AutomationApi(request).GetCapabilitiesAsync(ct);
             case "operation_schema":
@@ -260,4 +260,13 @@ public sealed class LocalCadServer : IDisposable
 
     private ICadFileApi Files(BridgeRequest request) => api as ICadFileApi
         ?? throw new CadApiException("unsupported_operation", "File output requires CAD API 1.4. Restart CAD with the updated build.");
+
+    private ICadInputApi Input(BridgeRequest request) => api as ICadInputApi
+        ?? throw new CadApiException("unsupported_operation", "This CAD host does not implement the input API.");
+
+    private ICadInteractionApi Interaction(BridgeRequest request) => api as ICadInteractionApi
+        ?? throw new CadApiException("unsupported_operation", "This CAD host does not implement the interaction API.");
+
+    private ICadWorkspaceApi Workspace(BridgeRequest request) => api as ICadWorkspaceApi
+        ?? throw new CadApiException("unsupported_operation", "This CAD host does not implement the workspace API.");
 }
