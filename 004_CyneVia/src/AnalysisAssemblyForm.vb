@@ -111,9 +111,14 @@ Public Class AnalysisAssemblyForm
     Private Sub ApplyButton_Click(sender As Object, e As EventArgs) Handles ApplyButton.Click
         ' If Validate throws, DialogResult is never set and the dialog stays open.
         If MaterialsGrid.EndEdit AndAlso ContactsGrid.EndEdit Then
-            For Each material In Materials
-                material.Validate()
-            Next
+            Try
+                For Each material In Materials
+                    material.Validate()
+                Next
+            Catch ex As Exception
+                MessageBox.Show(Me, ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                Return
+            End Try
             DialogResult = DialogResult.OK
             Close()
         End If
