@@ -155,7 +155,10 @@ Public Class AnalysisDeformationToolbar
     End Sub
 
     Private Sub SynchronizeDisplay() Handles preview.ResultDisplayChanged
-        If preview Is Nothing Then Return
+        If preview Is Nothing Then
+            UpdateState()
+            Return
+        End If
         synchronizing = True
         Try
             Dim targetScale = preview.DeformationMagnification
