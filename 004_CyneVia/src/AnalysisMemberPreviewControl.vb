@@ -92,7 +92,14 @@ Public Class AnalysisMemberPreviewControl
     Public Sub ZoomBy(factor As Double) Implements IAnalysisViewNavigation.ZoomBy
         ' NaN, infinite, zero or negative factors are ignored rather than corrupting zoom.
         If Not Double.IsFinite(factor) OrElse factor <= 0 Then Return
-        zoom = Math.Clamp(zoom * factor, 0.1, 20)
+        Dim newZoom = Math.Clamp(zoom * factor, 0.1, 20)
+        ' During a rotate drag the frozen scale is adjusted directly, and the flag makes the
+        ' release refit with the new zoom.
+        If dragButton <> 0 AndAlso Not panDragging Then
+            projectionScale *= newZoom / zoom
+            rotationChanged = True
+        End If
+        zoom = newZoom
         Reproject()
     End Sub
 
