@@ -164,7 +164,7 @@ Public Class AnalysisMembersForm
     Private Sub NodesGrid_CurrentCellDirtyStateChanged(sender As Object, e As EventArgs) Handles NodesGrid.CurrentCellDirtyStateChanged
         ' Checkbox clicks are committed at once, so CellValueChanged fires without leaving the
         ' cell.
-        If NodesGrid.IsCurrentCellDirty Then NodesGrid.CommitEdit(DataGridViewDataErrorContexts.Commit)
+        If NodesGrid.IsCurrentCellDirty AndAlso TypeOf NodesGrid.CurrentCell Is DataGridViewCheckBoxCell Then NodesGrid.CommitEdit(DataGridViewDataErrorContexts.Commit)
     End Sub
 
     Private Sub NodesGrid_DataError(sender As Object, e As DataGridViewDataErrorEventArgs) Handles NodesGrid.DataError
