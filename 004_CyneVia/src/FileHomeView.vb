@@ -332,6 +332,7 @@ Partial Public Class FileHomeView
         Private ReadOnly previewBox As PictureBox
         Private ReadOnly nameLabel As Label
         Private ReadOnly pathLabel As Label
+        Private Shared ReadOnly statusFont As New Font("Yu Gothic UI", 8.5F)
 
         Public ReadOnly Property FileName As String
 
@@ -414,7 +415,7 @@ Partial Public Class FileHomeView
             Dim label As New Label With {
             .BackColor = Color.Transparent,
             .Dock = DockStyle.Fill,
-            .Font = New Font("Yu Gothic UI", 8.5F),
+            .Font = statusFont,
             .ForeColor = Color.LightSteelBlue,
             .Text = text,
             .TextAlign = ContentAlignment.MiddleCenter
