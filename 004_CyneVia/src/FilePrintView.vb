@@ -318,8 +318,8 @@ Public Class FilePrintView
     End Sub
 
     Public Sub SetBusy(isBusy As Boolean, Optional message As String = Nothing)
-        ' Printing requires not being busy, print availability and at least one view.
-        PrintButton.Enabled = Not isBusy AndAlso printAvailable AndAlso OutputViewComboBox.Items.Count > 0
+        ' Printing requires not being busy, print availability, an installed printer and at least one view.
+        PrintButton.Enabled = Not isBusy AndAlso printAvailable AndAlso PrinterComboBox.Enabled AndAlso OutputViewComboBox.Items.Count > 0
         PreviewRefreshButton.Enabled = Not isBusy AndAlso OutputViewComboBox.Items.Count > 0
         OutputViewComboBox.Enabled = Not isBusy AndAlso OutputViewComboBox.Items.Count > 0
         SettingsStatusLabel.Text = If(message, String.Empty)
