@@ -254,6 +254,9 @@ Partial Public Class LayerManagerDialog
            Not patterns.Items.Contains(selected.LinePattern) Then patterns.Items.Add(selected.LinePattern)
         If selected?.LineWidth IsNot Nothing AndAlso IsExplicitAttribute(selected.LineWidth.Name) AndAlso
            Not widths.Items.Contains(selected.LineWidth) Then widths.Items.Add(selected.LineWidth)
+        colors.SelectedIndex = -1
+        patterns.SelectedIndex = -1
+        widths.SelectedIndex = -1
         colors.SelectedItem = selected?.ColorDef
         patterns.SelectedItem = selected?.LinePattern
         widths.SelectedItem = selected?.LineWidth
