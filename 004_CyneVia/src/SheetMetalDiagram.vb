@@ -1329,8 +1329,9 @@ Friend NotInheritable Class SheetMetalDiagram
                 wall As New SolidBrush(Color.FromArgb(244, 154, 62)),
                 marker As New Pen(Color.FromArgb(205, 102, 25), 2.0F),
                 text As New SolidBrush(Color.FromArgb(35, 54, 73)),
-                font As New Font("Segoe UI", 9.0F)
-                marker.CustomEndCap = New Drawing2D.AdjustableArrowCap(4, 5)
+                font As New Font("Segoe UI", 9.0F),
+                markerCap As New Drawing2D.AdjustableArrowCap(4, 5)
+                marker.CustomEndCap = markerCap
                 Dim flange() As PointF = {New PointF(36, 90), New PointF(155, 54), New PointF(220, 85), New PointF(100, 122)}
                 Dim box() As PointF = {New PointF(337, 108), New PointF(460, 108), New PointF(460, 29), New PointF(443, 29), New PointF(443, 91), New PointF(337, 91)}
                 Select Case command
