@@ -19,18 +19,18 @@ Partial Public Class SheetMetalOperationForm
         ElseIf sheetAction?.Command = SheetMetalCommand.Corner Then
             SheetMetalDiagram.DrawCorner(e.Graphics, DiagramPicture.ClientRectangle, AddressOf DiagramCaption,
                                          sheetAction.ChoiceValue("CornerType"))
-        ElseIf sheetAction?.Command = SheetMetalCommand.Form AndAlso
+        ElseIf If(sheetAction?.Command = SheetMetalCommand.Form, False) AndAlso
             sheetAction.ChoiceValue("FormType") = 4 Then
             SheetMetalDiagram.DrawLouver(e.Graphics, DiagramPicture.ClientRectangle, AddressOf DiagramCaption)
-        ElseIf sheetAction?.Command = SheetMetalCommand.Form AndAlso
+        ElseIf If(sheetAction?.Command = SheetMetalCommand.Form, False) AndAlso
             sheetAction.ChoiceValue("FormType") = 7 Then
             SheetMetalDiagram.DrawBridge(e.Graphics, DiagramPicture.ClientRectangle, AddressOf DiagramCaption)
-        ElseIf sheetAction?.Command = SheetMetalCommand.Form AndAlso
+        ElseIf If(sheetAction?.Command = SheetMetalCommand.Form, False) AndAlso
             (sheetAction.ChoiceValue("FormType") = 5 OrElse sheetAction.ChoiceValue("FormType") = 6) Then
             ' FormType 5 and 6 share one diagram, and the flag is True for 6.
             SheetMetalDiagram.DrawDraw(e.Graphics, DiagramPicture.ClientRectangle, AddressOf DiagramCaption,
                                        sheetAction.ChoiceValue("FormType") = 6)
-        ElseIf sheetAction?.Command = SheetMetalCommand.Loft AndAlso
+        ElseIf If(sheetAction?.Command = SheetMetalCommand.Loft, False) AndAlso
             sheetAction.ChoiceValue("LoftKind") > 0 Then
             ' A visible Section1 forces loft kind 4. The last flag is True only when FormingMode
             ' is 1.
@@ -52,7 +52,7 @@ Partial Public Class SheetMetalOperationForm
             SheetMetalDiagram.DrawFlangeRange(e.Graphics, DiagramPicture.ClientRectangle, AddressOf DiagramCaption,
                                               sheetAction.ChoiceValue("FlangeExtent"),
                                               sheetAction.ChoiceValue("FlangeEndShape"))
-        ElseIf sheetAction?.Command = SheetMetalCommand.BendBox AndAlso
+        ElseIf If(sheetAction?.Command = SheetMetalCommand.BendBox, False) AndAlso
             sheetAction.ChoiceValue("RecognitionMode") = 1 Then
             SheetMetalDiagram.DrawBoxConversion(e.Graphics, DiagramPicture.ClientRectangle, AddressOf DiagramCaption)
         Else
