@@ -247,4 +247,9 @@ Partial Public Class fmLaySS
         End If
     End Sub
 
+    Private Sub fmLaySS_Disposed(sender As Object, e As EventArgs) Handles Me.Disposed
+        ' The menu items belong to the menu and are disposed with it.
+        layerContextMenu.Dispose()
+    End Sub
+
 End Class
