@@ -273,19 +273,27 @@ Partial Public Class fmMain
             End If
             layoutView.Print(document)
             Dim pages() As PreviewPageInfo = previewController.GetPreviewPageInfo()
-            ' No page image means nothing was printed. This is reported as an error instead of
-            ' returning a blank preview.
-            If pages Is Nothing OrElse pages.Length = 0 OrElse pages(0).Image Is Nothing Then
-                Throw New InvalidOperationException(DialogText.Get("印刷ページが生成されませんでした。"))
-            End If
-            Dim result As New Bitmap(width, height)
-            Using canvas As Graphics = Graphics.FromImage(result)
-                canvas.Clear(Color.White)
-                canvas.InterpolationMode = InterpolationMode.NearestNeighbor
-                canvas.PixelOffsetMode = PixelOffsetMode.Half
-                canvas.DrawImage(pages(0).Image, New Rectangle(0, 0, result.Width, result.Height))
-            End Using
-            Return result
+            Try
+                ' No page image means nothing was printed. This is reported as an error instead of
+                ' returning a blank preview.
+                If pages Is Nothing OrElse pages.Length = 0 OrElse pages(0).Image Is Nothing Then
+                    Throw New InvalidOperationException(DialogText.Get("印刷ページが生成されませんでした。"))
+                End If
+                Dim result As New Bitmap(width, height)
+                Using canvas As Graphics = Graphics.FromImage(result)
+                    canvas.Clear(Color.White)
+                    canvas.InterpolationMode = InterpolationMode.NearestNeighbor
+                    canvas.PixelOffsetMode = PixelOffsetMode.Half
+                    canvas.DrawImage(pages(0).Image, New Rectangle(0, 0, result.Width, result.Height))
+                End Using
+                Return result
+            Finally
+                If pages IsNot Nothing Then
+                    For Each page As PreviewPageInfo In pages
+                        page?.Image?.Dispose()
+                    Next
+                End If
+            End Try
         End Using
     End Function
 
