@@ -99,6 +99,7 @@ Partial Public Class fmMain
         End If
 
         Dim autoSaveProgressStarted = False
+        Dim autoSaveRetryArmed = False
         Try
             Dim snapshot As Byte()
             Dim autoSaveFolder As String
@@ -107,6 +108,7 @@ Partial Public Class fmMain
             autoSaveProgressStarted = TryBeginAutoSaveProgress()
             If Not autoSaveProgressStarted Then
                 ArmAutoSaveTimer(AutoSaveRetryDelayMilliseconds)
+                autoSaveRetryArmed = True
                 Return
             End If
 
@@ -143,7 +145,7 @@ Partial Public Class fmMain
         Finally
             If autoSaveProgressStarted Then EndAutoSaveProgress()
             Interlocked.Exchange(autoSaveRunning, 0)
-            If Not autoSaveShuttingDown Then ArmAutoSaveTimer(0)
+            If Not autoSaveShuttingDown AndAlso Not autoSaveRetryArmed Then ArmAutoSaveTimer(0)
         End Try
     End Sub
 
