@@ -298,7 +298,7 @@ Partial Public Class fmMain
         AddSheetMetalButton(unfoldGroup, SheetMetalCommand.Unfold, My.Resources.板金展開48, My.Resources.板金展開24)
         AddSheetMetalButton(unfoldGroup, SheetMetalCommand.Refold, My.Resources.板金再曲げ48, My.Resources.板金再曲げ24)
         AddSheetMetalButton(inspectGroup, SheetMetalCommand.Check, My.Resources.板金チェック48, My.Resources.板金チェック24)
-        AddSheetMetalButton(outputGroup, SheetMetalCommand.CreatePattern, My.Resources.展開図作成48, My.Resources.展開図作成48)
+        AddSheetMetalButton(outputGroup, SheetMetalCommand.CreatePattern, My.Resources.展開図作成48, My.Resources.展開図作成24)
         AddSheetMetalButton(outputGroup, SheetMetalCommand.ExportPattern, My.Resources.展開図出力48, My.Resources.展開図出力24)
 
         ' The tab is added to the ribbon only after all its groups and buttons exist.
