@@ -280,7 +280,7 @@ Partial Public Class fmMain
             Dim textColor As Color = If((e.State And DrawItemState.Selected) = DrawItemState.Selected, SystemColors.HighlightText, CB3.ForeColor)
             TextRenderer.DrawText(e.Graphics, "ByBlock", e.Font, e.Bounds, textColor, TextFormatFlags.VerticalCenter)
             e.DrawFocusRectangle()
-        ElseIf myFrame IsNot Nothing Then
+        Else
 
             Dim previewRect As Rectangle = e.Bounds
             Dim lineRect As New Rectangle(previewRect.Left + 4, previewRect.Top + 2, 78, Math.Max(1, previewRect.Height - 4))
