@@ -56,7 +56,7 @@ namespace RalveLin
             }
             // U is periodic, so the interval is normalised before use; otherwise a span crossing
             // the seam would come out negative or nearly 2π too short.
-            NormalizePeriodicInterval(ref u0, ref u1);
+            NormalizePeriodicInterval(ref u0, ref u1, (v0.Position | v1.Position) < Precision.eps);
             double v0a = uv0.y;
             double va = uvCircle.y;
             // A rectangle with zero width in U or V would be degenerate, so no face is made.
@@ -71,18 +71,18 @@ namespace RalveLin
 
         /// <summary>
         /// Moves u0 into [0, 2π) and shifts u1 by the same amount, so the span is kept. It then
-        /// makes u1 &gt;= u0 and treats any span between 1.5π and 2.5π as the full circle 0..2π.
-        /// Example: u0 = -0.1 and u1 = 6.1 become 6.183 and 12.383; the span of 6.2 is then snapped
-        /// to 0..2π.
+        /// makes u1 &gt;= u0 and, for a closed edge, treats any span between 1.5π and 2.5π as the
+        /// full circle 0..2π. Example: u0 = -0.1 and u1 = 6.1 become 6.183 and 12.383; the span of
+        /// 6.2 is then snapped to 0..2π.
         /// </summary>
-        private static void NormalizePeriodicInterval(ref double u0, ref double u1)
+        private static void NormalizePeriodicInterval(ref double u0, ref double u1, bool closed)
         {
             while (u0 < 0.0) { u0 += Math.PI * 2.0; u1 += Math.PI * 2.0; }
             while (u0 >= Math.PI * 2.0) { u0 -= Math.PI * 2.0; u1 -= Math.PI * 2.0; }
             while (u1 < u0) u1 += Math.PI * 2.0;
             // A span this close to a full turn is taken to mean the whole circle, so small numeric
-            // offsets at the seam do not leave a sliver gap.
-            if (u1 - u0 > Math.PI * 1.5 && u1 - u0 < Math.PI * 2.5)
+            // offsets at the seam do not leave a sliver gap. A partial arc keeps its own span.
+            if (closed && u1 - u0 > Math.PI * 1.5 && u1 - u0 < Math.PI * 2.5)
             {
                 u0 = 0.0;
                 u1 = Math.PI * 2.0;

@@ -161,6 +161,22 @@ namespace RalveLin.Tests
             Assert.Equal(edgeCount, chamferFaces.Faces.Length);
         }
 
+        // a cylinder r 10 h 20 extruded from a circle drawn as arcs of 280° and 80°: chamfer 2 on both top rim edges cuts the
+        // ring 2π(10 - 2/3)·2 (Pappus), each arc's cylinder and cone face kept to its own span, not widened to a full turn
+        [Fact]
+        public void ChamferOfARimOfTwoUnequalArcsCutsTheWholeRing()
+        {
+            Ellipse longArc = Ellipse.Construct(), shortArc = Ellipse.Construct();
+            longArc.SetArcPlaneCenterRadiusAngles(Plane.XYPlane, GeoPoint.Origin, 10.0, 0.0, 280.0 * Math.PI / 180.0);
+            shortArc.SetArcPlaneCenterRadiusAngles(Plane.XYPlane, GeoPoint.Origin, 10.0, 280.0 * Math.PI / 180.0, 80.0 * Math.PI / 180.0);
+            Solid cylinder = Make3D.MakePrism(Make3D.MakeFace(Path.FromSegments(new ICurve[] { longArc, shortArc }, true), null), 20.0 * GeoVector.ZAxis);
+            Face top = cylinder.Shells[0].Faces.Single(f => f.Surface is PlaneSurface && f.GetExtent(0.0).Zmin > 19);
+            Edge[] rim = cylinder.Shells[0].Edges.Where(e => e.Curve3D is Ellipse && e.Curve3D.StartPoint.z > 19).ToArray();
+            IGeoObject[] result = Make3D.MakeChamfer(top, rim, 2.0, 2.0, out Shell chamferFaces);
+            Assert.NotNull(result);
+            AssertOneClosedSolid(new[] { Solid.MakeSolid(Assert.IsType<Shell>(Assert.Single(result))) }, Math.PI * (2000.0 - 2.0 * (10.0 - 2.0 / 3.0) * 2.0));
+        }
+
         // the top rim of a cylinder (radius 3, height 10) rounded with radius 1: the section r² - πr²/4 outside the arc
         // swept about the axis at the distance of its centroid (Pappus)
         [Fact]
