@@ -582,7 +582,7 @@ namespace RalveLin
                                                    1e-5);
                 Edge[] originalOpenEdges = IxviToOpenEdgesByReference(temporaryShell);
                 if (originalOpenEdges == null || originalOpenEdges.Length < 2) return false;
-                HashSet<int> candidateFaceIds = IxviToGetFaceIdentitySet(candidateFaces);
+                HashSet<Face> candidateFaceIds = IxviToGetFaceIdentitySet(candidateFaces);
                 IxviToDetachFacesOutsideSetFromOpenEdges(originalOpenEdges, candidateFaceIds);
                 IxviToTraceFaceSetAudit(context + " stage after outside-face detach", candidateFaces, shell1, shell2);
                 IxviToSplitContainingCandidateEdgesAtOpenEdges(temporaryShell, candidateFaces, connectTolerance, context);
@@ -633,7 +633,7 @@ namespace RalveLin
         /// An edge with exactly one face inside the set loses its outside face, so within the set
         /// it counts as open.
         /// </summary>
-        private static void IxviToDetachFacesOutsideSetFromOpenEdges(IEnumerable<Edge> openEdges, HashSet<int> faceIds)
+        private static void IxviToDetachFacesOutsideSetFromOpenEdges(IEnumerable<Edge> openEdges, HashSet<Face> faceIds)
         {
             if (openEdges == null || faceIds == null) return;
             foreach (Edge edge in openEdges)
@@ -641,8 +641,8 @@ namespace RalveLin
                 if (edge == null) continue;
                 Face primary = edge.PrimaryFace;
                 Face secondary = edge.SecondaryFace;
-                bool primaryInSet = primary != null && faceIds.Contains(RuntimeHelpers.GetHashCode(primary));
-                bool secondaryInSet = secondary != null && faceIds.Contains(RuntimeHelpers.GetHashCode(secondary));
+                bool primaryInSet = primary != null && faceIds.Contains(primary);
+                bool secondaryInSet = secondary != null && faceIds.Contains(secondary);
                 if (primaryInSet == secondaryInSet) continue;
                 try
                 {
@@ -669,7 +669,7 @@ namespace RalveLin
             int guard = 0;
             while (++guard <= 64)
             {
-                HashSet<int> faceIds = IxviToGetFaceIdentitySet(trimmedFaces);
+                HashSet<Face> faceIds = IxviToGetFaceIdentitySet(trimmedFaces);
                 List<Edge> boundary = IxviToCollectTrimmedBoundaryEdges(trimmedFaces, faceIds, nonManifoldEdges);
                 bool passChanged = false;
                 for (int i = 0; i < boundary.Count && !passChanged; ++i)
@@ -729,18 +729,17 @@ namespace RalveLin
         }
 
         /// <summary>
-        /// Faces are identified by object identity, through RuntimeHelpers.GetHashCode, and not by
-        /// any overridden equality. Two distinct faces with the same identity hash would be treated
-        /// as one.
+        /// Faces are identified by object identity, through ReferenceEquals, and not by any
+        /// overridden equality.
         /// </summary>
-        private static HashSet<int> IxviToGetFaceIdentitySet(IEnumerable<Face> faces)
+        private static HashSet<Face> IxviToGetFaceIdentitySet(IEnumerable<Face> faces)
         {
-            HashSet<int> ids = new HashSet<int>();
+            HashSet<Face> ids = new HashSet<Face>(IxviToIdentityComparer.Instance);
             if (faces == null) return ids;
             foreach (Face face in faces)
             {
                 if (face == null) continue;
-                ids.Add(RuntimeHelpers.GetHashCode(face));
+                ids.Add(face);
             }
             return ids;
         }
@@ -749,10 +748,10 @@ namespace RalveLin
         /// Collects the edges with exactly one face inside the trimmed set, each edge once. Edges
         /// found in nonManifoldEdges are left out.
         /// </summary>
-        private List<Edge> IxviToCollectTrimmedBoundaryEdges(IEnumerable<Face> faces, HashSet<int> trimmedFaceIds, VertexConnectionSet nonManifoldEdges)
+        private List<Edge> IxviToCollectTrimmedBoundaryEdges(IEnumerable<Face> faces, HashSet<Face> trimmedFaceIds, VertexConnectionSet nonManifoldEdges)
         {
             List<Edge> result = new List<Edge>();
-            HashSet<int> seen = new HashSet<int>();
+            HashSet<Edge> seen = new HashSet<Edge>(IxviToIdentityComparer.Instance);
             if (faces == null || trimmedFaceIds == null) return result;
             foreach (Face face in faces)
             {
@@ -764,22 +763,21 @@ namespace RalveLin
                 foreach (Edge edge in edges)
                 {
                     if (edge == null || edge.Vertex1 == null || edge.Vertex2 == null || edge.Curve3D == null) continue;
-                    int edgeId = RuntimeHelpers.GetHashCode(edge);
-                    if (!seen.Add(edgeId)) continue;
+                    if (!seen.Add(edge)) continue;
                     if (nonManifoldEdges != null && nonManifoldEdges.Contains(edge, precision)) continue;
-                    bool primaryTrimmed = edge.PrimaryFace != null && trimmedFaceIds.Contains(RuntimeHelpers.GetHashCode(edge.PrimaryFace));
-                    bool secondaryTrimmed = edge.SecondaryFace != null && trimmedFaceIds.Contains(RuntimeHelpers.GetHashCode(edge.SecondaryFace));
+                    bool primaryTrimmed = edge.PrimaryFace != null && trimmedFaceIds.Contains(edge.PrimaryFace);
+                    bool secondaryTrimmed = edge.SecondaryFace != null && trimmedFaceIds.Contains(edge.SecondaryFace);
                     if (primaryTrimmed != secondaryTrimmed) result.Add(edge);
                 }
             }
             return result;
         }
 
-        private static void IxviToDetachNonTrimmedFace(Edge edge, HashSet<int> trimmedFaceIds)
+        private static void IxviToDetachNonTrimmedFace(Edge edge, HashSet<Face> trimmedFaceIds)
         {
             if (edge == null || trimmedFaceIds == null || edge.SecondaryFace == null) return;
-            bool primaryTrimmed = edge.PrimaryFace != null && trimmedFaceIds.Contains(RuntimeHelpers.GetHashCode(edge.PrimaryFace));
-            bool secondaryTrimmed = edge.SecondaryFace != null && trimmedFaceIds.Contains(RuntimeHelpers.GetHashCode(edge.SecondaryFace));
+            bool primaryTrimmed = edge.PrimaryFace != null && trimmedFaceIds.Contains(edge.PrimaryFace);
+            bool secondaryTrimmed = edge.SecondaryFace != null && trimmedFaceIds.Contains(edge.SecondaryFace);
             try
             {
                 if (primaryTrimmed && !secondaryTrimmed) edge.RemoveFace(edge.SecondaryFace);

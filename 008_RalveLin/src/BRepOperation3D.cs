@@ -388,10 +388,9 @@ private bool IxviToSplitContainingCandidateEdgesAtOpenEdges(Shell candidateShell
             const int maxPasses = 12;
             for (int pass = 0; pass < maxPasses; ++pass)
             {
-                // Face identity is tracked by RuntimeHelpers.GetHashCode, the default object hash.
-                // It ignores any Equals or GetHashCode override on Face but can collide between
-                // distinct faces.
-                HashSet<int> candidateFaceIds = IxviToGetFaceIdentitySet(candidateFaces);
+                // Face identity is tracked by reference. It ignores any Equals or GetHashCode
+                // override on Face.
+                HashSet<Face> candidateFaceIds = IxviToGetFaceIdentitySet(candidateFaces);
                 Edge[] openEdges = IxviToOpenEdgesByReference(candidateFaces);
                 if (openEdges == null || openEdges.Length == 0) break;
                 List<Edge> candidateEdges = IxviToCollectCandidateEdges(candidateFaces);
@@ -480,7 +479,7 @@ private bool IxviToShareOpenEdgesWithCandidateBoundaryEdges(Shell candidateShell
             const int maxPasses = 16;
             for (int pass = 0; pass < maxPasses; ++pass)
             {
-                HashSet<int> candidateFaceIds = IxviToGetFaceIdentitySet(candidateFaces);
+                HashSet<Face> candidateFaceIds = IxviToGetFaceIdentitySet(candidateFaces);
                 Edge[] openEdges = IxviToOpenEdgesByReference(candidateFaces);
                 if (openEdges == null || openEdges.Length == 0) break;
                 List<Edge> candidateEdges = IxviToCollectCandidateEdges(candidateFaces);
@@ -543,7 +542,7 @@ private bool IxviToShareOpenEdgesWithCandidateBoundaryEdges(Shell candidateShell
 private static List<Edge> IxviToCollectCandidateEdges(IEnumerable<Face> candidateFaces)
         {
             List<Edge> edges = new List<Edge>();
-            HashSet<int> added = new HashSet<int>();
+            HashSet<Edge> added = new HashSet<Edge>(IxviToIdentityComparer.Instance);
             if (candidateFaces == null) return edges;
             foreach (Face face in candidateFaces)
             {
@@ -554,10 +553,8 @@ private static List<Edge> IxviToCollectCandidateEdges(IEnumerable<Face> candidat
                 foreach (Edge edge in faceEdges)
                 {
                     if (edge == null) continue;
-                    int id = RuntimeHelpers.GetHashCode(edge);
-                    // Edges shared by two faces are listed once. Deduplication is by the default
-                    // object hash.
-                    if (!added.Add(id)) continue;
+                    // Edges shared by two faces are listed once. Deduplication is by reference.
+                    if (!added.Add(edge)) continue;
                     edges.Add(edge);
                 }
             }
@@ -585,36 +582,36 @@ private static bool IxviToTryAddInteriorSplitVertex(Edge edge, Vertex vertex, do
             return true;
         }
 
-private static bool IxviToEdgeHasCandidateFace(Edge edge, HashSet<int> candidateFaceIds)
+private static bool IxviToEdgeHasCandidateFace(Edge edge, HashSet<Face> candidateFaceIds)
         {
             if (edge == null || candidateFaceIds == null) return false;
             return IxviToCandidateFaceOfEdge(edge, candidateFaceIds) != null;
         }
 
-private static Face IxviToCandidateFaceOfEdge(Edge edge, HashSet<int> candidateFaceIds)
+private static Face IxviToCandidateFaceOfEdge(Edge edge, HashSet<Face> candidateFaceIds)
         {
             if (edge == null || candidateFaceIds == null) return null;
             // The primary face is checked first, so an edge with both faces among the candidates
             // returns its primary face.
-            if (edge.PrimaryFace != null && candidateFaceIds.Contains(RuntimeHelpers.GetHashCode(edge.PrimaryFace))) return edge.PrimaryFace;
-            if (edge.SecondaryFace != null && candidateFaceIds.Contains(RuntimeHelpers.GetHashCode(edge.SecondaryFace))) return edge.SecondaryFace;
+            if (edge.PrimaryFace != null && candidateFaceIds.Contains(edge.PrimaryFace)) return edge.PrimaryFace;
+            if (edge.SecondaryFace != null && candidateFaceIds.Contains(edge.SecondaryFace)) return edge.SecondaryFace;
             return null;
         }
 
-private static Face IxviToOtherCandidateFaceOfEdge(Edge edge, HashSet<int> candidateFaceIds, Face excludedFace)
+private static Face IxviToOtherCandidateFaceOfEdge(Edge edge, HashSet<Face> candidateFaceIds, Face excludedFace)
         {
             if (edge == null || candidateFaceIds == null) return null;
-            if (edge.PrimaryFace != null && !ReferenceEquals(edge.PrimaryFace, excludedFace) && candidateFaceIds.Contains(RuntimeHelpers.GetHashCode(edge.PrimaryFace))) return edge.PrimaryFace;
-            if (edge.SecondaryFace != null && !ReferenceEquals(edge.SecondaryFace, excludedFace) && candidateFaceIds.Contains(RuntimeHelpers.GetHashCode(edge.SecondaryFace))) return edge.SecondaryFace;
+            if (edge.PrimaryFace != null && !ReferenceEquals(edge.PrimaryFace, excludedFace) && candidateFaceIds.Contains(edge.PrimaryFace)) return edge.PrimaryFace;
+            if (edge.SecondaryFace != null && !ReferenceEquals(edge.SecondaryFace, excludedFace) && candidateFaceIds.Contains(edge.SecondaryFace)) return edge.SecondaryFace;
             return null;
         }
 
-private static int IxviToCandidateFaceCount(Edge edge, HashSet<int> candidateFaceIds)
+private static int IxviToCandidateFaceCount(Edge edge, HashSet<Face> candidateFaceIds)
         {
             if (edge == null || candidateFaceIds == null) return 0;
             int count = 0;
-            if (edge.PrimaryFace != null && candidateFaceIds.Contains(RuntimeHelpers.GetHashCode(edge.PrimaryFace))) ++count;
-            if (edge.SecondaryFace != null && candidateFaceIds.Contains(RuntimeHelpers.GetHashCode(edge.SecondaryFace))) ++count;
+            if (edge.PrimaryFace != null && candidateFaceIds.Contains(edge.PrimaryFace)) ++count;
+            if (edge.SecondaryFace != null && candidateFaceIds.Contains(edge.SecondaryFace)) ++count;
             return count;
         }
 
