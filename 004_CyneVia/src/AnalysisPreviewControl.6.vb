@@ -110,7 +110,14 @@ Partial Public Class AnalysisPreviewControl
     Public Sub ZoomBy(factor As Double) Implements IAnalysisViewNavigation.ZoomBy
         ' NaN, infinity, zero and negative factors are ignored. The zoom stays between 0.1 and 10.
         If Double.IsFinite(factor) AndAlso Not (factor <= 0) Then
-            zoom = Math.Clamp(zoom * factor, 0.1, 10.0)
+            Dim newZoom = Math.Clamp(zoom * factor, 0.1, 10.0)
+            ' During a rotate drag the frozen scale is adjusted directly, and the flag makes the
+            ' release refit with the new zoom.
+            If dragButton <> MouseButtons.None AndAlso Not panDragging Then
+                projectionScale *= newZoom / zoom
+                rotationChanged = True
+            End If
+            zoom = newZoom
             Reproject()
         End If
     End Sub
