@@ -333,6 +333,8 @@ Partial Public Class FileHomeView
         Private ReadOnly nameLabel As Label
         Private ReadOnly pathLabel As Label
         Private Shared ReadOnly statusFont As New Font("Yu Gothic UI", 8.5F)
+        Private Shared ReadOnly nameFont As New Font("Yu Gothic UI", 10.0F, FontStyle.Bold)
+        Private Shared ReadOnly pathFont As New Font("Yu Gothic UI", 8.0F)
 
         Public ReadOnly Property FileName As String
 
@@ -364,7 +366,7 @@ Partial Public Class FileHomeView
                 .AutoEllipsis = True,
                 .Cursor = Cursors.Hand,
                 .Dock = DockStyle.Top,
-                .Font = New Font("Yu Gothic UI", 10.0F, FontStyle.Bold),
+                .Font = nameFont,
                 .ForeColor = Color.White,
                 .Height = 26,
                 .Padding = New Padding(1, 4, 1, 0),
@@ -375,7 +377,7 @@ Partial Public Class FileHomeView
                 .AutoEllipsis = True,
                 .Cursor = Cursors.Hand,
                 .Dock = DockStyle.Fill,
-                .Font = New Font("Yu Gothic UI", 8.0F),
+                .Font = pathFont,
                 .ForeColor = Color.LightSteelBlue,
                 .Padding = New Padding(1, 1, 1, 0),
                 .Text = Path.GetDirectoryName(Me.FileName)
