@@ -337,7 +337,7 @@ Public Class FilePrintView
     Public Sub SetPrintAvailable(available As Boolean)
         printAvailable = available
         ' OutputViewComboBox.Enabled is false while busy, so the busy state is respected here.
-        PrintButton.Enabled = available AndAlso OutputViewComboBox.Enabled AndAlso OutputViewComboBox.Items.Count > 0
+        PrintButton.Enabled = available AndAlso PrinterComboBox.Enabled AndAlso OutputViewComboBox.Enabled AndAlso OutputViewComboBox.Items.Count > 0
     End Sub
 
     Public Sub SetStatus(message As String)
