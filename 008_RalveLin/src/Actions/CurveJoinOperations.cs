@@ -26,10 +26,12 @@ namespace RalveLin.Actions
 
             // O(n) attribute grouping avoids comparing unrelated styles pairwise.
             var groups = new Dictionary<AttributeKey, List<Candidate>>();
+            var seenObjects = new HashSet<IGeoObject>(ReferenceEqualityComparer.Instance);
             for (int i = 0; i < selection.Count; i++)
             {
                 IGeoObject geoObject = selection[i];
-                if (!TryCreateCandidate(model, geoObject, i, tolerance, out Candidate candidate))
+                if (!seenObjects.Add(geoObject) ||
+                    !TryCreateCandidate(model, geoObject, i, tolerance, out Candidate candidate))
                     continue;
                 AttributeKey key = new AttributeKey(geoObject);
                 if (!groups.TryGetValue(key, out List<Candidate> group))
@@ -73,7 +75,7 @@ namespace RalveLin.Actions
             for (int i = 0; i < selection.Count; i++)
             {
                 IGeoObject geoObject = selection[i];
-                if (resultByOriginal.TryGetValue(geoObject, out IGeoObject nativeResult))
+                if (geoObject != null && resultByOriginal.TryGetValue(geoObject, out IGeoObject nativeResult))
                 {
                     // A merged result takes the selection position of its first source that
                     // appears, and appears only once.
