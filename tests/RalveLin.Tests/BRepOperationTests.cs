@@ -190,6 +190,24 @@ namespace RalveLin.Tests
             AssertOneClosedSolid(new[] { Solid.MakeSolid(rounded) }, Math.PI * 9.0 * 10.0 - section * 2.0 * Math.PI * centroid);
         }
 
+        // a hole of radius 2 through the box cut by a prism whose circle is drawn as two arcs of 60° and 300°: its top rim,
+        // two arcs running against the cone's turn, chamfered by 0.5 takes the ring 0.125 at radius 2 + 0.5 / 3 (Pappus)
+        [Fact]
+        public void ChamferOfAHoleRimOfUnequalArcsRemovesTheRing()
+        {
+            Plane bottom = new Plane(new GeoPoint(0, 0, -1), GeoVector.XAxis, GeoVector.YAxis);
+            Ellipse shortArc = Ellipse.Construct(), longArc = Ellipse.Construct();
+            shortArc.SetArcPlaneCenterRadiusAngles(bottom, new GeoPoint(5, 5, -1), 2.0, 0.0, Math.PI / 3.0);
+            longArc.SetArcPlaneCenterRadiusAngles(bottom, new GeoPoint(5, 5, -1), 2.0, Math.PI / 3.0, 5.0 * Math.PI / 3.0);
+            Solid tool = Make3D.MakePrism(Make3D.MakeFace(Path.FromSegments(new ICurve[] { shortArc, longArc }, true), null), 12.0 * GeoVector.ZAxis);
+            Solid holed = Assert.Single(Solid.Subtract(Box(0, 0, 0, 10), tool));
+            Edge[] rim = holed.Shells[0].Edges.Where(e => e.Curve3D is Ellipse && Math.Abs(e.Curve3D.PointAt(0.5).z - 10.0) < 1e-9).ToArray();
+            Face top = holed.Shells[0].Faces.Single(f => f.GetExtent(0.0).Zmin > 10 - 1e-6);
+            IGeoObject[] result = Make3D.MakeChamfer(top, rim, 0.5, 0.5, out Shell chamferFaces);
+            Assert.NotNull(result);
+            Assert.Equal(1000.0 - Math.PI * 40.0 - 0.125 * 2.0 * Math.PI * (2.0 + 0.5 / 3.0), Assert.IsType<Shell>(Assert.Single(result)).Volume(1e-6), 3);
+        }
+
         // a box of 10 whose vertical edge at (10, 10) is rounded: the profile with a rounded corner extruded
         private static Solid FilletedBox(double radius)
         {
