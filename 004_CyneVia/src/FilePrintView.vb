@@ -318,8 +318,8 @@ Public Class FilePrintView
     End Sub
 
     Public Sub SetBusy(isBusy As Boolean, Optional message As String = Nothing)
-        ' Printing requires not being busy, print availability and at least one view.
-        PrintButton.Enabled = Not isBusy AndAlso printAvailable AndAlso OutputViewComboBox.Items.Count > 0
+        ' Printing requires not being busy, print availability, an installed printer and at least one view.
+        PrintButton.Enabled = Not isBusy AndAlso printAvailable AndAlso PrinterComboBox.Enabled AndAlso OutputViewComboBox.Items.Count > 0
         PreviewRefreshButton.Enabled = Not isBusy AndAlso OutputViewComboBox.Items.Count > 0
         OutputViewComboBox.Enabled = Not isBusy AndAlso OutputViewComboBox.Items.Count > 0
         SettingsStatusLabel.Text = If(message, String.Empty)
@@ -337,7 +337,7 @@ Public Class FilePrintView
     Public Sub SetPrintAvailable(available As Boolean)
         printAvailable = available
         ' OutputViewComboBox.Enabled is false while busy, so the busy state is respected here.
-        PrintButton.Enabled = available AndAlso OutputViewComboBox.Enabled AndAlso OutputViewComboBox.Items.Count > 0
+        PrintButton.Enabled = available AndAlso PrinterComboBox.Enabled AndAlso OutputViewComboBox.Enabled AndAlso OutputViewComboBox.Items.Count > 0
     End Sub
 
     Public Sub SetStatus(message As String)

@@ -161,6 +161,22 @@ namespace RalveLin.Tests
             Assert.Equal(edgeCount, chamferFaces.Faces.Length);
         }
 
+        // a cylinder r 10 h 20 extruded from a circle drawn as arcs of 280° and 80°: chamfer 2 on both top rim edges cuts the
+        // ring 2π(10 - 2/3)·2 (Pappus), each arc's cylinder and cone face kept to its own span, not widened to a full turn
+        [Fact]
+        public void ChamferOfARimOfTwoUnequalArcsCutsTheWholeRing()
+        {
+            Ellipse longArc = Ellipse.Construct(), shortArc = Ellipse.Construct();
+            longArc.SetArcPlaneCenterRadiusAngles(Plane.XYPlane, GeoPoint.Origin, 10.0, 0.0, 280.0 * Math.PI / 180.0);
+            shortArc.SetArcPlaneCenterRadiusAngles(Plane.XYPlane, GeoPoint.Origin, 10.0, 280.0 * Math.PI / 180.0, 80.0 * Math.PI / 180.0);
+            Solid cylinder = Make3D.MakePrism(Make3D.MakeFace(Path.FromSegments(new ICurve[] { longArc, shortArc }, true), null), 20.0 * GeoVector.ZAxis);
+            Face top = cylinder.Shells[0].Faces.Single(f => f.Surface is PlaneSurface && f.GetExtent(0.0).Zmin > 19);
+            Edge[] rim = cylinder.Shells[0].Edges.Where(e => e.Curve3D is Ellipse && e.Curve3D.StartPoint.z > 19).ToArray();
+            IGeoObject[] result = Make3D.MakeChamfer(top, rim, 2.0, 2.0, out Shell chamferFaces);
+            Assert.NotNull(result);
+            AssertOneClosedSolid(new[] { Solid.MakeSolid(Assert.IsType<Shell>(Assert.Single(result))) }, Math.PI * (2000.0 - 2.0 * (10.0 - 2.0 / 3.0) * 2.0));
+        }
+
         // the top rim of a cylinder (radius 3, height 10) rounded with radius 1: the section r² - πr²/4 outside the arc
         // swept about the axis at the distance of its centroid (Pappus)
         [Fact]
@@ -172,6 +188,24 @@ namespace RalveLin.Tests
             Assert.NotNull(rounded);
             double r = 1.0, section = r * r - Math.PI * r * r / 4.0, centroid = 3.0 - r + r / 6.0 / (1.0 - Math.PI / 4.0);
             AssertOneClosedSolid(new[] { Solid.MakeSolid(rounded) }, Math.PI * 9.0 * 10.0 - section * 2.0 * Math.PI * centroid);
+        }
+
+        // a hole of radius 2 through the box cut by a prism whose circle is drawn as two arcs of 60° and 300°: its top rim,
+        // two arcs running against the cone's turn, chamfered by 0.5 takes the ring 0.125 at radius 2 + 0.5 / 3 (Pappus)
+        [Fact]
+        public void ChamferOfAHoleRimOfUnequalArcsRemovesTheRing()
+        {
+            Plane bottom = new Plane(new GeoPoint(0, 0, -1), GeoVector.XAxis, GeoVector.YAxis);
+            Ellipse shortArc = Ellipse.Construct(), longArc = Ellipse.Construct();
+            shortArc.SetArcPlaneCenterRadiusAngles(bottom, new GeoPoint(5, 5, -1), 2.0, 0.0, Math.PI / 3.0);
+            longArc.SetArcPlaneCenterRadiusAngles(bottom, new GeoPoint(5, 5, -1), 2.0, Math.PI / 3.0, 5.0 * Math.PI / 3.0);
+            Solid tool = Make3D.MakePrism(Make3D.MakeFace(Path.FromSegments(new ICurve[] { shortArc, longArc }, true), null), 12.0 * GeoVector.ZAxis);
+            Solid holed = Assert.Single(Solid.Subtract(Box(0, 0, 0, 10), tool));
+            Edge[] rim = holed.Shells[0].Edges.Where(e => e.Curve3D is Ellipse && Math.Abs(e.Curve3D.PointAt(0.5).z - 10.0) < 1e-9).ToArray();
+            Face top = holed.Shells[0].Faces.Single(f => f.GetExtent(0.0).Zmin > 10 - 1e-6);
+            IGeoObject[] result = Make3D.MakeChamfer(top, rim, 0.5, 0.5, out Shell chamferFaces);
+            Assert.NotNull(result);
+            Assert.Equal(1000.0 - Math.PI * 40.0 - 0.125 * 2.0 * Math.PI * (2.0 + 0.5 / 3.0), Assert.IsType<Shell>(Assert.Single(result)).Volume(1e-6), 3);
         }
 
         // a box of 10 whose vertical edge at (10, 10) is rounded: the profile with a rounded corner extruded
@@ -392,6 +426,14 @@ namespace RalveLin.Tests
             Assert.Null(Make3D.MakeFillet(edges, 11.0, out Shell filletFaces));
         }
 
+        // three top edges rounded with radius 6: on the middle one the tangent points of its two corners pass each other
+        [Fact]
+        public void FilletRadiusOverHalfTheMiddleOfThreeEdgesGivesNoResult()
+        {
+            Edge[] edges = Box(0, 0, 0, 10).Edges.Where(e => Math.Abs(e.Curve3D.PointAt(0.5).z - 10.0) < 1e-9 && (e.Curve3D.PointAt(0.5) | new GeoPoint(5, 0, 10)) > 1e-9).ToArray();
+            Assert.Null(Make3D.MakeFillet(edges, 6.0, out Shell filletFaces));
+        }
+
         // a box 100 x 60 x 20, its top front edge with radius 50: the round's tangent line on the top face (y 50) lies inside it,
         // the one on the front face (z -30) lies below the box, so no fillet is cut
         [Fact]
@@ -582,6 +624,38 @@ namespace RalveLin.Tests
             Assert.NotNull(rounded);
             double r = 0.5, section = r * r - Math.PI * r * r / 4.0, centroid = 2.0 + r - r / 6.0 / (1.0 - Math.PI / 4.0);
             AssertOneClosedSolid(new[] { Solid.MakeSolid(rounded) }, 1000.0 - Math.PI * 4.0 * 10.0 - section * 2.0 * Math.PI * centroid);
+        }
+
+        // the two 270° arcs (radius 5) of a pac-man prism's round face rebuilt from their pcurves: the top arc runs backward on
+        // the face and must still pass through (-5/√2, 5/√2, 10), not round the other side of the seam
+        [Fact]
+        public void ArcsRebuiltFromTheirPCurvesStayOnTheirSideOfTheSeam()
+        {
+            Ellipse arc = Ellipse.Construct();
+            arc.SetArcPlaneCenterRadiusAngles(Plane.XYPlane, GeoPoint.Origin, 5.0, 0.0, 1.5 * Math.PI);
+            Path profile = Path.FromSegments(new ICurve[] { arc, Line.TwoPoints(arc.EndPoint, GeoPoint.Origin), Line.TwoPoints(GeoPoint.Origin, arc.StartPoint) }, false);
+            Face round = Make3D.MakePrism(Make3D.MakeFace(profile, null), 10.0 * GeoVector.ZAxis).Shells[0].Faces.Single(f => f.Surface is CylindricalSurface);
+            Edge[] arcs = round.AllEdges.Where(e => e.Curve3D is Ellipse).ToArray();
+            typeof(BRepOperation).GetMethod("SynchronizeEdges3DFromFacePCurveForIxviTo", System.Reflection.BindingFlags.Static | System.Reflection.BindingFlags.NonPublic).Invoke(null, new object[] { round, arcs, false, "test" });
+            foreach (Edge edge in arcs)
+                Assert.True((edge.Curve3D.PointAt(0.5) | new GeoPoint(-5.0 / Math.Sqrt(2.0), 5.0 / Math.Sqrt(2.0), edge.Vertex1.Position.z)) < 1e-6);
+        }
+
+        // the spherical corner between the bottom of a cylinder (radius 2) and a half of its rim, whose ends are a half turn
+        // apart: every point of the face lies on the sphere of radius 2 touching the bottom plane
+        [Fact]
+        public void SphereCornerOnAHalfRimLiesOnTheSphere()
+        {
+            Shell cylinder = Make3D.MakeCylinder(GeoPoint.Origin, 2.0 * GeoVector.XAxis, 10.0 * GeoVector.ZAxis).Shells[0];
+            Face side = cylinder.Faces.First(f => f.Surface is CylindricalSurface);
+            Face bottom = cylinder.Faces.Single(f => f.Surface is PlaneSurface && Math.Abs(f.Surface.PointAt(GeoPoint2D.Origin).z) < 1e-9);
+            Edge halfRim = side.AllEdges.Single(e => e.Curve3D is Ellipse && bottom.AllEdges.Contains(e));
+            Face corner = (Face)typeof(BRepOperation).GetMethod("MakeExistingFilletDegeneratePlaneCylinderSphereFaceForIxviTo", System.Reflection.BindingFlags.Static | System.Reflection.BindingFlags.NonPublic)
+                .Invoke(null, new object[] { bottom, halfRim, side, (ICylinder)side.Surface, 2.0, "test" });
+            Assert.NotNull(corner);
+            BoundingRect domain = corner.Domain;
+            for (int i = 0; i <= 4; ++i)
+                Assert.Equal(2.0, corner.Surface.PointAt(new GeoPoint2D(domain.Left + (domain.Right - domain.Left) * i / 4.0, (domain.Bottom + domain.Top) / 2.0)) | new GeoPoint(0, 0, 2), 6);
         }
     }
 }
