@@ -38,7 +38,7 @@ namespace RalveLin.Forms.Tests
             }
         }
 
-        // a drawing's 16:9 preview of a square is listed as a square (issue 132: the 96x72 list stretched it)
+        // a drawing's 16:9 preview of a square is listed as a square (before, the 96x72 list stretched it)
         [Fact]
         public void AListedPreviewKeepsTheShapeOfItsDrawing()
         {

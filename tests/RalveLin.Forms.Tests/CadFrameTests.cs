@@ -257,7 +257,7 @@ namespace RalveLin.Forms.Tests
         }
 
         // a double click on an MText of two paragraphs, a bold word and the second line centred, shown large, opens its
-        // editor with them, and a word changed there is kept (issue 133: loaded again at the editor's first width, its
+        // editor with them, and a word changed there is kept (before, loaded again at the editor's first width, its
         // lines wrapped and Mono's alignment threw)
         [Fact]
         public void ADoubleClickedLargeMultilineTextOfTwoAlignedParagraphsOpensInItsEditor()
@@ -288,7 +288,7 @@ namespace RalveLin.Forms.Tests
             Assert.Contains("\\pqc;", raw);
         }
 
-        // in the editor a word made bold with the bar, then End and Enter: a new line, typed on in bold (issue 136: Mono kept
+        // in the editor a word made bold with the bar, then End and Enter: a new line, typed on in bold (before, Mono kept
         // the length selected again by the bar after the caret moved on, and its SelectionFont threw on the new line)
         [Fact]
         public void EnterAfterAWordMadeBoldInTheMultilineTextEditorStartsANewLine()
@@ -315,9 +315,9 @@ namespace RalveLin.Forms.Tests
             Assert.Equal("\\pql;Alpha {\\fDejaVu Sans|b1|i0;bold}\\P{\\fDejaVu Sans|b1|i0;next}", raw);
         }
 
-        // an MText whose content was typed on its property page, opened in the editor and closed with OK, keeps it (issue 136:
-        // its bold had moved one letter on, and the line end was read bold; issue 170: the plain space between two underlined
-        // words took the underline of the word before it; issue 181: the bold last letter was read plain)
+        // an MText whose content was typed on its property page, opened in the editor and closed with OK, keeps it (before,
+        // its bold had moved one letter on, and the line end was read bold; the plain space between two underlined
+        // words took the underline of the word before it; the bold last letter was read plain)
         [Fact]
         public void AMultilineTextOpenedInItsEditorAndClosedWithOkKeepsItsContent()
         {
@@ -415,7 +415,7 @@ namespace RalveLin.Forms.Tests
         }
 
         // an MText whose line starts with a bold word before a long run, shown at 18 pt, opens in its editor with the word bold
-        // at every double click (issue 161: the text loaded before the editor had a handle lay wrapped with the bold as an
+        // at every double click (before, the text loaded before the editor had a handle lay wrapped with the bold as an
         // empty tag at the line's start, and unwrapping it threw in Mono's kerning cache)
         [Fact]
         public void AMultilineTextWithABoldWordBeforeALongRunOpensInItsEditorAtEveryDoubleClick()
@@ -444,7 +444,7 @@ namespace RalveLin.Forms.Tests
         }
 
         // a text typed in the editor with its lines left, right, centred and left keeps them after OK and after two opens
-        // closed with OK (issue 161: Mono read each line end between paragraphs of different alignments as Left, and that
+        // closed with OK (before, Mono read each line end between paragraphs of different alignments as Left, and that
         // Left, written before the paragraph break, set the paragraph before it to Left when opened again)
         [Fact]
         public void AMultilineTextOfDifferentlyAlignedLinesKeepsThemThroughItsEditor()
@@ -482,8 +482,8 @@ namespace RalveLin.Forms.Tests
         }
 
         // an MText whose centred first paragraph wraps in its editor at 12 pt: a click on the wrapped line, Down, Up, End, a
-        // word typed there and C, OK, then an open closed with OK: the word is in, the paragraphs keep their alignments (issue
-        // 170: Mono's RichTextBox threw on the alignment of a selection on a wrapped line of the first paragraph)
+        // word typed there and C, OK, then an open closed with OK: the word is in, the paragraphs keep their alignments (before,
+        // Mono's RichTextBox threw on the alignment of a selection on a wrapped line of the first paragraph)
         [Fact]
         public void AMultilineTextWhoseFirstParagraphWrapsInItsEditorIsEditedThere()
         {
@@ -698,7 +698,7 @@ namespace RalveLin.Forms.Tests
                 Assert.InRange(Assert.IsType<BSpline>(spline).DistanceTo(p), 0, 1e-6);
         }
 
-        // issue 203: each typed point keeps the Multiline going (it ended at the first with nothing), Enter makes the two
+        // each typed point keeps the Multiline going (it ended at the first with nothing), Enter makes the two
         // polylines 10 apart along the points
         [Fact]
         public void PointsTypedIntoTheActionPageMakeAMultiline()
@@ -722,7 +722,7 @@ namespace RalveLin.Forms.Tests
             Assert.Contains(new[] { new GeoPoint(1200, -305, 0), new GeoPoint(1395, -305, 0), new GeoPoint(1395, -400, 0) }, made);
         }
 
-        // issue 203: two typed points make the construction line through both (the command ended with none)
+        // two typed points make the construction line through both (the command ended with none)
         [Fact]
         public void TwoTypedPointsMakeATwoPointConstructionLine()
         {
@@ -798,7 +798,7 @@ namespace RalveLin.Forms.Tests
                 try { Assert.True(frame.OnCommand("MenuId.Insert")); }
                 finally { timer.Dispose(); }
                 Pick("Insert.Source", 0);
-                // the block shown in the list is taken with Return (issue 179)
+                // the block shown in the list is taken with Return
                 string[] offeredBlocks = Pick("Insert.Block", 0, true);
                 IView view = canvas.GetView();
                 PointF at = view.Projection.ProjectF(new GeoPoint(60, -40, 0));
@@ -814,7 +814,7 @@ namespace RalveLin.Forms.Tests
             Assert.InRange(inserted.GetExtent(0.0).Xmin, 59, 61);
         }
 
-        // a typed insertion point goes on to the block still to be chosen, not into the optional scale rows (issue 183)
+        // a typed insertion point goes on to the block still to be chosen, not into the optional scale rows
         [Fact]
         public void InsertWithATypedPointAsksForTheBlockAndInsertsItThere()
         {
@@ -842,7 +842,7 @@ namespace RalveLin.Forms.Tests
             Assert.Equal(new GeoPoint(850, -650, 0), inserted.Insertion * GeoPoint.Origin);
         }
 
-        // once a face or an edge is picked, the box below the tree takes the typed distance or radius (issue 184): the box's top
+        // once a face or an edge is picked, the box below the tree takes the typed distance or radius: the box's top
         // face offset by 5, then an edge rounded by 4
         [Fact]
         public void OffsetFacesAndFilletTakeTheValueTypedAfterThePick()
@@ -874,7 +874,7 @@ namespace RalveLin.Forms.Tests
         }
 
         // Mirror's copy changed with the keys in the closed list (Mono commits no such change) is taken, and the page goes on
-        // to the axis: the points typed into the box next make it, the circle is copied (issue 179)
+        // to the axis: the points typed into the box next make it, the circle is copied
         [Fact]
         public void ACopyChosenWithTheKeysIsTakenAndThePointsTypedNextMakeTheAxis()
         {
@@ -900,7 +900,7 @@ namespace RalveLin.Forms.Tests
             Assert.Equal(new[] { 40.0, 80.0 }, circles.Select(c => Math.Round(c.Center.x, 6)).OrderBy(x => x));
         }
 
-        // a tag typed into an attribute definition goes on to the optional prompt row, not past it to the position (issue 201)
+        // a tag typed into an attribute definition goes on to the optional prompt row, not past it to the position
         [Fact]
         public void AttributeDefinitionTypedInTurnGoesOnFromTheTagToThePrompt()
         {
@@ -1002,7 +1002,7 @@ namespace RalveLin.Forms.Tests
 
         // the layer manager's changes, each made in its own undo frame as the dialog makes them (new layer shown, hidden,
         // locked, renamed with a colour, made current), and the layer bar's current-only, are each one undo step that a
-        // redo makes again (issue 111: the layer lists, layers and views noted no undo)
+        // redo makes again (before, the layer lists, layers and views noted no undo)
         [Fact]
         public void EachLayerChangeIsOneUndoStep()
         {
@@ -1039,7 +1039,7 @@ namespace RalveLin.Forms.Tests
         }
 
         // a shortcut key pressed with the focus on a drop-down list (the toolbar's colour box after a pick) goes to the
-        // shortcuts; in an editable combo it stays with the box (issue 112)
+        // shortcuts; in an editable combo it stays with the box
         [Fact]
         public void AShortcutKeyOnADropDownListGoesToTheShortcuts()
         {
@@ -1056,7 +1056,7 @@ namespace RalveLin.Forms.Tests
                     Message m = Message.Create(box.Handle, 0x100, (IntPtr)(int)Keys.Z, (IntPtr)0x00000001);
                     filter.PreFilterMessage(ref m);
                 }
-                // a dropped-down list keeps its keys, Escape too, which closes it and leaves the command (issue 179)
+                // a dropped-down list keeps its keys, Escape too, which closes it and leaves the command
                 list.Items.Add("a");
                 list.DroppedDown = true;
                 Assert.True(frame.OnCommand("MenuId.Constr.Circle.CenterRadius"));
@@ -1073,7 +1073,7 @@ namespace RalveLin.Forms.Tests
         }
 
         // after a command ended on a value typed into the action page's box, a shortcut key pressed there goes to the
-        // shortcuts, and the emptied box takes no text (issue 189)
+        // shortcuts, and the emptied box takes no text
         [Fact]
         public void AShortcutKeyInTheValueBoxAfterTheCommandEndedGoesToTheShortcuts()
         {

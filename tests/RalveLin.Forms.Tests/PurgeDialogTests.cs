@@ -48,7 +48,7 @@ namespace RalveLin.Forms.Tests
             Assert.True(removed);
             Assert.Null(project.LayerList.Get("Unused"));
             Assert.Null(project.FindBlockDefinition("Spare"));
-            // one undo gives back all it removed (issue 111)
+            // one undo gives back all it removed
             Assert.True(project.Undo.UndoLastStep());
             Assert.NotNull(project.LayerList.Get("Unused"));
             Assert.NotNull(project.FindBlockDefinition("Spare"));

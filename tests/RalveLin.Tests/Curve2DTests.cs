@@ -115,7 +115,7 @@ public class Curve2DTests
         Assert.True((offset.SubCurves[1].EndPoint | new GeoPoint2D(-1, 5)) < 1e-9);
     }
     // an arc starting 0.5e-6 inside an ellipse (touching it within eps) and leaving it at 30°: one crossing, its start,
-    // not also the crossing just past its start found beyond the first segment of its polyline (issue 118's mend)
+    // not also the crossing just past its start found beyond the first segment of its polyline
     [Fact]
     public void A_curve_starting_within_eps_inside_an_ellipse_meets_it_once()
     {

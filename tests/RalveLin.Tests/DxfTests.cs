@@ -17,7 +17,7 @@ public class DxfTests
 
     private static T[] Of<T>(Project project) => project.GetActiveModel().OfType<T>().ToArray();
 
-    // the drawing of the issue: lines, an arc, a polyline, a text, a dimension, a hatch and a block, written as the
+    // a drawing of lines, an arc, a polyline, a text, a dimension, a hatch and a block, written as the
     // file worker writes it and opened again as the program opens it
     [Fact]
     public void DrawingRoundTripsThroughDxf()
@@ -251,7 +251,7 @@ public class DxfTests
     }
 
     // with no substitute font chosen before, a DXF text whose style names no font opens in the system's sans-serif face
-    // where none of the preferred faces is installed, not in the first installed family (a symbol face here) (issue 148)
+    // where none of the preferred faces is installed, not in the first installed family (a symbol face here)
     [Fact]
     public void With_no_substitute_font_chosen_a_dxf_text_of_a_style_without_a_font_opens_in_the_sans_serif_face()
     {

@@ -324,7 +324,7 @@ public class FrameworkTests
         Assert.Contains(trimmed, view.Model.AllObjects);
     }
 
-    // a click 4 mm from a corner, both lines in the pick square: the line under the mouse is cut, not the one drawn first (issue 188)
+    // a click 4 mm from a corner, both lines in the pick square: the line under the mouse is cut, not the one drawn first
     [Fact]
     public void Trimming_beside_a_corner_cuts_the_line_under_the_mouse()
     {
@@ -342,7 +342,7 @@ public class FrameworkTests
     }
 
     // a click on a block's line, a line 3 mm beside it drawn after: the block is taken as before; of objects as near only
-    // the curves are ordered by their distance to the mouse (issue 188)
+    // the curves are ordered by their distance to the mouse
     [Fact]
     public void A_click_on_a_block_beside_a_line_drawn_after_it_selects_the_block()
     {
@@ -603,7 +603,7 @@ public class FrameworkTests
     }
 
     // Hatch (with holes) in the square around circles r 8, 4, 2 and 1: islands in islands alternate, the ring between
-    // r 4 and r 2 and the r 1 disk are filled again, the ring between r 2 and r 1 stays open (issue 180)
+    // r 4 and r 2 and the r 1 disk are filled again, the ring between r 2 and r 1 stays open
     [Fact]
     public void Hatch_with_holes_alternates_islands_in_islands()
     {
@@ -2936,7 +2936,7 @@ public class FrameworkTests
         Assert.True(Precision.IsEqual(new GeoPoint(30, -10, 0), circle.Center) && Math.Abs(circle.Radius - 10) < 1e-6);
     }
 
-    // Extend (its row names the 延長する曲線, issue 179): the arc about the origin r 50 from 0° to 90°, clicked near its 90° end, runs on to the line x = -30 (126.87°)
+    // Extend (its row names the 延長する曲線): the arc about the origin r 50 from 0° to 90°, clicked near its 90° end, runs on to the line x = -30 (126.87°)
     [Fact]
     public void Extend_lengthens_an_arc_to_its_boundary()
     {

@@ -263,7 +263,7 @@ public class GeoObjectModelTests
         Assert.Equal(4, paint.Polylines);
     }
 
-    // issue 196: the glyphs were placed by the font's cell ascent, which is not where the path's layout puts the baseline
+    // the glyphs were placed by the font's cell ascent, which is not where the path's layout puts the baseline
     // (IPAGothic: 0.07 of the height apart, the Arial substitute half of it)
     [Fact]
     public void A_text_stands_on_its_baseline_where_the_fonts_cell_ascent_is_not_the_layouts()
@@ -275,7 +275,7 @@ public class GeoObjectModelTests
     }
 
     // multiline texts 100 wide, 5 high (lines 6 apart): a paragraph's first line is placed by the codes after the \P that
-    // starts it (issue 154: it took the codes of the paragraph before), its wrapped lines too
+    // starts it (before, it took the codes of the paragraph before), its wrapped lines too
     [Fact]
     public void Each_paragraph_of_a_multiline_text_is_drawn_with_its_own_alignment_and_indent()
     {
