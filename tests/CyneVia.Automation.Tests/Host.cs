@@ -72,7 +72,7 @@ namespace CyneVia.Automation.Tests
     /// </summary>
     public sealed class Session : IDisposable
     {
-        // fmMain.2.vb FreeRestrictedExportFormats
+        // fmMain.AnalysisAndAutoSave.vb FreeRestrictedExportFormats
         private static readonly HashSet<string> FreeRestrictedExportFormats = new(StringComparer.OrdinalIgnoreCase)
             { "dxf", "dwg", "jww", "step", "stp", "obj", "svg", "p21", "sfc", "ifc" };
         private readonly string sessions = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "t-sessions-" + Guid.NewGuid().ToString("N"));
@@ -110,7 +110,7 @@ namespace CyneVia.Automation.Tests
             Client = new LocalCadClient(Server.Session);
         }
 
-        // fmMain.24.vb IsExportFormatAllowed with an inactive session
+        // fmMain.DrawingScreenAndStartup.vb IsExportFormatAllowed with an inactive session
         private static bool IsExportFormatAllowed(string format) => !FreeRestrictedExportFormats.Contains(Project.NormalizeExportFormat(format));
 
         public void Dispose()
