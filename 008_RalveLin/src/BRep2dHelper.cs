@@ -9,7 +9,7 @@ using Svg;
 
 namespace RalveLin { 
     public partial class BRepOperation : OctTree<BRepItem> {
-    private sealed partial class qn {
+    private sealed partial class FilletStripesState {
 
         /// <summary>
         /// Finds where the moving stripe's edge crosses the support line on the common face. Stages

@@ -10,7 +10,7 @@ namespace RalveLin
 {
 	public partial class BRepOperation : OctTree<BRepItem>
 	{
-		private sealed partial class qn
+		private sealed partial class FilletStripesState
 		{
 			internal bool TryCloseWithPlanarCap(GeoObject.Shell candidate, string label, ref us state)
 			{

@@ -306,7 +306,7 @@ public Edge exactRail1, exactRail2;
 public double tolerance;
 public bool sectionAtConstantU;
 public string exactRailFailure;
-public qn ggs;
+public FilletStripesState ggs;
 
 /// <summary>
 /// Maps a 3D point onto the old face. The result snaps to the nearer end of the old joint section

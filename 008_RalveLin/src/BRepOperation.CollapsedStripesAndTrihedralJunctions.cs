@@ -10,7 +10,7 @@ namespace RalveLin
 {
     public partial class BRepOperation : OctTree<BRepItem>
     {
-        private sealed partial class qn
+        private sealed partial class FilletStripesState
         {
             /// <summary>
             /// Returns the original analytic fillet face, or a face rebuilt on its surface, when

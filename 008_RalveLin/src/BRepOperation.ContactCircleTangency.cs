@@ -130,7 +130,7 @@ namespace RalveLin
             public Dictionary<Edge, ICurve2D> mappedTopCurves;
             public Dictionary<Tuple<Vertex, int>, GeoLib.GeoObject.ICurve> connectorByVertex;
             public GeoVector commonNormal;
-            public qn ghu;
+            public FilletStripesState ghu;
 
             public wr()
             {
@@ -361,7 +361,7 @@ namespace RalveLin
             public bool rollingStripe;
             public GeoLib.GeoObject.Face terminal;
             public IxviToFilletStripeData stripe;
-            public qn gih;
+            public FilletStripesState gih;
 
             public ww()
             {

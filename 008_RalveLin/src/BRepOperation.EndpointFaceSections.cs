@@ -635,7 +635,7 @@ namespace RalveLin
             }
         }
 
-        private sealed partial class qn
+        private sealed partial class FilletStripesState
         {
             public double radius;
             public bool traceRoundEdges;

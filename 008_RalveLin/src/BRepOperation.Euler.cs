@@ -9,7 +9,7 @@ namespace RalveLin
 {
     public partial class BRepOperation : OctTree<BRepItem>
     {
-        private sealed partial class qn
+        private sealed partial class FilletStripesState
         {
             /// <summary>
             /// Accepts a single plane-plane fillet result only if topology rebuilds, every cylinder

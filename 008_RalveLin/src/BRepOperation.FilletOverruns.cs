@@ -9,7 +9,7 @@ namespace RalveLin
 {
 	public partial class BRepOperation : OctTree<BRepItem>
 	{
-		private sealed partial class qn
+		private sealed partial class FilletStripesState
 		{
 			/// <summary>
 			/// Closes each selected edge of an exact closed smooth chain that has no fillet yet,

@@ -9,7 +9,7 @@ using RalveLin.GeoObject;
 using RalveLin.Shapes;
 namespace RalveLin {
     public partial class BRepOperation : OctTree<BRepItem> {
-        private sealed partial class qn
+        private sealed partial class FilletStripesState
         {
             internal void gay(Edge rail, ref BRepOperation.ub swap)
             {

@@ -667,7 +667,7 @@ namespace RalveLin
                     return false;
                 }
                 GeoPoint currentContact = support1.Surface.GetDistance(firstJointCurve.StartPoint) <= support1.Surface.GetDistance(firstJointCurve.EndPoint) ? firstJointCurve.StartPoint : firstJointCurve.EndPoint;
-                qn rebuild = new qn { radius = radius, filletStripes = filletStripes, rawFillets = rawFillets, tangentialIntersectionEdges = tangentialIntersectionEdges };
+                FilletStripesState rebuild = new FilletStripesState { radius = radius, filletStripes = filletStripes, rawFillets = rawFillets, tangentialIntersectionEdges = tangentialIntersectionEdges };
                 return rebuild.TryRebuildTruncatedStripe(support1, firstSourceEdge, firstStripe, firstJointCurve, currentContact, anchor, tangentRailOnSupport1,
                     out firstRebuiltStripe, out firstRebuiltRail, out firstRebuiltCenter, out firstRebuiltFailure, onRail1, onRail2, p13 as Face);
             }
@@ -845,7 +845,7 @@ namespace RalveLin
                     rail1Contact = commonIsFirst ? independentFirstAnchor : independentFirstWallPoint;
                     rail2Contact = commonIsFirst ? independentFirstWallPoint : independentFirstAnchor;
                 }
-                qn rebuild = new qn
+                FilletStripesState rebuild = new FilletStripesState
                 {
                     radius = radius,
                     edges = edges,
@@ -1204,7 +1204,7 @@ namespace RalveLin
                 Edge anchorRail = commonIsFirst ? pendingFirstRebuiltStripe.TangentRailOnSupport1 : pendingFirstRebuiltStripe.TangentRailOnSupport2;
                 ICurve recorded = firstRecordedSection.Curve3D;
                 GeoPoint currentContact = commonFace.Surface.GetDistance(recorded.StartPoint) <= commonFace.Surface.GetDistance(recorded.EndPoint) ? recorded.StartPoint : recorded.EndPoint;
-                qn rebuild = new qn
+                FilletStripesState rebuild = new FilletStripesState
                 {
                     radius = radius,
                     edges = edges,

@@ -12,7 +12,7 @@ namespace RalveLin
 
     public partial class BRepOperation : OctTree<BRepItem>
     {
-        partial class qn
+        partial class FilletStripesState
         {
             internal bool cwc(double u0, ISurface surface, ref qo context)
             {

@@ -5,7 +5,7 @@ namespace RalveLin
 {
     public partial class BRepOperation : OctTree<BRepItem>
     {
-        private sealed partial class qn
+        private sealed partial class FilletStripesState
         {
             /// <summary>
             /// Joins a rounded strip's section edge to the matching edge on the point-corner face,

@@ -5,7 +5,7 @@ namespace RalveLin
 {
 	public partial class BRepOperation : OctTree<BRepItem>
 	{
-		private sealed partial class qn
+		private sealed partial class FilletStripesState
 		{
 			/// <summary>
 			/// Builds the corner patch where two fillet stripes meet across three faces. Returns

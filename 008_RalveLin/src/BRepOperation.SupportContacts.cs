@@ -10,7 +10,7 @@ namespace RalveLin
 {
     public partial class BRepOperation : OctTree<BRepItem>
     {
-        private sealed partial class qn
+        private sealed partial class FilletStripesState
         {
             internal bool
             gdl(Edge selectedEdge, Face rawFace, Face supportFace)
@@ -143,7 +143,7 @@ namespace RalveLin
         private sealed class qs
         {
             public KeyValuePair<Vertex, List<Edge>> vertexToEdge;
-            public qn gdq;
+            public FilletStripesState gdq;
 
             internal Edge gdr(Edge source, IxviToFilletStripeData stripe)
             {
@@ -292,7 +292,7 @@ namespace RalveLin
         {
             public KeyValuePair<Vertex, int> item;
             public Edge endpointEdge;
-            public qn geg;
+            public FilletStripesState geg;
 
             internal bool
             geh(KeyValuePair<Edge, Tuple<Face, Face>> kv) =>
@@ -306,7 +306,7 @@ namespace RalveLin
         private sealed class rr
         {
             public Edge calculationEdge;
-            public qn geq;
+            public FilletStripesState geq;
             public Func<Edge, bool> ger, ges, geu;
 
             /// <summary>
@@ -355,7 +355,7 @@ namespace RalveLin
             public Edge source;
             public bool nurbsCylinder;
             public ISurface firstSupport, secondSupport;
-            public qn gfg;
+            public FilletStripesState gfg;
 
             internal bool
             gfh(Vertex vertex) => gfg.selectedVertexUseCount.TryGetValue(vertex, out int uses) &&
@@ -472,7 +472,7 @@ namespace RalveLin
             public ISurface contactSurface;
             public Face cylinderFace;
             public ICylinder cylinder;
-            public qn gfp;
+            public FilletStripesState gfp;
 
             internal bool
             gfq(Vertex vertex)
@@ -563,7 +563,7 @@ namespace RalveLin
             public ISurface offsetSurface1, offsetSurface2;
             public Edge sourceEdge;
             public double signedOffset;
-            public qn ggl;
+            public FilletStripesState ggl;
 
             // Verify interior stations against the actual rolling-ball offset
             // and support plane.

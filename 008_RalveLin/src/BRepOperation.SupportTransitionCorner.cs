@@ -8,7 +8,7 @@ namespace RalveLin
 {
     public partial class BRepOperation : OctTree<BRepItem>
     {
-        private sealed partial class qn
+        private sealed partial class FilletStripesState
         {
             /// <summary>
             /// Splits a support-transition corner into three stacked Coons patches between the

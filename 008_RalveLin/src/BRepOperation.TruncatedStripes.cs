@@ -16,7 +16,7 @@ namespace RalveLin;
 
 public partial class BRepOperation : OctTree<BRepItem>
 {
-    private sealed partial class qn
+    private sealed partial class FilletStripesState
     {
         private RalveLin.GeoObject.ICurve currentSection;
         private Face oldFace;

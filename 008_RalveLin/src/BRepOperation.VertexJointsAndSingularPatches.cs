@@ -17,7 +17,7 @@ namespace RalveLin
     /// </summary>
     public partial class BRepOperation : OctTree<BRepItem>
     {
-        private sealed partial class qn
+        private sealed partial class FilletStripesState
         {
             internal bool fzw(GeoObject.Shell result, string stage)
             {
