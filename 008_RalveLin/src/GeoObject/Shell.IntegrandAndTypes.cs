@@ -9,7 +9,7 @@ namespace RalveLin.GeoObject
 {
     public partial class Shell : IGeoObjectImpl, ISerializable, IColorDef, ITransparency, IGetSubShapes, IGeoObjectOwner, IDeserializationCallback, IExportStep, IJsonSerialize, IJsonSerializeDone
     {
-        private sealed partial class brp
+        private sealed partial class NurbsFaceVolumeIntegration
         {
             internal double EvaluateIntegrand(GeoPoint2D uv)
             {

@@ -6,7 +6,7 @@ namespace RalveLin.GeoObject
         /// The data of the volume integration over a NURBS face: the surface, its uv bounds, the
         /// Gauss-Legendre nodes and weights, the break points of the inner direction and the state.
         /// </summary>
-        private sealed partial class brp
+        private sealed partial class NurbsFaceVolumeIntegration
         {
             private NurbsSurface surface;
             private BoundingRect bounds;
