@@ -117,7 +117,7 @@ public sealed partial class CadApiService : ICadAutomationApi, ICadModelApi, ICa
     /// token is not triggered.
     /// </summary>
     public Task<JobInfo> CancelJobAsync(string jobId, CancellationToken cancellationToken = default) => Dispatch(() => { WorkJob job = Job(jobId); if (job.Info.State is "running" or "ready") { job.Cancellation.Cancel(); job.Result = null; job.Info = job.Info with { State = "cancelled", Stage = "cancelled", Message = "Calculation discarded; drawing unchanged." }; } return job.Info; }, cancellationToken);
-    public Task<EditResult> CommitJobAsync(CommitJobRequest request, CancellationToken cancellationToken = default) => Dispatch(new ek { request = request, ahr = this }.Commit, cancellationToken);
+    public Task<EditResult> CommitJobAsync(CommitJobRequest request, CancellationToken cancellationToken = default) => Dispatch(new JobCommit { request = request, service = this }.Commit, cancellationToken);
     private async Task RunWorkerAsync(WorkJob job, WorkerInput input, int seconds)
     {
         string folder = Path.Combine(Path.GetTempPath(), "CyneVia-API", job.Info.Id); bool entered = false;

@@ -75,9 +75,9 @@ public sealed partial class CadApiService
         return [];
     }
 
-    sealed partial class ek
+    sealed partial class JobCommit
     {
         public CommitJobRequest request;
-        public CadApiService ahr;
+        public CadApiService service;
     }
 }

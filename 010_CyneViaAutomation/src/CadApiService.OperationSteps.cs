@@ -1,50 +1,50 @@
 using System; using System.Collections.Generic; using System.Globalization; using System.Linq; using System.Text; using System.Text.Json; using System.Threading; using IxviToApi=CyneVia.Api;
 namespace CyneVia.Automation;
 public sealed partial class CadApiService:IxviToApi.ICadAutomationApi,IxviToApi.ICadModelApi,IxviToApi.ICadApi,IDisposable,IxviToApi.ICadFileApi,IxviToApi.ICadInteractionApi,IxviToApi.ICadWorkspaceApi,IxviToApi.ICadJobApi,IxviToApi.ICadInputApi{
- sealed partial class ek{
+ sealed partial class JobCommit{
   internal IxviToApi.EditResult Commit(){
  // The fingerprint is the serialized request, so a repeated OperationId with an identical request
  // returns the remembered result instead of committing twice. A different request under the same
  // id is left to Replay to judge.
- ArgumentNullException.ThrowIfNull(request,nameof(request));var previous=ahr.Current(true,false);var fingerprint="commit:"+JsonSerializer.Serialize(request,IxviToApi.LocalProtocol.Json);var replay=ahr.Replay(request.DocumentId,request.OperationId,fingerprint);if(replay!=null)return replay;
+ ArgumentNullException.ThrowIfNull(request,nameof(request));var previous=service.Current(true,false);var fingerprint="commit:"+JsonSerializer.Serialize(request,IxviToApi.LocalProtocol.Json);var replay=service.Replay(request.DocumentId,request.OperationId,fingerprint);if(replay!=null)return replay;
  // The job must belong to this document and must have been computed from the current revision. A
  // result based on an older revision could overwrite edits made while it was computing, so it is
  // rejected instead of merged.
- ahr.ValidateTarget(request.DocumentId,request.ExpectedRevision);var job=ahr.Job(request.JobId);ahr.RequirePermission(job.Request.Operation);if(job.Info.DocumentId!=ahr.documentId)throw new IxviToApi.CadApiException("document_changed","The result belongs to another document.");if(job.Info.SourceRevision!=ahr.revision)throw new IxviToApi.CadApiException("revision_conflict","Drawing changed while computing. Start the operation again from its new state.");if(job.Info.State!="ready"||job.Result==null)throw new IxviToApi.CadApiException("job_not_ready","Only a ready, uncommitted result can be committed.");
+ service.ValidateTarget(request.DocumentId,request.ExpectedRevision);var job=service.Job(request.JobId);service.RequirePermission(job.Request.Operation);if(job.Info.DocumentId!=service.documentId)throw new IxviToApi.CadApiException("document_changed","The result belongs to another document.");if(job.Info.SourceRevision!=service.revision)throw new IxviToApi.CadApiException("revision_conflict","Drawing changed while computing. Start the operation again from its new state.");if(job.Info.State!="ready"||job.Result==null)throw new IxviToApi.CadApiException("job_not_ready","Only a ready, uncommitted result can be committed.");
  // Consumed objects are resolved and checked as editable before anything changes. For a single
  // dynamic block reference, the result copy is reconnected to the source's block definition before
  // it is added.
- var sources=ahr.ResolveEntities(job.Consumed,100,true);ahr.RequireEditable(sources);var objects=job.Result;if(job.Request.Operation=="block.dynamic"&&objects is{Length:1} dynamic_&&dynamic_[0] is RalveLin.GeoObject.BlockRef refCopy&&sources is{Length:1}&&sources[0] is RalveLin.GeoObject.BlockRef refSource)RalveLin.Actions.AutomationDirectEditing.ReconnectBlockDefinition(refCopy,refSource.ReferencedBlock);
+ var sources=service.ResolveEntities(job.Consumed,100,true);service.RequireEditable(sources);var objects=job.Result;if(job.Request.Operation=="block.dynamic"&&objects is{Length:1} dynamic_&&dynamic_[0] is RalveLin.GeoObject.BlockRef refCopy&&sources is{Length:1}&&sources[0] is RalveLin.GeoObject.BlockRef refSource)RalveLin.Actions.AutomationDirectEditing.ReconnectBlockDefinition(refCopy,refSource.ReferencedBlock);
  // New objects with no sources take the project's current color and defaults. A hatch keeps its
  // style by name from the project list, or keeps its own style if that name is not found.
  // Replacements copy their appearance from the first source instead. A locked result layer aborts
  // the commit before the model is touched.
- foreach(var o in objects){if(sources.Length==0){var h=(o as RalveLin.GeoObject.Hatch)?.HatchStyle;if(o is RalveLin.Attribute.IColorDef c)c.ColorDef=ahr.project.ColorList.Current;ahr.project.SetDefaults(o);if(o is RalveLin.GeoObject.Hatch ch&&h!=null)ch.HatchStyle=ahr.project.HatchStyleList.Find(h.Name)??h;}else CadApiService.CopyAppearance(o,sources[0]);if(((RalveLin.Attribute.ILayer)o).Layer?.Locked??false)throw new IxviToApi.CadApiException("layer_locked","Result layer is locked.");CadApiService.ValidateGeometry(o);}
+ foreach(var o in objects){if(sources.Length==0){var h=(o as RalveLin.GeoObject.Hatch)?.HatchStyle;if(o is RalveLin.Attribute.IColorDef c)c.ColorDef=service.project.ColorList.Current;service.project.SetDefaults(o);if(o is RalveLin.GeoObject.Hatch ch&&h!=null)ch.HatchStyle=service.project.HatchStyleList.Find(h.Name)??h;}else CadApiService.CopyAppearance(o,sources[0]);if(((RalveLin.Attribute.ILayer)o).Layer?.Locked??false)throw new IxviToApi.CadApiException("layer_locked","Result layer is locked.");CadApiService.ValidateGeometry(o);}
  // Descriptions are taken before the objects are added, so the returned infos reflect the
  // committed objects.
- var infos=objects.Select(ahr.Describe).ToArray();
+ var infos=objects.Select(service.Describe).ToArray();
  // Sources are removed before the results are added. If a removed source still has the model as
  // its owner, the model refused the removal, and throwing inside Atomic keeps the drawing from
  // holding both the old and new geometry.
- ahr.Atomic(()=>{foreach(var s in sources){ahr.model.Remove(s);if(s.Owner==ahr.model)throw new IxviToApi.CadApiException("deletion_rejected","The model rejected replacement.");}ahr.AddObjects(objects);
+ service.Atomic(()=>{foreach(var s in sources){service.model.Remove(s);if(s.Owner==service.model)throw new IxviToApi.CadApiException("deletion_rejected","The model rejected replacement.");}service.AddObjects(objects);
  // the dimensions of the layouts' drawing views follow the model edges they are linked to (through the edges' drawing ids)
- foreach(var sheet in ahr.frameAccessor?.Invoke()?.AllViews.OfType<RalveLin.LayoutView>()??[])foreach(var patch in sheet.Layout.Patches)sheet.UpdateAssociativeDimensionsForPatch(patch,true);});
+ foreach(var sheet in service.frameAccessor?.Invoke()?.AllViews.OfType<RalveLin.LayoutView>()??[])foreach(var patch in sheet.Layout.Patches)sheet.UpdateAssociativeDimensionsForPatch(patch,true);});
  // The result counts as changed only if something was removed or added. It is remembered under the
  // operation id before the job is marked committed.
- var result=new IxviToApi.EditResult(ahr.Snapshot(),infos,sources.Length!=0||objects.Length!=0);ahr.Remember(request.OperationId,fingerprint,result);
+ var result=new IxviToApi.EditResult(service.Snapshot(),infos,sources.Length!=0||objects.Length!=0);service.Remember(request.OperationId,fingerprint,result);
  // Result is cleared so the job can never be committed a second time. The job_not_ready check
  // requires a non-null Result.
- job.Info=job.Info with{State="committed",Stage="committed"};job.Result=null;ahr.Present(previous,job.Request.SelectResult&&objects.Length!=0?objects:null);return result;
+ job.Info=job.Info with{State="committed",Stage="committed"};job.Result=null;service.Present(previous,job.Request.SelectResult&&objects.Length!=0?objects:null);return result;
   }
  }
  sealed class ReplaceSources{
   public RalveLin.GeoObject.IGeoObject[] sources;
   public RalveLin.GeoObject.IGeoObject[] objects;
-  public ek commit;
+  public JobCommit commit;
   internal void Run(){
  // This uses the same remove-then-verify order as Commit, so a refused removal throws before any
  // replacement is added.
- foreach(var s in sources){commit.ahr.model.Remove(s);if(s.Owner==commit.ahr.model)throw new IxviToApi.CadApiException("deletion_rejected","The model rejected replacement.");}commit.ahr.AddObjects(objects);
+ foreach(var s in sources){commit.service.model.Remove(s);if(s.Owner==commit.service.model)throw new IxviToApi.CadApiException("deletion_rejected","The model rejected replacement.");}commit.service.AddObjects(objects);
   }
  }
  sealed class JobProgress{
@@ -341,7 +341,7 @@ public sealed partial class CadApiService:IxviToApi.ICadAutomationApi,IxviToApi.
  if(existing==null)Remove(view);else Configure(oldDirection,oldUp,oldRepeat,oldCount,oldSpeed,oldLayers);
  }
  }
- sealed partial class hp{
+ sealed partial class AnimationDriveEdit{
   public IxviToApi.AnimationDriveParameters p;
   public RalveLin.DriveList drives;
   public RalveLin.IDrive existing;
