@@ -114,14 +114,14 @@ public sealed partial class CadApiService:IxviToApi.ICadAutomationApi,IxviToApi.
  sealed class FaceLabelQuery{
   public RalveLin.GeoObject.IGeoObject owner;
   public CadApiService service;
-  internal FaceLabels<IxviToApi.SubobjectRef,bc<string,string,string,string,int,double,double,double,IxviToApi.Point3,string>[]> DescribeFace(RalveLin.GeoObject.Face face,int index){
- var r=new IxviToApi.SubobjectRef(service.Describe(owner).Id,service.revision,"face",index);var labels=face.SurfaceLabels?.Items.Select(l=>new bc<string,string,string,string,int,double,double,double,IxviToApi.Point3,string>(l.Id,l.Text,l.ImageName,l.FontName,l.ColorArgb,l.Width,l.Height,l.RotationDegrees,CadApiService.ToPoint(face.Surface.PointAt(l.Center)),face.Surface.GetType().Name)).ToArray();return new FaceLabels<IxviToApi.SubobjectRef,bc<string,string,string,string,int,double,double,double,IxviToApi.Point3,string>[]>(r,labels);
+  internal FaceLabels<IxviToApi.SubobjectRef,SurfaceLabelReport<string,string,string,string,int,double,double,double,IxviToApi.Point3,string>[]> DescribeFace(RalveLin.GeoObject.Face face,int index){
+ var r=new IxviToApi.SubobjectRef(service.Describe(owner).Id,service.revision,"face",index);var labels=face.SurfaceLabels?.Items.Select(l=>new SurfaceLabelReport<string,string,string,string,int,double,double,double,IxviToApi.Point3,string>(l.Id,l.Text,l.ImageName,l.FontName,l.ColorArgb,l.Width,l.Height,l.RotationDegrees,CadApiService.ToPoint(face.Surface.PointAt(l.Center)),face.Surface.GetType().Name)).ToArray();return new FaceLabels<IxviToApi.SubobjectRef,SurfaceLabelReport<string,string,string,string,int,double,double,double,IxviToApi.Point3,string>[]>(r,labels);
  }
  }
  sealed class SurfaceLabelDescriber{
   public RalveLin.GeoObject.Face face;
-  internal bc<string,string,string,string,int,double,double,double,IxviToApi.Point3,string> Describe(RalveLin.GeoObject.SurfaceLabel l){
- return new bc<string,string,string,string,int,double,double,double,IxviToApi.Point3,string>(l.Id,l.Text,l.ImageName,l.FontName,l.ColorArgb,l.Width,l.Height,l.RotationDegrees,CadApiService.ToPoint(face.Surface.PointAt(l.Center)),face.Surface.GetType().Name);
+  internal SurfaceLabelReport<string,string,string,string,int,double,double,double,IxviToApi.Point3,string> Describe(RalveLin.GeoObject.SurfaceLabel l){
+ return new SurfaceLabelReport<string,string,string,string,int,double,double,double,IxviToApi.Point3,string>(l.Id,l.Text,l.ImageName,l.FontName,l.ColorArgb,l.Width,l.Height,l.RotationDegrees,CadApiService.ToPoint(face.Surface.PointAt(l.Center)),face.Surface.GetType().Name);
  }
  }
  sealed class OperationSources{
