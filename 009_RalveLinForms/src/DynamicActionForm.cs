@@ -24,12 +24,12 @@ public sealed class DynamicActionForm : Form
         this.value = value;
         Text = DialogText.Get(DynamicBlockEditSession.KindLabel(kind)) + DialogText.Get("の設定");
         axisChoice.SelectedItem = value.Axis;
-        columnText.Text = dt(value.ColumnOffset);
-        rowText.Text = dt(value.RowOffset);
-        multiplierText.Text = dt(value.DistanceMultiplier);
-        angleText.Text = dt(value.AngleOffset);
-        baseXText.Text = dt(value.BasePoint.x);
-        baseYText.Text = dt(value.BasePoint.y);
+        columnText.Text = FormatNumber(value.ColumnOffset);
+        rowText.Text = FormatNumber(value.RowOffset);
+        multiplierText.Text = FormatNumber(value.DistanceMultiplier);
+        angleText.Text = FormatNumber(value.AngleOffset);
+        baseXText.Text = FormatNumber(value.BasePoint.x);
+        baseYText.Text = FormatNumber(value.BasePoint.y);
         bool scaleFamily = kind == "BlockMoveAction" || kind == "BlockStretchAction" || kind == "BlockPolarStretchAction";
         axisChoice.Enabled = scaleFamily && parameter == DynamicParameterKind.Distance;
         columnText.Enabled = kind == "BlockArrayAction";
@@ -505,6 +505,6 @@ public sealed class DynamicActionForm : Form
     /// G12 keeps twelve significant digits in the user's culture, e.g. 0.1 + 0.2 shows as 0.3
     /// rather than 0.30000000000000004.
     /// </summary>
-    internal static string dt(double n) => n.ToString("G12", CultureInfo.CurrentCulture);
+    internal static string FormatNumber(double n) => n.ToString("G12", CultureInfo.CurrentCulture);
     #endregion
 }

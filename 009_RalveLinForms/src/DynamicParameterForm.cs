@@ -22,14 +22,14 @@ public sealed partial class DynamicParameterForm : Form
         labelText.Text = value.Label;
         secondaryLabelText.Text = value.SecondaryLabel;
         descriptionText.Text = value.Description;
-        firstXText.Text = fo(value.First.x); firstYText.Text = fo(value.First.y);
-        secondXText.Text = fo(value.Second.x); secondYText.Text = fo(value.Second.y);
+        firstXText.Text = FormatNumber(value.First.x); firstYText.Text = FormatNumber(value.First.y);
+        secondXText.Text = FormatNumber(value.Second.x); secondYText.Text = FormatNumber(value.Second.y);
         firstLabel.Text = DialogText.Get("基準点 X / Y / Z"); secondLabel.Text = DialogText.Get("終点 X / Y / Z");
         firstZText = AddZ(firstYText, value.First.z); secondZText = AddZ(secondYText, value.Second.z);
-        minText.Text = fo(value.Minimum); maxText.Text = fo(value.Maximum); incrementText.Text = fo(value.Increment);
-        choicesText.Text = string.Join("; ", value.Choices.Select(n => fo(n)));
-        secondaryMinText.Text = fo(value.SecondaryMinimum); secondaryMaxText.Text = fo(value.SecondaryMaximum); secondaryIncrementText.Text = fo(value.SecondaryIncrement);
-        secondaryChoicesText.Text = string.Join("; ", value.SecondaryChoices.Select(n => fo(n)));
+        minText.Text = FormatNumber(value.Minimum); maxText.Text = FormatNumber(value.Maximum); incrementText.Text = FormatNumber(value.Increment);
+        choicesText.Text = string.Join("; ", value.Choices.Select(n => FormatNumber(n)));
+        secondaryMinText.Text = FormatNumber(value.SecondaryMinimum); secondaryMaxText.Text = FormatNumber(value.SecondaryMaximum); secondaryIncrementText.Text = FormatNumber(value.SecondaryIncrement);
+        secondaryChoicesText.Text = string.Join("; ", value.SecondaryChoices.Select(n => FormatNumber(n)));
         baseStateText.Text = value.BaseStateName; flippedStateText.Text = value.FlippedStateName;
         showCheck.Checked = value.ShowInProperties; gripCheck.Checked = value.ShowGrip;
         bool magnitude = value.Kind is DynamicParameterKind.Distance or DynamicParameterKind.Rotation or DynamicParameterKind.XY or DynamicParameterKind.Polar;
@@ -75,7 +75,7 @@ public sealed partial class DynamicParameterForm : Form
     /// G12 with the current culture keeps round-trips through the boxes readable, e.g. 0.1+0.2
     /// shows as 0.3 instead of 0.30000000000000004.
     /// </summary>
-    internal static string fo(double? n) => n?.ToString("G12", CultureInfo.CurrentCulture) ?? "";
+    internal static string FormatNumber(double? n) => n?.ToString("G12", CultureInfo.CurrentCulture) ?? "";
     // Puts the Y box and a new Z box side by side in the cell the Y box occupied.
     private TextBox AddZ(TextBox y, double z)
     {
@@ -85,7 +85,7 @@ public sealed partial class DynamicParameterForm : Form
         fields.Controls.Remove(y);
         var panel = new TableLayoutPanel { Dock = DockStyle.Fill, ColumnCount = 2, Margin = Padding.Empty, Padding = Padding.Empty };
         panel.ColumnStyles.Add(new ColumnStyle(SizeType.Percent, 50)); panel.ColumnStyles.Add(new ColumnStyle(SizeType.Percent, 50));
-        var z2 = new TextBox { Text = fo(z), Dock = DockStyle.Fill }; panel.Controls.Add(y, 0, 0); panel.Controls.Add(z2, 1, 0);
+        var z2 = new TextBox { Text = FormatNumber(z), Dock = DockStyle.Fill }; panel.Controls.Add(y, 0, 0); panel.Controls.Add(z2, 1, 0);
         fields.Controls.Add(panel, p.Column, p.Row);
         return z2;
     }
