@@ -25,7 +25,7 @@ public sealed partial class CadApiService
     }
 
     /// <summary>A parent is valid when following it upwards never comes back to the drive.</summary>
-    private static bool uv(IDrive parent, IDrive drive, HashSet<IDrive> visited) => !Cycle(parent, drive, visited);
+    private static bool IsValidParentOf(IDrive parent, IDrive drive, HashSet<IDrive> visited) => !Cycle(parent, drive, visited);
 
     private static ICurve CurveResult(string id, Dictionary<string, IGeoObject> objects)
         => (objects.GetValueOrDefault(id) ?? throw new CadApiException("invalid_json", "Unknown entity.")) as ICurve ?? throw Invalid("Choose a curve.");

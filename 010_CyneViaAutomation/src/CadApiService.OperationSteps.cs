@@ -374,8 +374,8 @@ public sealed partial class CadApiService:IxviToApi.ICadAutomationApi,IxviToApi.
  return drives.SingleOrDefault(d=>d.Name==name)??throw CadApiService.Invalid("Drive not found: "+name);
  }
   internal bool IsValidParent(RalveLin.IDrive d){
- // A drive cannot be its own parent. The rest of the check is left to uv with a fresh visited set.
- return d!=existing&&CadApiService.uv(d,existing,new HashSet<RalveLin.IDrive>());
+ // A drive cannot be its own parent. The rest of the check is left to IsValidParentOf with a fresh visited set.
+ return d!=existing&&CadApiService.IsValidParentOf(d,existing,new HashSet<RalveLin.IDrive>());
  }
  }
 }
