@@ -1,4 +1,0 @@
-Partial Class SheetMetalOperationForm
-    Inherits System.Windows.Forms.Form
-
-End Class
