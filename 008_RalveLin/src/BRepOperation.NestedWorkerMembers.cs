@@ -894,7 +894,7 @@ namespace RalveLin
                 return UnionScope().TrimSupportFaceByRailPatch(sourceSupport, currentReplacement, p2, out trimmedReplacement, railsWhichMustRemain);
             }
 
-            // TryOrderRailChain and TryTrimSupportByRailChain (BRepOperation.96.cs) store their chain state in these
+            // TryOrderRailChain and TryTrimSupportByRailChain (BRepOperation.RailChains.cs) store their chain state in these
             // scopes; the members below work on that state.
             private aab railChainScope;
 
