@@ -137,7 +137,7 @@ namespace RalveLin {
               out string reason,
               bool allowSingleCompositePatch = false)
             {
-              BRepOperation.ue corner = new BRepOperation.ue();
+              BRepOperation.CornerPatchContext corner = new BRepOperation.CornerPatchContext();
               corner.jointVertex = jointVertex;
               corner.allowSingleCompositePatch = allowSingleCompositePatch;
               corner.firstSourceEdge = firstSourceEdge;
@@ -200,7 +200,7 @@ namespace RalveLin {
 
             // Resolves the joint section edge of the stripe.
             internal Edge gbb(Edge source, BRepOperation.IxviToFilletStripeData stripe,
-              ICurve expectedSection, ref BRepOperation.ue corner)
+              ICurve expectedSection, ref BRepOperation.CornerPatchContext corner)
             {
               BRepOperation.uf lookup = new BRepOperation.uf();
               lookup.stripe = stripe;
@@ -236,7 +236,7 @@ namespace RalveLin {
             }
 
             // Establishes the current boundary identity of a recorded stripe section.
-            internal Edge gbc(Edge recorded, ref BRepOperation.ue corner, ref BRepOperation.uf lookup)
+            internal Edge gbc(Edge recorded, ref BRepOperation.CornerPatchContext corner, ref BRepOperation.uf lookup)
             {
               if (recorded == null || recorded.Curve3D == null || lookup.stripe.StripeFace == null)
                 return null;
@@ -270,7 +270,7 @@ namespace RalveLin {
             }
 
             internal bool gbd(ICurve section, Face support0, Face support1,
-              out GeoPoint point0, out GeoPoint point1, ref BRepOperation.ue corner)
+              out GeoPoint point0, out GeoPoint point1, ref BRepOperation.CornerPatchContext corner)
             {
               point0 = GeoPoint.Origin;
               point1 = GeoPoint.Origin;
@@ -315,7 +315,7 @@ namespace RalveLin {
             // six-edge valence-three corner as one parameter-orientation-consistent Coons patch.
             internal bool gbe(out Face patch, out Face additionalPatch,
                               out Face thirdPatch, out string failure,
-                              ref BRepOperation.ue corner)
+                              ref BRepOperation.CornerPatchContext corner)
             {
               patch = null;
               additionalPatch = null;
@@ -630,7 +630,7 @@ namespace RalveLin {
               out Face firstPatch,
               out Face secondPatch,
               out string splitFailure,
-              ref BRepOperation.ue corner,
+              ref BRepOperation.CornerPatchContext corner,
               ref BRepOperation.uh stripes)
             {
               firstPatch = null;
@@ -800,7 +800,7 @@ namespace RalveLin {
               Face support,
               ICurve2D supportPCurve,
               out Edge exact,
-              ref BRepOperation.ue corner,
+              ref BRepOperation.CornerPatchContext corner,
               ref BRepOperation.uj cornerSplit)
             {
               exact = null;
@@ -826,7 +826,7 @@ namespace RalveLin {
               Face support,
               ICurve2D supportPCurve,
               out Edge exact,
-              ref BRepOperation.ue corner,
+              ref BRepOperation.CornerPatchContext corner,
               ref BRepOperation.uh composite)
             {
               exact = null;

@@ -132,22 +132,22 @@ namespace RalveLin
                 return CloneOriented(firstJointCurve, p1, p2);
             }
 
-            internal bool cyf(Face firstSupport, GeoPoint bottomFirst, GeoPoint topFirst, out ICurve2D firstConnectorPCurve, out ICurve firstConnector, ref ue context)
+            internal bool cyf(Face firstSupport, GeoPoint bottomFirst, GeoPoint topFirst, out ICurve2D firstConnectorPCurve, out ICurve firstConnector, ref CornerPatchContext context)
             {
                 return TryCreateSupportLine(firstSupport, bottomFirst, topFirst, out firstConnectorPCurve, out firstConnector, ref context);
             }
 
-            internal Edge cyg(Face completedPatch, GeoPoint bottomFirst, GeoPoint bottomSecond, ref ue corner)
+            internal Edge cyg(Face completedPatch, GeoPoint bottomFirst, GeoPoint bottomSecond, ref CornerPatchContext corner)
             {
                 return FindEdgeByEndpoints(completedPatch, bottomFirst, bottomSecond, ref corner);
             }
 
-            internal Edge cyh(Face support, Edge exact, ref ue context)
+            internal Edge cyh(Face support, Edge exact, ref CornerPatchContext context)
             {
                 return FindMatchingEdge(support, exact, ref context);
             }
 
-            internal bool cyi(Face stripeFace, Edge firstJoint, Edge firstStripeBoundaryEdge, ref ue corner)
+            internal bool cyi(Face stripeFace, Edge firstJoint, Edge firstStripeBoundaryEdge, ref CornerPatchContext corner)
             {
                 return ReplaceWithExactEdge(stripeFace, firstJoint, firstStripeBoundaryEdge, ref corner);
             }
@@ -172,12 +172,12 @@ namespace RalveLin
                 return JoinTangentCosine(first, second);
             }
 
-            internal bool cyo(Face p0, GeoPoint p1, Edge composedFirstEdge, Face p3, GeoPoint p4, Edge composedSecondEdge, Edge p6, double firstLiveParameter, GeoPoint p8, double secondLiveParameter, GeoPoint p10, out ICurve2D p11, out ICurve firstConnectorCurve, out ICurve2D p13, out ICurve secondConnectorCurve, ref ue corner)
+            internal bool cyo(Face p0, GeoPoint p1, Edge composedFirstEdge, Face p3, GeoPoint p4, Edge composedSecondEdge, Edge p6, double firstLiveParameter, GeoPoint p8, double secondLiveParameter, GeoPoint p10, out ICurve2D p11, out ICurve firstConnectorCurve, out ICurve2D p13, out ICurve secondConnectorCurve, ref CornerPatchContext corner)
             {
                 return TryCreateTangentBlendCurves(p0, p1, composedFirstEdge, p3, p4, composedSecondEdge, p6, firstLiveParameter, p8, secondLiveParameter, p10, out p11, out firstConnectorCurve, out p13, out secondConnectorCurve, ref corner);
             }
 
-            internal bool cyy(Face middleFace, Edge middleFirstLiveEdge, Edge firstPatchLiveEdge, ref ue context)
+            internal bool cyy(Face middleFace, Edge middleFirstLiveEdge, Edge firstPatchLiveEdge, ref CornerPatchContext context)
             {
                 return ReplaceWithSharedEdge(middleFace, middleFirstLiveEdge, firstPatchLiveEdge, ref context);
             }
@@ -360,7 +360,7 @@ namespace RalveLin
                 return TryRebuildTruncatedStripe(support, source, stripe, section, sectionStart, firstContact, tangentRail, out rebuiltStripe, out rebuiltSection, out rebuiltCenter, out failure, firstAnchor, secondAnchor, terminal);
             }
 
-            internal bool gbj(IxviToFilletStripeData firstStripe, Face p1, Face p2, Edge p3, GeoPoint p4, out Edge? composedFirstEdge, out GeoPoint firstExactLiveContact, out double firstLiveParameter, out ICurve2D liveFirstContactUv, out ICurve liveFirstContact3D, out string failureLiveFirst, ref ue corner)
+            internal bool gbj(IxviToFilletStripeData firstStripe, Face p1, Face p2, Edge p3, GeoPoint p4, out Edge? composedFirstEdge, out GeoPoint firstExactLiveContact, out double firstLiveParameter, out ICurve2D liveFirstContactUv, out ICurve liveFirstContact3D, out string failureLiveFirst, ref CornerPatchContext corner)
             {
                 // The exact live contact: where the stripe's tangent rail on the support, continued beyond the stripe,
                 // reaches the live edge while staying on the stripe surface and on the opposite support. The connector
@@ -413,7 +413,7 @@ namespace RalveLin
                 return true;
             }
 
-            internal bool gbl(IxviToFilletStripeData firstStripe, Face p1, Face p2, Edge p3, GeoPoint p4, out Edge composedFirstEdge, out GeoPoint firstExactLiveContact, out double firstLiveParameter, out string failureLiveFirst, ref ue corner)
+            internal bool gbl(IxviToFilletStripeData firstStripe, Face p1, Face p2, Edge p3, GeoPoint p4, out Edge composedFirstEdge, out GeoPoint firstExactLiveContact, out double firstLiveParameter, out string failureLiveFirst, ref CornerPatchContext corner)
             {
                 // The parallel projection: the live-edge point nearest to the line through the stripe contact along
                 // the stripe's tangent rail there.
@@ -446,7 +446,7 @@ namespace RalveLin
                 return true;
             }
 
-            internal bool gbm(out Face? symmetricPatch, out string? symmetricFailure, ref ue corner, ref um state)
+            internal bool gbm(out Face? symmetricPatch, out string? symmetricFailure, ref CornerPatchContext corner, ref um state)
             {
                 // One Coons patch between the two stripe sections whose sides are the composite paths of gbi (first
                 // connector, live-edge piece, second connector). Each side of the unit square is cut at both live

@@ -779,7 +779,7 @@ namespace RalveLin
             return res;
         }
 
-        private static bool cyf(Face p0, GeoPoint p1, GeoPoint p2, out ICurve2D p3, out ICurve firstSegment, ref ue corner)
+        private static bool cyf(Face p0, GeoPoint p1, GeoPoint p2, out ICurve2D p3, out ICurve firstSegment, ref CornerPatchContext corner)
         {
             // the connector on the support from p1 to p2: a straight line in the support's parameter space
             p3 = null;
@@ -795,7 +795,7 @@ namespace RalveLin
             return firstSegment != null && (firstSegment.StartPoint | p1) <= tolerance && (firstSegment.EndPoint | p2) <= tolerance;
         }
 
-        private static Edge cyg(Face firstPatch1, GeoPoint p1, GeoPoint p2, ref ue corner)
+        private static Edge cyg(Face firstPatch1, GeoPoint p1, GeoPoint p2, ref CornerPatchContext corner)
         {
             // the edge of the patch running between the two points (in either direction)
             double tolerance = Math.Max(corner.endpointTolerance, Precision.eps);
@@ -808,7 +808,7 @@ namespace RalveLin
             return null;
         }
 
-        private static bool cyi(Face stripeFace, Edge firstJoint, Edge exactFirstSection, ref ue corner)
+        private static bool cyi(Face stripeFace, Edge firstJoint, Edge exactFirstSection, ref CornerPatchContext corner)
         {
             // the section edge of the stripe face is replaced by the edge of the corner patch
             if (stripeFace == null || firstJoint == null || exactFirstSection == null) return false;
@@ -1232,7 +1232,7 @@ namespace RalveLin
                 return false;
             }
             face.CopyAttributes(stripeFace);
-            ue corner = new ue { endpointTolerance = Math.Max(Precision.eps * 1000.0, face.GetExtent(0.0).Size * 1e-7) };
+            CornerPatchContext corner = new CornerPatchContext { endpointTolerance = Math.Max(Precision.eps * 1000.0, face.GetExtent(0.0).Size * 1e-7) };
             GeoPoint a = surface.PointAt(uvA), b = surface.PointAt(uvB);
             Edge newSection = cyg(face, a, b, ref corner), otherSection = cyg(face, surface.PointAt(farA), surface.PointAt(farB), ref corner);
             Edge railA = cyg(face, surface.PointAt(farA), a, ref corner), railB = cyg(face, surface.PointAt(farB), b, ref corner);

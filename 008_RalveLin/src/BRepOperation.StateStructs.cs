@@ -518,7 +518,7 @@ namespace RalveLin
             public double vertexTolerance;
         }
 
-        private struct ue
+        private struct CornerPatchContext
         {
             public bool allowSingleCompositePatch;
 

@@ -12,7 +12,7 @@ namespace RalveLin
 			/// false with a failure text when any step fails; on success only patch is always set,
 			/// and the extra patches are set only by the split-symmetric path.
 			/// </summary>
-			internal bool gbi(out GeoObject.Face patch, out GeoObject.Face additionalPatch, out GeoObject.Face thirdPatch, out string? failure, ref ue corner)
+			internal bool gbi(out GeoObject.Face patch, out GeoObject.Face additionalPatch, out GeoObject.Face thirdPatch, out string? failure, ref CornerPatchContext corner)
 			{
 				patch = null;
 				additionalPatch = null;

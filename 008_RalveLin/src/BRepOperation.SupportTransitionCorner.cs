@@ -16,7 +16,7 @@ namespace RalveLin
             /// Returns false with a reason in splitFailure. The output faces are set only on full
             /// success.
             /// </summary>
-            internal bool gbp(out Face firstPatch, out Face middlePatch, out Face thirdPatch, out string splitFailure, ref ue context, ref um corner)
+            internal bool gbp(out Face firstPatch, out Face middlePatch, out Face thirdPatch, out string splitFailure, ref CornerPatchContext context, ref um corner)
             {
                 firstPatch = null;
                 middlePatch = null;
@@ -171,7 +171,7 @@ namespace RalveLin
             /// </summary>
             internal bool gbq(Face generated, Edge provisional, Face support,
                 Curve2D.ICurve2D supportPCurve, bool replaceSupportBoundary,
-                ICurve authoritativeBoundary3D, out Edge exact, ref ue context, ref uw splitState)
+                ICurve authoritativeBoundary3D, out Edge exact, ref CornerPatchContext context, ref uw splitState)
             {
                 exact = null;
                 // Asking fyq for the support-side form is forced on whenever an authoritative 3D
@@ -226,7 +226,7 @@ namespace RalveLin
             /// Exact-edge replacement against corner.completedPatch without any support-wire
             /// update. Failure reasons are written to corner.exactFailure.
             /// </summary>
-            internal bool gbr(Edge provisional, Face support, Curve2D.ICurve2D supportPCurve, out Edge exact, ref ue context, ref um corner)
+            internal bool gbr(Edge provisional, Face support, Curve2D.ICurve2D supportPCurve, out Edge exact, ref CornerPatchContext context, ref um corner)
             {
                 exact = null;
                 if (!fyq(provisional, corner.completedPatch, support, supportPCurve, context.tolerance,
@@ -249,7 +249,7 @@ namespace RalveLin
             /// null. Maps and stripe records change only after every exact edge has been built.
             /// </summary>
             internal bool gbs(Edge movingSource, Edge fixedSource, ICurve movingSectionArgument, ICurve fixedSectionArgument,
-                List<Tuple<Edge, Face, Face>> orientedLinks, out Face patch, out string failure, ref ue context)
+                List<Tuple<Edge, Face, Face>> orientedLinks, out Face patch, out string failure, ref CornerPatchContext context)
             {
                 patch = null;
                 failure = null;
@@ -607,7 +607,7 @@ namespace RalveLin
             /// </summary>
             internal bool gbu(Face stripeFace, Edge sourceJoint, ICurve sourceSection,
                 GeoPoint sectionStart, GeoPoint sectionEnd, out Curve2D.ICurve2D sectionPCurve,
-                out ICurve sectionCurve, ref ue context)
+                out ICurve sectionCurve, ref CornerPatchContext context)
             {
                 sectionPCurve = null;
                 sectionCurve = null;
@@ -690,7 +690,7 @@ namespace RalveLin
             /// boundary.
             /// </summary>
             internal bool gbv(Edge provisional, Face support, Curve2D.ICurve2D supportPCurve,
-                bool preservePatchBoundary, out Edge exact, ref ue context, ref ux cornerState)
+                bool preservePatchBoundary, out Edge exact, ref CornerPatchContext context, ref ux cornerState)
             {
                 exact = null;
                 if (!fyq(provisional, cornerState.completedPatch, support, supportPCurve, context.tolerance,

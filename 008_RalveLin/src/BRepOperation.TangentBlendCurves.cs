@@ -26,7 +26,7 @@ public partial class BRepOperation : OctTree<BRepItem>
         GeoPoint end,
         out ICurve2D pcurve,
         out ICurve curve,
-        ref ue tolerances )
+        ref CornerPatchContext tolerances )
     {
         pcurve = null;
         curve = null;
@@ -63,7 +63,7 @@ public partial class BRepOperation : OctTree<BRepItem>
         }
     }
 
-    private static Edge FindEdgeByEndpoints( Face face, GeoPoint start, GeoPoint end, ref ue tolerances )
+    private static Edge FindEdgeByEndpoints( Face face, GeoPoint start, GeoPoint end, ref CornerPatchContext tolerances )
     {
         Edge result = null;
         double best = double.MaxValue;
@@ -85,7 +85,7 @@ public partial class BRepOperation : OctTree<BRepItem>
         return best <= tolerances.endpointTolerance * 4.0 ? result : null;
     }
 
-    private static Edge FindMatchingEdge( Face face, Edge exactEdge, ref ue tolerances )
+    private static Edge FindMatchingEdge( Face face, Edge exactEdge, ref CornerPatchContext tolerances )
     {
         if ( face == null || exactEdge?.Curve3D == null || exactEdge.Vertex1 == null || exactEdge.Vertex2 == null ) return null;
         Edge best = null;
@@ -129,7 +129,7 @@ public partial class BRepOperation : OctTree<BRepItem>
         return best;
     }
 
-    private static bool ReplaceWithExactEdge( Face face, Edge oldEdge, Edge exactEdge, ref ue tolerances )
+    private static bool ReplaceWithExactEdge( Face face, Edge oldEdge, Edge exactEdge, ref CornerPatchContext tolerances )
     {
         if ( face == null || oldEdge == null || exactEdge == null ) return false;
         // The direction flag is true when vertex 1 pairs with vertex 1 more closely than
@@ -238,7 +238,7 @@ public partial class BRepOperation : OctTree<BRepItem>
         out ICurve firstCurve,
         out ICurve2D secondPCurve,
         out ICurve secondCurve,
-        ref ue tolerances )
+        ref CornerPatchContext tolerances )
     {
         firstPCurve = null;
         firstCurve = null;
@@ -437,7 +437,7 @@ public partial class BRepOperation : OctTree<BRepItem>
     private static void ConsiderAuthoritativeCandidate(
         double authoritativeParameter,
         double candidateLiveParameter,
-        ref ue tolerances,
+        ref CornerPatchContext tolerances,
         ref uo railScope,
         ref uq liveScope )
     {
@@ -517,7 +517,7 @@ public partial class BRepOperation : OctTree<BRepItem>
         Face receivingFace,
         Edge receivingEdge,
         Edge sharedEdge,
-        ref ue tolerances )
+        ref CornerPatchContext tolerances )
     {
         double direct =
             ( sharedEdge.Vertex1.Position | receivingEdge.Vertex1.Position ) +
