@@ -637,7 +637,7 @@ namespace RalveLin
                 RetireConstructionRail(authoritativeBoundary, p1);
             }
 
-            internal Edge IxviToFindCollapsedWallSectionEdge(GeoPoint startPoint, GeoPoint endPoint, ICurve sectionCurve, ref uy a, ref vu c)
+            internal Edge IxviToFindCollapsedWallSectionEdge(GeoPoint startPoint, GeoPoint endPoint, ICurve sectionCurve, ref CommonCornerScope a, ref vu c)
             {
                 // The edge of the collapsed wall whose vertices lie on the two ends (within 20 corner tolerances) and
                 // whose middle lies closest to the section curve.
@@ -664,13 +664,13 @@ namespace RalveLin
                 return FindFaceEdgeAlong(pointCornerFace, synchronizedSectionCurve, out stripeSameAsLens, out sectionDeviation);
             }
 
-            internal Edge IxviToFindPatchBoundaryEdge(Face patchFace, GeoPoint startPoint, GeoPoint endPoint, ref uy a)
+            internal Edge IxviToFindPatchBoundaryEdge(Face patchFace, GeoPoint startPoint, GeoPoint endPoint, ref CommonCornerScope a)
             {
                 vf scope = new vf { planarPerimeterTransition = patchFace };
                 return patchFace == null ? null : FindTransitionEdge(startPoint, endPoint, ref a, ref scope);
             }
 
-            internal Edge IxviToFindSetbackBoundaryEdge(Face setbackFace, GeoPoint wallStart, GeoPoint wallEnd, ref uy a)
+            internal Edge IxviToFindSetbackBoundaryEdge(Face setbackFace, GeoPoint wallStart, GeoPoint wallEnd, ref CommonCornerScope a)
             {
                 vf scope = new vf { planarPerimeterTransition = setbackFace };
                 return setbackFace == null ? null : FindTransitionEdge(wallStart, wallEnd, ref a, ref scope);

@@ -12,7 +12,7 @@ namespace RalveLin
             /// so that both faces share one boundary edge. Returns false and sets shareReason when
             /// no sharing takes place; true means both faces now hold the same edge.
             /// </summary>
-            internal bool gcn(RalveLin.GeoObject.ICurve synchronizedSectionCurve, Edge stripeEdge, bool stripeSameAsSection, RalveLin.Curve2D.ICurve2D synchronizedStripePCurve, RalveLin.GeoObject.Face stripeFace, IxviToFilletStripeData stripeData, out string shareReason, ref uy a, ref vl b)
+            internal bool gcn(RalveLin.GeoObject.ICurve synchronizedSectionCurve, Edge stripeEdge, bool stripeSameAsSection, RalveLin.Curve2D.ICurve2D synchronizedStripePCurve, RalveLin.GeoObject.Face stripeFace, IxviToFilletStripeData stripeData, out string shareReason, ref CommonCornerScope a, ref vl b)
             {
                 shareReason = null;
                 // There are two paths. When the lens rails are not rebuilt by arc length, the
@@ -304,7 +304,7 @@ namespace RalveLin
             /// curve unless that curve is only a construction rail. On success it publishes
             /// sharedBoundary. On any failure it leaves sharedBoundary null.
             /// </summary>
-            internal bool gco(RalveLin.GeoObject.Face patchFace, RalveLin.GeoObject.ICurve authoritativeBoundary, GeoPoint startPoint, GeoPoint endPoint, out Edge sharedBoundary, out string shareReason, ref uy a, ref vh b)
+            internal bool gco(RalveLin.GeoObject.Face patchFace, RalveLin.GeoObject.ICurve authoritativeBoundary, GeoPoint startPoint, GeoPoint endPoint, out Edge sharedBoundary, out string shareReason, ref CommonCornerScope a, ref vh b)
             {
                 sharedBoundary = null;
                 shareReason = null;
@@ -414,7 +414,7 @@ namespace RalveLin
             /// Shares one section edge between the collapsed wall face and the rebuilt strip face.
             /// On success the strip record's section slots point to that edge.
             /// </summary>
-            internal bool gcp(RalveLin.GeoObject.Face stripeFace, IxviToFilletStripeData stripeData, RalveLin.GeoObject.ICurve sectionCurve, GeoPoint startPoint, GeoPoint endPoint, out Edge sharedSectionEdge, out string shareReason, ref uy a, ref vk b, ref vu c)
+            internal bool gcp(RalveLin.GeoObject.Face stripeFace, IxviToFilletStripeData stripeData, RalveLin.GeoObject.ICurve sectionCurve, GeoPoint startPoint, GeoPoint endPoint, out Edge sharedSectionEdge, out string shareReason, ref CommonCornerScope a, ref vk b, ref vu c)
             {
                 sharedSectionEdge = null;
                 shareReason = null;
@@ -589,7 +589,7 @@ namespace RalveLin
             /// Joins the setback face's boundary to a planar wall. A false result is only traced,
             /// never thrown.
             /// </summary>
-            internal bool gcq(RalveLin.GeoObject.Face wall, GeoPoint wallStart, GeoPoint wallEnd, RalveLin.Curve2D.ICurve2D wallPCurve, string origin, ref uy a, ref vc b)
+            internal bool gcq(RalveLin.GeoObject.Face wall, GeoPoint wallStart, GeoPoint wallEnd, RalveLin.Curve2D.ICurve2D wallPCurve, string origin, ref CommonCornerScope a, ref vc b)
             {
                 Edge requested = IxviToFindSetbackBoundaryEdge(
                     b.setbackFace,
@@ -649,7 +649,7 @@ namespace RalveLin
             /// is neither support of the strip, or if the source edge does not touch the joint
             /// vertex.
             /// </summary>
-            internal void gcr(RalveLin.GeoObject.Face wall, Edge source, IxviToFilletStripeData stripe, GeoPoint jointPole, ref uy a)
+            internal void gcr(RalveLin.GeoObject.Face wall, Edge source, IxviToFilletStripeData stripe, GeoPoint jointPole, ref CommonCornerScope a)
             {
                 if (wall == null || source == null || stripe == null)
                 {

@@ -692,7 +692,7 @@ namespace RalveLin
             public IxviToFilletStripeData movingStripe;
         }
 
-        private struct uy
+        private struct CommonCornerScope
         {
             public Face commonFace;
 

@@ -540,7 +540,7 @@ public partial class BRepOperation : OctTree<BRepItem>
     private static bool IsStripeSection(
         IxviToFilletStripeData stripe,
         ICurve section,
-        ref uy cornerScope )
+        ref CommonCornerScope cornerScope )
     {
         uz sectionScope = default;
         sectionScope.section = section;
@@ -549,7 +549,7 @@ public partial class BRepOperation : OctTree<BRepItem>
             MatchesSection( stripe.SectionEdge2, ref cornerScope, ref sectionScope );
     }
 
-    private static bool MatchesSection( Edge candidate, ref uy cornerScope, ref uz sectionScope )
+    private static bool MatchesSection( Edge candidate, ref CommonCornerScope cornerScope, ref uz sectionScope )
     {
         if ( candidate?.Curve3D == null ) return false;
         double direct = Math.Max(
@@ -563,7 +563,7 @@ public partial class BRepOperation : OctTree<BRepItem>
         return Math.Min( direct, reversed ) <= cornerScope.cornerTolerance * 10.0;
     }
 
-    private static bool TryAwayDirection( Edge edge, out GeoVector away, ref uy cornerScope )
+    private static bool TryAwayDirection( Edge edge, out GeoVector away, ref CommonCornerScope cornerScope )
     {
         away = GeoVector.NullVector;
         if ( edge == null || cornerScope.jointVertex == null ) return false;
@@ -582,7 +582,7 @@ public partial class BRepOperation : OctTree<BRepItem>
         GeoPoint wallContact,
         out GeoPoint? rail1Contact,
         out GeoPoint? rail2Contact,
-        ref uy cornerScope )
+        ref CommonCornerScope cornerScope )
     {
         if ( ReferenceEquals( stripe.Support1, cornerScope.commonFace ) )
         {
@@ -594,7 +594,7 @@ public partial class BRepOperation : OctTree<BRepItem>
         rail2Contact = commonContact;
     }
 
-    private static bool TryAwayDirectionFrom( Edge source, out GeoVector away, ref uy cornerScope )
+    private static bool TryAwayDirectionFrom( Edge source, out GeoVector away, ref CommonCornerScope cornerScope )
     {
         away = GeoVector.NullVector;
         // Null-conditional accesses let a null source fall through to false. When both vertices
@@ -608,13 +608,13 @@ public partial class BRepOperation : OctTree<BRepItem>
         return true;
     }
 
-    private static GeoPoint ProjectOnCommonFace( GeoPoint point, ref uy cornerScope )
+    private static GeoPoint ProjectOnCommonFace( GeoPoint point, ref CommonCornerScope cornerScope )
     {
         return cornerScope.commonFace.Surface.PointAt(
             cornerScope.commonFace.Surface.PositionOf( point ) );
     }
 
-    private static Edge FindTransitionEdge( GeoPoint startPoint, GeoPoint endPoint, ref uy cornerScope, ref vf transitionScope )
+    private static Edge FindTransitionEdge( GeoPoint startPoint, GeoPoint endPoint, ref CommonCornerScope cornerScope, ref vf transitionScope )
     {
         Edge exact = null;
         double best = double.MaxValue;
@@ -645,7 +645,7 @@ public partial class BRepOperation : OctTree<BRepItem>
                 section.Vertex2.Position | sectionMatch.boundaryStart ) );
     }
 
-    private static bool ReplaceWithExactSection( Face face, Edge oldEdge, ref uy cornerScope, ref vg sectionMatch )
+    private static bool ReplaceWithExactSection( Face face, Edge oldEdge, ref CommonCornerScope cornerScope, ref vg sectionMatch )
     {
         double direct =
             ( oldEdge.Vertex1.Position | sectionMatch.exact.Vertex1.Position ) +
@@ -695,7 +695,7 @@ public partial class BRepOperation : OctTree<BRepItem>
         return clone;
     }
 
-    private static double FindSplitParameter( ICurve source, double requestedLength, ref uy cornerScope )
+    private static double FindSplitParameter( ICurve source, double requestedLength, ref CommonCornerScope cornerScope )
     {
         // Bisects for the parameter whose remaining tail (trial..1) has the target length. The
         // length falls as trial grows, which sets which bound moves. Thirty-two halvings reach
