@@ -11,7 +11,7 @@ namespace RalveLin {
     public partial class BRepOperation : OctTree<BRepItem> {
         private sealed partial class FilletStripesState
         {
-            internal void gay(Edge rail, ref BRepOperation.ub swap)
+            internal void gay(Edge rail, ref BRepOperation.CoonsJointScope swap)
             {
                 Tuple<Face, Face> key;
                 if (!this.tangentialIntersectionEdges.TryGetValue(rail, out key))

@@ -88,37 +88,37 @@ namespace RalveLin
 
             internal double cxu(Edge sectionEdge1)
             {
-                ub scope = CoonsScope();
+                CoonsJointScope scope = CoonsScope();
                 return JointCurveDistance(sectionEdge1, ref scope);
             }
 
             internal bool cxv(Edge rail1, out GeoPoint originalJointStart, out GeoPoint originalJointEnd)
             {
-                ub scope = CoonsScope();
+                CoonsJointScope scope = CoonsScope();
                 return TryOrderRailEndpoints(rail1, out originalJointStart, out originalJointEnd, ref scope);
             }
 
             internal ICurve cxw(ICurve curve3D, GeoPoint originalJointEnd, GeoPoint originalRail2End)
             {
-                ub scope = CoonsScope();
+                CoonsJointScope scope = CoonsScope();
                 return OrientCurveBetween(curve3D, originalJointEnd, originalRail2End, ref scope);
             }
 
             internal Edge cxx(GeoPoint originalJointEnd, GeoPoint originalRail2End)
             {
-                ub scope = CoonsScope();
+                CoonsJointScope scope = CoonsScope();
                 return FindProvisionalEdge(originalJointEnd, originalRail2End, ref scope);
             }
 
             internal bool cxy(Edge otherSectionEdge, Edge newJointBottom)
             {
-                ub scope = CoonsScope();
+                CoonsJointScope scope = CoonsScope();
                 return OrientationDiffers(otherSectionEdge, newJointBottom, ref scope);
             }
 
             internal bool cxz(Edge otherSectionEdge, Edge newJointBottom)
             {
-                ub scope = CoonsScope();
+                CoonsJointScope scope = CoonsScope();
                 return TryReplaceProvisionalEdge(otherSectionEdge, newJointBottom, ref scope);
             }
 
@@ -683,7 +683,7 @@ namespace RalveLin
 
             internal void gay(Edge rail)
             {
-                ub scope = CoonsScope();
+                CoonsJointScope scope = CoonsScope();
                 gay(rail, ref scope);
             }
 
@@ -714,9 +714,9 @@ namespace RalveLin
             }
 
             /// <summary>The scope of the exact Coons promotion (TryPromoteExactCoonsStripe) over this state's fields.</summary>
-            private ub CoonsScope()
+            private CoonsJointScope CoonsScope()
             {
-                return new ub { boundaryTolerance = boundaryTolerance, exactJointCurve = exactJointCurve, newFace = newFace, oldFace = oldFace };
+                return new CoonsJointScope { boundaryTolerance = boundaryTolerance, exactJointCurve = exactJointCurve, newFace = newFace, oldFace = oldFace };
             }
 
             /// <summary>The scope of the truncated stripe rebuild (TryRebuildTruncatedStripe) over this state's fields.</summary>

@@ -456,12 +456,12 @@ namespace RalveLin {
             return Math.Min((edge.Curve3D.StartPoint|a.currentSection.StartPoint)+(edge.Curve3D.EndPoint|a.currentSection.EndPoint),(edge.Curve3D.StartPoint|a.currentSection.EndPoint)+(edge.Curve3D.EndPoint|a.currentSection.StartPoint));
         }
 
-        private static double JointCurveDistance(Edge candidate,ref ub a) {
+        private static double JointCurveDistance(Edge candidate,ref CoonsJointScope a) {
             if (candidate?.Curve3D==null) { return double.MaxValue; }
             return Math.Min((candidate.Curve3D.StartPoint|a.exactJointCurve.StartPoint)+(candidate.Curve3D.EndPoint|a.exactJointCurve.EndPoint),(candidate.Curve3D.StartPoint|a.exactJointCurve.EndPoint)+(candidate.Curve3D.EndPoint|a.exactJointCurve.StartPoint));
         }
 
-        private static bool TryOrderRailEndpoints(Edge rail,out GeoPoint jointPoint,out GeoPoint otherPoint,ref ub a) {
+        private static bool TryOrderRailEndpoints(Edge rail,out GeoPoint jointPoint,out GeoPoint otherPoint,ref CoonsJointScope a) {
             jointPoint=GeoPoint.Origin; otherPoint=GeoPoint.Origin;
             if (rail?.Vertex1==null || rail.Vertex2==null) { return false; }
             double d1=Math.Min(rail.Vertex1.Position|a.exactJointCurve.StartPoint,rail.Vertex1.Position|a.exactJointCurve.EndPoint);
@@ -474,7 +474,7 @@ namespace RalveLin {
             return Math.Min(d1,d2)<=a.boundaryTolerance*2.0;
         }
 
-        private static ICurve OrientCurveBetween(ICurve source,GeoPoint expectedStart,GeoPoint expectedEnd,ref ub a) {
+        private static ICurve OrientCurveBetween(ICurve source,GeoPoint expectedStart,GeoPoint expectedEnd,ref CoonsJointScope a) {
             if (source==null) { return null; }
             ICurve curve=source.Clone();
             double direct=(curve.StartPoint|expectedStart)+(curve.EndPoint|expectedEnd);
@@ -486,7 +486,7 @@ namespace RalveLin {
             return curve;
         }
 
-        private static Edge FindProvisionalEdge(GeoPoint start,GeoPoint end,ref ub a) {
+        private static Edge FindProvisionalEdge(GeoPoint start,GeoPoint end,ref CoonsJointScope a) {
             Edge best=null;
             double bestDistance=double.MaxValue;
             foreach (Edge edge in a.newFace.Edges) {
@@ -501,7 +501,7 @@ namespace RalveLin {
             return bestDistance<=a.boundaryTolerance*4.0?best:null;
         }
 
-        private static bool OrientationDiffers(Edge retained,Edge provisional,ref ub a) {
+        private static bool OrientationDiffers(Edge retained,Edge provisional,ref CoonsJointScope a) {
             double direct=(retained.Vertex1.Position|provisional.Vertex1.Position)+(retained.Vertex2.Position|provisional.Vertex2.Position);
             double reverse=(retained.Vertex1.Position|provisional.Vertex2.Position)+(retained.Vertex2.Position|provisional.Vertex1.Position);
             bool sameDirection=provisional.Forward(a.newFace);
@@ -511,7 +511,7 @@ namespace RalveLin {
             return sameDirection!=retained.Forward(a.oldFace);
         }
 
-        private static bool TryReplaceProvisionalEdge(Edge retained,Edge provisional,ref ub a) {
+        private static bool TryReplaceProvisionalEdge(Edge retained,Edge provisional,ref CoonsJointScope a) {
             ICurve2D provisionalCurve=provisional.Curve2D(a.newFace)?.Clone();
             if (provisionalCurve==null) { return false; }
             double direct=(retained.Vertex1.Position|provisional.Vertex1.Position)+(retained.Vertex2.Position|provisional.Vertex2.Position);

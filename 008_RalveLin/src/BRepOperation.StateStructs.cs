@@ -500,7 +500,7 @@ namespace RalveLin
             public ICurve currentSection;
         }
 
-        private struct ub
+        private struct CoonsJointScope
         {
             public double boundaryTolerance;
 
