@@ -19,9 +19,9 @@ namespace RalveLin {
         /// origin in that case.
         /// </summary>
         internal bool gar(Line2D supportLine, IxviToFilletStripeData movingStripe, Edge movingRail, GeoPoint movingContact,
-                          out GeoPoint2D intersectionUv, out GeoPoint intersectionPoint, out string failure, ref tm cornerState)
+                          out GeoPoint2D intersectionUv, out GeoPoint intersectionPoint, out string failure, ref CommonFaceExtensionState cornerState)
         {
-            tu stripeState = default;
+            StripeCrossingState stripeState = default;
             stripeState.supportLine = supportLine;
             stripeState.movingContact = movingContact;
             stripeState.movingRail = movingRail;
@@ -243,7 +243,7 @@ namespace RalveLin {
         /// Intersects the stripe surface with the 3D image of a short slice of the support line.
         /// The slice is centred where the moving contact projects onto that line.
         /// </summary>
-        internal bool gas(out GeoPoint2D supportIntersectionUv, out GeoPoint supportIntersectionPoint, out string exactFailure, ref tm cornerState, ref tu stripeState)
+        internal bool gas(out GeoPoint2D supportIntersectionUv, out GeoPoint supportIntersectionPoint, out string exactFailure, ref CommonFaceExtensionState cornerState, ref StripeCrossingState stripeState)
         {
             supportIntersectionUv = GeoPoint2D.Origin;
             supportIntersectionPoint = GeoPoint.Origin;
@@ -340,13 +340,13 @@ namespace RalveLin {
         /// is set, with the rails where the common and stripe surfaces meet. The operation text
         /// names the step that threw, for the failure message.
         /// </summary>
-        internal bool gat(out GeoPoint2D supportIntersectionUv, out GeoPoint supportIntersectionPoint, out string exactFailure, bool existingRailOnly, ref tm cornerState, ref tu stripeState)
+        internal bool gat(out GeoPoint2D supportIntersectionUv, out GeoPoint supportIntersectionPoint, out string exactFailure, bool existingRailOnly, ref CommonFaceExtensionState cornerState, ref StripeCrossingState stripeState)
         {
             supportIntersectionUv = GeoPoint2D.Origin;
             supportIntersectionPoint = GeoPoint.Origin;
             exactFailure = null;
             string operation = "initialization";
-            tv supportState = default;
+            WorkingSupportState supportState = default;
             try {
                 // The reference rectangle is kept in the support state so the rail continuation
                 // can adjust its hits into the same period.
@@ -529,7 +529,7 @@ namespace RalveLin {
     out GeoPoint2D continuationUv,
     out GeoPoint continuationPoint,
     out string continuationFailure,
-    ref tm cornerState, ref tu stripeState, ref tv supportState)
+    ref CommonFaceExtensionState cornerState, ref StripeCrossingState stripeState, ref WorkingSupportState supportState)
         {
             continuationUv = GeoPoint2D.Origin;
             continuationPoint = GeoPoint.Origin;

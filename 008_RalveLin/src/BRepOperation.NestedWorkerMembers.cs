@@ -70,12 +70,12 @@ namespace RalveLin
                 return RailPCurveOnSupport(movingRail, linkSupport);
             }
 
-            internal bool cxq(double contactPosition, out GeoPoint contactPoint, out GeoPoint2D contactUv, out double contactLineResidual, out double contactSupportResidual, ref tm cornerState, ref tu stripeState)
+            internal bool cxq(double contactPosition, out GeoPoint contactPoint, out GeoPoint2D contactUv, out double contactLineResidual, out double contactSupportResidual, ref CommonFaceExtensionState cornerState, ref StripeCrossingState stripeState)
             {
                 return TryEvaluateStripeSupportResidual(contactPosition, out contactPoint, out contactUv, out contactLineResidual, out contactSupportResidual, ref cornerState, ref stripeState);
             }
 
-            internal bool cxr(out double intersectionPosition, out GeoPoint mixedIntersectionPoint, out GeoPoint2D mixedIntersectionUv, out double mixedLineResidual, out double mixedSupportResidual, ref tm cornerState, ref tu stripeState)
+            internal bool cxr(out double intersectionPosition, out GeoPoint mixedIntersectionPoint, out GeoPoint2D mixedIntersectionUv, out double mixedLineResidual, out double mixedSupportResidual, ref CommonFaceExtensionState cornerState, ref StripeCrossingState stripeState)
             {
                 return TryFindRailCrossing(out intersectionPosition, out mixedIntersectionPoint, out mixedIntersectionUv, out mixedLineResidual, out mixedSupportResidual, ref cornerState, ref stripeState);
             }

@@ -366,7 +366,7 @@ namespace RalveLin {
             return stripeFace.Surface.GetDistance(b.candidatePoint);
         }
 
-        private static bool TryEvaluateStripeSupportResidual(double stripeParameter,out GeoPoint stripePoint,out GeoPoint2D supportUv,out double signedLineResidual,out double supportResidual,ref tm a,ref tu b) {
+        private static bool TryEvaluateStripeSupportResidual(double stripeParameter,out GeoPoint stripePoint,out GeoPoint2D supportUv,out double signedLineResidual,out double supportResidual,ref CommonFaceExtensionState a,ref StripeCrossingState b) {
             stripePoint=GeoPoint.Origin; supportUv=GeoPoint2D.Origin; signedLineResidual=double.NaN; supportResidual=double.MaxValue;
             try {
                 stripePoint=b.stripeFace.Surface.PointAt(b.stripeLine.PointAt(stripeParameter));
@@ -387,9 +387,9 @@ namespace RalveLin {
             }
         }
 
-        private static bool TryFindRailCrossing(out double railParameter,out GeoPoint railPoint,out GeoPoint2D railUv,out double railValue,out double railSupportResidual,ref tm a,ref tu b) {
+        private static bool TryFindRailCrossing(out double railParameter,out GeoPoint railPoint,out GeoPoint2D railUv,out double railValue,out double railSupportResidual,ref CommonFaceExtensionState a,ref StripeCrossingState b) {
             railParameter=double.NaN; railPoint=GeoPoint.Origin; railUv=GeoPoint2D.Origin; railValue=double.NaN; railSupportResidual=double.MaxValue;
-            tw result;
+            RailCandidateResult result;
             result.bestDistance=double.MaxValue; result.resultParameter=double.NaN; result.resultPoint=GeoPoint.Origin; result.resultUv=GeoPoint2D.Origin; result.resultValue=double.NaN; result.resultSupportResidual=double.MaxValue;
             const int samples=128;
             bool havePrevious=false;
@@ -433,7 +433,7 @@ namespace RalveLin {
             return true;
         }
 
-        private static void ConsiderRailCandidate(double candidateParameter,GeoPoint candidatePoint,GeoPoint2D candidateUv,double candidateValue,double candidateSupportResidual,ref tm a,ref tu b,ref tw best) {
+        private static void ConsiderRailCandidate(double candidateParameter,GeoPoint candidatePoint,GeoPoint2D candidateUv,double candidateValue,double candidateSupportResidual,ref CommonFaceExtensionState a,ref StripeCrossingState b,ref RailCandidateResult best) {
             double distance=candidatePoint|b.movingContact;
             // A candidate is dropped when it lies farther than maximumExtension, with a small
             // relative slack. It is also dropped when its line residual or support residual is

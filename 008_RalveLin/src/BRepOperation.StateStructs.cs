@@ -433,7 +433,7 @@ namespace RalveLin
             public ICurve originalGuide;
         }
 
-        private struct tm
+        private struct CommonFaceExtensionState
         {
             public Face commonFace;
 
@@ -450,7 +450,7 @@ namespace RalveLin
             public GeoPoint candidatePoint;
         }
 
-        private struct tu
+        private struct StripeCrossingState
         {
             public double lineZeroTolerance;
 
@@ -473,14 +473,14 @@ namespace RalveLin
             public double supportTolerance;
         }
 
-        private struct tv
+        private struct WorkingSupportState
         {
             public BoundingRect supportReference;
 
             public ICurve2D workingSupportLine;
         }
 
-        private struct tw
+        private struct RailCandidateResult
         {
             public double bestDistance;
 
