@@ -321,7 +321,7 @@ namespace RalveLin {
               additionalPatch = null;
               thirdPatch = null;
               failure = null;
-              BRepOperation.uh composite = new BRepOperation.uh();
+              BRepOperation.CompositePatchState composite = new BRepOperation.CompositePatchState();
 
               string symmetricSplit = Environment.GetEnvironmentVariable(
                   "IXVITO_FILLET_SPLIT_SYMMETRIC_COMPOSITE_PATCH");
@@ -631,7 +631,7 @@ namespace RalveLin {
               out Face secondPatch,
               out string splitFailure,
               ref BRepOperation.CornerPatchContext corner,
-              ref BRepOperation.uh stripes)
+              ref BRepOperation.CompositePatchState stripes)
             {
               firstPatch = null;
               secondPatch = null;
@@ -827,7 +827,7 @@ namespace RalveLin {
               ICurve2D supportPCurve,
               out Edge exact,
               ref BRepOperation.CornerPatchContext corner,
-              ref BRepOperation.uh composite)
+              ref BRepOperation.CompositePatchState composite)
             {
               exact = null;
               string failure;

@@ -546,7 +546,7 @@ namespace RalveLin
             public IxviToFilletStripeData stripe;
         }
 
-        private struct uh
+        private struct CompositePatchState
         {
             public ICurve bottom;
 

@@ -147,7 +147,7 @@ public partial class BRepOperation : OctTree<BRepItem>
             true );
     }
 
-    private static Edge FindPatchOutlineEdge( ICurve2D expected, ref uh patchScope )
+    private static Edge FindPatchOutlineEdge( ICurve2D expected, ref CompositePatchState patchScope )
     {
         Edge best = null;
         double bestError = double.MaxValue;
