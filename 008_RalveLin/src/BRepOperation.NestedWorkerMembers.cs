@@ -446,7 +446,7 @@ namespace RalveLin
                 return true;
             }
 
-            internal bool gbm(out Face? symmetricPatch, out string? symmetricFailure, ref CornerPatchContext corner, ref um state)
+            internal bool gbm(out Face? symmetricPatch, out string? symmetricFailure, ref CornerPatchContext corner, ref ThreePatchCompositeState state)
             {
                 // One Coons patch between the two stripe sections whose sides are the composite paths of gbi (first
                 // connector, live-edge piece, second connector). Each side of the unit square is cut at both live

@@ -588,7 +588,7 @@ namespace RalveLin
             public string exactFailure;
         }
 
-        private struct um
+        private struct ThreePatchCompositeState
         {
             public ICurve bottom;
 

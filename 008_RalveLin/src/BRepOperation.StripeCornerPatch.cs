@@ -18,7 +18,7 @@ namespace RalveLin
 				additionalPatch = null;
 				thirdPatch = null;
 				failure = null;
-				um state = default;
+				ThreePatchCompositeState state = default;
 				if (!filletStripes.TryGetValue(corner.firstSourceEdge, out state.firstStripe) ||
 					!filletStripes.TryGetValue(corner.secondSourceEdge, out state.secondStripe))
 				{

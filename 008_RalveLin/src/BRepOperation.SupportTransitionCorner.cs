@@ -16,7 +16,7 @@ namespace RalveLin
             /// Returns false with a reason in splitFailure. The output faces are set only on full
             /// success.
             /// </summary>
-            internal bool gbp(out Face firstPatch, out Face middlePatch, out Face thirdPatch, out string splitFailure, ref CornerPatchContext context, ref um corner)
+            internal bool gbp(out Face firstPatch, out Face middlePatch, out Face thirdPatch, out string splitFailure, ref CornerPatchContext context, ref ThreePatchCompositeState corner)
             {
                 firstPatch = null;
                 middlePatch = null;
@@ -226,7 +226,7 @@ namespace RalveLin
             /// Exact-edge replacement against corner.completedPatch without any support-wire
             /// update. Failure reasons are written to corner.exactFailure.
             /// </summary>
-            internal bool gbr(Edge provisional, Face support, Curve2D.ICurve2D supportPCurve, out Edge exact, ref CornerPatchContext context, ref um corner)
+            internal bool gbr(Edge provisional, Face support, Curve2D.ICurve2D supportPCurve, out Edge exact, ref CornerPatchContext context, ref ThreePatchCompositeState corner)
             {
                 exact = null;
                 if (!fyq(provisional, corner.completedPatch, support, supportPCurve, context.tolerance,
