@@ -136,7 +136,7 @@ namespace RalveLin
             {
             }
 
-            internal bool ghv(Vertex vertex, GeoPoint point, ref wq scope)
+            internal bool ghv(Vertex vertex, GeoPoint point, ref CollapsedToleranceScope scope)
             {
                 // A null vertex is rejected and nothing is recorded.
                 if (vertex == null) return false;
@@ -154,7 +154,7 @@ namespace RalveLin
                 return !mappedTopCurves.ContainsKey(edge);
             }
 
-            internal GeoLib.GeoObject.ICurve ghx(Edge source, Vertex vertex, GeoPoint top, GeoVector selectedWallShift, int direction, ref wq scope)
+            internal GeoLib.GeoObject.ICurve ghx(Edge source, Vertex vertex, GeoPoint top, GeoVector selectedWallShift, int direction, ref CollapsedToleranceScope scope)
             {
                 // Recorded original sections are keyed by the pair (source edge, vertex).
                 Tuple<Edge, Vertex> key = Tuple.Create(source, vertex);

@@ -481,7 +481,7 @@ namespace RalveLin
 			/// the shifted top onto it. Accepted only when the projection distance equals |radius|
 			/// within max(40*tol, 1e-4*|radius|).
 			/// </summary>
-			internal bool TryFindCollapsedWallContact(Edge source, GeoPoint top, GeoVector selectedWallShift, out Face wallSupport, out GeoPoint wall, ref wq collapsed)
+			internal bool TryFindCollapsedWallContact(Edge source, GeoPoint top, GeoVector selectedWallShift, out Face wallSupport, out GeoPoint wall, ref CollapsedToleranceScope collapsed)
 			{
 				Face support;
 				if (source?.PrimaryFace != this.collapsedCommonFace)
@@ -540,7 +540,7 @@ namespace RalveLin
 			/// parameters. Returns null on failure, or the unchecked shifted curve when the support
 			/// is neither plane nor cylinder.
 			/// </summary>
-			internal ICurve BuildCollapsedWallBoundary(Edge source, GeoPoint wall1, GeoPoint wall2, GeoVector selectedWallShift, ref wq collapsed)
+			internal ICurve BuildCollapsedWallBoundary(Edge source, GeoPoint wall1, GeoPoint wall2, GeoVector selectedWallShift, ref CollapsedToleranceScope collapsed)
 			{
 				ICurve shifted = ((source != null && source.Curve3D != null) ? source.Curve3D.CloneModified(ModOp.Translate(selectedWallShift)) : null);
 				if (shifted != null)

@@ -540,7 +540,7 @@ namespace RalveLin
                 return true;
             }
 
-            internal bool gcz(Edge source, GeoPoint top, GeoVector selectedWallShift, out Face supportFace, out GeoPoint basePoint, ref wq scope)
+            internal bool gcz(Edge source, GeoPoint top, GeoVector selectedWallShift, out Face supportFace, out GeoPoint basePoint, ref CollapsedToleranceScope scope)
             {
                 return TryFindCollapsedWallContact(source, top, selectedWallShift, out supportFace, out basePoint, ref scope);
             }

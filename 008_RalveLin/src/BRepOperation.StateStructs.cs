@@ -814,7 +814,7 @@ namespace RalveLin
             public GeoPoint secondOtherContact;
         }
 
-        private struct wq
+        private struct CollapsedToleranceScope
         {
             public double collapsedTolerance;
         }
