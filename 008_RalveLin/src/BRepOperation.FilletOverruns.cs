@@ -20,7 +20,7 @@ namespace RalveLin
 			/// </summary>
 			internal bool TryCloseExistingFilletOverruns()
 			{
-				wk junction = default(wk);
+				PoleJunctionScope junction = default(PoleJunctionScope);
 				// Nothing to do when every edge already has a fillet, and with fewer than two
 				// fillets no edge can have two filleted neighbours, so both cases bail out before
 				// any state changes.
@@ -28,7 +28,7 @@ namespace RalveLin
 				{
 					return false;
 				}
-				wg tolerances = default(wg);
+				OverrunToleranceScope tolerances = default(OverrunToleranceScope);
 				// Tolerance scales with the radius but never drops below 1000 eps, e.g. radius 5
 				// gives max(5e-6, 1000*eps) = 5e-6.
 				tolerances.overrunTolerance = Math.Max(Math.Abs(this.radius) * 1E-06, Precision.eps * 1000.0);
@@ -351,9 +351,9 @@ namespace RalveLin
 			/// Continues both rails along the common plane far enough to cross, at least 6R or the
 			/// contact gap plus 2R, and returns the best-scored crossing that lies on the plane.
 			/// </summary>
-			internal bool TryFindCommonRailPole(Face commonPlane, Edge firstRail, GeoPoint firstContact, Edge secondRail, GeoPoint secondContact, out GeoPoint pole, out string reason, ref wg tolerances)
+			internal bool TryFindCommonRailPole(Face commonPlane, Edge firstRail, GeoPoint firstContact, Edge secondRail, GeoPoint secondContact, out GeoPoint pole, out string reason, ref OverrunToleranceScope tolerances)
 			{
-				wi rails = default(wi);
+				CommonRailPair rails = default(CommonRailPair);
 				rails.commonPlane = commonPlane;
 				rails.firstContact = firstContact;
 				rails.secondContact = secondContact;
@@ -372,7 +372,7 @@ namespace RalveLin
 				bool result;
 				try
 				{
-					wj search = default(wj);
+					PoleSearchState search = default(PoleSearchState);
 					double[] firstParameters;
 					double[] secondParameters;
 					GeoPoint[] points;

@@ -882,7 +882,7 @@ namespace RalveLin
             return curve?.Clone();
         }
 
-        private static void dak(GeoPoint point, ref wg tolerances, ref wi rails, ref wj search)
+        private static void dak(GeoPoint point, ref OverrunToleranceScope tolerances, ref CommonRailPair rails, ref PoleSearchState search)
         {
             // a candidate pole: the one nearest to both contacts is kept
             double score = (point | rails.firstContact) + (point | rails.secondContact);
@@ -892,18 +892,18 @@ namespace RalveLin
             search.found = true;
         }
 
-        private static GeoPoint dal(Face support1, ref wk junction)
+        private static GeoPoint dal(Face support1, ref PoleJunctionScope junction)
         {
             // where the first stripe ends on the support: at the pole on the common plane, else at its other contact
             return support1 == junction.commonPlane ? junction.pole : junction.firstOtherContact;
         }
 
-        private static GeoPoint dam(Face support1, ref wk junction)
+        private static GeoPoint dam(Face support1, ref PoleJunctionScope junction)
         {
             return support1 == junction.commonPlane ? junction.pole : junction.secondOtherContact;
         }
 
-        private static bool dan(IxviToFilletStripeData firstStripe, Edge firstSection, Face transitionFace, ICurve firstBoundary, out Edge sharedEdge, out string firstShareReason, ref wg tolerances)
+        private static bool dan(IxviToFilletStripeData firstStripe, Edge firstSection, Face transitionFace, ICurve firstBoundary, out Edge sharedEdge, out string firstShareReason, ref OverrunToleranceScope tolerances)
         {
             // the stripe's section edge becomes the common edge of the stripe and the transition face: it takes the
             // place of the transition face's boundary along the section, which must run the other way round

@@ -774,12 +774,12 @@ namespace RalveLin
             public double originalVolume;
         }
 
-        private struct wg
+        private struct OverrunToleranceScope
         {
             public double overrunTolerance;
         }
 
-        private struct wi
+        private struct CommonRailPair
         {
             public Face commonPlane;
 
@@ -794,7 +794,7 @@ namespace RalveLin
             public Edge secondRail;
         }
 
-        private struct wj
+        private struct PoleSearchState
         {
             public GeoPoint bestPole;
 
@@ -803,7 +803,7 @@ namespace RalveLin
             public bool found;
         }
 
-        private struct wk
+        private struct PoleJunctionScope
         {
             public Face commonPlane;
 
