@@ -666,13 +666,13 @@ namespace RalveLin
 
             internal Edge IxviToFindPatchBoundaryEdge(Face patchFace, GeoPoint startPoint, GeoPoint endPoint, ref CommonCornerScope a)
             {
-                vf scope = new vf { planarPerimeterTransition = patchFace };
+                PerimeterTransitionScope scope = new PerimeterTransitionScope { planarPerimeterTransition = patchFace };
                 return patchFace == null ? null : FindTransitionEdge(startPoint, endPoint, ref a, ref scope);
             }
 
             internal Edge IxviToFindSetbackBoundaryEdge(Face setbackFace, GeoPoint wallStart, GeoPoint wallEnd, ref CommonCornerScope a)
             {
-                vf scope = new vf { planarPerimeterTransition = setbackFace };
+                PerimeterTransitionScope scope = new PerimeterTransitionScope { planarPerimeterTransition = setbackFace };
                 return setbackFace == null ? null : FindTransitionEdge(wallStart, wallEnd, ref a, ref scope);
             }
 

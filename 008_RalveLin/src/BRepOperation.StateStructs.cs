@@ -711,7 +711,7 @@ namespace RalveLin
             public Face setbackFace;
         }
 
-        private struct vf
+        private struct PerimeterTransitionScope
         {
             public Face planarPerimeterTransition;
         }

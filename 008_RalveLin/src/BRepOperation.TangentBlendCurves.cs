@@ -614,7 +614,7 @@ public partial class BRepOperation : OctTree<BRepItem>
             cornerScope.commonFace.Surface.PositionOf( point ) );
     }
 
-    private static Edge FindTransitionEdge( GeoPoint startPoint, GeoPoint endPoint, ref CommonCornerScope cornerScope, ref vf transitionScope )
+    private static Edge FindTransitionEdge( GeoPoint startPoint, GeoPoint endPoint, ref CommonCornerScope cornerScope, ref PerimeterTransitionScope transitionScope )
     {
         Edge exact = null;
         double best = double.MaxValue;
