@@ -12,7 +12,7 @@ namespace RalveLin
 	{
 		private sealed partial class FilletStripesState
 		{
-			internal bool TryCloseWithPlanarCap(GeoObject.Shell candidate, string label, ref us state)
+			internal bool TryCloseWithPlanarCap(GeoObject.Shell candidate, string label, ref LocalRebuildCheckState state)
 			{
 				if (candidate == null)
 				{
@@ -199,7 +199,7 @@ namespace RalveLin
 			/// original sharp edge, passes strict loop validation, and gained volume. Otherwise it
 			/// logs the reason and returns null.
 			/// </summary>
-			internal Shell ValidateLocalRebuild(Shell candidate, string label, ref us state)
+			internal Shell ValidateLocalRebuild(Shell candidate, string label, ref LocalRebuildCheckState state)
 			{
 				if (candidate == null)
 				{

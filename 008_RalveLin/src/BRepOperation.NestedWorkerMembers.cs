@@ -262,7 +262,7 @@ namespace RalveLin
                 // and the tangent line of the section arc (which starts on the primary face), the end faces gain the
                 // section, the fillet is the arc swept along the edge; the faces are joined keeping the shared edges of
                 // the unchanged faces first, sewn by tolerance second, and each result is validated
-                us state = new us
+                LocalRebuildCheckState state = new LocalRebuildCheckState
                 {
                     p0 = edgeToRound.Vertex1.Position, p1 = edgeToRound.Vertex2.Position, selectedLine = edgeToRound.Curve3D,
                     localPrecision = Math.Max(filletRadius * 1e-5, Precision.eps * 1000.0), sourceVolume = Math.Abs(sourceShell.Volume(Precision.eps))

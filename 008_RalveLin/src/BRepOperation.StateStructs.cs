@@ -659,7 +659,7 @@ namespace RalveLin
             public GeoPoint uvCandidateContact;
         }
 
-        private struct us
+        private struct LocalRebuildCheckState
         {
             public Face endFace0;
 
