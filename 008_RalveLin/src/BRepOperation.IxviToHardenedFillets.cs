@@ -202,7 +202,7 @@ namespace RalveLin {
             internal Edge gbb(Edge source, BRepOperation.IxviToFilletStripeData stripe,
               ICurve expectedSection, ref BRepOperation.CornerPatchContext corner)
             {
-              BRepOperation.uf lookup = new BRepOperation.uf();
+              BRepOperation.ExpectedSectionLookup lookup = new BRepOperation.ExpectedSectionLookup();
               lookup.stripe = stripe;
               lookup.expectedSection = expectedSection;
               if (source == null || lookup.stripe == null)
@@ -236,7 +236,7 @@ namespace RalveLin {
             }
 
             // Establishes the current boundary identity of a recorded stripe section.
-            internal Edge gbc(Edge recorded, ref BRepOperation.CornerPatchContext corner, ref BRepOperation.uf lookup)
+            internal Edge gbc(Edge recorded, ref BRepOperation.CornerPatchContext corner, ref BRepOperation.ExpectedSectionLookup lookup)
             {
               if (recorded == null || recorded.Curve3D == null || lookup.stripe.StripeFace == null)
                 return null;

@@ -543,7 +543,7 @@ namespace RalveLin {
             return false;
         }
 
-        private static double ExpectedSectionDistance(Edge candidate,ref uf a) {
+        private static double ExpectedSectionDistance(Edge candidate,ref ExpectedSectionLookup a) {
             if (candidate?.Curve3D==null || a.expectedSection==null) { return double.MaxValue; }
             return Math.Min((candidate.Curve3D.StartPoint|a.expectedSection.StartPoint)+(candidate.Curve3D.EndPoint|a.expectedSection.EndPoint),(candidate.Curve3D.StartPoint|a.expectedSection.EndPoint)+(candidate.Curve3D.EndPoint|a.expectedSection.StartPoint));
         }

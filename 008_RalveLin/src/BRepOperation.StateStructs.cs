@@ -539,7 +539,7 @@ namespace RalveLin
             public double tolerance;
         }
 
-        private struct uf
+        private struct ExpectedSectionLookup
         {
             public ICurve expectedSection;
 
