@@ -21,7 +21,7 @@ namespace RalveLin
             /// </summary>
             internal bool fxj(Face endFace, GeoPoint corner, out GeoPoint commonPoint, out GeoPoint otherPoint, out ICurve sectionCurve, out ICurve2D sectionOnFillet)
             {
-                om endContext = default(om);
+                EndPlaneContext endContext = default(EndPlaneContext);
                 endContext.corner = corner;
                 endContext.endFace = endFace;
                 commonPoint = GeoPoint.Origin;
@@ -204,7 +204,7 @@ namespace RalveLin
             /// checks, then 15 interior samples, then the spline, then the drift check. It returns
             /// false at the first step that fails, and the out values stay at Origin and null.
             /// </summary>
-            internal bool TryBuildExactSweptEndSection(out GeoPoint exactCommonPoint, out GeoPoint exactOtherPoint, out ICurve exactSectionCurve, out ICurve2D exactSectionOnFillet, ref om endContext)
+            internal bool TryBuildExactSweptEndSection(out GeoPoint exactCommonPoint, out GeoPoint exactOtherPoint, out ICurve exactSectionCurve, out ICurve2D exactSectionOnFillet, ref EndPlaneContext endContext)
             {
                 exactCommonPoint = GeoPoint.Origin;
                 exactOtherPoint = GeoPoint.Origin;
@@ -227,7 +227,7 @@ namespace RalveLin
                 // The v seed is the end of the selected curve nearer the corner, so both end-point
                 // solves start at the right end of the fillet.
                 double seedV = (endContext.corner | this.selectedCurve.StartPoint) <= (endContext.corner | this.selectedCurve.EndPoint) ? 0.0 : 1.0;
-                oo solveContext;
+                PlaneSolveContext solveContext;
                 // The plane tolerance is tight. For radius 5 it is 5e-6, far below
                 // supportTolerance (0.01) used for the face checks.
                 solveContext.planeTolerance = Math.Max(this.fxh.radius * 1e-6, Precision.eps * 10000.0);
@@ -458,7 +458,7 @@ namespace RalveLin
             /// <summary>
             /// NaN on failure lets the callers' NaN checks skip bad samples instead of throwing.
             /// </summary>
-            internal double EndPlaneDistanceAt(double u, double v, ref om endContext)
+            internal double EndPlaneDistanceAt(double u, double v, ref EndPlaneContext endContext)
             {
                 try
                 {
@@ -477,7 +477,7 @@ namespace RalveLin
             /// holds the best sample seen, and true is returned only if its distance is within ten
             /// times planeTolerance.
             /// </summary>
-            internal bool TrySolveEndPlaneV(double u, double seed, out double v, ref om endContext, ref oo solveContext)
+            internal bool TrySolveEndPlaneV(double u, double seed, out double v, ref EndPlaneContext endContext, ref PlaneSolveContext solveContext)
             {
                 v = BRepOperation.cua(seed);
                 double bestV = v;

@@ -283,7 +283,7 @@ namespace RalveLin
             public HashSet<string> used;
         }
 
-        private struct om
+        private struct EndPlaneContext
         {
             public GeoPoint corner;
 
@@ -292,7 +292,7 @@ namespace RalveLin
             public PlaneSurface endPlane;
         }
 
-        private struct oo
+        private struct PlaneSolveContext
         {
             public double planeTolerance;
         }
