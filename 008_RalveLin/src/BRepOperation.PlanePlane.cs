@@ -729,7 +729,7 @@ namespace RalveLin
             /// </summary>
             internal ICurve2D fxq(Face supportFace, Func<IxviToAdaptiveFilletSection, GeoPoint> pointSelector, GeoPoint startPoint, GeoPoint endPoint, string label)
             {
-                oq supportContext;
+                SupportFaceContext supportContext;
                 supportContext.supportFace = supportFace;
                 if (supportContext.supportFace?.Surface == null || pointSelector == null)
                 {
@@ -738,7 +738,7 @@ namespace RalveLin
 
                 try
                 {
-                    os pointContext;
+                    SupportUvPoints pointContext;
                     pointContext.uvPoints = new List<GeoPoint2D>();
                     pointContext.pointTolerance = Math.Max(this.localPrecision * 100.0, this.fxh.radius * 1e-5);
                     if (!this.AppendSupportUv(startPoint, ref supportContext, ref pointContext))
@@ -817,7 +817,7 @@ namespace RalveLin
             /// pointTolerance in 3D to the previous one is dropped, but the call still returns
             /// true.
             /// </summary>
-            internal bool AppendSupportUv(GeoPoint point, ref oq supportContext, ref os pointContext)
+            internal bool AppendSupportUv(GeoPoint point, ref SupportFaceContext supportContext, ref SupportUvPoints pointContext)
             {
                 GeoPoint2D uv;
                 if (pointContext.uvPoints.Count == 0)

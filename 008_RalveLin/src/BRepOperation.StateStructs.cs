@@ -297,12 +297,12 @@ namespace RalveLin
             public double planeTolerance;
         }
 
-        private struct oq
+        private struct SupportFaceContext
         {
             public Face supportFace;
         }
 
-        private struct os
+        private struct SupportUvPoints
         {
             public double pointTolerance;
 
