@@ -56,7 +56,7 @@ namespace RalveLin
 			/// the resulting loop has positive signed area. Reversals are applied to the edges
 			/// themselves.
 			/// </summary>
-			internal bool gpe(Edge[] candidateEdges, out Edge[] normalizedEdges, out string failureReason, ref abx a)
+			internal bool gpe(Edge[] candidateEdges, out Edge[] normalizedEdges, out string failureReason, ref CylinderCrossingSplit a)
 			{
 				normalizedEdges = null;
 				failureReason = null;

@@ -417,7 +417,7 @@ namespace RalveLin
 
             internal bool TrySplitCylinderFace(RalveLin.GeoObject.Face cylinderFace, int cylinderFaceIndex, out RalveLin.GeoObject.Face[]? expandedFaces)
             {
-                BRepOperation.abx split = default;
+                BRepOperation.CylinderCrossingSplit split = default;
                 split.cylinderFace = cylinderFace;
                 split.cylinderFaceIndex = cylinderFaceIndex;
                 expandedFaces = null;
@@ -526,7 +526,7 @@ namespace RalveLin
                 return true;
             }
 
-            internal bool TryCommitCylinderSplit(Edge[] retainedCandidates, Edge[] movedCandidates, string splitKind, bool allowRetainedSelfCrossing, out RalveLin.GeoObject.Face[]? committedFaces, ref BRepOperation.abx split)
+            internal bool TryCommitCylinderSplit(Edge[] retainedCandidates, Edge[] movedCandidates, string splitKind, bool allowRetainedSelfCrossing, out RalveLin.GeoObject.Face[]? committedFaces, ref BRepOperation.CylinderCrossingSplit split)
             {
                 committedFaces = null;
                 string? retainedReport = null;
@@ -623,7 +623,7 @@ namespace RalveLin
                 }
             }
 
-            internal bool TrySplitFigureEight(out RalveLin.GeoObject.Face[]? figureEightFaces, ref BRepOperation.abx split)
+            internal bool TrySplitFigureEight(out RalveLin.GeoObject.Face[]? figureEightFaces, ref BRepOperation.CylinderCrossingSplit split)
             {
                 figureEightFaces = null;
                 Edge[] outline = split.cylinderFace.OutlineEdges;

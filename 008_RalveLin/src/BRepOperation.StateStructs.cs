@@ -223,7 +223,7 @@ namespace RalveLin
             }
         }
 
-        private struct abx
+        private struct CylinderCrossingSplit
         {
             public GeoPoint2D crossingUv;
 
