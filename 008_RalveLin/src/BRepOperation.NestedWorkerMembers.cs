@@ -379,8 +379,8 @@ namespace RalveLin
                 ICurve working = composedFirstEdge.Curve3D.Clone();
                 double reach = 2.0 * (p3.Curve3D.DistanceTo(p4) + Math.Abs(radius));
                 working.Extend(reach, reach);
-                uo railScope = new uo { authoritativeWorkingRail = working, bestAuthoritativeWorkingParameter = double.NaN, liveEdge = p3, oppositeSupport = p2, stripe = firstStripe };
-                uq liveScope = new uq { bestAuthoritativeScore = double.MaxValue, liveCurve3D = p3.Curve3D, uvCandidateContact = p4 };
+                AuthoritativeRailScope railScope = new AuthoritativeRailScope { authoritativeWorkingRail = working, bestAuthoritativeWorkingParameter = double.NaN, liveEdge = p3, oppositeSupport = p2, stripe = firstStripe };
+                LiveContactScope liveScope = new LiveContactScope { bestAuthoritativeScore = double.MaxValue, liveCurve3D = p3.Curve3D, uvCandidateContact = p4 };
                 foreach (double parameter in LocalMinima(t => LiveProjectionGap(t, out _, ref railScope, ref liveScope)))
                 {
                     LiveProjectionGap(parameter, out double liveParameter, ref railScope, ref liveScope);

@@ -633,7 +633,7 @@ namespace RalveLin
             public ICurve top;
         }
 
-        private struct uo
+        private struct AuthoritativeRailScope
         {
             public ICurve authoritativeWorkingRail;
 
@@ -646,7 +646,7 @@ namespace RalveLin
             public IxviToFilletStripeData stripe;
         }
 
-        private struct uq
+        private struct LiveContactScope
         {
             public double bestAuthoritativeScore;
 

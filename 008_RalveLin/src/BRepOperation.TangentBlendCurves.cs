@@ -438,8 +438,8 @@ public partial class BRepOperation : OctTree<BRepItem>
         double authoritativeParameter,
         double candidateLiveParameter,
         ref CornerPatchContext tolerances,
-        ref uo railScope,
-        ref uq liveScope )
+        ref AuthoritativeRailScope railScope,
+        ref LiveContactScope liveScope )
     {
         if ( !double.IsFinite( authoritativeParameter ) || !double.IsFinite( candidateLiveParameter ) ) return;
         GeoPoint authoritativePoint = railScope.authoritativeWorkingRail.PointAt(
@@ -477,8 +477,8 @@ public partial class BRepOperation : OctTree<BRepItem>
     private static double LiveProjectionGap(
         double authoritativeParameter,
         out double candidateLiveParameter,
-        ref uo railScope,
-        ref uq liveScope )
+        ref AuthoritativeRailScope railScope,
+        ref LiveContactScope liveScope )
     {
         GeoPoint authoritativePoint = railScope.authoritativeWorkingRail.PointAt(
             authoritativeParameter );
