@@ -29,7 +29,7 @@ namespace RalveLin {
               out List<Tuple<Edge, Face, Face>> liveLinks,
               out string reason)
             {
-              BRepOperation.ud incidence = new BRepOperation.ud();
+              BRepOperation.JointVertexIncidence incidence = new BRepOperation.JointVertexIncidence();
               incidence.jointVertex = jointVertex;
               liveLinks = new List<Tuple<Edge, Face, Face>>();
               reason = (string)null;

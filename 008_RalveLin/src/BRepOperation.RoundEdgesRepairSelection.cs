@@ -526,7 +526,7 @@ namespace RalveLin {
                    a.newFace.ReplaceEdgeKnownDirection(provisional,retained,useDirectVertices,true,a.boundaryTolerance*4.0,true,provisionalCurve,true);
         }
 
-        private static bool TouchesJointVertex(Edge candidate,ref ud a) {
+        private static bool TouchesJointVertex(Edge candidate,ref JointVertexIncidence a) {
             if (candidate==null) { return false; }
             // Identity is checked first. Otherwise an endpoint within vertexTolerance of the joint
             // vertex counts as touching.

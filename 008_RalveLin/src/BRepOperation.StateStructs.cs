@@ -511,7 +511,7 @@ namespace RalveLin
             public Face oldFace;
         }
 
-        private struct ud
+        private struct JointVertexIncidence
         {
             public Vertex jointVertex;
 
