@@ -137,7 +137,7 @@ namespace RalveLin
 
             internal Edge FindTangentRail(Edge selectedEdge, Face rawFace, Face supportFace)
             {
-                zn proximityScope = new zn { selectedEdge = selectedEdge };
+                EdgeProximityScope proximityScope = new EdgeProximityScope { selectedEdge = selectedEdge };
                 GeoVector direction = selectedEdge.Vertex2.Position - selectedEdge.Vertex1.Position;
                 // A selected edge whose endpoints coincide has no direction to compare against, so
                 // no rail is chosen; a closed edge also ends up here.

@@ -843,7 +843,7 @@ namespace RalveLin
             public Edge edge;
         }
 
-        private class zn
+        private class EdgeProximityScope
         {
             public Edge selectedEdge;
         }
