@@ -210,7 +210,7 @@ namespace RalveLin
             /// </summary>
             internal bool TrimCurvedOpenTerminal(Edge source, Vertex endpoint)
             {
-                wx trimState = default;
+                SectionTrimState trimState = default;
                 wy capState = default;
                 ww context = new ww();
                 context.gih = this;

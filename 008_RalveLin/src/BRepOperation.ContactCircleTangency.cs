@@ -383,7 +383,7 @@ namespace RalveLin
                 return Math.Abs(f.Surface.GetNormal(f.Surface.PositionOf(endpoint.Position)).Normalized * source.Curve3D.StartDirection.Normalized) > 1e-6;
             }
 
-            internal GeoPoint gij(Edge rail, ref wx scope)
+            internal GeoPoint gij(Edge rail, ref SectionTrimState scope)
             {
                 // Curved terminals and rolling stripes cannot use the straight-line hit below, so
                 // they search in UV and then in 3D.

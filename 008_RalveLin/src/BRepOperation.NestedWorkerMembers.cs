@@ -182,7 +182,7 @@ namespace RalveLin
                 return ReplaceWithSharedEdge(middleFace, middleFirstLiveEdge, firstPatchLiveEdge, ref context);
             }
 
-            internal double dar(GeoPoint position, ref wx trimState)
+            internal double dar(GeoPoint position, ref SectionTrimState trimState)
             {
                 return DistanceToEdge(trimState.oldSection, position);
             }

@@ -824,7 +824,7 @@ namespace RalveLin
             public double boundaryPrecision;
         }
 
-        private struct wx
+        private struct SectionTrimState
         {
             public GeoVector direction;
 
