@@ -304,7 +304,7 @@ namespace RalveLin
             /// curve unless that curve is only a construction rail. On success it publishes
             /// sharedBoundary. On any failure it leaves sharedBoundary null.
             /// </summary>
-            internal bool gco(RalveLin.GeoObject.Face patchFace, RalveLin.GeoObject.ICurve authoritativeBoundary, GeoPoint startPoint, GeoPoint endPoint, out Edge sharedBoundary, out string shareReason, ref CommonCornerScope a, ref vh b)
+            internal bool gco(RalveLin.GeoObject.Face patchFace, RalveLin.GeoObject.ICurve authoritativeBoundary, GeoPoint startPoint, GeoPoint endPoint, out Edge sharedBoundary, out string shareReason, ref CommonCornerScope a, ref CurvedWallScope b)
             {
                 sharedBoundary = null;
                 shareReason = null;

@@ -725,7 +725,7 @@ namespace RalveLin
             public Edge exact;
         }
 
-        private struct vh
+        private struct CurvedWallScope
         {
             public Face curvedWallSupport;
         }

@@ -664,7 +664,7 @@ public partial class BRepOperation : OctTree<BRepItem>
             true );
     }
 
-    private static double PeriodicDistanceSquared( GeoPoint2D first, GeoPoint2D second, ref vh wallScope )
+    private static double PeriodicDistanceSquared( GeoPoint2D first, GeoPoint2D second, ref CurvedWallScope wallScope )
     {
         double dx = first.x - second.x;
         double dy = first.y - second.y;
@@ -679,7 +679,7 @@ public partial class BRepOperation : OctTree<BRepItem>
         return dx * dx + dy * dy;
     }
 
-    private static GeoVector2D NormalizeParameterDirection( GeoPoint2D uv, GeoVector2D direction, ref vh wallScope )
+    private static GeoVector2D NormalizeParameterDirection( GeoPoint2D uv, GeoVector2D direction, ref CurvedWallScope wallScope )
     {
         wallScope.curvedWallSupport.Surface.DerivationAt( uv, out GeoPoint _, out GeoVector du, out GeoVector dv );
         GeoVector physical = direction.x * du + direction.y * dv;
