@@ -683,7 +683,7 @@ namespace RalveLin
             public string exactSplitFailure;
         }
 
-        private struct ux
+        private struct MovingStripePatchState
         {
             public Face completedPatch;
 

@@ -253,7 +253,7 @@ namespace RalveLin
             {
                 patch = null;
                 failure = null;
-                ux cornerState = default;
+                MovingStripePatchState cornerState = default;
                 if (!filletStripes.TryGetValue(movingSource, out cornerState.movingStripe) ||
                     !filletStripes.TryGetValue(fixedSource, out IxviToFilletStripeData fixedStripe))
                 {
@@ -534,7 +534,7 @@ namespace RalveLin
             /// </summary>
             internal bool gbt(Edge movingRail, Face movingSupport, Face fixedSupport,
                 Edge liveEdge, GeoPoint seed, out GeoPoint exactContact,
-                out double railParameter, out string contactFailure, ref ux cornerState)
+                out double railParameter, out string contactFailure, ref MovingStripePatchState cornerState)
             {
                 exactContact = seed;
                 railParameter = 0.0;
@@ -690,7 +690,7 @@ namespace RalveLin
             /// boundary.
             /// </summary>
             internal bool gbv(Edge provisional, Face support, Curve2D.ICurve2D supportPCurve,
-                bool preservePatchBoundary, out Edge exact, ref CornerPatchContext context, ref ux cornerState)
+                bool preservePatchBoundary, out Edge exact, ref CornerPatchContext context, ref MovingStripePatchState cornerState)
             {
                 exact = null;
                 if (!fyq(provisional, cornerState.completedPatch, support, supportPCurve, context.tolerance,
