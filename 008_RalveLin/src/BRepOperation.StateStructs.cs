@@ -678,7 +678,7 @@ namespace RalveLin
             public double volumeTolerance;
         }
 
-        private struct uw
+        private struct SplitFailureState
         {
             public string exactSplitFailure;
         }

@@ -22,7 +22,7 @@ namespace RalveLin
                 middlePatch = null;
                 thirdPatch = null;
                 splitFailure = null;
-                uw splitState;
+                SplitFailureState splitState;
                 Line firstSectionLine = Line.Construct();
                 firstSectionLine.SetTwoPoints(corner.firstLiveContacts[0], corner.firstLiveContacts[1]);
                 Line secondSectionLine = Line.Construct();
@@ -171,7 +171,7 @@ namespace RalveLin
             /// </summary>
             internal bool gbq(Face generated, Edge provisional, Face support,
                 Curve2D.ICurve2D supportPCurve, bool replaceSupportBoundary,
-                ICurve authoritativeBoundary3D, out Edge exact, ref CornerPatchContext context, ref uw splitState)
+                ICurve authoritativeBoundary3D, out Edge exact, ref CornerPatchContext context, ref SplitFailureState splitState)
             {
                 exact = null;
                 // Asking fyq for the support-side form is forced on whenever an authoritative 3D
@@ -217,7 +217,7 @@ namespace RalveLin
                 return true;
             }
 
-            private static void b_failSplit(ref uw splitState, string reason)
+            private static void b_failSplit(ref SplitFailureState splitState, string reason)
             {
                 splitState.exactSplitFailure = reason;
             }
