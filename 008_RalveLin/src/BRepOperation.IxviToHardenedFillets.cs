@@ -636,7 +636,7 @@ namespace RalveLin {
               firstPatch = null;
               secondPatch = null;
               splitFailure = null;
-              BRepOperation.uj split = new BRepOperation.uj();
+              BRepOperation.CornerSplitFailure split = new BRepOperation.CornerSplitFailure();
 
               // The interior boundary is a straight line between the two live contacts, shared by
               // the two patches. A line shorter than endpointTolerance is rejected.
@@ -801,7 +801,7 @@ namespace RalveLin {
               ICurve2D supportPCurve,
               out Edge exact,
               ref BRepOperation.CornerPatchContext corner,
-              ref BRepOperation.uj cornerSplit)
+              ref BRepOperation.CornerSplitFailure cornerSplit)
             {
               exact = null;
               string failure;

@@ -583,7 +583,7 @@ namespace RalveLin
             public ICurve top;
         }
 
-        private class uj
+        private class CornerSplitFailure
         {
             public string exactFailure;
         }
