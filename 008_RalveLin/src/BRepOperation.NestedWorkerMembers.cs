@@ -82,7 +82,7 @@ namespace RalveLin
 
             internal double cxt(Edge sectionEdge1)
             {
-                tx scope = new tx { currentSection = currentSection };
+                CurrentSectionScope scope = new CurrentSectionScope { currentSection = currentSection };
                 return SectionDistance(sectionEdge1, ref scope);
             }
 

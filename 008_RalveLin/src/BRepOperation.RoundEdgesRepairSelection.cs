@@ -449,7 +449,7 @@ namespace RalveLin {
             best.resultSupportResidual=candidateSupportResidual;
         }
 
-        private static double SectionDistance(Edge edge,ref tx a) {
+        private static double SectionDistance(Edge edge,ref CurrentSectionScope a) {
             if (edge?.Curve3D==null) { return double.MaxValue; }
             // The end-point distance sum is taken in both pairings, so an edge matches regardless
             // of its direction.

@@ -495,7 +495,7 @@ namespace RalveLin
             public double resultValue;
         }
 
-        private struct tx
+        private struct CurrentSectionScope
         {
             public ICurve currentSection;
         }
