@@ -17,7 +17,7 @@ private sealed partial class te
 /// </summary>
 internal bool ggn(bool atStart, ref tf a)
 {
-th z = default;
+WallSeamState z = default;
 SeamLookup b = new SeamLookup();
 b.owner = this;
 // With no centres there is no end sample, so the cornerUv and endpoint-index lookups below would
@@ -282,7 +282,7 @@ return (e.PrimaryFace == nextWall || e.SecondaryFace == nextWall) && (e.Vertex1 
 /// its contact projection. That result counts only if both faces then meet within eps*0.01. With no
 /// fillet the pcurve points are taken as they are.
 /// </summary>
-internal bool TrySeamPoints(double parameter, out GeoPoint2D wallUv, out GeoPoint2D nextUv, ref th a)
+internal bool TrySeamPoints(double parameter, out GeoPoint2D wallUv, out GeoPoint2D nextUv, ref WallSeamState a)
 {
 double corresponding = seam.Forward(wall) == seam.Forward(nextWall) ? parameter : 1 - parameter;
 wallUv = a.seamOnWall.PointAt(a.nextDefinesSeam ? corresponding : parameter);
@@ -292,7 +292,7 @@ else if (a.nextBase is RollingBallFilletSurface nextFillet && nextFillet.TryGetC
 else if (!(a.wallBase is RollingBallFilletSurface) && !(a.nextBase is RollingBallFilletSurface)) return true;
 return (wall.Surface.PointAt(wallUv) | nextWall.Surface.PointAt(nextUv)) <= Precision.eps * .01;
 }
-internal GeoPoint NextOffsetPoint(GeoPoint2D uv, ref th a) => a.nextOffset != null ? a.nextOffset.PointAt(uv) : nextWall.Surface.PointAt(uv) + owner.signedOffset * nextWall.Surface.GetNormal(uv).Normalized;
+internal GeoPoint NextOffsetPoint(GeoPoint2D uv, ref WallSeamState a) => a.nextOffset != null ? a.nextOffset.PointAt(uv) : nextWall.Surface.PointAt(uv) + owner.signedOffset * nextWall.Surface.GetNormal(uv).Normalized;
 }
 
 private sealed class ty

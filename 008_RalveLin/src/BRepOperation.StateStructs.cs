@@ -411,7 +411,7 @@ namespace RalveLin
             public List<RalveLin.GeoPoint2D> uvOnSecond;
         }
 
-        private struct th
+        private struct WallSeamState
         {
             public ISurface nextBase;
 
