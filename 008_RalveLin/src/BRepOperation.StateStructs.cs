@@ -384,7 +384,7 @@ namespace RalveLin
             public ToroidalSurface torus;
         }
 
-        private struct sg
+        private struct SphereCenterScope
         {
             public GeoPoint sphereCenter;
         }

@@ -257,7 +257,7 @@ namespace RalveLin
             }
             internal bool gaf(GeoObject.ISurface contactSurface, GeoObject.Face cylinderFace, GeoPoint sphereCenter, GeoPoint planeTouch, GeoPoint cylinderTouch1, GeoPoint cylinderTouch2, GeoObject.ICurve suppliedRail, out GeoObject.Face sphericalFillet)
             {
-                sg arcCenter = new sg();
+                SphereCenterScope arcCenter = new SphereCenterScope();
                 arcCenter.sphereCenter = sphereCenter;
                 sphericalFillet = null;
                 try
@@ -368,7 +368,7 @@ namespace RalveLin
                     return false;
                 }
             }
-            internal GeoObject.ICurve gag(GeoPoint startPoint, GeoPoint endPoint, ref sg arcCenter)
+            internal GeoObject.ICurve gag(GeoPoint startPoint, GeoPoint endPoint, ref SphereCenterScope arcCenter)
             {
                 GeoVector ds = startPoint - arcCenter.sphereCenter; GeoVector de = endPoint - arcCenter.sphereCenter;
                 if (ds.IsNullVector() || de.IsNullVector()) return null; ds.Norm(); de.Norm();
