@@ -379,7 +379,7 @@ namespace RalveLin
             public List<RalveLin.GeoPoint2D> secondUV;
         }
 
-        private struct se
+        private struct TorusScope
         {
             public ToroidalSurface torus;
         }

@@ -459,7 +459,7 @@ namespace RalveLin
             public GeoPoint p;
 
             internal GeoPoint
-            gfn(double u, ref se data) =>
+            gfn(double u, ref TorusScope data) =>
                 data.torus.Location + data.torus.MajorRadius * (Math.Cos(u) * x + Math.Sin(u) * y);
 
             internal double

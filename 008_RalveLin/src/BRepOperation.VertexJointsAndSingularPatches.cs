@@ -219,7 +219,7 @@ namespace RalveLin
             {
                 center = GeoPoint.Origin;
                 patch = null;
-                se torusCapture = new se();
+                TorusScope torusCapture = new TorusScope();
                 GeoObject.Face torusFace = edge.Faces.FirstOrDefault(f => f.Surface is GeoObject.ToroidalSurface);
                 GeoObject.ISurface torusUntyped = torusFace?.Surface;
                 torusCapture.torus = torusUntyped as GeoObject.ToroidalSurface;
