@@ -370,7 +370,7 @@ namespace RalveLin
             public double strictTolerance;
         }
 
-        private struct sb
+        private struct StationPoints
         {
             public List<RalveLin.GeoPoint2D> firstUV;
 

@@ -365,7 +365,7 @@ namespace RalveLin
                     f.Edges.Any(e => e.Vertex1 == vertex || e.Vertex2 == vertex));
 
             internal bool
-            gfi(bool start, ref sb data)
+            gfi(bool start, ref StationPoints data)
             {
                 // Up to 128 stations in the NURBS-cylinder case and 8 otherwise.
                 int limit = nurbsCylinder ? 128 : 8;

@@ -185,7 +185,7 @@ namespace RalveLin
                 if (firstGuide == null || secondGuide == null) return false;
                 try
                 {
-                    sb stations3D = new sb();
+                    StationPoints stations3D = new StationPoints();
                     stations3D.points = new List<GeoPoint>();
                     stations3D.firstUV = new List<GeoPoint2D>();
                     stations3D.secondUV = new List<GeoPoint2D>();
