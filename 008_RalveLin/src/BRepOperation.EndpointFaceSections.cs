@@ -710,7 +710,7 @@ namespace RalveLin
                 Face fillet, Face primaryFace, Face secondaryFace, ICurve sectionCurve,
                 out ICurve2D primaryCurve, out ICurve2D secondaryCurve)
             {
-                qo context = default;
+                RollingFilletBoundaryContext context = default;
                 context.fillet = fillet;
                 context.primaryFace = primaryFace;
                 context.secondaryFace = secondaryFace;

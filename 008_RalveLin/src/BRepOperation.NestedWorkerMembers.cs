@@ -14,7 +14,7 @@ namespace RalveLin
     {
         partial class FilletStripesState
         {
-            internal bool cwc(double u0, ISurface surface, ref qo context)
+            internal bool cwc(double u0, ISurface surface, ref RollingFilletBoundaryContext context)
             {
                 // The constant-u boundary of the rolling-ball fillet lies on the surface when nine samples from v0 to
                 // v1 are within a radius-relative tolerance of it.
@@ -27,7 +27,7 @@ namespace RalveLin
                 return true;
             }
 
-            internal bool cwe(ICurve2D uStart, ICurve2D uEnd, out double uScore, out bool uPrimaryFirst, ref qo context)
+            internal bool cwe(ICurve2D uStart, ICurve2D uEnd, out double uScore, out bool uPrimaryFirst, ref RollingFilletBoundaryContext context)
             {
                 // Both assignments of the two opposite boundaries to the primary and secondary face are scored by the
                 // summed largest sample distances; the better one is found when it lies within twice the tolerance.

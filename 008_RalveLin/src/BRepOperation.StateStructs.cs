@@ -319,7 +319,7 @@ namespace RalveLin
             public PlaneSurface candidatePlane;
         }
 
-        private struct qo
+        private struct RollingFilletBoundaryContext
         {
             public Face fillet;
 
