@@ -537,7 +537,7 @@ public partial class BRepOperation : OctTree<BRepItem>
             trace?.Invoke("prepared boundary path edges=" + curves.Count + " ready=" + ready + " endpoints=" + (ready ? path.StartPoint + "->" + path.EndPoint : "null"));
             return ready ? path : null;
         }
-        internal bool gox(Edge junction, out double parameter, out double residual, ref aax a)
+        internal bool gox(Edge junction, out double parameter, out double residual, ref StripeRailScope a)
         {
             parameter = 0;
             residual = double.MaxValue;

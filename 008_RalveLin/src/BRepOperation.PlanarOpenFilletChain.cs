@@ -1230,7 +1230,7 @@ namespace RalveLin
 
                         bool TryFindExactRailParameterOnSupport(Edge junctionRail, out double parameter, out double residual)
                         {
-                            aax stripeRailScope = new aax { item = item };
+                            StripeRailScope stripeRailScope = new StripeRailScope { item = item };
                             return AssemblyScope().gox(junctionRail, out parameter, out residual, ref stripeRailScope);
                         }
                     }

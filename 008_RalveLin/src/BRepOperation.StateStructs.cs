@@ -134,7 +134,7 @@ namespace RalveLin
             public HashSet<Edge> used;
         }
 
-        private struct aax
+        private struct StripeRailScope
         {
             public KeyValuePair<Edge, Tuple<Face, Face>> item;
         }
