@@ -178,7 +178,7 @@ public partial class BRepOperation : OctTree<BRepItem>
             // Uses the same threshold as goq.
             return shape != null && Math.Abs(shape.Area) > localPrecision * localPrecision;
         }
-        internal bool gos(Edge physicalRail, out Face splitStripe, ref aas a)
+        internal bool gos(Edge physicalRail, out Face splitStripe, ref RollingStripeSplitScope a)
         {
             splitStripe = null;
             if (physicalRail?.Vertex1 == null || physicalRail.Vertex2 == null)

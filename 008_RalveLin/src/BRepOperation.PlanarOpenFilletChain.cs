@@ -1155,7 +1155,7 @@ namespace RalveLin
                 {
                     zm scope = AssemblyScope();
                     scope.assembledFaces = assembledFaces;
-                    aas splitScope = new aas { rollingStripeFaces = rollingStripeFaces.ToList(), containingRailTolerance = containingRailTolerance };
+                    RollingStripeSplitScope splitScope = new RollingStripeSplitScope { rollingStripeFaces = rollingStripeFaces.ToList(), containingRailTolerance = containingRailTolerance };
                     return scope.gos(physicalRail, out splitStripe, ref splitScope);
                 }
             }

@@ -106,7 +106,7 @@ namespace RalveLin
             public Face face;
         }
 
-        private struct aas
+        private struct RollingStripeSplitScope
         {
             public double containingRailTolerance;
 
