@@ -267,7 +267,7 @@ namespace RalveLin
 
 			internal ICurve2D gpn(Edge rail)
 			{
-				zt state = default(zt);
+				RailPCurveScope state = default(RailPCurveScope);
 				state.rail = rail;
 				if (state.rail?.Curve3D == null || supportFace.Surface == null)
 				{
@@ -303,7 +303,7 @@ namespace RalveLin
 				return curve2D;
 			}
 
-			internal bool gpo(ICurve2D curve, ref zt a)
+			internal bool gpo(ICurve2D curve, ref RailPCurveScope a)
 			{
 				if (curve == null)
 				{

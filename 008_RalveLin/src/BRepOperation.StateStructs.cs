@@ -848,7 +848,7 @@ namespace RalveLin
             public Edge selectedEdge;
         }
 
-        private struct zt
+        private struct RailPCurveScope
         {
             public Edge rail;
         }
