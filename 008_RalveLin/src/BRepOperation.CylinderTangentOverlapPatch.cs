@@ -457,7 +457,7 @@ namespace RalveLin
             internal List<(string key, bool sameDirection)> fti(
                 IEnumerable<string> sourceKeys)
             {
-                kz a = default;
+                ClosedCurveChainSearch a = default;
                 a.keys = sourceKeys?.Distinct().ToList();
                 if (a.keys == null ||
                     a.keys.Count < 3 ||
@@ -477,7 +477,7 @@ namespace RalveLin
             /// directions, and the start point, path and used set are restored after a dead end.
             /// The search is exponential in the number of keys.
             /// </summary>
-            internal bool ftk(GeoPoint currentEnd, ref kz a)
+            internal bool ftk(GeoPoint currentEnd, ref ClosedCurveChainSearch a)
             {
                 // A full path counts only if its end returns to the first start point within the
                 // point tolerance.

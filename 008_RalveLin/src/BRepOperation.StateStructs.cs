@@ -272,7 +272,7 @@ namespace RalveLin
             public Face patchFace;
         }
 
-        private struct kz
+        private struct ClosedCurveChainSearch
         {
             public List<string> keys;
 
