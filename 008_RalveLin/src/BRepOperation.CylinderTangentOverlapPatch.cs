@@ -24,7 +24,7 @@ namespace RalveLin
             /// </summary>
             internal bool fsl(ref Shell shell)
             {
-                km a = default;
+                OpenPatchBoundaryScope a = default;
 
                 Edge[] openEdges = shell?.OpenEdges;
                 // The acceptance distance is never below 1e-5 or 100 times the precision, so a
@@ -211,7 +211,7 @@ namespace RalveLin
                 out Edge[] patchEdges,
                 out Face[] patchFaces,
                 out bool[] sameOrientations,
-                ref km a)
+                ref OpenPatchBoundaryScope a)
             {
                 patchEdges = new Edge[a.orderedOpenEdges.Count];
                 patchFaces = new Face[a.orderedOpenEdges.Count];

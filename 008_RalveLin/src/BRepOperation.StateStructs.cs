@@ -263,7 +263,7 @@ namespace RalveLin
             public ICurve exactCurve;
         }
 
-        private struct km
+        private struct OpenPatchBoundaryScope
         {
             public List<Edge> orderedOpenEdges;
 
