@@ -258,7 +258,7 @@ namespace RalveLin
             public Face bestFace;
         }
 
-        private struct kl
+        private struct ExactCurveReference
         {
             public ICurve exactCurve;
         }

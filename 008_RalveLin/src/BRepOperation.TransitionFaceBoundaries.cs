@@ -575,7 +575,7 @@ namespace RalveLin
             /// </summary>
             internal bool fsg(Face firstFace, Edge firstEdge, Face secondFace, Edge secondEdge, ICurve exactCurve, string label, out bool same)
             {
-                BRepOperation.kl reference;
+                BRepOperation.ExactCurveReference reference;
                 reference.exactCurve = exactCurve;
                 same = false;
                 bool firstForwardAgainstExact = false;
@@ -603,7 +603,7 @@ namespace RalveLin
                 return false;
             }
 
-            internal bool fsh(Face face, Edge edge, out bool forwardAgainstExact, out double ownResidual, out double endpointResidual, ref BRepOperation.kl context)
+            internal bool fsh(Face face, Edge edge, out bool forwardAgainstExact, out double ownResidual, out double endpointResidual, ref BRepOperation.ExactCurveReference context)
             {
                 forwardAgainstExact = false;
                 ownResidual = double.MaxValue;
