@@ -251,7 +251,7 @@ namespace RalveLin
             public bool forward;
         }
 
-        private struct kk
+        private struct BestBoundaryMatch
         {
             public Edge bestBoundary;
 

@@ -453,7 +453,7 @@ namespace RalveLin
                 {
                     return false;
                 }
-                BRepOperation.kk best;
+                BRepOperation.BestBoundaryMatch best;
                 best.bestFace = null;
                 best.bestBoundary = null;
                 bool reversed = false;
