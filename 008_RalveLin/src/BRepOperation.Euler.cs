@@ -17,14 +17,14 @@ namespace RalveLin
             /// fit, the strict shell check passes, a new radius-R cylinder along the source edge
             /// was added, and no edge still joins the source edge's two end points.
             /// </summary>
-            internal bool ValidateSinglePlanePlaneCandidate(Shell candidate, string sourceName, ref rd line)
+            internal bool ValidateSinglePlanePlaneCandidate(Shell candidate, string sourceName, ref SourceLineScope line)
             {
                 if (candidate is null)
                 {
                     return false;
                 }
 
-                rp pending = default;
+                CandidateCheckScope pending = default;
                 // Tolerance grows with the radius but never drops below 100 eps; for example,
                 // radius 10 gives max(100 eps, 1e-6).
                 pending.strictTolerance = Math.Max(Precision.eps * 100.0, radius * 1e-7);
@@ -238,7 +238,7 @@ namespace RalveLin
             /// equals the fillet radius within tolerance and whose axis is parallel or antiparallel
             /// to pending.sourceDirection. That direction must already be normalized.
             /// </summary>
-            internal int CountMatchingCylinders(Shell shell, ref rp pending)
+            internal int CountMatchingCylinders(Shell shell, ref CandidateCheckScope pending)
             {
                 int count = 0;
                 foreach (Face face in shell.Faces)
@@ -291,7 +291,7 @@ namespace RalveLin
             /// 1e-6) nor normal to it (cosine below 0.9999). line.edgeDirection must be unit length
             /// for this cosine test.
             /// </summary>
-            internal bool HasObliqueEndPlane(ref rd line)
+            internal bool HasObliqueEndPlane(ref SourceLineScope line)
             {
                 GeoPoint[] endpointVertices = new GeoPoint[] { line.edge.Vertex1.Position, line.edge.Vertex2.Position };
                 Face[] peerFaces = toRound.Faces;

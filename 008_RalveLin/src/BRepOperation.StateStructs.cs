@@ -351,7 +351,7 @@ namespace RalveLin
             public bool verticalFixedU;
         }
 
-        private struct rd
+        private struct SourceLineScope
         {
             public Edge edge;
 
@@ -363,7 +363,7 @@ namespace RalveLin
             public double sharedBoundaryPrecision;
         }
 
-        private struct rp
+        private struct CandidateCheckScope
         {
             public GeoVector sourceDirection;
 
