@@ -339,12 +339,12 @@ namespace RalveLin
             public bool moreThreeCornerTopology;
         }
 
-        private struct qy
+        private struct SampledSurfaceScope
         {
             public ISurface ts;
         }
 
-        private struct rb
+        private struct AxialPlaneOptions
         {
             public double axialPlaneVariable;
 

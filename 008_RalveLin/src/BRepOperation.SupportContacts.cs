@@ -267,7 +267,7 @@ namespace RalveLin
                 Math.Abs(face.Surface.GetDistance(verticalSection.EndPoint)));
 
             internal double
-            gee(double fixedParameter, ref qy surfaceData, ref rb options)
+            gee(double fixedParameter, ref SampledSurfaceScope surfaceData, ref AxialPlaneOptions options)
             {
                 // verticalFixedU chooses whether fixedParameter supplies u or v; the axial-plane
                 // variable fills the other slot.
