@@ -15,7 +15,7 @@ private sealed partial class te
 /// order: a G1 seam solve, an analytic corner plane, and a three-offset solve against the joint
 /// face. Returns false and leaves a unchanged when none meets the residual tolerance.
 /// </summary>
-internal bool ggn(bool atStart, ref tf a)
+internal bool ggn(bool atStart, ref BlendCenterData a)
 {
 WallSeamState z = default;
 SeamLookup b = new SeamLookup();

@@ -394,7 +394,7 @@ namespace RalveLin
             public GeoPoint jointCenter;
         }
 
-        private struct tf
+        private struct BlendCenterData
         {
             public List<double> centerParameters;
 

@@ -568,7 +568,7 @@ namespace RalveLin
             // Verify interior stations against the actual rolling-ball offset
             // and support plane.
             internal bool
-            ggm(ref tf data)
+            ggm(ref BlendCenterData data)
             {
                 // Only a rolling-ball offset paired with a plane is handled, in either order;
                 // every other pairing returns false and leaves data as it was.
