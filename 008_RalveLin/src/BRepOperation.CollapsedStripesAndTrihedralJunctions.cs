@@ -211,7 +211,7 @@ namespace RalveLin
             internal bool TrimCurvedOpenTerminal(Edge source, Vertex endpoint)
             {
                 SectionTrimState trimState = default;
-                wy capState = default;
+                CapState capState = default;
                 ww context = new ww();
                 context.gih = this;
                 context.source = source;

@@ -504,7 +504,7 @@ namespace RalveLin
                 return hits.Select(uv => terminal.Surface.PointAt(uv)).OrderBy(p => p | endpoint.Position).First();
             }
 
-            internal bool gim(Edge boundary, GeoLib.GeoObject.Face support, ref wy scope)
+            internal bool gim(Edge boundary, GeoLib.GeoObject.Face support, ref CapState scope)
             {
                 ICurve2D boundary2D = support.Surface.GetProjectedCurve(boundary.Curve3D, 0.0);
                 Edge generatedCap;

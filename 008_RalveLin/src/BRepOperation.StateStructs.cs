@@ -831,7 +831,7 @@ namespace RalveLin
             public Edge oldSection;
         }
 
-        private struct wy
+        private struct CapState
         {
             public Face cap;
 
