@@ -18,7 +18,7 @@ namespace RalveLin
             /// provisionalPatch unchanged. With exactTrimOnly set, only the exact-clone path is
             /// tried.
             /// </summary>
-            internal RalveLin.GeoObject.Face PreserveCollapsedStripeSurface(Edge source, RalveLin.GeoObject.Face provisionalPatch, [Optional][DefaultParameterValue(false)] bool exactTrimOnly, ref ws scope)
+            internal RalveLin.GeoObject.Face PreserveCollapsedStripeSurface(Edge source, RalveLin.GeoObject.Face provisionalPatch, [Optional][DefaultParameterValue(false)] bool exactTrimOnly, ref BoundaryPrecisionScope scope)
             {
                 Tuple<ICurve, RalveLin.GeoObject.Face> original;
                 if (source == null || provisionalPatch == null || !rawFillets.TryGetValue(source, out original) || original?.Item2?.Surface == null)
@@ -180,7 +180,7 @@ namespace RalveLin
             /// Replaces the provisional shared edge of patch with an exact edge against support.
             /// Returns false and leaves exact unusable when edge creation fails.
             /// </summary>
-            internal bool ReplaceCollapsedSharedBoundary(RalveLin.GeoObject.Face patch, RalveLin.GeoObject.Face support, Edge provisional, ICurve2D supportPCurve, out Edge exact, ref ws scope)
+            internal bool ReplaceCollapsedSharedBoundary(RalveLin.GeoObject.Face patch, RalveLin.GeoObject.Face support, Edge provisional, ICurve2D supportPCurve, out Edge exact, ref BoundaryPrecisionScope scope)
             {
                 exact = null;
                 if (provisional == null || supportPCurve == null)

@@ -819,7 +819,7 @@ namespace RalveLin
             public double collapsedTolerance;
         }
 
-        private struct ws
+        private struct BoundaryPrecisionScope
         {
             public double boundaryPrecision;
         }
