@@ -637,7 +637,7 @@ namespace RalveLin
                 RetireConstructionRail(authoritativeBoundary, p1);
             }
 
-            internal Edge IxviToFindCollapsedWallSectionEdge(GeoPoint startPoint, GeoPoint endPoint, ICurve sectionCurve, ref CommonCornerScope a, ref vu c)
+            internal Edge IxviToFindCollapsedWallSectionEdge(GeoPoint startPoint, GeoPoint endPoint, ICurve sectionCurve, ref CommonCornerScope a, ref CollapsedWallScope c)
             {
                 // The edge of the collapsed wall whose vertices lie on the two ends (within 20 corner tolerances) and
                 // whose middle lies closest to the section curve.

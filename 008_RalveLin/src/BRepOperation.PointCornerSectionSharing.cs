@@ -414,7 +414,7 @@ namespace RalveLin
             /// Shares one section edge between the collapsed wall face and the rebuilt strip face.
             /// On success the strip record's section slots point to that edge.
             /// </summary>
-            internal bool gcp(RalveLin.GeoObject.Face stripeFace, IxviToFilletStripeData stripeData, RalveLin.GeoObject.ICurve sectionCurve, GeoPoint startPoint, GeoPoint endPoint, out Edge sharedSectionEdge, out string shareReason, ref CommonCornerScope a, ref vk b, ref vu c)
+            internal bool gcp(RalveLin.GeoObject.Face stripeFace, IxviToFilletStripeData stripeData, RalveLin.GeoObject.ICurve sectionCurve, GeoPoint startPoint, GeoPoint endPoint, out Edge sharedSectionEdge, out string shareReason, ref CommonCornerScope a, ref CollapsedWallToleranceScope b, ref CollapsedWallScope c)
             {
                 sharedSectionEdge = null;
                 shareReason = null;

@@ -735,7 +735,7 @@ namespace RalveLin
             public bool traceLocal;
         }
 
-        private struct vk
+        private struct CollapsedWallToleranceScope
         {
             public double collapsedWallTolerance;
         }
@@ -757,7 +757,7 @@ namespace RalveLin
             public ICurve exactJointCurve;
         }
 
-        private struct vu
+        private struct CollapsedWallScope
         {
             public Face collapsedWallFace;
         }
