@@ -701,7 +701,7 @@ namespace RalveLin
             public Vertex jointVertex;
         }
 
-        private struct uz
+        private struct CornerSectionScope
         {
             public ICurve section;
         }
@@ -716,7 +716,7 @@ namespace RalveLin
             public Face planarPerimeterTransition;
         }
 
-        private struct vg
+        private struct ExactSectionMatch
         {
             public GeoPoint boundaryEnd;
 

@@ -542,14 +542,14 @@ public partial class BRepOperation : OctTree<BRepItem>
         ICurve section,
         ref CommonCornerScope cornerScope )
     {
-        uz sectionScope = default;
+        CornerSectionScope sectionScope = default;
         sectionScope.section = section;
         if ( stripe == null || sectionScope.section == null ) return false;
         return MatchesSection( stripe.SectionEdge1, ref cornerScope, ref sectionScope ) ||
             MatchesSection( stripe.SectionEdge2, ref cornerScope, ref sectionScope );
     }
 
-    private static bool MatchesSection( Edge candidate, ref CommonCornerScope cornerScope, ref uz sectionScope )
+    private static bool MatchesSection( Edge candidate, ref CommonCornerScope cornerScope, ref CornerSectionScope sectionScope )
     {
         if ( candidate?.Curve3D == null ) return false;
         double direct = Math.Max(
@@ -635,7 +635,7 @@ public partial class BRepOperation : OctTree<BRepItem>
         return best <= cornerScope.cornerTolerance * 20.0 ? exact : null;
     }
 
-    private static double SectionBoundaryDistance( Edge section, ref vg sectionMatch )
+    private static double SectionBoundaryDistance( Edge section, ref ExactSectionMatch sectionMatch )
     {
         if ( section?.Vertex1 == null || section.Vertex2 == null ) return double.MaxValue;
         return Math.Min(
@@ -645,7 +645,7 @@ public partial class BRepOperation : OctTree<BRepItem>
                 section.Vertex2.Position | sectionMatch.boundaryStart ) );
     }
 
-    private static bool ReplaceWithExactSection( Face face, Edge oldEdge, ref CommonCornerScope cornerScope, ref vg sectionMatch )
+    private static bool ReplaceWithExactSection( Face face, Edge oldEdge, ref CommonCornerScope cornerScope, ref ExactSectionMatch sectionMatch )
     {
         double direct =
             ( oldEdge.Vertex1.Position | sectionMatch.exact.Vertex1.Position ) +
