@@ -565,7 +565,7 @@ namespace RalveLin
 
             internal bool MatchesEndpointPlane(Face candidateFace)
             {
-                ou detail;
+                CandidatePlaneScope detail;
                 detail.candidatePlane =
                     candidateFace?.Surface as PlaneSurface;
                 // Only planar faces can match an end-face plane. Every other surface type returns

@@ -314,7 +314,7 @@ namespace RalveLin
             public string label;
         }
 
-        private struct ou
+        private struct CandidatePlaneScope
         {
             public PlaneSurface candidatePlane;
         }
