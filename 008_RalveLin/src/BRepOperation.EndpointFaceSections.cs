@@ -23,7 +23,7 @@ namespace RalveLin
                 ICurve sectionCurve,
                 string label)
             {
-                ot details;
+                TraceLabelScope details;
                 details.label = label;
                 if (endFace == null || endFace.Surface == null || commonBoundaryEdge == null
                     || otherBoundaryEdge == null || sectionCurve == null)

@@ -1576,7 +1576,7 @@ namespace RalveLin
 
         partial class PlaneLinearExtendedScope
         {
-            internal void fxe(string p0, IEnumerable<ICurve2D> rebuilt, ref ot details)
+            internal void fxe(string p0, IEnumerable<ICurve2D> rebuilt, ref TraceLabelScope details)
             {
                 // Dumps the endpoint wire's 2D curves while the local trace is on.
                 if (!traceLocal || rebuilt == null) return;
@@ -1589,7 +1589,7 @@ namespace RalveLin
                 }
             }
 
-            internal Face fxf(string p0, ref ot details)
+            internal Face fxf(string p0, ref TraceLabelScope details)
             {
                 // Always null, so a caller can write "return fxh.fxf(...)".
                 if (traceLocal)

@@ -309,7 +309,7 @@ namespace RalveLin
             public List<RalveLin.GeoPoint2D> uvPoints;
         }
 
-        private struct ot
+        private struct TraceLabelScope
         {
             public string label;
         }
