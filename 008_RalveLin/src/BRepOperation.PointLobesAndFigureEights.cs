@@ -665,7 +665,7 @@ namespace RalveLin
 
             internal bool RepairProjectedPCurves(RalveLin.GeoObject.Face repairFace)
             {
-                BRepOperation.aby faceScope = default;
+                BRepOperation.CurveRepairFace faceScope = default;
                 faceScope.repairFace = repairFace;
                 if (repairFace?.Surface is null)
                     return false;
@@ -678,7 +678,7 @@ namespace RalveLin
                     repairEdges = repairEdges.Concat(repairFace.HoleEdges(i));
                 foreach (Edge repairEdge in repairEdges)
                 {
-                    BRepOperation.abz edgeScope = default;
+                    BRepOperation.CurveRepairEdge edgeScope = default;
                     edgeScope.repairEdge = repairEdge;
                     if (repairEdge?.Curve3D is null)
                         continue;
@@ -687,7 +687,7 @@ namespace RalveLin
                     // here.
                     if (oldCurve is not ProjectedCurve && oldCurve is not InterpolatedDualSurfaceCurve.ProjectedCurve)
                         continue;
-                    BRepOperation.aca directionScope = default;
+                    BRepOperation.CurveRepairDirection directionScope = default;
                     directionScope.forward = repairEdge.Forward(repairFace);
                     double oldResidual = BRepOperation.coj(oldCurve, ref faceScope, ref edgeScope, ref directionScope);
                     if (oldResidual <= repairTolerance)

@@ -236,17 +236,17 @@ namespace RalveLin
             public GeoPoint surfacePoint;
         }
 
-        private class aby
+        private class CurveRepairFace
         {
             public Face repairFace;
         }
 
-        private class abz
+        private class CurveRepairEdge
         {
             public Edge repairEdge;
         }
 
-        private class aca
+        private class CurveRepairDirection
         {
             public bool forward;
         }
