@@ -144,7 +144,7 @@ namespace RalveLin
 
         }
 
-        private struct abi
+        private struct CoarsePointCache
         {
             public Dictionary<ICurve, RalveLin.GeoPoint[]> coarsePoints;
         }

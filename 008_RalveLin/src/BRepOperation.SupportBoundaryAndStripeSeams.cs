@@ -1030,7 +1030,7 @@ namespace RalveLin
 
                 // The coarse point cache is shared by both directions and all samples of this
                 // call.
-                abi coarsePoints = default;
+                CoarsePointCache coarsePoints = default;
                 coarsePoints.coarsePoints = new System.Collections.Generic.Dictionary<ICurve, GeoPoint[]>();
                 try
                 {
