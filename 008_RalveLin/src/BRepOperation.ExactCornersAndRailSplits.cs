@@ -492,7 +492,7 @@ public partial class BRepOperation : OctTree<BRepItem>
         }
         internal ICurve gow(Face preparedFace, Edge sourceRail, GeoPoint firstContact, GeoPoint secondContact)
         {
-            aav a = default;
+            BoundaryPathSearch a = default;
             a.sourceRail = sourceRail;
             a.secondContact = secondContact;
             if (preparedFace?.AllEdges == null || a.sourceRail?.Curve3D == null || a.sourceRail.Vertex1 == null || a.sourceRail.Vertex2 == null)

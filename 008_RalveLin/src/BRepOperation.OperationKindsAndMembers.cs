@@ -313,7 +313,7 @@ namespace RalveLin
             return sum;
         }
 
-        private static void cny(GeoPoint firstContact, double p1, bool p2, ref aav a)
+        private static void cny(GeoPoint firstContact, double p1, bool p2, ref BoundaryPathSearch a)
         {
             // depth first search for the shortest chain of boundary edges from the contact to the second contact;
             // p1 is the length so far, p2 whether the chain already runs along the source rail

@@ -113,7 +113,7 @@ namespace RalveLin
             public List<Face> rollingStripeFaces;
         }
 
-        private struct aav
+        private struct BoundaryPathSearch
         {
             public double bestLength;
 
