@@ -13,7 +13,7 @@ public partial class BRepOperation : OctTree<BRepItem>
     {
         internal bool gol(Face face, GeoPoint corner, ICurve exactCurve, out Face replacedFace, bool exactNurbsCap = false)
         {
-            aai a;
+            CornerFaceScope a;
             a.face = face;
             a.corner = corner;
             replacedFace = a.face;
@@ -108,7 +108,7 @@ public partial class BRepOperation : OctTree<BRepItem>
 
             return installed;
         }
-        internal bool gon(GeoPoint target, ref aai a)
+        internal bool gon(GeoPoint target, ref CornerFaceScope a)
         {
             Edge[] edges = a.face.AllEdges;
             // A boundary vertex already at the target needs no split.

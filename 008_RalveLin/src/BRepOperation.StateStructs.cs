@@ -99,7 +99,7 @@ namespace RalveLin
             public Face supportFace;
         }
 
-        private struct aai
+        private struct CornerFaceScope
         {
             public GeoPoint corner;
 
