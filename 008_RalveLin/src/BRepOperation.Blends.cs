@@ -26,7 +26,7 @@ namespace RalveLin
         out RalveLin.Shapes.SimpleShape replacementArea,
         out RalveLin.GeoObject.Face replacementFace)
             {
-                BRepOperation.aag areaBuildOutParametersValue = default;
+                BRepOperation.SupportPCurveScope areaBuildOutParametersValue = default;
                 areaBuildOutParametersValue.supportFace = supportFace;
                 replacementArea = null;
                 replacementFace = null;
@@ -842,7 +842,7 @@ namespace RalveLin
             internal bool goi(
         Edge edge,
         out RalveLin.Curve2D.ICurve2D pcurve,
-        ref BRepOperation.aag areaBuildOutParametersValue)
+        ref BRepOperation.SupportPCurveScope areaBuildOutParametersValue)
             {
                 pcurve = null;
                 if (edge?.Curve3D == null ||

@@ -92,7 +92,7 @@ namespace RalveLin
             public bool traceCorner;
         }
 
-        private class aag
+        private class SupportPCurveScope
         {
             public Dictionary<Edge, ICurve2D> exactSupportPCurves;
 
