@@ -485,7 +485,7 @@ namespace RalveLin
 				}
 			}
 
-			internal bool gpw(ICurve2D boundary, GeoPoint point, out double parameter, out double residual, ref zy a)
+			internal bool gpw(ICurve2D boundary, GeoPoint point, out double parameter, out double residual, ref CoincidenceToleranceScope a)
 			{
 				parameter = double.NaN;
 				residual = double.MaxValue;

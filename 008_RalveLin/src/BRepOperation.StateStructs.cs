@@ -853,7 +853,7 @@ namespace RalveLin
             public Edge rail;
         }
 
-        private struct zy
+        private struct CoincidenceToleranceScope
         {
             public double exactCoincidenceTolerance;
         }
