@@ -9,7 +9,7 @@ using Plane = RalveLin.Plane;
 
 namespace RalveLin {
     public partial class BRepOperation : OctTree<BRepItem> {
-        private static Shell SelectBestPlaneLinearCandidate(Shell[] candidates, string label, ref vj a, ref wd b) {
+        private static Shell SelectBestPlaneLinearCandidate(Shell[] candidates, string label, ref LocalTraceScope a, ref VolumeCheckScope b) {
             if (candidates==null || candidates.Length==0) { return null; }
             Shell best=null;
             double bestVolume=double.MinValue; // absolute volume of the best accepted closed shell

@@ -730,7 +730,7 @@ namespace RalveLin
             public Face curvedWallSupport;
         }
 
-        private struct vj
+        private struct LocalTraceScope
         {
             public bool traceLocal;
         }
@@ -767,7 +767,7 @@ namespace RalveLin
             public ICurve extendedAnalyticAxis;
         }
 
-        private struct wd
+        private struct VolumeCheckScope
         {
             public double localPrecision;
 
