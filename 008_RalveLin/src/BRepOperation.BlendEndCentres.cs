@@ -478,7 +478,7 @@ private sealed class wa {
     /// On a straight sweep axis with a straight pcurve, the exact linear pcurve for the extended
     /// axis is taken. It is checked at 17 samples to within eps. Otherwise projection is used.
     /// </summary>
-    internal ICurve2D ghi(ISurface support, ref wb a)
+    internal ICurve2D ghi(ISurface support, ref ExtendedAxisScope a)
     {
         if (exactAnalyticSweepAxis is Line && crv is IDualSurfaceCurve dual)
         {

@@ -762,7 +762,7 @@ namespace RalveLin
             public Face collapsedWallFace;
         }
 
-        private struct wb
+        private struct ExtendedAxisScope
         {
             public ICurve extendedAnalyticAxis;
         }
