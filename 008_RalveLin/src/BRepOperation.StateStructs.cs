@@ -747,12 +747,12 @@ namespace RalveLin
             public bool rebuildLensRailsByArcLength;
         }
 
-        private struct vo
+        private struct DirectSectionToleranceScope
         {
             public double directSectionTolerance;
         }
 
-        private struct vr
+        private struct ExactJointScope
         {
             public ICurve exactJointCurve;
         }

@@ -799,8 +799,8 @@ public partial class BRepOperation : OctTree<BRepItem>
         Edge rail,
         out GeoPoint jointPoint,
         out GeoPoint otherPoint,
-        ref vo toleranceScope,
-        ref vr jointScope )
+        ref DirectSectionToleranceScope toleranceScope,
+        ref ExactJointScope jointScope )
     {
         jointPoint = GeoPoint.Origin;
         otherPoint = GeoPoint.Origin;
