@@ -12,7 +12,7 @@ namespace RalveLin
             /// so that both faces share one boundary edge. Returns false and sets shareReason when
             /// no sharing takes place; true means both faces now hold the same edge.
             /// </summary>
-            internal bool gcn(RalveLin.GeoObject.ICurve synchronizedSectionCurve, Edge stripeEdge, bool stripeSameAsSection, RalveLin.Curve2D.ICurve2D synchronizedStripePCurve, RalveLin.GeoObject.Face stripeFace, IxviToFilletStripeData stripeData, out string shareReason, ref CommonCornerScope a, ref vl b)
+            internal bool gcn(RalveLin.GeoObject.ICurve synchronizedSectionCurve, Edge stripeEdge, bool stripeSameAsSection, RalveLin.Curve2D.ICurve2D synchronizedStripePCurve, RalveLin.GeoObject.Face stripeFace, IxviToFilletStripeData stripeData, out string shareReason, ref CommonCornerScope a, ref PointCornerScope b)
             {
                 shareReason = null;
                 // There are two paths. When the lens rails are not rebuilt by arc length, the

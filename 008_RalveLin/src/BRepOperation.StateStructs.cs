@@ -740,7 +740,7 @@ namespace RalveLin
             public double collapsedWallTolerance;
         }
 
-        private struct vl
+        private struct PointCornerScope
         {
             public Face pointCornerFace;
 
