@@ -589,7 +589,7 @@ namespace RalveLin
             /// Joins the setback face's boundary to a planar wall. A false result is only traced,
             /// never thrown.
             /// </summary>
-            internal bool gcq(RalveLin.GeoObject.Face wall, GeoPoint wallStart, GeoPoint wallEnd, RalveLin.Curve2D.ICurve2D wallPCurve, string origin, ref CommonCornerScope a, ref vc b)
+            internal bool gcq(RalveLin.GeoObject.Face wall, GeoPoint wallStart, GeoPoint wallEnd, RalveLin.Curve2D.ICurve2D wallPCurve, string origin, ref CommonCornerScope a, ref SetbackFaceScope b)
             {
                 Edge requested = IxviToFindSetbackBoundaryEdge(
                     b.setbackFace,

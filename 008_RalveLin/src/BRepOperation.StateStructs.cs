@@ -706,7 +706,7 @@ namespace RalveLin
             public ICurve section;
         }
 
-        private struct vc
+        private struct SetbackFaceScope
         {
             public Face setbackFace;
         }
