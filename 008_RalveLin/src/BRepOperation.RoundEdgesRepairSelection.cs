@@ -353,7 +353,7 @@ namespace RalveLin {
             }
         }
 
-        private static double StripeDistance(IxviToFilletStripeData stripe,Edge rail,ref tq a,ref tt b) {
+        private static double StripeDistance(IxviToFilletStripeData stripe,Edge rail,ref ExactToleranceScope a,ref CandidatePointScope b) {
             Face stripeFace=stripe.StripeFace;
             ICurve2D exact=rail.Curve2D(stripeFace);
             if (exact!=null) {

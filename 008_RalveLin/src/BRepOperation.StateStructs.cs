@@ -440,12 +440,12 @@ namespace RalveLin
             public double maximumExtension;
         }
 
-        private struct tq
+        private struct ExactToleranceScope
         {
             public double exactTolerance;
         }
 
-        private struct tt
+        private struct CandidatePointScope
         {
             public GeoPoint candidatePoint;
         }
