@@ -329,7 +329,7 @@ namespace RalveLin {
             return double.IsFinite(residual) && residual<Precision.eps;
         }
 
-        private static bool TryGuideParameter(GeoPoint point,out double parameter,ref tj a) {
+        private static bool TryGuideParameter(GeoPoint point,out double parameter,ref GuideJointScope a) {
             parameter=a.originalGuide.PositionOf(point);
             // The guide parameter is accepted only when it lies inside [0,1] and its point lies
             // back within the joint tolerance of the query point, which rejects projections onto

@@ -426,7 +426,7 @@ namespace RalveLin
             public ISurface wallBase;
         }
 
-        private struct tj
+        private struct GuideJointScope
         {
             public double jointTolerance;
 
