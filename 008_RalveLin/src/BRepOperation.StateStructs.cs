@@ -389,7 +389,7 @@ namespace RalveLin
             public GeoPoint sphereCenter;
         }
 
-        private struct sm
+        private struct JointCenterScope
         {
             public GeoPoint jointCenter;
         }

@@ -501,7 +501,7 @@ namespace RalveLin
                     cylinderFace.Surface.GetNormal(cylinderFace.Surface.PositionOf(v.Position)).Normalized
                 < 1 - 1e-8;
 
-            internal GeoPoint gfs(Vertex v, ref sm data) =>
+            internal GeoPoint gfs(Vertex v, ref JointCenterScope data) =>
                 data.jointCenter + gfp.radius * (v.Position -
                     DropPL(v.Position, cylinder.Axis.Location, cylinder.Axis.Direction)).Normalized;
         }
