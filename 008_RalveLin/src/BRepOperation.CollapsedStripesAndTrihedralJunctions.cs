@@ -700,7 +700,7 @@ namespace RalveLin
             /// Replaces a provisional fillet edge with an exact intersection edge and registers the
             /// exact edge as tangential between supportFace and filletFace.
             /// </summary>
-            internal bool ReplaceTrihedralSharedBoundary(RalveLin.GeoObject.Face supportFace, RalveLin.GeoObject.Face filletFace, Edge provisionalEdge, ref rf scope)
+            internal bool ReplaceTrihedralSharedBoundary(RalveLin.GeoObject.Face supportFace, RalveLin.GeoObject.Face filletFace, Edge provisionalEdge, ref SharedBoundaryPrecisionScope scope)
             {
                 if (supportFace == null || filletFace == null || provisionalEdge?.Curve3D == null)
                 {

@@ -358,7 +358,7 @@ namespace RalveLin
             public GeoVector edgeDirection;
         }
 
-        private struct rf
+        private struct SharedBoundaryPrecisionScope
         {
             public double sharedBoundaryPrecision;
         }
