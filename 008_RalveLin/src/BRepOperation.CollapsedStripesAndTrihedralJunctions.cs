@@ -427,7 +427,7 @@ namespace RalveLin
             /// moves center by ref to the station point. Returns null when nothing fits within 10
             /// times the tolerance.
             /// </summary>
-            internal ICurve FindRollingJunctionSection(Edge sourceEdge, RalveLin.GeoObject.Face rollingFace, ref GeoPoint center, Vertex sourceVertex, ref qv topology)
+            internal ICurve FindRollingJunctionSection(Edge sourceEdge, RalveLin.GeoObject.Face rollingFace, ref GeoPoint center, Vertex sourceVertex, ref CornerTopologyScope topology)
             {
                 ICurve best = null;
                 double bestResidual = double.MaxValue;

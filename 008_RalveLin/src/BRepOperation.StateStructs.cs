@@ -334,7 +334,7 @@ namespace RalveLin
             public double v1;
         }
 
-        private struct qv
+        private struct CornerTopologyScope
         {
             public bool moreThreeCornerTopology;
         }
