@@ -10,7 +10,7 @@ namespace RalveLin
 {
     public partial class BRepOperation : OctTree<BRepItem>
     {
-        private sealed partial class zm
+        private sealed partial class StripeAssemblyScope
         {
             /// <summary>
             /// Rebuilds the support face's boundary after blend edges replace part of it. The

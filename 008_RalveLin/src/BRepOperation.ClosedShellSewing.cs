@@ -9,7 +9,7 @@ namespace RalveLin
 {
     public partial class BRepOperation : OctTree<BRepItem>
     {
-        private sealed partial class zm
+        private sealed partial class StripeAssemblyScope
         {
             public Face[] faces;
             public HashSet<Face> faceSet;

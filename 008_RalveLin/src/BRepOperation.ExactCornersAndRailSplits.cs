@@ -9,7 +9,7 @@ namespace RalveLin;
 
 public partial class BRepOperation : OctTree<BRepItem>
 {
-    private sealed partial class zm
+    private sealed partial class StripeAssemblyScope
     {
         internal bool gol(Face face, GeoPoint corner, ICurve exactCurve, out Face replacedFace, bool exactNurbsCap = false)
         {

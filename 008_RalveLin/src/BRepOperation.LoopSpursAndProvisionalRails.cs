@@ -8,7 +8,7 @@ namespace RalveLin
 {
 	public partial class BRepOperation : OctTree<BRepItem>
 	{
-		private sealed partial class zm
+		private sealed partial class StripeAssemblyScope
 		{
 			/// <summary>
 			/// Looks for two adjacent edges that cancel as a spur and drops them from a loop of at
@@ -183,7 +183,7 @@ namespace RalveLin
 
 			public ICurve2D[] replacementCurves;
 
-			public zm gpg;
+			public StripeAssemblyScope gpg;
 
 			/// <summary>
 			/// Returns the first tangent rail of the selected edge that touches the support face,
@@ -235,7 +235,7 @@ namespace RalveLin
 
 			public Face rebuilt;
 
-			public zm gpj;
+			public StripeAssemblyScope gpj;
 
 			internal bool gpk(string reason)
 			{
@@ -621,7 +621,7 @@ namespace RalveLin
 		{
 			public Edge current;
 
-			public zm gqf;
+			public StripeAssemblyScope gqf;
 
 			internal bool gqg(Edge candidate)
 			{
@@ -641,7 +641,7 @@ namespace RalveLin
 
 			public Vertex chainStart;
 
-			public zm gqj;
+			public StripeAssemblyScope gqj;
 
 			public Func<Edge, bool> gqk;
 
@@ -723,7 +723,7 @@ namespace RalveLin
 
 			public Face committedTrimmedReplacement;
 
-			public zm gqr;
+			public StripeAssemblyScope gqr;
 
 			/// <summary>
 			/// A rail is the selected tangent rail on the source support when it sits in slot 0 for

@@ -747,7 +747,7 @@ namespace RalveLin
             }
         }
 
-        partial class zm
+        partial class StripeAssemblyScope
         {
             public bool allowClosedSmoothLoop;
 

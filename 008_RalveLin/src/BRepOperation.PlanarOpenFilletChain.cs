@@ -1153,7 +1153,7 @@ namespace RalveLin
 
                 bool TrySplitSharedCurveAtSplitterEndpoints(Edge physicalRail, out GeoObject.Face splitStripe)
                 {
-                    zm scope = AssemblyScope();
+                    StripeAssemblyScope scope = AssemblyScope();
                     scope.assembledFaces = assembledFaces;
                     RollingStripeSplitScope splitScope = new RollingStripeSplitScope { rollingStripeFaces = rollingStripeFaces.ToList(), containingRailTolerance = containingRailTolerance };
                     return scope.gos(physicalRail, out splitStripe, ref splitScope);
@@ -2523,9 +2523,9 @@ namespace RalveLin
             }
 
             // The scopes of the assembly's helpers over the state of this method.
-            zm AssemblyScope()
+            StripeAssemblyScope AssemblyScope()
             {
-                return new zm
+                return new StripeAssemblyScope
                 {
                     allowClosedSmoothLoop = allowClosedSmoothLoop, allowCurvedCommonSupport = allowCurvedCommonSupport,
                     allowDistributedJunctionPatches = allowDistributedJunctionPatches, allowMixedOpenSmoothChain = allowMixedOpenSmoothChain,

@@ -8,7 +8,7 @@ namespace RalveLin
 {
     public partial class BRepOperation : OctTree<BRepItem>
     {
-        private sealed partial class zm
+        private sealed partial class StripeAssemblyScope
         {
 internal bool IsRollingBallFillet(Edge e)
 {

@@ -115,7 +115,7 @@ namespace RalveLin
         private sealed class aah
         {
             public Face support;
-            public zm grb;
+            public StripeAssemblyScope grb;
 
             public aah()
             {
@@ -174,7 +174,7 @@ namespace RalveLin
         private sealed class aam
         {
             public Face sourceFace;
-            public zm grn;
+            public StripeAssemblyScope grn;
             public System.Func<(Face, Edge), bool> gro;
 
             public aam()
@@ -275,7 +275,7 @@ namespace RalveLin
         {
             public Face trimmedStripe;
             public Face stripeFace;
-            public zm gsb;
+            public StripeAssemblyScope gsb;
 
             public aau()
             {
@@ -526,7 +526,7 @@ namespace RalveLin
             public System.Collections.Generic.Dictionary<RalveLin.GeoObject.ICurve, System.Collections.Generic.Dictionary<double, GeoPoint>> preflightPoints;
             public System.Collections.Generic.Dictionary<RalveLin.GeoObject.ICurve, System.Collections.Generic.Dictionary<GeoPoint, double>> preflightParameters;
             public System.Collections.Generic.List<System.Tuple<RalveLin.GeoObject.Face, RalveLin.GeoObject.Edge>> open;
-            public zm gss;
+            public StripeAssemblyScope gss;
             public System.Func<int, Face> gst;
             public System.Func<int, Face> gsu;
             public System.Func<Face, int> gsv;

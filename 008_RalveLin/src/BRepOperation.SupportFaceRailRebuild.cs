@@ -11,7 +11,7 @@ namespace RalveLin
 {
         public partial class BRepOperation: OctTree<BRepItem>
         {
-                private sealed partial class zm
+                private sealed partial class StripeAssemblyScope
                 {
                         /// <summary>
                         /// Rebuilds supportFace with each selected outline edge swapped for its
