@@ -1926,7 +1926,7 @@ namespace RalveLin
             public Edge section;
         }
 
-        partial class abc
+        partial class ClosedFaceSewingScope
         {
             internal double cod(ICurve curve3D, GeoPoint p1, ref CoarsePointCache coarsePoints)
             {

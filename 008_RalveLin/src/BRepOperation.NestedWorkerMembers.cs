@@ -1082,9 +1082,9 @@ namespace RalveLin
             }
 
             /// <summary>The scope of the known closed-face sewing (gpc) over this state's fields.</summary>
-            private abc SewingScope()
+            private ClosedFaceSewingScope SewingScope()
             {
-                return new abc
+                return new ClosedFaceSewingScope
                 {
                     watchedJunctionRails = watchedJunctionRails, faces = faces, faceSet = faceSet, boundarySearchBounds = boundarySearchBounds, pairTolerance = pairTolerance,
                     preflightPoints = preflightPoints, preflightParameters = preflightParameters, open = open, gss = this

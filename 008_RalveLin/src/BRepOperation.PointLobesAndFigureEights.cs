@@ -16,7 +16,7 @@ namespace RalveLin
 {
     public partial class BRepOperation : OctTree<BRepItem>
     {
-        private sealed partial class abc
+        private sealed partial class ClosedFaceSewingScope
         {
             internal bool TryRemovePlanarPointLobe(RalveLin.GeoObject.Face owner, Edge[] component, IReadOnlyCollection<Edge>? allUnmatchedOwnerEdges)
             {

@@ -153,7 +153,7 @@ namespace RalveLin
         {
             public Edge[] component;
 
-            public abc guh;
+            public ClosedFaceSewingScope guh;
 
             internal void guj()
             {
@@ -191,7 +191,7 @@ namespace RalveLin
         {
             public Face face;
 
-            public abc gvf;
+            public ClosedFaceSewingScope gvf;
 
             internal bool gvg(Edge edge, out double originalResidual)
             {

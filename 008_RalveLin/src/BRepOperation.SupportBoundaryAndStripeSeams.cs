@@ -516,7 +516,7 @@ namespace RalveLin
             }
         }
 
-        private sealed partial class abc
+        private sealed partial class ClosedFaceSewingScope
         {
             public HashSet<Edge> watchedJunctionRails;
             public Face[] faces;
@@ -532,7 +532,7 @@ namespace RalveLin
             public System.Func<Face, int> gsv;
             public System.Func<int, System.Collections.Generic.IEnumerable<GeoPoint>> gsw;
 
-            public abc()
+            public ClosedFaceSewingScope()
             {
             }
 
