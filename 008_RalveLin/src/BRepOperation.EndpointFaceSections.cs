@@ -11,7 +11,7 @@ namespace RalveLin
 {
     public partial class BRepOperation : OctTree<BRepItem>
     {
-        private sealed partial class oi
+        private sealed partial class FilletEndpointScope
         {
             internal Face RebuildEndpointFaceWithSection(
                 Face endFace,

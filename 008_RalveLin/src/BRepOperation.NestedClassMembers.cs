@@ -2009,7 +2009,7 @@ namespace RalveLin
             }
         }
 
-        partial class oi
+        partial class FilletEndpointScope
         {
             internal bool cub(Face endFace, GeoPoint2D endPoint, GeoPoint2D startPoint, double acceptedTol)
             {

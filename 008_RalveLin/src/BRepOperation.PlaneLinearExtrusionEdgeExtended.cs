@@ -1179,7 +1179,7 @@ namespace RalveLin
                     traceLocal = traceLocal, planePlaneSupportPair = planePlaneSupportPair, toRound = toRound,
                     radius = radius, edge = edge, commonFace = commonFace, otherFace = otherFace
                 };
-                oi EndpointScope(double precision) => new oi
+                FilletEndpointScope EndpointScope(double precision) => new FilletEndpointScope
                 {
                     fxh = ExtendedScope(), selectedCurve = selectedCurve, edgeSections = edgeSections, exactSweptFillet = exactSweptFillet,
                     fullFillet = fullFillet, endFace0 = endFace0, endFace1 = endFace1, localPrecision = precision

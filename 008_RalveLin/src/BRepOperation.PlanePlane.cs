@@ -10,7 +10,7 @@ namespace RalveLin
 {
     public partial class BRepOperation
     {
-        private sealed partial class oi
+        private sealed partial class FilletEndpointScope
         {
             /// <summary>
             /// Finds where the fillet meets a planar end face near the corner. It returns the point
