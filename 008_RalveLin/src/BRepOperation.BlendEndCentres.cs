@@ -295,7 +295,7 @@ return (wall.Surface.PointAt(wallUv) | nextWall.Surface.PointAt(nextUv)) <= Prec
 internal GeoPoint NextOffsetPoint(GeoPoint2D uv, ref WallSeamState a) => a.nextOffset != null ? a.nextOffset.PointAt(uv) : nextWall.Surface.PointAt(uv) + owner.signedOffset * nextWall.Surface.GetNormal(uv).Normalized;
 }
 
-private sealed class ty
+private sealed class TruncatedStripeScope
 {
 public ICurve2D oldJointSectionPCurve;
 public Face oldFace;

@@ -602,7 +602,7 @@ namespace RalveLin
 
             internal Edge ghb(Edge tangentRailOnSupport1, Edge provisionalRail1, Face support1, GeoPoint oldRail1Start, GeoPoint anchorOnRail1)
             {
-                ty scope = TruncationScope();
+                TruncatedStripeScope scope = TruncationScope();
                 Edge exact = scope.ghb(tangentRailOnSupport1, provisionalRail1, support1, oldRail1Start, anchorOnRail1);
                 exactRailFailure = scope.exactRailFailure;
                 return exact;
@@ -720,9 +720,9 @@ namespace RalveLin
             }
 
             /// <summary>The scope of the truncated stripe rebuild (TryRebuildTruncatedStripe) over this state's fields.</summary>
-            private ty TruncationScope()
+            private TruncatedStripeScope TruncationScope()
             {
-                return new ty
+                return new TruncatedStripeScope
                 {
                     oldJointSectionPCurve = oldJointSectionPCurve, oldFace = oldFace, newFace = newFace, newJointSection = newJointSection,
                     provisionalRail1 = provisionalRail1, provisionalRail2 = provisionalRail2, exactRail1 = exactRail1, exactRail2 = exactRail2,
