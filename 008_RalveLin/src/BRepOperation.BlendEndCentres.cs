@@ -7,7 +7,7 @@ namespace RalveLin
 {
     public partial class BRepOperation : OctTree<BRepItem>
     {
-private sealed partial class te
+private sealed partial class OffsetBlendScope
 {
 /// <summary>
 /// Finds the exact blend centre at one end of the source edge and adds it to the centre lists in a,
@@ -270,7 +270,7 @@ private sealed class SeamLookup
 public Vertex jointVertex;
 public Face wall, nextWall;
 public Edge seam;
-public te owner;
+public OffsetBlendScope owner;
 internal bool IsSeamAtJoint(Edge e)
 {
 if (e == owner.sourceEdge) return false;

@@ -739,7 +739,7 @@ namespace RalveLin
             }
         }
 
-        partial class te
+        partial class OffsetBlendScope
         {
             internal bool cxm(ISurface offsetSurface1, ISurface offsetSurface2, ISurface cornerPlaneSurface, ref GeoPoint cornerPlanePoint, ref GeoPoint2D sourceFirstAxis, ref GeoPoint2D sourceSecondAxis, ref GeoPoint2D cornerPlaneUv)
             {

@@ -558,7 +558,7 @@ namespace RalveLin
             internal BRepOperation.sj gfy;
         }
 
-        private sealed partial class te
+        private sealed partial class OffsetBlendScope
         {
             public ISurface offsetSurface1, offsetSurface2;
             public Edge sourceEdge;
