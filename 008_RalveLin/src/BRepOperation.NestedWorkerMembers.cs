@@ -731,7 +731,7 @@ namespace RalveLin
             }
         }
 
-        partial class sj
+        partial class CylinderContactScope
         {
             internal GeoPoint DropPL(GeoPoint position, GeoPoint location, GeoVector direction)
             {

@@ -466,7 +466,7 @@ namespace RalveLin
             gfo(GeoPoint q) => q | p;
         }
 
-        private sealed partial class sj
+        private sealed partial class CylinderContactScope
         {
             public Edge edge;
             public ISurface contactSurface;
@@ -518,7 +518,7 @@ namespace RalveLin
                 candidate.DistanceTo(gft.edge.Curve3D.PointAt(i / 32.0)) > 1e-7 ||
                 gft.edge.Curve3D.DistanceTo(candidate.PointAt(i / 32.0)) > 1e-7;
 
-            internal BRepOperation.sj gft;
+            internal BRepOperation.CylinderContactScope gft;
         }
 
         private sealed class sl
@@ -541,7 +541,7 @@ namespace RalveLin
                 candidate.DistanceTo(gfv.edge.Curve3D.PointAt(i / 32.0)) <= 1e-7 &&
                 gfv.edge.Curve3D.DistanceTo(candidate.PointAt(i / 32.0)) <= 1e-7;
 
-            internal BRepOperation.sj gfv;
+            internal BRepOperation.CylinderContactScope gfv;
         }
 
         private sealed class so
@@ -555,7 +555,7 @@ namespace RalveLin
             internal bool gfz(int i) =>
                 gfy.contactSurface.GetDistance(boundary.Curve3D.PointAt(i / 16.0)) < 1e-7;
 
-            internal BRepOperation.sj gfy;
+            internal BRepOperation.CylinderContactScope gfy;
         }
 
         private sealed partial class OffsetBlendScope
