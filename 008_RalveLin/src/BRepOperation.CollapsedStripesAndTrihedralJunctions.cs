@@ -32,7 +32,7 @@ namespace RalveLin
                 // provisional patch unchanged.
                 if (surface is ICylinder || surface is ToroidalSurface || surface is SphericalSurface)
                 {
-                    wt trim = new wt();
+                    CurveReplacementScope trim = new CurveReplacementScope();
                     // The exact tolerance scales with the fillet radius but never drops below
                     // Precision.eps. Radius 5 gives 5e-9.
                     trim.exactTolerance = Math.Max(Precision.eps, Math.Abs(radius) * 1e-09);

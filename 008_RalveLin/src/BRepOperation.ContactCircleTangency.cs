@@ -262,13 +262,13 @@ namespace RalveLin
             }
         }
 
-        private sealed class wt
+        private sealed class CurveReplacementScope
         {
             public double exactTolerance;
             public GeoLib.GeoObject.ICurve[] newCurves;
             public GeoLib.GeoObject.ICurve[] oldCurves;
 
-            public wt()
+            public CurveReplacementScope()
             {
             }
 
@@ -326,7 +326,7 @@ namespace RalveLin
         private sealed class wu
         {
             public GeoLib.GeoObject.ICurve c;
-            public wt gid;
+            public CurveReplacementScope gid;
 
             public wu()
             {
@@ -341,7 +341,7 @@ namespace RalveLin
         private sealed class wv
         {
             public GeoLib.GeoObject.ICurve c;
-            public wt gif;
+            public CurveReplacementScope gif;
 
             public wv()
             {
