@@ -213,7 +213,7 @@ namespace RalveLin
 			}
 		}
 
-		private sealed class zp
+		private sealed class SupportReplacementScope
 		{
 			public Face supportFace;
 
@@ -570,7 +570,7 @@ namespace RalveLin
 		{
 			public GeoPoint surviving;
 
-			public zp gqb;
+			public SupportReplacementScope gqb;
 
 			internal bool gqc(Edge marker)
 			{
@@ -590,7 +590,7 @@ namespace RalveLin
 
 			public double hiddenRailLimit;
 
-			public zp gqd;
+			public SupportReplacementScope gqd;
 
 			internal bool gqe(Edge rail)
 			{
