@@ -633,7 +633,7 @@ namespace RalveLin
 			}
 		}
 
-		private sealed class aab
+		private sealed class RailChainScope
 		{
 			public IReadOnlyList<Edge> rails;
 
@@ -705,7 +705,7 @@ namespace RalveLin
 			}
 		}
 
-		private sealed partial class aac
+		private sealed partial class SupportTrimScope
 		{
 			public Face sourceSupport;
 

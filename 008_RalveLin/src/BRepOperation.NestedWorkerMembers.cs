@@ -896,9 +896,9 @@ namespace RalveLin
 
             // TryOrderRailChain and TryTrimSupportByRailChain (BRepOperation.RailChains.cs) store their chain state in these
             // scopes; the members below work on that state.
-            private aab railChainScope;
+            private RailChainScope railChainScope;
 
-            private aac supportTrimScope;
+            private SupportTrimScope supportTrimScope;
 
             internal int gqm(Vertex vertex1)
             {

@@ -16,7 +16,7 @@ namespace RalveLin
         /// Ersatzfläche und aktuelle Tangenten-Naht für eine zusammenhängende Schiene
         /// gegen dieselbe Supportfläche.
         /// </summary>
-        private sealed partial class aac
+        private sealed partial class SupportTrimScope
         {
             /// <summary>
             /// Closes the support boundary into one loop: the given path runs along the support,
