@@ -212,7 +212,7 @@ namespace RalveLin
             {
                 SectionTrimState trimState = default;
                 CapState capState = default;
-                ww context = new ww();
+                OpenTerminalTrimScope context = new OpenTerminalTrimScope();
                 context.gih = this;
                 context.source = source;
                 context.endpoint = endpoint;

@@ -353,7 +353,7 @@ namespace RalveLin
             }
         }
 
-        private sealed class ww
+        private sealed class OpenTerminalTrimScope
         {
             public Edge source;
             public Vertex endpoint;
@@ -363,7 +363,7 @@ namespace RalveLin
             public IxviToFilletStripeData stripe;
             public FilletStripesState gih;
 
-            public ww()
+            public OpenTerminalTrimScope()
             {
             }
 
