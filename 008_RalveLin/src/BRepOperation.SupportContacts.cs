@@ -452,7 +452,7 @@ namespace RalveLin
             }
         }
 
-        private sealed class sf
+        private sealed class TorusAxisFrame
         {
             public GeoVector x;
             public GeoVector y;

@@ -231,7 +231,7 @@ namespace RalveLin
                     GeoPoint2D midUV = torus.PositionOf(mid);
                     GeoVector xAxis = torus.XAxis.Normalized;
                     GeoVector yAxis = torus.YAxis.Normalized;
-                    sf frame = new sf();
+                    TorusAxisFrame frame = new TorusAxisFrame();
                     frame.p = mid;
                     frame.x = xAxis;
                     frame.y = yAxis;
