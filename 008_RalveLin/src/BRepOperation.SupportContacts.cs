@@ -350,7 +350,7 @@ namespace RalveLin
             gff(Edge edge) => edge != null && (edge.Vertex1 == item.Key || edge.Vertex2 == item.Key);
         }
 
-        private sealed class rw
+        private sealed class GuideContinuationScope
         {
             public Edge source;
             public bool nurbsCylinder;

@@ -164,7 +164,7 @@ namespace RalveLin
             }
             internal bool gad(Edge source, GeoObject.ICurve guide, GeoObject.ISurface firstSupport, GeoObject.ISurface secondSupport, out GeoObject.ICurve continued)
             {
-                rw continuation = new rw();
+                GuideContinuationScope continuation = new GuideContinuationScope();
                 continuation.gfg = this;
                 continuation.source = source;
                 continuation.firstSupport = firstSupport;
