@@ -7,7 +7,7 @@
 // call lists that List replays.
 // A clip plane (the live section) cuts away the parts of triangles, lines and points on the side of its normal.
 // On screen the canvas shows the bitmap this painter fills; PaintToBitmap paints a model view offscreen.
-// Compiled into RalveLin.Forms (a Compile link in 009_RalveLinForms/RalveLin.Forms.csproj).
+// Compiled into RalveLin.Forms (a Compile link in RalveLin.Forms/RalveLin.Forms.csproj).
 using System;
 using System.Collections.Generic;
 using System.Drawing;

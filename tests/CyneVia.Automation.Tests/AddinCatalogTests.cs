@@ -3,7 +3,7 @@ using CyneVia.Api;
 
 namespace CyneVia.Automation.Tests
 {
-    /// <summary>AddinCatalog on the Free plan with the addin.json that 006 ships beside Customization.Sample.dll.</summary>
+    /// <summary>AddinCatalog on the Free plan with the addin.json that Customization.Sample ships beside Customization.Sample.dll.</summary>
     public class AddinCatalogTests : IDisposable
     {
         private readonly string folder = Path.Combine(Path.GetTempPath(), "cynevia-addins-" + Guid.NewGuid().ToString("N"));
@@ -20,7 +20,7 @@ namespace CyneVia.Automation.Tests
         public void Dispose() => Directory.Delete(folder, true);
 
         private static string ShippedManifest([CallerFilePath] string source = "") =>
-            Path.Combine(Path.GetDirectoryName(source), "..", "..", "006_CustomizationSample", "addin.json");
+            Path.Combine(Path.GetDirectoryName(source), "..", "..", "Customization.Sample", "addin.json");
 
         [Fact]
         public void ShippedManifestLoadsTheBundledSampleOnFree()

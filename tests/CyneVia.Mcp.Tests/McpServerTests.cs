@@ -8,7 +8,7 @@ using ModelContextProtocol.Protocol;
 namespace CyneVia.Mcp.Tests;
 
 /// <summary>
-/// Starts the built server (007_Mcp/bin) over stdio with the SDK's client. The server's sessions
+/// Starts the built server (CyneVia.Mcp/bin) over stdio with the SDK's client. The server's sessions
 /// directory is moved into a temporary folder through XDG_DATA_HOME, where the tests write the
 /// session file of this test process, as a running CyneVia would.
 /// </summary>
@@ -22,7 +22,7 @@ public sealed class McpServerTests : IAsyncLifetime
     public async Task InitializeAsync()
     {
         Directory.CreateDirectory(SessionsDirectory);
-        var server = Path.GetFullPath(Path.Combine(AppContext.BaseDirectory, "../../../../007_Mcp/bin/Debug/CyneVia.Mcp.dll"));
+        var server = Path.GetFullPath(Path.Combine(AppContext.BaseDirectory, "../../../../CyneVia.Mcp/bin/Debug/CyneVia.Mcp.dll"));
         client = await McpClient.CreateAsync(new StdioClientTransport(new StdioClientTransportOptions
         {
             Command = "dotnet",

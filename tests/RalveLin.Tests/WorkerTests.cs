@@ -9,7 +9,7 @@ using Path = System.IO.Path;
 
 namespace RalveLin.Tests
 {
-    /// <summary>The kernel worker (003) modes, the analysis they run and the thumbnail worker (002).</summary>
+    /// <summary>The kernel worker (IxviToKernelWorker) modes, the analysis they run and the thumbnail worker (CyneVia.ThumbnailWorker).</summary>
     public class WorkerTests
     {
         /// <summary>A program of the common output folder: beside the tests when copied there, else out/ of the repo.</summary>

@@ -1,6 +1,6 @@
 // Stands in for the entity base of the Xbim toolkit (Xbim.Common; the package is not served here): the base of
 // every IFC entity class, the aggregate (list/set) type, the base of the IFC value types (IfcLabel, measures) and
-// the attribute metadata the STEP writer, the reader and the validator read. Written from 005_CyneViaIfc's calls.
+// the attribute metadata the STEP writer, the reader and the validator read. Written from CyneVia.Ifc's calls.
 using System;
 using System.Collections.Generic;
 using System.Linq;

@@ -1,6 +1,6 @@
 // Stands in for the Xbim toolkit's model store (Xbim.Ifc.IfcStore, Xbim.IO, Xbim.Common.Step21; the package is not
 // served here): an in-memory IFC model of one schema with its instances, editor credentials and transactions,
-// saved as and opened from an IFC STEP physical file (ISO 10303-21). Written from 005_CyneViaIfc's calls.
+// saved as and opened from an IFC STEP physical file (ISO 10303-21). Written from CyneVia.Ifc's calls.
 using System;
 using System.Collections;
 using System.Collections.Generic;

@@ -1,6 +1,6 @@
 // Stands in for the Xbim toolkit's STEP part 21 writer and parser (Xbim.IO / Xbim.Common.Step21; the package is not
 // served here): an IFC model written as an ISO 10303-21 physical file (header, #n=ENTITY(...) instances with their
-// attribute values in schema order) and read back into entity instances. Written from 005_CyneViaIfc's calls.
+// attribute values in schema order) and read back into entity instances. Written from CyneVia.Ifc's calls.
 using System;
 using System.Collections;
 using System.Collections.Generic;

@@ -1,6 +1,6 @@
 // Stands in for the Xbim toolkit's schema validator (Xbim.Common.ExpressValidation; the package is not served here):
 // checks every instance of a model for unset required attributes, empty required aggregates and the where rules
-// the entity classes declare. Written from 005_CyneViaIfc's calls.
+// the entity classes declare. Written from CyneVia.Ifc's calls.
 using System;
 using System.Collections;
 using System.Collections.Generic;

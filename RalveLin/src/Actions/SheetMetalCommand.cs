@@ -3,7 +3,7 @@ namespace RalveLin.Actions
     /// <summary>
     /// The sheet-metal commands; the menu id of a command is "MenuId.SheetMetal." + its name
     /// (<see cref="SheetMetalCommandAction.CommandId"/>). SheetMetalCommandAction sets up and applies the
-    /// commands by the names of the first block; the ribbon (004's InitializeSheetMetalRibbon), the
+    /// commands by the names of the first block; the ribbon (CyneVia's InitializeSheetMetalRibbon), the
     /// operation form and its diagrams name the same commands by the other names, which are the same
     /// values. The order matters to the form: the commands from BendTable on use the extended help page,
     /// and those from FlangeRangeCorrect (Roll) on get their field rows ordered by FieldKeys.
