@@ -56,10 +56,10 @@ namespace RalveLin {
                 return true;
             if (gas(out intersectionUv, out intersectionPoint, out string exactFailure, ref cornerState, ref stripeState))
                 return true;
-            fyo("rolling corner OCCT exact support/stripe intersection rejected: " + (exactFailure ?? "unknown"));
+            WriteTrace("rolling corner OCCT exact support/stripe intersection rejected: " + (exactFailure ?? "unknown"));
             if (gat(out intersectionUv, out intersectionPoint, out string workingFailure, false, ref cornerState, ref stripeState))
                 return true;
-            fyo("rolling corner OCCT working-surface rail intersection rejected: " + (workingFailure ?? "unknown"));
+            WriteTrace("rolling corner OCCT working-surface rail intersection rejected: " + (workingFailure ?? "unknown"));
 
             // The scan below uses only the stripe line and the contact, not this rectangle.
             stripeState.supportReference = new BoundingRect(new[] { stripeState.supportLine.StartPoint, stripeState.supportLine.EndPoint });
@@ -110,7 +110,7 @@ namespace RalveLin {
                     ref cornerState, ref stripeState)) {
                 intersectionUv = mixedIntersectionUv;
                 intersectionPoint = cornerState.commonFace.Surface.PointAt(intersectionUv);
-                fyo("rolling corner OCCT working-stripe intersection parameter=" + intersectionPosition.ToString("G17") +
+                WriteTrace("rolling corner OCCT working-stripe intersection parameter=" + intersectionPosition.ToString("G17") +
                         " extension=" + (mixedIntersectionPoint | stripeState.movingContact).ToString("G17") + " lineResidual=" + mixedLineResidual.ToString("G17") +
                         " supportResidual=" + mixedSupportResidual.ToString("G17")); 
                 return true;
@@ -233,7 +233,7 @@ namespace RalveLin {
             intersectionUv = currentUv;
             // The 3D point comes from the common face at the chosen uv, matching the other stages.
             intersectionPoint = cornerState.commonFace.Surface.PointAt(intersectionUv);
-            fyo("rolling corner OCCT mixed support intersection parameter=" + currentPosition.ToString("G17") +
+            WriteTrace("rolling corner OCCT mixed support intersection parameter=" + currentPosition.ToString("G17") +
                     " extension=" + distanceToCommonMovingRail.ToString("G17") + " lineResidual=" + currentLineResidual.ToString("G17") +
                     " supportResidual=" + currentSupportResidual.ToString("G17"));
             return true;
@@ -326,7 +326,7 @@ namespace RalveLin {
                     exactFailure = "no exact local support/stripe intersection";
                     return false;
                 }
-                fyo("rolling corner OCCT exact support/stripe intersection extension=" + bestExtension.ToString("G17") +
+                WriteTrace("rolling corner OCCT exact support/stripe intersection extension=" + bestExtension.ToString("G17") +
                         " residual=" + bestResidual.ToString("G17"));
                 return true;
             } catch (System.Exception exception) {
@@ -384,7 +384,7 @@ namespace RalveLin {
                              ref supportState)) {
                     return true;
                 }
-                fyo("rolling corner OCCT existing common rail continuation rejected: " + (railFailure ?? "unknown"));
+                WriteTrace("rolling corner OCCT existing common rail continuation rejected: " + (railFailure ?? "unknown"));
                 // With existingRailOnly set, the rail failure is passed back as this stage's
                 // failure.
                 if (existingRailOnly) {
@@ -512,7 +512,7 @@ namespace RalveLin {
                     exactFailure = "common working rail has no exact local support intersection";
                     return false;
                 }
-                fyo("rolling corner OCCT working-surface rail intersection rail=" + bestWorkingRailIndex.ToString() +
+                WriteTrace("rolling corner OCCT working-surface rail intersection rail=" + bestWorkingRailIndex.ToString() +
                         " extension=" + bestExtension.ToString("G17") + " residual=" + bestResidual.ToString("G17"));
                 return true;
             } catch (Exception exception) {
@@ -644,7 +644,7 @@ namespace RalveLin {
                     continuationFailure = "existing common rail has no exact local support intersection";
                     return false;
                 }
-                fyo("rolling corner OCCT existing common rail continuation extension=" + bestExtension.ToString("G17") +
+                WriteTrace("rolling corner OCCT existing common rail continuation extension=" + bestExtension.ToString("G17") +
                         " residual=" + bestResidual.ToString("G17"));
                 return true;
             }

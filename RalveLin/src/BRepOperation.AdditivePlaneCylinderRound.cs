@@ -183,13 +183,13 @@ namespace RalveLin
 					candidate.AddIntegratedFace(face, true);
 					candidate.ClearEdgeCache();
 					string format = "plane-cylinder local rebuild {0} added exact planar {1}-edge cap open={2}";
-					fyo(string.Format(format, label, openEdges.Length, candidate.OpenEdges.Length));
+					WriteTrace(string.Format(format, label, openEdges.Length, candidate.OpenEdges.Length));
 					// The cap counts as success only if no open edges remain after it is added.
 					return candidate.OpenEdges.Length == 0;
 				}
 				catch (Exception ex)
 				{
-					fyo(string.Format("plane-cylinder local rebuild {0} cap exception {1}: {2}", label, ex.GetType().Name, ex.Message));
+					WriteTrace(string.Format("plane-cylinder local rebuild {0} cap exception {1}: {2}", label, ex.GetType().Name, ex.Message));
 					return false;
 				}
 			}
@@ -230,7 +230,7 @@ namespace RalveLin
 						string format = "plane-cylinder local rebuild {0} invalid faces={1} open={2}";
 						int faceCount = candidate.Faces.Length;
 						string message = string.Format(format, label, faceCount, candidate.OpenEdges.Length);
-						fyo(message);
+						WriteTrace(message);
 						if (traceRoundEdges)
 						{
 							Edge[] openEdges = candidate.OpenEdges;
@@ -246,7 +246,7 @@ namespace RalveLin
 									string endText = point.ToString();
 									point = edge.Curve3D.PointAt(0.5);
 									string traceMessage = string.Format(format2, label, index, curveName, startText, endText, point.ToString(), edge.PrimaryFace?.Surface?.GetType().Name ?? "null", edge.SecondaryFace?.Surface?.GetType().Name ?? "null");
-									fyo(traceMessage);
+									WriteTrace(traceMessage);
 								}
 							}
 						}
@@ -264,7 +264,7 @@ namespace RalveLin
 							double endpointDistance = Math.Min(forwardDistance, reverseDistance);
 							if (endpointDistance <= state.localPrecision && (shellEdge.Curve3D.PointAt(0.5) | state.selectedLine.PointAt(0.5)) <= state.localPrecision)
 							{
-								fyo("plane-cylinder local rebuild " + label + " rejected: original sharp edge remains");
+								WriteTrace("plane-cylinder local rebuild " + label + " rejected: original sharp edge remains");
 								return null;
 							}
 						}
@@ -276,7 +276,7 @@ namespace RalveLin
 					{
 						string format3 = "plane-cylinder local rebuild {0} strict face-loop validation failed: errors={1} warnings={2}";
 						string message = string.Format(format3, label, report.ErrorCount, report.WarningCount);
-						fyo(message);
+						WriteTrace(message);
 						return null;
 					}
 					double resultVolume = Math.Abs(candidate.Volume(state.localPrecision));
@@ -289,20 +289,20 @@ namespace RalveLin
 						string sourceText = state.sourceVolume.ToString("R", CultureInfo.InvariantCulture);
 						string resultText = resultVolume.ToString("R", CultureInfo.InvariantCulture);
 						string volumeMessage = string.Format(format4, label, sourceText, resultText);
-						fyo(volumeMessage);
+						WriteTrace(volumeMessage);
 						return null;
 					}
 					string format5 = "plane-cylinder local rebuild {0} success faces={1} volume={2}";
 					int resultFaceCount = candidate.Faces.Length;
 					string volumeText = resultVolume.ToString("R", CultureInfo.InvariantCulture);
 					string successMessage = string.Format(format5, label, resultFaceCount, volumeText);
-					fyo(successMessage);
+					WriteTrace(successMessage);
 					return candidate;
 				}
 				catch (Exception ex)
 				{
 					string exceptionMessage = string.Format("plane-cylinder local rebuild {0} exception {1}: {2}", label, ex.GetType().Name, ex.Message);
-					fyo(exceptionMessage);
+					WriteTrace(exceptionMessage);
 					return null;
 				}
 			}
@@ -450,7 +450,7 @@ namespace RalveLin
 					}
 					GeoPoint arcStart = bestArc.StartPoint;
 					GeoPoint arcEnd = bestArc.EndPoint;
-					fyo("plane-cylinder additive section score=" + bestScore.ToString("R", CultureInfo.InvariantCulture) + " sweep=" + bestArc.SweepParameter.ToString("R", CultureInfo.InvariantCulture) + " arcLength=" + bestArc.Length.ToString("R", CultureInfo.InvariantCulture) + " primary=" + arcStart.ToString() + " secondary=" + arcEnd.ToString());
+					WriteTrace("plane-cylinder additive section score=" + bestScore.ToString("R", CultureInfo.InvariantCulture) + " sweep=" + bestArc.SweepParameter.ToString("R", CultureInfo.InvariantCulture) + " arcLength=" + bestArc.Length.ToString("R", CultureInfo.InvariantCulture) + " primary=" + arcStart.ToString() + " secondary=" + arcEnd.ToString());
 					Line startCurve = Line.TwoPoints(startPosition, arcStart);
 					// The section is a closed triangle-like path: edge start to primary tangent
 					// point, along the arc, then back to the edge start.
@@ -468,7 +468,7 @@ namespace RalveLin
 						plane.Reverse();
 					}
 
-					fyo("plane-cylinder additive cap normalDotExtrusion=" + (plane.Normal * extrusion).ToString("R", CultureInfo.InvariantCulture));
+					WriteTrace("plane-cylinder additive cap normalDotExtrusion=" + (plane.Normal * extrusion).ToString("R", CultureInfo.InvariantCulture));
 					PlaneSurface planeSurface = new PlaneSurface(plane);
 					Curve2D.ICurve2D[] projected = new Curve2D.ICurve2D[3]
 					{
@@ -481,7 +481,7 @@ namespace RalveLin
 						return RejectAdditive("section projection failed");
 					}
 					Border border = Border.FromUnorientedList(projected, true);
-					fyo("plane-cylinder additive cap arcLength=" + projected[1].Length.ToString("R", CultureInfo.InvariantCulture) + " area=" + ((border == null) ? "null" : border.Area.ToString("R", CultureInfo.InvariantCulture)));
+					WriteTrace("plane-cylinder additive cap arcLength=" + projected[1].Length.ToString("R", CultureInfo.InvariantCulture) + " area=" + ((border == null) ? "null" : border.Area.ToString("R", CultureInfo.InvariantCulture)));
 					Face face = ((border != null) ? Face.MakeFace(planeSurface, new SimpleShape(border)) : null);
 					if (face == null)
 					{
@@ -497,7 +497,7 @@ namespace RalveLin
 					{
 						return RejectAdditive("wedge shell null");
 					}
-					fyo("plane-cylinder additive wedge faces=" + wedge.Faces.Length + " open=" + wedge.OpenEdges.Length + " volume=" + Math.Abs(wedge.Volume(Precision.eps)).ToString("R", CultureInfo.InvariantCulture));
+					WriteTrace("plane-cylinder additive wedge faces=" + wedge.Faces.Length + " open=" + wedge.OpenEdges.Length + " volume=" + Math.Abs(wedge.Volume(Precision.eps)).ToString("R", CultureInfo.InvariantCulture));
 					if (wedge.OpenEdges.Length != 0 || !wedge.CheckConsistency())
 					{
 						return RejectAdditive("wedge shell invalid");
@@ -507,12 +507,12 @@ namespace RalveLin
 					Shell exactResult = fys(sourceShell, edgeToRound, bestArc, filletRadius);
 					if (exactResult != null)
 					{
-						fyo("plane-cylinder additive exact local rebuild result=ok");
+						WriteTrace("plane-cylinder additive exact local rebuild result=ok");
 						return exactResult;
 					}
-					fyo("plane-cylinder additive exact local rebuild result=null");
+					WriteTrace("plane-cylinder additive exact local rebuild result=null");
 					Shell combined = BRepOperation.TryUnionPocketWedge(sourceShell, wedge);
-					fyo("plane-cylinder additive boolean result=" + ((combined == null) ? "null" : ("faces=" + combined.Faces.Length + " open=" + combined.OpenEdges.Length + " closed=" + combined.IsClosed + " consistent=" + combined.CheckConsistency())));
+					WriteTrace("plane-cylinder additive boolean result=" + ((combined == null) ? "null" : ("faces=" + combined.Faces.Length + " open=" + combined.OpenEdges.Length + " closed=" + combined.IsClosed + " consistent=" + combined.CheckConsistency())));
 					// A union result that is open or inconsistent is discarded so the connect
 					// fallback gets its turn.
 					if (combined != null && (combined.OpenEdges.Length != 0 || !combined.IsClosed || !combined.CheckConsistency()))
@@ -522,7 +522,7 @@ namespace RalveLin
 					if (combined == null)
 					{
 						combined = BRepOperation.TryConnectOriginalAndPocketWedge(sourceShell, wedge, sourceShell.GetExtent(0.0).GetCenter());
-						fyo("plane-cylinder additive connect result=" + ((combined == null) ? "null" : ("faces=" + combined.Faces.Length + " open=" + combined.OpenEdges.Length + " closed=" + combined.IsClosed + " consistent=" + combined.CheckConsistency())));
+						WriteTrace("plane-cylinder additive connect result=" + ((combined == null) ? "null" : ("faces=" + combined.Faces.Length + " open=" + combined.OpenEdges.Length + " closed=" + combined.IsClosed + " consistent=" + combined.CheckConsistency())));
 					}
 					if (combined == null || combined.OpenEdges.Length != 0 || !combined.IsClosed || !combined.CheckConsistency())
 					{
@@ -565,7 +565,7 @@ namespace RalveLin
 
 			internal Shell RejectAdditive(string reason)
 			{
-				fyo("plane-cylinder additive reject: " + reason);
+				WriteTrace("plane-cylinder additive reject: " + reason);
 				return null;
 			}
 		}

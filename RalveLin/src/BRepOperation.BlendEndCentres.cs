@@ -43,7 +43,7 @@ if (common != null && ggl.fzx(sourceEdge, b.jointVertex))
 b.wall = common == sourceEdge.PrimaryFace ? sourceEdge.SecondaryFace : sourceEdge.PrimaryFace;
 b.nextWall = common == c.PrimaryFace ? c.SecondaryFace : c.PrimaryFace;
 b.seam = b.wall.Edges.FirstOrDefault(b.IsSeamAtJoint);
-ggl.fyo("G1 seam candidate " + b.wall.Surface.GetType().Name + "/" + b.nextWall.Surface.GetType().Name + " found=" + (b.seam != null));
+ggl.WriteTrace("G1 seam candidate " + b.wall.Surface.GetType().Name + "/" + b.nextWall.Surface.GetType().Name + " found=" + (b.seam != null));
 if (b.seam != null)
 {
 z.seamOnWall = b.seam.Curve2D(b.wall);
@@ -85,7 +85,7 @@ GeoVector previousTangent = b.wall.Surface.GetNormal(wallUv);
 GeoVector previousUnit = previousTangent.Normalized;
 previousTangent = b.nextWall.Surface.GetNormal(nextUv);
 GeoVector nextUnit = previousTangent.Normalized;
-ggl.fyo("G1 seam solved t=" + t.ToString("G17") + " normal=" + (previousUnit ^ nextUnit).Length.ToString("G17") + " nextGap=" + (b.NextOffsetPoint(nextUv, ref z) | op).ToString("G17"));
+ggl.WriteTrace("G1 seam solved t=" + t.ToString("G17") + " normal=" + (previousUnit ^ nextUnit).Length.ToString("G17") + " nextGap=" + (b.NextOffsetPoint(nextUv, ref z) | op).ToString("G17"));
 if (!(t >= -1e-8 && t <= 1.00000001)) break;
 if (!(Math.Abs(signedOffset) * (previousUnit ^ nextUnit).Length <= Precision.eps * 100.0 && previousUnit * nextUnit > 0.0 && (b.NextOffsetPoint(nextUv, ref z) | op) <= a.residualTolerance * 5.0)) break;
 // The wall and next-wall uv are swapped depending on which source face is shared, so that they
@@ -118,9 +118,9 @@ if (double.IsFinite(r1) && double.IsFinite(r2) && Math.Max(r1, r2) <= Precision.
 op = pointRef;
 wallContraction = wallRef;
 nextContraction = nextRef;
-ggl.fyo("G1 seam three-offset refined within seam tolerance");
+ggl.WriteTrace("G1 seam three-offset refined within seam tolerance");
 }
-else ggl.fyo("G1 seam kept constrained contact gaps=" + r1.ToString("G17") + "/" + r2.ToString("G17"));
+else ggl.WriteTrace("G1 seam kept constrained contact gaps=" + r1.ToString("G17") + "/" + r2.ToString("G17"));
 }
 }
 }
@@ -130,7 +130,7 @@ a.centers.Insert(p, op);
 a.uvOnFirst.Insert(p, wallContraction);
 a.uvOnSecond.Insert(p, nextContraction);
 a.centerParameters.Insert(p, atStart ? 0.0 : 1.0);
-ggl.fyo("selected G1 support seam accepted " + (atStart ? "start" : "end"));
+ggl.WriteTrace("selected G1 support seam accepted " + (atStart ? "start" : "end"));
 return true;
 }
 ISurface support2 = z.nextDefinesSeam ? z.nextOffset : nextOffsetOtherCoordinate;
@@ -152,7 +152,7 @@ cornerUv += new GeoVector2D(r[0], r[1]);
 t += r[2];
 // t is allowed to overshoot to [-0.25, 1.25] during iteration. It is checked against [0,1] only on
 // acceptance.
-if (t < -.25 || t > 1.25) { ggl.fyo("G1 seam escaped t=" + t.ToString("G17")); break; }
+if (t < -.25 || t > 1.25) { ggl.WriteTrace("G1 seam escaped t=" + t.ToString("G17")); break; }
 }
 catch (ArgumentException) { break; }
 }
@@ -207,7 +207,7 @@ if (cornerPlaneConsistent && double.IsFinite(cornerPlaneResidual) && cornerPlane
 {
 if (atStart) { a.centers.Insert(0, cornerPlanePoint); a.uvOnFirst.Insert(0, sourceFirstAxis); a.uvOnSecond.Insert(0, sourceSecondAxis); a.centerParameters.Insert(0, 0.0); }
 else { a.centers.Add(cornerPlanePoint); a.uvOnFirst.Add(sourceFirstAxis); a.uvOnSecond.Add(sourceSecondAxis); a.centerParameters.Add(1.0); }
-ggl.fyo("selected smooth ruled endpoint accepted " + (atStart ? "start" : "end") + " residual=" + cornerPlaneResidual.ToString("G17"));
+ggl.WriteTrace("selected smooth ruled endpoint accepted " + (atStart ? "start" : "end") + " residual=" + cornerPlaneResidual.ToString("G17"));
 return true;
 }
 }
@@ -245,19 +245,19 @@ jointSolved = Surfaces.NewtonIntersect(offsetSurface1, a.searchBounds1, offsetSu
 }
 if (!jointSolved)
 {
-ggl.fyo("selected joint three-offset solve failed " + (atStart ? "start" : "end"));
+ggl.WriteTrace("selected joint three-offset solve failed " + (atStart ? "start" : "end"));
 return false;
 }
 double residual = Math.Max(offsetSurface1.PointAt(source1) | center, offsetSurface2.PointAt(source2) | center);
 residual = Math.Max(residual, jointSurface.PointAt(jointStart) | center);
 if (!double.IsFinite(residual) || residual > a.residualTolerance * 5.0)
 {
-ggl.fyo("selected joint three-offset residual=" + residual.ToString("G17"));
+ggl.WriteTrace("selected joint three-offset residual=" + residual.ToString("G17"));
 return false;
 }
 if (atStart) { a.centers.Insert(0, center); a.uvOnFirst.Insert(0, source1); a.uvOnSecond.Insert(0, source2); a.centerParameters.Insert(0, 0.0); }
 else { a.centers.Add(center); a.uvOnFirst.Add(source1); a.uvOnSecond.Add(source2); a.centerParameters.Add(1.0); }
-ggl.fyo("selected joint three-offset accepted " + (atStart ? "start" : "end") + " residual=" + residual.ToString("G17"));
+ggl.WriteTrace("selected joint three-offset accepted " + (atStart ? "start" : "end") + " residual=" + residual.ToString("G17"));
 return true;
 }
 }
@@ -395,7 +395,7 @@ catch { return false; }
 internal void ggx(string label, ICurve2D rail, GeoPoint2D requestedUv)
 {
 bool ok = ggw(rail, requestedUv, out var railUv, out var railParameter, out var residual);
-ggs.fyo($"{label} ok={ok} p={railParameter:G17} r={residual:G17} uv={railUv}");
+ggs.WriteTrace($"{label} ok={ok} p={railParameter:G17} r={residual:G17} uv={railUv}");
 }
 
 internal ICurve2D ggy(ICurve2D oldRail, GeoPoint oldEndpoint, GeoPoint2D newEndpoint)
@@ -461,7 +461,7 @@ BRepOperation.IxviToUnmarkCalculationRail(boundary.Curve3D);
 // as the provisional edge.
 double direct = (provisional.Vertex1.Position | boundary.Vertex1.Position) + (provisional.Vertex2.Position | boundary.Vertex2.Position), reverse = (provisional.Vertex1.Position | boundary.Vertex2.Position) + (provisional.Vertex2.Position | boundary.Vertex1.Position);
 if (!newFace.ReplaceEdgeKnownDirection(provisional, boundary, direct <= reverse, true, tolerance * 20.0, true, null, true))
-{ ggs.fyo($"shared overlap rail replacement mismatch provisional={provisional.Vertex1.Position} -> {provisional.Vertex2.Position} exact={boundary.Vertex1.Position} -> {boundary.Vertex2.Position} same={direct:G17} reverse={reverse:G17} tolerance={tolerance * 20.0:G17}"); exactRailFailure = "shared overlap rail replacement failed"; return null; }
+{ ggs.WriteTrace($"shared overlap rail replacement mismatch provisional={provisional.Vertex1.Position} -> {provisional.Vertex2.Position} exact={boundary.Vertex1.Position} -> {boundary.Vertex2.Position} same={direct:G17} reverse={reverse:G17} tolerance={tolerance * 20.0:G17}"); exactRailFailure = "shared overlap rail replacement failed"; return null; }
 ggs.fzr(provisional);
 // The provisional rail must be gone from both faces after replacement, or the result is rejected.
 if (!ggs.fzu(provisional, boundary, new[] { newFace, support }, "shared-overlap-physical-boundary-committed")) { exactRailFailure = "consumed shared-overlap calculation rail survived"; return null; }

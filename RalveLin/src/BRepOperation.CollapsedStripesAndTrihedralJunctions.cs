@@ -42,7 +42,7 @@ namespace RalveLin
                     // every curve passes its check.
                     if (trim.oldCurves.Length == trim.newCurves.Length && trim.oldCurves.All(trim.gib) && trim.newCurves.All(trim.gic))
                     {
-                        fyo("collapsed stripe retained exact original trim " + surface.GetType().Name);
+                        WriteTrace("collapsed stripe retained exact original trim " + surface.GetType().Name);
                         // The face is cloned so that the face stored in rawFillets is not shared
                         // with the result.
                         return (RalveLin.GeoObject.Face)original.Item2.Clone();
@@ -167,7 +167,7 @@ namespace RalveLin
                     // face replaces it without changing its appearance or side.
                     face.CopyAttributes(original.Item2);
                     face.OrientedOutward = original.Item2.OrientedOutward;
-                    fyo("collapsed stripe preserved analytic surface source=" + source.GetHashCode().ToString() + " surface=" + surface.GetType().Name);
+                    WriteTrace("collapsed stripe preserved analytic surface source=" + source.GetHashCode().ToString() + " surface=" + surface.GetType().Name);
                     return face;
                 }
                 catch
@@ -191,7 +191,7 @@ namespace RalveLin
                 string reason;
                 if (!fyq(provisional, patch, support, supportPCurve, scope.boundaryPrecision, out exact, out reason, false, null))
                 {
-                    fyo("collapsed shared boundary rejected: " + (reason ?? "unknown"));
+                    WriteTrace("collapsed shared boundary rejected: " + (reason ?? "unknown"));
                     return false;
                 }
 
@@ -274,19 +274,19 @@ namespace RalveLin
                         GeoPoint capRailStart = (nurbsRail.Vertex1.Position | capSection.Curve3D.PointAt(0.5)) < (nurbsRail.Vertex2.Position | capSection.Curve3D.PointAt(0.5)) ? nurbsRail.Vertex1.Position : nurbsRail.Vertex2.Position;
                         if (!gav(nurbsSupport, context.source, context.stripe, capSection.Curve3D, capRailStart, railEnd, nurbsRail, out IxviToFilletStripeData capStripe, out ICurve capAxis, out GeoPoint capAnchor, out capState.capReason, null, null, null))
                         {
-                            fyo("open rolling cap stripe rejected: " + capState.capReason);
+                            WriteTrace("open rolling cap stripe rejected: " + capState.capReason);
                             return false;
                         }
 
                         if (!RollingBallOpenEndCap.TryCreate(otherSupport, context.terminal, railEnd, capAnchor, radius, out capState.cap, out Edge capSupportEdge, out Edge capTerminalEdge, out Edge capOpenEdge, out GeoPoint setbackPoint, out capState.capReason))
                         {
-                            fyo("open rolling cap rejected: " + capState.capReason);
+                            WriteTrace("open rolling cap rejected: " + capState.capReason);
                             return false;
                         }
 
                         if (!context.gim(capSupportEdge, otherSupport, ref capState) || !context.gim(capTerminalEdge, context.terminal, ref capState))
                         {
-                            fyo("open rolling cap boundary rejected: " + capState.capReason);
+                            WriteTrace("open rolling cap boundary rejected: " + capState.capReason);
                             return false;
                         }
 
@@ -316,7 +316,7 @@ namespace RalveLin
                         fillets.Add(capState.cap);
                         rollingSetbackPoints[(otherSupport, context.endpoint)] = setbackPoint;
                         rollingSetbackPoints[(nurbsSupport, context.endpoint)] = railEnd;
-                        fyo("open rolling cap exact end created");
+                        WriteTrace("open rolling cap exact end created");
                         return true;
                     }
 
@@ -337,7 +337,7 @@ namespace RalveLin
                     GeoPoint railStart = dar(context.stripe.TangentRailOnSupport1.Vertex1.Position, ref trimState) < dar(context.stripe.TangentRailOnSupport1.Vertex2.Position, ref trimState) ? context.stripe.TangentRailOnSupport1.Vertex1.Position : context.stripe.TangentRailOnSupport1.Vertex2.Position;
                     if (!gav(context.stripe.Support1, context.source, context.stripe, trimState.oldSection.Curve3D, railStart, railPoint1, context.stripe.TangentRailOnSupport1, out IxviToFilletStripeData trimmed, out ICurve trimmedAxis, out GeoPoint trimmedAnchor, out string reason, railPoint1, railPoint2, context.terminal))
                     {
-                        fyo("curved open terminal rejected: " + reason);
+                        WriteTrace("curved open terminal rejected: " + reason);
                         return false;
                     }
 
@@ -359,12 +359,12 @@ namespace RalveLin
                     tangentialIntersectionEdges[terminalSection] = Tuple.Create<RalveLin.GeoObject.Face, RalveLin.GeoObject.Face>(context.terminal, trimmed.StripeFace);
                     filletStripes[context.source] = trimmed;
                     rawFillets[context.source] = Tuple.Create<ICurve, RalveLin.GeoObject.Face>(trimmed.AxisCurve, trimmed.StripeFace);
-                    fyo("curved open terminal trimmed on exact intersection");
+                    WriteTrace("curved open terminal trimmed on exact intersection");
                     return true;
                 }
                 catch (Exception ex)
                 {
-                    fyo("curved open terminal exception: " + ex.Message);
+                    WriteTrace("curved open terminal exception: " + ex.Message);
                     return false;
                 }
             }
@@ -413,7 +413,7 @@ namespace RalveLin
                     if (forwardError <= tolerance)
                     {
                         section.Curve3D = lifted;
-                        fyo("paired stripe section curve lifted from final stripe surface error=" + currentError.ToString("G17") + "->" + forwardError.ToString("G17"));
+                        WriteTrace("paired stripe section curve lifted from final stripe surface error=" + currentError.ToString("G17") + "->" + forwardError.ToString("G17"));
                     }
                 }
                 catch
@@ -476,11 +476,11 @@ namespace RalveLin
                                     pcurve2 = swap;
                                 }
 
-                                fyo("source-section incidence=" + directIncidence.ToString("G17") + "/" + swappedIncidence.ToString("G17"));
-                                fyo("source-section axis=" + stripe.AxisCurve.StartPoint.ToString() + "->" + stripe.AxisCurve.EndPoint.ToString());
-                                fyo("source-section center=" + stationCenter.ToString());
-                                fyo("source-section p1=" + pcurve1.StartPoint.ToString() + "->" + pcurve1.EndPoint.ToString());
-                                fyo("source-section p2=" + pcurve2.StartPoint.ToString() + "->" + pcurve2.EndPoint.ToString());
+                                WriteTrace("source-section incidence=" + directIncidence.ToString("G17") + "/" + swappedIncidence.ToString("G17"));
+                                WriteTrace("source-section axis=" + stripe.AxisCurve.StartPoint.ToString() + "->" + stripe.AxisCurve.EndPoint.ToString());
+                                WriteTrace("source-section center=" + stationCenter.ToString());
+                                WriteTrace("source-section p1=" + pcurve1.StartPoint.ToString() + "->" + pcurve1.EndPoint.ToString());
+                                WriteTrace("source-section p2=" + pcurve2.StartPoint.ToString() + "->" + pcurve2.EndPoint.ToString());
                                 GeoPoint2D start1 = pcurve1.StartPoint;
                                 GeoPoint2D end1 = pcurve1.EndPoint;
                                 GeoPoint2D start2 = pcurve2.StartPoint;
@@ -523,7 +523,7 @@ namespace RalveLin
 
                                 if (rebuilt != null)
                                 {
-                                    fyo("source-section rebuilt=" + rebuilt.StartPoint.ToString() + "->" + rebuilt.EndPoint.ToString());
+                                    WriteTrace("source-section rebuilt=" + rebuilt.StartPoint.ToString() + "->" + rebuilt.EndPoint.ToString());
                                 }
                             }
 
@@ -556,8 +556,8 @@ namespace RalveLin
                             // Tolerance is radius × 1e-5, with a floor of 1000 × Precision.eps.
                             // Radius 3 gives 3e-5; up to ten times that is accepted.
                             double stationTolerance = Math.Max(Math.Abs(radius) * 1e-05, Precision.eps * 1000.0);
-                            fyo("source-section residual=" + stationResidual.ToString("G17") + " tolerance=" + stationTolerance.ToString("G17"));
-                            fyo("rolling junction source-station section=" + station.ToString("G17") + " source=" + origin + " residual=" + stationResidual.ToString("G17") + " centerDelta=" + (stationCenter | center).ToString("G17") + " endpoints=" + rebuilt.StartPoint.ToString() + " -> " + rebuilt.EndPoint.ToString());
+                            WriteTrace("source-section residual=" + stationResidual.ToString("G17") + " tolerance=" + stationTolerance.ToString("G17"));
+                            WriteTrace("rolling junction source-station section=" + station.ToString("G17") + " source=" + origin + " residual=" + stationResidual.ToString("G17") + " centerDelta=" + (stationCenter | center).ToString("G17") + " endpoints=" + rebuilt.StartPoint.ToString() + " -> " + rebuilt.EndPoint.ToString());
                             if (stationResidual <= stationTolerance * 10.0)
                             {
                                 // center is only changed when the rebuilt section is accepted.
@@ -588,7 +588,7 @@ namespace RalveLin
                         }
 
                         double mappedTolerance = Math.Max(Math.Abs(radius) * 1e-05, Precision.eps * 1000.0);
-                        fyo("rolling junction mapped section=" + (ReferenceEquals(mapped, stripe.SectionEdge1) ? "start" : "end") + " residual=" + mappedResidual.ToString("G17"));
+                        WriteTrace("rolling junction mapped section=" + (ReferenceEquals(mapped, stripe.SectionEdge1) ? "start" : "end") + " residual=" + mappedResidual.ToString("G17"));
                         if (mappedResidual <= mappedTolerance * 10.0)
                         {
                             return mapped.Curve3D;
@@ -617,7 +617,7 @@ namespace RalveLin
                 }
 
                 double selectionTolerance = Math.Max(Math.Abs(radius) * 1e-05, Precision.eps * 1000.0);
-                fyo("rolling junction section selected residual=" + bestResidual.ToString("G17") + " curve=" + (best?.GetType().Name ?? "null"));
+                WriteTrace("rolling junction section selected residual=" + bestResidual.ToString("G17") + " curve=" + (best?.GetType().Name ?? "null"));
                 // Written as a negated comparison so that NaN is rejected too. bestResidual is
                 // still double.MaxValue when no candidate had a curve, and that is rejected as
                 // well.
@@ -722,9 +722,9 @@ namespace RalveLin
 
                 Edge exact;
                 string reason;
-                if (!BRepOffsetTrim.TryCreateSharedIntersectionEdge(provisionalEdge, filletFace, supportFace, scope.sharedBoundaryPrecision, new Action<string>(fyo), out exact, out reason))
+                if (!BRepOffsetTrim.TryCreateSharedIntersectionEdge(provisionalEdge, filletFace, supportFace, scope.sharedBoundaryPrecision, new Action<string>(WriteTrace), out exact, out reason))
                 {
-                    fyo("trihedral stripe shared boundary rejected: " + (reason ?? "edge creation failed"));
+                    WriteTrace("trihedral stripe shared boundary rejected: " + (reason ?? "edge creation failed"));
                     return false;
                 }
 
@@ -732,7 +732,7 @@ namespace RalveLin
                 double reversed = (provisionalEdge.Vertex1.Position | exact.Vertex2.Position) + (provisionalEdge.Vertex2.Position | exact.Vertex1.Position);
                 if (!filletFace.ReplaceEdgeKnownDirection(provisionalEdge, exact, sameDirection <= reversed, true, scope.sharedBoundaryPrecision * 20.0, true, null, true))
                 {
-                    fyo("trihedral stripe exact edge replacement failed");
+                    WriteTrace("trihedral stripe exact edge replacement failed");
                     return false;
                 }
 

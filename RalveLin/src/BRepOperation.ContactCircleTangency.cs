@@ -411,7 +411,7 @@ namespace RalveLin
                                     intersection.par2 < -1e-8 || intersection.par2 > 1.00000001) continue;
                                 GeoPoint intersectionPoint = adjacentSupport.Surface.PointAt(intersection.p);
                                 double distanceToTerminal = terminal.Surface.GetDistance(intersectionPoint);
-                                gih.fyo("curved terminal UV rail=" + adjacentSupport.Surface.GetType().Name +
+                                gih.WriteTrace("curved terminal UV rail=" + adjacentSupport.Surface.GetType().Name +
                                     " parameters=" + intersection.par1.ToString("R") + "/" + intersection.par2.ToString("R") +
                                     " gap=" + distanceToTerminal.ToString("R") + " point=" + intersectionPoint.ToString());
                                 // Accepts only hits that lie on the terminal within 0.1*eps, and
@@ -490,7 +490,7 @@ namespace RalveLin
                     }
                     if (curvedBest == double.MaxValue)
                     {
-                        gih.fyo("curved terminal rail miss residual=" + supportBest.ToString("R") + " outsideHits=" + orthogonalOutsideHits.ToString() + " support=" + adjacentSupport.Surface.GetType().Name + " terminal=" + terminal.GetExtent(0.0).ToString());
+                        gih.WriteTrace("curved terminal rail miss residual=" + supportBest.ToString("R") + " outsideHits=" + orthogonalOutsideHits.ToString() + " support=" + adjacentSupport.Surface.GetType().Name + " terminal=" + terminal.GetExtent(0.0).ToString());
                         // The search throws rather than returning the origin placeholder.
                         throw new InvalidOperationException("terminal has no bounded rail intersection");
                     }

@@ -38,7 +38,7 @@ namespace RalveLin
                 }
                 catch
                 {
-                    fyo("single plane-plane " + sourceName + " rejected while recalculating topology");
+                    WriteTrace("single plane-plane " + sourceName + " rejected while recalculating topology");
                     return false;
                 }
 
@@ -63,7 +63,7 @@ namespace RalveLin
                         // before residuals are measured, so both see trims inside a single period.
                         if (!contractFace.IxviToNormalizePeriodicBoundaryPCurves(pending.strictTolerance, out string normalizeReason))
                         {
-                            fyo("single plane-plane " + sourceName + " periodic reject: " + normalizeReason);
+                            WriteTrace("single plane-plane " + sourceName + " periodic reject: " + normalizeReason);
                             return false;
                         }
 
@@ -106,7 +106,7 @@ namespace RalveLin
                             // only if the reversal gave none.
                             if (!reversed || !normalized)
                             {
-                                fyo("single plane-plane " + sourceName + " cylinder orientation reject: " + (reason ?? normalReason));
+                                WriteTrace("single plane-plane " + sourceName + " cylinder orientation reject: " + (reason ?? normalReason));
                                 return false;
                             }
                         }
@@ -171,13 +171,13 @@ namespace RalveLin
                 }
                 catch
                 {
-                    fyo("single plane-plane " + sourceName + " rejected after periodic normalization");
+                    WriteTrace("single plane-plane " + sourceName + " rejected after periodic normalization");
                     return false;
                 }
 
                 if (!BRepDiagnostics.ValidateShellStrict(candidate, pending.strictTolerance, out string strictReason))
                 {
-                    fyo("single plane-plane " + sourceName + " strict reject: " + strictReason);
+                    WriteTrace("single plane-plane " + sourceName + " strict reject: " + strictReason);
                     return false;
                 }
 
@@ -197,7 +197,7 @@ namespace RalveLin
                 int outputCylinders = CountMatchingCylinders(candidate, ref pending);
                 if (outputCylinders <= inputCylinders)
                 {
-                    fyo("single plane-plane " + sourceName + " rejected: exact R cylinder was not added");
+                    WriteTrace("single plane-plane " + sourceName + " rejected: exact R cylinder was not added");
                     return false;
                 }
 
@@ -224,12 +224,12 @@ namespace RalveLin
                         && (end | sourceStart) <= collinearityTolerance;
                     if (sameOrientation || oppositeOrientation)
                     {
-                        fyo("single plane-plane " + sourceName + " rejected: original sharp edge remains");
+                        WriteTrace("single plane-plane " + sourceName + " rejected: original sharp edge remains");
                         return false;
                     }
                 }
 
-                fyo("single plane-plane " + sourceName + " accepted faces=" + candidate.Faces.Length + " cylinders=" + outputCylinders);
+                WriteTrace("single plane-plane " + sourceName + " accepted faces=" + candidate.Faces.Length + " cylinders=" + outputCylinders);
                 return true;
             }
 
@@ -347,7 +347,7 @@ namespace RalveLin
                     candidate.RecalcVertices();
                     if (candidate.OpenEdgesExceptPoles.Length != 0 || !candidate.CheckConsistency())
                     {
-                        fyo(sourceName + " rejected by closed-shell consistency validation");
+                        WriteTrace(sourceName + " rejected by closed-shell consistency validation");
                         return false;
                     }
 
@@ -362,16 +362,16 @@ namespace RalveLin
                             out string inputReason);
                         if (inputAcceptedStrict || !cxc(inputReason, reason))
                         {
-                            fyo(sourceName + " strict reject: " + reason);
+                            WriteTrace(sourceName + " strict reject: " + reason);
                             return false;
                         }
-                        fyo(sourceName + " accepted without increasing pre-existing strict BRep errors");
+                        WriteTrace(sourceName + " accepted without increasing pre-existing strict BRep errors");
                     }
                     return true;
                 }
                 catch (Exception ex)
                 {
-                    fyo(sourceName + " validation exception: " + ex.GetType().Name);
+                    WriteTrace(sourceName + " validation exception: " + ex.GetType().Name);
                     return false;
                 }
             }
@@ -400,7 +400,7 @@ namespace RalveLin
                     // is incomplete and the edge mapping could point outside it.
                     if (transactionShell is null || faceMap.Count != toRound.Faces.Length)
                     {
-                        fyo(sourceName + " transactional clone rejected");
+                        WriteTrace(sourceName + " transactional clone rejected");
                         return null;
                     }
 
@@ -413,7 +413,7 @@ namespace RalveLin
                             || !generatedEdges.TryGetValue(edges[index], out Edge mapped)
                             || mapped is null)
                         {
-                            fyo(sourceName + " transactional edge mapping rejected");
+                            WriteTrace(sourceName + " transactional edge mapping rejected");
                             return null;
                         }
                         transactionEdges[index] = mapped;
@@ -423,7 +423,7 @@ namespace RalveLin
                 }
                 catch (Exception ex)
                 {
-                    fyo(sourceName + " transactional exception: " + ex.GetType().Name);
+                    WriteTrace(sourceName + " transactional exception: " + ex.GetType().Name);
                     return null;
                 }
             }
@@ -712,7 +712,7 @@ namespace RalveLin
                 }
                 catch (Exception ex)
                 {
-                    fyo("conical contact projection threw " + ex.GetType().Name + ": " + ex.Message);
+                    WriteTrace("conical contact projection threw " + ex.GetType().Name + ": " + ex.Message);
                     return false;
                 }
             }
@@ -764,7 +764,7 @@ namespace RalveLin
                         roundEdgesConstructionRails.RemoveAt(index);
                     }
                 }
-                fyo("construction rail retired stage=" + (stage ?? "unknown") + " type=" + curve.GetType().Name);
+                WriteTrace("construction rail retired stage=" + (stage ?? "unknown") + " type=" + curve.GetType().Name);
             }
 
             internal void ReleaseConstructionRails(string stage)
@@ -773,7 +773,7 @@ namespace RalveLin
                 {
                     ICurve curve = roundEdgesConstructionRails[index];
                     roundEdgesConstructionRails.RemoveAt(index);
-                    fyo("construction rail released stage=" + (stage ?? "unknown") + " type=" + (curve?.GetType().Name ?? "null"));
+                    WriteTrace("construction rail released stage=" + (stage ?? "unknown") + " type=" + (curve?.GetType().Name ?? "null"));
                 }
             }
 
@@ -794,7 +794,7 @@ namespace RalveLin
                     || calculationEdge.Curve3D is null
                     || !IxviToIsCalculationRail(calculationEdge.Curve3D))
                 {
-                    fyo("refused deletion of untracked calculation edge stage=" + (stage ?? "unknown") + " edge=" + calculationEdge.GetHashCode());
+                    WriteTrace("refused deletion of untracked calculation edge stage=" + (stage ?? "unknown") + " edge=" + calculationEdge.GetHashCode());
                     return false;
                 }
 
@@ -804,7 +804,7 @@ namespace RalveLin
                     || (physicalReplacement?.Curve3D is not null
                         && ReferenceEquals(calculationEdge.Curve3D, physicalReplacement.Curve3D)))
                 {
-                    fyo("refused calculation edge self-promotion stage=" + (stage ?? "unknown"));
+                    WriteTrace("refused calculation edge self-promotion stage=" + (stage ?? "unknown"));
                     return false;
                 }
 
@@ -925,7 +925,7 @@ namespace RalveLin
                     // made.
                     if (face.AllEdges.Any(edge => ReferenceEquals(edge, calculationEdge)))
                     {
-                        fyo("calculation edge survived face replacement stage=" + (stage ?? "unknown") + " edge=" + calculationEdge.GetHashCode() + " face=" + face.GetHashCode());
+                        WriteTrace("calculation edge survived face replacement stage=" + (stage ?? "unknown") + " edge=" + calculationEdge.GetHashCode() + " face=" + face.GetHashCode());
                         return false;
                     }
                 }
@@ -961,7 +961,7 @@ namespace RalveLin
                         || ReferenceEquals(stripe.SectionEdge1, calculationEdge)
                         || ReferenceEquals(stripe.SectionEdge2, calculationEdge)));
                 bool curveStillOwnedByRoundEdge = cxe(roundEdgesConstructionRails, calculationEdge.Curve3D);
-                fyo("consumed calculation edge deleted stage=" + (stage ?? "unknown")
+                WriteTrace("consumed calculation edge deleted stage=" + (stage ?? "unknown")
                     + " edge=" + calculationEdge.GetHashCode()
                     + " survivedFace=" + anyFaceStillUsesEdge
                     + " survivedVertex=" + anyVertexStillUsesEdge

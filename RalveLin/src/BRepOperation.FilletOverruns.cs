@@ -64,7 +64,7 @@ namespace RalveLin
 					}
 					if (!smallerCylinderFillet)
 					{
-						this.fyo("closed existing-overrun reject: missing stripe is not a smaller plane/cylinder fillet");
+						this.WriteTrace("closed existing-overrun reject: missing stripe is not a smaller plane/cylinder fillet");
 						return false;
 					}
 					List<ValueTuple<Edge, Vertex>> neighbours = new List<ValueTuple<Edge, Vertex>>();
@@ -90,7 +90,7 @@ namespace RalveLin
 					// end.
 					if (neighbours.Count != 2)
 					{
-						this.fyo("closed existing-overrun reject: expected two regular neighbours");
+						this.WriteTrace("closed existing-overrun reject: expected two regular neighbours");
 						return false;
 					}
 					Edge firstNeighbour = neighbours[0].Item1;
@@ -107,7 +107,7 @@ namespace RalveLin
 					Edge secondSection = BRepOperation.dag(secondStripe, secondVertex);
 					if (firstCommonRail?.Curve3D == null || secondCommonRail?.Curve3D == null || firstOtherRail?.Curve3D == null || secondOtherRail?.Curve3D == null || firstSection?.Curve3D == null || secondSection?.Curve3D == null)
 					{
-						this.fyo("closed existing-overrun reject: neighbour stripe data incomplete");
+						this.WriteTrace("closed existing-overrun reject: neighbour stripe data incomplete");
 						return false;
 					}
 					GeoPoint firstContact = BRepOperation.dai(firstSection, junction.commonPlane);
@@ -121,7 +121,7 @@ namespace RalveLin
 					// meet; both stripes get trimmed to it.
 					if (!this.TryFindCommonRailPole(junction.commonPlane, firstCommonRail, firstContact, secondCommonRail, secondContact, out junction.pole, out reason, ref tolerances))
 					{
-						this.fyo("closed existing-overrun reject: " + reason);
+						this.WriteTrace("closed existing-overrun reject: " + reason);
 						return false;
 					}
 					ICurve trimmedCurve;
@@ -130,7 +130,7 @@ namespace RalveLin
 					string firstTrimReason;
 					if (!BRepOperation.gav(junction.commonPlane, firstNeighbour, firstStripe, firstSection.Curve3D, firstContact, junction.pole, firstCommonRail, out firstTrimmed, out trimmedCurve, out trimmedPoint, out firstTrimReason, new GeoPoint?(BRepOperation.dal(firstStripe.Support1, ref junction)), new GeoPoint?(BRepOperation.dal(firstStripe.Support2, ref junction)), null) || firstTrimmed == null)
 					{
-						this.fyo("closed existing-overrun reject: first stripe trim " + (firstTrimReason ?? "failed"));
+						this.WriteTrace("closed existing-overrun reject: first stripe trim " + (firstTrimReason ?? "failed"));
 						return false;
 					}
 					// Trimming the first stripe can change shared data, so the second stripe, its
@@ -145,7 +145,7 @@ namespace RalveLin
 					IxviToFilletStripeData secondTrimmed;
 					if (!BRepOperation.gav(junction.commonPlane, secondNeighbour, secondStripe, secondSection.Curve3D, secondContact, junction.pole, secondCommonRail, out secondTrimmed, out trimmedCurve, out trimmedPoint, out secondTrimReason, new GeoPoint?(BRepOperation.dam(secondStripe.Support1, ref junction)), new GeoPoint?(BRepOperation.dam(secondStripe.Support2, ref junction)), null) || secondTrimmed == null)
 					{
-						this.fyo("closed existing-overrun reject: second stripe trim " + (secondTrimReason ?? "failed"));
+						this.WriteTrace("closed existing-overrun reject: second stripe trim " + (secondTrimReason ?? "failed"));
 						return false;
 					}
 					this.ReplaceFilletStripe(secondNeighbour, secondStripe, secondTrimmed);
@@ -153,7 +153,7 @@ namespace RalveLin
 					// has both neighbours trimmed, so an early reject leaves no half-built patch
 					// behind.
 					transitions.Add(new ValueTuple<Edge, Face, Face, Edge, Vertex, Edge, Vertex, ValueTuple<GeoPoint>>(source, junction.commonPlane, cylinderFace, firstNeighbour, firstVertex, secondNeighbour, secondVertex, new ValueTuple<GeoPoint>(junction.pole)));
-					this.fyo(string.Concat(new string[]
+					this.WriteTrace(string.Concat(new string[]
 					{
 						"closed existing-overrun prepared sourceR=",
 						cylinder.Radius.ToString("G17"),
@@ -185,7 +185,7 @@ namespace RalveLin
 					GeoPoint secondWallEnd = ((secondSectionCurve.StartPoint | secondPoleEnd) <= (secondSectionCurve.EndPoint | secondPoleEnd)) ? secondSectionCurve.EndPoint : secondSectionCurve.StartPoint;
 					if ((firstPoleEnd | transition.Rest.Item1) > tolerances.overrunTolerance * 20.0 || (secondPoleEnd | transition.Rest.Item1) > tolerances.overrunTolerance * 20.0)
 					{
-						this.fyo("closed existing-overrun reject: rebuilt sections do not meet the common pole");
+						this.WriteTrace("closed existing-overrun reject: rebuilt sections do not meet the common pole");
 						return false;
 					}
 					// Each wall end is the neighbour vertex moved by some shift; both shifts must
@@ -195,7 +195,7 @@ namespace RalveLin
 					GeoVector shiftDifference = firstShift - secondShift;
 					if (shiftDifference.Length > tolerances.overrunTolerance * 40.0)
 					{
-						this.fyo("closed existing-overrun reject: rounded-wall translations disagree " + firstShift.ToString() + "/" + secondShift.ToString());
+						this.WriteTrace("closed existing-overrun reject: rounded-wall translations disagree " + firstShift.ToString() + "/" + secondShift.ToString());
 						return false;
 					}
 					// Uses the mean of the two shifts to keep the lower boundary between both wall
@@ -285,14 +285,14 @@ namespace RalveLin
 					}
 					if (!shared || !BRepOperation.dan(secondStripe, secondSection, transitionFace, secondBoundary, out sharedEdge, out secondShareReason, ref tolerances))
 					{
-						this.fyo("closed existing-overrun reject: transition section share " + firstShareReason + "/" + secondShareReason);
+						this.WriteTrace("closed existing-overrun reject: transition section share " + firstShareReason + "/" + secondShareReason);
 						return false;
 					}
 					Edge lowerEdge;
 					string prepareReason;
 					if (!BRepOperation.PrepareExactBoundaryOnFaceForIxviTo(transitionFace, lowerCurve, tolerances.overrunTolerance * 10.0, out lowerEdge, out prepareReason))
 					{
-						this.fyo("closed existing-overrun reject: lower prepare " + prepareReason);
+						this.WriteTrace("closed existing-overrun reject: lower prepare " + prepareReason);
 						return false;
 					}
 					ICurve2D projectedCurve = transition.Item3.Surface.GetProjectedCurve(lowerCurve, 0.0);
@@ -300,7 +300,7 @@ namespace RalveLin
 					Edge lowerSharedEdge;
 					if (projectedCurve == null || !this.fyq(lowerEdge, transitionFace, transition.Item3, projectedCurve, tolerances.overrunTolerance, out lowerSharedEdge, out lowerShareReason, true, lowerCurve) || lowerSharedEdge == null)
 					{
-						this.fyo("closed existing-overrun reject: lower share " + lowerShareReason);
+						this.WriteTrace("closed existing-overrun reject: lower share " + lowerShareReason);
 						return false;
 					}
 					// Sum endpoint distances for both pairings to tell whether the shared edge
@@ -338,7 +338,7 @@ namespace RalveLin
 					// depends on this.
 					this.rawFillets[transition.Item1] = new Tuple<ICurve, Face>(transition.Item1.Curve3D.Clone(), transitionFace);
 				}
-				this.fyo("closed existing-overrun completed transitions=" + transitions.Count.ToString());
+				this.WriteTrace("closed existing-overrun completed transitions=" + transitions.Count.ToString());
 				return this.rawFillets.Count == this.edges.Length;
 			}
 
@@ -509,7 +509,7 @@ namespace RalveLin
 				parts[5] = top.ToString();
 				parts[6] = " shift=";
 				parts[7] = selectedWallShift.ToString();
-				this.fyo(string.Concat(parts));
+				this.WriteTrace(string.Concat(parts));
 				if (!(wallSupport.Surface is CylindricalSurface) && !(wallSupport.Surface is PlaneSurface))
 				{
 					return false;
@@ -520,7 +520,7 @@ namespace RalveLin
 					GeoPoint2D parameter = wallSupport.Surface.PositionOf(shifted);
 					GeoPoint projected = wallSupport.Surface.PointAt(parameter);
 					double distance = projected | shifted;
-					this.fyo("collapsed wall contact projected source=" + source.GetHashCode().ToString() + " point=" + projected.ToString() + " radius=" + distance.ToString("G17"));
+					this.WriteTrace("collapsed wall contact projected source=" + source.GetHashCode().ToString() + " point=" + projected.ToString() + " radius=" + distance.ToString("G17"));
 					double allowed = Math.Max(collapsed.collapsedTolerance * 40.0, Math.Abs(this.radius) * 0.0001);
 					if (double.IsFinite(distance) && Math.Abs(distance - Math.Abs(this.radius)) <= allowed)
 					{
@@ -572,14 +572,14 @@ namespace RalveLin
 				IxviToFilletStripeData stripe;
 				if (support?.Surface == null || !this.filletStripes.TryGetValue(source, out stripe))
 				{
-					this.fyo("collapsed wall boundary missing support/stripe source=" + (source?.GetHashCode().ToString() ?? "null"));
+					this.WriteTrace("collapsed wall boundary missing support/stripe source=" + (source?.GetHashCode().ToString() ?? "null"));
 					return null;
 				}
 				Edge rail = ((stripe.Support1 == this.collapsedCommonFace) ? stripe.TangentRailOnSupport2 : stripe.TangentRailOnSupport1);
 				ICurve2D railCurve2D = (rail != null) ? rail.Curve2D(support) : null;
 				if (railCurve2D == null)
 				{
-					this.fyo("collapsed wall boundary missing pcurve source=" + source.GetHashCode().ToString() + " support=" + support.Surface.GetType().Name);
+					this.WriteTrace("collapsed wall boundary missing pcurve source=" + source.GetHashCode().ToString() + " support=" + support.Surface.GetType().Name);
 					return null;
 				}
 				try
@@ -615,7 +615,7 @@ namespace RalveLin
 					}
 					if (boundary2D == null)
 					{
-						this.fyo("collapsed wall boundary trim rejected source=" + source.GetHashCode().ToString() + " curve=" + railCurve2D.GetType().Name);
+						this.WriteTrace("collapsed wall boundary trim rejected source=" + source.GetHashCode().ToString() + " curve=" + railCurve2D.GetType().Name);
 						return null;
 					}
 					ICurve boundary = new SurfaceCurve(support.Surface, boundary2D);
@@ -629,14 +629,14 @@ namespace RalveLin
 					}
 					if (residual > collapsed.collapsedTolerance * 40.0)
 					{
-						this.fyo("collapsed wall boundary residual rejected source=" + source.GetHashCode().ToString() + " residual=" + residual.ToString("G17"));
+						this.WriteTrace("collapsed wall boundary residual rejected source=" + source.GetHashCode().ToString() + " residual=" + residual.ToString("G17"));
 						return null;
 					}
 					return boundary;
 				}
 				catch (Exception ex)
 				{
-					this.fyo("collapsed wall boundary exception source=" + source.GetHashCode().ToString() + " " + ex.GetType().Name);
+					this.WriteTrace("collapsed wall boundary exception source=" + source.GetHashCode().ToString() + " " + ex.GetType().Name);
 				}
 				return null;
 			}

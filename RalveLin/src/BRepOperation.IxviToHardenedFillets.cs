@@ -83,7 +83,7 @@ namespace RalveLin {
                         bool sel = edgeSet1.Contains(edge);
                         bool inc = BRepOperation.cya(edge, ref incidence);
                         bool shr = BRepOperation.cyb(face2, edge);
-                        this.fyo("more-three live candidate first=" + BRepOperation.IxviToFaceBrief(face1) +
+                        this.WriteTrace("more-three live candidate first=" + BRepOperation.IxviToFaceBrief(face1) +
                           " second=" + BRepOperation.IxviToFaceBrief(face2) +
                           " curve=" + edge.Curve3D.GetType().Name + "#" + edge.GetHashCode() +
                           " " + edge.Curve3D.StartPoint + "->" + edge.Curve3D.EndPoint +
@@ -167,7 +167,7 @@ namespace RalveLin {
               if (this.gbe(out cornerFace, out additionalCornerFace,
                            out thirdCornerFace, out symmetricFailure, ref corner))
                   return true;
-              this.fyo("more-three symmetric composite corner rejected: " +
+              this.WriteTrace("more-three symmetric composite corner rejected: " +
                 (symmetricFailure == null ? "unknown reason" : symmetricFailure));
               string firstFailure;
               if (this.gbs(corner.firstSourceEdge, corner.secondSourceEdge,
@@ -228,7 +228,7 @@ namespace RalveLin {
               Edge candidate2 = this.gbc(candidate, ref corner, ref lookup);
               if (candidate2 == null)
                 return null;
-              this.fyo("more-three joint section incidence=" +
+              this.WriteTrace("more-three joint section incidence=" +
                 firstResidual.ToString("G17") + "/" +
                 secondResidual.ToString("G17") +
                 " selected=" + (object)(candidate == lookup.stripe.SectionEdge1 ? "section1" : "section2"));
@@ -265,7 +265,7 @@ namespace RalveLin {
               // distances. For example, with radius 5 the limit is 8e-5.
               if (num > corner.endpointTolerance * 4.0)
                 return null;
-              this.fyo("more-three refreshed stale stripe section edge residual=" + num.ToString("G17"));
+              this.WriteTrace("more-three refreshed stale stripe section edge residual=" + num.ToString("G17"));
               return edge1;
             }
 
@@ -297,7 +297,7 @@ namespace RalveLin {
               }
               double sectionStartResidual = support0.Surface.GetDistance(point0);
               double sectionEndResidual = support1.Surface.GetDistance(point1);
-              this.fyo("more-three section/support mapping start=" +
+              this.WriteTrace("more-three section/support mapping start=" +
                 sectionStart.ToString() + " end=" + sectionEnd.ToString() +
                 " forward=" + forward.ToString("G17") +
                 " reverse=" + reverse.ToString("G17") +
@@ -621,7 +621,7 @@ namespace RalveLin {
                 this.tangentialIntersectionEdges[exactSecondSupportEdges[index]] =
                     new Tuple<Face, Face>(composite.secondSupports[index], patch);
               }
-              this.fyo("more-three symmetric composite corner committed without old live-edge boundary patch=" +
+              this.WriteTrace("more-three symmetric composite corner committed without old live-edge boundary patch=" +
                               patch.GetHashCode() + " edges=" + patch.AllEdges.Length);
               return true;
             }
@@ -864,7 +864,7 @@ namespace RalveLin {
               // Once detached from its faces and vertices, the provisional edge no longer links
               // into the topology.
               provisional.DisconnectFromVertices();
-              this.fyo("symmetric composite provisional boundary deleted rail=" + provisional.GetHashCode() + " replacement=" + exact.GetHashCode());
+              this.WriteTrace("symmetric composite provisional boundary deleted rail=" + provisional.GetHashCode() + " replacement=" + exact.GetHashCode());
               return true;
             }
         }

@@ -189,7 +189,7 @@ namespace RalveLin
 
             public Func<(Edge, RalveLin.Vertex), bool> fyi;
 
-            internal void fyo(string message)
+            internal void WriteTrace(string message)
             {
                 Trace(message);
             }
@@ -294,7 +294,7 @@ namespace RalveLin
                 }
                 IxviToPlanePlaneLocalFilletCandidate candidate = new IxviToPlanePlaneLocalFilletCandidate
                 {
-                    toRound = sourceShell, edge = edgeToRound, radius = filletRadius, precision = state.localPrecision, trace = fyo,
+                    toRound = sourceShell, edge = edgeToRound, radius = filletRadius, precision = state.localPrecision, trace = WriteTrace,
                     p0 = state.p0, p1 = state.p1, sectionArc = bestArc, sectionArcAtEnd = arcAtEnd, originalFaces = sourceShell.Faces,
                     cutsByFace = cuts, additiveEndFaces = additive, startEndFace = state.endFace0, finishEndFace = state.endFace1
                 };
@@ -536,7 +536,7 @@ namespace RalveLin
                     tangentialIntersectionEdges[exactSecond[i]] = new Tuple<Face, Face>(state.secondSupports[i], state.completedPatch);
                 }
                 symmetricPatch = state.completedPatch;
-                fyo("more-three symmetric eight-edge corner committed patch=" + symmetricPatch.GetHashCode() + " edges=" + symmetricPatch.AllEdges.Length);
+                WriteTrace("more-three symmetric eight-edge corner committed patch=" + symmetricPatch.GetHashCode() + " edges=" + symmetricPatch.AllEdges.Length);
                 return true;
             }
 
@@ -619,7 +619,7 @@ namespace RalveLin
                 // an untracked one only has to be gone from the audited faces.
                 if (sectionEdge != null && roundEdgesCalculationEdges.Contains(sectionEdge)) return DeleteCalculationEdge(sectionEdge, stripeEdge, p2, p3);
                 bool survived = sectionEdge != null && p2 != null && p2.Any(face => face != null && face.AllEdges.Any(edge => ReferenceEquals(edge, sectionEdge)));
-                if (survived) fyo("calculation edge survived face replacement stage=" + (p3 ?? "unknown") + " edge=" + sectionEdge.GetHashCode());
+                if (survived) WriteTrace("calculation edge survived face replacement stage=" + (p3 ?? "unknown") + " edge=" + sectionEdge.GetHashCode());
                 return !survived;
             }
 

@@ -57,7 +57,7 @@ namespace RalveLin
 					liveEdges[i] = liveEdge;
 					state.firstSupports[i] = firstSupport;
 					state.secondSupports[i] = secondSupport;
-					fyo("more-three live link side=" + i + " first=" + IxviToFaceBrief(state.firstSupports[i]) + " second=" + IxviToFaceBrief(state.secondSupports[i]) + " edge=" + cym(liveEdges[i]));
+					WriteTrace("more-three live link side=" + i + " first=" + IxviToFaceBrief(state.firstSupports[i]) + " second=" + IxviToFaceBrief(state.secondSupports[i]) + " edge=" + cym(liveEdges[i]));
 					bool compositeFirst, compositeSecond;
 					if (liveEdges[i]?.Curve3D == null || state.firstSupports[i]?.Surface == null || state.secondSupports[i]?.Surface == null)
 					{ failure = "live-link geometry incomplete"; return false; }
@@ -101,9 +101,9 @@ namespace RalveLin
 						failure = "exact live-edge contact failed: " + (failureLiveFirst ?? failureLiveSecond ?? "unknown");
 						return false;
 					}
-					fyo("more3 side=" + i + " livePar=" + firstLiveParameter.ToString("G9") + "/" + secondLiveParameter.ToString("G9"));
-					fyo("more3 side=" + i + " liveGap=" + (firstExactLiveContact | secondExactLiveContact).ToString("G9"));
-					fyo("more3 side=" + i + " first=" + cyk(state.firstContacts[i]) + " firstExact=" + cyk(firstExactLiveContact) + " secondExact=" + cyk(secondExactLiveContact) + " second=" + cyk(state.secondContacts[i]) + " liveStart=" + cyk(liveEdges[i].Curve3D.StartPoint) + " liveEnd=" + cyk(liveEdges[i].Curve3D.EndPoint));
+					WriteTrace("more3 side=" + i + " livePar=" + firstLiveParameter.ToString("G9") + "/" + secondLiveParameter.ToString("G9"));
+					WriteTrace("more3 side=" + i + " liveGap=" + (firstExactLiveContact | secondExactLiveContact).ToString("G9"));
+					WriteTrace("more3 side=" + i + " first=" + cyk(state.firstContacts[i]) + " firstExact=" + cyk(firstExactLiveContact) + " secondExact=" + cyk(secondExactLiveContact) + " second=" + cyk(state.secondContacts[i]) + " liveStart=" + cyk(liveEdges[i].Curve3D.StartPoint) + " liveEnd=" + cyk(liveEdges[i].Curve3D.EndPoint));
 					// The contacts count as distinct when they are more than twice the endpoint
 					// tolerance apart, or when their live-edge parameters differ by more than
 					// 1e-6. The flag is only logged.
@@ -175,7 +175,7 @@ namespace RalveLin
 						failure = "live-edge interval between the two rail contacts could not be constructed";
 						return false;
 					}
-					fyo("more-three composite rail side=" + i + " firstSupport=" + state.firstSupports[i].Surface!.GetType().Name + " secondSupport=" + state.secondSupports[i].Surface!.GetType().Name + " liveCurve=" + liveEdges[i].Curve3D!.GetType().Name + " first=" + cyk(state.firstContacts[i]) + " firstLive=" + cyk(state.firstLiveContacts[i]) + " secondLive=" + cyk(state.secondLiveContacts[i]) + " second=" + cyk(state.secondContacts[i]) + " firstUv=" + cyl(state.firstConnectorPCurves[i]) + " secondUv=" + cyl(state.secondConnectorPCurves[i]) + " joinDots=" + cyn(firstConnectorCurve, middle).ToString("G17") + "/" + cyn(middle, secondConnectorCurve).ToString("G17") + " distinct=" + compositeContactsDistinct.ToString());
+					WriteTrace("more-three composite rail side=" + i + " firstSupport=" + state.firstSupports[i].Surface!.GetType().Name + " secondSupport=" + state.secondSupports[i].Surface!.GetType().Name + " liveCurve=" + liveEdges[i].Curve3D!.GetType().Name + " first=" + cyk(state.firstContacts[i]) + " firstLive=" + cyk(state.firstLiveContacts[i]) + " secondLive=" + cyk(state.secondLiveContacts[i]) + " second=" + cyk(state.secondContacts[i]) + " firstUv=" + cyl(state.firstConnectorPCurves[i]) + " secondUv=" + cyl(state.secondConnectorPCurves[i]) + " joinDots=" + cyn(firstConnectorCurve, middle).ToString("G17") + "/" + cyn(middle, secondConnectorCurve).ToString("G17") + " distinct=" + compositeContactsDistinct.ToString());
 					// Each side path is first connector, live-edge middle piece, then second
 					// connector. It joins the two stripe contacts of that side through the live
 					// edge.
@@ -223,7 +223,7 @@ namespace RalveLin
 					GeoPoint2D liveStation = state.firstStripe.StripeFace.Surface.PositionOf(state.firstLiveContacts[i]);
 					GeoPoint2D topLiveStation = state.secondStripe!.StripeFace.Surface!.PositionOf(state.secondLiveContacts[i]);
 					GeoPoint2D topStation = state.secondStripe.StripeFace.Surface.PositionOf(state.secondContacts[i]);
-					fyo("more-three stripe station side=" + i + " first=" + bottomStation.ToString() + "->" + liveStation.ToString() + " second=" + topLiveStation.ToString() + "->" + topStation.ToString());
+					WriteTrace("more-three stripe station side=" + i + " first=" + bottomStation.ToString() + "->" + liveStation.ToString() + " second=" + topLiveStation.ToString() + "->" + topStation.ToString());
 				}
 				if (!firstContactDirection.IsNullVector() && !liveMiddleDirection.IsNullVector() && !secondContactDirection.IsNullVector())
 				{
@@ -232,7 +232,7 @@ namespace RalveLin
 					firstContactDirection.Norm();
 					liveMiddleDirection.Norm();
 					secondContactDirection.Norm();
-					fyo("more-three composite span dots first-live=" + (firstContactDirection * liveMiddleDirection).ToString("G17") + " live-second=" + (liveMiddleDirection * secondContactDirection).ToString("G17") + " first-second=" + (firstContactDirection * secondContactDirection).ToString("G17"));
+					WriteTrace("more-three composite span dots first-live=" + (firstContactDirection * liveMiddleDirection).ToString("G17") + " live-second=" + (liveMiddleDirection * secondContactDirection).ToString("G17") + " first-second=" + (firstContactDirection * secondContactDirection).ToString("G17"));
 				}
 				// Bottom and top are the stripe joint curves trimmed between the two contacts of
 				// each stripe. They become the opposite Coons boundaries to the two side paths.
@@ -338,7 +338,7 @@ namespace RalveLin
 					tangentialIntersectionEdges[firstConnectorEdges[i]] = new Tuple<GeoObject.Face, GeoObject.Face>(state.firstSupports[i], patch);
 					tangentialIntersectionEdges[secondConnectorEdges[i]] = new Tuple<GeoObject.Face, GeoObject.Face>(state.secondSupports[i], patch);
 				}
-				fyo("more-three symmetric composite corner committed patch=" + patch.GetHashCode().ToString() +
+				WriteTrace("more-three symmetric composite corner committed patch=" + patch.GetHashCode().ToString() +
 					" edges=" + patch.AllEdges.Length.ToString() +
 					" stripes=" + state.firstStripe.StripeFace.GetHashCode().ToString() + "/" + state.secondStripe.StripeFace.GetHashCode().ToString() +
 					" raw=" + (rawFillets.TryGetValue(corner.firstSourceEdge, out var rawFirst) ? rawFirst.Item2.GetHashCode().ToString() : "none") + "/" + (rawFillets.TryGetValue(corner.secondSourceEdge, out var rawSecond) ? rawSecond.Item2.GetHashCode().ToString() : "none"));

@@ -75,7 +75,7 @@ namespace RalveLin
                 bool gd = contacts.Count == 1;
                 if (!gd)
                 {
-                    fyo("closed smooth support contact miss surface=" +
+                    WriteTrace("closed smooth support contact miss surface=" +
                         supportFace.Surface.GetType().Name +
                         " points=" + contacts.Count +
                         " minResidual=" + minResidual.ToString("G17") +
@@ -170,7 +170,7 @@ namespace RalveLin
                     stripe.SectionEdge1 :
                     sourceEdge.Vertex2 == vertexToEdge.Key ?
                     stripe.SectionEdge2 : null;
-                gdq.fyo("more-three-corner mapped[" + label + "]=" +
+                gdq.WriteTrace("more-three-corner mapped[" + label + "]=" +
                     (sectionEdge?.Curve3D == null ? "null" :
                     sectionEdge.Curve3D.StartPoint + " -> " + sectionEdge.Curve3D.EndPoint));
             }
@@ -419,7 +419,7 @@ namespace RalveLin
                     }
                     if (!solved)
                     {
-                        gfg.fyo("rolling continuation station failed start=" + start + " step=" + step +
+                        gfg.WriteTrace("rolling continuation station failed start=" + start + " step=" + step +
                             " uv=" + candidateU + "/" + candidateV);
                         // A failure on the first step always fails; in the NURBS case, a failure
                         // after at least one added station keeps the points gained so far and
@@ -443,7 +443,7 @@ namespace RalveLin
                     // source face, because the path is then already past the source faces.
                     if (!source.PrimaryFace.Contains(ref p, true) && !source.SecondaryFace.Contains(ref q, true))
                     {
-                        gfg.fyo("rolling continuation clears source faces start=" + start + " step=" + step);
+                        gfg.WriteTrace("rolling continuation clears source faces start=" + start + " step=" + step);
                         return true;
                     }
                 }
@@ -656,7 +656,7 @@ namespace RalveLin
                     data.uvOnSecond.Add(rollOnFirst ? item.planeUv : item.rollUv);
                     data.centerParameters.Add(item.parameter);
                 }
-                ggl.fyo("rolling offset/plane stations accepted count=" + solved.Count);
+                ggl.WriteTrace("rolling offset/plane stations accepted count=" + solved.Count);
                 return true;
             }
         }

@@ -159,7 +159,7 @@ namespace RalveLin
                 firstPatch = firstFace;
                 middlePatch = middleFace;
                 thirdPatch = thirdFace;
-                fyo("more-three split support-transition corner committed patches=" +
+                WriteTrace("more-three split support-transition corner committed patches=" +
                     firstFace.GetHashCode() + "/" + middleFace.GetHashCode() + "/" + thirdFace.GetHashCode());
                 return true;
             }
@@ -321,7 +321,7 @@ namespace RalveLin
                         GeoPoint seedPoint = linkSupport.Surface.PointAt(candidate.p);
                         if (!gbt(movingRail, linkSupport, linkFixedSupport, link.Item1, seedPoint, out GeoPoint refinedContact, out double railParameter, out string rejection, ref cornerState))
                         {
-                            fyo("more-three anchor refinement rejected moving=" + movingSource.GetHashCode() +
+                            WriteTrace("more-three anchor refinement rejected moving=" + movingSource.GetHashCode() +
                                 " parameters=" + candidate.par1.ToString("G17") + "/" + candidate.par2.ToString("G17") +
                                 " reason=" + rejection);
                             lastFailure = rejection;
@@ -336,7 +336,7 @@ namespace RalveLin
                         bool accepted = double.IsFinite(extension) && double.IsFinite(stripeResidual) && double.IsFinite(fixedResidual) &&
                             stripeResidual <= context.endpointTolerance && fixedResidual <= context.endpointTolerance &&
                             candidate.par2 >= -0.5 && candidate.par2 <= 1.5;
-                        fyo("more-three anchor moving=" + movingSource.GetHashCode() +
+                        WriteTrace("more-three anchor moving=" + movingSource.GetHashCode() +
                             " parameters=" + candidate.par1.ToString("G17") + "/" + candidate.par2.ToString("G17") +
                             " railParameter=" + railParameter.ToString("G17") + " residuals=" +
                             stripeResidual.ToString("G17") + "/" + fixedResidual.ToString("G17") + " extension=" + extension.ToString("G17") +
@@ -389,7 +389,7 @@ namespace RalveLin
                     failure = "stripe extension failed: " + lastFailure;
                     return false;
                 }
-                fyo("more-three corner bottom input=" + rebuiltSection.StartPoint + " -> " + rebuiltSection.EndPoint +
+                WriteTrace("more-three corner bottom input=" + rebuiltSection.StartPoint + " -> " + rebuiltSection.EndPoint +
                     " fixed=" + fixedSection.StartPoint + " -> " + fixedSection.EndPoint);
                 if (!gbd(rebuiltSection, firstSupport, secondSupport, out GeoPoint bottomFirst, out GeoPoint bottomSecond,
                         ref context) ||
@@ -508,7 +508,7 @@ namespace RalveLin
                     tangentialIntersectionEdges[rebuiltStripe.TangentRailOnSupport2] =
                         new Tuple<Face, Face>(rebuiltStripe.Support2, rebuiltStripe.StripeFace);
                 }
-                fyo("more-three rebuilt stripe committed source=" + movingSource.GetHashCode() +
+                WriteTrace("more-three rebuilt stripe committed source=" + movingSource.GetHashCode() +
                     " raw=" + rebuiltStripe.StripeFace.GetHashCode() +
                     " support1=" + (rebuiltStripe.Support1?.GetHashCode().ToString() ?? "null") +
                     " rail1=" + (rebuiltStripe.TangentRailOnSupport1?.GetHashCode().ToString() ?? "null") +
@@ -520,7 +520,7 @@ namespace RalveLin
                     "rebuilt-stripe-corner-support-boundary");
                 tangentialIntersectionEdges[exactFirstSide] = new Tuple<Face, Face>(firstSupport, patch);
                 tangentialIntersectionEdges[exactSecondSide] = new Tuple<Face, Face>(secondSupport, patch);
-                fyo("more-three corner committed moving=" + movingSource.GetHashCode() +
+                WriteTrace("more-three corner committed moving=" + movingSource.GetHashCode() +
                     " fixed=" + fixedSource.GetHashCode() +
                     " rebuiltCenter=" + rebuiltCenter.ToString());
                 return true;
@@ -581,7 +581,7 @@ namespace RalveLin
                     bool accepted = double.IsFinite(pointGap) && double.IsFinite(movingResidual) && double.IsFinite(stripeResidual) &&
                         double.IsFinite(fixedResidual) && double.IsFinite(liveResidual) && pointGap <= tolerance && movingResidual <= tolerance && stripeResidual <= tolerance &&
                         fixedResidual <= tolerance && liveResidual <= tolerance;
-                    fyo("more-three refined three-surface contact rail=" + movingRail.GetHashCode() +
+                    WriteTrace("more-three refined three-surface contact rail=" + movingRail.GetHashCode() +
                         " seed=" + seed + " exact=" + exactContact + " parameter=" +
                         railParameter.ToString("G17") + " residuals=" + pointGap.ToString("G17") + "/" +
                         movingResidual.ToString("G17") + "/" + stripeResidual.ToString("G17") + "/" + fixedResidual.ToString("G17") + "/" +
@@ -671,7 +671,7 @@ namespace RalveLin
                     // section approximately.
                     double endpointLimit = Math.Max(Precision.eps * 5.0, Math.Abs(radius) * 1e-8);
                     double curveLimit = Math.Max(context.endpointTolerance * 4.0, Math.Abs(radius) * 1e-6);
-                    fyo("more-three connector-aligned stripe section surface=" +
+                    WriteTrace("more-three connector-aligned stripe section surface=" +
                         stripeFace.Surface.GetType().Name +
                         " endpoint=" + endpointDeviation.ToString("G17") + " curve=" + curveDeviation.ToString("G17"));
                     return double.IsFinite(endpointDeviation) && double.IsFinite(curveDeviation) && endpointDeviation <= endpointLimit && curveDeviation <= curveLimit;

@@ -173,7 +173,7 @@ public partial class BRepOperation : OctTree<BRepItem>
                     // When both contacts are given, neither is projected onto a stored rail. They
                     // are only traced below, and their station delta is logged instead of being
                     // forced to zero.
-                    fyo("more-three independent rail contacts preserved");
+                    WriteTrace("more-three independent rail contacts preserved");
                 }
                 else if (moveFirstRail)
                 {
@@ -219,11 +219,11 @@ public partial class BRepOperation : OctTree<BRepItem>
                 TraceMixedSourceEdge("other", otherEdge, oldOtherSectionPCurve);
                 TraceMixedSourceEdge("rail1", original.TangentRailOnSupport1, oldRail1PCurve);
                 TraceMixedSourceEdge("rail2", original.TangentRailOnSupport2, oldRail2PCurve);
-                fyo(
+                WriteTrace(
                     "mixed source surfaces stripe=" + oldFace.Surface.GetType().Name +
                     " terminal=" +
                     (exactTerminalSupport?.Surface?.GetType().Name ?? "null"));
-                fyo(
+                WriteTrace(
                     "more-three stored rail contact parameters=" +
                     stored1T.ToString("G17") + "/" + stored2T.ToString("G17") +
                     " residuals=" +
@@ -232,13 +232,13 @@ public partial class BRepOperation : OctTree<BRepItem>
                 GeoPoint anchorOnRail2 = oldFace.Surface.PointAt(rail2Uv);
                 if (independentContacts)
                 {
-                    fyo(
+                    WriteTrace(
                         "more-three independent rail contact1 input=" +
                         exactRail1ContactOverride.Value.ToString() +
                         " mapped=" + anchorOnRail1.ToString() +
                         " residual=" + (exactRail1ContactOverride.Value | anchorOnRail1).ToString("G17") +
                         " uv=" + rail1Uv.ToString());
-                    fyo(
+                    WriteTrace(
                         "more-three independent rail contact2 input=" +
                         exactRail2ContactOverride.Value.ToString() +
                         " mapped=" + anchorOnRail2.ToString() +
@@ -274,7 +274,7 @@ public partial class BRepOperation : OctTree<BRepItem>
                         provisionalJoint = joint1StartsAtRail1
                             ? new Line2D(rail1Uv, rail2Uv)
                             : new Line2D(rail2Uv, rail1Uv);
-                        fyo("mixed terminal uses rolling section; terminal support does not own both contacts residuals=" +
+                        WriteTrace("mixed terminal uses rolling section; terminal support does not own both contacts residuals=" +
                             terminal1Residual.ToString("G17") + "/" +
                             terminal2Residual.ToString("G17"));
                     }
@@ -406,7 +406,7 @@ public partial class BRepOperation : OctTree<BRepItem>
                         }
                         catch (Exception exception)
                         {
-                            fyo("mixed terminal surface intersection failed " +
+                            WriteTrace("mixed terminal surface intersection failed " +
                                 exception.GetType().Name + ": " + exception.Message);
                         }
                         // The wrapped seed already ends at the exact contacts and is used
@@ -541,7 +541,7 @@ public partial class BRepOperation : OctTree<BRepItem>
                             exactTerminalUvCurve.Reverse();
                         }
                         provisionalJoint = exactTerminalUvCurve;
-                        fyo(
+                        WriteTrace(
                             "mixed terminal exact curved boundary accepted type=" +
                             provisionalJoint.GetType().Name + " residuals=" +
                             stripeResidual.ToString("G17") + "/" +
@@ -672,27 +672,27 @@ public partial class BRepOperation : OctTree<BRepItem>
                 if (provisionalRail1 == null || provisionalRail2 == null ||
                     newJointSection == null || newOtherSection == null)
                 {
-                    fyo("more-three rebuilt stripe boundary lookup failed joint=" +
+                    WriteTrace("more-three rebuilt stripe boundary lookup failed joint=" +
                         (newJointSection != null) + " other=" +
                         (newOtherSection != null) + " rail1=" + (provisionalRail1 != null) +
                         " rail2=" + (provisionalRail2 != null));
                     int boundaryIndex = 0;
                     foreach (Edge boundary in newFace.Edges)
                     {
-                        fyo("more-three rebuilt boundary[" + (boundaryIndex++) + "]=" +
+                        WriteTrace("more-three rebuilt boundary[" + (boundaryIndex++) + "]=" +
                             (boundary?.Curve3D == null
                                 ? "curve=null"
                                 : boundary.Curve3D.StartPoint.ToString() + " -> " +
                                   boundary.Curve3D.EndPoint.ToString()));
                     }
-                    fyo("more-three expected joint=" + anchorOnRail1.ToString() + " -> " +
+                    WriteTrace("more-three expected joint=" + anchorOnRail1.ToString() + " -> " +
                         anchorOnRail2.ToString());
-                    fyo("more-three expected other=" + otherEdge.Curve3D.StartPoint.ToString() + " -> " +
+                    WriteTrace("more-three expected other=" + otherEdge.Curve3D.StartPoint.ToString() + " -> " +
                         otherEdge.Curve3D.EndPoint.ToString());
-                    fyo("more-three expected rail1=" +
+                    WriteTrace("more-three expected rail1=" +
                         oldFace.Surface.PointAt(trimmedRail1PCurve.StartPoint).ToString() + " -> " +
                         oldFace.Surface.PointAt(trimmedRail1PCurve.EndPoint).ToString());
-                    fyo("more-three expected rail2=" +
+                    WriteTrace("more-three expected rail2=" +
                         oldFace.Surface.PointAt(trimmedRail2PCurve.StartPoint).ToString() + " -> " +
                         oldFace.Surface.PointAt(trimmedRail2PCurve.EndPoint).ToString());
                     reason = "truncated stripe boundary identification failed";
@@ -716,7 +716,7 @@ public partial class BRepOperation : OctTree<BRepItem>
                     return false;
                 }
 
-                fyo(
+                WriteTrace(
                     "more-three exact rebuilt rail1=" +
                     exactRail1.Curve3D.StartPoint.ToString() + " -> " +
                     exactRail1.Curve3D.EndPoint.ToString() +
@@ -734,7 +734,7 @@ public partial class BRepOperation : OctTree<BRepItem>
                     return false;
                 }
 
-                fyo(
+                WriteTrace(
                     "more-three exact rebuilt rail2=" +
                     exactRail2.Curve3D.StartPoint.ToString() + " -> " +
                     exactRail2.Curve3D.EndPoint.ToString() +
@@ -855,7 +855,7 @@ public partial class BRepOperation : OctTree<BRepItem>
                     rebuiltSection.Reverse();
                 }
 
-                fyo(
+                WriteTrace(
                     "more-three rebuilt section=" + rebuiltSection.StartPoint.ToString() + " -> " +
                     rebuiltSection.EndPoint.ToString() + " jointEdge=" +
                     newJointSection.Curve3D.StartPoint.ToString() + " -> " +
@@ -883,19 +883,19 @@ public partial class BRepOperation : OctTree<BRepItem>
                 return;
             }
 
-            fyo("mixed source " + label + " types=" + (edge?.Curve3D?.GetType().Name ?? "null") + "/" + (pcurve?.GetType().Name ?? "null"));
+            WriteTrace("mixed source " + label + " types=" + (edge?.Curve3D?.GetType().Name ?? "null") + "/" + (pcurve?.GetType().Name ?? "null"));
             if (edge?.Curve3D != null)
             {
-                fyo("mixed source " + label + " start=" + edge.Curve3D.StartPoint.ToString());
-                fyo("mixed source " + label + " middle=" + edge.Curve3D.PointAt(0.5).ToString());
-                fyo("mixed source " + label + " end=" + edge.Curve3D.EndPoint.ToString());
+                WriteTrace("mixed source " + label + " start=" + edge.Curve3D.StartPoint.ToString());
+                WriteTrace("mixed source " + label + " middle=" + edge.Curve3D.PointAt(0.5).ToString());
+                WriteTrace("mixed source " + label + " end=" + edge.Curve3D.EndPoint.ToString());
             }
 
             if (pcurve != null)
             {
-                fyo("mixed source " + label + " uv-start=" + pcurve.StartPoint.ToString());
-                fyo("mixed source " + label + " uv-middle=" + pcurve.PointAt(0.5).ToString());
-                fyo("mixed source " + label + " uv-end=" + pcurve.EndPoint.ToString());
+                WriteTrace("mixed source " + label + " uv-start=" + pcurve.StartPoint.ToString());
+                WriteTrace("mixed source " + label + " uv-middle=" + pcurve.PointAt(0.5).ToString());
+                WriteTrace("mixed source " + label + " uv-end=" + pcurve.EndPoint.ToString());
             }
         }
 
@@ -1033,7 +1033,7 @@ public partial class BRepOperation : OctTree<BRepItem>
 
             promotedJointEdge = newJointTop;
             fzs(jointEdge.Curve3D, "exact-coons-joint-promoted");
-            fyo("promoted transition stripe to exact four-boundary Coons surface");
+            WriteTrace("promoted transition stripe to exact four-boundary Coons surface");
             return true;
         }
     }

@@ -23,7 +23,7 @@ namespace RalveLin
             {
                 if (result == null) return true;
                 foreach (GeoObject.Face f in result.Faces)
-                    if (fzv(f, out GeoObject.ICurve type)) { fyo("construction rail survived final topology stage=" + (stage ?? "unknown") + " type=" + (type?.GetType().Name ?? "null")); return true; }
+                    if (fzv(f, out GeoObject.ICurve type)) { WriteTrace("construction rail survived final topology stage=" + (stage ?? "unknown") + " type=" + (type?.GetType().Name ?? "null")); return true; }
                 return false;
             }
             internal bool fzx(Edge edge, Vertex vertex)
@@ -178,7 +178,7 @@ namespace RalveLin
                 if ((!nurbsSourceSurfaces && !continuation.nurbsCylinder) || !(guide is IDualSurfaceCurve guideCurves)) return false;
                 bool sourceStart = continuation.gfh(source.Vertex1);
                 bool sourceEnd = continuation.gfh(source.Vertex2);
-                if (continuation.nurbsCylinder) fyo("NURBS/cylinder continuation ends=" + sourceStart.ToString() + "/" + sourceEnd.ToString());
+                if (continuation.nurbsCylinder) WriteTrace("NURBS/cylinder continuation ends=" + sourceStart.ToString() + "/" + sourceEnd.ToString());
                 if (!sourceStart && !sourceEnd) return false;
                 Curve2D.ICurve2D firstGuide = guideCurves.Surface1 == firstSupport ? guideCurves.Curve2D1 : guideCurves.Surface2 == firstSupport ? guideCurves.Curve2D2 : null;
                 Curve2D.ICurve2D secondGuide = guideCurves.Surface1 == secondSupport ? guideCurves.Curve2D1 : guideCurves.Surface2 == secondSupport ? guideCurves.Curve2D2 : null;
@@ -211,7 +211,7 @@ namespace RalveLin
                 }
                 catch (Exception ex)
                 {
-                    fyo("rolling continuation failed " + ex.Message);
+                    WriteTrace("rolling continuation failed " + ex.Message);
                     return false;
                 }
             }
@@ -253,7 +253,7 @@ namespace RalveLin
                     GeoObject.ICurve rail = torus.FixedU(phi2, v1.y, v2.y);
                     return gaf(plane, torusFace, center, plugCenter, t1, t2, rail, out patch);
                 }
-                catch (Exception ex) { fyo("singular torus stripe failed " + ex.Message); return false; }
+                catch (Exception ex) { WriteTrace("singular torus stripe failed " + ex.Message); return false; }
             }
             internal bool gaf(GeoObject.ISurface contactSurface, GeoObject.Face cylinderFace, GeoPoint sphereCenter, GeoPoint planeTouch, GeoPoint cylinderTouch1, GeoPoint cylinderTouch2, GeoObject.ICurve suppliedRail, out GeoObject.Face sphericalFillet)
             {
@@ -311,19 +311,19 @@ namespace RalveLin
                     pc1.StartPoint = poleUV; pc1.EndPoint = cyl1UV;
                     pc2.StartPoint = cyl1UV; pc2.EndPoint = cyl2UV;
                     pc3.StartPoint = cyl2UV; pc3.EndPoint = poleUV;
-                    fyo("degenerate sphere pcurves first=" + pc1.StartPoint.ToString() + " -> " + pc1.EndPoint.ToString() + " cylinder=" + pc2.StartPoint.ToString() + " -> " + pc2.EndPoint.ToString() + " second=" + pc3.StartPoint.ToString() + " -> " + pc3.EndPoint.ToString());
+                    WriteTrace("degenerate sphere pcurves first=" + pc1.StartPoint.ToString() + " -> " + pc1.EndPoint.ToString() + " cylinder=" + pc2.StartPoint.ToString() + " -> " + pc2.EndPoint.ToString() + " second=" + pc3.StartPoint.ToString() + " -> " + pc3.EndPoint.ToString());
                     pc2.UserData.Add("BRepOperation.OnDegenerateCylinder", true);
                     Shapes.Border fillBoundary = Shapes.Border.FromUnorientedList(new[] { pc1, pc2, pc3 }, true);
                     sphericalFillet = GeoObject.Face.MakeFace(sphere, new Shapes.SimpleShape(fillBoundary));
                     if (sphericalFillet == null) return false;
                     if (traceRoundEdges)
                     {
-                        fyo("degenerate sphere planeTouch=" + planeTouch.ToString() + " uv=" + poleUV.ToString() + " surfacePoint=" + sphere.PointAt(poleUV).ToString());
+                        WriteTrace("degenerate sphere planeTouch=" + planeTouch.ToString() + " uv=" + poleUV.ToString() + " surfacePoint=" + sphere.PointAt(poleUV).ToString());
                         foreach (Vertex vertex in sphericalFillet.Vertices)
                         {
                             GeoPoint point = vertex.Position;
                             GeoPoint onPlane = contactSurface.PointAt(contactSurface.PositionOf(point));
-                            fyo("degenerate sphere vertex=" + point.ToString() + " planeResidual=" + (point | onPlane).ToString("G17"));
+                            WriteTrace("degenerate sphere vertex=" + point.ToString() + " planeResidual=" + (point | onPlane).ToString("G17"));
                         }
                     }
                     foreach (Edge edge in sphericalFillet.Edges)
@@ -333,7 +333,7 @@ namespace RalveLin
                             Curve2D.ICurve2D cylinderPCurve = cylinderFace.Surface.GetProjectedCurve(edge.Curve3D, 0);
                             if (!fyq(edge, sphericalFillet, cylinderFace, cylinderPCurve, Math.Max(Precision.eps * 1000.0, Math.Abs(radius) * 1e-06), out Edge nativeRail, out string replacementReason, false, null) || nativeRail == null)
                             {
-                                fyo("degenerate sphere shared cylinder rail rejected: " + (replacementReason ?? "not created"));
+                                WriteTrace("degenerate sphere shared cylinder rail rejected: " + (replacementReason ?? "not created"));
                                 sphericalFillet = null;
                                 return false;
                             }
@@ -342,7 +342,7 @@ namespace RalveLin
                             double reversedError = (edge.Vertex1.Position | nativeRail.Vertex2.Position) + (edge.Vertex2.Position | nativeRail.Vertex1.Position);
                             if (!sphericalFillet.ReplaceEdgeKnownDirection(edge, nativeRail, forwardError <= reversedError, true, Math.Max(Precision.eps * 1000.0, Math.Abs(radius) * 1e-05), true, null, true))
                             {
-                                fyo("degenerate sphere shared cylinder rail replacement failed");
+                                WriteTrace("degenerate sphere shared cylinder rail replacement failed");
                                 sphericalFillet = null;
                                 return false;
                             }
@@ -363,7 +363,7 @@ namespace RalveLin
                 }
                 catch (Exception ex)
                 {
-                    fyo("singular sphere patch failed " + ex.Message);
+                    WriteTrace("singular sphere patch failed " + ex.Message);
                     sphericalFillet = null;
                     return false;
                 }
