@@ -28,7 +28,7 @@ namespace RalveLin
                 if (endFace == null || endFace.Surface == null || commonBoundaryEdge == null
                     || otherBoundaryEdge == null || sectionCurve == null)
                 {
-                    return fxh.fxf("missing input", ref details);
+                    return extendedScope.fxf("missing input", ref details);
                 }
 
                 try
@@ -39,15 +39,15 @@ namespace RalveLin
                         endFace, new Edge[] { commonBoundaryEdge, otherBoundaryEdge },
                         out loop, out preservedEdges))
                     {
-                        if (fxh.traceLocal)
+                        if (extendedScope.traceLocal)
                         {
                             Console.Error.WriteLine("[RoundEdges plane-linear extended] endpoint wire "
                                 + details.label + " loop order failed");
                         }
-                        return fxh.fxf("loop order failed", ref details);
+                        return extendedScope.fxf("loop order failed", ref details);
                     }
                     int count = loop.Count;
-                    if (count < 3) { return fxh.fxf("loop count " + count.ToString(), ref details); }
+                    if (count < 3) { return extendedScope.fxf("loop count " + count.ToString(), ref details); }
 
                     ICurve2D[] original = new ICurve2D[count];
                     bool[] selected = new bool[count];
@@ -56,13 +56,13 @@ namespace RalveLin
                     // The tolerance scales with the fillet radius but never drops below a floor:
                     // radius 5 gives 5 * 0.0001 = 0.0005, unless Precision.eps * 10000 is larger.
                     // It is compared against 3D distances to the corner, despite its name.
-                    double uvTol = System.Math.Max(fxh.radius * 0.0001, Precision.eps * 10000.0);
+                    double uvTol = System.Math.Max(extendedScope.radius * 0.0001, Precision.eps * 10000.0);
                     for (int i = 0; i < count; i++)
                     {
                         IxviToGeneralTangentSegment segment = loop[i];
                         if (segment == null || segment.Edge == null)
                         {
-                            return fxh.fxf("null segment " + i.ToString(), ref details);
+                            return extendedScope.fxf("null segment " + i.ToString(), ref details);
                         }
                         bool matchesCommon = cuc(
                             endFace, segment, commonBoundaryEdge);
@@ -72,7 +72,7 @@ namespace RalveLin
                         ICurve2D source = CloneBoundaryCurve2DForSegmentForIxviTo(endFace, segment);
                         if (source == null)
                         {
-                            return fxh.fxf("missing pcurve " + i.ToString(), ref details);
+                            return extendedScope.fxf("missing pcurve " + i.ToString(), ref details);
                         }
                         if (selected[i])
                         {
@@ -84,7 +84,7 @@ namespace RalveLin
                             endTouches[i] = (segment.EndPoint | corner) <= uvTol;
                             if (!startTouches[i] && !endTouches[i])
                             {
-                                return fxh.fxf("selected segment does not touch corner " + i.ToString(), ref details);
+                                return extendedScope.fxf("selected segment does not touch corner " + i.ToString(), ref details);
                             }
                             // The same point is passed for both ends. Only the flag that is set
                             // causes a trim, so a segment touching the corner at one end is
@@ -96,7 +96,7 @@ namespace RalveLin
                                 localPrecision, "IxviTo PlaneLinearExtendedLocal endpoint " + details.label);
                             if (trimmed == null)
                             {
-                                return fxh.fxf("trim failed " + i.ToString(), ref details);
+                                return extendedScope.fxf("trim failed " + i.ToString(), ref details);
                             }
                             source = trimmed;
                         }
@@ -110,7 +110,7 @@ namespace RalveLin
                         ICurve2D stage = original[i];
                         if (stage == null)
                         {
-                            return fxh.fxf("null rebuilt source curve " + i.ToString(), ref details);
+                            return extendedScope.fxf("null rebuilt source curve " + i.ToString(), ref details);
                         }
                         rebuilt.Add(stage);
                         // The modulo wraps the index, so the last segment is also checked against
@@ -130,7 +130,7 @@ namespace RalveLin
                             // This tolerance is coarser than uvTol (0.005 * radius, so radius 2
                             // gives 0.01). The section is built separately from the trimmed
                             // boundary, so its ends only approximately meet the trim points.
-                            double acceptedTol = Math.Max(fxh.radius * 0.005, Precision.eps * 10000.0);
+                            double acceptedTol = Math.Max(extendedScope.radius * 0.005, Precision.eps * 10000.0);
                             try
                             {
                                 GeoPoint fixedStart = sectionCurve.StartPoint;
@@ -160,7 +160,7 @@ namespace RalveLin
                             }
                             if (section == null)
                             {
-                                if (fxh.traceLocal)
+                                if (extendedScope.traceLocal)
                                 {
                                     Console.Error.WriteLine("[RoundEdges plane-linear extended] endpoint wire "
                                         + details.label + " section orient distances at " + i.ToString()
@@ -170,14 +170,14 @@ namespace RalveLin
                                         + " reverseEnd=" + reverseEnd.ToString("G17", CultureInfo.InvariantCulture)
                                         + " tolerance=" + acceptedTol.ToString("G17", CultureInfo.InvariantCulture));
                                 }
-                                return fxh.fxf("section orient failed at " + i.ToString(), ref details);
+                                return extendedScope.fxf("section orient failed at " + i.ToString(), ref details);
                             }
                             // The 3D section is projected into the end face's parameter space so
                             // it can join the 2D boundary curves.
                             ICurve2D projected = endFace.Surface.GetProjectedCurve(section, 0.0);
                             if (projected == null)
                             {
-                                return fxh.fxf("section projection failed at " + i.ToString(), ref details);
+                                return extendedScope.fxf("section projection failed at " + i.ToString(), ref details);
                             }
                             // On periodic surfaces the projection may land one period away from
                             // the boundary. The projected curve is shifted to start near the
@@ -213,7 +213,7 @@ namespace RalveLin
                             catch { }
                             if (!cub(endFace, stage.EndPoint, projected.StartPoint, acceptedTol))
                             {
-                                return fxh.fxf("section start gap at " + i.ToString(), ref details);
+                                return extendedScope.fxf("section start gap at " + i.ToString(), ref details);
                             }
                             // The following segment is shifted to continue from the section's end,
                             // so the closing check below compares points in the same period.
@@ -225,7 +225,7 @@ namespace RalveLin
                             catch { }
                             if (!cub(endFace, projected.EndPoint, original[nextIndex].StartPoint, acceptedTol))
                             {
-                                return fxh.fxf("section end gap at " + i.ToString(), ref details);
+                                return extendedScope.fxf("section end gap at " + i.ToString(), ref details);
                             }
 
                             // The ends are set to the exact neighbour points, so the join check
@@ -240,7 +240,7 @@ namespace RalveLin
                     // section and therefore at least 4 curves.
                     if (!insertedSection || rebuilt.Count < 4)
                     {
-                        return fxh.fxf("no section inserted count=" + rebuilt.Count.ToString(), ref details);
+                        return extendedScope.fxf("no section inserted count=" + rebuilt.Count.ToString(), ref details);
                     }
                     // This pass runs over the whole closed loop. For i = 0 the previous curve is
                     // the last one, so the closing join is checked too.
@@ -250,7 +250,7 @@ namespace RalveLin
                         ICurve2D current = rebuilt[i];
                         if (previous == null || current == null)
                         {
-                            return fxh.fxf("null final curve " + i.ToString(), ref details);
+                            return extendedScope.fxf("null final curve " + i.ToString(), ref details);
                         }
                         try
                         {
@@ -259,18 +259,18 @@ namespace RalveLin
                         catch { }
                         if (!fxt(endFace, previous.EndPoint, current.StartPoint))
                         {
-                            if (fxh.traceLocal)
+                            if (extendedScope.traceLocal)
                             {
                                 Console.Error.WriteLine("[RoundEdges plane-linear extended] endpoint wire " + details.label + " gap at segment " + i.ToString());
                             }
-                            return fxh.fxf("final join gap at " + i.ToString(), ref details);
+                            return extendedScope.fxf("final join gap at " + i.ToString(), ref details);
                         }
                         // The start point is snapped to the previous end, so the border receives
                         // an exactly closed chain once the gap has passed fxt.
                         current.StartPoint = previous.EndPoint;
                     }
 
-                    fxh.fxe("pre-border", rebuilt, ref details);
+                    extendedScope.fxe("pre-border", rebuilt, ref details);
                     // The strictest construction is tried first, keeping the order and direction
                     // of the curves. Each later call is a more lenient fallback, and the last one
                     // does not rely on the given orientation.
@@ -285,25 +285,25 @@ namespace RalveLin
                     }
                     if (border == null)
                     {
-                        return fxh.fxf("border build failed", ref details);
+                        return extendedScope.fxf("border build failed", ref details);
                     }
                     try
                     {
-                        fxh.fxe("post-border", border.AsPath().SubCurves, ref details);
+                        extendedScope.fxe("post-border", border.AsPath().SubCurves, ref details);
                     }
                     catch { }
 
                     Face replacement = Face.MakeFace(endFace.Surface.Clone(), new SimpleShape(border));
                     if (replacement == null)
                     {
-                        return fxh.fxf("face make failed", ref details);
+                        return extendedScope.fxf("face make failed", ref details);
                     }
                     // A face that fails the check is retried once with reversed orientation. It is
                     // rejected only if both orientations fail.
                     if (!replacement.CheckConsistency())
                     {
                         replacement.ReverseOrientation();
-                        if (!replacement.CheckConsistency()) { return fxh.fxf("face consistency failed", ref details); }
+                        if (!replacement.CheckConsistency()) { return extendedScope.fxf("face consistency failed", ref details); }
                     }
                     try
                     {
@@ -312,7 +312,7 @@ namespace RalveLin
                         replacement.CopyAttributes(endFace);
                     }
                     catch { }
-                    if (fxh.traceLocal)
+                    if (extendedScope.traceLocal)
                     {
                         Console.Error.WriteLine("[RoundEdges plane-linear extended] endpoint wire " + details.label + " rebuilt curves=" + rebuilt.Count.ToString());
                         try
@@ -324,7 +324,7 @@ namespace RalveLin
                                 ICurve2D source2d = edge.Curve2D(replacement);
                                 if (source2d != null) working.Add(source2d);
                             }
-                            fxh.fxe("post-face", working, ref details);
+                            extendedScope.fxe("post-face", working, ref details);
                         }
                         catch { }
                     }
@@ -332,7 +332,7 @@ namespace RalveLin
                 }
                 catch (Exception exception)
                 {
-                    if (fxh.traceLocal)
+                    if (extendedScope.traceLocal)
                     {
                         Console.Error.WriteLine("[RoundEdges plane-linear extended] endpoint wire " + details.label
                             + " failed " + exception.GetType().Name + ": " + exception.Message);
@@ -357,7 +357,7 @@ namespace RalveLin
                     if (direction.Length <= Precision.eps) return false;
 
                     double tolerance =
-                        Math.Max(fxh.radius * 1e-5, Precision.eps * 1000.0);
+                        Math.Max(extendedScope.radius * 1e-5, Precision.eps * 1000.0);
                     // The samples are taken at 1/4, 1/2 and 3/4 of the parameter range. Each one
                     // must be within the tolerance of its foot point on the chord.
                     for (int i = 1; i <= 3; i++)
@@ -395,9 +395,9 @@ namespace RalveLin
                     Face best = null;
                     double bestDistance = double.MaxValue;
                     double tol = Math.Max(
-                        fxh.radius * 0.0001,
+                        extendedScope.radius * 0.0001,
                         Precision.eps * 10000.0);
-                    foreach (Face candidate in fxh.toRound.Faces)
+                    foreach (Face candidate in extendedScope.toRound.Faces)
                     {
                         // The two end faces are skipped, because a side wall must match one of the
                         // lateral faces of the solid.
@@ -464,7 +464,7 @@ namespace RalveLin
                         {
                             // When no lateral face of the solid lies under the side wall, the
                             // common face supplies its attributes.
-                            try { side.CopyAttributes(fxh.commonFace); } catch { }
+                            try { side.CopyAttributes(extendedScope.commonFace); } catch { }
                         }
                         faces.Add(side);
                     }
@@ -476,7 +476,7 @@ namespace RalveLin
                     double sewTolerance = Math.Max(
                         Math.Min(commonFaceLength, extrusion.Length) * 1e-5,
                         Math.Max(
-                            fxh.radius * 1e-6,
+                            extendedScope.radius * 1e-6,
                             Precision.eps * 10000.0));
                     Shell[] sewn =
                         Make3D.SewFaces(faces.ToArray(), sewTolerance, true);
@@ -520,7 +520,7 @@ namespace RalveLin
                     }
                     if (best == null) return null;
                     double originalVolume = 0.0;
-                    try { originalVolume = Math.Abs(fxh.toRound.Volume(Precision.eps)); }
+                    try { originalVolume = Math.Abs(extendedScope.toRound.Volume(Precision.eps)); }
                     catch { }
                     // When either volume cannot be computed and stays at zero, the volume check is
                     // skipped and the shell is accepted.
@@ -535,7 +535,7 @@ namespace RalveLin
                         if (bestVolume >= originalVolume - volumeGain
                             || bestVolume < originalVolume * 0.5)
                         {
-                            if (fxh.traceLocal)
+                            if (extendedScope.traceLocal)
                             {
                                 Console.Error.WriteLine("[RoundEdges plane-linear extended] endpoint prism "
                                     + label + " rejected volume original=" + originalVolume.ToString("G17")
@@ -544,7 +544,7 @@ namespace RalveLin
                             return null;
                         }
                     }
-                    if (fxh.traceLocal)
+                    if (extendedScope.traceLocal)
                     {
                         Console.Error.WriteLine("[RoundEdges plane-linear extended] endpoint prism " + label
                             + " succeeded faces=" + best.Faces.Length.ToString()
@@ -554,7 +554,7 @@ namespace RalveLin
                 }
                 catch (Exception exception)
                 {
-                    if (fxh.traceLocal)
+                    if (extendedScope.traceLocal)
                     {
                         Console.Error.WriteLine("[RoundEdges plane-linear extended] endpoint prism " + label
                             + " failed " + exception.GetType().Name + ": " + exception.Message);
@@ -571,7 +571,7 @@ namespace RalveLin
                 // Only planar faces can match an end-face plane. Every other surface type returns
                 // false at once.
                 if (detail.candidatePlane == null) return false;
-                return fxh.fxg(endFace0, ref detail) || fxh.fxg(endFace1, ref detail);
+                return extendedScope.fxg(endFace0, ref detail) || extendedScope.fxg(endFace1, ref detail);
             }
         }
 

@@ -2047,7 +2047,7 @@ namespace RalveLin
 
             public Face fullFillet;
 
-            public PlaneLinearExtendedScope fxh;
+            public PlaneLinearExtendedScope extendedScope;
 
             public double localPrecision;
 

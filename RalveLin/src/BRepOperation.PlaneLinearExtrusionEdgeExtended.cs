@@ -1181,7 +1181,7 @@ namespace RalveLin
                 };
                 FilletEndpointScope EndpointScope(double precision) => new FilletEndpointScope
                 {
-                    fxh = ExtendedScope(), selectedCurve = selectedCurve, edgeSections = edgeSections, exactSweptFillet = exactSweptFillet,
+                    extendedScope = ExtendedScope(), selectedCurve = selectedCurve, edgeSections = edgeSections, exactSweptFillet = exactSweptFillet,
                     fullFillet = fullFillet, endFace0 = endFace0, endFace1 = endFace1, localPrecision = precision
                 };
 

@@ -56,7 +56,7 @@ namespace RalveLin
                 }
                 catch (Exception exception)
                 {
-                    if (this.fxh.traceLocal)
+                    if (this.extendedScope.traceLocal)
                     {
                         Console.Error.WriteLine(
                             "[RoundEdges plane-linear extended] end intersection exception "
@@ -75,8 +75,8 @@ namespace RalveLin
 
                 // For radius 5, the common-face tolerance is 0.01 and the end-face tolerance is
                 // 0.005. The eps floor keeps both positive when the radius is zero.
-                double commonFaceSupportTolerance = Math.Max(this.fxh.radius * 0.002, Precision.eps * 1000.0);
-                double supportTolerance = Math.Max(this.fxh.radius * 0.001, Precision.eps * 1000.0);
+                double commonFaceSupportTolerance = Math.Max(this.extendedScope.radius * 0.002, Precision.eps * 1000.0);
+                double supportTolerance = Math.Max(this.extendedScope.radius * 0.001, Precision.eps * 1000.0);
                 ICurve bestSectionCurve = null;
                 GeoPoint bestCommonPoint = GeoPoint.Origin;
                 GeoPoint bestOtherPoint = GeoPoint.Origin;
@@ -98,22 +98,22 @@ namespace RalveLin
                         // Without planePlaneSupportPair both ends must lie on the bounded end
                         // face. With it, only the distance to the infinite end plane is checked,
                         // so points outside the face's edges can still pass.
-                        if (!this.fxh.planePlaneSupportPair
+                        if (!this.extendedScope.planePlaneSupportPair
                             && (!BRepOperation.FaceContainsPoint3D(endContext.endFace, candidateCommon, supportTolerance)
                                 || !BRepOperation.FaceContainsPoint3D(endContext.endFace, candidateOther, supportTolerance)))
                         {
                             continue;
                         }
 
-                        if (this.fxh.planePlaneSupportPair
+                        if (this.extendedScope.planePlaneSupportPair
                             && (Math.Abs(endContext.endPlane.Plane.Distance(candidateCommon)) > supportTolerance
                                 || Math.Abs(endContext.endPlane.Plane.Distance(candidateOther)) > supportTolerance))
                         {
                             continue;
                         }
 
-                        double commonDistance = this.fxh.commonFace.Surface.GetDistance(candidateCommon);
-                        double otherDistance = this.fxh.otherFace.Surface.GetDistance(candidateOther);
+                        double commonDistance = this.extendedScope.commonFace.Surface.GetDistance(candidateCommon);
+                        double otherDistance = this.extendedScope.otherFace.Surface.GetDistance(candidateOther);
                         if (double.IsNaN(commonDistance) || double.IsInfinity(commonDistance)
                             || double.IsNaN(otherDistance) || double.IsInfinity(otherDistance)
                             || commonDistance > commonFaceSupportTolerance
@@ -173,7 +173,7 @@ namespace RalveLin
                 otherPoint = bestOtherPoint;
                 sectionCurve = bestSectionCurve;
                 sectionOnFillet = projectedSection;
-                if (this.fxh.traceLocal)
+                if (this.extendedScope.traceLocal)
                 {
                     Console.Error.WriteLine(
                         "[RoundEdges plane-linear extended] end section score="
@@ -215,7 +215,7 @@ namespace RalveLin
                     return false;
                 }
 
-                if (this.fxh.traceLocal)
+                if (this.extendedScope.traceLocal)
                 {
                     Console.Error.WriteLine("[RoundEdges plane-linear extended] exact swept end section enter");
                 }
@@ -230,9 +230,9 @@ namespace RalveLin
                 PlaneSolveContext solveContext;
                 // The plane tolerance is tight. For radius 5 it is 5e-6, far below
                 // supportTolerance (0.01) used for the face checks.
-                solveContext.planeTolerance = Math.Max(this.fxh.radius * 1e-6, Precision.eps * 10000.0);
-                double supportTolerance = Math.Max(this.fxh.radius * 0.002, Precision.eps * 1000.0);
-                if (this.fxh.traceLocal)
+                solveContext.planeTolerance = Math.Max(this.extendedScope.radius * 1e-6, Precision.eps * 10000.0);
+                double supportTolerance = Math.Max(this.extendedScope.radius * 0.002, Precision.eps * 1000.0);
+                if (this.extendedScope.traceLocal)
                 {
                     try
                     {
@@ -242,9 +242,9 @@ namespace RalveLin
                             "[RoundEdges plane-linear extended] exact swept end seed distances seedV="
                             + seedV.ToString("R", CultureInfo.InvariantCulture)
                             + " commonDistU0="
-                            + this.fxh.commonFace.Surface.GetDistance(seedCommon).ToString("R", CultureInfo.InvariantCulture)
+                            + this.extendedScope.commonFace.Surface.GetDistance(seedCommon).ToString("R", CultureInfo.InvariantCulture)
                             + " commonDistU1="
-                            + this.fxh.commonFace.Surface.GetDistance(seedOther).ToString("R", CultureInfo.InvariantCulture)
+                            + this.extendedScope.commonFace.Surface.GetDistance(seedOther).ToString("R", CultureInfo.InvariantCulture)
                             + " endDistU0="
                             + endContext.endPlane.Plane.Distance(seedCommon).ToString("R", CultureInfo.InvariantCulture)
                             + " endDistU1="
@@ -274,7 +274,7 @@ namespace RalveLin
                 bool otherSolved = this.TrySolveEndPlaneV(otherU, seedV, out otherV, ref endContext, ref solveContext);
                 if (!commonSolved || !otherSolved)
                 {
-                    if (this.fxh.traceLocal)
+                    if (this.extendedScope.traceLocal)
                     {
                         Console.Error.WriteLine(
                             "[RoundEdges plane-linear extended] exact swept end solve failed commonSolved="
@@ -294,12 +294,12 @@ namespace RalveLin
 
                 GeoPoint commonPoint = this.fullFillet.Surface.PointAt(new GeoPoint2D(commonU, commonV));
                 GeoPoint otherPoint = this.fullFillet.Surface.PointAt(new GeoPoint2D(otherU, otherV));
-                double commonFaceDistance = this.fxh.commonFace.Surface.GetDistance(commonPoint);
-                double otherFaceDistance = this.fxh.otherFace.Surface.GetDistance(otherPoint);
-                bool commonOnEnd = !this.fxh.planePlaneSupportPair
+                double commonFaceDistance = this.extendedScope.commonFace.Surface.GetDistance(commonPoint);
+                double otherFaceDistance = this.extendedScope.otherFace.Surface.GetDistance(otherPoint);
+                bool commonOnEnd = !this.extendedScope.planePlaneSupportPair
                     ? BRepOperation.FaceContainsPoint3D(endContext.endFace, commonPoint, supportTolerance)
                     : Math.Abs(endContext.endPlane.Plane.Distance(commonPoint)) <= supportTolerance;
-                bool otherOnEnd = !this.fxh.planePlaneSupportPair
+                bool otherOnEnd = !this.extendedScope.planePlaneSupportPair
                     ? BRepOperation.FaceContainsPoint3D(endContext.endFace, otherPoint, supportTolerance)
                     : Math.Abs(endContext.endPlane.Plane.Distance(otherPoint)) <= supportTolerance;
                 // Both solved end points must lie on their own support face and on the end face.
@@ -307,7 +307,7 @@ namespace RalveLin
                 if (commonFaceDistance > supportTolerance || otherFaceDistance > supportTolerance
                     || !commonOnEnd || !otherOnEnd)
                 {
-                    if (this.fxh.traceLocal)
+                    if (this.extendedScope.traceLocal)
                     {
                         Console.Error.WriteLine(
                             "[RoundEdges plane-linear extended] exact swept end support failed commonDist="
@@ -351,7 +351,7 @@ namespace RalveLin
                     double sampleV;
                     if (!this.TrySolveEndPlaneV(sampleU, sampleSeed, out sampleV, ref endContext, ref solveContext))
                     {
-                        if (this.fxh.traceLocal)
+                        if (this.extendedScope.traceLocal)
                         {
                             Console.Error.WriteLine(
                                 "[RoundEdges plane-linear extended] exact swept end sample solve failed i="
@@ -380,7 +380,7 @@ namespace RalveLin
                 }
                 catch (Exception exception)
                 {
-                    if (this.fxh.traceLocal)
+                    if (this.extendedScope.traceLocal)
                     {
                         Console.Error.WriteLine(
                             "[RoundEdges plane-linear extended] exact swept end pcurve build failed "
@@ -401,7 +401,7 @@ namespace RalveLin
                     GeoPoint pointOnCurve = this.fullFillet.Surface.PointAt(projectedCurve.PointAt(t));
                     if (Math.Abs(endContext.endPlane.Plane.Distance(pointOnCurve)) > solveContext.planeTolerance * 50.0)
                     {
-                        if (this.fxh.traceLocal)
+                        if (this.extendedScope.traceLocal)
                         {
                             Console.Error.WriteLine(
                                 "[RoundEdges plane-linear extended] exact swept end pcurve drift t="
@@ -422,7 +422,7 @@ namespace RalveLin
                 // the solved 3D points.
                 exactSectionCurve = new SurfaceCurve(this.fullFillet.Surface.Clone(), projectedCurve.Clone());
                 BRepOperation.IxviToForceCurveEndPoints(exactSectionCurve, commonPoint, otherPoint);
-                if (this.fxh.traceLocal)
+                if (this.extendedScope.traceLocal)
                 {
                     Console.Error.WriteLine(
                         "[RoundEdges plane-linear extended] exact swept end section uv common=("
@@ -447,7 +447,7 @@ namespace RalveLin
             {
                 try
                 {
-                    return this.fxh.commonFace.Surface.GetDistance(this.fullFillet.Surface.PointAt(new GeoPoint2D(u, 0.5)));
+                    return this.extendedScope.commonFace.Surface.GetDistance(this.fullFillet.Surface.PointAt(new GeoPoint2D(u, 0.5)));
                 }
                 catch
                 {
@@ -636,8 +636,8 @@ namespace RalveLin
 
                 try
                 {
-                    double endTolerance = Math.Max(this.fxh.radius * 0.002, Precision.eps * 1000.0);
-                    double onFaceTolerance = Math.Max(this.fxh.radius * 0.001, Precision.eps * 1000.0);
+                    double endTolerance = Math.Max(this.extendedScope.radius * 0.002, Precision.eps * 1000.0);
+                    double onFaceTolerance = Math.Max(this.extendedScope.radius * 0.001, Precision.eps * 1000.0);
                     GeoPoint translatedCommon = sourceCommon + translation;
                     GeoPoint translatedOther = sourceOther + translation;
                     if (!BRepOperation.FaceContainsPoint3D(targetEndFace, translatedCommon, onFaceTolerance)
@@ -646,8 +646,8 @@ namespace RalveLin
                         return false;
                     }
 
-                    double commonFaceDistance = this.fxh.commonFace.Surface.GetDistance(translatedCommon);
-                    double otherFaceDistance = this.fxh.otherFace.Surface.GetDistance(translatedOther);
+                    double commonFaceDistance = this.extendedScope.commonFace.Surface.GetDistance(translatedCommon);
+                    double otherFaceDistance = this.extendedScope.otherFace.Surface.GetDistance(translatedOther);
                     if (double.IsNaN(commonFaceDistance) || double.IsInfinity(commonFaceDistance)
                         || double.IsNaN(otherFaceDistance) || double.IsInfinity(otherFaceDistance)
                         || commonFaceDistance > endTolerance || otherFaceDistance > endTolerance)
@@ -679,7 +679,7 @@ namespace RalveLin
                     otherPoint = translatedOther;
                     sectionCurve = translatedSectionCurve;
                     sectionOnFillet = projectedSection;
-                    if (this.fxh.traceLocal)
+                    if (this.extendedScope.traceLocal)
                     {
                         Console.Error.WriteLine(
                             "[RoundEdges plane-linear extended] translated end section common=("
@@ -713,7 +713,7 @@ namespace RalveLin
             {
                 try
                 {
-                    return this.fxh.commonFace.Surface.GetDistance(this.fullFillet.Surface.PointAt(new GeoPoint2D(u, 0.5)));
+                    return this.extendedScope.commonFace.Surface.GetDistance(this.fullFillet.Surface.PointAt(new GeoPoint2D(u, 0.5)));
                 }
                 catch
                 {
@@ -740,7 +740,7 @@ namespace RalveLin
                 {
                     SupportUvPoints pointContext;
                     pointContext.uvPoints = new List<GeoPoint2D>();
-                    pointContext.pointTolerance = Math.Max(this.localPrecision * 100.0, this.fxh.radius * 1e-5);
+                    pointContext.pointTolerance = Math.Max(this.localPrecision * 100.0, this.extendedScope.radius * 1e-5);
                     if (!this.AppendSupportUv(startPoint, ref supportContext, ref pointContext))
                     {
                         return null;
@@ -781,7 +781,7 @@ namespace RalveLin
                         pointContext.uvPoints[0],
                         pointContext.uvPoints[pointContext.uvPoints.Count - 1]);
 
-                    if (this.fxh.traceLocal)
+                    if (this.extendedScope.traceLocal)
                     {
                         Console.Error.WriteLine(
                             "[RoundEdges plane-linear extended] support replacement "
@@ -796,7 +796,7 @@ namespace RalveLin
                 }
                 catch (Exception exception)
                 {
-                    if (this.fxh.traceLocal)
+                    if (this.extendedScope.traceLocal)
                     {
                         Console.Error.WriteLine(
                             "[RoundEdges plane-linear extended] support replacement "
@@ -902,10 +902,10 @@ namespace RalveLin
                         }
                     }
 
-                    double maxAllowedError = Math.Max(this.fxh.radius * 1e-3, this.localPrecision * 100.0);
+                    double maxAllowedError = Math.Max(this.extendedScope.radius * 1e-3, this.localPrecision * 100.0);
                     if (maxError > maxAllowedError)
                     {
-                        if (this.fxh.traceLocal)
+                        if (this.extendedScope.traceLocal)
                         {
                             Console.Error.WriteLine(
                                 "[RoundEdges plane-linear extended] support boundary "
@@ -917,7 +917,7 @@ namespace RalveLin
                         return null;
                     }
 
-                    if (this.fxh.traceLocal)
+                    if (this.extendedScope.traceLocal)
                     {
                         Console.Error.WriteLine(
                             "[RoundEdges plane-linear extended] support boundary "
@@ -932,7 +932,7 @@ namespace RalveLin
                 }
                 catch (Exception exception)
                 {
-                    if (this.fxh.traceLocal)
+                    if (this.extendedScope.traceLocal)
                     {
                         Console.Error.WriteLine(
                             "[RoundEdges plane-linear extended] support boundary "
