@@ -1087,7 +1087,7 @@ namespace RalveLin
                 return new ClosedFaceSewingScope
                 {
                     watchedJunctionRails = watchedJunctionRails, faces = faces, faceSet = faceSet, boundarySearchBounds = boundarySearchBounds, pairTolerance = pairTolerance,
-                    preflightPoints = preflightPoints, preflightParameters = preflightParameters, open = open, gss = this
+                    preflightPoints = preflightPoints, preflightParameters = preflightParameters, open = open, assembly = this
                 };
             }
 

@@ -52,7 +52,7 @@ namespace RalveLin
                 // the lobe and the rest.
                 if (!RalveLin.GeoObject.BRepWireBuilder2D.TryBuildFaceLoops(owner, owner.AllEdges, pairTolerance, out List<RalveLin.GeoObject.BRepWire2DLoop> rebuilt, out RalveLin.GeoObject.BRepFaceLoopValidationReport report) || rebuilt.Count != 2)
                 {
-                    gss.trace?.Invoke($"known closed-face planar point-lobe loop rebuild failed: {report?.ToString() ?? "report=null"}");
+                    assembly.trace?.Invoke($"known closed-face planar point-lobe loop rebuild failed: {report?.ToString() ?? "report=null"}");
                     return false;
                 }
                 RalveLin.GeoObject.BRepWire2DLoop? lobe = null, retained = null;
@@ -127,7 +127,7 @@ namespace RalveLin
                 double retainedArea = retained.AbsoluteArea;
                 // Area threshold is the square of a length tolerance. With endpointTolerance 1e-6
                 // it is at least 1e-12, and never below eps squared times one million.
-                double zeroArea = Math.Max(gss.endpointTolerance * gss.endpointTolerance, Precision.eps * Precision.eps * 1.0e6);
+                double zeroArea = Math.Max(assembly.endpointTolerance * assembly.endpointTolerance, Precision.eps * Precision.eps * 1.0e6);
                 // The lobe must be non-degenerate and less than a tenth of the retained area. For
                 // example, a retained area of 50 allows lobe areas up to, but not including, 5.
                 if (!double.IsFinite(lobeArea) || !double.IsFinite(retainedArea) || lobeArea <= zeroArea || retainedArea <= zeroArea || lobeArea >= retainedArea * 0.1)
@@ -135,7 +135,7 @@ namespace RalveLin
 
                 // The removed curves must lie on the plane within a bounded region.
                 BoundingCube spatialBounds = BoundingCube.EmptyBoundingCube;
-                double surfaceTolerance = Math.Max(gss.endpointTolerance, Precision.eps * 1000.0);
+                double surfaceTolerance = Math.Max(assembly.endpointTolerance, Precision.eps * 1000.0);
                 foreach (Edge edge in component)
                 {
                     RalveLin.GeoObject.ICurve spatialCurve = edge.Curve3D!;
@@ -153,7 +153,7 @@ namespace RalveLin
                 // The lobe's 3D extent is bounded by four times the absolute radius, or by 100
                 // endpoint tolerances if that is larger. With radius 2.5 and tolerance 1e-6, a
                 // lobe wider than 10 is rejected.
-                double maximumRepairMagnitude = Math.Max(Math.Abs(gss.radius) * 4.0, gss.endpointTolerance * 100.0);
+                double maximumRepairMagnitude = Math.Max(Math.Abs(assembly.radius) * 4.0, assembly.endpointTolerance * 100.0);
                 if (spatialBounds.IsEmpty || spatialBounds.Size > maximumRepairMagnitude)
                     return false;
 
@@ -176,7 +176,7 @@ namespace RalveLin
                 }
                 catch (Exception exception)
                 {
-                    gss.trace?.Invoke($"known closed-face planar point-lobe snapshot exception={exception.GetType().Name}: {exception.Message}");
+                    assembly.trace?.Invoke($"known closed-face planar point-lobe snapshot exception={exception.GetType().Name}: {exception.Message}");
                     return false;
                 }
                 try
@@ -195,25 +195,25 @@ namespace RalveLin
                     // Its area must also equal the retained loop's area to within the zero-area
                     // threshold or a relative 1e-8, so that a mis-oriented or mis-joined outline
                     // is caught.
-                    if (!RalveLin.GeoObject.BRepDiagnostics.ValidateFaceLoopsStrict(owner, gss.endpointTolerance, out string? ownerReport) ||
+                    if (!RalveLin.GeoObject.BRepDiagnostics.ValidateFaceLoopsStrict(owner, assembly.endpointTolerance, out string? ownerReport) ||
                         !owner.CheckConsistency() || !double.IsFinite(ownerArea) ||
                         Math.Abs(ownerArea - retainedArea) > Math.Max(zeroArea, retainedArea * 1.0e-8))
                     {
-                        gss.trace?.Invoke($"known closed-face planar point-lobe normalization invalid: {ownerReport}");
+                        assembly.trace?.Invoke($"known closed-face planar point-lobe normalization invalid: {ownerReport}");
                         // Any rejection after mutation starts must go through the same state
                         // object that holds the snapshot, so that the edges, outline and holes
                         // taken above are put back.
                         state.guj();
                         return false;
                     }
-                    gss.trace?.Invoke($"known closed-face planar point-lobe removed edges={component.Length} lobeArea={lobeArea:G17} retainedArea={retainedArea:G17} ownerFaceIndex={Array.IndexOf(faces, owner)}");
+                    assembly.trace?.Invoke($"known closed-face planar point-lobe removed edges={component.Length} lobeArea={lobeArea:G17} retainedArea={retainedArea:G17} ownerFaceIndex={Array.IndexOf(faces, owner)}");
                     return true;
                 }
                 catch (Exception exception)
                 {
-                    gss.trace?.Invoke($"known closed-face planar point-lobe exception={exception.GetType().Name}: {exception.Message}");
+                    assembly.trace?.Invoke($"known closed-face planar point-lobe exception={exception.GetType().Name}: {exception.Message}");
                     try { state.guj(); }
-                    catch (Exception restoreException) { gss.trace?.Invoke($"known closed-face planar point-lobe restore exception={restoreException.GetType().Name}: {restoreException.Message}"); }
+                    catch (Exception restoreException) { assembly.trace?.Invoke($"known closed-face planar point-lobe restore exception={restoreException.GetType().Name}: {restoreException.Message}"); }
                     return false;
                 }
             }
@@ -380,7 +380,7 @@ namespace RalveLin
                 {
                     Edge edge = loop[i];
                     if (boundaryScope.gvg(edge, out double originalResidual))
-                        gss.trace?.Invoke($"known closed-face generated unit domain boundary restored edge={edge.GetHashCode()} residual={originalResidual:G17}");
+                        assembly.trace?.Invoke($"known closed-face generated unit domain boundary restored edge={edge.GetHashCode()} residual={originalResidual:G17}");
                     RalveLin.Curve2D.ICurve2D? curve2D = edge?.Curve2D(face)?.Clone();
                     Vertex? start = edge?.StartVertex(face);
                     Vertex? end = edge?.EndVertex(face);
@@ -407,7 +407,7 @@ namespace RalveLin
                             edge.SetSecondary(face, curve2D, forward);
                         else
                             continue;
-                        gss.trace?.Invoke($"known closed-face final pcurve direction normalized face={face.Surface?.GetType().Name ?? "null"} edge={edge.GetHashCode()} direct={directResidual:G17} reverse={reverseResidual:G17} forward={forward}");
+                        assembly.trace?.Invoke($"known closed-face final pcurve direction normalized face={face.Surface?.GetType().Name ?? "null"} edge={edge.GetHashCode()} direct={directResidual:G17} reverse={reverseResidual:G17} forward={forward}");
                     }
                     catch
                     {
@@ -476,10 +476,10 @@ namespace RalveLin
                 if (!gte(outline[firstEdgeIndex].Curve3D!, split.surfacePoint, out double firstCurveParameter, out GeoPoint firstClosest) ||
                     !gte(outline[secondEdgeIndex].Curve3D!, split.surfacePoint, out double secondCurveParameter, out GeoPoint secondClosest))
                 {
-                    gss.trace?.Invoke($"known closed-face cylinder shared split could not locate both 3d parameters faceIndex={cylinderFaceIndex}");
+                    assembly.trace?.Invoke($"known closed-face cylinder shared split could not locate both 3d parameters faceIndex={cylinderFaceIndex}");
                     return false;
                 }
-                double sharedTolerance = Math.Max(Precision.eps * 1.0e3, Math.Abs(gss.radius) * 1.0e-8);
+                double sharedTolerance = Math.Max(Precision.eps * 1.0e3, Math.Abs(assembly.radius) * 1.0e-8);
                 double firstResidual = firstClosest | split.surfacePoint, secondResidual = secondClosest | split.surfacePoint;
                 double separation = firstClosest | secondClosest;
                 // Both 3D curves must pass within pairTolerance of the surface point and of each
@@ -487,7 +487,7 @@ namespace RalveLin
                 // yield two pieces.
                 if (separation > pairTolerance || firstResidual > pairTolerance || secondResidual > pairTolerance || firstCurveParameter <= 1.0e-7 || firstCurveParameter >= 0.9999999 || secondCurveParameter <= 1.0e-7 || secondCurveParameter >= 0.9999999)
                 {
-                    gss.trace?.Invoke($"known closed-face cylinder shared split rejected faceIndex={cylinderFaceIndex} firstResidual={firstResidual:G17} secondResidual={secondResidual:G17} separation={separation:G17}");
+                    assembly.trace?.Invoke($"known closed-face cylinder shared split rejected faceIndex={cylinderFaceIndex} firstResidual={firstResidual:G17} secondResidual={secondResidual:G17} separation={separation:G17}");
                     return false;
                 }
                 split.crossingVertex = new Vertex(split.surfacePoint);
@@ -497,25 +497,25 @@ namespace RalveLin
                 Edge[] secondSplit = outline[secondEdgeIndex]!.Split(new SortedList<double, Vertex> { { secondCurveParameter, split.crossingVertex } }, sharedTolerance);
                 if (firstSplit is null || firstSplit.Length != 2 || secondSplit is null || secondSplit.Length != 2)
                 {
-                    gss.trace?.Invoke($"known closed-face cylinder shared edge split failed faceIndex={cylinderFaceIndex}");
+                    assembly.trace?.Invoke($"known closed-face cylinder shared edge split failed faceIndex={cylinderFaceIndex}");
                     return false;
                 }
                 // After both edges are cut at the same new vertex, the outline has a repeated
                 // vertex, so the figure-eight split is attempted again.
                 if (TrySplitFigureEight(out expandedFaces, ref split))
                     return true;
-                bool loopResult = RalveLin.GeoObject.BRepWireBuilder2D.TryBuildFaceLoops(cylinderFace, cylinderFace.OutlineEdges, gss.endpointTolerance, out List<RalveLin.GeoObject.BRepWire2DLoop> loops, out RalveLin.GeoObject.BRepFaceLoopValidationReport loopReport);
+                bool loopResult = RalveLin.GeoObject.BRepWireBuilder2D.TryBuildFaceLoops(cylinderFace, cylinderFace.OutlineEdges, assembly.endpointTolerance, out List<RalveLin.GeoObject.BRepWire2DLoop> loops, out RalveLin.GeoObject.BRepFaceLoopValidationReport loopReport);
                 string normalizationReport = "not-needed";
                 if (!loopResult || loops.Count != 2)
                 {
                     // If the split does not yield two loops, normalize the
                     // periodic boundary pcurves and rebuild the loops.
                     cylinderFace.IxviToNormalizePeriodicBoundaryPCurves(pairTolerance, out normalizationReport);
-                    loopResult = RalveLin.GeoObject.BRepWireBuilder2D.TryBuildFaceLoops(cylinderFace, cylinderFace.OutlineEdges, gss.endpointTolerance, out loops, out loopReport);
+                    loopResult = RalveLin.GeoObject.BRepWireBuilder2D.TryBuildFaceLoops(cylinderFace, cylinderFace.OutlineEdges, assembly.endpointTolerance, out loops, out loopReport);
                 }
                 if (!loopResult || loops.Count != 2)
                 {
-                    gss.trace?.Invoke($"known closed-face cylinder shared split did not form two simple loops faceIndex={cylinderFaceIndex} periodic={normalizationReport} report={loopReport}");
+                    assembly.trace?.Invoke($"known closed-face cylinder shared split did not form two simple loops faceIndex={cylinderFaceIndex} periodic={normalizationReport} report={loopReport}");
                     return false;
                 }
                 // The larger-area loop stays on the original face, and the smaller one moves to a
@@ -533,7 +533,7 @@ namespace RalveLin
                 string? otherReport = null;
                 Edge[]? retained = null;
                 Edge[]? moved = null;
-                bool retainedValid = gss.gpe(retainedCandidates, out retained, out retainedReport, ref split);
+                bool retainedValid = assembly.gpe(retainedCandidates, out retained, out retainedReport, ref split);
                 // A failed retained cycle is still accepted in the figure-eight case, provided
                 // every consecutive pair of edges is joined by the same vertex or within
                 // pairTolerance.
@@ -557,9 +557,9 @@ namespace RalveLin
                         retainedReport = "closed inherited cycle awaiting recursive split";
                 }
                 // The moved cycle must always pass, and the two cycles may not share an edge.
-                if (!retainedValid || !gss.gpe(movedCandidates, out moved, out otherReport, ref split) || retained!.Intersect(moved).Any())
+                if (!retainedValid || !assembly.gpe(movedCandidates, out moved, out otherReport, ref split) || retained!.Intersect(moved).Any())
                 {
-                    gss.trace?.Invoke($"known closed-face cylinder {splitKind} produced invalid loop ownership faceIndex={split.cylinderFaceIndex} retained={retainedReport} moved={otherReport}");
+                    assembly.trace?.Invoke($"known closed-face cylinder {splitKind} produced invalid loop ownership faceIndex={split.cylinderFaceIndex} retained={retainedReport} moved={otherReport}");
                     return false;
                 }
                 bool wasOriented = split.cylinderFace.OrientedOutward;
@@ -579,7 +579,7 @@ namespace RalveLin
                     // before any face outline has been replaced.
                     if (movedCurve is null || !edge.RemapFacePreservingCurve3D(split.cylinderFace, importedFace, movedCurve, movedForward))
                     {
-                        gss.trace?.Invoke($"known closed-face cylinder {splitKind} remap failed faceIndex={split.cylinderFaceIndex}");
+                        assembly.trace?.Invoke($"known closed-face cylinder {splitKind} remap failed faceIndex={split.cylinderFaceIndex}");
                         RemapMovedEdgesBack(moved, i, importedFace, split.cylinderFace);
                         return false;
                     }
@@ -590,15 +590,15 @@ namespace RalveLin
                 split.cylinderFace.OrientedOutward = wasOriented;
                 importedFace.Set(movedSurface, moved, Array.Empty<Edge[]>(), false, true);
                 importedFace.OrientedOutward = wasOriented;
-                bool retainedReportValid = RalveLin.GeoObject.BRepDiagnostics.ValidateFaceLoopsStrict(split.cylinderFace, gss.endpointTolerance, out string? retainedFaceReport);
-                bool movedReportValid = RalveLin.GeoObject.BRepDiagnostics.ValidateFaceLoopsStrict(importedFace, gss.endpointTolerance, out string? movedFaceReport);
+                bool retainedReportValid = RalveLin.GeoObject.BRepDiagnostics.ValidateFaceLoopsStrict(split.cylinderFace, assembly.endpointTolerance, out string? retainedFaceReport);
+                bool movedReportValid = RalveLin.GeoObject.BRepDiagnostics.ValidateFaceLoopsStrict(importedFace, assembly.endpointTolerance, out string? movedFaceReport);
                 // A retained face whose only error is an outline
                 // self-intersection is accepted so that it can be split again;
                 // any other retained error is rejected.
                 bool retainedNeedsAnotherSplit = !retainedReportValid && retainedFaceReport is not null && retainedFaceReport.Contains("outline self-intersection", StringComparison.Ordinal) && !retainedFaceReport.Contains("ERROR open", StringComparison.Ordinal) && !retainedFaceReport.Contains("ERROR pcurve", StringComparison.Ordinal) && !retainedFaceReport.Contains("ERROR curve3d", StringComparison.Ordinal);
                 if (!movedReportValid || (!retainedReportValid && !retainedNeedsAnotherSplit))
                 {
-                    gss.trace?.Invoke($"known closed-face cylinder {splitKind} face validation failed retained={retainedFaceReport} moved={movedFaceReport}");
+                    assembly.trace?.Invoke($"known closed-face cylinder {splitKind} face validation failed retained={retainedFaceReport} moved={movedFaceReport}");
                     RemapMovedEdgesBack(moved, moved.Length, importedFace, split.cylinderFace);
                     split.cylinderFace.Set(retainedSurface, savedOutline, Array.Empty<Edge[]>(), false, true);
                     split.cylinderFace.OrientedOutward = wasOriented;
@@ -609,7 +609,7 @@ namespace RalveLin
                 // indices of the faces before it do not shift.
                 output.Insert(split.cylinderFaceIndex + 1, importedFace);
                 committedFaces = output.ToArray();
-                gss.trace?.Invoke($"known closed-face cylinder {splitKind} faceIndex={split.cylinderFaceIndex} retainedEdges={retained.Length} movedEdges={moved.Length} retainedNeedsAnotherSplit={retainedNeedsAnotherSplit}");
+                assembly.trace?.Invoke($"known closed-face cylinder {splitKind} faceIndex={split.cylinderFaceIndex} retainedEdges={retained.Length} movedEdges={moved.Length} retainedNeedsAnotherSplit={retainedNeedsAnotherSplit}");
                 return true;
             }
 
@@ -646,7 +646,7 @@ namespace RalveLin
                         double distance = other == null ? double.MaxValue : vertex.Position | other.Position;
                         if (other == null || (!ReferenceEquals(vertex, other) && distance > pairTolerance))
                             continue;
-                        gss.trace?.Invoke($"known closed-face cylinder repeated vertex candidate faceIndex={split.cylinderFaceIndex} first={first} second={second} distance={distance:G17}");
+                        assembly.trace?.Invoke($"known closed-face cylinder repeated vertex candidate faceIndex={split.cylinderFaceIndex} first={first} second={second} distance={distance:G17}");
                         // Near-coincident vertices are merged first, so both cycles close on one
                         // shared vertex.
                         if (!ReferenceEquals(vertex, other))
@@ -715,7 +715,7 @@ namespace RalveLin
                     else
                         continue;
                     changed = true;
-                    gss.trace?.Invoke($"known closed-face repaired projected pcurve edge={repairEdge.GetHashCode()} oldResidual={oldResidual:G17} newResidual={newResidual:G17}");
+                    assembly.trace?.Invoke($"known closed-face repaired projected pcurve edge={repairEdge.GetHashCode()} oldResidual={oldResidual:G17} newResidual={newResidual:G17}");
                 }
                 // Cached vertices are dropped whenever at least one pcurve was replaced.
                 if (changed)

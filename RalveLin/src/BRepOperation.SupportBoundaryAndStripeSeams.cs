@@ -526,7 +526,7 @@ namespace RalveLin
             public System.Collections.Generic.Dictionary<RalveLin.GeoObject.ICurve, System.Collections.Generic.Dictionary<double, GeoPoint>> preflightPoints;
             public System.Collections.Generic.Dictionary<RalveLin.GeoObject.ICurve, System.Collections.Generic.Dictionary<GeoPoint, double>> preflightParameters;
             public System.Collections.Generic.List<System.Tuple<RalveLin.GeoObject.Face, RalveLin.GeoObject.Edge>> open;
-            public StripeAssemblyScope gss;
+            public StripeAssemblyScope assembly;
             public System.Func<int, Face> gst;
             public System.Func<int, Face> gsu;
             public System.Func<Face, int> gsv;
@@ -541,7 +541,7 @@ namespace RalveLin
             {
                 // Tracing is a no-op without a trace sink, so none of the rail data is touched in
                 // that case.
-                if (gss.trace == null)
+                if (assembly.trace == null)
                 {
                     return;
                 }
@@ -554,7 +554,7 @@ namespace RalveLin
                     }
                     // Hash codes only tell rails apart within one run. vSame marks a rail whose
                     // two vertex references are the same object.
-                    gss.trace(stage +
+                    assembly.trace(stage +
                         " rail=" + rail.GetHashCode() +
                         " vSame=" + ReferenceEquals(rail.Vertex1, rail.Vertex2) +
                         " p0=" + rail.Vertex1?.Position +
@@ -604,9 +604,9 @@ namespace RalveLin
                         // through a listed face, so the ownership data is inconsistent.
                         if (!primaryInside && !secondaryInside)
                         {
-                            if (gss.trace != null)
+                            if (assembly.trace != null)
                             {
-                                gss.trace(
+                                assembly.trace(
                                     "known closed-face invalid boundary owner faceIndex=" + faceIndex +
                                     " face=" + (face?.Surface?.GetType().Name ?? "null") +
                                     " edge=" + edge.GetHashCode() +
@@ -766,7 +766,7 @@ namespace RalveLin
                 // tighter than pairTolerance.
                 double tolerance = System.Math.Max(
                     Precision.eps * 10d,
-                    System.Math.Abs(gss.radius) * 1e-8);
+                    System.Math.Abs(assembly.radius) * 1e-8);
                 double[] probes = { 0d, 0.25d, 0.5d, 0.75d, 1d };
                 try
                 {
@@ -924,7 +924,7 @@ namespace RalveLin
                 // a radius-relative term.
                 double radius = System.Math.Max(
                     Precision.eps * 100d,
-                    System.Math.Abs(gss.radius) * 1e-8);
+                    System.Math.Abs(assembly.radius) * 1e-8);
 
                 if (boundary == null || candidate == null || ReferenceEquals(boundary, candidate) ||
                     candidate.Vertex1 == null || candidate.Vertex2 == null ||
