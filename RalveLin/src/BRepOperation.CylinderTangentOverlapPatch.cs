@@ -37,7 +37,7 @@ namespace RalveLin
                 // the per-index pairing with patch edges below both depend on that order.
                 if (!cqr(openEdges, boundaryAcceptance, out a.orderedOpenEdges))
                 {
-                    frw("tangent-overlap reject: open loop ordering count=" +
+                    TraceTwoExistingEnds("tangent-overlap reject: open loop ordering count=" +
                         (openEdges != null ? openEdges.Length : 0).ToString());
                     return false;
                 }
@@ -63,7 +63,7 @@ namespace RalveLin
                 }
                 if (supportFace == null)
                 {
-                    frw("tangent-overlap reject: no common support surface");
+                    TraceTwoExistingEnds("tangent-overlap reject: no common support surface");
                     return false;
                 }
 
@@ -85,7 +85,7 @@ namespace RalveLin
                 }
                 if (cylinderFace == null)
                 {
-                    frw("tangent-overlap reject: no coincident cylinder");
+                    TraceTwoExistingEnds("tangent-overlap reject: no coincident cylinder");
                     return false;
                 }
 
@@ -105,7 +105,7 @@ namespace RalveLin
                     boundaryCurves);
                 if (patchShape == null)
                 {
-                    frw("tangent-overlap reject: patch shape");
+                    TraceTwoExistingEnds("tangent-overlap reject: patch shape");
                     return false;
                 }
 
@@ -114,7 +114,7 @@ namespace RalveLin
                 a.patchFace = Face.MakeFace(originalCylinder.Surface.Clone(), patchShape);
                 if (a.patchFace == null)
                 {
-                    frw("tangent-overlap reject: patch face");
+                    TraceTwoExistingEnds("tangent-overlap reject: patch face");
                     return false;
                 }
                 // Copies the cylinder's attributes so the patch carries the same face attributes
@@ -127,7 +127,7 @@ namespace RalveLin
 
                 if (!fsm(out patchEdges, out patchFaces, out sameOrientations, ref a))
                 {
-                    frw("tangent-overlap reject: prepare patch boundaries");
+                    TraceTwoExistingEnds("tangent-overlap reject: prepare patch boundaries");
                     return false;
                 }
 
@@ -142,7 +142,7 @@ namespace RalveLin
                 }
                 if (!allSame && !allOpposite)
                 {
-                    frw("tangent-overlap reject: mixed boundary orientations");
+                    TraceTwoExistingEnds("tangent-overlap reject: mixed boundary orientations");
                     return false;
                 }
 
@@ -177,7 +177,7 @@ namespace RalveLin
                         out _,
                         out string shareReason))
                     {
-                        frw("tangent-overlap reject: share " + i.ToString() + " " +
+                        TraceTwoExistingEnds("tangent-overlap reject: share " + i.ToString() + " " +
                             shareReason);
                         return false;
                     }
@@ -194,7 +194,7 @@ namespace RalveLin
                 }
                 shell = repaired;
 
-                frw("repaired exact tangent-overlap patch edges=" +
+                TraceTwoExistingEnds("repaired exact tangent-overlap patch edges=" +
                     a.orderedOpenEdges.Count.ToString() +
                     " support=" + originalCylinder.Surface.GetType().Name +
                     " overlap-support=" + supportFace.Surface.GetType().Name +
@@ -256,7 +256,7 @@ namespace RalveLin
                         openResidual > a.patchBoundaryTolerance ||
                         patchResidual > a.patchBoundaryTolerance)
                     {
-                        frw("tangent-overlap patch boundary " + i.ToString() +
+                        TraceTwoExistingEnds("tangent-overlap patch boundary " + i.ToString() +
                             " rejected openResidual=" + openResidual.ToString("G17") +
                             " patchResidual=" + patchResidual.ToString("G17") +
                             " installResidual=" + installResidual.ToString("G17") +
@@ -266,7 +266,7 @@ namespace RalveLin
                     // True means the source and patch pcurves run the same way along the shared 3D
                     // curve.
                     sameOrientations[i] = hasSourceOrientation == hasPatchOrientation;
-                    frw("prepared tangent overlap patch " + i.ToString() +
+                    TraceTwoExistingEnds("prepared tangent overlap patch " + i.ToString() +
                         " residuals=" + openResidual.ToString("G17") + "," +
                         patchResidual.ToString("G17"));
                 }

@@ -131,7 +131,7 @@ namespace RalveLin
             {
             }
 
-            internal void frw(string message)
+            internal void TraceTwoExistingEnds(string message)
             {
                 if (!traceEnabled)
                 {
@@ -224,7 +224,7 @@ namespace RalveLin
                                     // is rejected rather than guessed.
                                     if (bridgeExtrusionBoundary != null)
                                     {
-                                        frw("reject: ambiguous bridge/extrusion boundary at endpoint " + endIndex);
+                                        TraceTwoExistingEnds("reject: ambiguous bridge/extrusion boundary at endpoint " + endIndex);
                                         return false;
                                     }
                                     bridgeExtrusionBoundary = candidate;
@@ -236,7 +236,7 @@ namespace RalveLin
                                 // also makes the choice ambiguous and is rejected.
                                 if (cylinderFace != null)
                                 {
-                                    frw("reject: ambiguous bridged cylinder at endpoint " + endIndex);
+                                    TraceTwoExistingEnds("reject: ambiguous bridged cylinder at endpoint " + endIndex);
                                     return false;
                                 }
                                 cylinderFace = face;
@@ -299,7 +299,7 @@ namespace RalveLin
                     {
                         if (cylinderFace != null)
                         {
-                            frw("reject: ambiguous cylinder at endpoint " + endIndex);
+                            TraceTwoExistingEnds("reject: ambiguous cylinder at endpoint " + endIndex);
                             return false;
                         }
                         cylinderFace = entry.Key;
@@ -336,7 +336,7 @@ namespace RalveLin
                         {
                             Curve2D.Line2D line2D = new Curve2D.Line2D(p, p2);
                             Curve2D.GeoPoint2DWithParameter[] hits = curve2D.Intersect(line2D);
-                            frw("endpoint " + endIndex + " support=" + support.Surface.GetType().Name + " boundary=" + curve2D.GetType().Name + " pcurve hits=" + ((hits != null) ? hits.Length : 0));
+                            TraceTwoExistingEnds("endpoint " + endIndex + " support=" + support.Surface.GetType().Name + " boundary=" + curve2D.GetType().Name + " pcurve hits=" + ((hits != null) ? hits.Length : 0));
                             double bestPar = double.NegativeInfinity;
                             double bestDistance = double.PositiveInfinity;
                             // The generator line runs from generatorStart minus edgeLength to
@@ -344,7 +344,7 @@ namespace RalveLin
                             // and 1 are its ends and the corner falls somewhere inside; hits are
                             // ranked by parameter distance from the corner.
                             double cornerPar = line.PositionOf(corners[endIndex]);
-                            frw("endpoint " + endIndex + " corner par=" + cornerPar.ToString("G17") + " corner=" + corners[endIndex].ToString());
+                            TraceTwoExistingEnds("endpoint " + endIndex + " corner par=" + cornerPar.ToString("G17") + " corner=" + corners[endIndex].ToString());
                             if (hits != null)
                             {
                                 for (int i = 0; i < hits.Length; i++)
@@ -363,7 +363,7 @@ namespace RalveLin
                                     // error. The limit is 50 times precision but never below 1e-5,
                                     // so for precision 1e-7 the limit is 1e-5.
                                     double cylinderError = candidate | endCylinders[endIndex].Surface.PointAt(endCylinders[endIndex].Surface.PositionOf(candidate));
-                                    frw("endpoint " + endIndex + " pcurve hit[" + i + "] par=" + par.ToString("G17") + " cylerr=" + cylinderError.ToString("G17") + " point=" + candidate.ToString() + " cornerDist=" + (candidate | corners[endIndex]).ToString("G17") + " outwardDot=" + ((candidate - corners[endIndex]) * outward).ToString("G17"));
+                                    TraceTwoExistingEnds("endpoint " + endIndex + " pcurve hit[" + i + "] par=" + par.ToString("G17") + " cylerr=" + cylinderError.ToString("G17") + " point=" + candidate.ToString() + " cornerDist=" + (candidate | corners[endIndex]).ToString("G17") + " outwardDot=" + ((candidate - corners[endIndex]) * outward).ToString("G17"));
                                     if (double.IsFinite(cylinderError) && cylinderError <= Math.Max(precision * 50.0, 1e-05))
                                     {
                                         double distance = Math.Abs(par - cornerPar);
@@ -389,7 +389,7 @@ namespace RalveLin
                             // is tried instead of failing.
                             if (!double.IsNegativeInfinity(bestPar))
                             {
-                                frw("endpoint " + endIndex + " support boundary hit par=" + bestPar.ToString("G17"));
+                                TraceTwoExistingEnds("endpoint " + endIndex + " support boundary hit par=" + bestPar.ToString("G17"));
                                 return true;
                             }
                         }
@@ -402,14 +402,14 @@ namespace RalveLin
                     {
                         return false;
                     }
-                    frw("endpoint " + endIndex + " analytic fallback support=" + support.Surface.GetType().Name + " hits=" + points.Length);
+                    TraceTwoExistingEnds("endpoint " + endIndex + " analytic fallback support=" + support.Surface.GetType().Name + " hits=" + points.Length);
                     double bestAnalyticDistance = double.PositiveInfinity;
                     double analyticCornerPar = line.PositionOf(corners[endIndex]);
                     for (int j = 0; j < points.Length; j++)
                     {
                         bool onCylinder = BRepOperation.FaceContainsPoint3D(endCylinders[endIndex], points[j], Math.Max(precision * 10.0, 1e-06));
                         bool onSupport = BRepOperation.FaceContainsPoint3D(support, points[j], Math.Max(precision * 10.0, 1e-06));
-                        frw("endpoint " + endIndex + " analytic hit[" + j + "] cyl=" + onCylinder + " support=" + onSupport);
+                        TraceTwoExistingEnds("endpoint " + endIndex + " analytic hit[" + j + "] cyl=" + onCylinder + " support=" + onSupport);
                         if (!onCylinder || !onSupport)
                         {
                             continue;
@@ -418,7 +418,7 @@ namespace RalveLin
                         // point; otherwise the parameter is recovered by projecting the point onto
                         // the line.
                         double linePar = ((cylinderPosition != null && j < cylinderPosition.Length) ? cylinderPosition[j] : line.PositionOf(points[j]));
-                        frw("endpoint " + endIndex + " analytic hit[" + j + "] par=" + linePar.ToString("G17"));
+                        TraceTwoExistingEnds("endpoint " + endIndex + " analytic hit[" + j + "] par=" + linePar.ToString("G17"));
                         if (double.IsFinite(linePar) && !(linePar < -1e-08) && !(linePar > 1.00000001))
                         {
                             double distance = Math.Abs(linePar - analyticCornerPar);
@@ -435,7 +435,7 @@ namespace RalveLin
                 }
                 catch (Exception ex)
                 {
-                    frw("endpoint generator intersection exception " + ex.GetType().Name);
+                    TraceTwoExistingEnds("endpoint generator intersection exception " + ex.GetType().Name);
                     return false;
                 }
             }
@@ -527,7 +527,7 @@ namespace RalveLin
                 best.bestFace.SubstitudeEdge(best.bestBoundary, sharedBoundary);
                 best.bestBoundary.DisconnectFromFace(best.bestFace);
                 usedReplacementEdges.Add(best.bestBoundary);
-                frw("reused unchanged shared boundary " + (clonedSourceFace.Surface?.GetType().Name ?? "null") + " residual=" + bestScore.ToString("G17"));
+                TraceTwoExistingEnds("reused unchanged shared boundary " + (clonedSourceFace.Surface?.GetType().Name ?? "null") + " residual=" + bestScore.ToString("G17"));
                 return true;
             }
 
@@ -559,11 +559,11 @@ namespace RalveLin
                 bool result = BRepOperation.IxviToSetBoundaryCurve(faces, exactCurve, surface, pcurve, exactBoundaryTolerance, out preparedEdge, out preparedFace, out boundaryResidual, out error);
                 if (!result)
                 {
-                    frw("reject: prepare " + label + " " + error);
+                    TraceTwoExistingEnds("reject: prepare " + label + " " + error);
                 }
                 else
                 {
-                    frw("prepared " + label + " residual=" + boundaryResidual.ToString("G17"));
+                    TraceTwoExistingEnds("prepared " + label + " residual=" + boundaryResidual.ToString("G17"));
                 }
                 return result;
             }
@@ -596,10 +596,10 @@ namespace RalveLin
                 if (firstPrepared && secondPrepared)
                 {
                     same = firstPreparedForward == secondPreparedForward;
-                    frw("prepared-curve orientation " + label + " exactResiduals=" + firstResidual.ToString("G17") + "," + secondResidual.ToString("G17") + " ownResiduals=" + ownResidual.ToString("G17") + "," + ownResidual2.ToString("G17") + " endpointResiduals=" + endpointResidual.ToString("G17") + "," + endpointResidual2.ToString("G17"));
+                    TraceTwoExistingEnds("prepared-curve orientation " + label + " exactResiduals=" + firstResidual.ToString("G17") + "," + secondResidual.ToString("G17") + " ownResiduals=" + ownResidual.ToString("G17") + "," + ownResidual2.ToString("G17") + " endpointResiduals=" + endpointResidual.ToString("G17") + "," + endpointResidual2.ToString("G17"));
                     return true;
                 }
-                frw("reject: orientation " + label + " residuals=" + firstResidual.ToString("G17") + "," + secondResidual.ToString("G17") + " own=" + ownResidual.ToString("G17") + "," + ownResidual2.ToString("G17") + " endpoints=" + endpointResidual.ToString("G17") + "," + endpointResidual2.ToString("G17") + " curve=" + (firstEdge?.Curve3D?.GetType().Name ?? "null") + "," + (secondEdge?.Curve3D?.GetType().Name ?? "null") + " reference=" + (reference.exactCurve?.GetType().Name ?? "null") + " inner=" + ((firstEdge?.Curve3D as IDualSurfaceCurve)?.Curve3D?.GetType().Name ?? "none") + "," + ((secondEdge?.Curve3D as IDualSurfaceCurve)?.Curve3D?.GetType().Name ?? "none") + "," + ((reference.exactCurve as IDualSurfaceCurve)?.Curve3D?.GetType().Name ?? "none"));
+                TraceTwoExistingEnds("reject: orientation " + label + " residuals=" + firstResidual.ToString("G17") + "," + secondResidual.ToString("G17") + " own=" + ownResidual.ToString("G17") + "," + ownResidual2.ToString("G17") + " endpoints=" + endpointResidual.ToString("G17") + "," + endpointResidual2.ToString("G17") + " curve=" + (firstEdge?.Curve3D?.GetType().Name ?? "null") + "," + (secondEdge?.Curve3D?.GetType().Name ?? "null") + " reference=" + (reference.exactCurve?.GetType().Name ?? "null") + " inner=" + ((firstEdge?.Curve3D as IDualSurfaceCurve)?.Curve3D?.GetType().Name ?? "none") + "," + ((secondEdge?.Curve3D as IDualSurfaceCurve)?.Curve3D?.GetType().Name ?? "none") + "," + ((reference.exactCurve as IDualSurfaceCurve)?.Curve3D?.GetType().Name ?? "none"));
                 return false;
             }
 
@@ -665,14 +665,14 @@ namespace RalveLin
                 }
                 else
                 {
-                    frw("exact boundary refinement skipped " + label + " " + error);
+                    TraceTwoExistingEnds("exact boundary refinement skipped " + label + " " + error);
                 }
                 if (!BRepOperation.IxviToSetBoundaryCurveByReplacingChain(distinctFaces, exactCurve, exactBoundaryTolerance, 2, maximumEdgeCount, out preparedEdge, out preparedFace, out var chainResidual, out var chainError))
                 {
-                    frw("reject: prepare chain " + label + " " + chainError);
+                    TraceTwoExistingEnds("reject: prepare chain " + label + " " + chainError);
                     return false;
                 }
-                frw("prepared chain " + label + " residual=" + chainResidual.ToString("G17"));
+                TraceTwoExistingEnds("prepared chain " + label + " residual=" + chainResidual.ToString("G17"));
                 return true;
             }
 
@@ -683,13 +683,13 @@ namespace RalveLin
                 bool shared = BRepOperation.IxviToSharePreparedExactBoundary(firstFace, firstEdge, secondFace, secondEdge, exactCurve, exactBoundaryTolerance, out sharedEdge, out error);
                 if (!shared)
                 {
-                    frw("reject: share " + label + " " + error);
+                    TraceTwoExistingEnds("reject: share " + label + " " + error);
                 }
                 else
                 {
                     // Identity hash codes are logged so the same edge and face objects can be
                     // followed across trace lines.
-                    frw("shared " + label + " edge=" + RuntimeHelpers.GetHashCode(sharedEdge) + " faces=" + RuntimeHelpers.GetHashCode(firstFace) + "/" + RuntimeHelpers.GetHashCode(secondFace) + " residuals=" + BRepOperation.IxviToFacePCurveResidual(sharedEdge, firstFace).ToString("G17") + "," + BRepOperation.IxviToFacePCurveResidual(sharedEdge, secondFace).ToString("G17"));
+                    TraceTwoExistingEnds("shared " + label + " edge=" + RuntimeHelpers.GetHashCode(sharedEdge) + " faces=" + RuntimeHelpers.GetHashCode(firstFace) + "/" + RuntimeHelpers.GetHashCode(secondFace) + " residuals=" + BRepOperation.IxviToFacePCurveResidual(sharedEdge, firstFace).ToString("G17") + "," + BRepOperation.IxviToFacePCurveResidual(sharedEdge, secondFace).ToString("G17"));
                 }
                 return shared;
             }
@@ -718,7 +718,7 @@ namespace RalveLin
                             double secondaryLocusResidual = BRepOperation.IxviToFaceCurveLocusResidual(allEdge, allEdge.SecondaryFace);
                             if (primaryPCurveResidual > 5E-07 || secondaryPCurveResidual > 5E-07 || primaryLocusResidual > 5E-07 || secondaryLocusResidual > 5E-07)
                             {
-                                frw(stage + " dual residual edge=" + RuntimeHelpers.GetHashCode(allEdge) + " faces=" + RuntimeHelpers.GetHashCode(allEdge.PrimaryFace) + "/" + RuntimeHelpers.GetHashCode(allEdge.SecondaryFace) + " " + (allEdge.Curve3D?.GetType().Name ?? "null") + " " + (allEdge.PrimaryFace.Surface?.GetType().Name ?? "null") + "/" + (allEdge.SecondaryFace.Surface?.GetType().Name ?? "null") + " pcurve=" + primaryPCurveResidual.ToString("G17") + "," + secondaryPCurveResidual.ToString("G17") + " locus=" + primaryLocusResidual.ToString("G17") + "," + secondaryLocusResidual.ToString("G17"));
+                                TraceTwoExistingEnds(stage + " dual residual edge=" + RuntimeHelpers.GetHashCode(allEdge) + " faces=" + RuntimeHelpers.GetHashCode(allEdge.PrimaryFace) + "/" + RuntimeHelpers.GetHashCode(allEdge.SecondaryFace) + " " + (allEdge.Curve3D?.GetType().Name ?? "null") + " " + (allEdge.PrimaryFace.Surface?.GetType().Name ?? "null") + "/" + (allEdge.SecondaryFace.Surface?.GetType().Name ?? "null") + " pcurve=" + primaryPCurveResidual.ToString("G17") + "," + secondaryPCurveResidual.ToString("G17") + " locus=" + primaryLocusResidual.ToString("G17") + "," + secondaryLocusResidual.ToString("G17"));
                             }
                         }
                     }
