@@ -740,7 +740,7 @@ namespace RalveLin
             public GeoVector[] topInward;
             public bool[] doubleFilletCorner;
 
-            internal void ftu(string message)
+            internal void TraceBoxLoop(string message)
             {
                 if (trace)
                     Console.Error.WriteLine(
@@ -749,7 +749,7 @@ namespace RalveLin
 
             internal Shell ftv(string reason)
             {
-                ftu("reject: " + reason);
+                TraceBoxLoop("reject: " + reason);
                 return null;
             }
 
@@ -905,7 +905,7 @@ namespace RalveLin
                         !candidate.IsClosed ||
                         !candidate.CheckConsistency())
                     {
-                        ftu("candidate topology rejected faces=" +
+                        TraceBoxLoop("candidate topology rejected faces=" +
                             candidate.Faces.Length.ToString() + " edges=" +
                             candidate.Edges.Length.ToString() + " open=" +
                             candidate.OpenEdges.Length.ToString());
@@ -919,7 +919,7 @@ namespace RalveLin
                     // A rounded box keeps six planes and gains one cylinder for each rounded edge.
                     if (planeFaces != 6 || cylindricalFaces != edges.Length)
                     {
-                        ftu("candidate analytic surface counts rejected");
+                        TraceBoxLoop("candidate analytic surface counts rejected");
                         return null;
                     }
 
@@ -971,7 +971,7 @@ namespace RalveLin
                         Math.Abs(actualVolume - sourceExpected) >
                             volumeTolerance)
                     {
-                        ftu("candidate volume rejected actual=" +
+                        TraceBoxLoop("candidate volume rejected actual=" +
                             actualVolume.ToString("G17") + " expected=" +
                             sourceExpected.ToString("G17") + " tolerance=" +
                             volumeTolerance.ToString("G17"));
@@ -983,19 +983,19 @@ namespace RalveLin
                         localPrecision,
                         out string candidateDiag))
                     {
-                        ftu("candidate strict validation rejected: " +
+                        TraceBoxLoop("candidate strict validation rejected: " +
                             candidateDiag);
                         return null;
                     }
 
-                    ftu("accepted faces=" + expectedFaceCount.ToString() +
+                    TraceBoxLoop("accepted faces=" + expectedFaceCount.ToString() +
                         " edges=" + expectedEdgeCount.ToString() +
                         " volume=" + actualVolume.ToString("G17"));
                     return candidate;
                 }
                 catch (Exception exception)
                 {
-                    ftu("candidate exception " + exception.GetType().Name);
+                    TraceBoxLoop("candidate exception " + exception.GetType().Name);
                     return null;
                 }
             }
