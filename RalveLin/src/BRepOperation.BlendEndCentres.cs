@@ -26,9 +26,9 @@ if (a.centers.Count == 0) return false;
 b.jointVertex = atStart ? sourceEdge.Vertex1 : sourceEdge.Vertex2;
 if (b.jointVertex == null) return false;
 Edge c = null;
-for (int i = 0; i < ggl.edges.Length; ++i)
+for (int i = 0; i < stripes.edges.Length; ++i)
 {
-Edge e = ggl.edges[i];
+Edge e = stripes.edges[i];
 if (e == null || e == sourceEdge) continue;
 if (e.Vertex1 == b.jointVertex || e.Vertex2 == b.jointVertex) { c = e; break; }
 }
@@ -36,14 +36,14 @@ if (c == null) return false;
 // The face shared by the source edge and the neighbour edge at the joint vertex, or null when they
 // share none.
 Face common = sourceEdge.PrimaryFace == c.PrimaryFace || sourceEdge.PrimaryFace == c.SecondaryFace ? sourceEdge.PrimaryFace : sourceEdge.SecondaryFace == c.PrimaryFace || sourceEdge.SecondaryFace == c.SecondaryFace ? sourceEdge.SecondaryFace : null;
-if (common != null && ggl.fzx(sourceEdge, b.jointVertex))
+if (common != null && stripes.fzx(sourceEdge, b.jointVertex))
 {
 // The wall is the source face that is not shared. The next wall is the neighbour edge's face that
 // is not shared.
 b.wall = common == sourceEdge.PrimaryFace ? sourceEdge.SecondaryFace : sourceEdge.PrimaryFace;
 b.nextWall = common == c.PrimaryFace ? c.SecondaryFace : c.PrimaryFace;
 b.seam = b.wall.Edges.FirstOrDefault(b.IsSeamAtJoint);
-ggl.WriteTrace("G1 seam candidate " + b.wall.Surface.GetType().Name + "/" + b.nextWall.Surface.GetType().Name + " found=" + (b.seam != null));
+stripes.WriteTrace("G1 seam candidate " + b.wall.Surface.GetType().Name + "/" + b.nextWall.Surface.GetType().Name + " found=" + (b.seam != null));
 if (b.seam != null)
 {
 z.seamOnWall = b.seam.Curve2D(b.wall);
@@ -62,7 +62,7 @@ ICylinder nextCylinder = BRepOperation.cxk(b.nextWall);
 // With no offset surface, a cylinder whose radius equals the offset magnitude is still accepted.
 // Its offset collapses onto the axis, and NextOffsetPoint then falls back to point plus offset
 // times normal.
-bool exactCylinderOffset = z.nextOffset == null && nextCylinder != null && Math.Abs(nextCylinder.Radius - Math.Abs(signedOffset)) <= Math.Max(Precision.eps * 1000.0, ggl.radius * 1e-6);
+bool exactCylinderOffset = z.nextOffset == null && nextCylinder != null && Math.Abs(nextCylinder.Radius - Math.Abs(signedOffset)) <= Math.Max(Precision.eps * 1000.0, stripes.radius * 1e-6);
 // Seam parameter at the joint vertex in edge direction, flipped to the pcurve direction of the
 // support face.
 double t = b.seam.Vertex1 == b.jointVertex ? 0.0 : 1.0;
@@ -85,7 +85,7 @@ GeoVector previousTangent = b.wall.Surface.GetNormal(wallUv);
 GeoVector previousUnit = previousTangent.Normalized;
 previousTangent = b.nextWall.Surface.GetNormal(nextUv);
 GeoVector nextUnit = previousTangent.Normalized;
-ggl.WriteTrace("G1 seam solved t=" + t.ToString("G17") + " normal=" + (previousUnit ^ nextUnit).Length.ToString("G17") + " nextGap=" + (b.NextOffsetPoint(nextUv, ref z) | op).ToString("G17"));
+stripes.WriteTrace("G1 seam solved t=" + t.ToString("G17") + " normal=" + (previousUnit ^ nextUnit).Length.ToString("G17") + " nextGap=" + (b.NextOffsetPoint(nextUv, ref z) | op).ToString("G17"));
 if (!(t >= -1e-8 && t <= 1.00000001)) break;
 if (!(Math.Abs(signedOffset) * (previousUnit ^ nextUnit).Length <= Precision.eps * 100.0 && previousUnit * nextUnit > 0.0 && (b.NextOffsetPoint(nextUv, ref z) | op) <= a.residualTolerance * 5.0)) break;
 // The wall and next-wall uv are swapped depending on which source face is shared, so that they
@@ -118,9 +118,9 @@ if (double.IsFinite(r1) && double.IsFinite(r2) && Math.Max(r1, r2) <= Precision.
 op = pointRef;
 wallContraction = wallRef;
 nextContraction = nextRef;
-ggl.WriteTrace("G1 seam three-offset refined within seam tolerance");
+stripes.WriteTrace("G1 seam three-offset refined within seam tolerance");
 }
-else ggl.WriteTrace("G1 seam kept constrained contact gaps=" + r1.ToString("G17") + "/" + r2.ToString("G17"));
+else stripes.WriteTrace("G1 seam kept constrained contact gaps=" + r1.ToString("G17") + "/" + r2.ToString("G17"));
 }
 }
 }
@@ -130,7 +130,7 @@ a.centers.Insert(p, op);
 a.uvOnFirst.Insert(p, wallContraction);
 a.uvOnSecond.Insert(p, nextContraction);
 a.centerParameters.Insert(p, atStart ? 0.0 : 1.0);
-ggl.WriteTrace("selected G1 support seam accepted " + (atStart ? "start" : "end"));
+stripes.WriteTrace("selected G1 support seam accepted " + (atStart ? "start" : "end"));
 return true;
 }
 ISurface support2 = z.nextDefinesSeam ? z.nextOffset : nextOffsetOtherCoordinate;
@@ -152,7 +152,7 @@ cornerUv += new GeoVector2D(r[0], r[1]);
 t += r[2];
 // t is allowed to overshoot to [-0.25, 1.25] during iteration. It is checked against [0,1] only on
 // acceptance.
-if (t < -.25 || t > 1.25) { ggl.WriteTrace("G1 seam escaped t=" + t.ToString("G17")); break; }
+if (t < -.25 || t > 1.25) { stripes.WriteTrace("G1 seam escaped t=" + t.ToString("G17")); break; }
 }
 catch (ArgumentException) { break; }
 }
@@ -161,9 +161,9 @@ catch (ArgumentException) { break; }
 }
 // Analytic corner. It applies when the endpoint has an exact plane, when both edges join the same
 // two faces, or when both source faces are ruled and fzx holds at the joint.
-bool exactEndpoint = ggl.gai(sourceEdge, b.jointVertex, out Plane endpointPlane);
+bool exactEndpoint = stripes.gai(sourceEdge, b.jointVertex, out Plane endpointPlane);
 bool sameFaces = (sourceEdge.PrimaryFace == c.PrimaryFace && sourceEdge.SecondaryFace == c.SecondaryFace) || (sourceEdge.PrimaryFace == c.SecondaryFace && sourceEdge.SecondaryFace == c.PrimaryFace);
-bool sourceAndNeighborsAreFluteSheets = sourceEdge.PrimaryFace?.Surface is RuledSurface && sourceEdge.SecondaryFace?.Surface is RuledSurface && ggl.fzx(sourceEdge, b.jointVertex);
+bool sourceAndNeighborsAreFluteSheets = sourceEdge.PrimaryFace?.Surface is RuledSurface && sourceEdge.SecondaryFace?.Surface is RuledSurface && stripes.fzx(sourceEdge, b.jointVertex);
 bool exactSupport = sourceAndNeighborsAreFluteSheets | exactEndpoint | sameFaces;
 if (exactSupport)
 {
@@ -207,7 +207,7 @@ if (cornerPlaneConsistent && double.IsFinite(cornerPlaneResidual) && cornerPlane
 {
 if (atStart) { a.centers.Insert(0, cornerPlanePoint); a.uvOnFirst.Insert(0, sourceFirstAxis); a.uvOnSecond.Insert(0, sourceSecondAxis); a.centerParameters.Insert(0, 0.0); }
 else { a.centers.Add(cornerPlanePoint); a.uvOnFirst.Add(sourceFirstAxis); a.uvOnSecond.Add(sourceSecondAxis); a.centerParameters.Add(1.0); }
-ggl.WriteTrace("selected smooth ruled endpoint accepted " + (atStart ? "start" : "end") + " residual=" + cornerPlaneResidual.ToString("G17"));
+stripes.WriteTrace("selected smooth ruled endpoint accepted " + (atStart ? "start" : "end") + " residual=" + cornerPlaneResidual.ToString("G17"));
 return true;
 }
 }
@@ -245,19 +245,19 @@ jointSolved = Surfaces.NewtonIntersect(offsetSurface1, a.searchBounds1, offsetSu
 }
 if (!jointSolved)
 {
-ggl.WriteTrace("selected joint three-offset solve failed " + (atStart ? "start" : "end"));
+stripes.WriteTrace("selected joint three-offset solve failed " + (atStart ? "start" : "end"));
 return false;
 }
 double residual = Math.Max(offsetSurface1.PointAt(source1) | center, offsetSurface2.PointAt(source2) | center);
 residual = Math.Max(residual, jointSurface.PointAt(jointStart) | center);
 if (!double.IsFinite(residual) || residual > a.residualTolerance * 5.0)
 {
-ggl.WriteTrace("selected joint three-offset residual=" + residual.ToString("G17"));
+stripes.WriteTrace("selected joint three-offset residual=" + residual.ToString("G17"));
 return false;
 }
 if (atStart) { a.centers.Insert(0, center); a.uvOnFirst.Insert(0, source1); a.uvOnSecond.Insert(0, source2); a.centerParameters.Insert(0, 0.0); }
 else { a.centers.Add(center); a.uvOnFirst.Add(source1); a.uvOnSecond.Add(source2); a.centerParameters.Add(1.0); }
-ggl.WriteTrace("selected joint three-offset accepted " + (atStart ? "start" : "end") + " residual=" + residual.ToString("G17"));
+stripes.WriteTrace("selected joint three-offset accepted " + (atStart ? "start" : "end") + " residual=" + residual.ToString("G17"));
 return true;
 }
 }
@@ -306,7 +306,7 @@ public Edge exactRail1, exactRail2;
 public double tolerance;
 public bool sectionAtConstantU;
 public string exactRailFailure;
-public FilletStripesState ggs;
+public FilletStripesState stripes;
 
 /// <summary>
 /// Maps a 3D point onto the old face. The result snaps to the nearer end of the old joint section
@@ -314,7 +314,7 @@ public FilletStripesState ggs;
 /// </summary>
 internal GeoPoint2D ggt(GeoPoint point)
 {
-double snapTolerance = Math.Max(Precision.eps * 2.0, Math.Abs(ggs.radius) * 1e-8);
+double snapTolerance = Math.Max(Precision.eps * 2.0, Math.Abs(stripes.radius) * 1e-8);
 GeoPoint2D nearest = oldJointSectionPCurve.StartPoint;
 double nearestDistance = double.MaxValue;
 foreach (GeoPoint2D candidate in new[] { oldJointSectionPCurve.StartPoint, oldJointSectionPCurve.EndPoint })
@@ -326,7 +326,7 @@ if (candidatePoint.IsValid && distance < nearestDistance) { nearest = candidate;
 // On a fillet surface a near miss (under twice the radius) is solved along v on the continued
 // surface, with at most a unit v step from the end. If the result leaves v in [0,1], the old face
 // surface is replaced by the continuation.
-if (oldFace.Surface is RollingBallFilletSurface fillet && nearestDistance > 1e-10 && nearestDistance < Math.Abs(ggs.radius) * 2.0)
+if (oldFace.Surface is RollingBallFilletSurface fillet && nearestDistance > 1e-10 && nearestDistance < Math.Abs(stripes.radius) * 2.0)
 {
 RollingBallFilletSurface continued = fillet.WithOffsetContinuation();
 GeoPoint2D uv = nearest;
@@ -386,7 +386,7 @@ railUv = storedRail.PointAt(railParameter);
 var requestedPoint = oldFace.Surface.PointAt(requestedUv);
 var railPoint = oldFace.Surface.PointAt(railUv);
 residual = requestedPoint | railPoint;
-var uvMargin = Math.Max(Math.Abs(ggs.radius) * 1e-8, Precision.eps * 10.0);
+var uvMargin = Math.Max(Math.Abs(stripes.radius) * 1e-8, Precision.eps * 10.0);
 return double.IsFinite(residual) && residual <= uvMargin;
 }
 catch { return false; }
@@ -395,7 +395,7 @@ catch { return false; }
 internal void ggx(string label, ICurve2D rail, GeoPoint2D requestedUv)
 {
 bool ok = ggw(rail, requestedUv, out var railUv, out var railParameter, out var residual);
-ggs.WriteTrace($"{label} ok={ok} p={railParameter:G17} r={residual:G17} uv={railUv}");
+stripes.WriteTrace($"{label} ok={ok} p={railParameter:G17} r={residual:G17} uv={railUv}");
 }
 
 internal ICurve2D ggy(ICurve2D oldRail, GeoPoint oldEndpoint, GeoPoint2D newEndpoint)
@@ -448,7 +448,7 @@ else if (newFace.Surface is RollingBallFilletSurface fillet && provisional.Curve
 && fillet.TryGetContactCurve(sectionLine.StartPoint.x, sectionLine.StartPoint.y, sectionLine.EndPoint.y, support.Surface, out newPCurve)) { }
 else newPCurve = support.Surface.GetProjectedCurve(provisional.Curve3D, 0.0);
 if (newPCurve == null) { exactRailFailure = "extended support pcurve construction failed"; return null; }
-if (!ggs.fyq(provisional, newFace, support, newPCurve, tolerance, out var boundary, out var acceptFailure, newFace.Surface is RollingBallFilletSurface && support.Surface is GeoObject.NurbsSurface, null))
+if (!stripes.fyq(provisional, newFace, support, newPCurve, tolerance, out var boundary, out var acceptFailure, newFace.Surface is RollingBallFilletSurface && support.Surface is GeoObject.NurbsSurface, null))
 {
 exactRailFailure = "shared overlap rail failed: " + acceptFailure;
 return null;
@@ -461,10 +461,10 @@ BRepOperation.IxviToUnmarkCalculationRail(boundary.Curve3D);
 // as the provisional edge.
 double direct = (provisional.Vertex1.Position | boundary.Vertex1.Position) + (provisional.Vertex2.Position | boundary.Vertex2.Position), reverse = (provisional.Vertex1.Position | boundary.Vertex2.Position) + (provisional.Vertex2.Position | boundary.Vertex1.Position);
 if (!newFace.ReplaceEdgeKnownDirection(provisional, boundary, direct <= reverse, true, tolerance * 20.0, true, null, true))
-{ ggs.WriteTrace($"shared overlap rail replacement mismatch provisional={provisional.Vertex1.Position} -> {provisional.Vertex2.Position} exact={boundary.Vertex1.Position} -> {boundary.Vertex2.Position} same={direct:G17} reverse={reverse:G17} tolerance={tolerance * 20.0:G17}"); exactRailFailure = "shared overlap rail replacement failed"; return null; }
-ggs.fzr(provisional);
+{ stripes.WriteTrace($"shared overlap rail replacement mismatch provisional={provisional.Vertex1.Position} -> {provisional.Vertex2.Position} exact={boundary.Vertex1.Position} -> {boundary.Vertex2.Position} same={direct:G17} reverse={reverse:G17} tolerance={tolerance * 20.0:G17}"); exactRailFailure = "shared overlap rail replacement failed"; return null; }
+stripes.fzr(provisional);
 // The provisional rail must be gone from both faces after replacement, or the result is rejected.
-if (!ggs.fzu(provisional, boundary, new[] { newFace, support }, "shared-overlap-physical-boundary-committed")) { exactRailFailure = "consumed shared-overlap calculation rail survived"; return null; }
+if (!stripes.fzu(provisional, boundary, new[] { newFace, support }, "shared-overlap-physical-boundary-committed")) { exactRailFailure = "consumed shared-overlap calculation rail survived"; return null; }
 return boundary;
 }
 

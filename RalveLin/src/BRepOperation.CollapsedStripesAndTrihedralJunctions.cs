@@ -213,7 +213,7 @@ namespace RalveLin
                 SectionTrimState trimState = default;
                 CapState capState = default;
                 OpenTerminalTrimScope context = new OpenTerminalTrimScope();
-                context.gih = this;
+                context.stripes = this;
                 context.source = source;
                 context.endpoint = endpoint;
                 // Only edges that already have a recorded stripe can be trimmed.

@@ -130,7 +130,7 @@ namespace RalveLin
             public Dictionary<Edge, ICurve2D> mappedTopCurves;
             public Dictionary<Tuple<Vertex, int>, GeoLib.GeoObject.ICurve> connectorByVertex;
             public GeoVector commonNormal;
-            public FilletStripesState ghu;
+            public FilletStripesState stripes;
 
             public wr()
             {
@@ -159,7 +159,7 @@ namespace RalveLin
                 // Recorded original sections are keyed by the pair (source edge, vertex).
                 Tuple<Edge, Vertex> key = Tuple.Create(source, vertex);
                 bool mixedHistory = false;
-                if (ghu.collapsedMixedDirectionOriginalSections.TryGetValue(key, out GeoLib.GeoObject.ICurve recordedOriginal))
+                if (stripes.collapsedMixedDirectionOriginalSections.TryGetValue(key, out GeoLib.GeoObject.ICurve recordedOriginal))
                 {
                     // Works on a copy, so the reverse below never changes the recorded curve.
                     GeoLib.GeoObject.ICurve original = (GeoLib.GeoObject.ICurve)recordedOriginal.CloneModified(ModOp.Identity);
@@ -177,7 +177,7 @@ namespace RalveLin
                 {
                     // Any recorded section on this source edge, even at a different vertex, marks
                     // mixed history. That bypasses the per-vertex cache.
-                    foreach (Tuple<Edge, Vertex> recordedKey in ghu.collapsedMixedDirectionOriginalSections.Keys)
+                    foreach (Tuple<Edge, Vertex> recordedKey in stripes.collapsedMixedDirectionOriginalSections.Keys)
                         if (ReferenceEquals(recordedKey.Item1, source)) { mixedHistory = true; break; }
                 }
                 // Only current implicit junctions are cached per design vertex/direction.
@@ -191,19 +191,19 @@ namespace RalveLin
                 GeoPoint basePoint;
                 // The support-face base point is used only for mixed history, and only when gcz
                 // succeeds. In every other case the base is the vertex shifted by the wall offset.
-                if (!mixedHistory || !ghu.gcz(source, top, selectedWallShift, out supportFace, out basePoint, ref scope)) basePoint = vertex.Position + selectedWallShift;
+                if (!mixedHistory || !stripes.gcz(source, top, selectedWallShift, out supportFace, out basePoint, ref scope)) basePoint = vertex.Position + selectedWallShift;
                 GeoPoint shiftedTop = top + selectedWallShift;
                 GeoVector topDir = top - shiftedTop, baseDir = basePoint - shiftedTop;
                 GeoLib.GeoObject.ICurve connector = null;
                 // The arc tolerance has a floor that scales with the radius. For example, with
                 // radius 5 and collapsed tolerance 1e-6, it is max(2e-5, 5e-4) = 5e-4.
-                double diagnosticCircleTolerance = Math.Max(scope.collapsedTolerance * 20.0, Math.Abs(ghu.radius) * 1e-4);
+                double diagnosticCircleTolerance = Math.Max(scope.collapsedTolerance * 20.0, Math.Abs(stripes.radius) * 1e-4);
                 // The arc is used only when both ends lie at the fillet radius from the shifted
                 // centre and the two radial directions are perpendicular. The dot-product bound is
                 // scaled by the radius because it is a product of two lengths.
-                if (Math.Abs(topDir.Length - Math.Abs(ghu.radius)) <= diagnosticCircleTolerance &&
-                    Math.Abs(baseDir.Length - Math.Abs(ghu.radius)) <= diagnosticCircleTolerance &&
-                    Math.Abs(topDir * baseDir) <= diagnosticCircleTolerance * Math.Abs(ghu.radius))
+                if (Math.Abs(topDir.Length - Math.Abs(stripes.radius)) <= diagnosticCircleTolerance &&
+                    Math.Abs(baseDir.Length - Math.Abs(stripes.radius)) <= diagnosticCircleTolerance &&
+                    Math.Abs(topDir * baseDir) <= diagnosticCircleTolerance * Math.Abs(stripes.radius))
                 {
                     // For perpendicular endpoints at the fillet radius keep
                     // the exact radial minor arc instead of a cubic connector.
@@ -227,7 +227,7 @@ namespace RalveLin
                             double sweep = Math.Acos(Math.Max(-1.0, Math.Min(
                                 1.0, topDir.Normalized * baseDir.Normalized)));
                             ellipseConnector.SetArcPlaneCenterRadiusAngles(
-                                arcPlane, shiftedTop, Math.Abs(ghu.radius), 0.0, sweep);
+                                arcPlane, shiftedTop, Math.Abs(stripes.radius), 0.0, sweep);
                             connector = ellipseConnector;
                         }
                     }
@@ -361,7 +361,7 @@ namespace RalveLin
             public bool rollingStripe;
             public GeoLib.GeoObject.Face terminal;
             public IxviToFilletStripeData stripe;
-            public FilletStripesState gih;
+            public FilletStripesState stripes;
 
             public OpenTerminalTrimScope()
             {
@@ -411,7 +411,7 @@ namespace RalveLin
                                     intersection.par2 < -1e-8 || intersection.par2 > 1.00000001) continue;
                                 GeoPoint intersectionPoint = adjacentSupport.Surface.PointAt(intersection.p);
                                 double distanceToTerminal = terminal.Surface.GetDistance(intersectionPoint);
-                                gih.WriteTrace("curved terminal UV rail=" + adjacentSupport.Surface.GetType().Name +
+                                stripes.WriteTrace("curved terminal UV rail=" + adjacentSupport.Surface.GetType().Name +
                                     " parameters=" + intersection.par1.ToString("R") + "/" + intersection.par2.ToString("R") +
                                     " gap=" + distanceToTerminal.ToString("R") + " point=" + intersectionPoint.ToString());
                                 // Accepts only hits that lie on the terminal within 0.1*eps, and
@@ -490,7 +490,7 @@ namespace RalveLin
                     }
                     if (curvedBest == double.MaxValue)
                     {
-                        gih.WriteTrace("curved terminal rail miss residual=" + supportBest.ToString("R") + " outsideHits=" + orthogonalOutsideHits.ToString() + " support=" + adjacentSupport.Surface.GetType().Name + " terminal=" + terminal.GetExtent(0.0).ToString());
+                        stripes.WriteTrace("curved terminal rail miss residual=" + supportBest.ToString("R") + " outsideHits=" + orthogonalOutsideHits.ToString() + " support=" + adjacentSupport.Surface.GetType().Name + " terminal=" + terminal.GetExtent(0.0).ToString());
                         // The search throws rather than returning the origin placeholder.
                         throw new InvalidOperationException("terminal has no bounded rail intersection");
                     }
@@ -508,7 +508,7 @@ namespace RalveLin
             {
                 ICurve2D boundary2D = support.Surface.GetProjectedCurve(boundary.Curve3D, 0.0);
                 Edge generatedCap;
-                if (!gih.fyq(boundary, scope.cap, support, boundary2D, 1e-7, out generatedCap, out scope.capReason, false, null)) return false;
+                if (!stripes.fyq(boundary, scope.cap, support, boundary2D, 1e-7, out generatedCap, out scope.capReason, false, null)) return false;
                 // The replacement is oriented so that its Vertex1 is the end nearer the boundary's
                 // Vertex1.
                 bool keepPositiveMajor = (boundary.Vertex1.Position | generatedCap.Vertex1.Position) <
@@ -519,8 +519,8 @@ namespace RalveLin
                 // object.
                 if (generatedCap.Curve3D is IGeoObject) ((IGeoObject)generatedCap.Curve3D).UserData[IxviToPhysicalCurvedJunctionRailKey] = true;
                 if (ReferenceEquals(support, terminal))
-                    gih.rollingCappedOpenEnds[endpoint] = new ValueTuple<GeoLib.GeoObject.Face, Edge>(terminal, generatedCap);
-                gih.tangentialIntersectionEdges[generatedCap] = Tuple.Create(support, scope.cap);
+                    stripes.rollingCappedOpenEnds[endpoint] = new ValueTuple<GeoLib.GeoObject.Face, Edge>(terminal, generatedCap);
+                stripes.tangentialIntersectionEdges[generatedCap] = Tuple.Create(support, scope.cap);
                 return true;
             }
         }

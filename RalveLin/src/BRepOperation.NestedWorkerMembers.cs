@@ -726,7 +726,7 @@ namespace RalveLin
                 {
                     oldJointSectionPCurve = oldJointSectionPCurve, oldFace = oldFace, newFace = newFace, newJointSection = newJointSection,
                     provisionalRail1 = provisionalRail1, provisionalRail2 = provisionalRail2, exactRail1 = exactRail1, exactRail2 = exactRail2,
-                    tolerance = tolerance, sectionAtConstantU = sectionAtConstantU, exactRailFailure = exactRailFailure, ggs = this
+                    tolerance = tolerance, sectionAtConstantU = sectionAtConstantU, exactRailFailure = exactRailFailure, stripes = this
                 };
             }
         }

@@ -355,11 +355,11 @@ namespace RalveLin
             public Edge source;
             public bool nurbsCylinder;
             public ISurface firstSupport, secondSupport;
-            public FilletStripesState gfg;
+            public FilletStripesState stripes;
 
             internal bool
-            gfh(Vertex vertex) => gfg.selectedVertexUseCount.TryGetValue(vertex, out int uses) &&
-                uses == 1 && gfg.toRound.Faces.Any(f =>
+            gfh(Vertex vertex) => stripes.selectedVertexUseCount.TryGetValue(vertex, out int uses) &&
+                uses == 1 && stripes.toRound.Faces.Any(f =>
                     f != source.PrimaryFace && f != source.SecondaryFace &&
                     (f.Surface is PlaneSurface || (nurbsCylinder && f.Surface is NurbsSurface)) &&
                     f.Edges.Any(e => e.Vertex1 == vertex || e.Vertex2 == vertex));
@@ -387,7 +387,7 @@ namespace RalveLin
                     // Step is a quarter of the radius, or a sixteenth in the NURBS-cylinder case,
                     // e.g. radius 2 gives 0.5 or 0.125; halving runs up to 8 times only in the
                     // NURBS case.
-                    double requestedStep = Math.Abs(gfg.radius) / (nurbsCylinder ? 16.0 : 4.0);
+                    double requestedStep = Math.Abs(stripes.radius) / (nurbsCylinder ? 16.0 : 4.0);
                     GeoPoint2D candidateU = GeoPoint2D.Origin, candidateV = GeoPoint2D.Origin;
                     GeoPoint candidateCenter = GeoPoint.Origin;
                     bool solved = false;
@@ -419,7 +419,7 @@ namespace RalveLin
                     }
                     if (!solved)
                     {
-                        gfg.WriteTrace("rolling continuation station failed start=" + start + " step=" + step +
+                        stripes.WriteTrace("rolling continuation station failed start=" + start + " step=" + step +
                             " uv=" + candidateU + "/" + candidateV);
                         // A failure on the first step always fails; in the NURBS case, a failure
                         // after at least one added station keeps the points gained so far and
@@ -443,7 +443,7 @@ namespace RalveLin
                     // source face, because the path is then already past the source faces.
                     if (!source.PrimaryFace.Contains(ref p, true) && !source.SecondaryFace.Contains(ref q, true))
                     {
-                        gfg.WriteTrace("rolling continuation clears source faces start=" + start + " step=" + step);
+                        stripes.WriteTrace("rolling continuation clears source faces start=" + start + " step=" + step);
                         return true;
                     }
                 }
@@ -563,7 +563,7 @@ namespace RalveLin
             public ISurface offsetSurface1, offsetSurface2;
             public Edge sourceEdge;
             public double signedOffset;
-            public FilletStripesState ggl;
+            public FilletStripesState stripes;
 
             // Verify interior stations against the actual rolling-ball offset
             // and support plane.
@@ -656,7 +656,7 @@ namespace RalveLin
                     data.uvOnSecond.Add(rollOnFirst ? item.planeUv : item.rollUv);
                     data.centerParameters.Add(item.parameter);
                 }
-                ggl.WriteTrace("rolling offset/plane stations accepted count=" + solved.Count);
+                stripes.WriteTrace("rolling offset/plane stations accepted count=" + solved.Count);
                 return true;
             }
         }

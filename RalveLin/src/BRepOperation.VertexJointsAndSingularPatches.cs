@@ -165,7 +165,7 @@ namespace RalveLin
             internal bool gad(Edge source, GeoObject.ICurve guide, GeoObject.ISurface firstSupport, GeoObject.ISurface secondSupport, out GeoObject.ICurve continued)
             {
                 GuideContinuationScope continuation = new GuideContinuationScope();
-                continuation.gfg = this;
+                continuation.stripes = this;
                 continuation.source = source;
                 continuation.firstSupport = firstSupport;
                 continuation.secondSupport = secondSupport;
