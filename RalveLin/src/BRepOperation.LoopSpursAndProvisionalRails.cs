@@ -235,11 +235,11 @@ namespace RalveLin
 
 			public Face rebuilt;
 
-			public StripeAssemblyScope gpj;
+			public StripeAssemblyScope assembly;
 
 			internal bool gpk(string reason)
 			{
-				gpj.trace?.Invoke("direct selected-chain support replacement rejected surface=" + (supportFace?.Surface?.GetType().Name ?? "null") + " support=" + ((supportFace == null) ? "null" : supportFace.GetHashCode().ToString()) + " reason=" + reason);
+				assembly.trace?.Invoke("direct selected-chain support replacement rejected surface=" + (supportFace?.Surface?.GetType().Name ?? "null") + " support=" + ((supportFace == null) ? "null" : supportFace.GetHashCode().ToString()) + " reason=" + reason);
 				return false;
 			}
 
@@ -250,14 +250,14 @@ namespace RalveLin
 
 			internal Edge gpm(Edge selected)
 			{
-				if (!gpj.tangentRailsBySelectedEdge.TryGetValue(selected, out var value))
+				if (!assembly.tangentRailsBySelectedEdge.TryGetValue(selected, out var value))
 				{
 					return null;
 				}
 				for (int i = 0; i < value.Length; i++)
 				{
 					Edge edge = value[i];
-					if (edge != null && ((gpj.knownIntersections.TryGetValue(edge, out var value2) && value2 != null && value2.Item1 == supportFace) || edge.PrimaryFace == supportFace || edge.SecondaryFace == supportFace))
+					if (edge != null && ((assembly.knownIntersections.TryGetValue(edge, out var value2) && value2 != null && value2.Item1 == supportFace) || edge.PrimaryFace == supportFace || edge.SecondaryFace == supportFace))
 					{
 						return edge;
 					}
@@ -299,7 +299,7 @@ namespace RalveLin
 				{
 					return null;
 				}
-				gpj.trace?.Invoke("direct selected-chain reprojected exact rail pcurve support=" + supportFace.GetHashCode() + " surface=" + supportFace.Surface.GetType().Name + " curve=" + state.rail.Curve3D.GetType().Name);
+				assembly.trace?.Invoke("direct selected-chain reprojected exact rail pcurve support=" + supportFace.GetHashCode() + " surface=" + supportFace.Surface.GetType().Name + " curve=" + state.rail.Curve3D.GetType().Name);
 				return curve2D;
 			}
 
@@ -329,9 +329,9 @@ namespace RalveLin
 				// residuals at parameters 0, 0.5 and 1 decides acceptance, and the curve is
 				// reversed when the backward match is the better one.
 				double num5 = Math.Min(num, num2);
-				if (num5 > gpj.localPrecision)
+				if (num5 > assembly.localPrecision)
 				{
-					gpj.trace?.Invoke("direct selected-chain rejected stale pcurve support=" + supportFace.GetHashCode() + " surface=" + supportFace.Surface.GetType().Name + " curve=" + a.rail.Curve3D.GetType().Name + " residual=" + num5.ToString("G17") + " endpoints=" + a.rail.Vertex1.Position.ToString() + "->" + a.rail.Vertex2.Position.ToString());
+					assembly.trace?.Invoke("direct selected-chain rejected stale pcurve support=" + supportFace.GetHashCode() + " surface=" + supportFace.Surface.GetType().Name + " curve=" + a.rail.Curve3D.GetType().Name + " residual=" + num5.ToString("G17") + " endpoints=" + a.rail.Vertex1.Position.ToString() + "->" + a.rail.Vertex2.Position.ToString());
 					return false;
 				}
 				if (num2 < num)
@@ -353,11 +353,11 @@ namespace RalveLin
 				// scales with the radius at 1E-09, for example 1E-08 for radius 10, but never
 				// below ten times eps. Otherwise it is four times the local precision, never below
 				// 1000 times eps.
-				double num = (gpj.allowDistributedJunctionPatches ? Math.Max(Precision.eps * 10.0, Math.Abs(gpj.radius) * 1E-09) : Math.Max(gpj.localPrecision * 4.0, Precision.eps * 1000.0));
+				double num = (assembly.allowDistributedJunctionPatches ? Math.Max(Precision.eps * 10.0, Math.Abs(assembly.radius) * 1E-09) : Math.Max(assembly.localPrecision * 4.0, Precision.eps * 1000.0));
 				double num2 = double.MaxValue;
 				foreach (Edge supportMarkerRail in supportMarkerRails)
 				{
-					if (supportMarkerRail?.Vertex1 == null || supportMarkerRail.Vertex2 == null || !gpj.gmw(supportMarkerRail))
+					if (supportMarkerRail?.Vertex1 == null || supportMarkerRail.Vertex2 == null || !assembly.gmw(supportMarkerRail))
 					{
 						continue;
 					}
@@ -386,7 +386,7 @@ namespace RalveLin
 								num4 = double.NaN;
 								num5 = double.MaxValue;
 							}
-							gpj.trace?.Invoke("direct selected-chain marker trim probe support=" + supportFace.GetHashCode() + " neighbourStart=" + neighbourAtStart + " orientation=" + i + " selectedResidual=" + num3.ToString("G17") + " boundaryParameter=" + num4.ToString("G17") + " boundaryResidual=" + num5.ToString("G17"));
+							assembly.trace?.Invoke("direct selected-chain marker trim probe support=" + supportFace.GetHashCode() + " neighbourStart=" + neighbourAtStart + " orientation=" + i + " selectedResidual=" + num3.ToString("G17") + " boundaryParameter=" + num4.ToString("G17") + " boundaryResidual=" + num5.ToString("G17"));
 							if (double.IsFinite(num4) && !(num5 > num))
 							{
 								// The best candidate minimises the summed selected and boundary
@@ -539,7 +539,7 @@ namespace RalveLin
 					{
 						return rebuilt.IxviToReplaceBoundaryEdgeReference(provisionalChain[0], exactBoundary);
 					}
-					return rebuilt.ReplaceEdge(provisionalChain[0], exactBoundary, gpj.endpointTolerance);
+					return rebuilt.ReplaceEdge(provisionalChain[0], exactBoundary, assembly.endpointTolerance);
 				}
 				return rebuilt.IxviToReplaceBoundaryEdgeChain(provisionalChain, exactBoundary);
 			}
@@ -574,7 +574,7 @@ namespace RalveLin
 
 			internal bool gqc(Edge marker)
 			{
-				if (gqb.gpj.gmw(marker))
+				if (gqb.assembly.gmw(marker))
 				{
 					return Math.Min(surviving | marker.Vertex1.Position, surviving | marker.Vertex2.Position) <= Precision.eps;
 				}
@@ -641,7 +641,7 @@ namespace RalveLin
 
 			public Vertex chainStart;
 
-			public StripeAssemblyScope gqj;
+			public StripeAssemblyScope assembly;
 
 			public Func<Edge, bool> gqk;
 
@@ -656,11 +656,11 @@ namespace RalveLin
 				int num = 0;
 				foreach (Edge rail in rails)
 				{
-					if (gqj.gny(vertex, rail.Vertex1))
+					if (assembly.gny(vertex, rail.Vertex1))
 					{
 						num++;
 					}
-					if (gqj.gny(vertex, rail.Vertex2))
+					if (assembly.gny(vertex, rail.Vertex2))
 					{
 						num++;
 					}
@@ -688,18 +688,18 @@ namespace RalveLin
 
 			internal bool gqp(Edge edge)
 			{
-				if (!gqj.gny(edge.Vertex1, chainEnd))
+				if (!assembly.gny(edge.Vertex1, chainEnd))
 				{
-					return gqj.gny(edge.Vertex2, chainEnd);
+					return assembly.gny(edge.Vertex2, chainEnd);
 				}
 				return true;
 			}
 
 			internal bool gqq(Edge edge)
 			{
-				if (!gqj.gny(edge.Vertex1, chainStart))
+				if (!assembly.gny(edge.Vertex1, chainStart))
 				{
-					return gqj.gny(edge.Vertex2, chainStart);
+					return assembly.gny(edge.Vertex2, chainStart);
 				}
 				return true;
 			}
@@ -723,7 +723,7 @@ namespace RalveLin
 
 			public Face committedTrimmedReplacement;
 
-			public StripeAssemblyScope gqr;
+			public StripeAssemblyScope assembly;
 
 			/// <summary>
 			/// A rail is the selected tangent rail on the source support when it sits in slot 0 for
@@ -735,7 +735,7 @@ namespace RalveLin
 				{
 					return false;
 				}
-				foreach (KeyValuePair<Edge, Edge[]> tangentRailsBySelectedEdge in gqr.tangentRailsBySelectedEdge)
+				foreach (KeyValuePair<Edge, Edge[]> tangentRailsBySelectedEdge in assembly.tangentRailsBySelectedEdge)
 				{
 					Edge key = tangentRailsBySelectedEdge.Key;
 					Edge[] value = tangentRailsBySelectedEdge.Value;
@@ -799,7 +799,7 @@ namespace RalveLin
 					outlineParameter -= (double)num4;
 				}
 				outlineGap = num;
-				return num <= gqr.endpointTolerance * 20.0;
+				return num <= assembly.endpointTolerance * 20.0;
 			}
 
 			internal void gqu(string endpointName, GeoPoint endpoint)
@@ -810,7 +810,7 @@ namespace RalveLin
 					ICurve2D curve2D = segments[i];
 					GeoPoint geoPoint = currentReplacement.Surface.PointAt(curve2D.StartPoint);
 					GeoPoint geoPoint2 = currentReplacement.Surface.PointAt(curve2D.EndPoint);
-					gqr.trace("direct replacement outline endpoint=" + endpointName + " segment=" + i + " type=" + curve2D.GetType().Name + " start=" + geoPoint.x.ToString("G17") + "," + geoPoint.y.ToString("G17") + "," + geoPoint.z.ToString("G17") + " end=" + geoPoint2.x.ToString("G17") + "," + geoPoint2.y.ToString("G17") + "," + geoPoint2.z.ToString("G17") + " endpointGaps=" + (geoPoint | endpoint).ToString("G17") + "/" + (geoPoint2 | endpoint).ToString("G17"));
+					assembly.trace("direct replacement outline endpoint=" + endpointName + " segment=" + i + " type=" + curve2D.GetType().Name + " start=" + geoPoint.x.ToString("G17") + "," + geoPoint.y.ToString("G17") + "," + geoPoint.z.ToString("G17") + " end=" + geoPoint2.x.ToString("G17") + "," + geoPoint2.y.ToString("G17") + "," + geoPoint2.z.ToString("G17") + " endpointGaps=" + (geoPoint | endpoint).ToString("G17") + "/" + (geoPoint2 | endpoint).ToString("G17"));
 				}
 			}
 
@@ -828,15 +828,15 @@ namespace RalveLin
 					return false;
 				}
 				Edge candidate = detachStart ? orderedRails[0].Item1 : orderedRails[orderedRails.Count - 1].Item1;
-				bool explicitPhysical = gqr.gmw(candidate);
+				bool explicitPhysical = assembly.gmw(candidate);
 				bool selectedTangent = gqs(candidate);
 				if (candidate?.Curve3D == null || explicitPhysical)
 				{
-					gqr.trace?.Invoke("direct curved junction retained terminal rail before exact-route test support=" + sourceSupport.GetHashCode() + " rail=" + (candidate?.GetHashCode().ToString() ?? "null") + " explicitPhysical=" + explicitPhysical + " selectedTangent=" + selectedTangent);
+					assembly.trace?.Invoke("direct curved junction retained terminal rail before exact-route test support=" + sourceSupport.GetHashCode() + " rail=" + (candidate?.GetHashCode().ToString() ?? "null") + " explicitPhysical=" + explicitPhysical + " selectedTangent=" + selectedTangent);
 					return false;
 				}
 				List<Edge> remaining = orderedRails.Select((Tuple<Edge, bool> item) => item.Item1).Where((Edge edge) => edge != candidate).ToList();
-				if (remaining.Count == 0 || !gqr.gnz(remaining, out var ordered))
+				if (remaining.Count == 0 || !assembly.gnz(remaining, out var ordered))
 				{
 					return false;
 				}
@@ -854,7 +854,7 @@ namespace RalveLin
 				bool endOnOutline = gqt(endUv, endVertex.Position, out _, out double endGap);
 				if (!startOnOutline || !endOnOutline)
 				{
-					gqr.trace?.Invoke("direct curved junction refused detached terminal because shortened route is not a replacement boundary support=" + sourceSupport.GetHashCode() + " rail=" + candidate.GetHashCode() + " shortenedGaps=" + startGap.ToString("G17") + "/" + endGap.ToString("G17"));
+					assembly.trace?.Invoke("direct curved junction refused detached terminal because shortened route is not a replacement boundary support=" + sourceSupport.GetHashCode() + " rail=" + candidate.GetHashCode() + " shortenedGaps=" + startGap.ToString("G17") + "/" + endGap.ToString("G17"));
 					return false;
 				}
 				detachedRail = candidate;
@@ -954,7 +954,7 @@ namespace RalveLin
 			internal Face gqx(Edge exactRail)
 			{
 				Face face = null;
-				if (gqr.knownIntersections.TryGetValue(exactRail, out var value))
+				if (assembly.knownIntersections.TryGetValue(exactRail, out var value))
 				{
 					face = ((value.Item1 == sourceSupport) ? value.Item2 : value.Item1);
 				}

@@ -90,7 +90,7 @@ return (first.Position | second.Position) <= num;
 }
 internal bool TryOrderRailChain(IReadOnlyList<Edge> rails, out List<Tuple<Edge, bool>> orderedRails)
 {
-railChainScope = new RailChainScope { rails = rails, gqj = this };
+railChainScope = new RailChainScope { rails = rails, assembly = this };
 orderedRails = new List<Tuple<Edge, bool>>();
 if (rails == null || rails.Count == 0)
 {
@@ -236,7 +236,7 @@ for (int j = 0; j < orderedRails.Count; j++)
 }
 Vertex vertex = (orderedRails[0].Item2 ? orderedRails[0].Item1.Vertex1 : orderedRails[0].Item1.Vertex2);
 Vertex vertex2 = (orderedRails[orderedRails.Count - 1].Item2 ? orderedRails[orderedRails.Count - 1].Item1.Vertex2 : orderedRails[orderedRails.Count - 1].Item1.Vertex1);
-supportTrimScope = new SupportTrimScope { sourceSupport = sourceSupport, outline = outline, currentReplacement = currentReplacement, orderedRails = orderedRails, chainStartVertex = vertex, chainEndVertex = vertex2, orderedRailCurves = orderedRailCurves, gqr = this };
+supportTrimScope = new SupportTrimScope { sourceSupport = sourceSupport, outline = outline, currentReplacement = currentReplacement, orderedRails = orderedRails, chainStartVertex = vertex, chainEndVertex = vertex2, orderedRailCurves = orderedRailCurves, assembly = this };
 double gap = double.MaxValue;
 double gap2 = double.MaxValue;
 // Both chain ends must pass gqt against their vertex positions; the side multipliers found here

@@ -108,7 +108,7 @@ namespace RalveLin
                 // to gmu.
                 return !committedTrimmedReplacement.AllEdges.Contains(replacement.Rail) ||
                        !replacement.Replacement.AllEdges.Contains(replacement.Rail) ||
-                       gqr.gmu(replacement.Rail);
+                       assembly.gmu(replacement.Rail);
             }
         }
 
