@@ -681,17 +681,17 @@ namespace RalveLin {
               firstPatch1.CopyAttributes(stripes.firstStripe.StripeFace);
               secondPatch1.CopyAttributes(stripes.firstStripe.StripeFace);
 
-              Edge firstSharedSection = BRepOperation.cyg(firstPatch1, stripes.firstContacts[0], stripes.firstContacts[1], ref corner);
-              Edge sharedTransitionEdge = BRepOperation.cyg(firstPatch1, stripes.liveContacts[0], stripes.liveContacts[1], ref corner);
-              Edge secondTransitionEdge = BRepOperation.cyg(secondPatch1, stripes.liveContacts[0], stripes.liveContacts[1], ref corner);
-              Edge secondSharedSection = BRepOperation.cyg(secondPatch1, stripes.secondContacts[0], stripes.secondContacts[1], ref corner);
+              Edge firstSharedSection = BRepOperation.EdgeBetweenPoints(firstPatch1, stripes.firstContacts[0], stripes.firstContacts[1], ref corner);
+              Edge sharedTransitionEdge = BRepOperation.EdgeBetweenPoints(firstPatch1, stripes.liveContacts[0], stripes.liveContacts[1], ref corner);
+              Edge secondTransitionEdge = BRepOperation.EdgeBetweenPoints(secondPatch1, stripes.liveContacts[0], stripes.liveContacts[1], ref corner);
+              Edge secondSharedSection = BRepOperation.EdgeBetweenPoints(secondPatch1, stripes.secondContacts[0], stripes.secondContacts[1], ref corner);
               Edge[] firstSupportEdges = new Edge[2];
               Edge[] secondSupportEdges = new Edge[2];
               for (int index = 0; index < 2; ++index)
               {
-                firstSupportEdges[index] = BRepOperation.cyg(firstPatch1, stripes.firstContacts[index],
+                firstSupportEdges[index] = BRepOperation.EdgeBetweenPoints(firstPatch1, stripes.firstContacts[index],
                     stripes.liveContacts[index], ref corner);
-                secondSupportEdges[index] = BRepOperation.cyg(secondPatch1, stripes.liveContacts[index],
+                secondSupportEdges[index] = BRepOperation.EdgeBetweenPoints(secondPatch1, stripes.liveContacts[index],
                     stripes.secondContacts[index], ref corner);
               }
               if (firstSharedSection == null || sharedTransitionEdge == null ||

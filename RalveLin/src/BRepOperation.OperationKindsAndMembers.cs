@@ -795,7 +795,7 @@ namespace RalveLin
             return firstSegment != null && (firstSegment.StartPoint | p1) <= tolerance && (firstSegment.EndPoint | p2) <= tolerance;
         }
 
-        private static Edge cyg(Face firstPatch1, GeoPoint p1, GeoPoint p2, ref CornerPatchContext corner)
+        private static Edge EdgeBetweenPoints(Face firstPatch1, GeoPoint p1, GeoPoint p2, ref CornerPatchContext corner)
         {
             // the edge of the patch running between the two points (in either direction)
             double tolerance = Math.Max(corner.endpointTolerance, Precision.eps);
@@ -1234,8 +1234,8 @@ namespace RalveLin
             face.CopyAttributes(stripeFace);
             CornerPatchContext corner = new CornerPatchContext { endpointTolerance = Math.Max(Precision.eps * 1000.0, face.GetExtent(0.0).Size * 1e-7) };
             GeoPoint a = surface.PointAt(uvA), b = surface.PointAt(uvB);
-            Edge newSection = cyg(face, a, b, ref corner), otherSection = cyg(face, surface.PointAt(farA), surface.PointAt(farB), ref corner);
-            Edge railA = cyg(face, surface.PointAt(farA), a, ref corner), railB = cyg(face, surface.PointAt(farB), b, ref corner);
+            Edge newSection = EdgeBetweenPoints(face, a, b, ref corner), otherSection = EdgeBetweenPoints(face, surface.PointAt(farA), surface.PointAt(farB), ref corner);
+            Edge railA = EdgeBetweenPoints(face, surface.PointAt(farA), a, ref corner), railB = EdgeBetweenPoints(face, surface.PointAt(farB), b, ref corner);
             if (newSection == null || otherSection == null || railA == null || railB == null)
             {
                 firstTrimReason = "trimmed stripe boundary not found";
