@@ -576,7 +576,7 @@ namespace RalveLin {
               }
 
               // The stripe faces are edited only after all four support boundaries are exact.
-              if (!BRepOperation.cyi(composite.firstStripe.StripeFace, composite.firstJoint,
+              if (!BRepOperation.ReplaceStripeSectionEdge(composite.firstStripe.StripeFace, composite.firstJoint,
                                       exactFirstSection, ref corner))
               {
                 failure = "first stripe section replacement failed";
@@ -584,10 +584,10 @@ namespace RalveLin {
               }
               // If the second stripe swap fails, the first swap is reversed. This leaves both
               // stripes as they were before the corner was attempted.
-              if (!BRepOperation.cyi(composite.secondStripe.StripeFace, composite.secondJoint,
+              if (!BRepOperation.ReplaceStripeSectionEdge(composite.secondStripe.StripeFace, composite.secondJoint,
                                       exactSecondSection, ref corner))
               {
-                BRepOperation.cyi(composite.firstStripe.StripeFace, exactFirstSection,
+                BRepOperation.ReplaceStripeSectionEdge(composite.firstStripe.StripeFace, exactFirstSection,
                                    composite.firstJoint, ref corner);
                 failure = "second stripe section replacement failed";
                 return false;
@@ -760,9 +760,9 @@ namespace RalveLin {
                 splitFailure = "two-patch transition sharing failed";
                 return false;
               }
-              if (!BRepOperation.cyi(stripes.firstStripe.StripeFace, stripes.firstJoint,
+              if (!BRepOperation.ReplaceStripeSectionEdge(stripes.firstStripe.StripeFace, stripes.firstJoint,
                                       exactFirstSection, ref corner) ||
-                  !BRepOperation.cyi(stripes.secondStripe.StripeFace, stripes.secondJoint,
+                  !BRepOperation.ReplaceStripeSectionEdge(stripes.secondStripe.StripeFace, stripes.secondJoint,
                                       exactSecondSection, ref corner))
               {
                 splitFailure = "two-patch stripe section replacement failed";
@@ -813,7 +813,7 @@ namespace RalveLin {
                 cornerSplit.exactFailure = failure;
                 return false;
               }
-              if (!BRepOperation.cyi(generated, provisional, exact, ref corner))
+              if (!BRepOperation.ReplaceStripeSectionEdge(generated, provisional, exact, ref corner))
               {
                 cornerSplit.exactFailure = "two-patch exact edge replacement failed";
                 return false;
@@ -840,7 +840,7 @@ namespace RalveLin {
               // The exact curve is marked before the swap and the provisional curve after it, so
               // each rail keeps its own role.
               BRepOperation.IxviToMarkPhysicalCurvedJunctionRail(exact.Curve3D, "symmetric-composite-physical-boundary");
-              if (!BRepOperation.cyi(composite.completedPatch, provisional, exact, ref corner))
+              if (!BRepOperation.ReplaceStripeSectionEdge(composite.completedPatch, provisional, exact, ref corner))
               {
                 composite.exactFailure = "patch edge replacement failed";
                 return false;

@@ -808,7 +808,7 @@ namespace RalveLin
             return null;
         }
 
-        private static bool cyi(Face stripeFace, Edge firstJoint, Edge exactFirstSection, ref CornerPatchContext corner)
+        private static bool ReplaceStripeSectionEdge(Face stripeFace, Edge firstJoint, Edge exactFirstSection, ref CornerPatchContext corner)
         {
             // the section edge of the stripe face is replaced by the edge of the corner patch
             if (stripeFace == null || firstJoint == null || exactFirstSection == null) return false;
