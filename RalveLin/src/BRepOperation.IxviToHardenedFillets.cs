@@ -513,19 +513,19 @@ namespace RalveLin {
 
               // Each 2D border segment is mapped to the patch edge built from it. The bottom and
               // top become the stripe sections, and each side half becomes a support boundary.
-              Edge firstSectionEdge = BRepOperation.cyj(u0Left, ref composite);
-              Edge bottomReplacement = BRepOperation.cyj(u0Right, ref composite);
+              Edge firstSectionEdge = BRepOperation.EdgeOfBorderSegment(u0Left, ref composite);
+              Edge bottomReplacement = BRepOperation.EdgeOfBorderSegment(u0Right, ref composite);
               Edge[] calculationBottomEdges = new Edge[2]
               {
                 bottomReplacement,
-                BRepOperation.cyj(right, ref composite)
+                BRepOperation.EdgeOfBorderSegment(right, ref composite)
               };
               Edge[] calculationTopEdges = new Edge[2]
               {
-                BRepOperation.cyj(left, ref composite),
-                BRepOperation.cyj(split, ref composite)
+                BRepOperation.EdgeOfBorderSegment(left, ref composite),
+                BRepOperation.EdgeOfBorderSegment(split, ref composite)
               };
-              Edge secondSectionEdge = BRepOperation.cyj(top, ref composite);
+              Edge secondSectionEdge = BRepOperation.EdgeOfBorderSegment(top, ref composite);
               if (firstSectionEdge == null || secondSectionEdge == null ||
                     calculationBottomEdges[0] == null || calculationBottomEdges[1] == null ||
                     calculationTopEdges[0] == null || calculationTopEdges[1] == null)

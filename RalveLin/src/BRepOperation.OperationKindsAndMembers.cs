@@ -816,7 +816,7 @@ namespace RalveLin
             return stripeFace.ReplaceEdge(firstJoint, exactFirstSection, Math.Max(corner.endpointTolerance, Precision.eps));
         }
 
-        private static Edge cyj(ICurve2D u0Left, ref CompositePatchState composite)
+        private static Edge EdgeOfBorderSegment(ICurve2D u0Left, ref CompositePatchState composite)
         {
             // the edge of the completed patch that was made from the 2D border segment
             Face patch = composite.completedPatch;
