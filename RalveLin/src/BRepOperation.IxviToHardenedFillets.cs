@@ -474,8 +474,8 @@ namespace RalveLin {
                 }
               }
 
-              composite.bottom = BRepOperation.cye(firstSectionCurve, composite.firstContacts[0], composite.firstContacts[1]);
-              composite.top = BRepOperation.cye(secondSectionCurve, composite.secondContacts[0], composite.secondContacts[1]);
+              composite.bottom = BRepOperation.TrimmedCurveBetween(firstSectionCurve, composite.firstContacts[0], composite.firstContacts[1]);
+              composite.top = BRepOperation.TrimmedCurveBetween(secondSectionCurve, composite.secondContacts[0], composite.secondContacts[1]);
               if (composite.bottom == null || composite.top == null)
               {
                 failure = "stripe boundary orientation failed";
@@ -647,7 +647,7 @@ namespace RalveLin {
                 splitFailure = "common support-transition section collapsed";
                 return false;
               }
-              ICurve orientedInteriorCurve = BRepOperation.cye(
+              ICurve orientedInteriorCurve = BRepOperation.TrimmedCurveBetween(
                   commonInteriorCurve, stripes.liveContacts[0], stripes.liveContacts[1]);
               if (orientedInteriorCurve == null)
               {

@@ -490,7 +490,7 @@ namespace RalveLin
             {
                 double u1 = curve.PositionOf(position), u2 = curve.PositionOf(common0);
                 if (!double.IsFinite(u1) || !double.IsFinite(u2) || (curve.PointAt(u1) | position) > tolerance || (curve.PointAt(u2) | common0) > tolerance) continue;
-                ICurve res = cye(curve, position, common0);
+                ICurve res = TrimmedCurveBetween(curve, position, common0);
                 if (res != null) return res;
             }
             IxviToTraceFillet("adaptive cut curve " + p4 + " not found");
@@ -767,7 +767,7 @@ namespace RalveLin
             }
         }
 
-        internal static ICurve cye(ICurve firstSectionCurve, GeoPoint p1, GeoPoint p2)
+        internal static ICurve TrimmedCurveBetween(ICurve firstSectionCurve, GeoPoint p1, GeoPoint p2)
         {
             // the part of the curve between the two points, running from p1 to p2
             if (firstSectionCurve == null) return null;
@@ -1012,7 +1012,7 @@ namespace RalveLin
                 curveIntervalFailure = "provisional edge ends are not on the exact curve";
                 return null;
             }
-            ICurve res = cye(authoritativeCurve3D, provisional.StartPoint, provisional.EndPoint);
+            ICurve res = TrimmedCurveBetween(authoritativeCurve3D, provisional.StartPoint, provisional.EndPoint);
             if (res == null) curveIntervalFailure = "exact curve interval is empty";
             return res;
         }
@@ -1067,7 +1067,7 @@ namespace RalveLin
                 double u = rail.PositionOf(p);
                 if (!double.IsFinite(u) || (rail.PointAt(u) | p) > tolerance || Math.Abs(stripeCommonReplacement.Surface.GetDistance(p)) > tolerance) return null;
             }
-            return cye(rail, p2, p3);
+            return TrimmedCurveBetween(rail, p2, p3);
         }
 
         internal static void FindExactRailParameterOnSupport(Edge stripeRail, GeoPoint junctionEnd, out double junctionAttachmentParameter, out double junctionAttachmentResidual)
