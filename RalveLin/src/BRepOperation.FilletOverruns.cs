@@ -103,8 +103,8 @@ namespace RalveLin
 					Edge secondCommonRail = BRepOperation.dae(secondStripe, junction.commonPlane);
 					Edge firstOtherRail = BRepOperation.daf(firstStripe, junction.commonPlane);
 					Edge secondOtherRail = BRepOperation.daf(secondStripe, junction.commonPlane);
-					Edge firstSection = BRepOperation.dag(firstStripe, firstVertex);
-					Edge secondSection = BRepOperation.dag(secondStripe, secondVertex);
+					Edge firstSection = BRepOperation.SectionEdgeAtVertex(firstStripe, firstVertex);
+					Edge secondSection = BRepOperation.SectionEdgeAtVertex(secondStripe, secondVertex);
 					if (firstCommonRail?.Curve3D == null || secondCommonRail?.Curve3D == null || firstOtherRail?.Curve3D == null || secondOtherRail?.Curve3D == null || firstSection?.Curve3D == null || secondSection?.Curve3D == null)
 					{
 						this.WriteTrace("closed existing-overrun reject: neighbour stripe data incomplete");
@@ -138,7 +138,7 @@ namespace RalveLin
 					this.ReplaceFilletStripe(firstNeighbour, firstStripe, firstTrimmed);
 					secondStripe = this.filletStripes[secondNeighbour];
 					secondCommonRail = BRepOperation.dae(secondStripe, junction.commonPlane);
-					secondSection = BRepOperation.dag(secondStripe, secondVertex);
+					secondSection = BRepOperation.SectionEdgeAtVertex(secondStripe, secondVertex);
 					secondContact = BRepOperation.dai(secondSection, junction.commonPlane);
 					junction.secondOtherContact = ((secondSection.Curve3D.StartPoint | secondContact) <= (secondSection.Curve3D.EndPoint | secondContact)) ? secondSection.Curve3D.EndPoint : secondSection.Curve3D.StartPoint;
 					string secondTrimReason;
@@ -169,8 +169,8 @@ namespace RalveLin
 					// loop may have trimmed them further.
 					IxviToFilletStripeData firstStripe = this.filletStripes[transition.Item4];
 					IxviToFilletStripeData secondStripe = this.filletStripes[transition.Item6];
-					Edge firstSection = BRepOperation.dag(firstStripe, transition.Item5);
-					Edge secondSection = BRepOperation.dag(secondStripe, transition.Item7);
+					Edge firstSection = BRepOperation.SectionEdgeAtVertex(firstStripe, transition.Item5);
+					Edge secondSection = BRepOperation.SectionEdgeAtVertex(secondStripe, transition.Item7);
 					ICurve firstSectionCurve = BRepOperation.dao(firstStripe, firstSection);
 					ICurve secondSectionCurve = BRepOperation.dao(secondStripe, secondSection);
 					if (firstSection?.Curve3D == null || secondSection?.Curve3D == null || firstSectionCurve == null || secondSectionCurve == null)

@@ -848,7 +848,7 @@ namespace RalveLin
             return dae(firstStripe, commonPlane) == firstStripe.TangentRailOnSupport1 ? firstStripe.TangentRailOnSupport2 : firstStripe.TangentRailOnSupport1;
         }
 
-        private static Edge dag(IxviToFilletStripeData firstStripe, Vertex firstVertex)
+        private static Edge SectionEdgeAtVertex(IxviToFilletStripeData firstStripe, Vertex firstVertex)
         {
             // the section edge of the stripe at the vertex of its source edge
             if (firstStripe.SourceEdge != null && firstStripe.SourceEdge.Vertex1 == firstVertex) return firstStripe.SectionEdge1;
