@@ -99,8 +99,8 @@ namespace RalveLin
 					Vertex secondVertex = neighbours[1].Item2;
 					IxviToFilletStripeData firstStripe = this.filletStripes[firstNeighbour];
 					IxviToFilletStripeData secondStripe = this.filletStripes[secondNeighbour];
-					Edge firstCommonRail = BRepOperation.dae(firstStripe, junction.commonPlane);
-					Edge secondCommonRail = BRepOperation.dae(secondStripe, junction.commonPlane);
+					Edge firstCommonRail = BRepOperation.TangentRailOnPlane(firstStripe, junction.commonPlane);
+					Edge secondCommonRail = BRepOperation.TangentRailOnPlane(secondStripe, junction.commonPlane);
 					Edge firstOtherRail = BRepOperation.daf(firstStripe, junction.commonPlane);
 					Edge secondOtherRail = BRepOperation.daf(secondStripe, junction.commonPlane);
 					Edge firstSection = BRepOperation.SectionEdgeAtVertex(firstStripe, firstVertex);
@@ -137,7 +137,7 @@ namespace RalveLin
 					// rail, section and contact are read again before its own trim.
 					this.ReplaceFilletStripe(firstNeighbour, firstStripe, firstTrimmed);
 					secondStripe = this.filletStripes[secondNeighbour];
-					secondCommonRail = BRepOperation.dae(secondStripe, junction.commonPlane);
+					secondCommonRail = BRepOperation.TangentRailOnPlane(secondStripe, junction.commonPlane);
 					secondSection = BRepOperation.SectionEdgeAtVertex(secondStripe, secondVertex);
 					secondContact = BRepOperation.dai(secondSection, junction.commonPlane);
 					junction.secondOtherContact = ((secondSection.Curve3D.StartPoint | secondContact) <= (secondSection.Curve3D.EndPoint | secondContact)) ? secondSection.Curve3D.EndPoint : secondSection.Curve3D.StartPoint;

@@ -835,7 +835,7 @@ namespace RalveLin
             return null;
         }
 
-        private static Edge dae(IxviToFilletStripeData firstStripe, Face commonPlane)
+        private static Edge TangentRailOnPlane(IxviToFilletStripeData firstStripe, Face commonPlane)
         {
             // the tangent rail of the stripe on the common plane
             return firstStripe.Support2 == commonPlane ? firstStripe.TangentRailOnSupport2 : firstStripe.Support1 == commonPlane ? firstStripe.TangentRailOnSupport1
@@ -845,7 +845,7 @@ namespace RalveLin
         private static Edge daf(IxviToFilletStripeData firstStripe, Face commonPlane)
         {
             // the tangent rail of the stripe on the other support
-            return dae(firstStripe, commonPlane) == firstStripe.TangentRailOnSupport1 ? firstStripe.TangentRailOnSupport2 : firstStripe.TangentRailOnSupport1;
+            return TangentRailOnPlane(firstStripe, commonPlane) == firstStripe.TangentRailOnSupport1 ? firstStripe.TangentRailOnSupport2 : firstStripe.TangentRailOnSupport1;
         }
 
         private static Edge SectionEdgeAtVertex(IxviToFilletStripeData firstStripe, Vertex firstVertex)
