@@ -596,9 +596,9 @@ namespace RalveLin {
 
               // Stripe records and raw-fillet entries are updated only after both stripe faces
               // hold the exact sections, so records never point at an edge the face no longer has.
-              BRepOperation.cyd(
+              BRepOperation.ReplaceSectionInStripe(
                   composite.firstStripe, composite.firstJoint, exactFirstSection);
-              BRepOperation.cyd(
+              BRepOperation.ReplaceSectionInStripe(
                   composite.secondStripe, composite.secondJoint, exactSecondSection);
               this.filletStripes[corner.firstSourceEdge] = composite.firstStripe;
               this.filletStripes[corner.secondSourceEdge] = composite.secondStripe;
@@ -768,9 +768,9 @@ namespace RalveLin {
                 splitFailure = "two-patch stripe section replacement failed";
                 return false;
               }
-              BRepOperation.cyd(
+              BRepOperation.ReplaceSectionInStripe(
                   stripes.firstStripe, stripes.firstJoint, exactFirstSection);
-              BRepOperation.cyd(
+              BRepOperation.ReplaceSectionInStripe(
                   stripes.secondStripe, stripes.secondJoint, exactSecondSection);
               this.filletStripes[corner.firstSourceEdge] = stripes.firstStripe;
               this.filletStripes[corner.secondSourceEdge] = stripes.secondStripe;

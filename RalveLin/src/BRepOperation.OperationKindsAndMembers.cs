@@ -752,7 +752,7 @@ namespace RalveLin
             return cqo(sectionEdge1.Curve3D, lookup.expectedSection);
         }
 
-        private static void cyd(IxviToFilletStripeData firstStripe, Edge firstJoint, Edge exactFirstSection)
+        private static void ReplaceSectionInStripe(IxviToFilletStripeData firstStripe, Edge firstJoint, Edge exactFirstSection)
         {
             // the stripe record takes the new section edge in place of the old one
             if (firstStripe.SectionEdge1 == firstJoint)
