@@ -384,8 +384,8 @@ namespace RalveLin
 											// assignment that best fits primary to primary and
 											// secondary to secondary is kept. A swap is made only
 											// if it is better by more than the tolerance.
-											double deviation = BRepOperation.cwq(primaryFace, primaryPoint) + BRepOperation.cwq(secondaryFace, secondaryPoint);
-											double swappedDeviation = BRepOperation.cwq(primaryFace, secondaryPoint) + BRepOperation.cwq(secondaryFace, primaryPoint);
+											double deviation = BRepOperation.SurfaceDeviation(primaryFace, primaryPoint) + BRepOperation.SurfaceDeviation(secondaryFace, secondaryPoint);
+											double swappedDeviation = BRepOperation.SurfaceDeviation(primaryFace, secondaryPoint) + BRepOperation.SurfaceDeviation(secondaryFace, primaryPoint);
 											if (swappedDeviation + tolerance < deviation)
 											{
 												GeoPoint swap = primaryPoint;

@@ -710,7 +710,7 @@ namespace RalveLin
             return ReferenceEquals(vertex1, endVertex) || (vertex1.Position | endVertex.Position) <= state.localPrecision;
         }
 
-        internal static double cwq(Face face, GeoPoint point)
+        internal static double SurfaceDeviation(Face face, GeoPoint point)
         {
             // how far the point deviates from the surface of the face
             return Math.Abs(face.Surface.GetDistance(point));
