@@ -690,7 +690,7 @@ namespace RalveLin
             return res;
         }
 
-        internal static double cua(double seed)
+        internal static double ClampFilletParameter(double seed)
         {
             // the fillet parameter v runs in [0, 1]
             return Math.Max(0.0, Math.Min(1.0, seed));

@@ -479,7 +479,7 @@ namespace RalveLin
             /// </summary>
             internal bool TrySolveEndPlaneV(double u, double seed, out double v, ref EndPlaneContext endContext, ref PlaneSolveContext solveContext)
             {
-                v = BRepOperation.cua(seed);
+                v = BRepOperation.ClampFilletParameter(seed);
                 double bestV = v;
                 double bestAbs = double.MaxValue;
                 // At most 18 Newton steps. Any NaN or infinite distance, a vanishing slope or a
@@ -508,8 +508,8 @@ namespace RalveLin
                     // ends of the range they can fold together. rightV <= leftV means no usable
                     // slope is left.
                     double h = 1e-5;
-                    double leftV = BRepOperation.cua(v - h);
-                    double rightV = BRepOperation.cua(v + h);
+                    double leftV = BRepOperation.ClampFilletParameter(v - h);
+                    double rightV = BRepOperation.ClampFilletParameter(v + h);
                     if (rightV <= leftV)
                     {
                         break;
@@ -528,7 +528,7 @@ namespace RalveLin
                         break;
                     }
 
-                    double nextV = BRepOperation.cua(v - value / derivative);
+                    double nextV = BRepOperation.ClampFilletParameter(v - value / derivative);
                     if (Math.Abs(nextV - v) <= 1e-12)
                     {
                         break;
