@@ -275,15 +275,15 @@ namespace RalveLin
 					string firstShareReason = null;
 					string secondShareReason = null;
 					Edge sharedEdge;
-					bool shared = BRepOperation.dan(firstStripe, firstSection, transitionFace, firstBoundary, out sharedEdge, out firstShareReason, ref tolerances);
+					bool shared = BRepOperation.TryShareSectionEdge(firstStripe, firstSection, transitionFace, firstBoundary, out sharedEdge, out firstShareReason, ref tolerances);
 					// One retry with the face flipped when the first share fails only because both
 					// wires run the same way.
 					if (!shared && firstShareReason != null && firstShareReason.Contains("same wire orientation", StringComparison.Ordinal))
 					{
 						transitionFace.ReverseOrientation();
-						shared = BRepOperation.dan(firstStripe, firstSection, transitionFace, firstBoundary, out sharedEdge, out firstShareReason, ref tolerances);
+						shared = BRepOperation.TryShareSectionEdge(firstStripe, firstSection, transitionFace, firstBoundary, out sharedEdge, out firstShareReason, ref tolerances);
 					}
-					if (!shared || !BRepOperation.dan(secondStripe, secondSection, transitionFace, secondBoundary, out sharedEdge, out secondShareReason, ref tolerances))
+					if (!shared || !BRepOperation.TryShareSectionEdge(secondStripe, secondSection, transitionFace, secondBoundary, out sharedEdge, out secondShareReason, ref tolerances))
 					{
 						this.WriteTrace("closed existing-overrun reject: transition section share " + firstShareReason + "/" + secondShareReason);
 						return false;

@@ -903,7 +903,7 @@ namespace RalveLin
             return support1 == junction.commonPlane ? junction.pole : junction.secondOtherContact;
         }
 
-        private static bool dan(IxviToFilletStripeData firstStripe, Edge firstSection, Face transitionFace, ICurve firstBoundary, out Edge sharedEdge, out string firstShareReason, ref OverrunToleranceScope tolerances)
+        private static bool TryShareSectionEdge(IxviToFilletStripeData firstStripe, Edge firstSection, Face transitionFace, ICurve firstBoundary, out Edge sharedEdge, out string firstShareReason, ref OverrunToleranceScope tolerances)
         {
             // the stripe's section edge becomes the common edge of the stripe and the transition face: it takes the
             // place of the transition face's boundary along the section, which must run the other way round
