@@ -387,7 +387,7 @@ namespace RalveLin
 						GeoPoint point = points[i];
 						if (double.IsFinite(firstParameters[i]) && double.IsFinite(secondParameters[i]) && rails.commonPlane.Surface.GetDistance(point) <= tolerances.overrunTolerance * 20.0)
 						{
-							BRepOperation.dak(point, ref tolerances, ref rails, ref search);
+							BRepOperation.KeepNearestPole(point, ref tolerances, ref rails, ref search);
 						}
 					}
 					Line line = firstExtended as Line;
@@ -415,8 +415,8 @@ namespace RalveLin
 							if (discriminant >= -tolerances.overrunTolerance * tolerances.overrunTolerance)
 							{
 								double root = Math.Sqrt(Math.Max(0.0, discriminant));
-								BRepOperation.dak(startPoint + (-projection - root) * direction, ref tolerances, ref rails, ref search);
-								BRepOperation.dak(startPoint + (-projection + root) * direction, ref tolerances, ref rails, ref search);
+								BRepOperation.KeepNearestPole(startPoint + (-projection - root) * direction, ref tolerances, ref rails, ref search);
+								BRepOperation.KeepNearestPole(startPoint + (-projection + root) * direction, ref tolerances, ref rails, ref search);
 							}
 						}
 					}

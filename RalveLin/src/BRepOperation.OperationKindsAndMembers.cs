@@ -882,7 +882,7 @@ namespace RalveLin
             return curve?.Clone();
         }
 
-        private static void dak(GeoPoint point, ref OverrunToleranceScope tolerances, ref CommonRailPair rails, ref PoleSearchState search)
+        private static void KeepNearestPole(GeoPoint point, ref OverrunToleranceScope tolerances, ref CommonRailPair rails, ref PoleSearchState search)
         {
             // a candidate pole: the one nearest to both contacts is kept
             double score = (point | rails.firstContact) + (point | rails.secondContact);
