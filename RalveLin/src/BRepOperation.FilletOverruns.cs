@@ -110,8 +110,8 @@ namespace RalveLin
 						this.WriteTrace("closed existing-overrun reject: neighbour stripe data incomplete");
 						return false;
 					}
-					GeoPoint firstContact = BRepOperation.dai(firstSection, junction.commonPlane);
-					GeoPoint secondContact = BRepOperation.dai(secondSection, junction.commonPlane);
+					GeoPoint firstContact = BRepOperation.ContactPointOnPlane(firstSection, junction.commonPlane);
+					GeoPoint secondContact = BRepOperation.ContactPointOnPlane(secondSection, junction.commonPlane);
 					// The section end farther from the plane contact is the one on the other
 					// support.
 					junction.firstOtherContact = ((firstSection.Curve3D.StartPoint | firstContact) <= (firstSection.Curve3D.EndPoint | firstContact)) ? firstSection.Curve3D.EndPoint : firstSection.Curve3D.StartPoint;
@@ -139,7 +139,7 @@ namespace RalveLin
 					secondStripe = this.filletStripes[secondNeighbour];
 					secondCommonRail = BRepOperation.TangentRailOnPlane(secondStripe, junction.commonPlane);
 					secondSection = BRepOperation.SectionEdgeAtVertex(secondStripe, secondVertex);
-					secondContact = BRepOperation.dai(secondSection, junction.commonPlane);
+					secondContact = BRepOperation.ContactPointOnPlane(secondSection, junction.commonPlane);
 					junction.secondOtherContact = ((secondSection.Curve3D.StartPoint | secondContact) <= (secondSection.Curve3D.EndPoint | secondContact)) ? secondSection.Curve3D.EndPoint : secondSection.Curve3D.StartPoint;
 					string secondTrimReason;
 					IxviToFilletStripeData secondTrimmed;

@@ -857,7 +857,7 @@ namespace RalveLin
             return (firstStripe.SectionEdge1.Curve3D.PointAt(0.5) | firstVertex.Position) <= (firstStripe.SectionEdge2.Curve3D.PointAt(0.5) | firstVertex.Position) ? firstStripe.SectionEdge1 : firstStripe.SectionEdge2;
         }
 
-        internal static GeoPoint dai(Edge firstSection, Face commonPlane)
+        internal static GeoPoint ContactPointOnPlane(Edge firstSection, Face commonPlane)
         {
             // the end of the section that lies on the plane: the contact point
             GeoPoint s = firstSection.Curve3D.StartPoint, e = firstSection.Curve3D.EndPoint;
