@@ -58,7 +58,7 @@ Face supportFace = z.nextDefinesSeam ? b.nextWall : b.wall;
 ISurface seamOffset = common == sourceEdge.PrimaryFace ? offsetSurface1 : offsetSurface2;
 ISurface nextOffsetOtherCoordinate = common == sourceEdge.PrimaryFace ? offsetSurface2 : offsetSurface1;
 z.nextOffset = b.nextWall.Surface.GetOffsetSurface(signedOffset);
-ICylinder nextCylinder = BRepOperation.cxk(b.nextWall);
+ICylinder nextCylinder = BRepOperation.CylinderOf(b.nextWall);
 // With no offset surface, a cylinder whose radius equals the offset magnitude is still accepted.
 // Its offset collapses onto the axis, and NextOffsetPoint then falls back to point plus offset
 // times normal.

@@ -45,13 +45,13 @@ namespace RalveLin
 					PlaneSurface plane = (source.PrimaryFace != null) ? (source.PrimaryFace.Surface as PlaneSurface) : null;
 					junction.commonPlane = source.PrimaryFace;
 					Face cylinderFace = source.SecondaryFace;
-					ICylinder cylinder = BRepOperation.cxk(cylinderFace);
+					ICylinder cylinder = BRepOperation.CylinderOf(cylinderFace);
 					if (plane == null || cylinder == null)
 					{
 						plane = ((source.SecondaryFace != null) ? (source.SecondaryFace.Surface as PlaneSurface) : null);
 						junction.commonPlane = source.SecondaryFace;
 						cylinderFace = source.PrimaryFace;
-						cylinder = BRepOperation.cxk(cylinderFace);
+						cylinder = BRepOperation.CylinderOf(cylinderFace);
 					}
 					bool smallerCylinderFillet = false;
 					if (plane != null && cylinder != null)

@@ -716,7 +716,7 @@ namespace RalveLin
             return Math.Abs(face.Surface.GetDistance(point));
         }
 
-        internal static ICylinder cxk(Face cylinderFace)
+        internal static ICylinder CylinderOf(Face cylinderFace)
         {
             return cylinderFace?.Surface as ICylinder;
         }
