@@ -55,13 +55,13 @@ namespace RalveLin
 								// otherwise backward when its Vertex2 does. The first matching
 								// edge wins, so duplicate candidates are not weighed against each
 								// other.
-								if (BRepOperation.cwp(nextCandidate.Vertex1, endVertex, ref state))
+								if (BRepOperation.IsChainEndVertex(nextCandidate.Vertex1, endVertex, ref state))
 								{
 									found = j;
 									forward = true;
 									break;
 								}
-								if (BRepOperation.cwp(nextCandidate.Vertex2, endVertex, ref state))
+								if (BRepOperation.IsChainEndVertex(nextCandidate.Vertex2, endVertex, ref state))
 								{
 									found = j;
 									forward = false;
@@ -84,7 +84,7 @@ namespace RalveLin
 					}
 					// The chain must also return to its start vertex, otherwise it is an open path
 					// and no cap can be built.
-					if (!broken && BRepOperation.cwp(endVertex, startVertex, ref state))
+					if (!broken && BRepOperation.IsChainEndVertex(endVertex, startVertex, ref state))
 					{
 						loopEdges = chain.ToArray();
 						loopForward = chainForward.ToArray();

@@ -703,7 +703,7 @@ namespace RalveLin
             return res;
         }
 
-        private static bool cwp(Vertex vertex1, Vertex endVertex, ref LocalRebuildCheckState state)
+        private static bool IsChainEndVertex(Vertex vertex1, Vertex endVertex, ref LocalRebuildCheckState state)
         {
             // the vertex is the chain end, or lies on it within the local precision
             if (vertex1 == null || endVertex == null) return false;
