@@ -28,7 +28,7 @@ namespace RalveLin
                 if (endFace == null || endFace.Surface == null || commonBoundaryEdge == null
                     || otherBoundaryEdge == null || sectionCurve == null)
                 {
-                    return extendedScope.fxf("missing input", ref details);
+                    return extendedScope.RejectWire("missing input", ref details);
                 }
 
                 try
@@ -44,10 +44,10 @@ namespace RalveLin
                             Console.Error.WriteLine("[RoundEdges plane-linear extended] endpoint wire "
                                 + details.label + " loop order failed");
                         }
-                        return extendedScope.fxf("loop order failed", ref details);
+                        return extendedScope.RejectWire("loop order failed", ref details);
                     }
                     int count = loop.Count;
-                    if (count < 3) { return extendedScope.fxf("loop count " + count.ToString(), ref details); }
+                    if (count < 3) { return extendedScope.RejectWire("loop count " + count.ToString(), ref details); }
 
                     ICurve2D[] original = new ICurve2D[count];
                     bool[] selected = new bool[count];
@@ -62,7 +62,7 @@ namespace RalveLin
                         IxviToGeneralTangentSegment segment = loop[i];
                         if (segment == null || segment.Edge == null)
                         {
-                            return extendedScope.fxf("null segment " + i.ToString(), ref details);
+                            return extendedScope.RejectWire("null segment " + i.ToString(), ref details);
                         }
                         bool matchesCommon = cuc(
                             endFace, segment, commonBoundaryEdge);
@@ -72,7 +72,7 @@ namespace RalveLin
                         ICurve2D source = CloneBoundaryCurve2DForSegmentForIxviTo(endFace, segment);
                         if (source == null)
                         {
-                            return extendedScope.fxf("missing pcurve " + i.ToString(), ref details);
+                            return extendedScope.RejectWire("missing pcurve " + i.ToString(), ref details);
                         }
                         if (selected[i])
                         {
@@ -84,7 +84,7 @@ namespace RalveLin
                             endTouches[i] = (segment.EndPoint | corner) <= uvTol;
                             if (!startTouches[i] && !endTouches[i])
                             {
-                                return extendedScope.fxf("selected segment does not touch corner " + i.ToString(), ref details);
+                                return extendedScope.RejectWire("selected segment does not touch corner " + i.ToString(), ref details);
                             }
                             // The same point is passed for both ends. Only the flag that is set
                             // causes a trim, so a segment touching the corner at one end is
@@ -96,7 +96,7 @@ namespace RalveLin
                                 localPrecision, "IxviTo PlaneLinearExtendedLocal endpoint " + details.label);
                             if (trimmed == null)
                             {
-                                return extendedScope.fxf("trim failed " + i.ToString(), ref details);
+                                return extendedScope.RejectWire("trim failed " + i.ToString(), ref details);
                             }
                             source = trimmed;
                         }
@@ -110,7 +110,7 @@ namespace RalveLin
                         ICurve2D stage = original[i];
                         if (stage == null)
                         {
-                            return extendedScope.fxf("null rebuilt source curve " + i.ToString(), ref details);
+                            return extendedScope.RejectWire("null rebuilt source curve " + i.ToString(), ref details);
                         }
                         rebuilt.Add(stage);
                         // The modulo wraps the index, so the last segment is also checked against
@@ -170,14 +170,14 @@ namespace RalveLin
                                         + " reverseEnd=" + reverseEnd.ToString("G17", CultureInfo.InvariantCulture)
                                         + " tolerance=" + acceptedTol.ToString("G17", CultureInfo.InvariantCulture));
                                 }
-                                return extendedScope.fxf("section orient failed at " + i.ToString(), ref details);
+                                return extendedScope.RejectWire("section orient failed at " + i.ToString(), ref details);
                             }
                             // The 3D section is projected into the end face's parameter space so
                             // it can join the 2D boundary curves.
                             ICurve2D projected = endFace.Surface.GetProjectedCurve(section, 0.0);
                             if (projected == null)
                             {
-                                return extendedScope.fxf("section projection failed at " + i.ToString(), ref details);
+                                return extendedScope.RejectWire("section projection failed at " + i.ToString(), ref details);
                             }
                             // On periodic surfaces the projection may land one period away from
                             // the boundary. The projected curve is shifted to start near the
@@ -213,7 +213,7 @@ namespace RalveLin
                             catch { }
                             if (!cub(endFace, stage.EndPoint, projected.StartPoint, acceptedTol))
                             {
-                                return extendedScope.fxf("section start gap at " + i.ToString(), ref details);
+                                return extendedScope.RejectWire("section start gap at " + i.ToString(), ref details);
                             }
                             // The following segment is shifted to continue from the section's end,
                             // so the closing check below compares points in the same period.
@@ -225,7 +225,7 @@ namespace RalveLin
                             catch { }
                             if (!cub(endFace, projected.EndPoint, original[nextIndex].StartPoint, acceptedTol))
                             {
-                                return extendedScope.fxf("section end gap at " + i.ToString(), ref details);
+                                return extendedScope.RejectWire("section end gap at " + i.ToString(), ref details);
                             }
 
                             // The ends are set to the exact neighbour points, so the join check
@@ -240,7 +240,7 @@ namespace RalveLin
                     // section and therefore at least 4 curves.
                     if (!insertedSection || rebuilt.Count < 4)
                     {
-                        return extendedScope.fxf("no section inserted count=" + rebuilt.Count.ToString(), ref details);
+                        return extendedScope.RejectWire("no section inserted count=" + rebuilt.Count.ToString(), ref details);
                     }
                     // This pass runs over the whole closed loop. For i = 0 the previous curve is
                     // the last one, so the closing join is checked too.
@@ -250,7 +250,7 @@ namespace RalveLin
                         ICurve2D current = rebuilt[i];
                         if (previous == null || current == null)
                         {
-                            return extendedScope.fxf("null final curve " + i.ToString(), ref details);
+                            return extendedScope.RejectWire("null final curve " + i.ToString(), ref details);
                         }
                         try
                         {
@@ -263,7 +263,7 @@ namespace RalveLin
                             {
                                 Console.Error.WriteLine("[RoundEdges plane-linear extended] endpoint wire " + details.label + " gap at segment " + i.ToString());
                             }
-                            return extendedScope.fxf("final join gap at " + i.ToString(), ref details);
+                            return extendedScope.RejectWire("final join gap at " + i.ToString(), ref details);
                         }
                         // The start point is snapped to the previous end, so the border receives
                         // an exactly closed chain once the gap has passed fxt.
@@ -285,7 +285,7 @@ namespace RalveLin
                     }
                     if (border == null)
                     {
-                        return extendedScope.fxf("border build failed", ref details);
+                        return extendedScope.RejectWire("border build failed", ref details);
                     }
                     try
                     {
@@ -296,14 +296,14 @@ namespace RalveLin
                     Face replacement = Face.MakeFace(endFace.Surface.Clone(), new SimpleShape(border));
                     if (replacement == null)
                     {
-                        return extendedScope.fxf("face make failed", ref details);
+                        return extendedScope.RejectWire("face make failed", ref details);
                     }
                     // A face that fails the check is retried once with reversed orientation. It is
                     // rejected only if both orientations fail.
                     if (!replacement.CheckConsistency())
                     {
                         replacement.ReverseOrientation();
-                        if (!replacement.CheckConsistency()) { return extendedScope.fxf("face consistency failed", ref details); }
+                        if (!replacement.CheckConsistency()) { return extendedScope.RejectWire("face consistency failed", ref details); }
                     }
                     try
                     {

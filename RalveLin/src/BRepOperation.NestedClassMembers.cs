@@ -1589,7 +1589,7 @@ namespace RalveLin
                 }
             }
 
-            internal Face fxf(string p0, ref TraceLabelScope details)
+            internal Face RejectWire(string p0, ref TraceLabelScope details)
             {
                 // Always null, so a caller can write "return extendedScope.fxf(...)".
                 if (traceLocal)
