@@ -661,7 +661,7 @@ namespace RalveLin
                 return !bounds.IsValid || bounds.IsEmpty || bounds.Contains(point);
             }
 
-            internal GeoPoint gta(
+            internal GeoPoint CachedPointAt(
                 RalveLin.GeoObject.ICurve curve,
                 double parameter)
             {
@@ -726,8 +726,8 @@ namespace RalveLin
                     for (int i = 0; i <= 16; i++)
                     {
                         double parameter = i / 16d;
-                        GeoPoint firstPoint = gta(first.Curve3D, parameter);
-                        GeoPoint secondPoint = gta(second.Curve3D, sameDirection ? parameter : 1d - parameter);
+                        GeoPoint firstPoint = CachedPointAt(first.Curve3D, parameter);
+                        GeoPoint secondPoint = CachedPointAt(second.Curve3D, sameDirection ? parameter : 1d - parameter);
                         quickDeviation = System.Math.Max(quickDeviation, firstPoint | secondPoint);
                     }
                 }
@@ -773,7 +773,7 @@ namespace RalveLin
                     for (int i = 0; i < probes.Length; i++)
                     {
                         GeoPoint point = preflight ?
-                            gta(candidateCurve, probes[i]) :
+                            CachedPointAt(candidateCurve, probes[i]) :
                             candidateCurve.PointAt(probes[i]);
                         if (!gsz(boundaryCurve, point))
                         {
@@ -791,7 +791,7 @@ namespace RalveLin
                         }
                         double clamped = System.Math.Max(0d, System.Math.Min(1d, parameter));
                         GeoPoint projected = preflight ?
-                            gta(boundaryCurve, clamped) :
+                            CachedPointAt(boundaryCurve, clamped) :
                             boundaryCurve.PointAt(clamped);
                         if ((projected | point) > tolerance)
                         {
