@@ -678,7 +678,7 @@ namespace RalveLin
                 return point;
             }
 
-            internal double gtb(
+            internal double CachedPositionOf(
                 RalveLin.GeoObject.ICurve curve,
                 GeoPoint point)
             {
@@ -780,7 +780,7 @@ namespace RalveLin
                             return false;
                         }
                         double parameter = preflight ?
-                            gtb(boundaryCurve, point) :
+                            CachedPositionOf(boundaryCurve, point) :
                             boundaryCurve.PositionOf(point);
                         // A projection up to 5% past either end is accepted and then clamped.
                         // Example: 1.03 is clamped to 1, so the distance is measured to the
