@@ -963,7 +963,7 @@ namespace RalveLin
 
             internal bool gte(ICurve curve3D, GeoPoint position, out double param, out GeoPoint projected)
             {
-                return SewingScope().gte(curve3D, position, out param, out projected);
+                return SewingScope().TryProjectOnBoundary(curve3D, position, out param, out projected);
             }
 
             internal bool gtf(Edge p0, Edge p1, bool p2)

@@ -473,8 +473,8 @@ namespace RalveLin
                     return false;
                 try { split.surfacePoint = cylinderFace.Surface.PointAt(split.crossingUv); }
                 catch { return false; }
-                if (!gte(outline[firstEdgeIndex].Curve3D!, split.surfacePoint, out double firstCurveParameter, out GeoPoint firstClosest) ||
-                    !gte(outline[secondEdgeIndex].Curve3D!, split.surfacePoint, out double secondCurveParameter, out GeoPoint secondClosest))
+                if (!TryProjectOnBoundary(outline[firstEdgeIndex].Curve3D!, split.surfacePoint, out double firstCurveParameter, out GeoPoint firstClosest) ||
+                    !TryProjectOnBoundary(outline[secondEdgeIndex].Curve3D!, split.surfacePoint, out double secondCurveParameter, out GeoPoint secondClosest))
                 {
                     assembly.trace?.Invoke($"known closed-face cylinder shared split could not locate both 3d parameters faceIndex={cylinderFaceIndex}");
                     return false;

@@ -806,7 +806,7 @@ namespace RalveLin
                 }
             }
 
-            internal bool gte(
+            internal bool TryProjectOnBoundary(
                 RalveLin.GeoObject.ICurve boundaryCurve,
                 GeoPoint point,
                 out double parameter,
@@ -962,7 +962,7 @@ namespace RalveLin
                 for (int index = 0; index < endpoints.Length; index++)
                 {
                     Vertex vertex = endpoints[index];
-                    if (vertex == null || !gte(boundary.Curve3D, vertex.Position, out double parameter,
+                    if (vertex == null || !TryProjectOnBoundary(boundary.Curve3D, vertex.Position, out double parameter,
                             out GeoPoint projection))
                     {
                         continue;
