@@ -973,7 +973,7 @@ namespace RalveLin
 
             internal bool gtg(Edge candidate, Edge other, out double endpointOnlyDeviation)
             {
-                return SewingScope().gtg(candidate, other, out endpointOnlyDeviation);
+                return SewingScope().TryMeasureEdgePairDeviation(candidate, other, out endpointOnlyDeviation);
             }
 
             internal bool gth(int boundaryIndex)

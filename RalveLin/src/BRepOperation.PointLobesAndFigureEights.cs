@@ -226,7 +226,7 @@ namespace RalveLin
                         continue;
                     // The open edge is not compared with itself. The first match found ends the
                     // search.
-                    if (gtg(open[index].Item2, open[other].Item2, out _))
+                    if (TryMeasureEdgePairDeviation(open[index].Item2, open[other].Item2, out _))
                         return true;
                 }
                 return false;

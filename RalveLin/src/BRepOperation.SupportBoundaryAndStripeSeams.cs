@@ -745,7 +745,7 @@ namespace RalveLin
 
                 // When the quick sampling is not close enough, the edges go to gtg, which samples
                 // again without the cache and then tries the projection test.
-                return gtg(first, second, out double fallbackDeviation);
+                return TryMeasureEdgePairDeviation(first, second, out double fallbackDeviation);
             }
 
             /// <summary>
@@ -984,7 +984,7 @@ namespace RalveLin
             /// Prüft zwei Nachbar-Boundaries per 3D-Auffächerung. Die Richtung wird
             /// anhand der Endpunkte bestimmt.
             /// </summary>
-            internal bool gtg(
+            internal bool TryMeasureEdgePairDeviation(
                     Edge first,
                     Edge second,
                     out double maximumDeviation)
@@ -1075,7 +1075,7 @@ namespace RalveLin
                         continue;
                     }
 
-                    if (gtg(edge.Item2, open[i].Item2, out double deviation))
+                    if (TryMeasureEdgePairDeviation(edge.Item2, open[i].Item2, out double deviation))
                     {
                         return true;
                     }
@@ -1103,7 +1103,7 @@ namespace RalveLin
                         continue;
                     }
 
-                    if (gtg(edge, candidate, out double deviation))
+                    if (TryMeasureEdgePairDeviation(edge, candidate, out double deviation))
                     {
                         return true;
                     }
