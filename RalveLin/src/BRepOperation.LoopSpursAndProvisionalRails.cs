@@ -651,7 +651,7 @@ namespace RalveLin
 			/// Counts rail endpoints coinciding with the vertex; a count above 2 marks a branch,
 			/// and a count of exactly 1 marks an open chain end.
 			/// </summary>
-			internal int gqm(Vertex vertex)
+			internal int RailCountAtVertex(Vertex vertex)
 			{
 				int num = 0;
 				foreach (Edge rail in rails)
@@ -670,18 +670,18 @@ namespace RalveLin
 
 			internal bool gqn(Edge rail)
 			{
-				if (gqm(rail.Vertex1) <= 2)
+				if (RailCountAtVertex(rail.Vertex1) <= 2)
 				{
-					return gqm(rail.Vertex2) > 2;
+					return RailCountAtVertex(rail.Vertex2) > 2;
 				}
 				return true;
 			}
 
 			internal bool gqo(Edge edge)
 			{
-				if (gqm(edge.Vertex1) != 1)
+				if (RailCountAtVertex(edge.Vertex1) != 1)
 				{
-					return gqm(edge.Vertex2) == 1;
+					return RailCountAtVertex(edge.Vertex2) == 1;
 				}
 				return true;
 			}

@@ -900,9 +900,9 @@ namespace RalveLin
 
             private SupportTrimScope supportTrimScope;
 
-            internal int gqm(Vertex vertex1)
+            internal int RailCountAtVertex(Vertex vertex1)
             {
-                return railChainScope.gqm(vertex1);
+                return railChainScope.RailCountAtVertex(vertex1);
             }
 
             internal bool gqt(GeoPoint2D startPoint, GeoPoint position, out double sideMultiplier, out double gap)

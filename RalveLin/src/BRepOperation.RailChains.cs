@@ -116,9 +116,9 @@ if (rails.Any((Edge edge) => ReferenceEquals(edge.Vertex1, edge.Vertex2)))
 }
 // A rail with a vertex of gqm count 1 is preferred as the seed; with none found, the first rail is
 // used.
-Edge edge2 = list.FirstOrDefault((Edge edge) => gqm(edge.Vertex1) == 1 || gqm(edge.Vertex2) == 1) ?? list[0];
+Edge edge2 = list.FirstOrDefault((Edge edge) => RailCountAtVertex(edge.Vertex1) == 1 || RailCountAtVertex(edge.Vertex2) == 1) ?? list[0];
 // The tuple flag is true when the rail runs Vertex1 to Vertex2 in chain direction.
-bool flag = gqm(edge2.Vertex1) == 1 || gqm(edge2.Vertex2) != 1;
+bool flag = RailCountAtVertex(edge2.Vertex1) == 1 || RailCountAtVertex(edge2.Vertex2) != 1;
 orderedRails.Add(Tuple.Create(edge2, flag));
 list.Remove(edge2);
 Vertex chainStart = (flag ? edge2.Vertex1 : edge2.Vertex2);
