@@ -357,7 +357,7 @@ namespace RalveLin
 				double num2 = double.MaxValue;
 				foreach (Edge supportMarkerRail in supportMarkerRails)
 				{
-					if (supportMarkerRail?.Vertex1 == null || supportMarkerRail.Vertex2 == null || !assembly.gmw(supportMarkerRail))
+					if (supportMarkerRail?.Vertex1 == null || supportMarkerRail.Vertex2 == null || !assembly.IsPhysicalJunctionRail(supportMarkerRail))
 					{
 						continue;
 					}
@@ -574,7 +574,7 @@ namespace RalveLin
 
 			internal bool gqc(Edge marker)
 			{
-				if (gqb.assembly.gmw(marker))
+				if (gqb.assembly.IsPhysicalJunctionRail(marker))
 				{
 					return Math.Min(surviving | marker.Vertex1.Position, surviving | marker.Vertex2.Position) <= Precision.eps;
 				}
@@ -828,7 +828,7 @@ namespace RalveLin
 					return false;
 				}
 				Edge candidate = detachStart ? orderedRails[0].Item1 : orderedRails[orderedRails.Count - 1].Item1;
-				bool explicitPhysical = assembly.gmw(candidate);
+				bool explicitPhysical = assembly.IsPhysicalJunctionRail(candidate);
 				bool selectedTangent = gqs(candidate);
 				if (candidate?.Curve3D == null || explicitPhysical)
 				{

@@ -816,7 +816,7 @@ namespace RalveLin
             internal bool gmq(Edge key)
             {
                 // A live physical curved junction rail: marked physical and still a valid rail.
-                return gmw(key) && gmp(key);
+                return IsPhysicalJunctionRail(key) && gmp(key);
             }
 
             internal bool gmr(Edge rail)
@@ -838,10 +838,10 @@ namespace RalveLin
             internal bool gmv(Edge rail)
             {
                 // Calculation only: flagged and not marked as a physical curved junction rail.
-                return gmr(rail) && !gmw(rail);
+                return gmr(rail) && !IsPhysicalJunctionRail(rail);
             }
 
-            internal bool gmw(Edge rail)
+            internal bool IsPhysicalJunctionRail(Edge rail)
             {
                 return rail?.Curve3D != null && IxviToIsPhysicalCurvedJunctionRail(rail.Curve3D);
             }

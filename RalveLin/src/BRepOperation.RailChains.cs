@@ -461,7 +461,7 @@ if (rail?.Curve3D == null || gmr(rail))
 {
     return false;
 }
-return gmw(rail);
+return IsPhysicalJunctionRail(rail);
 }
 }
 }

@@ -229,7 +229,7 @@ namespace RalveLin
                 return rail != null &&
                     physicalRailReplacement.AllEdges.Any(
                         edge => ReferenceEquals(edge, rail)) &&
-                       grr.grn.gmw(rail) &&
+                       grr.grn.IsPhysicalJunctionRail(rail) &&
                        !grr.grn.gmv(rail);
             }
 
