@@ -819,7 +819,7 @@ namespace RalveLin
                 return IsPhysicalJunctionRail(key) && gmp(key);
             }
 
-            internal bool gmr(Edge rail)
+            internal bool IsCalculationOrConstructionRail(Edge rail)
             {
                 // Flagged: the rail's curve carries the calculation or the construction-only mark.
                 return rail?.Curve3D != null && (IsCalculationRail(rail) || IxviToIsConstructionOnlyRail(rail.Curve3D));
@@ -838,7 +838,7 @@ namespace RalveLin
             internal bool gmv(Edge rail)
             {
                 // Calculation only: flagged and not marked as a physical curved junction rail.
-                return gmr(rail) && !IsPhysicalJunctionRail(rail);
+                return IsCalculationOrConstructionRail(rail) && !IsPhysicalJunctionRail(rail);
             }
 
             internal bool IsPhysicalJunctionRail(Edge rail)

@@ -20,11 +20,11 @@ return false;
 }
 internal bool IsFlaggedRail(Edge rail)
 {
-return rail?.Curve3D != null && gmr(rail);
+return rail?.Curve3D != null && IsCalculationOrConstructionRail(rail);
 }
 internal bool IsUnflaggedRail(Edge rail)
 {
-return rail?.Curve3D != null && !gmr(rail);
+return rail?.Curve3D != null && !IsCalculationOrConstructionRail(rail);
 }
 internal bool IsRollingBallOrSphericalFillet(Edge edge)
 {
@@ -457,7 +457,7 @@ return true;
 internal bool IsProtectedRail(Edge rail)
 {
 // Rails with no 3D curve or that gmr flags are never protected.
-if (rail?.Curve3D == null || gmr(rail))
+if (rail?.Curve3D == null || IsCalculationOrConstructionRail(rail))
 {
     return false;
 }
