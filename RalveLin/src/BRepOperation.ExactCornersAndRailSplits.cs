@@ -165,7 +165,7 @@ public partial class BRepOperation : OctTree<BRepItem>
 
         internal bool gop(Edge rail)
         {
-            return rail?.Curve3D != null && gmv(rail);
+            return rail?.Curve3D != null && IsCalculationOnlyRail(rail);
         }
         internal bool goq(SimpleShape shape)
         {
@@ -365,7 +365,7 @@ public partial class BRepOperation : OctTree<BRepItem>
         }
         internal bool got(Edge rail)
         {
-            return rail != null && !gmv(rail) && (junctionFaces.Contains(rail.PrimaryFace) || junctionFaces.Contains(rail.SecondaryFace) || knownIntersections.TryGetValue(rail, out var known) && (junctionFaces.Contains(known.Item1) || junctionFaces.Contains(known.Item2)));
+            return rail != null && !IsCalculationOnlyRail(rail) && (junctionFaces.Contains(rail.PrimaryFace) || junctionFaces.Contains(rail.SecondaryFace) || knownIntersections.TryGetValue(rail, out var known) && (junctionFaces.Contains(known.Item1) || junctionFaces.Contains(known.Item2)));
         }
         internal bool gou(Edge candidateRail, GeoPoint contact, out double parameter, out double residual)
         {
@@ -612,11 +612,11 @@ public partial class BRepOperation : OctTree<BRepItem>
         }
         internal bool gpa(Edge edge)
         {
-            return gmv(edge);
+            return IsCalculationOnlyRail(edge);
         }
         internal bool gpb(Edge edge)
         {
-            return gmv(edge);
+            return IsCalculationOnlyRail(edge);
         }
     }
 }

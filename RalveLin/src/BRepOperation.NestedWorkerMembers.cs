@@ -835,7 +835,7 @@ namespace RalveLin
                 return UnionScope().IsDeletedOrMarkedEdge(rail);
             }
 
-            internal bool gmv(Edge rail)
+            internal bool IsCalculationOnlyRail(Edge rail)
             {
                 // Calculation only: flagged and not marked as a physical curved junction rail.
                 return IsCalculationOrConstructionRail(rail) && !IsPhysicalJunctionRail(rail);

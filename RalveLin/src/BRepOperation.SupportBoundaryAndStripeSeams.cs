@@ -230,7 +230,7 @@ namespace RalveLin
                     physicalRailReplacement.AllEdges.Any(
                         edge => ReferenceEquals(edge, rail)) &&
                        grr.grn.IsPhysicalJunctionRail(rail) &&
-                       !grr.grn.gmv(rail);
+                       !grr.grn.IsCalculationOnlyRail(rail);
             }
 
             internal bool grt(
