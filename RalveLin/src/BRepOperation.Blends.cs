@@ -939,7 +939,7 @@ namespace RalveLin
                         var owner = item.Key.Curve3D as RalveLin.GeoObject.IGeoObject;
                         if (owner != null &&
                             owner.UserData.ContainsData(IxviToPhysicalCurvedJunctionRailKey))
-                            return gmq(item.Key);
+                            return IsLivePhysicalJunctionRail(item.Key);
                     }
                 }
                 return false;

@@ -813,7 +813,7 @@ namespace RalveLin
                 return UnionScope().ValidRail(p0);
             }
 
-            internal bool gmq(Edge key)
+            internal bool IsLivePhysicalJunctionRail(Edge key)
             {
                 // A live physical curved junction rail: marked physical and still a valid rail.
                 return IsPhysicalJunctionRail(key) && gmp(key);
