@@ -803,7 +803,7 @@ namespace RalveLin
 
             public Func<Edge, bool> gmk;
 
-            internal void gml(string p0)
+            internal void LogUnionStage(string p0)
             {
                 UnionScope().LogStage(p0);
             }

@@ -154,7 +154,7 @@ return true;
 }
 internal bool TryTrimSupportByRailChain(Face sourceSupport, Face currentReplacement, IReadOnlyList<Edge> junctionRails, out Face trimmedReplacement, IReadOnlyList<Edge> railsWhichMustRemain = null)
 {
-gml("support rail trim entered rails=" + (junctionRails?.Count.ToString() ?? "0") + " surface=" + (sourceSupport?.Surface?.GetType().Name ?? "null"));
+LogUnionStage("support rail trim entered rails=" + (junctionRails?.Count.ToString() ?? "0") + " surface=" + (sourceSupport?.Surface?.GetType().Name ?? "null"));
 trimmedReplacement = null;
 if (junctionRails == null || junctionRails.Count == 0)
 {
@@ -300,7 +300,7 @@ foreach (Tuple<Edge, bool> item in orderedRails)
 // chain.
 Face face = gqy(gqw(sideMultiplier, sideMultiplier2));
 Face face2 = gqy(gqw(sideMultiplier2, sideMultiplier));
-gml("support rail trim candidates created");
+LogUnionStage("support rail trim candidates created");
 if (face == null && face2 == null)
 {
     return false;
@@ -317,7 +317,7 @@ if (allowDistributedJunctionPatches)
         GeoPoint2D someInnerPoint = currentReplacement.Area.GetSomeInnerPoint();
         bool flag3 = face != null && face.Area.Contains(someInnerPoint, false);
         bool flag4 = face2 != null && face2.Area.Contains(someInnerPoint, false);
-        gml("support rail trim retained-point test=" + flag3 + "/" + flag4);
+        LogUnionStage("support rail trim retained-point test=" + flag3 + "/" + flag4);
         if (flag3 != flag4)
         {
             trimmedReplacement = (flag3 ? face : face2);
@@ -330,11 +330,11 @@ if (allowDistributedJunctionPatches)
 }
 if (trimmedReplacement == null)
 {
-    gml("support rail trim area fallback started");
+    LogUnionStage("support rail trim area fallback started");
     item3 = BRepOperation.cnq(face);
     item4 = BRepOperation.cnq(face2);
     num3 = BRepOperation.cnq(currentReplacement);
-    gml("support rail trim area fallback completed");
+    LogUnionStage("support rail trim area fallback completed");
     // Candidates at or below max(eps, 1e-12 × current area) count as empty; e.g. area 100 gives a
     // threshold of 1e-10 unless eps is larger.
     double num4 = Math.Max(Precision.eps, num3 * 1E-12);
@@ -451,7 +451,7 @@ foreach (var (_, _, item16, _, item17) in list3)
     knownIntersections[item16] = new Tuple<Face, Face>(trimmedReplacement, item17);
 }
 trace?.Invoke("direct curved junction exact support chain shared surface=" + sourceSupport.Surface.GetType().Name + " rails=" + list3.Count + " areas=" + item3.ToString("G17") + "/" + item4.ToString("G17"));
-gml("support rail trim committed");
+LogUnionStage("support rail trim committed");
 return true;
 }
 internal bool IsProtectedRail(Edge rail)
