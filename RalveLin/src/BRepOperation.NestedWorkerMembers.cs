@@ -851,7 +851,7 @@ namespace RalveLin
                 return !UnionScope().IsRemovedEdge(calculationRail);
             }
 
-            internal void gnd(Edge edge2, string p1)
+            internal void RetireConstructionRail(Edge edge2, string p1)
             {
                 // The discarded rail leaves every registration: intersections, support rail lists and tangent rail slots.
                 if (edge2 == null) return;

@@ -275,7 +275,7 @@ if (!flag || !flag2)
         gms(edge2);
         IxviToSetRailOrigin(edge2.Curve3D, "pre-face-detached-terminal");
         trace?.Invoke("direct curved junction discarded terminal construction rail before face support=" + sourceSupport.GetHashCode() + " rail=" + edge2.GetHashCode() + " gaps=" + gap.ToString("G17") + "/" + gap2.ToString("G17"));
-        gnd(edge2, "pre-face-detached-terminal");
+        RetireConstructionRail(edge2, "pre-face-detached-terminal");
         return TryTrimSupportByRailChain(sourceSupport, currentReplacement, consumedChainRails, out trimmedReplacement, railsWhichMustRemain);
     }
     trace?.Invoke("direct curved junction chain endpoints not on replacement support=" + sourceSupport.GetHashCode() + " surface=" + sourceSupport.Surface.GetType().Name + " gaps=" + gap.ToString("G17") + "/" + gap2.ToString("G17"));
