@@ -143,7 +143,7 @@ namespace RalveLin
         private sealed class qs
         {
             public KeyValuePair<Vertex, List<Edge>> vertexToEdge;
-            public FilletStripesState gdq;
+            public FilletStripesState stripes;
 
             internal Edge gdr(Edge source, IxviToFilletStripeData stripe)
             {
@@ -170,7 +170,7 @@ namespace RalveLin
                     stripe.SectionEdge1 :
                     sourceEdge.Vertex2 == vertexToEdge.Key ?
                     stripe.SectionEdge2 : null;
-                gdq.WriteTrace("more-three-corner mapped[" + label + "]=" +
+                stripes.WriteTrace("more-three-corner mapped[" + label + "]=" +
                     (sectionEdge?.Curve3D == null ? "null" :
                     sectionEdge.Curve3D.StartPoint + " -> " + sectionEdge.Curve3D.EndPoint));
             }
@@ -192,7 +192,7 @@ namespace RalveLin
                 // the material is on.
                 GeoPoint p = arc.PointAt(i / 8.0);
                 return exactEndFace.Surface.GetDistance(p) <= endpointPrecision &&
-                    gdt.gdq.toRound.Contains(p - (gdt.gdq.radius * 0.05 * terminalNormal));
+                    gdt.stripes.toRound.Contains(p - (gdt.stripes.radius * 0.05 * terminalNormal));
             }
 
             internal bool
@@ -292,11 +292,11 @@ namespace RalveLin
         {
             public KeyValuePair<Vertex, int> item;
             public Edge endpointEdge;
-            public FilletStripesState geg;
+            public FilletStripesState stripes;
 
             internal bool
             geh(KeyValuePair<Edge, Tuple<Face, Face>> kv) =>
-                kv.Value.Item2 == geg.rawFillets[endpointEdge].Item2 &&
+                kv.Value.Item2 == stripes.rawFillets[endpointEdge].Item2 &&
                 kv.Value.Item1 != endpointEdge.PrimaryFace &&
                 kv.Value.Item1 != endpointEdge.SecondaryFace &&
                 kv.Value.Item1.Surface is CylindricalSurface &&
@@ -306,14 +306,14 @@ namespace RalveLin
         private sealed class rr
         {
             public Edge calculationEdge;
-            public FilletStripesState geq;
+            public FilletStripesState stripes;
             public Func<Edge, bool> ger, ges, geu;
 
             /// <summary>
             /// The indexer throws when key has no entry in collapsedTerminalBoundarySources.
             /// </summary>
             internal bool
-            gev(Edge key) => geq.collapsedTerminalBoundarySources[key] == calculationEdge;
+            gev(Edge key) => stripes.collapsedTerminalBoundarySources[key] == calculationEdge;
 
             internal bool gew(Edge edge) => edge == calculationEdge;
 
@@ -472,16 +472,16 @@ namespace RalveLin
             public ISurface contactSurface;
             public Face cylinderFace;
             public ICylinder cylinder;
-            public FilletStripesState gfp;
+            public FilletStripesState stripes;
 
             internal bool
             gfq(Vertex vertex)
             {
-                if (gfp.fzx(edge, vertex))
+                if (stripes.fzx(edge, vertex))
                 {
                     return true;
                 }
-                if (!gfp.selectedVertexUseCount.TryGetValue(vertex, out int uses) || uses != 1)
+                if (!stripes.selectedVertexUseCount.TryGetValue(vertex, out int uses) || uses != 1)
                 {
                     return false;
                 }
@@ -502,7 +502,7 @@ namespace RalveLin
                 < 1 - 1e-8;
 
             internal GeoPoint gfs(Vertex v, ref JointCenterScope data) =>
-                data.jointCenter + gfp.radius * (v.Position -
+                data.jointCenter + stripes.radius * (v.Position -
                     DropPL(v.Position, cylinder.Axis.Location, cylinder.Axis.Direction)).Normalized;
         }
 
