@@ -183,7 +183,7 @@ namespace RalveLin
 
 			public ICurve2D[] replacementCurves;
 
-			public StripeAssemblyScope gpg;
+			public StripeAssemblyScope assembly;
 
 			/// <summary>
 			/// Returns the first tangent rail of the selected edge that touches the support face,
@@ -192,14 +192,14 @@ namespace RalveLin
 			/// </summary>
 			internal Edge gph(Edge selected)
 			{
-				if (!gpg.tangentRailsBySelectedEdge.TryGetValue(selected, out var value))
+				if (!assembly.tangentRailsBySelectedEdge.TryGetValue(selected, out var value))
 				{
 					return null;
 				}
 				for (int i = 0; i < value.Length; i++)
 				{
 					Edge edge = value[i];
-					if (edge != null && ((gpg.knownIntersections.TryGetValue(edge, out var value2) && value2 != null && value2.Item1 == supportFace) || edge.PrimaryFace == supportFace || edge.SecondaryFace == supportFace))
+					if (edge != null && ((assembly.knownIntersections.TryGetValue(edge, out var value2) && value2 != null && value2.Item1 == supportFace) || edge.PrimaryFace == supportFace || edge.SecondaryFace == supportFace))
 					{
 						return edge;
 					}
@@ -621,13 +621,13 @@ namespace RalveLin
 		{
 			public Edge current;
 
-			public StripeAssemblyScope gqf;
+			public StripeAssemblyScope assembly;
 
 			internal bool gqg(Edge candidate)
 			{
-				if (!gqf.gny(candidate.Vertex1, current.Vertex1) && !gqf.gny(candidate.Vertex1, current.Vertex2) && !gqf.gny(candidate.Vertex2, current.Vertex1))
+				if (!assembly.gny(candidate.Vertex1, current.Vertex1) && !assembly.gny(candidate.Vertex1, current.Vertex2) && !assembly.gny(candidate.Vertex2, current.Vertex1))
 				{
-					return gqf.gny(candidate.Vertex2, current.Vertex2);
+					return assembly.gny(candidate.Vertex2, current.Vertex2);
 				}
 				return true;
 			}

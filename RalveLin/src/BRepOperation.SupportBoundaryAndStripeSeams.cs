@@ -174,7 +174,7 @@ namespace RalveLin
         private sealed class aam
         {
             public Face sourceFace;
-            public StripeAssemblyScope grn;
+            public StripeAssemblyScope assembly;
             public System.Func<(Face, Edge), bool> gro;
 
             public aam()
@@ -193,7 +193,7 @@ namespace RalveLin
                     return FaceContainsPoint3D(
                         sourceFace,
                         item.Item2.PointAt(0.5),
-                        grn.endpointTolerance)
+                        assembly.endpointTolerance)
                         ? 1
                         : 0;
                 }
@@ -229,8 +229,8 @@ namespace RalveLin
                 return rail != null &&
                     physicalRailReplacement.AllEdges.Any(
                         edge => ReferenceEquals(edge, rail)) &&
-                       grr.grn.IsPhysicalJunctionRail(rail) &&
-                       !grr.grn.IsCalculationOnlyRail(rail);
+                       grr.assembly.IsPhysicalJunctionRail(rail) &&
+                       !grr.assembly.IsCalculationOnlyRail(rail);
             }
 
             internal bool grt(
@@ -275,7 +275,7 @@ namespace RalveLin
         {
             public Face trimmedStripe;
             public Face stripeFace;
-            public StripeAssemblyScope gsb;
+            public StripeAssemblyScope assembly;
 
             public aau()
             {
@@ -297,8 +297,8 @@ namespace RalveLin
                 // radius-relative floor that never drops below 1e-8. Example: endpointTolerance
                 // 1e-6 and radius 5 give max(2e-5, 5e-8) = 2e-5.
                 double tolerance = System.Math.Max(
-                    gsb.endpointTolerance * 20d,
-                    System.Math.Max(1d, System.Math.Abs(gsb.radius)) * 1e-8);
+                    assembly.endpointTolerance * 20d,
+                    System.Math.Max(1d, System.Math.Abs(assembly.radius)) * 1e-8);
                 Edge bestCandidate = null;
                 double bestDeviation = double.MaxValue;
                 foreach (Edge edge in trimmedStripe.AllEdges)
