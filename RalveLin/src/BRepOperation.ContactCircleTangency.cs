@@ -765,7 +765,7 @@ namespace RalveLin
         private sealed class xu
         {
             public System.Diagnostics.Stopwatch ixvitoResultStageWatch;
-            public BRepOperation gjh;
+            public BRepOperation owner;
 
             public xu()
             {
@@ -775,9 +775,9 @@ namespace RalveLin
             {
                 if (ixvitoResultStageWatch != null)
                 {
-                    BRepOperation.IxviToTraceBRepStage(gjh.operation + " result " + stage +
+                    BRepOperation.IxviToTraceBRepStage(owner.operation + " result " + stage +
                         " ms=" + ixvitoResultStageWatch.ElapsedMilliseconds);
-                    gjh.IxviToTracePlanarIntersectionVertices("result " + stage);
+                    owner.IxviToTracePlanarIntersectionVertices("result " + stage);
                 }
             }
         }
@@ -844,7 +844,7 @@ namespace RalveLin
                 // All 17 samples, at 0, 1/16 up to 1, must lie within the smaller of the operation
                 // precision and eps of some accounted border.
                 return e.Curve3D != null && Enumerable.All(Enumerable.Range(0, 17), i => accountedBorders.Any(c =>
-                    c.DistanceTo(e.Curve3D.PointAt(i / 16.0)) <= Math.Min(gjr.gjj.gjh.precision, Precision.eps)));
+                    c.DistanceTo(e.Curve3D.PointAt(i / 16.0)) <= Math.Min(gjr.gjj.owner.precision, Precision.eps)));
             }
         }
 
