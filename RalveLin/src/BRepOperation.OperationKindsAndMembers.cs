@@ -294,7 +294,7 @@ namespace RalveLin
             return new GeoPoint(x / vertices.Length, y / vertices.Length, z / vertices.Length);
         }
 
-        internal static double cnq(Face face)
+        internal static double FaceArea(Face face)
         {
             // the area of the face: exact for planes, else summed over a grid of the uv domain
             if (face == null) return 0.0;

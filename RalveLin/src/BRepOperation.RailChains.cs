@@ -331,9 +331,9 @@ if (allowDistributedJunctionPatches)
 if (trimmedReplacement == null)
 {
     LogUnionStage("support rail trim area fallback started");
-    item3 = BRepOperation.cnq(face);
-    item4 = BRepOperation.cnq(face2);
-    num3 = BRepOperation.cnq(currentReplacement);
+    item3 = BRepOperation.FaceArea(face);
+    item4 = BRepOperation.FaceArea(face2);
+    num3 = BRepOperation.FaceArea(currentReplacement);
     LogUnionStage("support rail trim area fallback completed");
     // Candidates at or below max(eps, 1e-12 × current area) count as empty; e.g. area 100 gives a
     // threshold of 1e-10 unless eps is larger.
