@@ -354,7 +354,7 @@ namespace RalveLin
             internal bool fte(Edge edge)
             {
                 return edge != null &&
-                    BRepOperation.cra(edge, topVertex) &&
+                    BRepOperation.EdgeTouchesVertex(edge, topVertex) &&
                     ((ReferenceEquals(edge.PrimaryFace, cylinderFaces[0]) &&
                       ReferenceEquals(edge.SecondaryFace, cylinderFaces[1])) ||
                      (ReferenceEquals(edge.SecondaryFace, cylinderFaces[0]) &&
@@ -676,7 +676,7 @@ namespace RalveLin
                 return edge != null &&
                     !ReferenceEquals(edge, fto.selected) &&
                     edge.Curve3D is Line &&
-                    BRepOperation.cra(edge, fto.topVertex) &&
+                    BRepOperation.EdgeTouchesVertex(edge, fto.topVertex) &&
                     ((ReferenceEquals(
                           edge.PrimaryFace,
                           fto.sideFaces[sideIndex]) &&
@@ -701,7 +701,7 @@ namespace RalveLin
             {
                 return edge != null &&
                     edge.Curve3D is Line &&
-                    BRepOperation.cra(edge, fto.bottomVertex) &&
+                    BRepOperation.EdgeTouchesVertex(edge, fto.bottomVertex) &&
                     ((ReferenceEquals(
                           edge.PrimaryFace,
                           fto.sideFaces[sideIndex]) &&

@@ -475,7 +475,7 @@ namespace RalveLin
             if (replacementStart != null && sharedStart != null && !ReferenceEquals(replacementStart, sharedStart)) sharedStart.MergeWith(replacementStart);
         }
 
-        internal static bool cra(Edge edge, Vertex topVertex)
+        internal static bool EdgeTouchesVertex(Edge edge, Vertex topVertex)
         {
             return edge.Vertex1 == topVertex || edge.Vertex2 == topVertex;
         }
