@@ -739,7 +739,7 @@ namespace RalveLin
             return (edge.Vertex1.Position | incidence.jointVertex.Position) <= incidence.vertexTolerance || (edge.Vertex2.Position | incidence.jointVertex.Position) <= incidence.vertexTolerance;
         }
 
-        internal static bool cyb(Face face2, Edge edge)
+        internal static bool IsEdgeOfFace(Face face2, Edge edge)
         {
             // the edge is shared with (bounds) the face
             return edge.PrimaryFace == face2 || edge.SecondaryFace == face2;
