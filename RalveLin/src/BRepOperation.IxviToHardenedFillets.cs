@@ -212,8 +212,8 @@ namespace RalveLin {
               double secondResidual = double.MaxValue;
               if (lookup.expectedSection != null)
               {
-                firstResidual = BRepOperation.cyc(lookup.stripe.SectionEdge1, ref lookup);
-                secondResidual = BRepOperation.cyc(lookup.stripe.SectionEdge2, ref lookup);
+                firstResidual = BRepOperation.ExpectedSectionDeviation(lookup.stripe.SectionEdge1, ref lookup);
+                secondResidual = BRepOperation.ExpectedSectionDeviation(lookup.stripe.SectionEdge2, ref lookup);
                 // The section edge whose residual to the expected section is smaller wins, and a
                 // tie goes to SectionEdge1. With no expected section, the edge is chosen by which
                 // end of the source touches the joint vertex.

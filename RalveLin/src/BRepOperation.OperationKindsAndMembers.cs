@@ -745,7 +745,7 @@ namespace RalveLin
             return edge.PrimaryFace == face2 || edge.SecondaryFace == face2;
         }
 
-        private static double cyc(Edge sectionEdge1, ref ExpectedSectionLookup lookup)
+        private static double ExpectedSectionDeviation(Edge sectionEdge1, ref ExpectedSectionLookup lookup)
         {
             // how far the section edge deviates from the expected section
             if (sectionEdge1?.Curve3D == null || lookup.expectedSection == null) return double.MaxValue;
