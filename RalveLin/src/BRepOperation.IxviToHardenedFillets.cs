@@ -430,11 +430,11 @@ namespace RalveLin {
                 }
                 ICurve firstSegment;
                 ICurve secondSegment;
-                if (!BRepOperation.cyf(composite.firstSupports[index], composite.firstContacts[index],
+                if (!BRepOperation.TryMakeSupportConnector(composite.firstSupports[index], composite.firstContacts[index],
                                        composite.liveContacts[index],
                                        out composite.firstConnectorPCurves[index],
                                        out firstSegment, ref corner) ||
-                    !BRepOperation.cyf(composite.secondSupports[index], composite.liveContacts[index],
+                    !BRepOperation.TryMakeSupportConnector(composite.secondSupports[index], composite.liveContacts[index],
                                        composite.secondContacts[index],
                                        out composite.secondConnectorPCurves[index],
                                        out secondSegment, ref corner))

@@ -779,7 +779,7 @@ namespace RalveLin
             return res;
         }
 
-        private static bool cyf(Face p0, GeoPoint p1, GeoPoint p2, out ICurve2D p3, out ICurve firstSegment, ref CornerPatchContext corner)
+        private static bool TryMakeSupportConnector(Face p0, GeoPoint p1, GeoPoint p2, out ICurve2D p3, out ICurve firstSegment, ref CornerPatchContext corner)
         {
             // the connector on the support from p1 to p2: a straight line in the support's parameter space
             p3 = null;
