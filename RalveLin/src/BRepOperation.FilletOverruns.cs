@@ -101,8 +101,8 @@ namespace RalveLin
 					IxviToFilletStripeData secondStripe = this.filletStripes[secondNeighbour];
 					Edge firstCommonRail = BRepOperation.TangentRailOnPlane(firstStripe, junction.commonPlane);
 					Edge secondCommonRail = BRepOperation.TangentRailOnPlane(secondStripe, junction.commonPlane);
-					Edge firstOtherRail = BRepOperation.daf(firstStripe, junction.commonPlane);
-					Edge secondOtherRail = BRepOperation.daf(secondStripe, junction.commonPlane);
+					Edge firstOtherRail = BRepOperation.OtherTangentRail(firstStripe, junction.commonPlane);
+					Edge secondOtherRail = BRepOperation.OtherTangentRail(secondStripe, junction.commonPlane);
 					Edge firstSection = BRepOperation.SectionEdgeAtVertex(firstStripe, firstVertex);
 					Edge secondSection = BRepOperation.SectionEdgeAtVertex(secondStripe, secondVertex);
 					if (firstCommonRail?.Curve3D == null || secondCommonRail?.Curve3D == null || firstOtherRail?.Curve3D == null || secondOtherRail?.Curve3D == null || firstSection?.Curve3D == null || secondSection?.Curve3D == null)

@@ -842,7 +842,7 @@ namespace RalveLin
                 : CurveSurfaceResidual(firstStripe.TangentRailOnSupport2.Curve3D, commonPlane.Surface) < CurveSurfaceResidual(firstStripe.TangentRailOnSupport1.Curve3D, commonPlane.Surface) ? firstStripe.TangentRailOnSupport2 : firstStripe.TangentRailOnSupport1;
         }
 
-        private static Edge daf(IxviToFilletStripeData firstStripe, Face commonPlane)
+        private static Edge OtherTangentRail(IxviToFilletStripeData firstStripe, Face commonPlane)
         {
             // the tangent rail of the stripe on the other support
             return TangentRailOnPlane(firstStripe, commonPlane) == firstStripe.TangentRailOnSupport1 ? firstStripe.TangentRailOnSupport2 : firstStripe.TangentRailOnSupport1;
