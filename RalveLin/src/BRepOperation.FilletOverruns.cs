@@ -128,7 +128,7 @@ namespace RalveLin
 					GeoPoint trimmedPoint;
 					IxviToFilletStripeData firstTrimmed;
 					string firstTrimReason;
-					if (!BRepOperation.gav(junction.commonPlane, firstNeighbour, firstStripe, firstSection.Curve3D, firstContact, junction.pole, firstCommonRail, out firstTrimmed, out trimmedCurve, out trimmedPoint, out firstTrimReason, new GeoPoint?(BRepOperation.dal(firstStripe.Support1, ref junction)), new GeoPoint?(BRepOperation.dal(firstStripe.Support2, ref junction)), null) || firstTrimmed == null)
+					if (!BRepOperation.gav(junction.commonPlane, firstNeighbour, firstStripe, firstSection.Curve3D, firstContact, junction.pole, firstCommonRail, out firstTrimmed, out trimmedCurve, out trimmedPoint, out firstTrimReason, new GeoPoint?(BRepOperation.FirstStripeEndOnSupport(firstStripe.Support1, ref junction)), new GeoPoint?(BRepOperation.FirstStripeEndOnSupport(firstStripe.Support2, ref junction)), null) || firstTrimmed == null)
 					{
 						this.WriteTrace("closed existing-overrun reject: first stripe trim " + (firstTrimReason ?? "failed"));
 						return false;

@@ -892,7 +892,7 @@ namespace RalveLin
             search.found = true;
         }
 
-        private static GeoPoint dal(Face support1, ref PoleJunctionScope junction)
+        private static GeoPoint FirstStripeEndOnSupport(Face support1, ref PoleJunctionScope junction)
         {
             // where the first stripe ends on the support: at the pole on the common plane, else at its other contact
             return support1 == junction.commonPlane ? junction.pole : junction.firstOtherContact;
