@@ -143,7 +143,7 @@ namespace RalveLin
 					junction.secondOtherContact = ((secondSection.Curve3D.StartPoint | secondContact) <= (secondSection.Curve3D.EndPoint | secondContact)) ? secondSection.Curve3D.EndPoint : secondSection.Curve3D.StartPoint;
 					string secondTrimReason;
 					IxviToFilletStripeData secondTrimmed;
-					if (!BRepOperation.gav(junction.commonPlane, secondNeighbour, secondStripe, secondSection.Curve3D, secondContact, junction.pole, secondCommonRail, out secondTrimmed, out trimmedCurve, out trimmedPoint, out secondTrimReason, new GeoPoint?(BRepOperation.dam(secondStripe.Support1, ref junction)), new GeoPoint?(BRepOperation.dam(secondStripe.Support2, ref junction)), null) || secondTrimmed == null)
+					if (!BRepOperation.gav(junction.commonPlane, secondNeighbour, secondStripe, secondSection.Curve3D, secondContact, junction.pole, secondCommonRail, out secondTrimmed, out trimmedCurve, out trimmedPoint, out secondTrimReason, new GeoPoint?(BRepOperation.SecondStripeEndOnSupport(secondStripe.Support1, ref junction)), new GeoPoint?(BRepOperation.SecondStripeEndOnSupport(secondStripe.Support2, ref junction)), null) || secondTrimmed == null)
 					{
 						this.WriteTrace("closed existing-overrun reject: second stripe trim " + (secondTrimReason ?? "failed"));
 						return false;

@@ -898,7 +898,7 @@ namespace RalveLin
             return support1 == junction.commonPlane ? junction.pole : junction.firstOtherContact;
         }
 
-        private static GeoPoint dam(Face support1, ref PoleJunctionScope junction)
+        private static GeoPoint SecondStripeEndOnSupport(Face support1, ref PoleJunctionScope junction)
         {
             return support1 == junction.commonPlane ? junction.pole : junction.secondOtherContact;
         }
