@@ -362,8 +362,8 @@ namespace RalveLin
 				pole = GeoPoint.Origin;
 				reason = null;
 				rails.@extension = Math.Max(Math.Abs(this.radius) * 6.0, (rails.firstContact | rails.secondContact) + Math.Abs(this.radius) * 2.0);
-				ICurve firstExtended = BRepOperation.daj(rails.firstRail, rails.firstContact, rails.@extension, rails.commonPlane);
-				ICurve secondExtended = BRepOperation.daj(rails.secondRail, rails.secondContact, rails.@extension, rails.commonPlane);
+				ICurve firstExtended = BRepOperation.ExtendedRailCurve(rails.firstRail, rails.firstContact, rails.@extension, rails.commonPlane);
+				ICurve secondExtended = BRepOperation.ExtendedRailCurve(rails.secondRail, rails.secondContact, rails.@extension, rails.commonPlane);
 				if (firstExtended == null || secondExtended == null)
 				{
 					reason = "common rail extension failed";

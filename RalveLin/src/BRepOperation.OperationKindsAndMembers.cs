@@ -864,7 +864,7 @@ namespace RalveLin
             return Math.Abs(commonPlane.Surface.GetDistance(s)) <= Math.Abs(commonPlane.Surface.GetDistance(e)) ? s : e;
         }
 
-        internal static ICurve daj(Edge firstRail, GeoPoint firstContact, double p2, Face commonPlane)
+        internal static ICurve ExtendedRailCurve(Edge firstRail, GeoPoint firstContact, double p2, Face commonPlane)
         {
             // the rail continued beyond its ends: a line by p2 both ways, a circular arc to the full circle
             ICurve curve = firstRail?.Curve3D;
