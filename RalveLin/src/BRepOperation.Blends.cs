@@ -927,7 +927,7 @@ namespace RalveLin
 
             /// <summary>
             /// Only pairs whose first face is cylindrical and whose curve is marked as a physical
-            /// curved junction rail are passed on to gmq. Everything else returns false.
+            /// curved junction rail are passed on to IsLivePhysicalJunctionRail. Everything else returns false.
             /// </summary>
             internal bool goj(
         System.Collections.Generic.KeyValuePair<Edge, System.Tuple<RalveLin.GeoObject.Face, RalveLin.GeoObject.Face>> item)

@@ -774,7 +774,7 @@ namespace RalveLin
                 }
                 // Greedy pairing. Each boundary that is still free takes a later free boundary
                 // whose endpoints match within pairTolerance, in either direction, and whose whole
-                // geometry gtg confirms. Matching endpoints alone do not count as a match.
+                // geometry TryMeasureEdgePairDeviation confirms. Matching endpoints alone do not count as a match.
                 bool[] completedPairs = new bool[open.Count];
                 int stitched = 0;
                 for (int candidateIndex = 0; candidateIndex < open.Count; ++candidateIndex)

@@ -337,7 +337,7 @@ namespace RalveLin
                         Console.Error.WriteLine("[RoundEdges plane-linear extended] endpoint wire " + details.label
                             + " failed " + exception.GetType().Name + ": " + exception.Message);
                     }
-                    // An exception yields null directly and does not go through fxh.fxf.
+                    // An exception yields null directly and does not go through extendedScope.RejectWire.
                     return null;
                 }
             }

@@ -1591,7 +1591,7 @@ namespace RalveLin
 
             internal Face RejectWire(string p0, ref TraceLabelScope details)
             {
-                // Always null, so a caller can write "return extendedScope.fxf(...)".
+                // Always null, so a caller can write "return extendedScope.RejectWire(...)".
                 if (traceLocal)
                     Console.Error.WriteLine("[RoundEdges plane-linear extended] endpoint wire " + details.label + " reject: " + p0);
                 return null;

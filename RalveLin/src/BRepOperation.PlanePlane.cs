@@ -504,7 +504,7 @@ namespace RalveLin
                         return true;
                     }
 
-                    // Central difference with h = 1e-5. Both probes go through cua, so near the
+                    // Central difference with h = 1e-5. Both probes go through ClampFilletParameter, so near the
                     // ends of the range they can fold together. rightV <= leftV means no usable
                     // slope is left.
                     double h = 1e-5;

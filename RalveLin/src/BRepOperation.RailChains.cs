@@ -114,7 +114,7 @@ if (rails.Any((Edge edge) => ReferenceEquals(edge.Vertex1, edge.Vertex2)))
 {
     return false;
 }
-// A rail with a vertex of gqm count 1 is preferred as the seed; with none found, the first rail is
+// A rail with a vertex of RailCountAtVertex count 1 is preferred as the seed; with none found, the first rail is
 // used.
 Edge edge2 = list.FirstOrDefault((Edge edge) => RailCountAtVertex(edge.Vertex1) == 1 || RailCountAtVertex(edge.Vertex2) == 1) ?? list[0];
 // The tuple flag is true when the rail runs Vertex1 to Vertex2 in chain direction.
@@ -456,7 +456,7 @@ return true;
 }
 internal bool IsProtectedRail(Edge rail)
 {
-// Rails with no 3D curve or that gmr flags are never protected.
+// Rails with no 3D curve or that IsCalculationOrConstructionRail flags are never protected.
 if (rail?.Curve3D == null || IsCalculationOrConstructionRail(rail))
 {
     return false;

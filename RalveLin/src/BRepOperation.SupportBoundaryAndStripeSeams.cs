@@ -104,7 +104,7 @@ namespace RalveLin
             internal bool gqz((Edge First, Edge Second, Edge Rail, bool Kept, Face Replacement) replacement)
             {
                 // True when the rail is missing from the committed trimmed face, missing from this
-                // replacement, or gqr.gmu accepts it. Only a rail present in both faces is sent on
+                // replacement, or assembly.gmu accepts it. Only a rail present in both faces is sent on
                 // to gmu.
                 return !committedTrimmedReplacement.AllEdges.Contains(replacement.Rail) ||
                        !replacement.Replacement.AllEdges.Contains(replacement.Rail) ||
@@ -224,7 +224,7 @@ namespace RalveLin
                 Edge rail)
             {
                 // The rail must belong to the physical replacement by reference, and it must pass
-                // gmw and fail gmv. The null check comes first, so the delegates never see a null
+                // IsPhysicalJunctionRail and fail IsCalculationOnlyRail. The null check comes first, so the delegates never see a null
                 // rail.
                 return rail != null &&
                     physicalRailReplacement.AllEdges.Any(
@@ -743,7 +743,7 @@ namespace RalveLin
                     return true;
                 }
 
-                // When the quick sampling is not close enough, the edges go to gtg, which samples
+                // When the quick sampling is not close enough, the edges go to TryMeasureEdgePairDeviation, which samples
                 // again without the cache and then tries the projection test.
                 return TryMeasureEdgePairDeviation(first, second, out double fallbackDeviation);
             }
