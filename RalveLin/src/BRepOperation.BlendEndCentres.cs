@@ -409,7 +409,7 @@ if (!double.IsFinite(newParameter)) return null;
 return (oldStart | oldEndpoint) <= (oldEnd | oldEndpoint) ? oldRail.Trim(newParameter, 1.0) : oldRail.Trim(0.0, newParameter);
 }
 
-internal Edge ggz(GeoPoint expectedStart, GeoPoint expectedEnd, params Edge[] excluded)
+internal Edge NewFaceEdgeBetween(GeoPoint expectedStart, GeoPoint expectedEnd, params Edge[] excluded)
 {
 Edge best = null; double bestScore = double.MaxValue;
 double endpointMargin = tolerance * 20.0;

@@ -577,22 +577,22 @@ namespace RalveLin
 
             internal Edge ggz(GeoPoint anchorOnRail1, GeoPoint anchorOnRail2)
             {
-                return TruncationScope().ggz(anchorOnRail1, anchorOnRail2);
+                return TruncationScope().NewFaceEdgeBetween(anchorOnRail1, anchorOnRail2);
             }
 
             internal Edge ggz(GeoPoint startPoint, GeoPoint endPoint, Edge newJointSection)
             {
-                return TruncationScope().ggz(startPoint, endPoint, newJointSection);
+                return TruncationScope().NewFaceEdgeBetween(startPoint, endPoint, newJointSection);
             }
 
             internal Edge ggz(GeoPoint anchorOnRail1, GeoPoint anchorOnRail2, Edge newJointSection, Edge newOtherSection)
             {
-                return TruncationScope().ggz(anchorOnRail1, anchorOnRail2, newJointSection, newOtherSection);
+                return TruncationScope().NewFaceEdgeBetween(anchorOnRail1, anchorOnRail2, newJointSection, newOtherSection);
             }
 
             internal Edge ggz(GeoPoint startPoint, GeoPoint endPoint, Edge newJointSection, Edge newOtherSection, Edge provisionalRail1)
             {
-                return TruncationScope().ggz(startPoint, endPoint, newJointSection, newOtherSection, provisionalRail1);
+                return TruncationScope().NewFaceEdgeBetween(startPoint, endPoint, newJointSection, newOtherSection, provisionalRail1);
             }
 
             internal bool gha(Edge candidate)
