@@ -1123,18 +1123,18 @@ namespace RalveLin
                         // Coons junction faces always go through gtu, even when they are valid.
                         if (sewFace.Surface is CoonsBoundarySurface && junctionFaces.Contains(sewFace))
                         {
-                            gtu(sewFace, sewFace.OutlineEdges);
+                            NormalizeLoopPCurveDirections(sewFace, sewFace.OutlineEdges);
                             for (int holeIndex = 0; holeIndex < sewFace.HoleCount; ++holeIndex)
-                                gtu(sewFace, sewFace.HoleEdges(holeIndex));
+                                NormalizeLoopPCurveDirections(sewFace, sewFace.HoleEdges(holeIndex));
                         }
                         string validationDiagnostic;
                         bool validSewFace = RalveLin.GeoObject.BRepDiagnostics.ValidateFaceLoopsStrict(
                             sewFace, pairTolerance, out validationDiagnostic);
                         if (!validSewFace)
                         {
-                            gtu(sewFace, sewFace.OutlineEdges);
+                            NormalizeLoopPCurveDirections(sewFace, sewFace.OutlineEdges);
                             for (int holeIndex = 0; holeIndex < sewFace.HoleCount; ++holeIndex)
-                                gtu(sewFace, sewFace.HoleEdges(holeIndex));
+                                NormalizeLoopPCurveDirections(sewFace, sewFace.HoleEdges(holeIndex));
                             gty(sewFace);
                             validSewFace = RalveLin.GeoObject.BRepDiagnostics.ValidateFaceLoopsStrict(
                                 sewFace, pairTolerance, out validationDiagnostic);

@@ -1031,7 +1031,7 @@ namespace RalveLin
                 SewingScope().MergeLoopVertices(sewFace, p1?.ToArray());
             }
 
-            internal void gtu(Face sewFace, IEnumerable<Edge> outlineEdges)
+            internal void NormalizeLoopPCurveDirections(Face sewFace, IEnumerable<Edge> outlineEdges)
             {
                 SewingScope().NormalizeLoopPCurveDirections(sewFace, outlineEdges?.ToArray());
             }
