@@ -1104,7 +1104,7 @@ namespace RalveLin
                     ++stitched;
                 }
                 // Each face is cleaned, its periodic 2D curves are normalized, and it is validated
-                // strictly. An invalid face gets two more repair tries: one with gtu and gty, then
+                // strictly. An invalid face gets two more repair tries: one with NormalizeLoopPCurveDirections and gty, then
                 // one with gpf.
                 bool validAllFaces = true;
                 for (int faceIndex = 0; faceIndex < faces.Length; ++faceIndex)
@@ -1120,7 +1120,7 @@ namespace RalveLin
                             trace?.Invoke("known closed-face periodic pcurve normalization failed index=" +
                                 faceIndex + " surface=" + (sewFace.Surface?.GetType().Name ?? "null") +
                                 " reason=" + normalizationDiagnostic);
-                        // Coons junction faces always go through gtu, even when they are valid.
+                        // Coons junction faces always go through NormalizeLoopPCurveDirections, even when they are valid.
                         if (sewFace.Surface is CoonsBoundarySurface && junctionFaces.Contains(sewFace))
                         {
                             NormalizeLoopPCurveDirections(sewFace, sewFace.OutlineEdges);
