@@ -171,8 +171,8 @@ namespace RalveLin
 					IxviToFilletStripeData secondStripe = this.filletStripes[transition.Item6];
 					Edge firstSection = BRepOperation.SectionEdgeAtVertex(firstStripe, transition.Item5);
 					Edge secondSection = BRepOperation.SectionEdgeAtVertex(secondStripe, transition.Item7);
-					ICurve firstSectionCurve = BRepOperation.dao(firstStripe, firstSection);
-					ICurve secondSectionCurve = BRepOperation.dao(secondStripe, secondSection);
+					ICurve firstSectionCurve = BRepOperation.StripeSectionCurve(firstStripe, firstSection);
+					ICurve secondSectionCurve = BRepOperation.StripeSectionCurve(secondStripe, secondSection);
 					if (firstSection?.Curve3D == null || secondSection?.Curve3D == null || firstSectionCurve == null || secondSectionCurve == null)
 					{
 						return false;

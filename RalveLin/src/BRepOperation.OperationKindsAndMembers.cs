@@ -943,7 +943,7 @@ namespace RalveLin
             return true;
         }
 
-        private static ICurve dao(IxviToFilletStripeData firstStripe, Edge firstSection)
+        private static ICurve StripeSectionCurve(IxviToFilletStripeData firstStripe, Edge firstSection)
         {
             // the 3D curve of the stripe's section edge
             return firstSection?.Curve3D?.Clone();
