@@ -81,7 +81,7 @@ namespace RalveLin {
                   {
                     if (edge != null && edge.Curve3D != null) {
                         bool sel = edgeSet1.Contains(edge);
-                        bool inc = BRepOperation.cya(edge, ref incidence);
+                        bool inc = BRepOperation.EndsAtJointVertex(edge, ref incidence);
                         bool shr = BRepOperation.IsEdgeOfFace(face2, edge);
                         this.WriteTrace("more-three live candidate first=" + BRepOperation.IxviToFaceBrief(face1) +
                           " second=" + BRepOperation.IxviToFaceBrief(face2) +
@@ -94,7 +94,7 @@ namespace RalveLin {
                     // A live link is an edge that is not in this.edges, touches the joint vertex
                     // and is shared with a support of the second stripe. The Add on edgeSet2 keeps
                     // one edge from being counted twice when it borders more than one face pair.
-                    if (edge != null && !edgeSet1.Contains(edge) && BRepOperation.cya(edge, ref incidence) && (BRepOperation.IsEdgeOfFace(face2, edge) && edgeSet2.Add(edge)))
+                    if (edge != null && !edgeSet1.Contains(edge) && BRepOperation.EndsAtJointVertex(edge, ref incidence) && (BRepOperation.IsEdgeOfFace(face2, edge) && edgeSet2.Add(edge)))
                       liveLinks.Add(new Tuple<Edge, Face, Face>(edge, face1, face2));
                   }
                 }

@@ -731,7 +731,7 @@ namespace RalveLin
             return RailPCurveOnSupport(oldRail, support);
         }
 
-        private static bool cya(Edge edge, ref JointVertexIncidence incidence)
+        private static bool EndsAtJointVertex(Edge edge, ref JointVertexIncidence incidence)
         {
             // the edge ends at the joint vertex
             if (incidence.jointVertex == null) return false;
