@@ -469,7 +469,7 @@ namespace RalveLin
             return res;
         }
 
-        private static void cqp(Vertex replacementStart, Vertex sharedStart, ref BestBoundaryMatch best)
+        private static void MergeReplacementVertex(Vertex replacementStart, Vertex sharedStart, ref BestBoundaryMatch best)
         {
             // the replacement boundary's vertex is merged onto the shared boundary's vertex
             if (replacementStart != null && sharedStart != null && !ReferenceEquals(replacementStart, sharedStart)) sharedStart.MergeWith(replacementStart);

@@ -516,8 +516,8 @@ namespace RalveLin
                 Vertex replacementEnd = best.bestBoundary.Vertex2;
                 // The replacement's vertices are merged onto the shared boundary's vertices in the
                 // matched orientation before the face is remapped.
-                BRepOperation.cqp(replacementStart, sharedStart, ref best);
-                BRepOperation.cqp(replacementEnd, sharedEnd, ref best);
+                BRepOperation.MergeReplacementVertex(replacementStart, sharedStart, ref best);
+                BRepOperation.MergeReplacementVertex(replacementEnd, sharedEnd, ref best);
                 if (!sharedBoundary.RemapFacePreservingCurve3D(clonedSourceFace, best.bestFace, curve2D, forwardAgainstExact))
                 {
                     return false;
