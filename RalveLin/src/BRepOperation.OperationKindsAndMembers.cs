@@ -456,7 +456,7 @@ namespace RalveLin
             return count;
         }
 
-        internal static double cqo(ICurve curve3D, ICurve curve3D2)
+        internal static double MaxCurveDeviation(ICurve curve3D, ICurve curve3D2)
         {
             // the greatest distance of sample points of either curve from the other curve
             double res = 0.0;
@@ -749,7 +749,7 @@ namespace RalveLin
         {
             // how far the section edge deviates from the expected section
             if (sectionEdge1?.Curve3D == null || lookup.expectedSection == null) return double.MaxValue;
-            return cqo(sectionEdge1.Curve3D, lookup.expectedSection);
+            return MaxCurveDeviation(sectionEdge1.Curve3D, lookup.expectedSection);
         }
 
         private static void ReplaceSectionInStripe(IxviToFilletStripeData firstStripe, Edge firstJoint, Edge exactFirstSection)

@@ -483,7 +483,7 @@ namespace RalveLin
                         {
                             continue;
                         }
-                        double curveResidual = BRepOperation.cqo(sharedBoundary.Curve3D, allEdge.Curve3D);
+                        double curveResidual = BRepOperation.MaxCurveDeviation(sharedBoundary.Curve3D, allEdge.Curve3D);
                         if (double.IsFinite(curveResidual) && !(curveResidual > unchangedBoundaryTolerance))
                         {
                             double score = endpointDistance + curveResidual;
