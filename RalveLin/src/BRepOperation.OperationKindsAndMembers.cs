@@ -373,7 +373,7 @@ namespace RalveLin
             }
         }
 
-        private static double coj(ICurve2D oldCurve, ref CurveRepairFace faceScope, ref CurveRepairEdge edgeScope, ref CurveRepairDirection directionScope)
+        private static double PCurveDeviation(ICurve2D oldCurve, ref CurveRepairFace faceScope, ref CurveRepairEdge edgeScope, ref CurveRepairDirection directionScope)
         {
             // the greatest distance of the pcurve (on the face's surface) from the edge's 3D curve, the ends in the edge's direction
             ISurface surface = faceScope.repairFace.Surface;

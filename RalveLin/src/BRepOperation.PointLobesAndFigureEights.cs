@@ -689,7 +689,7 @@ namespace RalveLin
                         continue;
                     BRepOperation.CurveRepairDirection directionScope = default;
                     directionScope.forward = repairEdge.Forward(repairFace);
-                    double oldResidual = BRepOperation.coj(oldCurve, ref faceScope, ref edgeScope, ref directionScope);
+                    double oldResidual = BRepOperation.PCurveDeviation(oldCurve, ref faceScope, ref edgeScope, ref directionScope);
                     if (oldResidual <= repairTolerance)
                         continue;
                     RalveLin.Curve2D.ICurve2D? projected;
@@ -703,7 +703,7 @@ namespace RalveLin
                         projected.Reverse();
                     try { RalveLin.GeoObject.SurfaceHelper.AdjustPeriodic(repairFace.Surface, repairFace.Domain, projected); }
                     catch { }
-                    double newResidual = BRepOperation.coj(projected, ref faceScope, ref edgeScope, ref directionScope);
+                    double newResidual = BRepOperation.PCurveDeviation(projected, ref faceScope, ref edgeScope, ref directionScope);
                     // A new projection is accepted only if its residual is finite and within
                     // repairTolerance. It need not be better than the old one.
                     if (!double.IsFinite(newResidual) || newResidual > repairTolerance)
