@@ -363,7 +363,7 @@ namespace RalveLin
             return false;
         }
 
-        private static void coi(Edge p0, double firstCurveParameter, double firstParameter, ref CylinderCrossingSplit split)
+        private static void PlaceCrossingVertexOnFaces(Edge p0, double firstCurveParameter, double firstParameter, ref CylinderCrossingSplit split)
         {
             // the crossing vertex gets its parameter position on the faces of the edge that is split there
             foreach (Face face in new[] { p0.PrimaryFace, p0.SecondaryFace })

@@ -491,8 +491,8 @@ namespace RalveLin
                     return false;
                 }
                 split.crossingVertex = new Vertex(split.surfacePoint);
-                BRepOperation.coi(outline[firstEdgeIndex]!, firstCurveParameter, firstParameter, ref split);
-                BRepOperation.coi(outline[secondEdgeIndex]!, secondCurveParameter, secondParameter, ref split);
+                BRepOperation.PlaceCrossingVertexOnFaces(outline[firstEdgeIndex]!, firstCurveParameter, firstParameter, ref split);
+                BRepOperation.PlaceCrossingVertexOnFaces(outline[secondEdgeIndex]!, secondCurveParameter, secondParameter, ref split);
                 Edge[] firstSplit = outline[firstEdgeIndex]!.Split(new SortedList<double, Vertex> { { firstCurveParameter, split.crossingVertex } }, sharedTolerance);
                 Edge[] secondSplit = outline[secondEdgeIndex]!.Split(new SortedList<double, Vertex> { { secondCurveParameter, split.crossingVertex } }, sharedTolerance);
                 if (firstSplit is null || firstSplit.Length != 2 || secondSplit is null || secondSplit.Length != 2)
