@@ -766,7 +766,7 @@ namespace RalveLin
 
             internal string coe(Face key, IEnumerable<Edge> p1)
             {
-                return BRepOperation.coe(key, p1).ToString();
+                return BRepOperation.IsInOneStoredLoop(key, p1).ToString();
             }
 
             internal bool cog(ICurve2D existingRollingReceivingSeam, out ICurve2D rollingReceiverCurve, out double rollingResidual, Edge roundedRollingBoundary, Face receivingFace, double roundedCurveTolerance)

@@ -349,7 +349,7 @@ namespace RalveLin
             return SameCurveSegment(p0.Curve3D, p1.Curve3D, Math.Max(Precision.eps * 100.0, p0.Curve3D.Length * 1e-8));
         }
 
-        internal static bool coe(Face owner, IEnumerable<Edge> component)
+        internal static bool IsInOneStoredLoop(Face owner, IEnumerable<Edge> component)
         {
             // all edges of the component belong to one stored loop of the face (outline or a hole)
             Edge[] edges = component.ToArray();

@@ -27,7 +27,7 @@ namespace RalveLin
                 // Only a plane face without holes and with exactly three unmatched edges
                 // qualifies. All of the owner's unmatched edges must be this component, so no
                 // other open edges remain on the face afterwards.
-                if (owner is null || !(owner.Surface is RalveLin.GeoObject.PlaneSurface) || owner.HoleCount != 0 || component is null || component.Length != 3 || allUnmatchedOwnerEdges is null || allUnmatchedOwnerEdges.Count != component.Length || !BRepOperation.coe(owner, component))
+                if (owner is null || !(owner.Surface is RalveLin.GeoObject.PlaneSurface) || owner.HoleCount != 0 || component is null || component.Length != 3 || allUnmatchedOwnerEdges is null || allUnmatchedOwnerEdges.Count != component.Length || !BRepOperation.IsInOneStoredLoop(owner, component))
                     return false;
                 HashSet<Edge> removedSet = new(component);
                 if (!removedSet.SetEquals(allUnmatchedOwnerEdges))
