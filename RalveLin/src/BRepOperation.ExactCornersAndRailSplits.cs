@@ -513,7 +513,7 @@ public partial class BRepOperation : OctTree<BRepItem>
             a.currentPath = new List<Tuple<Edge, bool>>();
             // The search records the shortest edge chain from firstContact in a.bestPath. Each
             // entry pairs an edge with a flag for whether it is traversed from Vertex1.
-            BRepOperation.cny(firstContact, 0.0, false, ref a);
+            BRepOperation.SearchBoundaryPath(firstContact, 0.0, false, ref a);
             if (a.bestPath == null || a.bestPath.Count == 0)
                 return null;
 

@@ -313,7 +313,7 @@ namespace RalveLin
             return sum;
         }
 
-        private static void cny(GeoPoint firstContact, double p1, bool p2, ref BoundaryPathSearch a)
+        private static void SearchBoundaryPath(GeoPoint firstContact, double p1, bool p2, ref BoundaryPathSearch a)
         {
             // depth first search for the shortest chain of boundary edges from the contact to the second contact;
             // p1 is the length so far, p2 whether the chain already runs along the source rail
@@ -336,7 +336,7 @@ namespace RalveLin
                 bool onSource = (a.sourceRail.Curve3D.PointAt(t) | middle) <= Math.Max(a.sourceMatchTolerance, a.connectionTolerance);
                 a.used.Add(edge);
                 a.currentPath.Add(new Tuple<Edge, bool>(edge, fromVertex1));
-                cny(fromVertex1 ? edge.Vertex2.Position : edge.Vertex1.Position, p1 + edge.Curve3D.Length, p2 || onSource, ref a);
+                SearchBoundaryPath(fromVertex1 ? edge.Vertex2.Position : edge.Vertex1.Position, p1 + edge.Curve3D.Length, p2 || onSource, ref a);
                 a.currentPath.RemoveAt(a.currentPath.Count - 1);
                 a.used.Remove(edge);
             }
