@@ -433,7 +433,7 @@ public partial class BRepOperation:OctTree<BRepItem>
             return true;
         }
 
-        private static bool cqa(GeoObject.ICurve curve, out ICurve2D pcurve1, out ICurve2D pcurve2, ref SupportPCurveState a)
+        private static bool TryGetDualPCurves(GeoObject.ICurve curve, out ICurve2D pcurve1, out ICurve2D pcurve2, ref SupportPCurveState a)
         {
             // Only IDualSurfaceCurve provides the two pcurves; both must be non-null.
             pcurve1 = null; pcurve2 = null; if (!(curve is IDualSurfaceCurve d)) return false; pcurve1 = d.GetCurveOnSurface(a.surface1); pcurve2 = d.GetCurveOnSurface(a.surface2); return pcurve1 != null && pcurve2 != null;
@@ -458,7 +458,7 @@ public partial class BRepOperation:OctTree<BRepItem>
                 // 0.1..0.2, which assumes the global curve is parameterized evenly over the point
                 // indices.
                 globalPart.Trim(c.coreStart / lastIndex, c.coreEnd / lastIndex);
-                if (cqa(globalPart, out ICurve2D globalPCurve1, out ICurve2D globalPCurve2, ref a) && cpz(globalPart, globalPCurve1, globalPCurve2, c.coreStart, c.coreEnd, "global-dual", ref a, ref b)) return true;
+                if (TryGetDualPCurves(globalPart, out ICurve2D globalPCurve1, out ICurve2D globalPCurve2, ref a) && cpz(globalPart, globalPCurve1, globalPCurve2, c.coreStart, c.coreEnd, "global-dual", ref a, ref b)) return true;
             }
             // The order of context sizes is the order of attempts, with 96 first; each size also
             // tries lopsided contexts, for example 96 gives 192/48 and 48/192.
@@ -484,7 +484,7 @@ public partial class BRepOperation:OctTree<BRepItem>
                     // core 10..20 gives 0.25..0.5.
                     double trimStart = (c.coreStart - first) / span, trimEnd = (c.coreEnd - first) / span;
                     if (trimStart > 0.0 || trimEnd < 1.0) local.Trim(trimStart, trimEnd);
-                    if (cqa(local, out ICurve2D localPCurve1, out ICurve2D localPCurve2, ref a) && cpz(local, localPCurve1, localPCurve2, c.coreStart, c.coreEnd, null, ref a, ref b))
+                    if (TryGetDualPCurves(local, out ICurve2D localPCurve1, out ICurve2D localPCurve2, ref a) && cpz(local, localPCurve1, localPCurve2, c.coreStart, c.coreEnd, null, ref a, ref b))
                     {
                         if (a.trace && (i > 0 || k != 0)) Console.Error.WriteLine("[RoundEdges branch trace] local-dual contextual core=" + c.coreStart + ".." + c.coreEnd + " context=" + before + "/" + after);
                         return true;
