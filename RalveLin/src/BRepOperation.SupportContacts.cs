@@ -515,10 +515,10 @@ namespace RalveLin
             /// than 1e-7 from the other; the check runs both ways to catch a partial overlap.
             /// </summary>
             internal bool gfu(int i) =>
-                candidate.DistanceTo(gft.edge.Curve3D.PointAt(i / 32.0)) > 1e-7 ||
-                gft.edge.Curve3D.DistanceTo(candidate.PointAt(i / 32.0)) > 1e-7;
+                candidate.DistanceTo(contactScope.edge.Curve3D.PointAt(i / 32.0)) > 1e-7 ||
+                contactScope.edge.Curve3D.DistanceTo(candidate.PointAt(i / 32.0)) > 1e-7;
 
-            internal BRepOperation.CylinderContactScope gft;
+            internal BRepOperation.CylinderContactScope contactScope;
         }
 
         private sealed class sl
@@ -538,10 +538,10 @@ namespace RalveLin
 
             internal bool
             gfx(int i) =>
-                candidate.DistanceTo(gfv.edge.Curve3D.PointAt(i / 32.0)) <= 1e-7 &&
-                gfv.edge.Curve3D.DistanceTo(candidate.PointAt(i / 32.0)) <= 1e-7;
+                candidate.DistanceTo(contactScope.edge.Curve3D.PointAt(i / 32.0)) <= 1e-7 &&
+                contactScope.edge.Curve3D.DistanceTo(candidate.PointAt(i / 32.0)) <= 1e-7;
 
-            internal BRepOperation.CylinderContactScope gfv;
+            internal BRepOperation.CylinderContactScope contactScope;
         }
 
         private sealed class so
