@@ -372,7 +372,7 @@ namespace RalveLin
             internal void NormalizeLoopPCurveDirections(RalveLin.GeoObject.Face face, Edge[] loop)
             {
                 BRepOperation.abv boundaryScope = new BRepOperation.abv();
-                boundaryScope.gvf = this;
+                boundaryScope.sewingScope = this;
                 boundaryScope.face = face;
                 if (face?.Surface is null || loop is null)
                     return;

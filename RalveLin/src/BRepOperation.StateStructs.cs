@@ -191,7 +191,7 @@ namespace RalveLin
         {
             public Face face;
 
-            public ClosedFaceSewingScope gvf;
+            public ClosedFaceSewingScope sewingScope;
 
             internal bool gvg(Edge edge, out double originalResidual)
             {
@@ -211,7 +211,7 @@ namespace RalveLin
                     return max;
                 }
                 originalResidual = Residual(old);
-                if (!double.IsFinite(originalResidual) || originalResidual <= gvf.pairTolerance) return false;
+                if (!double.IsFinite(originalResidual) || originalResidual <= sewingScope.pairTolerance) return false;
                 ICurve2D projected = face.Surface.GetProjectedCurve(edge.Curve3D, 0.0);
                 if (projected == null) return false;
                 if ((projected.StartPoint | old.EndPoint) + (projected.EndPoint | old.StartPoint) < (projected.StartPoint | old.StartPoint) + (projected.EndPoint | old.EndPoint)) projected.Reverse();
