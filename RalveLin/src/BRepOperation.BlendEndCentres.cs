@@ -495,5 +495,5 @@ private sealed class wa {
         }
         return support.GetProjectedCurve(a.extendedAnalyticAxis, 0.0);
     }
-}private sealed partial class wc { public GeoObject.Ellipse contactCircle; public GeoObject.Face supportFace; public wa ghj; }
+}private sealed partial class wc { public GeoObject.Ellipse contactCircle; public GeoObject.Face supportFace; public wa outer; }
 }}

@@ -20,15 +20,15 @@ namespace RalveLin
                 // Samples the contact circle at i/32, so i from 0 to 32 covers the whole curve,
                 // ends included.
                 GeoPoint q = contactCircle.PointAt(i / 32.0);
-                GeoPoint2D uvWall = ghj.part.Surface.PositionOf(q);
+                GeoPoint2D uvWall = outer.part.Surface.PositionOf(q);
                 GeoPoint2D uvSupport = supportFace.Surface.PositionOf(q);
                 // The sample must lie on both surfaces within 1e-8; off either one, the normals
                 // are not compared.
-                if ((q | ghj.part.Surface.PointAt(uvWall)) >= 1e-8 ||
+                if ((q | outer.part.Surface.PointAt(uvWall)) >= 1e-8 ||
                     (q | supportFace.Surface.PointAt(uvSupport)) >= 1e-8) return false;
                 // Tangency means the unit normals are parallel or antiparallel, so the absolute
                 // dot product is used. 0.9999999999 allows roughly 1.4e-5 radians between them.
-                return Math.Abs(ghj.part.Surface.GetNormal(uvWall).Normalized *
+                return Math.Abs(outer.part.Surface.GetNormal(uvWall).Normalized *
                     supportFace.Surface.GetNormal(uvSupport).Normalized) > 0.9999999999;
             }
         }
@@ -96,7 +96,7 @@ namespace RalveLin
         private sealed class wn
         {
             public Edge test;
-            public wm ghp;
+            public wm outer;
 
             public wn()
             {
@@ -108,7 +108,7 @@ namespace RalveLin
             /// </summary>
             internal double ghq(int i)
             {
-                return ghp.terminal.Surface.GetDistance(test.Curve3D.PointAt(i / 32.0));
+                return outer.terminal.Surface.GetDistance(test.Curve3D.PointAt(i / 32.0));
             }
 
             /// <summary>
@@ -118,8 +118,8 @@ namespace RalveLin
             internal double ghr(int i)
             {
                 GeoPoint p = test.Curve3D.PointAt(i / 32.0);
-                GeoVector rn = ghp.stripe.StripeFace.Surface.GetNormal(ghp.stripe.StripeFace.Surface.PositionOf(p)).Normalized;
-                GeoVector tn = ghp.terminal.Surface.GetNormal(ghp.terminal.Surface.PositionOf(p)).Normalized;
+                GeoVector rn = outer.stripe.StripeFace.Surface.GetNormal(outer.stripe.StripeFace.Surface.PositionOf(p)).Normalized;
+                GeoVector tn = outer.terminal.Surface.GetNormal(outer.terminal.Surface.PositionOf(p)).Normalized;
                 return rn * tn;
             }
         }

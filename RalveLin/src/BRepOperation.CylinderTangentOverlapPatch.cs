@@ -665,7 +665,7 @@ namespace RalveLin
         private sealed class ky
         {
             public int sideIndex;
-            public kx fto;
+            public kx outer;
 
             /// <summary>
             /// Matches the straight edge, other than the selected one, that meets the top vertex
@@ -674,23 +674,23 @@ namespace RalveLin
             internal bool ftp(Edge edge)
             {
                 return edge != null &&
-                    !ReferenceEquals(edge, fto.selected) &&
+                    !ReferenceEquals(edge, outer.selected) &&
                     edge.Curve3D is Line &&
-                    BRepOperation.EdgeTouchesVertex(edge, fto.topVertex) &&
+                    BRepOperation.EdgeTouchesVertex(edge, outer.topVertex) &&
                     ((ReferenceEquals(
                           edge.PrimaryFace,
-                          fto.sideFaces[sideIndex]) &&
-                      fto.incidentCylinders.Contains(
+                          outer.sideFaces[sideIndex]) &&
+                      outer.incidentCylinders.Contains(
                           BRepOperation.GetOtherFace(
                               edge,
-                              fto.sideFaces[sideIndex]))) ||
+                              outer.sideFaces[sideIndex]))) ||
                      (ReferenceEquals(
                           edge.SecondaryFace,
-                          fto.sideFaces[sideIndex]) &&
-                      fto.incidentCylinders.Contains(
+                          outer.sideFaces[sideIndex]) &&
+                      outer.incidentCylinders.Contains(
                           BRepOperation.GetOtherFace(
                               edge,
-                              fto.sideFaces[sideIndex]))));
+                              outer.sideFaces[sideIndex]))));
             }
 
             /// <summary>
@@ -701,19 +701,19 @@ namespace RalveLin
             {
                 return edge != null &&
                     edge.Curve3D is Line &&
-                    BRepOperation.EdgeTouchesVertex(edge, fto.bottomVertex) &&
+                    BRepOperation.EdgeTouchesVertex(edge, outer.bottomVertex) &&
                     ((ReferenceEquals(
                           edge.PrimaryFace,
-                          fto.sideFaces[sideIndex]) &&
+                          outer.sideFaces[sideIndex]) &&
                       ReferenceEquals(
                           edge.SecondaryFace,
-                          fto.bottomFace)) ||
+                          outer.bottomFace)) ||
                      (ReferenceEquals(
                           edge.SecondaryFace,
-                          fto.sideFaces[sideIndex]) &&
+                          outer.sideFaces[sideIndex]) &&
                       ReferenceEquals(
                           edge.PrimaryFace,
-                          fto.bottomFace)));
+                          outer.bottomFace)));
             }
         }
         /// <summary>

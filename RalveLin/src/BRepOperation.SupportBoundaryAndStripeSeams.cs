@@ -214,7 +214,7 @@ namespace RalveLin
         {
             public Face physicalRailReplacement;
             public Face preparedSupportReplacement;
-            public aam grr;
+            public aam outer;
 
             public aan()
             {
@@ -229,8 +229,8 @@ namespace RalveLin
                 return rail != null &&
                     physicalRailReplacement.AllEdges.Any(
                         edge => ReferenceEquals(edge, rail)) &&
-                       grr.assembly.IsPhysicalJunctionRail(rail) &&
-                       !grr.assembly.IsCalculationOnlyRail(rail);
+                       outer.assembly.IsPhysicalJunctionRail(rail) &&
+                       !outer.assembly.IsCalculationOnlyRail(rail);
             }
 
             internal bool grt(

@@ -182,7 +182,7 @@ namespace RalveLin
             public Face exactEndFace;
             public double endpointPrecision;
             public GeoVector terminalNormal;
-            public qs gdt;
+            public qs outer;
 
             internal bool
             gdu(int i)
@@ -192,7 +192,7 @@ namespace RalveLin
                 // the material is on.
                 GeoPoint p = arc.PointAt(i / 8.0);
                 return exactEndFace.Surface.GetDistance(p) <= endpointPrecision &&
-                    gdt.stripes.toRound.Contains(p - (gdt.stripes.radius * 0.05 * terminalNormal));
+                    outer.stripes.toRound.Contains(p - (outer.stripes.radius * 0.05 * terminalNormal));
             }
 
             internal bool
@@ -201,10 +201,10 @@ namespace RalveLin
                 // The support normal has to be perpendicular to terminalNormal within 1e-10 and
                 // share a boundary with the end face at this vertex.
                 return Math.Abs(terminalNormal *
-                    support.Surface.GetNormal(support.Surface.PositionOf(gdt.vertexToEdge.Key.Position))
+                    support.Surface.GetNormal(support.Surface.PositionOf(outer.vertexToEdge.Key.Position))
                     .Normalized) < 1e-10 && exactEndFace.AllEdges.Any(boundary =>
                     boundary.OtherFace(exactEndFace) == support &&
-                    (boundary.Vertex1 == gdt.vertexToEdge.Key || boundary.Vertex2 == gdt.vertexToEdge.Key));
+                    (boundary.Vertex1 == outer.vertexToEdge.Key || boundary.Vertex2 == outer.vertexToEdge.Key));
             }
 
             internal bool
