@@ -759,7 +759,7 @@ namespace RalveLin
 			/// segment 2. The point counts as on the outline only if the closest evaluated 3D gap
 			/// is within 20 times the endpoint tolerance.
 			/// </summary>
-			internal bool gqt(GeoPoint2D targetUv, GeoPoint targetPoint, out double outlineParameter, out double outlineGap)
+			internal bool TryLocateOnOutline(GeoPoint2D targetUv, GeoPoint targetPoint, out double outlineParameter, out double outlineGap)
 			{
 				outlineParameter = 0.0;
 				double num = double.MaxValue;
@@ -850,8 +850,8 @@ namespace RalveLin
 				}
 				GeoPoint2D startUv = currentReplacement.Surface.PositionOf(startVertex.Position);
 				GeoPoint2D endUv = currentReplacement.Surface.PositionOf(endVertex.Position);
-				bool startOnOutline = gqt(startUv, startVertex.Position, out _, out double startGap);
-				bool endOnOutline = gqt(endUv, endVertex.Position, out _, out double endGap);
+				bool startOnOutline = TryLocateOnOutline(startUv, startVertex.Position, out _, out double startGap);
+				bool endOnOutline = TryLocateOnOutline(endUv, endVertex.Position, out _, out double endGap);
 				if (!startOnOutline || !endOnOutline)
 				{
 					assembly.trace?.Invoke("direct curved junction refused detached terminal because shortened route is not a replacement boundary support=" + sourceSupport.GetHashCode() + " rail=" + candidate.GetHashCode() + " shortenedGaps=" + startGap.ToString("G17") + "/" + endGap.ToString("G17"));

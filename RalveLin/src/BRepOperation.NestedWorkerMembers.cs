@@ -905,9 +905,9 @@ namespace RalveLin
                 return railChainScope.RailCountAtVertex(vertex1);
             }
 
-            internal bool gqt(GeoPoint2D startPoint, GeoPoint position, out double sideMultiplier, out double gap)
+            internal bool TryLocateOnOutline(GeoPoint2D startPoint, GeoPoint position, out double sideMultiplier, out double gap)
             {
-                return supportTrimScope.gqt(startPoint, position, out sideMultiplier, out gap);
+                return supportTrimScope.TryLocateOnOutline(startPoint, position, out sideMultiplier, out gap);
             }
 
             internal void gqu(string p0, GeoPoint position)

@@ -241,8 +241,8 @@ double gap = double.MaxValue;
 double gap2 = double.MaxValue;
 // Both chain ends must pass gqt against their vertex positions; the side multipliers found here
 // later build the two candidate faces.
-bool flag = gqt(orderedRailCurves[0].StartPoint, vertex.Position, out double sideMultiplier, out gap);
-bool flag2 = gqt(orderedRailCurves[orderedRailCurves.Count - 1].EndPoint, vertex2.Position, out var sideMultiplier2, out gap2);
+bool flag = TryLocateOnOutline(orderedRailCurves[0].StartPoint, vertex.Position, out double sideMultiplier, out gap);
+bool flag2 = TryLocateOnOutline(orderedRailCurves[orderedRailCurves.Count - 1].EndPoint, vertex2.Position, out var sideMultiplier2, out gap2);
 if (!flag || !flag2)
 {
     if (trace != null)
