@@ -372,7 +372,7 @@ return true;
 /// Projects a uv onto a stored rail. Success means the 3D distance to the rail point is within
 /// max(1e-8*radius, 10*eps). Any exception counts as failure.
 /// </summary>
-internal bool ggw(ICurve2D storedRail, GeoPoint2D requestedUv, out GeoPoint2D railUv, out double railParameter, out double residual)
+internal bool TryProjectOnStoredRail(ICurve2D storedRail, GeoPoint2D requestedUv, out GeoPoint2D railUv, out double railParameter, out double residual)
 {
 railUv = requestedUv;
 railParameter = double.NaN;
@@ -394,7 +394,7 @@ catch { return false; }
 
 internal void ggx(string label, ICurve2D rail, GeoPoint2D requestedUv)
 {
-bool ok = ggw(rail, requestedUv, out var railUv, out var railParameter, out var residual);
+bool ok = TryProjectOnStoredRail(rail, requestedUv, out var railUv, out var railParameter, out var residual);
 stripes.WriteTrace($"{label} ok={ok} p={railParameter:G17} r={residual:G17} uv={railUv}");
 }
 

@@ -562,7 +562,7 @@ namespace RalveLin
 
             internal bool ggw(ICurve2D oldRail1PCurve, GeoPoint2D rail1Uv, out GeoPoint2D rail1Uv2, out double stored1T, out double stored1Residual)
             {
-                return TruncationScope().ggw(oldRail1PCurve, rail1Uv, out rail1Uv2, out stored1T, out stored1Residual);
+                return TruncationScope().TryProjectOnStoredRail(oldRail1PCurve, rail1Uv, out rail1Uv2, out stored1T, out stored1Residual);
             }
 
             internal void ggx(string p0, ICurve2D oldRail1PCurve, GeoPoint2D rail1Uv)
