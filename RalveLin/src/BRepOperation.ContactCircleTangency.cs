@@ -283,7 +283,7 @@ namespace RalveLin
             }
 
             // Compare only exact point sets, never displayed polygon vertices.
-            internal bool gia(GeoLib.GeoObject.ICurve first, GeoLib.GeoObject.ICurve second)
+            internal bool CurvesCoincide(GeoLib.GeoObject.ICurve first, GeoLib.GeoObject.ICurve second)
             {
                 // Tries both orientations. The curves must share their endpoints, in the same or
                 // the reversed direction, within exactTolerance.
@@ -314,12 +314,12 @@ namespace RalveLin
             internal bool gib(GeoLib.GeoObject.ICurve c)
             {
                 // Requires exactly one match. Both no match and a duplicate count as failure.
-                return newCurves.Count(n => gia(c, n)) == 1;
+                return newCurves.Count(n => CurvesCoincide(c, n)) == 1;
             }
 
             internal bool gic(GeoLib.GeoObject.ICurve c)
             {
-                return oldCurves.Count(o => gia(c, o)) == 1;
+                return oldCurves.Count(o => CurvesCoincide(c, o)) == 1;
             }
         }
 
@@ -334,7 +334,7 @@ namespace RalveLin
 
             internal bool gie(GeoLib.GeoObject.ICurve n)
             {
-                return gid.gia(c, n);
+                return gid.CurvesCoincide(c, n);
             }
         }
 
@@ -349,7 +349,7 @@ namespace RalveLin
 
             internal bool gig(GeoLib.GeoObject.ICurve o)
             {
-                return gif.gia(c, o);
+                return gif.CurvesCoincide(c, o);
             }
         }
 
