@@ -53,7 +53,7 @@ namespace RalveLin
                     // A candidate matches only if every open edge lies within the acceptance
                     // distance of its surface. One edge off the surface rejects it.
                     for (int j = 0; matches && j < a.orderedOpenEdges.Count; ++j)
-                        matches = cqq(a.orderedOpenEdges[j].Curve3D, candidate.Surface) <=
+                        matches = SampledSurfaceDistance(a.orderedOpenEdges[j].Curve3D, candidate.Surface) <=
                             boundaryAcceptance;
                     if (matches)
                     {
@@ -75,7 +75,7 @@ namespace RalveLin
                     Face candidate = endCylinders[c];
                     bool matches = candidate?.Surface != null;
                     for (int j = 0; matches && j < a.orderedOpenEdges.Count; ++j)
-                        matches = cqq(a.orderedOpenEdges[j].Curve3D, candidate.Surface) <=
+                        matches = SampledSurfaceDistance(a.orderedOpenEdges[j].Curve3D, candidate.Surface) <=
                             boundaryAcceptance;
                     if (matches)
                     {

@@ -1958,7 +1958,7 @@ namespace RalveLin
 
         partial class kh
         {
-            internal double cqq(ICurve curve3D, ISurface surface)
+            internal double SampledSurfaceDistance(ICurve curve3D, ISurface surface)
             {
                 // The largest distance of nine samples of the curve from the surface.
                 if (curve3D == null || surface == null) return double.MaxValue;
