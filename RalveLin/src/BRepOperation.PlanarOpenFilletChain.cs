@@ -2455,7 +2455,7 @@ namespace RalveLin
             // A support carries a selected rail when the selected edge has a tangent rail bound to it.
             bool SupportNeedsDirectJunctionReplacement(Edge selected, GeoObject.Face support)
             {
-                return AssemblyScope().gnq(selected, support) != null;
+                return AssemblyScope().TangentRailOnSupport(selected, support) != null;
             }
 
             bool TryReplaceRollingChainSupportWithExactBoundary(GeoObject.Face support, out GeoObject.Face replacementFace)

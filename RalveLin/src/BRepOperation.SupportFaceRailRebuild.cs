@@ -88,7 +88,7 @@ namespace RalveLin
                                                 // The rail replaces the selected edge inside this
                                                 // face. Without a rail bound to this face, the
                                                 // method gives up.
-                                                Edge replacementRail=gnq(candidateEdge,supportFace);
+                                                Edge replacementRail=TangentRailOnSupport(candidateEdge,supportFace);
                                                 ICurve2D replacementCurve=replacementRail?.Curve2D(supportFace)?.Clone();
                                                 if (replacementCurve==null)
                                                 {
@@ -277,7 +277,7 @@ namespace RalveLin
                         /// its primary or secondary face. Returns null when no rail is recorded or
                         /// none touches this face.
                         /// </summary>
-                        internal Edge gnq(Edge selected,Face supportFace)
+                        internal Edge TangentRailOnSupport(Edge selected,Face supportFace)
                         {
                                 if (!tangentRailsBySelectedEdge.TryGetValue(selected,out Edge[] rails))
                                         return null;
@@ -339,7 +339,7 @@ namespace RalveLin
                                                 replacementCurves[outlineIndex]=candidateCurve;
                                         else
                                         {
-                                                Edge replacementRail=gnq(candidateEdge,supportFace);
+                                                Edge replacementRail=TangentRailOnSupport(candidateEdge,supportFace);
                                                 ICurve2D replacementCurve=replacementRail?.Curve2D(supportFace)?.Clone();
                                                 if (replacementCurve==null)
                                                 {
