@@ -367,7 +367,7 @@ public partial class BRepOperation : OctTree<BRepItem>
         {
             return rail != null && !IsCalculationOnlyRail(rail) && (junctionFaces.Contains(rail.PrimaryFace) || junctionFaces.Contains(rail.SecondaryFace) || knownIntersections.TryGetValue(rail, out var known) && (junctionFaces.Contains(known.Item1) || junctionFaces.Contains(known.Item2)));
         }
-        internal bool gou(Edge candidateRail, GeoPoint contact, out double parameter, out double residual)
+        internal bool TryLocateContactOnRail(Edge candidateRail, GeoPoint contact, out double parameter, out double residual)
         {
             parameter = 0;
             residual = double.MaxValue;
@@ -462,8 +462,8 @@ public partial class BRepOperation : OctTree<BRepItem>
         internal ICurve gov(Edge rail, GeoPoint firstContact, GeoPoint secondContact)
         {
             if (rail?.Curve3D == null ||
-                !gou(rail, firstContact, out double firstParameter, out double firstResidual) ||
-                !gou(rail, secondContact, out double secondParameter, out double secondResidual) ||
+                !TryLocateContactOnRail(rail, firstContact, out double firstParameter, out double firstResidual) ||
+                !TryLocateContactOnRail(rail, secondContact, out double secondParameter, out double secondResidual) ||
                 Math.Max(firstResidual, secondResidual) > endpointTolerance * 20.0)
                 return null;
 
@@ -546,7 +546,7 @@ public partial class BRepOperation : OctTree<BRepItem>
             {
                 // The best parameter over both junction endpoints is kept, measured against the
                 // rail held in a.item.Key.
-                if (gou(a.item.Key, endpoints[i], out double currentParameter, out double currentResidual) && currentResidual < residual)
+                if (TryLocateContactOnRail(a.item.Key, endpoints[i], out double currentParameter, out double currentResidual) && currentResidual < residual)
                 {
                     residual = currentResidual;
                     parameter = currentParameter;
