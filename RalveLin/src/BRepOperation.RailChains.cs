@@ -239,7 +239,7 @@ Vertex vertex2 = (orderedRails[orderedRails.Count - 1].Item2 ? orderedRails[orde
 supportTrimScope = new SupportTrimScope { sourceSupport = sourceSupport, outline = outline, currentReplacement = currentReplacement, orderedRails = orderedRails, chainStartVertex = vertex, chainEndVertex = vertex2, orderedRailCurves = orderedRailCurves, assembly = this };
 double gap = double.MaxValue;
 double gap2 = double.MaxValue;
-// Both chain ends must pass gqt against their vertex positions; the side multipliers found here
+// Both chain ends must pass TryLocateOnOutline against their vertex positions; the side multipliers found here
 // later build the two candidate faces.
 bool flag = TryLocateOnOutline(orderedRailCurves[0].StartPoint, vertex.Position, out double sideMultiplier, out gap);
 bool flag2 = TryLocateOnOutline(orderedRailCurves[orderedRailCurves.Count - 1].EndPoint, vertex2.Position, out var sideMultiplier2, out gap2);
