@@ -207,7 +207,7 @@ public partial class BRepOperation:OctTree<BRepItem>
         /// 3D curve by sampling both orientations. True in <paramref name="forward"/>
         /// means the pcurve already agrees with the curve; false means its reverse does.
         /// </summary>
-        internal static bool cpn(GeoObject.Face face, ICurve2D pcurve, GeoObject.ICurve curve, out bool forward, out double residual)
+        internal static bool TryPCurveOrientation(GeoObject.Face face, ICurve2D pcurve, GeoObject.ICurve curve, out bool forward, out double residual)
         {
             // Defaults to forward true with an unusable residual whenever false is returned.
             forward = true;

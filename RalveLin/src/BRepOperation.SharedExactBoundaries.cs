@@ -181,8 +181,8 @@ namespace RalveLin
                     }
                     // A candidate is usable only if both pcurves can be oriented against it; a
                     // failure on either face discards it.
-                    if (!cpn(firstFace, firstPCurve, candidateRoot, out bool forwardFirst, out double firstCandidateResidual) ||
-                        !cpn(secondFace, secondPCurve, candidateRoot, out bool forwardSecond, out double secondCandidateResidual))
+                    if (!TryPCurveOrientation(firstFace, firstPCurve, candidateRoot, out bool forwardFirst, out double firstCandidateResidual) ||
+                        !TryPCurveOrientation(secondFace, secondPCurve, candidateRoot, out bool forwardSecond, out double secondCandidateResidual))
                     {
                         continue;
                     }
