@@ -416,7 +416,7 @@ public partial class BRepOperation:OctTree<BRepItem>
             }
         }
 
-        private static bool cpz(GeoObject.ICurve curve, ICurve2D sourcePCurve1, ICurve2D sourcePCurve2, int coreStart, int coreEnd, string candidateName, ref SupportPCurveState a, ref PairedSegmentState b)
+        private static bool TryAppendPairedSegment(GeoObject.ICurve curve, ICurve2D sourcePCurve1, ICurve2D sourcePCurve2, int coreStart, int coreEnd, string candidateName, ref SupportPCurveState a, ref PairedSegmentState b)
         {
             if (curve == null || sourcePCurve1 == null || sourcePCurve2 == null) return false;
             double startError = curve.StartPoint | a.points[coreStart];
@@ -458,7 +458,7 @@ public partial class BRepOperation:OctTree<BRepItem>
                 // 0.1..0.2, which assumes the global curve is parameterized evenly over the point
                 // indices.
                 globalPart.Trim(c.coreStart / lastIndex, c.coreEnd / lastIndex);
-                if (TryGetDualPCurves(globalPart, out ICurve2D globalPCurve1, out ICurve2D globalPCurve2, ref a) && cpz(globalPart, globalPCurve1, globalPCurve2, c.coreStart, c.coreEnd, "global-dual", ref a, ref b)) return true;
+                if (TryGetDualPCurves(globalPart, out ICurve2D globalPCurve1, out ICurve2D globalPCurve2, ref a) && TryAppendPairedSegment(globalPart, globalPCurve1, globalPCurve2, c.coreStart, c.coreEnd, "global-dual", ref a, ref b)) return true;
             }
             // The order of context sizes is the order of attempts, with 96 first; each size also
             // tries lopsided contexts, for example 96 gives 192/48 and 48/192.
@@ -484,7 +484,7 @@ public partial class BRepOperation:OctTree<BRepItem>
                     // core 10..20 gives 0.25..0.5.
                     double trimStart = (c.coreStart - first) / span, trimEnd = (c.coreEnd - first) / span;
                     if (trimStart > 0.0 || trimEnd < 1.0) local.Trim(trimStart, trimEnd);
-                    if (TryGetDualPCurves(local, out ICurve2D localPCurve1, out ICurve2D localPCurve2, ref a) && cpz(local, localPCurve1, localPCurve2, c.coreStart, c.coreEnd, null, ref a, ref b))
+                    if (TryGetDualPCurves(local, out ICurve2D localPCurve1, out ICurve2D localPCurve2, ref a) && TryAppendPairedSegment(local, localPCurve1, localPCurve2, c.coreStart, c.coreEnd, null, ref a, ref b))
                     {
                         if (a.trace && (i > 0 || k != 0)) Console.Error.WriteLine("[RoundEdges branch trace] local-dual contextual core=" + c.coreStart + ".." + c.coreEnd + " context=" + before + "/" + after);
                         return true;
@@ -522,13 +522,13 @@ public partial class BRepOperation:OctTree<BRepItem>
             // The support's own pcurve is the trimmed curve itself; only the other support gets a
             // projection. Supports are matched by reference identity.
             if ((object)support == (object)a.surface1) { e = trimmed; f = a.surface2.GetProjectedCurve(d, 0.0); } else { e = a.surface1.GetProjectedCurve(d, 0.0); f = trimmed; }
-            return cpz(d, e, f, c.coreStart, c.coreEnd, (object)support == (object)a.surface1 ? "surface1" : "surface2", ref a, ref b);
+            return TryAppendPairedSegment(d, e, f, c.coreStart, c.coreEnd, (object)support == (object)a.surface1 ? "surface1" : "surface2", ref a, ref b);
         }
 
 
         private static bool TryLeafCurve(GeoObject.ICurve leaf, ICurve2D leafPCurve1, ICurve2D leafPCurve2, string leafName, ref SupportPCurveState a, ref PairedSegmentState b, ref SupportCandidateState c)
         {
-            if (!cpz(leaf, leafPCurve1, leafPCurve2, c.coreStart, c.coreEnd, leafName, ref a, ref b))
+            if (!TryAppendPairedSegment(leaf, leafPCurve1, leafPCurve2, c.coreStart, c.coreEnd, leafName, ref a, ref b))
             {
                 if (a.trace) Console.Error.WriteLine("[RoundEdges branch trace] local-dual leaf reject=" + c.coreStart + ".." + c.coreEnd + " type=" + (leaf?.GetType().Name ?? "null"));
                 return false;
