@@ -445,7 +445,7 @@ public partial class BRepOperation:OctTree<BRepItem>
         /// local interpolations with several context sizes and, for a single
         /// interval, straight leaf curves.
         /// </summary>
-        private static bool cqb(int coreStart, int coreEnd, ref SupportPCurveState a, ref PairedSegmentState b)
+        private static bool TryCoverCore(int coreStart, int coreEnd, ref SupportPCurveState a, ref PairedSegmentState b)
         {
             SupportCandidateState c = default; c.coreStart = coreStart; c.coreEnd = coreEnd; c.coreParameterStart = b.sharedParameters[c.coreStart]; c.coreParameterEnd = b.sharedParameters[c.coreEnd];
             // Candidate order matters: the first accepted candidate is appended, and later ones
@@ -544,7 +544,7 @@ public partial class BRepOperation:OctTree<BRepItem>
         {
             // Segment count is recorded first, so a failed split can roll back to this state.
             int segmentCount = b.segments.Count;
-            if (cqb(coreStart, coreEnd, ref a, ref b)) return true;
+            if (TryCoverCore(coreStart, coreEnd, ref a, ref b)) return true;
             if (coreEnd - coreStart <= 1) return false;
             // Integer midpoint, for example 0..5 splits into 0..2 and 2..5; halves share the
             // middle point, which keeps the chain continuous.
