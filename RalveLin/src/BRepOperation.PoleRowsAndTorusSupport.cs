@@ -540,7 +540,7 @@ public partial class BRepOperation:OctTree<BRepItem>
         /// Certifies a range only when the whole range fits as one component, or when
         /// its two halves certify independently.
         /// </summary>
-        private static bool cqe(int coreStart, int coreEnd, ref SupportPCurveState a, ref PairedSegmentState b)
+        private static bool TryCoverCoreBySplitting(int coreStart, int coreEnd, ref SupportPCurveState a, ref PairedSegmentState b)
         {
             // Segment count is recorded first, so a failed split can roll back to this state.
             int segmentCount = b.segments.Count;
@@ -549,7 +549,7 @@ public partial class BRepOperation:OctTree<BRepItem>
             // Integer midpoint, for example 0..5 splits into 0..2 and 2..5; halves share the
             // middle point, which keeps the chain continuous.
             int middle = coreStart + (coreEnd - coreStart) / 2;
-            if (cqe(coreStart, middle, ref a, ref b) && cqe(middle, coreEnd, ref a, ref b)) return true;
+            if (TryCoverCoreBySplitting(coreStart, middle, ref a, ref b) && TryCoverCoreBySplitting(middle, coreEnd, ref a, ref b)) return true;
             // Remove only components appended by this attempted larger cover.
             if (b.segments.Count > segmentCount)
             {
