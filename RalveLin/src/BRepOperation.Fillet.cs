@@ -321,7 +321,7 @@ namespace RalveLin
                 (int firstFace, int firstLoop) = uses[0]; (int secondFace, int secondLoop) = uses[1];
                 // One Edge object per boundary name is placed in both owning loops, so adjacent
                 // faces share the same curve and vertices rather than two near-coincident copies.
-                Edge shared = new Edge(resultObject[firstFace], crg(boundary.Value, false), resultObject[firstFace],
+                Edge shared = new Edge(resultObject[firstFace], CurveCopy(boundary.Value, false), resultObject[firstFace],
                     facePCurve[firstFace][firstLoop], faceLoops[firstFace][firstLoop].Forward,
                     resultObject[secondFace], facePCurve[secondFace][secondLoop], faceLoops[secondFace][secondLoop].Forward);
                 loops[firstFace][firstLoop] = shared; loops[secondFace][secondLoop] = shared;

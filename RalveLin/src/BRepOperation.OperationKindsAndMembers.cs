@@ -682,7 +682,7 @@ namespace RalveLin
             return true;
         }
 
-        internal static ICurve crg(ICurve curve, bool reverse)
+        internal static ICurve CurveCopy(ICurve curve, bool reverse)
         {
             // a copy of the curve, reversed if requested
             ICurve res = curve.Clone();
