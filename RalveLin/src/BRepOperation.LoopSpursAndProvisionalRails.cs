@@ -25,7 +25,7 @@ namespace RalveLin
 				while (edgeIndex < loop.Length)
 				{
 					int nextIndex = (edgeIndex + 1) % loop.Length;
-					if (BRepOperation.coc(loop[edgeIndex], loop[nextIndex], ref a))
+					if (BRepOperation.IsLoopSpur(loop[edgeIndex], loop[nextIndex], ref a))
 					{
 						Edge edge = loop[edgeIndex];
 						Edge edge2 = loop[nextIndex];

@@ -342,7 +342,7 @@ namespace RalveLin
             }
         }
 
-        private static bool coc(Edge p0, Edge p1, ref abe a)
+        private static bool IsLoopSpur(Edge p0, Edge p1, ref abe a)
         {
             // two different edges along the same curve cancel each other (a spur of the loop)
             if (p0 == null || p1 == null || ReferenceEquals(p0, p1) || p0.Curve3D == null || p1.Curve3D == null) return false;
