@@ -751,13 +751,13 @@ namespace RalveLin
                 // assignments. The score comparison below is used only if neither assignment fits.
                 if (context.rolling != null)
                 {
-                    if (cwc(u0, context.primaryFace.Surface, ref context) && cwc(u1, context.secondaryFace.Surface, ref context))
+                    if (IsConstantUBoundaryOnSurface(u0, context.primaryFace.Surface, ref context) && IsConstantUBoundaryOnSurface(u1, context.secondaryFace.Surface, ref context))
                     {
                         primaryCurve = uStart;
                         secondaryCurve = uEnd;
                         return true;
                     }
-                    if (cwc(u1, context.primaryFace.Surface, ref context) && cwc(u0, context.secondaryFace.Surface, ref context))
+                    if (IsConstantUBoundaryOnSurface(u1, context.primaryFace.Surface, ref context) && IsConstantUBoundaryOnSurface(u0, context.secondaryFace.Surface, ref context))
                     {
                         primaryCurve = uEnd;
                         secondaryCurve = uStart;

@@ -14,7 +14,7 @@ namespace RalveLin
     {
         partial class FilletStripesState
         {
-            internal bool cwc(double u0, ISurface surface, ref RollingFilletBoundaryContext context)
+            internal bool IsConstantUBoundaryOnSurface(double u0, ISurface surface, ref RollingFilletBoundaryContext context)
             {
                 // The constant-u boundary of the rolling-ball fillet lies on the surface when nine samples from v0 to
                 // v1 are within a radius-relative tolerance of it.
