@@ -571,7 +571,7 @@ namespace RalveLin
                 // Only planar faces can match an end-face plane. Every other surface type returns
                 // false at once.
                 if (detail.candidatePlane == null) return false;
-                return extendedScope.fxg(endFace0, ref detail) || extendedScope.fxg(endFace1, ref detail);
+                return extendedScope.EndFaceInCandidatePlane(endFace0, ref detail) || extendedScope.EndFaceInCandidatePlane(endFace1, ref detail);
             }
         }
 

@@ -1597,7 +1597,7 @@ namespace RalveLin
                 return null;
             }
 
-            internal bool fxg(Face endFace0, ref CandidatePlaneScope detail)
+            internal bool EndFaceInCandidatePlane(Face endFace0, ref CandidatePlaneScope detail)
             {
                 // The end face lies in the candidate plane: parallel normals and the plane's origin on the end face's plane.
                 if (!(endFace0?.Surface is PlaneSurface endPlane) || detail.candidatePlane == null) return false;
