@@ -203,7 +203,7 @@ namespace RalveLin
                         // Any rejection after mutation starts must go through the same state
                         // object that holds the snapshot, so that the edges, outline and holes
                         // taken above are put back.
-                        state.guj();
+                        state.RestoreLobeSnapshot();
                         return false;
                     }
                     assembly.trace?.Invoke($"known closed-face planar point-lobe removed edges={component.Length} lobeArea={lobeArea:G17} retainedArea={retainedArea:G17} ownerFaceIndex={Array.IndexOf(faces, owner)}");
@@ -212,7 +212,7 @@ namespace RalveLin
                 catch (Exception exception)
                 {
                     assembly.trace?.Invoke($"known closed-face planar point-lobe exception={exception.GetType().Name}: {exception.Message}");
-                    try { state.guj(); }
+                    try { state.RestoreLobeSnapshot(); }
                     catch (Exception restoreException) { assembly.trace?.Invoke($"known closed-face planar point-lobe restore exception={restoreException.GetType().Name}: {restoreException.Message}"); }
                     return false;
                 }

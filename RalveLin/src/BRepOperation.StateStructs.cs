@@ -155,7 +155,7 @@ namespace RalveLin
 
             public ClosedFaceSewingScope guh;
 
-            internal void guj()
+            internal void RestoreLobeSnapshot()
             {
                 // puts back the snapshot taken before the lobe was removed: the lobe edges on the owner with their
                 // pcurves, directions and vertices, then the saved outline and holes
