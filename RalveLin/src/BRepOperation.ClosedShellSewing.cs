@@ -971,12 +971,12 @@ namespace RalveLin
                                 ICurve2D existingRollingReceivingSeam =
                                     isolatedBoundary.Curve2D(receivingFace)?.Clone();
                                 bool usedStoredRollingSeam =
-                                    cog(existingRollingReceivingSeam, out rollingReceiverCurve, out rollingResidual, roundedRollingBoundary, receivingFace, roundedCurveTolerance);
+                                    TryFitReceivingPCurve(existingRollingReceivingSeam, out rollingReceiverCurve, out rollingResidual, roundedRollingBoundary, receivingFace, roundedCurveTolerance);
                                 if (!usedStoredRollingSeam)
                                 {
                                     ICurve2D derivedRollingReceiverCurve =
                                         receivingFace.Surface.GetProjectedCurve(roundedRollingBoundary.Curve3D, 0.0);
-                                    cog(derivedRollingReceiverCurve, out rollingReceiverCurve, out rollingResidual, roundedRollingBoundary, receivingFace, roundedCurveTolerance);
+                                    TryFitReceivingPCurve(derivedRollingReceiverCurve, out rollingReceiverCurve, out rollingResidual, roundedRollingBoundary, receivingFace, roundedCurveTolerance);
                                 }
                                 // The fillet curve is used only if its ends sit on its vertices
                                 // and the received 2D curve fits, both within that tolerance.

@@ -769,7 +769,7 @@ namespace RalveLin
                 return BRepOperation.IsInOneStoredLoop(key, p1).ToString();
             }
 
-            internal bool cog(ICurve2D existingRollingReceivingSeam, out ICurve2D rollingReceiverCurve, out double rollingResidual, Edge roundedRollingBoundary, Face receivingFace, double roundedCurveTolerance)
+            internal bool TryFitReceivingPCurve(ICurve2D existingRollingReceivingSeam, out ICurve2D rollingReceiverCurve, out double rollingResidual, Edge roundedRollingBoundary, Face receivingFace, double roundedCurveTolerance)
             {
                 // The receiving pcurve fits when, in one of its two directions, 17 samples on the receiving surface stay
                 // on the rounded boundary's curve; the smaller of the two largest deviations is reported.
