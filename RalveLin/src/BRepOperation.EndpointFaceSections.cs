@@ -64,9 +64,9 @@ namespace RalveLin
                         {
                             return extendedScope.RejectWire("null segment " + i.ToString(), ref details);
                         }
-                        bool matchesCommon = cuc(
+                        bool matchesCommon = SegmentFollowsBoundaryEdge(
                             endFace, segment, commonBoundaryEdge);
-                        bool matchesOther = cuc(
+                        bool matchesOther = SegmentFollowsBoundaryEdge(
                             endFace, segment, otherBoundaryEdge);
                         selected[i] = matchesCommon || matchesOther;
                         ICurve2D source = CloneBoundaryCurve2DForSegmentForIxviTo(endFace, segment);

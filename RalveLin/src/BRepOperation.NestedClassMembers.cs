@@ -2025,7 +2025,7 @@ namespace RalveLin
                 }
             }
 
-            internal bool cuc(Face endFace, IxviToGeneralTangentSegment segment, Edge commonBoundaryEdge)
+            internal bool SegmentFollowsBoundaryEdge(Face endFace, IxviToGeneralTangentSegment segment, Edge commonBoundaryEdge)
             {
                 // The loop segment is the boundary edge itself, or runs between its ends through its curve.
                 if (segment?.Edge == null || commonBoundaryEdge?.Curve3D == null) return false;
