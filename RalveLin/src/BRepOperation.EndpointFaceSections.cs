@@ -211,7 +211,7 @@ namespace RalveLin
                                     endFace.Surface, stage.EndPoint, projected);
                             }
                             catch { }
-                            if (!cub(endFace, stage.EndPoint, projected.StartPoint, acceptedTol))
+                            if (!ParameterPointsJoin(endFace, stage.EndPoint, projected.StartPoint, acceptedTol))
                             {
                                 return extendedScope.RejectWire("section start gap at " + i.ToString(), ref details);
                             }
@@ -223,7 +223,7 @@ namespace RalveLin
                                     endFace.Surface, projected.EndPoint, original[nextIndex]);
                             }
                             catch { }
-                            if (!cub(endFace, projected.EndPoint, original[nextIndex].StartPoint, acceptedTol))
+                            if (!ParameterPointsJoin(endFace, projected.EndPoint, original[nextIndex].StartPoint, acceptedTol))
                             {
                                 return extendedScope.RejectWire("section end gap at " + i.ToString(), ref details);
                             }

@@ -2011,7 +2011,7 @@ namespace RalveLin
 
         partial class FilletEndpointScope
         {
-            internal bool cub(Face endFace, GeoPoint2D endPoint, GeoPoint2D startPoint, double acceptedTol)
+            internal bool ParameterPointsJoin(Face endFace, GeoPoint2D endPoint, GeoPoint2D startPoint, double acceptedTol)
             {
                 // The two parameter points join when they coincide in 2D or their surface points lie within the tolerance.
                 if ((endPoint | startPoint) <= acceptedTol) return true;
