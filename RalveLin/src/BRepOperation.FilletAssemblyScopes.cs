@@ -160,7 +160,7 @@ namespace RalveLin
                         // edge's direction; for example a chord of length 4 at 60 degrees to the
                         // edge gives a span of 2.
                         double span = System.Math.Abs((candidate.Vertex2.Position - candidate.Vertex1.Position) * direction);
-                        double proximity = cnj(candidate, ref proximityScope);
+                        double proximity = DistanceFromSelectedEdge(candidate, ref proximityScope);
                         trace?.Invoke("tangent rail candidate known selected=" + selectedEdge.GetHashCode().ToString()
                             + " support=" + supportHash
                             + " raw=" + rawHash
@@ -216,7 +216,7 @@ namespace RalveLin
                     // the gap against endpointTolerance.
                     if (residual > endpointTolerance) continue;
                     double span = System.Math.Abs(candidateDirection * direction);
-                    double proximity = cnj(candidate, ref proximityScope);
+                    double proximity = DistanceFromSelectedEdge(candidate, ref proximityScope);
                     trace?.Invoke("tangent rail candidate boundary selected=" + selectedEdge.GetHashCode().ToString()
                         + " support=" + supportHash
                         + " raw=" + rawHash

@@ -382,7 +382,7 @@ namespace RalveLin
 
         partial class FilletAssemblyScope
         {
-            internal double cnj(Edge candidate, ref EdgeProximityScope proximityScope)
+            internal double DistanceFromSelectedEdge(Edge candidate, ref EdgeProximityScope proximityScope)
             {
                 // The largest distance of the candidate's ends and middle from the selected edge.
                 if (candidate?.Curve3D == null || proximityScope.selectedEdge?.Curve3D == null) return double.MaxValue;
