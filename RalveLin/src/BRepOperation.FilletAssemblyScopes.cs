@@ -303,7 +303,7 @@ namespace RalveLin
                 // A physical curved junction rail that was never registered in any construction or
                 // calculation set is kept as live, even if cnk would classify it otherwise.
                 if (rail.Curve3D != null && IxviToIsPhysicalCurvedJunctionRail(rail.Curve3D)) return false;
-                return IsConstructionOnlyRail(rail) || cnk(rail);
+                return IsConstructionOnlyRail(rail) || IsCalculationMarkedRail(rail);
             }
 
             internal bool IsConstructionOrCalculationRail(Edge rail)

@@ -392,7 +392,7 @@ namespace RalveLin
                 return proximity;
             }
 
-            internal bool cnk(Edge rail)
+            internal bool IsCalculationMarkedRail(Edge rail)
             {
                 // A rail whose curve carries the calculation mark.
                 return IsCalculationRail(rail);
