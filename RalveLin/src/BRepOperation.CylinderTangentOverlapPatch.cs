@@ -35,7 +35,7 @@ namespace RalveLin
                     Math.Max(precision * 100.0, 1.0e-5));
                 // The open edges must chain into ordered loops first, because the patch shape and
                 // the per-index pairing with patch edges below both depend on that order.
-                if (!cqr(openEdges, boundaryAcceptance, out a.orderedOpenEdges))
+                if (!TryChainOpenEdges(openEdges, boundaryAcceptance, out a.orderedOpenEdges))
                 {
                     TraceTwoExistingEnds("tangent-overlap reject: open loop ordering count=" +
                         (openEdges != null ? openEdges.Length : 0).ToString());

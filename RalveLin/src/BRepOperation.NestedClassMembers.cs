@@ -1972,7 +1972,7 @@ namespace RalveLin
                 return maximum;
             }
 
-            internal bool cqr(IEnumerable<Edge> openEdges, double boundaryAcceptance, out List<Edge> orderedOpenEdges)
+            internal bool TryChainOpenEdges(IEnumerable<Edge> openEdges, double boundaryAcceptance, out List<Edge> orderedOpenEdges)
             {
                 // The open edges are chained end to end, each time by the nearest free end, and the chain must close.
                 orderedOpenEdges = null;
