@@ -40,7 +40,7 @@ namespace RalveLin
                     trim.newCurves = provisionalPatch.AllEdges.Where(trim.ghz).Select(e => e.Curve3D).ToArray();
                     // The original is reused only when both edge sets have the same count and
                     // every curve passes its check.
-                    if (trim.oldCurves.Length == trim.newCurves.Length && trim.oldCurves.All(trim.gib) && trim.newCurves.All(trim.gic))
+                    if (trim.oldCurves.Length == trim.newCurves.Length && trim.oldCurves.All(trim.HasSingleCoincidentCurve) && trim.newCurves.All(trim.gic))
                     {
                         WriteTrace("collapsed stripe retained exact original trim " + surface.GetType().Name);
                         // The face is cloned so that the face stored in rawFillets is not shared

@@ -311,7 +311,7 @@ namespace RalveLin
                 return true;
             }
 
-            internal bool gib(GeoLib.GeoObject.ICurve c)
+            internal bool HasSingleCoincidentCurve(GeoLib.GeoObject.ICurve c)
             {
                 // Requires exactly one match. Both no match and a duplicate count as failure.
                 return newCurves.Count(n => CurvesCoincide(c, n)) == 1;
