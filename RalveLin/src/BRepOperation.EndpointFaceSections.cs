@@ -270,7 +270,7 @@ namespace RalveLin
                         current.StartPoint = previous.EndPoint;
                     }
 
-                    extendedScope.fxe("pre-border", rebuilt, ref details);
+                    extendedScope.TraceEndpointWireCurves("pre-border", rebuilt, ref details);
                     // The strictest construction is tried first, keeping the order and direction
                     // of the curves. Each later call is a more lenient fallback, and the last one
                     // does not rely on the given orientation.
@@ -289,7 +289,7 @@ namespace RalveLin
                     }
                     try
                     {
-                        extendedScope.fxe("post-border", border.AsPath().SubCurves, ref details);
+                        extendedScope.TraceEndpointWireCurves("post-border", border.AsPath().SubCurves, ref details);
                     }
                     catch { }
 
@@ -324,7 +324,7 @@ namespace RalveLin
                                 ICurve2D source2d = edge.Curve2D(replacement);
                                 if (source2d != null) working.Add(source2d);
                             }
-                            extendedScope.fxe("post-face", working, ref details);
+                            extendedScope.TraceEndpointWireCurves("post-face", working, ref details);
                         }
                         catch { }
                     }

@@ -1576,7 +1576,7 @@ namespace RalveLin
 
         partial class PlaneLinearExtendedScope
         {
-            internal void fxe(string p0, IEnumerable<ICurve2D> rebuilt, ref TraceLabelScope details)
+            internal void TraceEndpointWireCurves(string p0, IEnumerable<ICurve2D> rebuilt, ref TraceLabelScope details)
             {
                 // Dumps the endpoint wire's 2D curves while the local trace is on.
                 if (!traceLocal || rebuilt == null) return;
