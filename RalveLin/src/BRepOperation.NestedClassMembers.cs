@@ -1928,7 +1928,7 @@ namespace RalveLin
 
         partial class ClosedFaceSewingScope
         {
-            internal double cod(ICurve curve3D, GeoPoint p1, ref CoarsePointCache coarsePoints)
+            internal double SampledDistanceToCurve(ICurve curve3D, GeoPoint p1, ref CoarsePointCache coarsePoints)
             {
                 // Distance of the point from the curve: the nearest of 33 cached samples brackets the foot point,
                 // which is then refined by golden-section search.

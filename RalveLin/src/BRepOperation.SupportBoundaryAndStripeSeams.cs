@@ -1039,9 +1039,9 @@ namespace RalveLin
                     {
                         double parameter = i / 16d;
                         directedDeviation = System.Math.Max(directedDeviation,
-                            cod(second.Curve3D, first.Curve3D.PointAt(parameter), ref coarsePoints));
+                            SampledDistanceToCurve(second.Curve3D, first.Curve3D.PointAt(parameter), ref coarsePoints));
                         directedDeviation = System.Math.Max(directedDeviation,
-                            cod(first.Curve3D, second.Curve3D.PointAt(parameter), ref coarsePoints));
+                            SampledDistanceToCurve(first.Curve3D, second.Curve3D.PointAt(parameter), ref coarsePoints));
                         // Stops as soon as the threshold is exceeded. The reported deviation is
                         // then only a lower bound on the true maximum.
                         if (directedDeviation > threshold)
