@@ -301,7 +301,7 @@ namespace RalveLin
                 if (everConstructionOnlyRails.Contains(rail) || retiredConstructionRails.Contains(rail) || pendingJunctionCalculationRails.Contains(rail) || consumedCalculationRailTombstones.Contains(rail))
                     return true;
                 // A physical curved junction rail that was never registered in any construction or
-                // calculation set is kept as live, even if cnk would classify it otherwise.
+                // calculation set is kept as live, even if IsCalculationMarkedRail would classify it otherwise.
                 if (rail.Curve3D != null && IxviToIsPhysicalCurvedJunctionRail(rail.Curve3D)) return false;
                 return IsConstructionOnlyRail(rail) || IsCalculationMarkedRail(rail);
             }
