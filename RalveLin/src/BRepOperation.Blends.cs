@@ -927,7 +927,7 @@ namespace RalveLin
 
             /// <summary>
             /// Only pairs whose first face is cylindrical and whose curve is marked as a physical
-            /// curved junction rail are passed on to gmq. Everything else returns false.
+            /// curved junction rail are passed on to IsLivePhysicalJunctionRail. Everything else returns false.
             /// </summary>
             internal bool goj(
         System.Collections.Generic.KeyValuePair<Edge, System.Tuple<RalveLin.GeoObject.Face, RalveLin.GeoObject.Face>> item)
@@ -939,7 +939,7 @@ namespace RalveLin
                         var owner = item.Key.Curve3D as RalveLin.GeoObject.IGeoObject;
                         if (owner != null &&
                             owner.UserData.ContainsData(IxviToPhysicalCurvedJunctionRailKey))
-                            return gmq(item.Key);
+                            return IsLivePhysicalJunctionRail(item.Key);
                     }
                 }
                 return false;

@@ -774,7 +774,7 @@ namespace RalveLin
                 }
                 // Greedy pairing. Each boundary that is still free takes a later free boundary
                 // whose endpoints match within pairTolerance, in either direction, and whose whole
-                // geometry gtg confirms. Matching endpoints alone do not count as a match.
+                // geometry TryMeasureEdgePairDeviation confirms. Matching endpoints alone do not count as a match.
                 bool[] completedPairs = new bool[open.Count];
                 int stitched = 0;
                 for (int candidateIndex = 0; candidateIndex < open.Count; ++candidateIndex)
@@ -971,12 +971,12 @@ namespace RalveLin
                                 ICurve2D existingRollingReceivingSeam =
                                     isolatedBoundary.Curve2D(receivingFace)?.Clone();
                                 bool usedStoredRollingSeam =
-                                    cog(existingRollingReceivingSeam, out rollingReceiverCurve, out rollingResidual, roundedRollingBoundary, receivingFace, roundedCurveTolerance);
+                                    TryFitReceivingPCurve(existingRollingReceivingSeam, out rollingReceiverCurve, out rollingResidual, roundedRollingBoundary, receivingFace, roundedCurveTolerance);
                                 if (!usedStoredRollingSeam)
                                 {
                                     ICurve2D derivedRollingReceiverCurve =
                                         receivingFace.Surface.GetProjectedCurve(roundedRollingBoundary.Curve3D, 0.0);
-                                    cog(derivedRollingReceiverCurve, out rollingReceiverCurve, out rollingResidual, roundedRollingBoundary, receivingFace, roundedCurveTolerance);
+                                    TryFitReceivingPCurve(derivedRollingReceiverCurve, out rollingReceiverCurve, out rollingResidual, roundedRollingBoundary, receivingFace, roundedCurveTolerance);
                                 }
                                 // The fillet curve is used only if its ends sit on its vertices
                                 // and the received 2D curve fits, both within that tolerance.
@@ -1104,7 +1104,7 @@ namespace RalveLin
                     ++stitched;
                 }
                 // Each face is cleaned, its periodic 2D curves are normalized, and it is validated
-                // strictly. An invalid face gets two more repair tries: one with gtu and gty, then
+                // strictly. An invalid face gets two more repair tries: one with NormalizeLoopPCurveDirections and gty, then
                 // one with gpf.
                 bool validAllFaces = true;
                 for (int faceIndex = 0; faceIndex < faces.Length; ++faceIndex)
@@ -1120,21 +1120,21 @@ namespace RalveLin
                             trace?.Invoke("known closed-face periodic pcurve normalization failed index=" +
                                 faceIndex + " surface=" + (sewFace.Surface?.GetType().Name ?? "null") +
                                 " reason=" + normalizationDiagnostic);
-                        // Coons junction faces always go through gtu, even when they are valid.
+                        // Coons junction faces always go through NormalizeLoopPCurveDirections, even when they are valid.
                         if (sewFace.Surface is CoonsBoundarySurface && junctionFaces.Contains(sewFace))
                         {
-                            gtu(sewFace, sewFace.OutlineEdges);
+                            NormalizeLoopPCurveDirections(sewFace, sewFace.OutlineEdges);
                             for (int holeIndex = 0; holeIndex < sewFace.HoleCount; ++holeIndex)
-                                gtu(sewFace, sewFace.HoleEdges(holeIndex));
+                                NormalizeLoopPCurveDirections(sewFace, sewFace.HoleEdges(holeIndex));
                         }
                         string validationDiagnostic;
                         bool validSewFace = RalveLin.GeoObject.BRepDiagnostics.ValidateFaceLoopsStrict(
                             sewFace, pairTolerance, out validationDiagnostic);
                         if (!validSewFace)
                         {
-                            gtu(sewFace, sewFace.OutlineEdges);
+                            NormalizeLoopPCurveDirections(sewFace, sewFace.OutlineEdges);
                             for (int holeIndex = 0; holeIndex < sewFace.HoleCount; ++holeIndex)
-                                gtu(sewFace, sewFace.HoleEdges(holeIndex));
+                                NormalizeLoopPCurveDirections(sewFace, sewFace.HoleEdges(holeIndex));
                             gty(sewFace);
                             validSewFace = RalveLin.GeoObject.BRepDiagnostics.ValidateFaceLoopsStrict(
                                 sewFace, pairTolerance, out validationDiagnostic);

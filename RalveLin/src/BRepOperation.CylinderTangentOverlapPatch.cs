@@ -35,9 +35,9 @@ namespace RalveLin
                     Math.Max(precision * 100.0, 1.0e-5));
                 // The open edges must chain into ordered loops first, because the patch shape and
                 // the per-index pairing with patch edges below both depend on that order.
-                if (!cqr(openEdges, boundaryAcceptance, out a.orderedOpenEdges))
+                if (!TryChainOpenEdges(openEdges, boundaryAcceptance, out a.orderedOpenEdges))
                 {
-                    frw("tangent-overlap reject: open loop ordering count=" +
+                    TraceTwoExistingEnds("tangent-overlap reject: open loop ordering count=" +
                         (openEdges != null ? openEdges.Length : 0).ToString());
                     return false;
                 }
@@ -53,7 +53,7 @@ namespace RalveLin
                     // A candidate matches only if every open edge lies within the acceptance
                     // distance of its surface. One edge off the surface rejects it.
                     for (int j = 0; matches && j < a.orderedOpenEdges.Count; ++j)
-                        matches = cqq(a.orderedOpenEdges[j].Curve3D, candidate.Surface) <=
+                        matches = SampledSurfaceDistance(a.orderedOpenEdges[j].Curve3D, candidate.Surface) <=
                             boundaryAcceptance;
                     if (matches)
                     {
@@ -63,7 +63,7 @@ namespace RalveLin
                 }
                 if (supportFace == null)
                 {
-                    frw("tangent-overlap reject: no common support surface");
+                    TraceTwoExistingEnds("tangent-overlap reject: no common support surface");
                     return false;
                 }
 
@@ -75,7 +75,7 @@ namespace RalveLin
                     Face candidate = endCylinders[c];
                     bool matches = candidate?.Surface != null;
                     for (int j = 0; matches && j < a.orderedOpenEdges.Count; ++j)
-                        matches = cqq(a.orderedOpenEdges[j].Curve3D, candidate.Surface) <=
+                        matches = SampledSurfaceDistance(a.orderedOpenEdges[j].Curve3D, candidate.Surface) <=
                             boundaryAcceptance;
                     if (matches)
                     {
@@ -85,7 +85,7 @@ namespace RalveLin
                 }
                 if (cylinderFace == null)
                 {
-                    frw("tangent-overlap reject: no coincident cylinder");
+                    TraceTwoExistingEnds("tangent-overlap reject: no coincident cylinder");
                     return false;
                 }
 
@@ -105,7 +105,7 @@ namespace RalveLin
                     boundaryCurves);
                 if (patchShape == null)
                 {
-                    frw("tangent-overlap reject: patch shape");
+                    TraceTwoExistingEnds("tangent-overlap reject: patch shape");
                     return false;
                 }
 
@@ -114,7 +114,7 @@ namespace RalveLin
                 a.patchFace = Face.MakeFace(originalCylinder.Surface.Clone(), patchShape);
                 if (a.patchFace == null)
                 {
-                    frw("tangent-overlap reject: patch face");
+                    TraceTwoExistingEnds("tangent-overlap reject: patch face");
                     return false;
                 }
                 // Copies the cylinder's attributes so the patch carries the same face attributes
@@ -127,7 +127,7 @@ namespace RalveLin
 
                 if (!fsm(out patchEdges, out patchFaces, out sameOrientations, ref a))
                 {
-                    frw("tangent-overlap reject: prepare patch boundaries");
+                    TraceTwoExistingEnds("tangent-overlap reject: prepare patch boundaries");
                     return false;
                 }
 
@@ -142,7 +142,7 @@ namespace RalveLin
                 }
                 if (!allSame && !allOpposite)
                 {
-                    frw("tangent-overlap reject: mixed boundary orientations");
+                    TraceTwoExistingEnds("tangent-overlap reject: mixed boundary orientations");
                     return false;
                 }
 
@@ -177,7 +177,7 @@ namespace RalveLin
                         out _,
                         out string shareReason))
                     {
-                        frw("tangent-overlap reject: share " + i.ToString() + " " +
+                        TraceTwoExistingEnds("tangent-overlap reject: share " + i.ToString() + " " +
                             shareReason);
                         return false;
                     }
@@ -194,7 +194,7 @@ namespace RalveLin
                 }
                 shell = repaired;
 
-                frw("repaired exact tangent-overlap patch edges=" +
+                TraceTwoExistingEnds("repaired exact tangent-overlap patch edges=" +
                     a.orderedOpenEdges.Count.ToString() +
                     " support=" + originalCylinder.Surface.GetType().Name +
                     " overlap-support=" + supportFace.Surface.GetType().Name +
@@ -256,7 +256,7 @@ namespace RalveLin
                         openResidual > a.patchBoundaryTolerance ||
                         patchResidual > a.patchBoundaryTolerance)
                     {
-                        frw("tangent-overlap patch boundary " + i.ToString() +
+                        TraceTwoExistingEnds("tangent-overlap patch boundary " + i.ToString() +
                             " rejected openResidual=" + openResidual.ToString("G17") +
                             " patchResidual=" + patchResidual.ToString("G17") +
                             " installResidual=" + installResidual.ToString("G17") +
@@ -266,7 +266,7 @@ namespace RalveLin
                     // True means the source and patch pcurves run the same way along the shared 3D
                     // curve.
                     sameOrientations[i] = hasSourceOrientation == hasPatchOrientation;
-                    frw("prepared tangent overlap patch " + i.ToString() +
+                    TraceTwoExistingEnds("prepared tangent overlap patch " + i.ToString() +
                         " residuals=" + openResidual.ToString("G17") + "," +
                         patchResidual.ToString("G17"));
                 }
@@ -354,7 +354,7 @@ namespace RalveLin
             internal bool fte(Edge edge)
             {
                 return edge != null &&
-                    BRepOperation.cra(edge, topVertex) &&
+                    BRepOperation.EdgeTouchesVertex(edge, topVertex) &&
                     ((ReferenceEquals(edge.PrimaryFace, cylinderFaces[0]) &&
                       ReferenceEquals(edge.SecondaryFace, cylinderFaces[1])) ||
                      (ReferenceEquals(edge.SecondaryFace, cylinderFaces[0]) &&
@@ -665,7 +665,7 @@ namespace RalveLin
         private sealed class ky
         {
             public int sideIndex;
-            public kx fto;
+            public kx outer;
 
             /// <summary>
             /// Matches the straight edge, other than the selected one, that meets the top vertex
@@ -674,23 +674,23 @@ namespace RalveLin
             internal bool ftp(Edge edge)
             {
                 return edge != null &&
-                    !ReferenceEquals(edge, fto.selected) &&
+                    !ReferenceEquals(edge, outer.selected) &&
                     edge.Curve3D is Line &&
-                    BRepOperation.cra(edge, fto.topVertex) &&
+                    BRepOperation.EdgeTouchesVertex(edge, outer.topVertex) &&
                     ((ReferenceEquals(
                           edge.PrimaryFace,
-                          fto.sideFaces[sideIndex]) &&
-                      fto.incidentCylinders.Contains(
+                          outer.sideFaces[sideIndex]) &&
+                      outer.incidentCylinders.Contains(
                           BRepOperation.GetOtherFace(
                               edge,
-                              fto.sideFaces[sideIndex]))) ||
+                              outer.sideFaces[sideIndex]))) ||
                      (ReferenceEquals(
                           edge.SecondaryFace,
-                          fto.sideFaces[sideIndex]) &&
-                      fto.incidentCylinders.Contains(
+                          outer.sideFaces[sideIndex]) &&
+                      outer.incidentCylinders.Contains(
                           BRepOperation.GetOtherFace(
                               edge,
-                              fto.sideFaces[sideIndex]))));
+                              outer.sideFaces[sideIndex]))));
             }
 
             /// <summary>
@@ -701,19 +701,19 @@ namespace RalveLin
             {
                 return edge != null &&
                     edge.Curve3D is Line &&
-                    BRepOperation.cra(edge, fto.bottomVertex) &&
+                    BRepOperation.EdgeTouchesVertex(edge, outer.bottomVertex) &&
                     ((ReferenceEquals(
                           edge.PrimaryFace,
-                          fto.sideFaces[sideIndex]) &&
+                          outer.sideFaces[sideIndex]) &&
                       ReferenceEquals(
                           edge.SecondaryFace,
-                          fto.bottomFace)) ||
+                          outer.bottomFace)) ||
                      (ReferenceEquals(
                           edge.SecondaryFace,
-                          fto.sideFaces[sideIndex]) &&
+                          outer.sideFaces[sideIndex]) &&
                       ReferenceEquals(
                           edge.PrimaryFace,
-                          fto.bottomFace)));
+                          outer.bottomFace)));
             }
         }
         /// <summary>
@@ -740,7 +740,7 @@ namespace RalveLin
             public GeoVector[] topInward;
             public bool[] doubleFilletCorner;
 
-            internal void ftu(string message)
+            internal void TraceBoxLoop(string message)
             {
                 if (trace)
                     Console.Error.WriteLine(
@@ -749,7 +749,7 @@ namespace RalveLin
 
             internal Shell ftv(string reason)
             {
-                ftu("reject: " + reason);
+                TraceBoxLoop("reject: " + reason);
                 return null;
             }
 
@@ -905,7 +905,7 @@ namespace RalveLin
                         !candidate.IsClosed ||
                         !candidate.CheckConsistency())
                     {
-                        ftu("candidate topology rejected faces=" +
+                        TraceBoxLoop("candidate topology rejected faces=" +
                             candidate.Faces.Length.ToString() + " edges=" +
                             candidate.Edges.Length.ToString() + " open=" +
                             candidate.OpenEdges.Length.ToString());
@@ -919,7 +919,7 @@ namespace RalveLin
                     // A rounded box keeps six planes and gains one cylinder for each rounded edge.
                     if (planeFaces != 6 || cylindricalFaces != edges.Length)
                     {
-                        ftu("candidate analytic surface counts rejected");
+                        TraceBoxLoop("candidate analytic surface counts rejected");
                         return null;
                     }
 
@@ -971,7 +971,7 @@ namespace RalveLin
                         Math.Abs(actualVolume - sourceExpected) >
                             volumeTolerance)
                     {
-                        ftu("candidate volume rejected actual=" +
+                        TraceBoxLoop("candidate volume rejected actual=" +
                             actualVolume.ToString("G17") + " expected=" +
                             sourceExpected.ToString("G17") + " tolerance=" +
                             volumeTolerance.ToString("G17"));
@@ -983,19 +983,19 @@ namespace RalveLin
                         localPrecision,
                         out string candidateDiag))
                     {
-                        ftu("candidate strict validation rejected: " +
+                        TraceBoxLoop("candidate strict validation rejected: " +
                             candidateDiag);
                         return null;
                     }
 
-                    ftu("accepted faces=" + expectedFaceCount.ToString() +
+                    TraceBoxLoop("accepted faces=" + expectedFaceCount.ToString() +
                         " edges=" + expectedEdgeCount.ToString() +
                         " volume=" + actualVolume.ToString("G17"));
                     return candidate;
                 }
                 catch (Exception exception)
                 {
-                    ftu("candidate exception " + exception.GetType().Name);
+                    TraceBoxLoop("candidate exception " + exception.GetType().Name);
                     return null;
                 }
             }

@@ -165,7 +165,7 @@ public partial class BRepOperation : OctTree<BRepItem>
 
         internal bool gop(Edge rail)
         {
-            return rail?.Curve3D != null && gmv(rail);
+            return rail?.Curve3D != null && IsCalculationOnlyRail(rail);
         }
         internal bool goq(SimpleShape shape)
         {
@@ -365,9 +365,9 @@ public partial class BRepOperation : OctTree<BRepItem>
         }
         internal bool got(Edge rail)
         {
-            return rail != null && !gmv(rail) && (junctionFaces.Contains(rail.PrimaryFace) || junctionFaces.Contains(rail.SecondaryFace) || knownIntersections.TryGetValue(rail, out var known) && (junctionFaces.Contains(known.Item1) || junctionFaces.Contains(known.Item2)));
+            return rail != null && !IsCalculationOnlyRail(rail) && (junctionFaces.Contains(rail.PrimaryFace) || junctionFaces.Contains(rail.SecondaryFace) || knownIntersections.TryGetValue(rail, out var known) && (junctionFaces.Contains(known.Item1) || junctionFaces.Contains(known.Item2)));
         }
-        internal bool gou(Edge candidateRail, GeoPoint contact, out double parameter, out double residual)
+        internal bool TryLocateContactOnRail(Edge candidateRail, GeoPoint contact, out double parameter, out double residual)
         {
             parameter = 0;
             residual = double.MaxValue;
@@ -462,8 +462,8 @@ public partial class BRepOperation : OctTree<BRepItem>
         internal ICurve gov(Edge rail, GeoPoint firstContact, GeoPoint secondContact)
         {
             if (rail?.Curve3D == null ||
-                !gou(rail, firstContact, out double firstParameter, out double firstResidual) ||
-                !gou(rail, secondContact, out double secondParameter, out double secondResidual) ||
+                !TryLocateContactOnRail(rail, firstContact, out double firstParameter, out double firstResidual) ||
+                !TryLocateContactOnRail(rail, secondContact, out double secondParameter, out double secondResidual) ||
                 Math.Max(firstResidual, secondResidual) > endpointTolerance * 20.0)
                 return null;
 
@@ -513,7 +513,7 @@ public partial class BRepOperation : OctTree<BRepItem>
             a.currentPath = new List<Tuple<Edge, bool>>();
             // The search records the shortest edge chain from firstContact in a.bestPath. Each
             // entry pairs an edge with a flag for whether it is traversed from Vertex1.
-            BRepOperation.cny(firstContact, 0.0, false, ref a);
+            BRepOperation.SearchBoundaryPath(firstContact, 0.0, false, ref a);
             if (a.bestPath == null || a.bestPath.Count == 0)
                 return null;
 
@@ -546,7 +546,7 @@ public partial class BRepOperation : OctTree<BRepItem>
             {
                 // The best parameter over both junction endpoints is kept, measured against the
                 // rail held in a.item.Key.
-                if (gou(a.item.Key, endpoints[i], out double currentParameter, out double currentResidual) && currentResidual < residual)
+                if (TryLocateContactOnRail(a.item.Key, endpoints[i], out double currentParameter, out double currentResidual) && currentResidual < residual)
                 {
                     residual = currentResidual;
                     parameter = currentParameter;
@@ -612,11 +612,11 @@ public partial class BRepOperation : OctTree<BRepItem>
         }
         internal bool gpa(Edge edge)
         {
-            return gmv(edge);
+            return IsCalculationOnlyRail(edge);
         }
         internal bool gpb(Edge edge)
         {
-            return gmv(edge);
+            return IsCalculationOnlyRail(edge);
         }
     }
 }

@@ -45,13 +45,13 @@ namespace RalveLin
 					PlaneSurface plane = (source.PrimaryFace != null) ? (source.PrimaryFace.Surface as PlaneSurface) : null;
 					junction.commonPlane = source.PrimaryFace;
 					Face cylinderFace = source.SecondaryFace;
-					ICylinder cylinder = BRepOperation.cxk(cylinderFace);
+					ICylinder cylinder = BRepOperation.CylinderOf(cylinderFace);
 					if (plane == null || cylinder == null)
 					{
 						plane = ((source.SecondaryFace != null) ? (source.SecondaryFace.Surface as PlaneSurface) : null);
 						junction.commonPlane = source.SecondaryFace;
 						cylinderFace = source.PrimaryFace;
-						cylinder = BRepOperation.cxk(cylinderFace);
+						cylinder = BRepOperation.CylinderOf(cylinderFace);
 					}
 					bool smallerCylinderFillet = false;
 					if (plane != null && cylinder != null)
@@ -64,7 +64,7 @@ namespace RalveLin
 					}
 					if (!smallerCylinderFillet)
 					{
-						this.fyo("closed existing-overrun reject: missing stripe is not a smaller plane/cylinder fillet");
+						this.WriteTrace("closed existing-overrun reject: missing stripe is not a smaller plane/cylinder fillet");
 						return false;
 					}
 					List<ValueTuple<Edge, Vertex>> neighbours = new List<ValueTuple<Edge, Vertex>>();
@@ -90,7 +90,7 @@ namespace RalveLin
 					// end.
 					if (neighbours.Count != 2)
 					{
-						this.fyo("closed existing-overrun reject: expected two regular neighbours");
+						this.WriteTrace("closed existing-overrun reject: expected two regular neighbours");
 						return false;
 					}
 					Edge firstNeighbour = neighbours[0].Item1;
@@ -99,19 +99,19 @@ namespace RalveLin
 					Vertex secondVertex = neighbours[1].Item2;
 					IxviToFilletStripeData firstStripe = this.filletStripes[firstNeighbour];
 					IxviToFilletStripeData secondStripe = this.filletStripes[secondNeighbour];
-					Edge firstCommonRail = BRepOperation.dae(firstStripe, junction.commonPlane);
-					Edge secondCommonRail = BRepOperation.dae(secondStripe, junction.commonPlane);
-					Edge firstOtherRail = BRepOperation.daf(firstStripe, junction.commonPlane);
-					Edge secondOtherRail = BRepOperation.daf(secondStripe, junction.commonPlane);
-					Edge firstSection = BRepOperation.dag(firstStripe, firstVertex);
-					Edge secondSection = BRepOperation.dag(secondStripe, secondVertex);
+					Edge firstCommonRail = BRepOperation.TangentRailOnPlane(firstStripe, junction.commonPlane);
+					Edge secondCommonRail = BRepOperation.TangentRailOnPlane(secondStripe, junction.commonPlane);
+					Edge firstOtherRail = BRepOperation.OtherTangentRail(firstStripe, junction.commonPlane);
+					Edge secondOtherRail = BRepOperation.OtherTangentRail(secondStripe, junction.commonPlane);
+					Edge firstSection = BRepOperation.SectionEdgeAtVertex(firstStripe, firstVertex);
+					Edge secondSection = BRepOperation.SectionEdgeAtVertex(secondStripe, secondVertex);
 					if (firstCommonRail?.Curve3D == null || secondCommonRail?.Curve3D == null || firstOtherRail?.Curve3D == null || secondOtherRail?.Curve3D == null || firstSection?.Curve3D == null || secondSection?.Curve3D == null)
 					{
-						this.fyo("closed existing-overrun reject: neighbour stripe data incomplete");
+						this.WriteTrace("closed existing-overrun reject: neighbour stripe data incomplete");
 						return false;
 					}
-					GeoPoint firstContact = BRepOperation.dai(firstSection, junction.commonPlane);
-					GeoPoint secondContact = BRepOperation.dai(secondSection, junction.commonPlane);
+					GeoPoint firstContact = BRepOperation.ContactPointOnPlane(firstSection, junction.commonPlane);
+					GeoPoint secondContact = BRepOperation.ContactPointOnPlane(secondSection, junction.commonPlane);
 					// The section end farther from the plane contact is the one on the other
 					// support.
 					junction.firstOtherContact = ((firstSection.Curve3D.StartPoint | firstContact) <= (firstSection.Curve3D.EndPoint | firstContact)) ? firstSection.Curve3D.EndPoint : firstSection.Curve3D.StartPoint;
@@ -121,31 +121,31 @@ namespace RalveLin
 					// meet; both stripes get trimmed to it.
 					if (!this.TryFindCommonRailPole(junction.commonPlane, firstCommonRail, firstContact, secondCommonRail, secondContact, out junction.pole, out reason, ref tolerances))
 					{
-						this.fyo("closed existing-overrun reject: " + reason);
+						this.WriteTrace("closed existing-overrun reject: " + reason);
 						return false;
 					}
 					ICurve trimmedCurve;
 					GeoPoint trimmedPoint;
 					IxviToFilletStripeData firstTrimmed;
 					string firstTrimReason;
-					if (!BRepOperation.gav(junction.commonPlane, firstNeighbour, firstStripe, firstSection.Curve3D, firstContact, junction.pole, firstCommonRail, out firstTrimmed, out trimmedCurve, out trimmedPoint, out firstTrimReason, new GeoPoint?(BRepOperation.dal(firstStripe.Support1, ref junction)), new GeoPoint?(BRepOperation.dal(firstStripe.Support2, ref junction)), null) || firstTrimmed == null)
+					if (!BRepOperation.gav(junction.commonPlane, firstNeighbour, firstStripe, firstSection.Curve3D, firstContact, junction.pole, firstCommonRail, out firstTrimmed, out trimmedCurve, out trimmedPoint, out firstTrimReason, new GeoPoint?(BRepOperation.FirstStripeEndOnSupport(firstStripe.Support1, ref junction)), new GeoPoint?(BRepOperation.FirstStripeEndOnSupport(firstStripe.Support2, ref junction)), null) || firstTrimmed == null)
 					{
-						this.fyo("closed existing-overrun reject: first stripe trim " + (firstTrimReason ?? "failed"));
+						this.WriteTrace("closed existing-overrun reject: first stripe trim " + (firstTrimReason ?? "failed"));
 						return false;
 					}
 					// Trimming the first stripe can change shared data, so the second stripe, its
 					// rail, section and contact are read again before its own trim.
 					this.ReplaceFilletStripe(firstNeighbour, firstStripe, firstTrimmed);
 					secondStripe = this.filletStripes[secondNeighbour];
-					secondCommonRail = BRepOperation.dae(secondStripe, junction.commonPlane);
-					secondSection = BRepOperation.dag(secondStripe, secondVertex);
-					secondContact = BRepOperation.dai(secondSection, junction.commonPlane);
+					secondCommonRail = BRepOperation.TangentRailOnPlane(secondStripe, junction.commonPlane);
+					secondSection = BRepOperation.SectionEdgeAtVertex(secondStripe, secondVertex);
+					secondContact = BRepOperation.ContactPointOnPlane(secondSection, junction.commonPlane);
 					junction.secondOtherContact = ((secondSection.Curve3D.StartPoint | secondContact) <= (secondSection.Curve3D.EndPoint | secondContact)) ? secondSection.Curve3D.EndPoint : secondSection.Curve3D.StartPoint;
 					string secondTrimReason;
 					IxviToFilletStripeData secondTrimmed;
-					if (!BRepOperation.gav(junction.commonPlane, secondNeighbour, secondStripe, secondSection.Curve3D, secondContact, junction.pole, secondCommonRail, out secondTrimmed, out trimmedCurve, out trimmedPoint, out secondTrimReason, new GeoPoint?(BRepOperation.dam(secondStripe.Support1, ref junction)), new GeoPoint?(BRepOperation.dam(secondStripe.Support2, ref junction)), null) || secondTrimmed == null)
+					if (!BRepOperation.gav(junction.commonPlane, secondNeighbour, secondStripe, secondSection.Curve3D, secondContact, junction.pole, secondCommonRail, out secondTrimmed, out trimmedCurve, out trimmedPoint, out secondTrimReason, new GeoPoint?(BRepOperation.SecondStripeEndOnSupport(secondStripe.Support1, ref junction)), new GeoPoint?(BRepOperation.SecondStripeEndOnSupport(secondStripe.Support2, ref junction)), null) || secondTrimmed == null)
 					{
-						this.fyo("closed existing-overrun reject: second stripe trim " + (secondTrimReason ?? "failed"));
+						this.WriteTrace("closed existing-overrun reject: second stripe trim " + (secondTrimReason ?? "failed"));
 						return false;
 					}
 					this.ReplaceFilletStripe(secondNeighbour, secondStripe, secondTrimmed);
@@ -153,7 +153,7 @@ namespace RalveLin
 					// has both neighbours trimmed, so an early reject leaves no half-built patch
 					// behind.
 					transitions.Add(new ValueTuple<Edge, Face, Face, Edge, Vertex, Edge, Vertex, ValueTuple<GeoPoint>>(source, junction.commonPlane, cylinderFace, firstNeighbour, firstVertex, secondNeighbour, secondVertex, new ValueTuple<GeoPoint>(junction.pole)));
-					this.fyo(string.Concat(new string[]
+					this.WriteTrace(string.Concat(new string[]
 					{
 						"closed existing-overrun prepared sourceR=",
 						cylinder.Radius.ToString("G17"),
@@ -169,10 +169,10 @@ namespace RalveLin
 					// loop may have trimmed them further.
 					IxviToFilletStripeData firstStripe = this.filletStripes[transition.Item4];
 					IxviToFilletStripeData secondStripe = this.filletStripes[transition.Item6];
-					Edge firstSection = BRepOperation.dag(firstStripe, transition.Item5);
-					Edge secondSection = BRepOperation.dag(secondStripe, transition.Item7);
-					ICurve firstSectionCurve = BRepOperation.dao(firstStripe, firstSection);
-					ICurve secondSectionCurve = BRepOperation.dao(secondStripe, secondSection);
+					Edge firstSection = BRepOperation.SectionEdgeAtVertex(firstStripe, transition.Item5);
+					Edge secondSection = BRepOperation.SectionEdgeAtVertex(secondStripe, transition.Item7);
+					ICurve firstSectionCurve = BRepOperation.StripeSectionCurve(firstStripe, firstSection);
+					ICurve secondSectionCurve = BRepOperation.StripeSectionCurve(secondStripe, secondSection);
 					if (firstSection?.Curve3D == null || secondSection?.Curve3D == null || firstSectionCurve == null || secondSectionCurve == null)
 					{
 						return false;
@@ -185,7 +185,7 @@ namespace RalveLin
 					GeoPoint secondWallEnd = ((secondSectionCurve.StartPoint | secondPoleEnd) <= (secondSectionCurve.EndPoint | secondPoleEnd)) ? secondSectionCurve.EndPoint : secondSectionCurve.StartPoint;
 					if ((firstPoleEnd | transition.Rest.Item1) > tolerances.overrunTolerance * 20.0 || (secondPoleEnd | transition.Rest.Item1) > tolerances.overrunTolerance * 20.0)
 					{
-						this.fyo("closed existing-overrun reject: rebuilt sections do not meet the common pole");
+						this.WriteTrace("closed existing-overrun reject: rebuilt sections do not meet the common pole");
 						return false;
 					}
 					// Each wall end is the neighbour vertex moved by some shift; both shifts must
@@ -195,7 +195,7 @@ namespace RalveLin
 					GeoVector shiftDifference = firstShift - secondShift;
 					if (shiftDifference.Length > tolerances.overrunTolerance * 40.0)
 					{
-						this.fyo("closed existing-overrun reject: rounded-wall translations disagree " + firstShift.ToString() + "/" + secondShift.ToString());
+						this.WriteTrace("closed existing-overrun reject: rounded-wall translations disagree " + firstShift.ToString() + "/" + secondShift.ToString());
 						return false;
 					}
 					// Uses the mean of the two shifts to keep the lower boundary between both wall
@@ -275,24 +275,24 @@ namespace RalveLin
 					string firstShareReason = null;
 					string secondShareReason = null;
 					Edge sharedEdge;
-					bool shared = BRepOperation.dan(firstStripe, firstSection, transitionFace, firstBoundary, out sharedEdge, out firstShareReason, ref tolerances);
+					bool shared = BRepOperation.TryShareSectionEdge(firstStripe, firstSection, transitionFace, firstBoundary, out sharedEdge, out firstShareReason, ref tolerances);
 					// One retry with the face flipped when the first share fails only because both
 					// wires run the same way.
 					if (!shared && firstShareReason != null && firstShareReason.Contains("same wire orientation", StringComparison.Ordinal))
 					{
 						transitionFace.ReverseOrientation();
-						shared = BRepOperation.dan(firstStripe, firstSection, transitionFace, firstBoundary, out sharedEdge, out firstShareReason, ref tolerances);
+						shared = BRepOperation.TryShareSectionEdge(firstStripe, firstSection, transitionFace, firstBoundary, out sharedEdge, out firstShareReason, ref tolerances);
 					}
-					if (!shared || !BRepOperation.dan(secondStripe, secondSection, transitionFace, secondBoundary, out sharedEdge, out secondShareReason, ref tolerances))
+					if (!shared || !BRepOperation.TryShareSectionEdge(secondStripe, secondSection, transitionFace, secondBoundary, out sharedEdge, out secondShareReason, ref tolerances))
 					{
-						this.fyo("closed existing-overrun reject: transition section share " + firstShareReason + "/" + secondShareReason);
+						this.WriteTrace("closed existing-overrun reject: transition section share " + firstShareReason + "/" + secondShareReason);
 						return false;
 					}
 					Edge lowerEdge;
 					string prepareReason;
 					if (!BRepOperation.PrepareExactBoundaryOnFaceForIxviTo(transitionFace, lowerCurve, tolerances.overrunTolerance * 10.0, out lowerEdge, out prepareReason))
 					{
-						this.fyo("closed existing-overrun reject: lower prepare " + prepareReason);
+						this.WriteTrace("closed existing-overrun reject: lower prepare " + prepareReason);
 						return false;
 					}
 					ICurve2D projectedCurve = transition.Item3.Surface.GetProjectedCurve(lowerCurve, 0.0);
@@ -300,7 +300,7 @@ namespace RalveLin
 					Edge lowerSharedEdge;
 					if (projectedCurve == null || !this.fyq(lowerEdge, transitionFace, transition.Item3, projectedCurve, tolerances.overrunTolerance, out lowerSharedEdge, out lowerShareReason, true, lowerCurve) || lowerSharedEdge == null)
 					{
-						this.fyo("closed existing-overrun reject: lower share " + lowerShareReason);
+						this.WriteTrace("closed existing-overrun reject: lower share " + lowerShareReason);
 						return false;
 					}
 					// Sum endpoint distances for both pairings to tell whether the shared edge
@@ -338,7 +338,7 @@ namespace RalveLin
 					// depends on this.
 					this.rawFillets[transition.Item1] = new Tuple<ICurve, Face>(transition.Item1.Curve3D.Clone(), transitionFace);
 				}
-				this.fyo("closed existing-overrun completed transitions=" + transitions.Count.ToString());
+				this.WriteTrace("closed existing-overrun completed transitions=" + transitions.Count.ToString());
 				return this.rawFillets.Count == this.edges.Length;
 			}
 
@@ -362,8 +362,8 @@ namespace RalveLin
 				pole = GeoPoint.Origin;
 				reason = null;
 				rails.@extension = Math.Max(Math.Abs(this.radius) * 6.0, (rails.firstContact | rails.secondContact) + Math.Abs(this.radius) * 2.0);
-				ICurve firstExtended = BRepOperation.daj(rails.firstRail, rails.firstContact, rails.@extension, rails.commonPlane);
-				ICurve secondExtended = BRepOperation.daj(rails.secondRail, rails.secondContact, rails.@extension, rails.commonPlane);
+				ICurve firstExtended = BRepOperation.ExtendedRailCurve(rails.firstRail, rails.firstContact, rails.@extension, rails.commonPlane);
+				ICurve secondExtended = BRepOperation.ExtendedRailCurve(rails.secondRail, rails.secondContact, rails.@extension, rails.commonPlane);
 				if (firstExtended == null || secondExtended == null)
 				{
 					reason = "common rail extension failed";
@@ -387,7 +387,7 @@ namespace RalveLin
 						GeoPoint point = points[i];
 						if (double.IsFinite(firstParameters[i]) && double.IsFinite(secondParameters[i]) && rails.commonPlane.Surface.GetDistance(point) <= tolerances.overrunTolerance * 20.0)
 						{
-							BRepOperation.dak(point, ref tolerances, ref rails, ref search);
+							BRepOperation.KeepNearestPole(point, ref tolerances, ref rails, ref search);
 						}
 					}
 					Line line = firstExtended as Line;
@@ -415,8 +415,8 @@ namespace RalveLin
 							if (discriminant >= -tolerances.overrunTolerance * tolerances.overrunTolerance)
 							{
 								double root = Math.Sqrt(Math.Max(0.0, discriminant));
-								BRepOperation.dak(startPoint + (-projection - root) * direction, ref tolerances, ref rails, ref search);
-								BRepOperation.dak(startPoint + (-projection + root) * direction, ref tolerances, ref rails, ref search);
+								BRepOperation.KeepNearestPole(startPoint + (-projection - root) * direction, ref tolerances, ref rails, ref search);
+								BRepOperation.KeepNearestPole(startPoint + (-projection + root) * direction, ref tolerances, ref rails, ref search);
 							}
 						}
 					}
@@ -509,7 +509,7 @@ namespace RalveLin
 				parts[5] = top.ToString();
 				parts[6] = " shift=";
 				parts[7] = selectedWallShift.ToString();
-				this.fyo(string.Concat(parts));
+				this.WriteTrace(string.Concat(parts));
 				if (!(wallSupport.Surface is CylindricalSurface) && !(wallSupport.Surface is PlaneSurface))
 				{
 					return false;
@@ -520,7 +520,7 @@ namespace RalveLin
 					GeoPoint2D parameter = wallSupport.Surface.PositionOf(shifted);
 					GeoPoint projected = wallSupport.Surface.PointAt(parameter);
 					double distance = projected | shifted;
-					this.fyo("collapsed wall contact projected source=" + source.GetHashCode().ToString() + " point=" + projected.ToString() + " radius=" + distance.ToString("G17"));
+					this.WriteTrace("collapsed wall contact projected source=" + source.GetHashCode().ToString() + " point=" + projected.ToString() + " radius=" + distance.ToString("G17"));
 					double allowed = Math.Max(collapsed.collapsedTolerance * 40.0, Math.Abs(this.radius) * 0.0001);
 					if (double.IsFinite(distance) && Math.Abs(distance - Math.Abs(this.radius)) <= allowed)
 					{
@@ -572,14 +572,14 @@ namespace RalveLin
 				IxviToFilletStripeData stripe;
 				if (support?.Surface == null || !this.filletStripes.TryGetValue(source, out stripe))
 				{
-					this.fyo("collapsed wall boundary missing support/stripe source=" + (source?.GetHashCode().ToString() ?? "null"));
+					this.WriteTrace("collapsed wall boundary missing support/stripe source=" + (source?.GetHashCode().ToString() ?? "null"));
 					return null;
 				}
 				Edge rail = ((stripe.Support1 == this.collapsedCommonFace) ? stripe.TangentRailOnSupport2 : stripe.TangentRailOnSupport1);
 				ICurve2D railCurve2D = (rail != null) ? rail.Curve2D(support) : null;
 				if (railCurve2D == null)
 				{
-					this.fyo("collapsed wall boundary missing pcurve source=" + source.GetHashCode().ToString() + " support=" + support.Surface.GetType().Name);
+					this.WriteTrace("collapsed wall boundary missing pcurve source=" + source.GetHashCode().ToString() + " support=" + support.Surface.GetType().Name);
 					return null;
 				}
 				try
@@ -615,7 +615,7 @@ namespace RalveLin
 					}
 					if (boundary2D == null)
 					{
-						this.fyo("collapsed wall boundary trim rejected source=" + source.GetHashCode().ToString() + " curve=" + railCurve2D.GetType().Name);
+						this.WriteTrace("collapsed wall boundary trim rejected source=" + source.GetHashCode().ToString() + " curve=" + railCurve2D.GetType().Name);
 						return null;
 					}
 					ICurve boundary = new SurfaceCurve(support.Surface, boundary2D);
@@ -629,14 +629,14 @@ namespace RalveLin
 					}
 					if (residual > collapsed.collapsedTolerance * 40.0)
 					{
-						this.fyo("collapsed wall boundary residual rejected source=" + source.GetHashCode().ToString() + " residual=" + residual.ToString("G17"));
+						this.WriteTrace("collapsed wall boundary residual rejected source=" + source.GetHashCode().ToString() + " residual=" + residual.ToString("G17"));
 						return null;
 					}
 					return boundary;
 				}
 				catch (Exception ex)
 				{
-					this.fyo("collapsed wall boundary exception source=" + source.GetHashCode().ToString() + " " + ex.GetType().Name);
+					this.WriteTrace("collapsed wall boundary exception source=" + source.GetHashCode().ToString() + " " + ex.GetType().Name);
 				}
 				return null;
 			}

@@ -81,9 +81,9 @@ namespace RalveLin {
                   {
                     if (edge != null && edge.Curve3D != null) {
                         bool sel = edgeSet1.Contains(edge);
-                        bool inc = BRepOperation.cya(edge, ref incidence);
-                        bool shr = BRepOperation.cyb(face2, edge);
-                        this.fyo("more-three live candidate first=" + BRepOperation.IxviToFaceBrief(face1) +
+                        bool inc = BRepOperation.EndsAtJointVertex(edge, ref incidence);
+                        bool shr = BRepOperation.IsEdgeOfFace(face2, edge);
+                        this.WriteTrace("more-three live candidate first=" + BRepOperation.IxviToFaceBrief(face1) +
                           " second=" + BRepOperation.IxviToFaceBrief(face2) +
                           " curve=" + edge.Curve3D.GetType().Name + "#" + edge.GetHashCode() +
                           " " + edge.Curve3D.StartPoint + "->" + edge.Curve3D.EndPoint +
@@ -94,7 +94,7 @@ namespace RalveLin {
                     // A live link is an edge that is not in this.edges, touches the joint vertex
                     // and is shared with a support of the second stripe. The Add on edgeSet2 keeps
                     // one edge from being counted twice when it borders more than one face pair.
-                    if (edge != null && !edgeSet1.Contains(edge) && BRepOperation.cya(edge, ref incidence) && (BRepOperation.cyb(face2, edge) && edgeSet2.Add(edge)))
+                    if (edge != null && !edgeSet1.Contains(edge) && BRepOperation.EndsAtJointVertex(edge, ref incidence) && (BRepOperation.IsEdgeOfFace(face2, edge) && edgeSet2.Add(edge)))
                       liveLinks.Add(new Tuple<Edge, Face, Face>(edge, face1, face2));
                   }
                 }
@@ -167,7 +167,7 @@ namespace RalveLin {
               if (this.gbe(out cornerFace, out additionalCornerFace,
                            out thirdCornerFace, out symmetricFailure, ref corner))
                   return true;
-              this.fyo("more-three symmetric composite corner rejected: " +
+              this.WriteTrace("more-three symmetric composite corner rejected: " +
                 (symmetricFailure == null ? "unknown reason" : symmetricFailure));
               string firstFailure;
               if (this.gbs(corner.firstSourceEdge, corner.secondSourceEdge,
@@ -212,8 +212,8 @@ namespace RalveLin {
               double secondResidual = double.MaxValue;
               if (lookup.expectedSection != null)
               {
-                firstResidual = BRepOperation.cyc(lookup.stripe.SectionEdge1, ref lookup);
-                secondResidual = BRepOperation.cyc(lookup.stripe.SectionEdge2, ref lookup);
+                firstResidual = BRepOperation.ExpectedSectionDeviation(lookup.stripe.SectionEdge1, ref lookup);
+                secondResidual = BRepOperation.ExpectedSectionDeviation(lookup.stripe.SectionEdge2, ref lookup);
                 // The section edge whose residual to the expected section is smaller wins, and a
                 // tie goes to SectionEdge1. With no expected section, the edge is chosen by which
                 // end of the source touches the joint vertex.
@@ -228,7 +228,7 @@ namespace RalveLin {
               Edge candidate2 = this.gbc(candidate, ref corner, ref lookup);
               if (candidate2 == null)
                 return null;
-              this.fyo("more-three joint section incidence=" +
+              this.WriteTrace("more-three joint section incidence=" +
                 firstResidual.ToString("G17") + "/" +
                 secondResidual.ToString("G17") +
                 " selected=" + (object)(candidate == lookup.stripe.SectionEdge1 ? "section1" : "section2"));
@@ -265,7 +265,7 @@ namespace RalveLin {
               // distances. For example, with radius 5 the limit is 8e-5.
               if (num > corner.endpointTolerance * 4.0)
                 return null;
-              this.fyo("more-three refreshed stale stripe section edge residual=" + num.ToString("G17"));
+              this.WriteTrace("more-three refreshed stale stripe section edge residual=" + num.ToString("G17"));
               return edge1;
             }
 
@@ -297,7 +297,7 @@ namespace RalveLin {
               }
               double sectionStartResidual = support0.Surface.GetDistance(point0);
               double sectionEndResidual = support1.Surface.GetDistance(point1);
-              this.fyo("more-three section/support mapping start=" +
+              this.WriteTrace("more-three section/support mapping start=" +
                 sectionStart.ToString() + " end=" + sectionEnd.ToString() +
                 " forward=" + forward.ToString("G17") +
                 " reverse=" + reverse.ToString("G17") +
@@ -430,11 +430,11 @@ namespace RalveLin {
                 }
                 ICurve firstSegment;
                 ICurve secondSegment;
-                if (!BRepOperation.cyf(composite.firstSupports[index], composite.firstContacts[index],
+                if (!BRepOperation.TryMakeSupportConnector(composite.firstSupports[index], composite.firstContacts[index],
                                        composite.liveContacts[index],
                                        out composite.firstConnectorPCurves[index],
                                        out firstSegment, ref corner) ||
-                    !BRepOperation.cyf(composite.secondSupports[index], composite.liveContacts[index],
+                    !BRepOperation.TryMakeSupportConnector(composite.secondSupports[index], composite.liveContacts[index],
                                        composite.secondContacts[index],
                                        out composite.secondConnectorPCurves[index],
                                        out secondSegment, ref corner))
@@ -474,8 +474,8 @@ namespace RalveLin {
                 }
               }
 
-              composite.bottom = BRepOperation.cye(firstSectionCurve, composite.firstContacts[0], composite.firstContacts[1]);
-              composite.top = BRepOperation.cye(secondSectionCurve, composite.secondContacts[0], composite.secondContacts[1]);
+              composite.bottom = BRepOperation.TrimmedCurveBetween(firstSectionCurve, composite.firstContacts[0], composite.firstContacts[1]);
+              composite.top = BRepOperation.TrimmedCurveBetween(secondSectionCurve, composite.secondContacts[0], composite.secondContacts[1]);
               if (composite.bottom == null || composite.top == null)
               {
                 failure = "stripe boundary orientation failed";
@@ -513,19 +513,19 @@ namespace RalveLin {
 
               // Each 2D border segment is mapped to the patch edge built from it. The bottom and
               // top become the stripe sections, and each side half becomes a support boundary.
-              Edge firstSectionEdge = BRepOperation.cyj(u0Left, ref composite);
-              Edge bottomReplacement = BRepOperation.cyj(u0Right, ref composite);
+              Edge firstSectionEdge = BRepOperation.EdgeOfBorderSegment(u0Left, ref composite);
+              Edge bottomReplacement = BRepOperation.EdgeOfBorderSegment(u0Right, ref composite);
               Edge[] calculationBottomEdges = new Edge[2]
               {
                 bottomReplacement,
-                BRepOperation.cyj(right, ref composite)
+                BRepOperation.EdgeOfBorderSegment(right, ref composite)
               };
               Edge[] calculationTopEdges = new Edge[2]
               {
-                BRepOperation.cyj(left, ref composite),
-                BRepOperation.cyj(split, ref composite)
+                BRepOperation.EdgeOfBorderSegment(left, ref composite),
+                BRepOperation.EdgeOfBorderSegment(split, ref composite)
               };
-              Edge secondSectionEdge = BRepOperation.cyj(top, ref composite);
+              Edge secondSectionEdge = BRepOperation.EdgeOfBorderSegment(top, ref composite);
               if (firstSectionEdge == null || secondSectionEdge == null ||
                     calculationBottomEdges[0] == null || calculationBottomEdges[1] == null ||
                     calculationTopEdges[0] == null || calculationTopEdges[1] == null)
@@ -576,7 +576,7 @@ namespace RalveLin {
               }
 
               // The stripe faces are edited only after all four support boundaries are exact.
-              if (!BRepOperation.cyi(composite.firstStripe.StripeFace, composite.firstJoint,
+              if (!BRepOperation.ReplaceStripeSectionEdge(composite.firstStripe.StripeFace, composite.firstJoint,
                                       exactFirstSection, ref corner))
               {
                 failure = "first stripe section replacement failed";
@@ -584,10 +584,10 @@ namespace RalveLin {
               }
               // If the second stripe swap fails, the first swap is reversed. This leaves both
               // stripes as they were before the corner was attempted.
-              if (!BRepOperation.cyi(composite.secondStripe.StripeFace, composite.secondJoint,
+              if (!BRepOperation.ReplaceStripeSectionEdge(composite.secondStripe.StripeFace, composite.secondJoint,
                                       exactSecondSection, ref corner))
               {
-                BRepOperation.cyi(composite.firstStripe.StripeFace, exactFirstSection,
+                BRepOperation.ReplaceStripeSectionEdge(composite.firstStripe.StripeFace, exactFirstSection,
                                    composite.firstJoint, ref corner);
                 failure = "second stripe section replacement failed";
                 return false;
@@ -596,9 +596,9 @@ namespace RalveLin {
 
               // Stripe records and raw-fillet entries are updated only after both stripe faces
               // hold the exact sections, so records never point at an edge the face no longer has.
-              BRepOperation.cyd(
+              BRepOperation.ReplaceSectionInStripe(
                   composite.firstStripe, composite.firstJoint, exactFirstSection);
-              BRepOperation.cyd(
+              BRepOperation.ReplaceSectionInStripe(
                   composite.secondStripe, composite.secondJoint, exactSecondSection);
               this.filletStripes[corner.firstSourceEdge] = composite.firstStripe;
               this.filletStripes[corner.secondSourceEdge] = composite.secondStripe;
@@ -621,7 +621,7 @@ namespace RalveLin {
                 this.tangentialIntersectionEdges[exactSecondSupportEdges[index]] =
                     new Tuple<Face, Face>(composite.secondSupports[index], patch);
               }
-              this.fyo("more-three symmetric composite corner committed without old live-edge boundary patch=" +
+              this.WriteTrace("more-three symmetric composite corner committed without old live-edge boundary patch=" +
                               patch.GetHashCode() + " edges=" + patch.AllEdges.Length);
               return true;
             }
@@ -647,7 +647,7 @@ namespace RalveLin {
                 splitFailure = "common support-transition section collapsed";
                 return false;
               }
-              ICurve orientedInteriorCurve = BRepOperation.cye(
+              ICurve orientedInteriorCurve = BRepOperation.TrimmedCurveBetween(
                   commonInteriorCurve, stripes.liveContacts[0], stripes.liveContacts[1]);
               if (orientedInteriorCurve == null)
               {
@@ -681,17 +681,17 @@ namespace RalveLin {
               firstPatch1.CopyAttributes(stripes.firstStripe.StripeFace);
               secondPatch1.CopyAttributes(stripes.firstStripe.StripeFace);
 
-              Edge firstSharedSection = BRepOperation.cyg(firstPatch1, stripes.firstContacts[0], stripes.firstContacts[1], ref corner);
-              Edge sharedTransitionEdge = BRepOperation.cyg(firstPatch1, stripes.liveContacts[0], stripes.liveContacts[1], ref corner);
-              Edge secondTransitionEdge = BRepOperation.cyg(secondPatch1, stripes.liveContacts[0], stripes.liveContacts[1], ref corner);
-              Edge secondSharedSection = BRepOperation.cyg(secondPatch1, stripes.secondContacts[0], stripes.secondContacts[1], ref corner);
+              Edge firstSharedSection = BRepOperation.EdgeBetweenPoints(firstPatch1, stripes.firstContacts[0], stripes.firstContacts[1], ref corner);
+              Edge sharedTransitionEdge = BRepOperation.EdgeBetweenPoints(firstPatch1, stripes.liveContacts[0], stripes.liveContacts[1], ref corner);
+              Edge secondTransitionEdge = BRepOperation.EdgeBetweenPoints(secondPatch1, stripes.liveContacts[0], stripes.liveContacts[1], ref corner);
+              Edge secondSharedSection = BRepOperation.EdgeBetweenPoints(secondPatch1, stripes.secondContacts[0], stripes.secondContacts[1], ref corner);
               Edge[] firstSupportEdges = new Edge[2];
               Edge[] secondSupportEdges = new Edge[2];
               for (int index = 0; index < 2; ++index)
               {
-                firstSupportEdges[index] = BRepOperation.cyg(firstPatch1, stripes.firstContacts[index],
+                firstSupportEdges[index] = BRepOperation.EdgeBetweenPoints(firstPatch1, stripes.firstContacts[index],
                     stripes.liveContacts[index], ref corner);
-                secondSupportEdges[index] = BRepOperation.cyg(secondPatch1, stripes.liveContacts[index],
+                secondSupportEdges[index] = BRepOperation.EdgeBetweenPoints(secondPatch1, stripes.liveContacts[index],
                     stripes.secondContacts[index], ref corner);
               }
               if (firstSharedSection == null || sharedTransitionEdge == null ||
@@ -760,17 +760,17 @@ namespace RalveLin {
                 splitFailure = "two-patch transition sharing failed";
                 return false;
               }
-              if (!BRepOperation.cyi(stripes.firstStripe.StripeFace, stripes.firstJoint,
+              if (!BRepOperation.ReplaceStripeSectionEdge(stripes.firstStripe.StripeFace, stripes.firstJoint,
                                       exactFirstSection, ref corner) ||
-                  !BRepOperation.cyi(stripes.secondStripe.StripeFace, stripes.secondJoint,
+                  !BRepOperation.ReplaceStripeSectionEdge(stripes.secondStripe.StripeFace, stripes.secondJoint,
                                       exactSecondSection, ref corner))
               {
                 splitFailure = "two-patch stripe section replacement failed";
                 return false;
               }
-              BRepOperation.cyd(
+              BRepOperation.ReplaceSectionInStripe(
                   stripes.firstStripe, stripes.firstJoint, exactFirstSection);
-              BRepOperation.cyd(
+              BRepOperation.ReplaceSectionInStripe(
                   stripes.secondStripe, stripes.secondJoint, exactSecondSection);
               this.filletStripes[corner.firstSourceEdge] = stripes.firstStripe;
               this.filletStripes[corner.secondSourceEdge] = stripes.secondStripe;
@@ -813,7 +813,7 @@ namespace RalveLin {
                 cornerSplit.exactFailure = failure;
                 return false;
               }
-              if (!BRepOperation.cyi(generated, provisional, exact, ref corner))
+              if (!BRepOperation.ReplaceStripeSectionEdge(generated, provisional, exact, ref corner))
               {
                 cornerSplit.exactFailure = "two-patch exact edge replacement failed";
                 return false;
@@ -840,7 +840,7 @@ namespace RalveLin {
               // The exact curve is marked before the swap and the provisional curve after it, so
               // each rail keeps its own role.
               BRepOperation.IxviToMarkPhysicalCurvedJunctionRail(exact.Curve3D, "symmetric-composite-physical-boundary");
-              if (!BRepOperation.cyi(composite.completedPatch, provisional, exact, ref corner))
+              if (!BRepOperation.ReplaceStripeSectionEdge(composite.completedPatch, provisional, exact, ref corner))
               {
                 composite.exactFailure = "patch edge replacement failed";
                 return false;
@@ -864,7 +864,7 @@ namespace RalveLin {
               // Once detached from its faces and vertices, the provisional edge no longer links
               // into the topology.
               provisional.DisconnectFromVertices();
-              this.fyo("symmetric composite provisional boundary deleted rail=" + provisional.GetHashCode() + " replacement=" + exact.GetHashCode());
+              this.WriteTrace("symmetric composite provisional boundary deleted rail=" + provisional.GetHashCode() + " replacement=" + exact.GetHashCode());
               return true;
             }
         }

@@ -25,7 +25,7 @@ namespace RalveLin
 				while (edgeIndex < loop.Length)
 				{
 					int nextIndex = (edgeIndex + 1) % loop.Length;
-					if (BRepOperation.coc(loop[edgeIndex], loop[nextIndex], ref a))
+					if (BRepOperation.IsLoopSpur(loop[edgeIndex], loop[nextIndex], ref a))
 					{
 						Edge edge = loop[edgeIndex];
 						Edge edge2 = loop[nextIndex];
@@ -183,7 +183,7 @@ namespace RalveLin
 
 			public ICurve2D[] replacementCurves;
 
-			public StripeAssemblyScope gpg;
+			public StripeAssemblyScope assembly;
 
 			/// <summary>
 			/// Returns the first tangent rail of the selected edge that touches the support face,
@@ -192,14 +192,14 @@ namespace RalveLin
 			/// </summary>
 			internal Edge gph(Edge selected)
 			{
-				if (!gpg.tangentRailsBySelectedEdge.TryGetValue(selected, out var value))
+				if (!assembly.tangentRailsBySelectedEdge.TryGetValue(selected, out var value))
 				{
 					return null;
 				}
 				for (int i = 0; i < value.Length; i++)
 				{
 					Edge edge = value[i];
-					if (edge != null && ((gpg.knownIntersections.TryGetValue(edge, out var value2) && value2 != null && value2.Item1 == supportFace) || edge.PrimaryFace == supportFace || edge.SecondaryFace == supportFace))
+					if (edge != null && ((assembly.knownIntersections.TryGetValue(edge, out var value2) && value2 != null && value2.Item1 == supportFace) || edge.PrimaryFace == supportFace || edge.SecondaryFace == supportFace))
 					{
 						return edge;
 					}
@@ -235,11 +235,11 @@ namespace RalveLin
 
 			public Face rebuilt;
 
-			public StripeAssemblyScope gpj;
+			public StripeAssemblyScope assembly;
 
 			internal bool gpk(string reason)
 			{
-				gpj.trace?.Invoke("direct selected-chain support replacement rejected surface=" + (supportFace?.Surface?.GetType().Name ?? "null") + " support=" + ((supportFace == null) ? "null" : supportFace.GetHashCode().ToString()) + " reason=" + reason);
+				assembly.trace?.Invoke("direct selected-chain support replacement rejected surface=" + (supportFace?.Surface?.GetType().Name ?? "null") + " support=" + ((supportFace == null) ? "null" : supportFace.GetHashCode().ToString()) + " reason=" + reason);
 				return false;
 			}
 
@@ -250,14 +250,14 @@ namespace RalveLin
 
 			internal Edge gpm(Edge selected)
 			{
-				if (!gpj.tangentRailsBySelectedEdge.TryGetValue(selected, out var value))
+				if (!assembly.tangentRailsBySelectedEdge.TryGetValue(selected, out var value))
 				{
 					return null;
 				}
 				for (int i = 0; i < value.Length; i++)
 				{
 					Edge edge = value[i];
-					if (edge != null && ((gpj.knownIntersections.TryGetValue(edge, out var value2) && value2 != null && value2.Item1 == supportFace) || edge.PrimaryFace == supportFace || edge.SecondaryFace == supportFace))
+					if (edge != null && ((assembly.knownIntersections.TryGetValue(edge, out var value2) && value2 != null && value2.Item1 == supportFace) || edge.PrimaryFace == supportFace || edge.SecondaryFace == supportFace))
 					{
 						return edge;
 					}
@@ -299,7 +299,7 @@ namespace RalveLin
 				{
 					return null;
 				}
-				gpj.trace?.Invoke("direct selected-chain reprojected exact rail pcurve support=" + supportFace.GetHashCode() + " surface=" + supportFace.Surface.GetType().Name + " curve=" + state.rail.Curve3D.GetType().Name);
+				assembly.trace?.Invoke("direct selected-chain reprojected exact rail pcurve support=" + supportFace.GetHashCode() + " surface=" + supportFace.Surface.GetType().Name + " curve=" + state.rail.Curve3D.GetType().Name);
 				return curve2D;
 			}
 
@@ -329,9 +329,9 @@ namespace RalveLin
 				// residuals at parameters 0, 0.5 and 1 decides acceptance, and the curve is
 				// reversed when the backward match is the better one.
 				double num5 = Math.Min(num, num2);
-				if (num5 > gpj.localPrecision)
+				if (num5 > assembly.localPrecision)
 				{
-					gpj.trace?.Invoke("direct selected-chain rejected stale pcurve support=" + supportFace.GetHashCode() + " surface=" + supportFace.Surface.GetType().Name + " curve=" + a.rail.Curve3D.GetType().Name + " residual=" + num5.ToString("G17") + " endpoints=" + a.rail.Vertex1.Position.ToString() + "->" + a.rail.Vertex2.Position.ToString());
+					assembly.trace?.Invoke("direct selected-chain rejected stale pcurve support=" + supportFace.GetHashCode() + " surface=" + supportFace.Surface.GetType().Name + " curve=" + a.rail.Curve3D.GetType().Name + " residual=" + num5.ToString("G17") + " endpoints=" + a.rail.Vertex1.Position.ToString() + "->" + a.rail.Vertex2.Position.ToString());
 					return false;
 				}
 				if (num2 < num)
@@ -353,11 +353,11 @@ namespace RalveLin
 				// scales with the radius at 1E-09, for example 1E-08 for radius 10, but never
 				// below ten times eps. Otherwise it is four times the local precision, never below
 				// 1000 times eps.
-				double num = (gpj.allowDistributedJunctionPatches ? Math.Max(Precision.eps * 10.0, Math.Abs(gpj.radius) * 1E-09) : Math.Max(gpj.localPrecision * 4.0, Precision.eps * 1000.0));
+				double num = (assembly.allowDistributedJunctionPatches ? Math.Max(Precision.eps * 10.0, Math.Abs(assembly.radius) * 1E-09) : Math.Max(assembly.localPrecision * 4.0, Precision.eps * 1000.0));
 				double num2 = double.MaxValue;
 				foreach (Edge supportMarkerRail in supportMarkerRails)
 				{
-					if (supportMarkerRail?.Vertex1 == null || supportMarkerRail.Vertex2 == null || !gpj.gmw(supportMarkerRail))
+					if (supportMarkerRail?.Vertex1 == null || supportMarkerRail.Vertex2 == null || !assembly.IsPhysicalJunctionRail(supportMarkerRail))
 					{
 						continue;
 					}
@@ -386,7 +386,7 @@ namespace RalveLin
 								num4 = double.NaN;
 								num5 = double.MaxValue;
 							}
-							gpj.trace?.Invoke("direct selected-chain marker trim probe support=" + supportFace.GetHashCode() + " neighbourStart=" + neighbourAtStart + " orientation=" + i + " selectedResidual=" + num3.ToString("G17") + " boundaryParameter=" + num4.ToString("G17") + " boundaryResidual=" + num5.ToString("G17"));
+							assembly.trace?.Invoke("direct selected-chain marker trim probe support=" + supportFace.GetHashCode() + " neighbourStart=" + neighbourAtStart + " orientation=" + i + " selectedResidual=" + num3.ToString("G17") + " boundaryParameter=" + num4.ToString("G17") + " boundaryResidual=" + num5.ToString("G17"));
 							if (double.IsFinite(num4) && !(num5 > num))
 							{
 								// The best candidate minimises the summed selected and boundary
@@ -539,7 +539,7 @@ namespace RalveLin
 					{
 						return rebuilt.IxviToReplaceBoundaryEdgeReference(provisionalChain[0], exactBoundary);
 					}
-					return rebuilt.ReplaceEdge(provisionalChain[0], exactBoundary, gpj.endpointTolerance);
+					return rebuilt.ReplaceEdge(provisionalChain[0], exactBoundary, assembly.endpointTolerance);
 				}
 				return rebuilt.IxviToReplaceBoundaryEdgeChain(provisionalChain, exactBoundary);
 			}
@@ -574,7 +574,7 @@ namespace RalveLin
 
 			internal bool gqc(Edge marker)
 			{
-				if (gqb.gpj.gmw(marker))
+				if (gqb.assembly.IsPhysicalJunctionRail(marker))
 				{
 					return Math.Min(surviving | marker.Vertex1.Position, surviving | marker.Vertex2.Position) <= Precision.eps;
 				}
@@ -621,13 +621,13 @@ namespace RalveLin
 		{
 			public Edge current;
 
-			public StripeAssemblyScope gqf;
+			public StripeAssemblyScope assembly;
 
 			internal bool gqg(Edge candidate)
 			{
-				if (!gqf.gny(candidate.Vertex1, current.Vertex1) && !gqf.gny(candidate.Vertex1, current.Vertex2) && !gqf.gny(candidate.Vertex2, current.Vertex1))
+				if (!assembly.gny(candidate.Vertex1, current.Vertex1) && !assembly.gny(candidate.Vertex1, current.Vertex2) && !assembly.gny(candidate.Vertex2, current.Vertex1))
 				{
-					return gqf.gny(candidate.Vertex2, current.Vertex2);
+					return assembly.gny(candidate.Vertex2, current.Vertex2);
 				}
 				return true;
 			}
@@ -641,7 +641,7 @@ namespace RalveLin
 
 			public Vertex chainStart;
 
-			public StripeAssemblyScope gqj;
+			public StripeAssemblyScope assembly;
 
 			public Func<Edge, bool> gqk;
 
@@ -651,16 +651,16 @@ namespace RalveLin
 			/// Counts rail endpoints coinciding with the vertex; a count above 2 marks a branch,
 			/// and a count of exactly 1 marks an open chain end.
 			/// </summary>
-			internal int gqm(Vertex vertex)
+			internal int RailCountAtVertex(Vertex vertex)
 			{
 				int num = 0;
 				foreach (Edge rail in rails)
 				{
-					if (gqj.gny(vertex, rail.Vertex1))
+					if (assembly.gny(vertex, rail.Vertex1))
 					{
 						num++;
 					}
-					if (gqj.gny(vertex, rail.Vertex2))
+					if (assembly.gny(vertex, rail.Vertex2))
 					{
 						num++;
 					}
@@ -670,36 +670,36 @@ namespace RalveLin
 
 			internal bool gqn(Edge rail)
 			{
-				if (gqm(rail.Vertex1) <= 2)
+				if (RailCountAtVertex(rail.Vertex1) <= 2)
 				{
-					return gqm(rail.Vertex2) > 2;
+					return RailCountAtVertex(rail.Vertex2) > 2;
 				}
 				return true;
 			}
 
 			internal bool gqo(Edge edge)
 			{
-				if (gqm(edge.Vertex1) != 1)
+				if (RailCountAtVertex(edge.Vertex1) != 1)
 				{
-					return gqm(edge.Vertex2) == 1;
+					return RailCountAtVertex(edge.Vertex2) == 1;
 				}
 				return true;
 			}
 
 			internal bool gqp(Edge edge)
 			{
-				if (!gqj.gny(edge.Vertex1, chainEnd))
+				if (!assembly.gny(edge.Vertex1, chainEnd))
 				{
-					return gqj.gny(edge.Vertex2, chainEnd);
+					return assembly.gny(edge.Vertex2, chainEnd);
 				}
 				return true;
 			}
 
 			internal bool gqq(Edge edge)
 			{
-				if (!gqj.gny(edge.Vertex1, chainStart))
+				if (!assembly.gny(edge.Vertex1, chainStart))
 				{
-					return gqj.gny(edge.Vertex2, chainStart);
+					return assembly.gny(edge.Vertex2, chainStart);
 				}
 				return true;
 			}
@@ -723,7 +723,7 @@ namespace RalveLin
 
 			public Face committedTrimmedReplacement;
 
-			public StripeAssemblyScope gqr;
+			public StripeAssemblyScope assembly;
 
 			/// <summary>
 			/// A rail is the selected tangent rail on the source support when it sits in slot 0 for
@@ -735,7 +735,7 @@ namespace RalveLin
 				{
 					return false;
 				}
-				foreach (KeyValuePair<Edge, Edge[]> tangentRailsBySelectedEdge in gqr.tangentRailsBySelectedEdge)
+				foreach (KeyValuePair<Edge, Edge[]> tangentRailsBySelectedEdge in assembly.tangentRailsBySelectedEdge)
 				{
 					Edge key = tangentRailsBySelectedEdge.Key;
 					Edge[] value = tangentRailsBySelectedEdge.Value;
@@ -759,7 +759,7 @@ namespace RalveLin
 			/// segment 2. The point counts as on the outline only if the closest evaluated 3D gap
 			/// is within 20 times the endpoint tolerance.
 			/// </summary>
-			internal bool gqt(GeoPoint2D targetUv, GeoPoint targetPoint, out double outlineParameter, out double outlineGap)
+			internal bool TryLocateOnOutline(GeoPoint2D targetUv, GeoPoint targetPoint, out double outlineParameter, out double outlineGap)
 			{
 				outlineParameter = 0.0;
 				double num = double.MaxValue;
@@ -799,7 +799,7 @@ namespace RalveLin
 					outlineParameter -= (double)num4;
 				}
 				outlineGap = num;
-				return num <= gqr.endpointTolerance * 20.0;
+				return num <= assembly.endpointTolerance * 20.0;
 			}
 
 			internal void gqu(string endpointName, GeoPoint endpoint)
@@ -810,7 +810,7 @@ namespace RalveLin
 					ICurve2D curve2D = segments[i];
 					GeoPoint geoPoint = currentReplacement.Surface.PointAt(curve2D.StartPoint);
 					GeoPoint geoPoint2 = currentReplacement.Surface.PointAt(curve2D.EndPoint);
-					gqr.trace("direct replacement outline endpoint=" + endpointName + " segment=" + i + " type=" + curve2D.GetType().Name + " start=" + geoPoint.x.ToString("G17") + "," + geoPoint.y.ToString("G17") + "," + geoPoint.z.ToString("G17") + " end=" + geoPoint2.x.ToString("G17") + "," + geoPoint2.y.ToString("G17") + "," + geoPoint2.z.ToString("G17") + " endpointGaps=" + (geoPoint | endpoint).ToString("G17") + "/" + (geoPoint2 | endpoint).ToString("G17"));
+					assembly.trace("direct replacement outline endpoint=" + endpointName + " segment=" + i + " type=" + curve2D.GetType().Name + " start=" + geoPoint.x.ToString("G17") + "," + geoPoint.y.ToString("G17") + "," + geoPoint.z.ToString("G17") + " end=" + geoPoint2.x.ToString("G17") + "," + geoPoint2.y.ToString("G17") + "," + geoPoint2.z.ToString("G17") + " endpointGaps=" + (geoPoint | endpoint).ToString("G17") + "/" + (geoPoint2 | endpoint).ToString("G17"));
 				}
 			}
 
@@ -828,15 +828,15 @@ namespace RalveLin
 					return false;
 				}
 				Edge candidate = detachStart ? orderedRails[0].Item1 : orderedRails[orderedRails.Count - 1].Item1;
-				bool explicitPhysical = gqr.gmw(candidate);
+				bool explicitPhysical = assembly.IsPhysicalJunctionRail(candidate);
 				bool selectedTangent = gqs(candidate);
 				if (candidate?.Curve3D == null || explicitPhysical)
 				{
-					gqr.trace?.Invoke("direct curved junction retained terminal rail before exact-route test support=" + sourceSupport.GetHashCode() + " rail=" + (candidate?.GetHashCode().ToString() ?? "null") + " explicitPhysical=" + explicitPhysical + " selectedTangent=" + selectedTangent);
+					assembly.trace?.Invoke("direct curved junction retained terminal rail before exact-route test support=" + sourceSupport.GetHashCode() + " rail=" + (candidate?.GetHashCode().ToString() ?? "null") + " explicitPhysical=" + explicitPhysical + " selectedTangent=" + selectedTangent);
 					return false;
 				}
 				List<Edge> remaining = orderedRails.Select((Tuple<Edge, bool> item) => item.Item1).Where((Edge edge) => edge != candidate).ToList();
-				if (remaining.Count == 0 || !gqr.gnz(remaining, out var ordered))
+				if (remaining.Count == 0 || !assembly.gnz(remaining, out var ordered))
 				{
 					return false;
 				}
@@ -850,11 +850,11 @@ namespace RalveLin
 				}
 				GeoPoint2D startUv = currentReplacement.Surface.PositionOf(startVertex.Position);
 				GeoPoint2D endUv = currentReplacement.Surface.PositionOf(endVertex.Position);
-				bool startOnOutline = gqt(startUv, startVertex.Position, out _, out double startGap);
-				bool endOnOutline = gqt(endUv, endVertex.Position, out _, out double endGap);
+				bool startOnOutline = TryLocateOnOutline(startUv, startVertex.Position, out _, out double startGap);
+				bool endOnOutline = TryLocateOnOutline(endUv, endVertex.Position, out _, out double endGap);
 				if (!startOnOutline || !endOnOutline)
 				{
-					gqr.trace?.Invoke("direct curved junction refused detached terminal because shortened route is not a replacement boundary support=" + sourceSupport.GetHashCode() + " rail=" + candidate.GetHashCode() + " shortenedGaps=" + startGap.ToString("G17") + "/" + endGap.ToString("G17"));
+					assembly.trace?.Invoke("direct curved junction refused detached terminal because shortened route is not a replacement boundary support=" + sourceSupport.GetHashCode() + " rail=" + candidate.GetHashCode() + " shortenedGaps=" + startGap.ToString("G17") + "/" + endGap.ToString("G17"));
 					return false;
 				}
 				detachedRail = candidate;
@@ -954,7 +954,7 @@ namespace RalveLin
 			internal Face gqx(Edge exactRail)
 			{
 				Face face = null;
-				if (gqr.knownIntersections.TryGetValue(exactRail, out var value))
+				if (assembly.knownIntersections.TryGetValue(exactRail, out var value))
 				{
 					face = ((value.Item1 == sourceSupport) ? value.Item2 : value.Item1);
 				}

@@ -382,7 +382,7 @@ namespace RalveLin
 
         partial class FilletAssemblyScope
         {
-            internal double cnj(Edge candidate, ref EdgeProximityScope proximityScope)
+            internal double DistanceFromSelectedEdge(Edge candidate, ref EdgeProximityScope proximityScope)
             {
                 // The largest distance of the candidate's ends and middle from the selected edge.
                 if (candidate?.Curve3D == null || proximityScope.selectedEdge?.Curve3D == null) return double.MaxValue;
@@ -392,7 +392,7 @@ namespace RalveLin
                 return proximity;
             }
 
-            internal bool cnk(Edge rail)
+            internal bool IsCalculationMarkedRail(Edge rail)
             {
                 // A rail whose curve carries the calculation mark.
                 return IsCalculationRail(rail);
@@ -1576,7 +1576,7 @@ namespace RalveLin
 
         partial class PlaneLinearExtendedScope
         {
-            internal void fxe(string p0, IEnumerable<ICurve2D> rebuilt, ref TraceLabelScope details)
+            internal void TraceEndpointWireCurves(string p0, IEnumerable<ICurve2D> rebuilt, ref TraceLabelScope details)
             {
                 // Dumps the endpoint wire's 2D curves while the local trace is on.
                 if (!traceLocal || rebuilt == null) return;
@@ -1589,15 +1589,15 @@ namespace RalveLin
                 }
             }
 
-            internal Face fxf(string p0, ref TraceLabelScope details)
+            internal Face RejectWire(string p0, ref TraceLabelScope details)
             {
-                // Always null, so a caller can write "return fxh.fxf(...)".
+                // Always null, so a caller can write "return extendedScope.RejectWire(...)".
                 if (traceLocal)
                     Console.Error.WriteLine("[RoundEdges plane-linear extended] endpoint wire " + details.label + " reject: " + p0);
                 return null;
             }
 
-            internal bool fxg(Face endFace0, ref CandidatePlaneScope detail)
+            internal bool EndFaceInCandidatePlane(Face endFace0, ref CandidatePlaneScope detail)
             {
                 // The end face lies in the candidate plane: parallel normals and the plane's origin on the end face's plane.
                 if (!(endFace0?.Surface is PlaneSurface endPlane) || detail.candidatePlane == null) return false;
@@ -1928,7 +1928,7 @@ namespace RalveLin
 
         partial class ClosedFaceSewingScope
         {
-            internal double cod(ICurve curve3D, GeoPoint p1, ref CoarsePointCache coarsePoints)
+            internal double SampledDistanceToCurve(ICurve curve3D, GeoPoint p1, ref CoarsePointCache coarsePoints)
             {
                 // Distance of the point from the curve: the nearest of 33 cached samples brackets the foot point,
                 // which is then refined by golden-section search.
@@ -1958,7 +1958,7 @@ namespace RalveLin
 
         partial class kh
         {
-            internal double cqq(ICurve curve3D, ISurface surface)
+            internal double SampledSurfaceDistance(ICurve curve3D, ISurface surface)
             {
                 // The largest distance of nine samples of the curve from the surface.
                 if (curve3D == null || surface == null) return double.MaxValue;
@@ -1972,7 +1972,7 @@ namespace RalveLin
                 return maximum;
             }
 
-            internal bool cqr(IEnumerable<Edge> openEdges, double boundaryAcceptance, out List<Edge> orderedOpenEdges)
+            internal bool TryChainOpenEdges(IEnumerable<Edge> openEdges, double boundaryAcceptance, out List<Edge> orderedOpenEdges)
             {
                 // The open edges are chained end to end, each time by the nearest free end, and the chain must close.
                 orderedOpenEdges = null;
@@ -2011,7 +2011,7 @@ namespace RalveLin
 
         partial class FilletEndpointScope
         {
-            internal bool cub(Face endFace, GeoPoint2D endPoint, GeoPoint2D startPoint, double acceptedTol)
+            internal bool ParameterPointsJoin(Face endFace, GeoPoint2D endPoint, GeoPoint2D startPoint, double acceptedTol)
             {
                 // The two parameter points join when they coincide in 2D or their surface points lie within the tolerance.
                 if ((endPoint | startPoint) <= acceptedTol) return true;
@@ -2025,7 +2025,7 @@ namespace RalveLin
                 }
             }
 
-            internal bool cuc(Face endFace, IxviToGeneralTangentSegment segment, Edge commonBoundaryEdge)
+            internal bool SegmentFollowsBoundaryEdge(Face endFace, IxviToGeneralTangentSegment segment, Edge commonBoundaryEdge)
             {
                 // The loop segment is the boundary edge itself, or runs between its ends through its curve.
                 if (segment?.Edge == null || commonBoundaryEdge?.Curve3D == null) return false;
@@ -2047,7 +2047,7 @@ namespace RalveLin
 
             public Face fullFillet;
 
-            public PlaneLinearExtendedScope fxh;
+            public PlaneLinearExtendedScope extendedScope;
 
             public double localPrecision;
 

@@ -14,7 +14,7 @@ namespace RalveLin
     {
         partial class FilletStripesState
         {
-            internal bool cwc(double u0, ISurface surface, ref RollingFilletBoundaryContext context)
+            internal bool IsConstantUBoundaryOnSurface(double u0, ISurface surface, ref RollingFilletBoundaryContext context)
             {
                 // The constant-u boundary of the rolling-ball fillet lies on the surface when nine samples from v0 to
                 // v1 are within a radius-relative tolerance of it.
@@ -189,7 +189,7 @@ namespace RalveLin
 
             public Func<(Edge, RalveLin.Vertex), bool> fyi;
 
-            internal void fyo(string message)
+            internal void WriteTrace(string message)
             {
                 Trace(message);
             }
@@ -294,7 +294,7 @@ namespace RalveLin
                 }
                 IxviToPlanePlaneLocalFilletCandidate candidate = new IxviToPlanePlaneLocalFilletCandidate
                 {
-                    toRound = sourceShell, edge = edgeToRound, radius = filletRadius, precision = state.localPrecision, trace = fyo,
+                    toRound = sourceShell, edge = edgeToRound, radius = filletRadius, precision = state.localPrecision, trace = WriteTrace,
                     p0 = state.p0, p1 = state.p1, sectionArc = bestArc, sectionArcAtEnd = arcAtEnd, originalFaces = sourceShell.Faces,
                     cutsByFace = cuts, additiveEndFaces = additive, startEndFace = state.endFace0, finishEndFace = state.endFace1
                 };
@@ -536,7 +536,7 @@ namespace RalveLin
                     tangentialIntersectionEdges[exactSecond[i]] = new Tuple<Face, Face>(state.secondSupports[i], state.completedPatch);
                 }
                 symmetricPatch = state.completedPatch;
-                fyo("more-three symmetric eight-edge corner committed patch=" + symmetricPatch.GetHashCode() + " edges=" + symmetricPatch.AllEdges.Length);
+                WriteTrace("more-three symmetric eight-edge corner committed patch=" + symmetricPatch.GetHashCode() + " edges=" + symmetricPatch.AllEdges.Length);
                 return true;
             }
 
@@ -562,7 +562,7 @@ namespace RalveLin
 
             internal bool ggw(ICurve2D oldRail1PCurve, GeoPoint2D rail1Uv, out GeoPoint2D rail1Uv2, out double stored1T, out double stored1Residual)
             {
-                return TruncationScope().ggw(oldRail1PCurve, rail1Uv, out rail1Uv2, out stored1T, out stored1Residual);
+                return TruncationScope().TryProjectOnStoredRail(oldRail1PCurve, rail1Uv, out rail1Uv2, out stored1T, out stored1Residual);
             }
 
             internal void ggx(string p0, ICurve2D oldRail1PCurve, GeoPoint2D rail1Uv)
@@ -577,22 +577,22 @@ namespace RalveLin
 
             internal Edge ggz(GeoPoint anchorOnRail1, GeoPoint anchorOnRail2)
             {
-                return TruncationScope().ggz(anchorOnRail1, anchorOnRail2);
+                return TruncationScope().NewFaceEdgeBetween(anchorOnRail1, anchorOnRail2);
             }
 
             internal Edge ggz(GeoPoint startPoint, GeoPoint endPoint, Edge newJointSection)
             {
-                return TruncationScope().ggz(startPoint, endPoint, newJointSection);
+                return TruncationScope().NewFaceEdgeBetween(startPoint, endPoint, newJointSection);
             }
 
             internal Edge ggz(GeoPoint anchorOnRail1, GeoPoint anchorOnRail2, Edge newJointSection, Edge newOtherSection)
             {
-                return TruncationScope().ggz(anchorOnRail1, anchorOnRail2, newJointSection, newOtherSection);
+                return TruncationScope().NewFaceEdgeBetween(anchorOnRail1, anchorOnRail2, newJointSection, newOtherSection);
             }
 
             internal Edge ggz(GeoPoint startPoint, GeoPoint endPoint, Edge newJointSection, Edge newOtherSection, Edge provisionalRail1)
             {
-                return TruncationScope().ggz(startPoint, endPoint, newJointSection, newOtherSection, provisionalRail1);
+                return TruncationScope().NewFaceEdgeBetween(startPoint, endPoint, newJointSection, newOtherSection, provisionalRail1);
             }
 
             internal bool gha(Edge candidate)
@@ -619,7 +619,7 @@ namespace RalveLin
                 // an untracked one only has to be gone from the audited faces.
                 if (sectionEdge != null && roundEdgesCalculationEdges.Contains(sectionEdge)) return DeleteCalculationEdge(sectionEdge, stripeEdge, p2, p3);
                 bool survived = sectionEdge != null && p2 != null && p2.Any(face => face != null && face.AllEdges.Any(edge => ReferenceEquals(edge, sectionEdge)));
-                if (survived) fyo("calculation edge survived face replacement stage=" + (p3 ?? "unknown") + " edge=" + sectionEdge.GetHashCode());
+                if (survived) WriteTrace("calculation edge survived face replacement stage=" + (p3 ?? "unknown") + " edge=" + sectionEdge.GetHashCode());
                 return !survived;
             }
 
@@ -726,7 +726,7 @@ namespace RalveLin
                 {
                     oldJointSectionPCurve = oldJointSectionPCurve, oldFace = oldFace, newFace = newFace, newJointSection = newJointSection,
                     provisionalRail1 = provisionalRail1, provisionalRail2 = provisionalRail2, exactRail1 = exactRail1, exactRail2 = exactRail2,
-                    tolerance = tolerance, sectionAtConstantU = sectionAtConstantU, exactRailFailure = exactRailFailure, ggs = this
+                    tolerance = tolerance, sectionAtConstantU = sectionAtConstantU, exactRailFailure = exactRailFailure, stripes = this
                 };
             }
         }
@@ -766,10 +766,10 @@ namespace RalveLin
 
             internal string coe(Face key, IEnumerable<Edge> p1)
             {
-                return BRepOperation.coe(key, p1).ToString();
+                return BRepOperation.IsInOneStoredLoop(key, p1).ToString();
             }
 
-            internal bool cog(ICurve2D existingRollingReceivingSeam, out ICurve2D rollingReceiverCurve, out double rollingResidual, Edge roundedRollingBoundary, Face receivingFace, double roundedCurveTolerance)
+            internal bool TryFitReceivingPCurve(ICurve2D existingRollingReceivingSeam, out ICurve2D rollingReceiverCurve, out double rollingResidual, Edge roundedRollingBoundary, Face receivingFace, double roundedCurveTolerance)
             {
                 // The receiving pcurve fits when, in one of its two directions, 17 samples on the receiving surface stay
                 // on the rounded boundary's curve; the smaller of the two largest deviations is reported.
@@ -803,7 +803,7 @@ namespace RalveLin
 
             public Func<Edge, bool> gmk;
 
-            internal void gml(string p0)
+            internal void LogUnionStage(string p0)
             {
                 UnionScope().LogStage(p0);
             }
@@ -813,13 +813,13 @@ namespace RalveLin
                 return UnionScope().ValidRail(p0);
             }
 
-            internal bool gmq(Edge key)
+            internal bool IsLivePhysicalJunctionRail(Edge key)
             {
                 // A live physical curved junction rail: marked physical and still a valid rail.
-                return gmw(key) && gmp(key);
+                return IsPhysicalJunctionRail(key) && gmp(key);
             }
 
-            internal bool gmr(Edge rail)
+            internal bool IsCalculationOrConstructionRail(Edge rail)
             {
                 // Flagged: the rail's curve carries the calculation or the construction-only mark.
                 return rail?.Curve3D != null && (IsCalculationRail(rail) || IxviToIsConstructionOnlyRail(rail.Curve3D));
@@ -835,13 +835,13 @@ namespace RalveLin
                 return UnionScope().IsDeletedOrMarkedEdge(rail);
             }
 
-            internal bool gmv(Edge rail)
+            internal bool IsCalculationOnlyRail(Edge rail)
             {
                 // Calculation only: flagged and not marked as a physical curved junction rail.
-                return gmr(rail) && !gmw(rail);
+                return IsCalculationOrConstructionRail(rail) && !IsPhysicalJunctionRail(rail);
             }
 
-            internal bool gmw(Edge rail)
+            internal bool IsPhysicalJunctionRail(Edge rail)
             {
                 return rail?.Curve3D != null && IxviToIsPhysicalCurvedJunctionRail(rail.Curve3D);
             }
@@ -851,7 +851,7 @@ namespace RalveLin
                 return !UnionScope().IsRemovedEdge(calculationRail);
             }
 
-            internal void gnd(Edge edge2, string p1)
+            internal void RetireConstructionRail(Edge edge2, string p1)
             {
                 // The discarded rail leaves every registration: intersections, support rail lists and tangent rail slots.
                 if (edge2 == null) return;
@@ -900,14 +900,14 @@ namespace RalveLin
 
             private SupportTrimScope supportTrimScope;
 
-            internal int gqm(Vertex vertex1)
+            internal int RailCountAtVertex(Vertex vertex1)
             {
-                return railChainScope.gqm(vertex1);
+                return railChainScope.RailCountAtVertex(vertex1);
             }
 
-            internal bool gqt(GeoPoint2D startPoint, GeoPoint position, out double sideMultiplier, out double gap)
+            internal bool TryLocateOnOutline(GeoPoint2D startPoint, GeoPoint position, out double sideMultiplier, out double gap)
             {
-                return supportTrimScope.gqt(startPoint, position, out sideMultiplier, out gap);
+                return supportTrimScope.TryLocateOnOutline(startPoint, position, out sideMultiplier, out gap);
             }
 
             internal void gqu(string p0, GeoPoint position)
@@ -963,7 +963,7 @@ namespace RalveLin
 
             internal bool gte(ICurve curve3D, GeoPoint position, out double param, out GeoPoint projected)
             {
-                return SewingScope().gte(curve3D, position, out param, out projected);
+                return SewingScope().TryProjectOnBoundary(curve3D, position, out param, out projected);
             }
 
             internal bool gtf(Edge p0, Edge p1, bool p2)
@@ -973,7 +973,7 @@ namespace RalveLin
 
             internal bool gtg(Edge candidate, Edge other, out double endpointOnlyDeviation)
             {
-                return SewingScope().gtg(candidate, other, out endpointOnlyDeviation);
+                return SewingScope().TryMeasureEdgePairDeviation(candidate, other, out endpointOnlyDeviation);
             }
 
             internal bool gth(int boundaryIndex)
@@ -1031,7 +1031,7 @@ namespace RalveLin
                 SewingScope().MergeLoopVertices(sewFace, p1?.ToArray());
             }
 
-            internal void gtu(Face sewFace, IEnumerable<Edge> outlineEdges)
+            internal void NormalizeLoopPCurveDirections(Face sewFace, IEnumerable<Edge> outlineEdges)
             {
                 SewingScope().NormalizeLoopPCurveDirections(sewFace, outlineEdges?.ToArray());
             }
@@ -1087,7 +1087,7 @@ namespace RalveLin
                 return new ClosedFaceSewingScope
                 {
                     watchedJunctionRails = watchedJunctionRails, faces = faces, faceSet = faceSet, boundarySearchBounds = boundarySearchBounds, pairTolerance = pairTolerance,
-                    preflightPoints = preflightPoints, preflightParameters = preflightParameters, open = open, gss = this
+                    preflightPoints = preflightPoints, preflightParameters = preflightParameters, open = open, assembly = this
                 };
             }
 

@@ -294,7 +294,7 @@ namespace RalveLin
             return new GeoPoint(x / vertices.Length, y / vertices.Length, z / vertices.Length);
         }
 
-        internal static double cnq(Face face)
+        internal static double FaceArea(Face face)
         {
             // the area of the face: exact for planes, else summed over a grid of the uv domain
             if (face == null) return 0.0;
@@ -313,7 +313,7 @@ namespace RalveLin
             return sum;
         }
 
-        private static void cny(GeoPoint firstContact, double p1, bool p2, ref BoundaryPathSearch a)
+        private static void SearchBoundaryPath(GeoPoint firstContact, double p1, bool p2, ref BoundaryPathSearch a)
         {
             // depth first search for the shortest chain of boundary edges from the contact to the second contact;
             // p1 is the length so far, p2 whether the chain already runs along the source rail
@@ -336,20 +336,20 @@ namespace RalveLin
                 bool onSource = (a.sourceRail.Curve3D.PointAt(t) | middle) <= Math.Max(a.sourceMatchTolerance, a.connectionTolerance);
                 a.used.Add(edge);
                 a.currentPath.Add(new Tuple<Edge, bool>(edge, fromVertex1));
-                cny(fromVertex1 ? edge.Vertex2.Position : edge.Vertex1.Position, p1 + edge.Curve3D.Length, p2 || onSource, ref a);
+                SearchBoundaryPath(fromVertex1 ? edge.Vertex2.Position : edge.Vertex1.Position, p1 + edge.Curve3D.Length, p2 || onSource, ref a);
                 a.currentPath.RemoveAt(a.currentPath.Count - 1);
                 a.used.Remove(edge);
             }
         }
 
-        private static bool coc(Edge p0, Edge p1, ref abe a)
+        private static bool IsLoopSpur(Edge p0, Edge p1, ref abe a)
         {
             // two different edges along the same curve cancel each other (a spur of the loop)
             if (p0 == null || p1 == null || ReferenceEquals(p0, p1) || p0.Curve3D == null || p1.Curve3D == null) return false;
             return SameCurveSegment(p0.Curve3D, p1.Curve3D, Math.Max(Precision.eps * 100.0, p0.Curve3D.Length * 1e-8));
         }
 
-        internal static bool coe(Face owner, IEnumerable<Edge> component)
+        internal static bool IsInOneStoredLoop(Face owner, IEnumerable<Edge> component)
         {
             // all edges of the component belong to one stored loop of the face (outline or a hole)
             Edge[] edges = component.ToArray();
@@ -363,7 +363,7 @@ namespace RalveLin
             return false;
         }
 
-        private static void coi(Edge p0, double firstCurveParameter, double firstParameter, ref CylinderCrossingSplit split)
+        private static void PlaceCrossingVertexOnFaces(Edge p0, double firstCurveParameter, double firstParameter, ref CylinderCrossingSplit split)
         {
             // the crossing vertex gets its parameter position on the faces of the edge that is split there
             foreach (Face face in new[] { p0.PrimaryFace, p0.SecondaryFace })
@@ -373,7 +373,7 @@ namespace RalveLin
             }
         }
 
-        private static double coj(ICurve2D oldCurve, ref CurveRepairFace faceScope, ref CurveRepairEdge edgeScope, ref CurveRepairDirection directionScope)
+        private static double PCurveDeviation(ICurve2D oldCurve, ref CurveRepairFace faceScope, ref CurveRepairEdge edgeScope, ref CurveRepairDirection directionScope)
         {
             // the greatest distance of the pcurve (on the face's surface) from the edge's 3D curve, the ends in the edge's direction
             ISurface surface = faceScope.repairFace.Surface;
@@ -456,7 +456,7 @@ namespace RalveLin
             return count;
         }
 
-        internal static double cqo(ICurve curve3D, ICurve curve3D2)
+        internal static double MaxCurveDeviation(ICurve curve3D, ICurve curve3D2)
         {
             // the greatest distance of sample points of either curve from the other curve
             double res = 0.0;
@@ -469,13 +469,13 @@ namespace RalveLin
             return res;
         }
 
-        private static void cqp(Vertex replacementStart, Vertex sharedStart, ref BestBoundaryMatch best)
+        private static void MergeReplacementVertex(Vertex replacementStart, Vertex sharedStart, ref BestBoundaryMatch best)
         {
             // the replacement boundary's vertex is merged onto the shared boundary's vertex
             if (replacementStart != null && sharedStart != null && !ReferenceEquals(replacementStart, sharedStart)) sharedStart.MergeWith(replacementStart);
         }
 
-        internal static bool cra(Edge edge, Vertex topVertex)
+        internal static bool EdgeTouchesVertex(Edge edge, Vertex topVertex)
         {
             return edge.Vertex1 == topVertex || edge.Vertex2 == topVertex;
         }
@@ -490,7 +490,7 @@ namespace RalveLin
             {
                 double u1 = curve.PositionOf(position), u2 = curve.PositionOf(common0);
                 if (!double.IsFinite(u1) || !double.IsFinite(u2) || (curve.PointAt(u1) | position) > tolerance || (curve.PointAt(u2) | common0) > tolerance) continue;
-                ICurve res = cye(curve, position, common0);
+                ICurve res = TrimmedCurveBetween(curve, position, common0);
                 if (res != null) return res;
             }
             IxviToTraceFillet("adaptive cut curve " + p4 + " not found");
@@ -682,7 +682,7 @@ namespace RalveLin
             return true;
         }
 
-        internal static ICurve crg(ICurve curve, bool reverse)
+        internal static ICurve CurveCopy(ICurve curve, bool reverse)
         {
             // a copy of the curve, reversed if requested
             ICurve res = curve.Clone();
@@ -690,7 +690,7 @@ namespace RalveLin
             return res;
         }
 
-        internal static double cua(double seed)
+        internal static double ClampFilletParameter(double seed)
         {
             // the fillet parameter v runs in [0, 1]
             return Math.Max(0.0, Math.Min(1.0, seed));
@@ -703,20 +703,20 @@ namespace RalveLin
             return res;
         }
 
-        private static bool cwp(Vertex vertex1, Vertex endVertex, ref LocalRebuildCheckState state)
+        private static bool IsChainEndVertex(Vertex vertex1, Vertex endVertex, ref LocalRebuildCheckState state)
         {
             // the vertex is the chain end, or lies on it within the local precision
             if (vertex1 == null || endVertex == null) return false;
             return ReferenceEquals(vertex1, endVertex) || (vertex1.Position | endVertex.Position) <= state.localPrecision;
         }
 
-        internal static double cwq(Face face, GeoPoint point)
+        internal static double SurfaceDeviation(Face face, GeoPoint point)
         {
             // how far the point deviates from the surface of the face
             return Math.Abs(face.Surface.GetDistance(point));
         }
 
-        internal static ICylinder cxk(Face cylinderFace)
+        internal static ICylinder CylinderOf(Face cylinderFace)
         {
             return cylinderFace?.Surface as ICylinder;
         }
@@ -731,7 +731,7 @@ namespace RalveLin
             return RailPCurveOnSupport(oldRail, support);
         }
 
-        private static bool cya(Edge edge, ref JointVertexIncidence incidence)
+        private static bool EndsAtJointVertex(Edge edge, ref JointVertexIncidence incidence)
         {
             // the edge ends at the joint vertex
             if (incidence.jointVertex == null) return false;
@@ -739,20 +739,20 @@ namespace RalveLin
             return (edge.Vertex1.Position | incidence.jointVertex.Position) <= incidence.vertexTolerance || (edge.Vertex2.Position | incidence.jointVertex.Position) <= incidence.vertexTolerance;
         }
 
-        internal static bool cyb(Face face2, Edge edge)
+        internal static bool IsEdgeOfFace(Face face2, Edge edge)
         {
             // the edge is shared with (bounds) the face
             return edge.PrimaryFace == face2 || edge.SecondaryFace == face2;
         }
 
-        private static double cyc(Edge sectionEdge1, ref ExpectedSectionLookup lookup)
+        private static double ExpectedSectionDeviation(Edge sectionEdge1, ref ExpectedSectionLookup lookup)
         {
             // how far the section edge deviates from the expected section
             if (sectionEdge1?.Curve3D == null || lookup.expectedSection == null) return double.MaxValue;
-            return cqo(sectionEdge1.Curve3D, lookup.expectedSection);
+            return MaxCurveDeviation(sectionEdge1.Curve3D, lookup.expectedSection);
         }
 
-        private static void cyd(IxviToFilletStripeData firstStripe, Edge firstJoint, Edge exactFirstSection)
+        private static void ReplaceSectionInStripe(IxviToFilletStripeData firstStripe, Edge firstJoint, Edge exactFirstSection)
         {
             // the stripe record takes the new section edge in place of the old one
             if (firstStripe.SectionEdge1 == firstJoint)
@@ -767,7 +767,7 @@ namespace RalveLin
             }
         }
 
-        internal static ICurve cye(ICurve firstSectionCurve, GeoPoint p1, GeoPoint p2)
+        internal static ICurve TrimmedCurveBetween(ICurve firstSectionCurve, GeoPoint p1, GeoPoint p2)
         {
             // the part of the curve between the two points, running from p1 to p2
             if (firstSectionCurve == null) return null;
@@ -779,7 +779,7 @@ namespace RalveLin
             return res;
         }
 
-        private static bool cyf(Face p0, GeoPoint p1, GeoPoint p2, out ICurve2D p3, out ICurve firstSegment, ref CornerPatchContext corner)
+        private static bool TryMakeSupportConnector(Face p0, GeoPoint p1, GeoPoint p2, out ICurve2D p3, out ICurve firstSegment, ref CornerPatchContext corner)
         {
             // the connector on the support from p1 to p2: a straight line in the support's parameter space
             p3 = null;
@@ -795,7 +795,7 @@ namespace RalveLin
             return firstSegment != null && (firstSegment.StartPoint | p1) <= tolerance && (firstSegment.EndPoint | p2) <= tolerance;
         }
 
-        private static Edge cyg(Face firstPatch1, GeoPoint p1, GeoPoint p2, ref CornerPatchContext corner)
+        private static Edge EdgeBetweenPoints(Face firstPatch1, GeoPoint p1, GeoPoint p2, ref CornerPatchContext corner)
         {
             // the edge of the patch running between the two points (in either direction)
             double tolerance = Math.Max(corner.endpointTolerance, Precision.eps);
@@ -808,7 +808,7 @@ namespace RalveLin
             return null;
         }
 
-        private static bool cyi(Face stripeFace, Edge firstJoint, Edge exactFirstSection, ref CornerPatchContext corner)
+        private static bool ReplaceStripeSectionEdge(Face stripeFace, Edge firstJoint, Edge exactFirstSection, ref CornerPatchContext corner)
         {
             // the section edge of the stripe face is replaced by the edge of the corner patch
             if (stripeFace == null || firstJoint == null || exactFirstSection == null) return false;
@@ -816,7 +816,7 @@ namespace RalveLin
             return stripeFace.ReplaceEdge(firstJoint, exactFirstSection, Math.Max(corner.endpointTolerance, Precision.eps));
         }
 
-        private static Edge cyj(ICurve2D u0Left, ref CompositePatchState composite)
+        private static Edge EdgeOfBorderSegment(ICurve2D u0Left, ref CompositePatchState composite)
         {
             // the edge of the completed patch that was made from the 2D border segment
             Face patch = composite.completedPatch;
@@ -835,20 +835,20 @@ namespace RalveLin
             return null;
         }
 
-        private static Edge dae(IxviToFilletStripeData firstStripe, Face commonPlane)
+        private static Edge TangentRailOnPlane(IxviToFilletStripeData firstStripe, Face commonPlane)
         {
             // the tangent rail of the stripe on the common plane
             return firstStripe.Support2 == commonPlane ? firstStripe.TangentRailOnSupport2 : firstStripe.Support1 == commonPlane ? firstStripe.TangentRailOnSupport1
                 : CurveSurfaceResidual(firstStripe.TangentRailOnSupport2.Curve3D, commonPlane.Surface) < CurveSurfaceResidual(firstStripe.TangentRailOnSupport1.Curve3D, commonPlane.Surface) ? firstStripe.TangentRailOnSupport2 : firstStripe.TangentRailOnSupport1;
         }
 
-        private static Edge daf(IxviToFilletStripeData firstStripe, Face commonPlane)
+        private static Edge OtherTangentRail(IxviToFilletStripeData firstStripe, Face commonPlane)
         {
             // the tangent rail of the stripe on the other support
-            return dae(firstStripe, commonPlane) == firstStripe.TangentRailOnSupport1 ? firstStripe.TangentRailOnSupport2 : firstStripe.TangentRailOnSupport1;
+            return TangentRailOnPlane(firstStripe, commonPlane) == firstStripe.TangentRailOnSupport1 ? firstStripe.TangentRailOnSupport2 : firstStripe.TangentRailOnSupport1;
         }
 
-        private static Edge dag(IxviToFilletStripeData firstStripe, Vertex firstVertex)
+        private static Edge SectionEdgeAtVertex(IxviToFilletStripeData firstStripe, Vertex firstVertex)
         {
             // the section edge of the stripe at the vertex of its source edge
             if (firstStripe.SourceEdge != null && firstStripe.SourceEdge.Vertex1 == firstVertex) return firstStripe.SectionEdge1;
@@ -857,14 +857,14 @@ namespace RalveLin
             return (firstStripe.SectionEdge1.Curve3D.PointAt(0.5) | firstVertex.Position) <= (firstStripe.SectionEdge2.Curve3D.PointAt(0.5) | firstVertex.Position) ? firstStripe.SectionEdge1 : firstStripe.SectionEdge2;
         }
 
-        internal static GeoPoint dai(Edge firstSection, Face commonPlane)
+        internal static GeoPoint ContactPointOnPlane(Edge firstSection, Face commonPlane)
         {
             // the end of the section that lies on the plane: the contact point
             GeoPoint s = firstSection.Curve3D.StartPoint, e = firstSection.Curve3D.EndPoint;
             return Math.Abs(commonPlane.Surface.GetDistance(s)) <= Math.Abs(commonPlane.Surface.GetDistance(e)) ? s : e;
         }
 
-        internal static ICurve daj(Edge firstRail, GeoPoint firstContact, double p2, Face commonPlane)
+        internal static ICurve ExtendedRailCurve(Edge firstRail, GeoPoint firstContact, double p2, Face commonPlane)
         {
             // the rail continued beyond its ends: a line by p2 both ways, a circular arc to the full circle
             ICurve curve = firstRail?.Curve3D;
@@ -882,7 +882,7 @@ namespace RalveLin
             return curve?.Clone();
         }
 
-        private static void dak(GeoPoint point, ref OverrunToleranceScope tolerances, ref CommonRailPair rails, ref PoleSearchState search)
+        private static void KeepNearestPole(GeoPoint point, ref OverrunToleranceScope tolerances, ref CommonRailPair rails, ref PoleSearchState search)
         {
             // a candidate pole: the one nearest to both contacts is kept
             double score = (point | rails.firstContact) + (point | rails.secondContact);
@@ -892,18 +892,18 @@ namespace RalveLin
             search.found = true;
         }
 
-        private static GeoPoint dal(Face support1, ref PoleJunctionScope junction)
+        private static GeoPoint FirstStripeEndOnSupport(Face support1, ref PoleJunctionScope junction)
         {
             // where the first stripe ends on the support: at the pole on the common plane, else at its other contact
             return support1 == junction.commonPlane ? junction.pole : junction.firstOtherContact;
         }
 
-        private static GeoPoint dam(Face support1, ref PoleJunctionScope junction)
+        private static GeoPoint SecondStripeEndOnSupport(Face support1, ref PoleJunctionScope junction)
         {
             return support1 == junction.commonPlane ? junction.pole : junction.secondOtherContact;
         }
 
-        private static bool dan(IxviToFilletStripeData firstStripe, Edge firstSection, Face transitionFace, ICurve firstBoundary, out Edge sharedEdge, out string firstShareReason, ref OverrunToleranceScope tolerances)
+        private static bool TryShareSectionEdge(IxviToFilletStripeData firstStripe, Edge firstSection, Face transitionFace, ICurve firstBoundary, out Edge sharedEdge, out string firstShareReason, ref OverrunToleranceScope tolerances)
         {
             // the stripe's section edge becomes the common edge of the stripe and the transition face: it takes the
             // place of the transition face's boundary along the section, which must run the other way round
@@ -943,7 +943,7 @@ namespace RalveLin
             return true;
         }
 
-        private static ICurve dao(IxviToFilletStripeData firstStripe, Edge firstSection)
+        private static ICurve StripeSectionCurve(IxviToFilletStripeData firstStripe, Edge firstSection)
         {
             // the 3D curve of the stripe's section edge
             return firstSection?.Curve3D?.Clone();
@@ -1012,7 +1012,7 @@ namespace RalveLin
                 curveIntervalFailure = "provisional edge ends are not on the exact curve";
                 return null;
             }
-            ICurve res = cye(authoritativeCurve3D, provisional.StartPoint, provisional.EndPoint);
+            ICurve res = TrimmedCurveBetween(authoritativeCurve3D, provisional.StartPoint, provisional.EndPoint);
             if (res == null) curveIntervalFailure = "exact curve interval is empty";
             return res;
         }
@@ -1067,7 +1067,7 @@ namespace RalveLin
                 double u = rail.PositionOf(p);
                 if (!double.IsFinite(u) || (rail.PointAt(u) | p) > tolerance || Math.Abs(stripeCommonReplacement.Surface.GetDistance(p)) > tolerance) return null;
             }
-            return cye(rail, p2, p3);
+            return TrimmedCurveBetween(rail, p2, p3);
         }
 
         internal static void FindExactRailParameterOnSupport(Edge stripeRail, GeoPoint junctionEnd, out double junctionAttachmentParameter, out double junctionAttachmentResidual)
@@ -1234,8 +1234,8 @@ namespace RalveLin
             face.CopyAttributes(stripeFace);
             CornerPatchContext corner = new CornerPatchContext { endpointTolerance = Math.Max(Precision.eps * 1000.0, face.GetExtent(0.0).Size * 1e-7) };
             GeoPoint a = surface.PointAt(uvA), b = surface.PointAt(uvB);
-            Edge newSection = cyg(face, a, b, ref corner), otherSection = cyg(face, surface.PointAt(farA), surface.PointAt(farB), ref corner);
-            Edge railA = cyg(face, surface.PointAt(farA), a, ref corner), railB = cyg(face, surface.PointAt(farB), b, ref corner);
+            Edge newSection = EdgeBetweenPoints(face, a, b, ref corner), otherSection = EdgeBetweenPoints(face, surface.PointAt(farA), surface.PointAt(farB), ref corner);
+            Edge railA = EdgeBetweenPoints(face, surface.PointAt(farA), a, ref corner), railB = EdgeBetweenPoints(face, surface.PointAt(farB), b, ref corner);
             if (newSection == null || otherSection == null || railA == null || railB == null)
             {
                 firstTrimReason = "trimmed stripe boundary not found";

@@ -207,7 +207,7 @@ public partial class BRepOperation:OctTree<BRepItem>
         /// 3D curve by sampling both orientations. True in <paramref name="forward"/>
         /// means the pcurve already agrees with the curve; false means its reverse does.
         /// </summary>
-        internal static bool cpn(GeoObject.Face face, ICurve2D pcurve, GeoObject.ICurve curve, out bool forward, out double residual)
+        internal static bool TryPCurveOrientation(GeoObject.Face face, ICurve2D pcurve, GeoObject.ICurve curve, out bool forward, out double residual)
         {
             // Defaults to forward true with an unusable residual whenever false is returned.
             forward = true;
@@ -416,7 +416,7 @@ public partial class BRepOperation:OctTree<BRepItem>
             }
         }
 
-        private static bool cpz(GeoObject.ICurve curve, ICurve2D sourcePCurve1, ICurve2D sourcePCurve2, int coreStart, int coreEnd, string candidateName, ref SupportPCurveState a, ref PairedSegmentState b)
+        private static bool TryAppendPairedSegment(GeoObject.ICurve curve, ICurve2D sourcePCurve1, ICurve2D sourcePCurve2, int coreStart, int coreEnd, string candidateName, ref SupportPCurveState a, ref PairedSegmentState b)
         {
             if (curve == null || sourcePCurve1 == null || sourcePCurve2 == null) return false;
             double startError = curve.StartPoint | a.points[coreStart];
@@ -433,7 +433,7 @@ public partial class BRepOperation:OctTree<BRepItem>
             return true;
         }
 
-        private static bool cqa(GeoObject.ICurve curve, out ICurve2D pcurve1, out ICurve2D pcurve2, ref SupportPCurveState a)
+        private static bool TryGetDualPCurves(GeoObject.ICurve curve, out ICurve2D pcurve1, out ICurve2D pcurve2, ref SupportPCurveState a)
         {
             // Only IDualSurfaceCurve provides the two pcurves; both must be non-null.
             pcurve1 = null; pcurve2 = null; if (!(curve is IDualSurfaceCurve d)) return false; pcurve1 = d.GetCurveOnSurface(a.surface1); pcurve2 = d.GetCurveOnSurface(a.surface2); return pcurve1 != null && pcurve2 != null;
@@ -445,7 +445,7 @@ public partial class BRepOperation:OctTree<BRepItem>
         /// local interpolations with several context sizes and, for a single
         /// interval, straight leaf curves.
         /// </summary>
-        private static bool cqb(int coreStart, int coreEnd, ref SupportPCurveState a, ref PairedSegmentState b)
+        private static bool TryCoverCore(int coreStart, int coreEnd, ref SupportPCurveState a, ref PairedSegmentState b)
         {
             SupportCandidateState c = default; c.coreStart = coreStart; c.coreEnd = coreEnd; c.coreParameterStart = b.sharedParameters[c.coreStart]; c.coreParameterEnd = b.sharedParameters[c.coreEnd];
             // Candidate order matters: the first accepted candidate is appended, and later ones
@@ -458,7 +458,7 @@ public partial class BRepOperation:OctTree<BRepItem>
                 // 0.1..0.2, which assumes the global curve is parameterized evenly over the point
                 // indices.
                 globalPart.Trim(c.coreStart / lastIndex, c.coreEnd / lastIndex);
-                if (cqa(globalPart, out ICurve2D globalPCurve1, out ICurve2D globalPCurve2, ref a) && cpz(globalPart, globalPCurve1, globalPCurve2, c.coreStart, c.coreEnd, "global-dual", ref a, ref b)) return true;
+                if (TryGetDualPCurves(globalPart, out ICurve2D globalPCurve1, out ICurve2D globalPCurve2, ref a) && TryAppendPairedSegment(globalPart, globalPCurve1, globalPCurve2, c.coreStart, c.coreEnd, "global-dual", ref a, ref b)) return true;
             }
             // The order of context sizes is the order of attempts, with 96 first; each size also
             // tries lopsided contexts, for example 96 gives 192/48 and 48/192.
@@ -484,7 +484,7 @@ public partial class BRepOperation:OctTree<BRepItem>
                     // core 10..20 gives 0.25..0.5.
                     double trimStart = (c.coreStart - first) / span, trimEnd = (c.coreEnd - first) / span;
                     if (trimStart > 0.0 || trimEnd < 1.0) local.Trim(trimStart, trimEnd);
-                    if (cqa(local, out ICurve2D localPCurve1, out ICurve2D localPCurve2, ref a) && cpz(local, localPCurve1, localPCurve2, c.coreStart, c.coreEnd, null, ref a, ref b))
+                    if (TryGetDualPCurves(local, out ICurve2D localPCurve1, out ICurve2D localPCurve2, ref a) && TryAppendPairedSegment(local, localPCurve1, localPCurve2, c.coreStart, c.coreEnd, null, ref a, ref b))
                     {
                         if (a.trace && (i > 0 || k != 0)) Console.Error.WriteLine("[RoundEdges branch trace] local-dual contextual core=" + c.coreStart + ".." + c.coreEnd + " context=" + before + "/" + after);
                         return true;
@@ -522,13 +522,13 @@ public partial class BRepOperation:OctTree<BRepItem>
             // The support's own pcurve is the trimmed curve itself; only the other support gets a
             // projection. Supports are matched by reference identity.
             if ((object)support == (object)a.surface1) { e = trimmed; f = a.surface2.GetProjectedCurve(d, 0.0); } else { e = a.surface1.GetProjectedCurve(d, 0.0); f = trimmed; }
-            return cpz(d, e, f, c.coreStart, c.coreEnd, (object)support == (object)a.surface1 ? "surface1" : "surface2", ref a, ref b);
+            return TryAppendPairedSegment(d, e, f, c.coreStart, c.coreEnd, (object)support == (object)a.surface1 ? "surface1" : "surface2", ref a, ref b);
         }
 
 
         private static bool TryLeafCurve(GeoObject.ICurve leaf, ICurve2D leafPCurve1, ICurve2D leafPCurve2, string leafName, ref SupportPCurveState a, ref PairedSegmentState b, ref SupportCandidateState c)
         {
-            if (!cpz(leaf, leafPCurve1, leafPCurve2, c.coreStart, c.coreEnd, leafName, ref a, ref b))
+            if (!TryAppendPairedSegment(leaf, leafPCurve1, leafPCurve2, c.coreStart, c.coreEnd, leafName, ref a, ref b))
             {
                 if (a.trace) Console.Error.WriteLine("[RoundEdges branch trace] local-dual leaf reject=" + c.coreStart + ".." + c.coreEnd + " type=" + (leaf?.GetType().Name ?? "null"));
                 return false;
@@ -540,16 +540,16 @@ public partial class BRepOperation:OctTree<BRepItem>
         /// Certifies a range only when the whole range fits as one component, or when
         /// its two halves certify independently.
         /// </summary>
-        private static bool cqe(int coreStart, int coreEnd, ref SupportPCurveState a, ref PairedSegmentState b)
+        private static bool TryCoverCoreBySplitting(int coreStart, int coreEnd, ref SupportPCurveState a, ref PairedSegmentState b)
         {
             // Segment count is recorded first, so a failed split can roll back to this state.
             int segmentCount = b.segments.Count;
-            if (cqb(coreStart, coreEnd, ref a, ref b)) return true;
+            if (TryCoverCore(coreStart, coreEnd, ref a, ref b)) return true;
             if (coreEnd - coreStart <= 1) return false;
             // Integer midpoint, for example 0..5 splits into 0..2 and 2..5; halves share the
             // middle point, which keeps the chain continuous.
             int middle = coreStart + (coreEnd - coreStart) / 2;
-            if (cqe(coreStart, middle, ref a, ref b) && cqe(middle, coreEnd, ref a, ref b)) return true;
+            if (TryCoverCoreBySplitting(coreStart, middle, ref a, ref b) && TryCoverCoreBySplitting(middle, coreEnd, ref a, ref b)) return true;
             // Remove only components appended by this attempted larger cover.
             if (b.segments.Count > segmentCount)
             {

@@ -20,11 +20,11 @@ return false;
 }
 internal bool IsFlaggedRail(Edge rail)
 {
-return rail?.Curve3D != null && gmr(rail);
+return rail?.Curve3D != null && IsCalculationOrConstructionRail(rail);
 }
 internal bool IsUnflaggedRail(Edge rail)
 {
-return rail?.Curve3D != null && !gmr(rail);
+return rail?.Curve3D != null && !IsCalculationOrConstructionRail(rail);
 }
 internal bool IsRollingBallOrSphericalFillet(Edge edge)
 {
@@ -90,7 +90,7 @@ return (first.Position | second.Position) <= num;
 }
 internal bool TryOrderRailChain(IReadOnlyList<Edge> rails, out List<Tuple<Edge, bool>> orderedRails)
 {
-railChainScope = new RailChainScope { rails = rails, gqj = this };
+railChainScope = new RailChainScope { rails = rails, assembly = this };
 orderedRails = new List<Tuple<Edge, bool>>();
 if (rails == null || rails.Count == 0)
 {
@@ -114,11 +114,11 @@ if (rails.Any((Edge edge) => ReferenceEquals(edge.Vertex1, edge.Vertex2)))
 {
     return false;
 }
-// A rail with a vertex of gqm count 1 is preferred as the seed; with none found, the first rail is
+// A rail with a vertex of RailCountAtVertex count 1 is preferred as the seed; with none found, the first rail is
 // used.
-Edge edge2 = list.FirstOrDefault((Edge edge) => gqm(edge.Vertex1) == 1 || gqm(edge.Vertex2) == 1) ?? list[0];
+Edge edge2 = list.FirstOrDefault((Edge edge) => RailCountAtVertex(edge.Vertex1) == 1 || RailCountAtVertex(edge.Vertex2) == 1) ?? list[0];
 // The tuple flag is true when the rail runs Vertex1 to Vertex2 in chain direction.
-bool flag = gqm(edge2.Vertex1) == 1 || gqm(edge2.Vertex2) != 1;
+bool flag = RailCountAtVertex(edge2.Vertex1) == 1 || RailCountAtVertex(edge2.Vertex2) != 1;
 orderedRails.Add(Tuple.Create(edge2, flag));
 list.Remove(edge2);
 Vertex chainStart = (flag ? edge2.Vertex1 : edge2.Vertex2);
@@ -154,7 +154,7 @@ return true;
 }
 internal bool TryTrimSupportByRailChain(Face sourceSupport, Face currentReplacement, IReadOnlyList<Edge> junctionRails, out Face trimmedReplacement, IReadOnlyList<Edge> railsWhichMustRemain = null)
 {
-gml("support rail trim entered rails=" + (junctionRails?.Count.ToString() ?? "0") + " surface=" + (sourceSupport?.Surface?.GetType().Name ?? "null"));
+LogUnionStage("support rail trim entered rails=" + (junctionRails?.Count.ToString() ?? "0") + " surface=" + (sourceSupport?.Surface?.GetType().Name ?? "null"));
 trimmedReplacement = null;
 if (junctionRails == null || junctionRails.Count == 0)
 {
@@ -236,13 +236,13 @@ for (int j = 0; j < orderedRails.Count; j++)
 }
 Vertex vertex = (orderedRails[0].Item2 ? orderedRails[0].Item1.Vertex1 : orderedRails[0].Item1.Vertex2);
 Vertex vertex2 = (orderedRails[orderedRails.Count - 1].Item2 ? orderedRails[orderedRails.Count - 1].Item1.Vertex2 : orderedRails[orderedRails.Count - 1].Item1.Vertex1);
-supportTrimScope = new SupportTrimScope { sourceSupport = sourceSupport, outline = outline, currentReplacement = currentReplacement, orderedRails = orderedRails, chainStartVertex = vertex, chainEndVertex = vertex2, orderedRailCurves = orderedRailCurves, gqr = this };
+supportTrimScope = new SupportTrimScope { sourceSupport = sourceSupport, outline = outline, currentReplacement = currentReplacement, orderedRails = orderedRails, chainStartVertex = vertex, chainEndVertex = vertex2, orderedRailCurves = orderedRailCurves, assembly = this };
 double gap = double.MaxValue;
 double gap2 = double.MaxValue;
-// Both chain ends must pass gqt against their vertex positions; the side multipliers found here
+// Both chain ends must pass TryLocateOnOutline against their vertex positions; the side multipliers found here
 // later build the two candidate faces.
-bool flag = gqt(orderedRailCurves[0].StartPoint, vertex.Position, out double sideMultiplier, out gap);
-bool flag2 = gqt(orderedRailCurves[orderedRailCurves.Count - 1].EndPoint, vertex2.Position, out var sideMultiplier2, out gap2);
+bool flag = TryLocateOnOutline(orderedRailCurves[0].StartPoint, vertex.Position, out double sideMultiplier, out gap);
+bool flag2 = TryLocateOnOutline(orderedRailCurves[orderedRailCurves.Count - 1].EndPoint, vertex2.Position, out var sideMultiplier2, out gap2);
 if (!flag || !flag2)
 {
     if (trace != null)
@@ -275,7 +275,7 @@ if (!flag || !flag2)
         gms(edge2);
         IxviToSetRailOrigin(edge2.Curve3D, "pre-face-detached-terminal");
         trace?.Invoke("direct curved junction discarded terminal construction rail before face support=" + sourceSupport.GetHashCode() + " rail=" + edge2.GetHashCode() + " gaps=" + gap.ToString("G17") + "/" + gap2.ToString("G17"));
-        gnd(edge2, "pre-face-detached-terminal");
+        RetireConstructionRail(edge2, "pre-face-detached-terminal");
         return TryTrimSupportByRailChain(sourceSupport, currentReplacement, consumedChainRails, out trimmedReplacement, railsWhichMustRemain);
     }
     trace?.Invoke("direct curved junction chain endpoints not on replacement support=" + sourceSupport.GetHashCode() + " surface=" + sourceSupport.Surface.GetType().Name + " gaps=" + gap.ToString("G17") + "/" + gap2.ToString("G17"));
@@ -300,7 +300,7 @@ foreach (Tuple<Edge, bool> item in orderedRails)
 // chain.
 Face face = gqy(gqw(sideMultiplier, sideMultiplier2));
 Face face2 = gqy(gqw(sideMultiplier2, sideMultiplier));
-gml("support rail trim candidates created");
+LogUnionStage("support rail trim candidates created");
 if (face == null && face2 == null)
 {
     return false;
@@ -317,7 +317,7 @@ if (allowDistributedJunctionPatches)
         GeoPoint2D someInnerPoint = currentReplacement.Area.GetSomeInnerPoint();
         bool flag3 = face != null && face.Area.Contains(someInnerPoint, false);
         bool flag4 = face2 != null && face2.Area.Contains(someInnerPoint, false);
-        gml("support rail trim retained-point test=" + flag3 + "/" + flag4);
+        LogUnionStage("support rail trim retained-point test=" + flag3 + "/" + flag4);
         if (flag3 != flag4)
         {
             trimmedReplacement = (flag3 ? face : face2);
@@ -330,11 +330,11 @@ if (allowDistributedJunctionPatches)
 }
 if (trimmedReplacement == null)
 {
-    gml("support rail trim area fallback started");
-    item3 = BRepOperation.cnq(face);
-    item4 = BRepOperation.cnq(face2);
-    num3 = BRepOperation.cnq(currentReplacement);
-    gml("support rail trim area fallback completed");
+    LogUnionStage("support rail trim area fallback started");
+    item3 = BRepOperation.FaceArea(face);
+    item4 = BRepOperation.FaceArea(face2);
+    num3 = BRepOperation.FaceArea(currentReplacement);
+    LogUnionStage("support rail trim area fallback completed");
     // Candidates at or below max(eps, 1e-12 × current area) count as empty; e.g. area 100 gives a
     // threshold of 1e-10 unless eps is larger.
     double num4 = Math.Max(Precision.eps, num3 * 1E-12);
@@ -451,17 +451,17 @@ foreach (var (_, _, item16, _, item17) in list3)
     knownIntersections[item16] = new Tuple<Face, Face>(trimmedReplacement, item17);
 }
 trace?.Invoke("direct curved junction exact support chain shared surface=" + sourceSupport.Surface.GetType().Name + " rails=" + list3.Count + " areas=" + item3.ToString("G17") + "/" + item4.ToString("G17"));
-gml("support rail trim committed");
+LogUnionStage("support rail trim committed");
 return true;
 }
 internal bool IsProtectedRail(Edge rail)
 {
-// Rails with no 3D curve or that gmr flags are never protected.
-if (rail?.Curve3D == null || gmr(rail))
+// Rails with no 3D curve or that IsCalculationOrConstructionRail flags are never protected.
+if (rail?.Curve3D == null || IsCalculationOrConstructionRail(rail))
 {
     return false;
 }
-return gmw(rail);
+return IsPhysicalJunctionRail(rail);
 }
 }
 }

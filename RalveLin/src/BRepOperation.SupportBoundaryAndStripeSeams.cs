@@ -104,11 +104,11 @@ namespace RalveLin
             internal bool gqz((Edge First, Edge Second, Edge Rail, bool Kept, Face Replacement) replacement)
             {
                 // True when the rail is missing from the committed trimmed face, missing from this
-                // replacement, or gqr.gmu accepts it. Only a rail present in both faces is sent on
+                // replacement, or assembly.gmu accepts it. Only a rail present in both faces is sent on
                 // to gmu.
                 return !committedTrimmedReplacement.AllEdges.Contains(replacement.Rail) ||
                        !replacement.Replacement.AllEdges.Contains(replacement.Rail) ||
-                       gqr.gmu(replacement.Rail);
+                       assembly.gmu(replacement.Rail);
             }
         }
 
@@ -174,7 +174,7 @@ namespace RalveLin
         private sealed class aam
         {
             public Face sourceFace;
-            public StripeAssemblyScope grn;
+            public StripeAssemblyScope assembly;
             public System.Func<(Face, Edge), bool> gro;
 
             public aam()
@@ -193,7 +193,7 @@ namespace RalveLin
                     return FaceContainsPoint3D(
                         sourceFace,
                         item.Item2.PointAt(0.5),
-                        grn.endpointTolerance)
+                        assembly.endpointTolerance)
                         ? 1
                         : 0;
                 }
@@ -214,7 +214,7 @@ namespace RalveLin
         {
             public Face physicalRailReplacement;
             public Face preparedSupportReplacement;
-            public aam grr;
+            public aam outer;
 
             public aan()
             {
@@ -224,13 +224,13 @@ namespace RalveLin
                 Edge rail)
             {
                 // The rail must belong to the physical replacement by reference, and it must pass
-                // gmw and fail gmv. The null check comes first, so the delegates never see a null
+                // IsPhysicalJunctionRail and fail IsCalculationOnlyRail. The null check comes first, so the delegates never see a null
                 // rail.
                 return rail != null &&
                     physicalRailReplacement.AllEdges.Any(
                         edge => ReferenceEquals(edge, rail)) &&
-                       grr.grn.gmw(rail) &&
-                       !grr.grn.gmv(rail);
+                       outer.assembly.IsPhysicalJunctionRail(rail) &&
+                       !outer.assembly.IsCalculationOnlyRail(rail);
             }
 
             internal bool grt(
@@ -275,7 +275,7 @@ namespace RalveLin
         {
             public Face trimmedStripe;
             public Face stripeFace;
-            public StripeAssemblyScope gsb;
+            public StripeAssemblyScope assembly;
 
             public aau()
             {
@@ -297,8 +297,8 @@ namespace RalveLin
                 // radius-relative floor that never drops below 1e-8. Example: endpointTolerance
                 // 1e-6 and radius 5 give max(2e-5, 5e-8) = 2e-5.
                 double tolerance = System.Math.Max(
-                    gsb.endpointTolerance * 20d,
-                    System.Math.Max(1d, System.Math.Abs(gsb.radius)) * 1e-8);
+                    assembly.endpointTolerance * 20d,
+                    System.Math.Max(1d, System.Math.Abs(assembly.radius)) * 1e-8);
                 Edge bestCandidate = null;
                 double bestDeviation = double.MaxValue;
                 foreach (Edge edge in trimmedStripe.AllEdges)
@@ -526,7 +526,7 @@ namespace RalveLin
             public System.Collections.Generic.Dictionary<RalveLin.GeoObject.ICurve, System.Collections.Generic.Dictionary<double, GeoPoint>> preflightPoints;
             public System.Collections.Generic.Dictionary<RalveLin.GeoObject.ICurve, System.Collections.Generic.Dictionary<GeoPoint, double>> preflightParameters;
             public System.Collections.Generic.List<System.Tuple<RalveLin.GeoObject.Face, RalveLin.GeoObject.Edge>> open;
-            public StripeAssemblyScope gss;
+            public StripeAssemblyScope assembly;
             public System.Func<int, Face> gst;
             public System.Func<int, Face> gsu;
             public System.Func<Face, int> gsv;
@@ -541,7 +541,7 @@ namespace RalveLin
             {
                 // Tracing is a no-op without a trace sink, so none of the rail data is touched in
                 // that case.
-                if (gss.trace == null)
+                if (assembly.trace == null)
                 {
                     return;
                 }
@@ -554,7 +554,7 @@ namespace RalveLin
                     }
                     // Hash codes only tell rails apart within one run. vSame marks a rail whose
                     // two vertex references are the same object.
-                    gss.trace(stage +
+                    assembly.trace(stage +
                         " rail=" + rail.GetHashCode() +
                         " vSame=" + ReferenceEquals(rail.Vertex1, rail.Vertex2) +
                         " p0=" + rail.Vertex1?.Position +
@@ -604,9 +604,9 @@ namespace RalveLin
                         // through a listed face, so the ownership data is inconsistent.
                         if (!primaryInside && !secondaryInside)
                         {
-                            if (gss.trace != null)
+                            if (assembly.trace != null)
                             {
-                                gss.trace(
+                                assembly.trace(
                                     "known closed-face invalid boundary owner faceIndex=" + faceIndex +
                                     " face=" + (face?.Surface?.GetType().Name ?? "null") +
                                     " edge=" + edge.GetHashCode() +
@@ -661,7 +661,7 @@ namespace RalveLin
                 return !bounds.IsValid || bounds.IsEmpty || bounds.Contains(point);
             }
 
-            internal GeoPoint gta(
+            internal GeoPoint CachedPointAt(
                 RalveLin.GeoObject.ICurve curve,
                 double parameter)
             {
@@ -678,7 +678,7 @@ namespace RalveLin
                 return point;
             }
 
-            internal double gtb(
+            internal double CachedPositionOf(
                 RalveLin.GeoObject.ICurve curve,
                 GeoPoint point)
             {
@@ -726,8 +726,8 @@ namespace RalveLin
                     for (int i = 0; i <= 16; i++)
                     {
                         double parameter = i / 16d;
-                        GeoPoint firstPoint = gta(first.Curve3D, parameter);
-                        GeoPoint secondPoint = gta(second.Curve3D, sameDirection ? parameter : 1d - parameter);
+                        GeoPoint firstPoint = CachedPointAt(first.Curve3D, parameter);
+                        GeoPoint secondPoint = CachedPointAt(second.Curve3D, sameDirection ? parameter : 1d - parameter);
                         quickDeviation = System.Math.Max(quickDeviation, firstPoint | secondPoint);
                     }
                 }
@@ -743,9 +743,9 @@ namespace RalveLin
                     return true;
                 }
 
-                // When the quick sampling is not close enough, the edges go to gtg, which samples
+                // When the quick sampling is not close enough, the edges go to TryMeasureEdgePairDeviation, which samples
                 // again without the cache and then tries the projection test.
-                return gtg(first, second, out double fallbackDeviation);
+                return TryMeasureEdgePairDeviation(first, second, out double fallbackDeviation);
             }
 
             /// <summary>
@@ -766,21 +766,21 @@ namespace RalveLin
                 // tighter than pairTolerance.
                 double tolerance = System.Math.Max(
                     Precision.eps * 10d,
-                    System.Math.Abs(gss.radius) * 1e-8);
+                    System.Math.Abs(assembly.radius) * 1e-8);
                 double[] probes = { 0d, 0.25d, 0.5d, 0.75d, 1d };
                 try
                 {
                     for (int i = 0; i < probes.Length; i++)
                     {
                         GeoPoint point = preflight ?
-                            gta(candidateCurve, probes[i]) :
+                            CachedPointAt(candidateCurve, probes[i]) :
                             candidateCurve.PointAt(probes[i]);
                         if (!gsz(boundaryCurve, point))
                         {
                             return false;
                         }
                         double parameter = preflight ?
-                            gtb(boundaryCurve, point) :
+                            CachedPositionOf(boundaryCurve, point) :
                             boundaryCurve.PositionOf(point);
                         // A projection up to 5% past either end is accepted and then clamped.
                         // Example: 1.03 is clamped to 1, so the distance is measured to the
@@ -791,7 +791,7 @@ namespace RalveLin
                         }
                         double clamped = System.Math.Max(0d, System.Math.Min(1d, parameter));
                         GeoPoint projected = preflight ?
-                            gta(boundaryCurve, clamped) :
+                            CachedPointAt(boundaryCurve, clamped) :
                             boundaryCurve.PointAt(clamped);
                         if ((projected | point) > tolerance)
                         {
@@ -806,7 +806,7 @@ namespace RalveLin
                 }
             }
 
-            internal bool gte(
+            internal bool TryProjectOnBoundary(
                 RalveLin.GeoObject.ICurve boundaryCurve,
                 GeoPoint point,
                 out double parameter,
@@ -924,7 +924,7 @@ namespace RalveLin
                 // a radius-relative term.
                 double radius = System.Math.Max(
                     Precision.eps * 100d,
-                    System.Math.Abs(gss.radius) * 1e-8);
+                    System.Math.Abs(assembly.radius) * 1e-8);
 
                 if (boundary == null || candidate == null || ReferenceEquals(boundary, candidate) ||
                     candidate.Vertex1 == null || candidate.Vertex2 == null ||
@@ -962,7 +962,7 @@ namespace RalveLin
                 for (int index = 0; index < endpoints.Length; index++)
                 {
                     Vertex vertex = endpoints[index];
-                    if (vertex == null || !gte(boundary.Curve3D, vertex.Position, out double parameter,
+                    if (vertex == null || !TryProjectOnBoundary(boundary.Curve3D, vertex.Position, out double parameter,
                             out GeoPoint projection))
                     {
                         continue;
@@ -984,7 +984,7 @@ namespace RalveLin
             /// Prüft zwei Nachbar-Boundaries per 3D-Auffächerung. Die Richtung wird
             /// anhand der Endpunkte bestimmt.
             /// </summary>
-            internal bool gtg(
+            internal bool TryMeasureEdgePairDeviation(
                     Edge first,
                     Edge second,
                     out double maximumDeviation)
@@ -1039,9 +1039,9 @@ namespace RalveLin
                     {
                         double parameter = i / 16d;
                         directedDeviation = System.Math.Max(directedDeviation,
-                            cod(second.Curve3D, first.Curve3D.PointAt(parameter), ref coarsePoints));
+                            SampledDistanceToCurve(second.Curve3D, first.Curve3D.PointAt(parameter), ref coarsePoints));
                         directedDeviation = System.Math.Max(directedDeviation,
-                            cod(first.Curve3D, second.Curve3D.PointAt(parameter), ref coarsePoints));
+                            SampledDistanceToCurve(first.Curve3D, second.Curve3D.PointAt(parameter), ref coarsePoints));
                         // Stops as soon as the threshold is exceeded. The reported deviation is
                         // then only a lower bound on the true maximum.
                         if (directedDeviation > threshold)
@@ -1075,7 +1075,7 @@ namespace RalveLin
                         continue;
                     }
 
-                    if (gtg(edge.Item2, open[i].Item2, out double deviation))
+                    if (TryMeasureEdgePairDeviation(edge.Item2, open[i].Item2, out double deviation))
                     {
                         return true;
                     }
@@ -1103,7 +1103,7 @@ namespace RalveLin
                         continue;
                     }
 
-                    if (gtg(edge, candidate, out double deviation))
+                    if (TryMeasureEdgePairDeviation(edge, candidate, out double deviation))
                     {
                         return true;
                     }

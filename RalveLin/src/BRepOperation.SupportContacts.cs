@@ -75,7 +75,7 @@ namespace RalveLin
                 bool gd = contacts.Count == 1;
                 if (!gd)
                 {
-                    fyo("closed smooth support contact miss surface=" +
+                    WriteTrace("closed smooth support contact miss surface=" +
                         supportFace.Surface.GetType().Name +
                         " points=" + contacts.Count +
                         " minResidual=" + minResidual.ToString("G17") +
@@ -143,7 +143,7 @@ namespace RalveLin
         private sealed class qs
         {
             public KeyValuePair<Vertex, List<Edge>> vertexToEdge;
-            public FilletStripesState gdq;
+            public FilletStripesState stripes;
 
             internal Edge gdr(Edge source, IxviToFilletStripeData stripe)
             {
@@ -170,7 +170,7 @@ namespace RalveLin
                     stripe.SectionEdge1 :
                     sourceEdge.Vertex2 == vertexToEdge.Key ?
                     stripe.SectionEdge2 : null;
-                gdq.fyo("more-three-corner mapped[" + label + "]=" +
+                stripes.WriteTrace("more-three-corner mapped[" + label + "]=" +
                     (sectionEdge?.Curve3D == null ? "null" :
                     sectionEdge.Curve3D.StartPoint + " -> " + sectionEdge.Curve3D.EndPoint));
             }
@@ -182,7 +182,7 @@ namespace RalveLin
             public Face exactEndFace;
             public double endpointPrecision;
             public GeoVector terminalNormal;
-            public qs gdt;
+            public qs outer;
 
             internal bool
             gdu(int i)
@@ -192,7 +192,7 @@ namespace RalveLin
                 // the material is on.
                 GeoPoint p = arc.PointAt(i / 8.0);
                 return exactEndFace.Surface.GetDistance(p) <= endpointPrecision &&
-                    gdt.gdq.toRound.Contains(p - (gdt.gdq.radius * 0.05 * terminalNormal));
+                    outer.stripes.toRound.Contains(p - (outer.stripes.radius * 0.05 * terminalNormal));
             }
 
             internal bool
@@ -201,10 +201,10 @@ namespace RalveLin
                 // The support normal has to be perpendicular to terminalNormal within 1e-10 and
                 // share a boundary with the end face at this vertex.
                 return Math.Abs(terminalNormal *
-                    support.Surface.GetNormal(support.Surface.PositionOf(gdt.vertexToEdge.Key.Position))
+                    support.Surface.GetNormal(support.Surface.PositionOf(outer.vertexToEdge.Key.Position))
                     .Normalized) < 1e-10 && exactEndFace.AllEdges.Any(boundary =>
                     boundary.OtherFace(exactEndFace) == support &&
-                    (boundary.Vertex1 == gdt.vertexToEdge.Key || boundary.Vertex2 == gdt.vertexToEdge.Key));
+                    (boundary.Vertex1 == outer.vertexToEdge.Key || boundary.Vertex2 == outer.vertexToEdge.Key));
             }
 
             internal bool
@@ -292,11 +292,11 @@ namespace RalveLin
         {
             public KeyValuePair<Vertex, int> item;
             public Edge endpointEdge;
-            public FilletStripesState geg;
+            public FilletStripesState stripes;
 
             internal bool
             geh(KeyValuePair<Edge, Tuple<Face, Face>> kv) =>
-                kv.Value.Item2 == geg.rawFillets[endpointEdge].Item2 &&
+                kv.Value.Item2 == stripes.rawFillets[endpointEdge].Item2 &&
                 kv.Value.Item1 != endpointEdge.PrimaryFace &&
                 kv.Value.Item1 != endpointEdge.SecondaryFace &&
                 kv.Value.Item1.Surface is CylindricalSurface &&
@@ -306,14 +306,14 @@ namespace RalveLin
         private sealed class rr
         {
             public Edge calculationEdge;
-            public FilletStripesState geq;
+            public FilletStripesState stripes;
             public Func<Edge, bool> ger, ges, geu;
 
             /// <summary>
             /// The indexer throws when key has no entry in collapsedTerminalBoundarySources.
             /// </summary>
             internal bool
-            gev(Edge key) => geq.collapsedTerminalBoundarySources[key] == calculationEdge;
+            gev(Edge key) => stripes.collapsedTerminalBoundarySources[key] == calculationEdge;
 
             internal bool gew(Edge edge) => edge == calculationEdge;
 
@@ -355,11 +355,11 @@ namespace RalveLin
             public Edge source;
             public bool nurbsCylinder;
             public ISurface firstSupport, secondSupport;
-            public FilletStripesState gfg;
+            public FilletStripesState stripes;
 
             internal bool
-            gfh(Vertex vertex) => gfg.selectedVertexUseCount.TryGetValue(vertex, out int uses) &&
-                uses == 1 && gfg.toRound.Faces.Any(f =>
+            gfh(Vertex vertex) => stripes.selectedVertexUseCount.TryGetValue(vertex, out int uses) &&
+                uses == 1 && stripes.toRound.Faces.Any(f =>
                     f != source.PrimaryFace && f != source.SecondaryFace &&
                     (f.Surface is PlaneSurface || (nurbsCylinder && f.Surface is NurbsSurface)) &&
                     f.Edges.Any(e => e.Vertex1 == vertex || e.Vertex2 == vertex));
@@ -387,7 +387,7 @@ namespace RalveLin
                     // Step is a quarter of the radius, or a sixteenth in the NURBS-cylinder case,
                     // e.g. radius 2 gives 0.5 or 0.125; halving runs up to 8 times only in the
                     // NURBS case.
-                    double requestedStep = Math.Abs(gfg.radius) / (nurbsCylinder ? 16.0 : 4.0);
+                    double requestedStep = Math.Abs(stripes.radius) / (nurbsCylinder ? 16.0 : 4.0);
                     GeoPoint2D candidateU = GeoPoint2D.Origin, candidateV = GeoPoint2D.Origin;
                     GeoPoint candidateCenter = GeoPoint.Origin;
                     bool solved = false;
@@ -419,7 +419,7 @@ namespace RalveLin
                     }
                     if (!solved)
                     {
-                        gfg.fyo("rolling continuation station failed start=" + start + " step=" + step +
+                        stripes.WriteTrace("rolling continuation station failed start=" + start + " step=" + step +
                             " uv=" + candidateU + "/" + candidateV);
                         // A failure on the first step always fails; in the NURBS case, a failure
                         // after at least one added station keeps the points gained so far and
@@ -443,7 +443,7 @@ namespace RalveLin
                     // source face, because the path is then already past the source faces.
                     if (!source.PrimaryFace.Contains(ref p, true) && !source.SecondaryFace.Contains(ref q, true))
                     {
-                        gfg.fyo("rolling continuation clears source faces start=" + start + " step=" + step);
+                        stripes.WriteTrace("rolling continuation clears source faces start=" + start + " step=" + step);
                         return true;
                     }
                 }
@@ -472,16 +472,16 @@ namespace RalveLin
             public ISurface contactSurface;
             public Face cylinderFace;
             public ICylinder cylinder;
-            public FilletStripesState gfp;
+            public FilletStripesState stripes;
 
             internal bool
             gfq(Vertex vertex)
             {
-                if (gfp.fzx(edge, vertex))
+                if (stripes.fzx(edge, vertex))
                 {
                     return true;
                 }
-                if (!gfp.selectedVertexUseCount.TryGetValue(vertex, out int uses) || uses != 1)
+                if (!stripes.selectedVertexUseCount.TryGetValue(vertex, out int uses) || uses != 1)
                 {
                     return false;
                 }
@@ -502,7 +502,7 @@ namespace RalveLin
                 < 1 - 1e-8;
 
             internal GeoPoint gfs(Vertex v, ref JointCenterScope data) =>
-                data.jointCenter + gfp.radius * (v.Position -
+                data.jointCenter + stripes.radius * (v.Position -
                     DropPL(v.Position, cylinder.Axis.Location, cylinder.Axis.Direction)).Normalized;
         }
 
@@ -515,10 +515,10 @@ namespace RalveLin
             /// than 1e-7 from the other; the check runs both ways to catch a partial overlap.
             /// </summary>
             internal bool gfu(int i) =>
-                candidate.DistanceTo(gft.edge.Curve3D.PointAt(i / 32.0)) > 1e-7 ||
-                gft.edge.Curve3D.DistanceTo(candidate.PointAt(i / 32.0)) > 1e-7;
+                candidate.DistanceTo(contactScope.edge.Curve3D.PointAt(i / 32.0)) > 1e-7 ||
+                contactScope.edge.Curve3D.DistanceTo(candidate.PointAt(i / 32.0)) > 1e-7;
 
-            internal BRepOperation.CylinderContactScope gft;
+            internal BRepOperation.CylinderContactScope contactScope;
         }
 
         private sealed class sl
@@ -538,10 +538,10 @@ namespace RalveLin
 
             internal bool
             gfx(int i) =>
-                candidate.DistanceTo(gfv.edge.Curve3D.PointAt(i / 32.0)) <= 1e-7 &&
-                gfv.edge.Curve3D.DistanceTo(candidate.PointAt(i / 32.0)) <= 1e-7;
+                candidate.DistanceTo(contactScope.edge.Curve3D.PointAt(i / 32.0)) <= 1e-7 &&
+                contactScope.edge.Curve3D.DistanceTo(candidate.PointAt(i / 32.0)) <= 1e-7;
 
-            internal BRepOperation.CylinderContactScope gfv;
+            internal BRepOperation.CylinderContactScope contactScope;
         }
 
         private sealed class so
@@ -563,7 +563,7 @@ namespace RalveLin
             public ISurface offsetSurface1, offsetSurface2;
             public Edge sourceEdge;
             public double signedOffset;
-            public FilletStripesState ggl;
+            public FilletStripesState stripes;
 
             // Verify interior stations against the actual rolling-ball offset
             // and support plane.
@@ -656,7 +656,7 @@ namespace RalveLin
                     data.uvOnSecond.Add(rollOnFirst ? item.planeUv : item.rollUv);
                     data.centerParameters.Add(item.parameter);
                 }
-                ggl.fyo("rolling offset/plane stations accepted count=" + solved.Count);
+                stripes.WriteTrace("rolling offset/plane stations accepted count=" + solved.Count);
                 return true;
             }
         }
