@@ -488,30 +488,7 @@ namespace RalveLin.Actions
             }
             for (int i = 0; i < this.sections.Count; ++i)
             {
-                Path existing = this.sections[i].CreatedFromModel;
-                if (existing == null ||
-                    existing.IsClosed != path.IsClosed)
-                {
-                    continue;
-                }
-                double sameDirection = 0.0;
-                double reverseDirection = 0.0;
-                for (int sample = 0; sample <= 12; ++sample)
-                {
-                    double t = sample / 12.0;
-                    sameDirection = Math.Max(
-                        sameDirection,
-                        existing.PointAt(t) | path.PointAt(t));
-                    reverseDirection = Math.Max(
-                        reverseDirection,
-                        existing.PointAt(t) |
-                            path.PointAt(1.0 - t));
-                }
-                double tolerance = Math.Max(
-                    Precision.eps * 100.0,
-                    Math.Max(1.0, path.GetExtent(0.0).Size) * 1e-9);
-                if (Math.Min(
-                    sameDirection, reverseDirection) <= tolerance)
+                if (IsEquivalentPath(this.sections[i].CreatedFromModel, path))
                 {
                     return i;
                 }
@@ -522,42 +499,49 @@ namespace RalveLin.Actions
         {
             for (int i = 0; i < this.sections.Count; ++i)
             {
-                Path existing = this.sections[i].Path;
-                if (existing == null ||
-                    existing.IsClosed != path.IsClosed)
-                {
-                    continue;
-                }
-                double sameDirection = 0.0;
-                double reverseDirection = 0.0;
-                // Thirteen evenly spaced parameters, t = 0, 1/12, ..., 1, compare each point
-                // against the same parameter and the mirrored one. A copy picked with reversed
-                // direction is therefore still caught as a duplicate.
-                for (int sample = 0; sample <= 12; ++sample)
-                {
-                    double t = sample / 12.0;
-                    sameDirection = Math.Max(
-                        sameDirection,
-                        existing.PointAt(t) | path.PointAt(t));
-                    reverseDirection = Math.Max(
-                        reverseDirection,
-                        existing.PointAt(t) |
-                            path.PointAt(1.0 - t));
-                }
-                BoundingCube extent = path.GetExtent(0.0);
-                // The tolerance scales with the path size but never drops below 100 * eps. For
-                // example, an extent of 1000 gives max(100*eps, 1e-6), and any extent of 1 or less
-                // uses 1e-9.
-                double tolerance = Math.Max(
-                    Precision.eps * 100.0,
-                    Math.Max(1.0, extent.Size) * 1e-9);
-                // The worst sample distance must fall within tolerance in one direction or the
-                // other. Touching at only some samples does not count as equivalent.
-                if (Math.Min(
-                    sameDirection, reverseDirection) <= tolerance)
+                if (IsEquivalentPath(this.sections[i].Path, path))
                 {
                     return true;
                 }
+            }
+            return false;
+        }
+        private static bool IsEquivalentPath(Path existing, Path path)
+        {
+            if (existing == null ||
+                existing.IsClosed != path.IsClosed)
+            {
+                return false;
+            }
+            double sameDirection = 0.0;
+            double reverseDirection = 0.0;
+            // Thirteen evenly spaced parameters, t = 0, 1/12, ..., 1, compare each point
+            // against the same parameter and the mirrored one. A copy picked with reversed
+            // direction is therefore still caught as a duplicate.
+            for (int sample = 0; sample <= 12; ++sample)
+            {
+                double t = sample / 12.0;
+                sameDirection = Math.Max(
+                    sameDirection,
+                    existing.PointAt(t) | path.PointAt(t));
+                reverseDirection = Math.Max(
+                    reverseDirection,
+                    existing.PointAt(t) |
+                        path.PointAt(1.0 - t));
+            }
+            BoundingCube extent = path.GetExtent(0.0);
+            // The tolerance scales with the path size but never drops below 100 * eps. For
+            // example, an extent of 1000 gives max(100*eps, 1e-6), and any extent of 1 or less
+            // uses 1e-9.
+            double tolerance = Math.Max(
+                Precision.eps * 100.0,
+                Math.Max(1.0, extent.Size) * 1e-9);
+            // The worst sample distance must fall within tolerance in one direction or the
+            // other. Touching at only some samples does not count as equivalent.
+            if (Math.Min(
+                sameDirection, reverseDirection) <= tolerance)
+            {
+                return true;
             }
             return false;
         }
