@@ -542,7 +542,7 @@ private bool IxviToShareOpenEdgesWithCandidateBoundaryEdges(Shell candidateShell
 private static List<Edge> IxviToCollectCandidateEdges(IEnumerable<Face> candidateFaces)
         {
             List<Edge> edges = new List<Edge>();
-            HashSet<Edge> added = new HashSet<Edge>(IxviToIdentityComparer.Instance);
+            HashSet<Edge> added = new HashSet<Edge>(ReferenceEqualityComparer.Instance);
             if (candidateFaces == null) return edges;
             foreach (Face face in candidateFaces)
             {

@@ -26,14 +26,14 @@ namespace RalveLin
         {
             if (faces == null) return new Edge[0];
             List<Face> faceList = new List<Face>();
-            HashSet<Face> faceIds = new HashSet<Face>(IxviToIdentityComparer.Instance);
+            HashSet<Face> faceIds = new HashSet<Face>(ReferenceEqualityComparer.Instance);
             foreach (Face face in faces)
             {
                 if (face == null) continue;
                 faceList.Add(face);
                 faceIds.Add(face);
             }
-            Dictionary<Edge, Edge> openEdges = new Dictionary<Edge, Edge>(IxviToIdentityComparer.Instance);
+            Dictionary<Edge, Edge> openEdges = new Dictionary<Edge, Edge>(ReferenceEqualityComparer.Instance);
             foreach (Face face in faceList)
             {
                 IEnumerable<Edge> edges = null;
@@ -52,13 +52,6 @@ namespace RalveLin
                 }
             }
             return openEdges.Values.ToArray();
-        }
-
-        private sealed class IxviToIdentityComparer : IEqualityComparer<object>
-        {
-            public static readonly IxviToIdentityComparer Instance = new IxviToIdentityComparer();
-            bool IEqualityComparer<object>.Equals(object x, object y) { return ReferenceEquals(x, y); }
-            int IEqualityComparer<object>.GetHashCode(object obj) { return RuntimeHelpers.GetHashCode(obj); }
         }
 
         private static bool IxviToHasOpenEdgesExceptPolesByReference(Shell shell, out Edge[] openEdges)
@@ -734,7 +727,7 @@ namespace RalveLin
         /// </summary>
         private static HashSet<Face> IxviToGetFaceIdentitySet(IEnumerable<Face> faces)
         {
-            HashSet<Face> ids = new HashSet<Face>(IxviToIdentityComparer.Instance);
+            HashSet<Face> ids = new HashSet<Face>(ReferenceEqualityComparer.Instance);
             if (faces == null) return ids;
             foreach (Face face in faces)
             {
@@ -751,7 +744,7 @@ namespace RalveLin
         private List<Edge> IxviToCollectTrimmedBoundaryEdges(IEnumerable<Face> faces, HashSet<Face> trimmedFaceIds, VertexConnectionSet nonManifoldEdges)
         {
             List<Edge> result = new List<Edge>();
-            HashSet<Edge> seen = new HashSet<Edge>(IxviToIdentityComparer.Instance);
+            HashSet<Edge> seen = new HashSet<Edge>(ReferenceEqualityComparer.Instance);
             if (faces == null || trimmedFaceIds == null) return result;
             foreach (Face face in faces)
             {
