@@ -251,13 +251,13 @@ namespace RalveLin
                                         bool previousForward=replacementEdge.Forward(transactionFace);
                                         if (!replacementEdge.RemapFacePreservingCurve3D(transactionFace,face,replacementCurve,forward))
                                         {
-                                                gnpRestore(remapped,transactionFace,face);
+                                                RestoreRemappedEdges(remapped,transactionFace,face);
                                                 return false;
                                         }
                                         remapped.Add((replacementEdge,previousCurve,previousForward));
                                         if (!face.IxviToReplaceBoundaryEdgeReference(bestEdge,replacementEdge))
                                         {
-                                                gnpRestore(remapped,transactionFace,face);
+                                                RestoreRemappedEdges(remapped,transactionFace,face);
                                                 return false;
                                         }
                                         preserved++;
@@ -266,7 +266,7 @@ namespace RalveLin
                                 trace?.Invoke("known-good closed selected-chain support replacement prepared surface="+supportFace.Surface.GetType().Name+" selected="+selectedEdgesForFace.Count+" edges="+face.OutlineEdges.Length+" preserved="+preserved);
                                 return true;
                         }
-                        private static void gnpRestore(List<(Edge edge,ICurve2D curve,bool forward)> remapped,Face transactionFace,Face face)
+                        private static void RestoreRemappedEdges(List<(Edge edge,ICurve2D curve,bool forward)> remapped,Face transactionFace,Face face)
                         {
                                 for (int index=remapped.Count-1; index>=0; index--)
                                         remapped[index].edge.RemapFacePreservingCurve3D(face,transactionFace,remapped[index].curve,remapped[index].forward);
