@@ -794,12 +794,8 @@ namespace RalveLin
                                     restoredEdge.RemoveSecondaryFace();
                                 else
                                     restoredEdge.RemovePrimaryFace();
-                                if (restoredEdge.PrimaryFace == null)
-                                    restoredEdge.SetPrimary(areaBuildOutParametersValue.supportFace,
-                                        oldSupportCurves[i], oldSupportForward[i]);
-                                else
-                                    restoredEdge.SetSecondary(areaBuildOutParametersValue.supportFace,
-                                        oldSupportCurves[i], oldSupportForward[i]);
+                                restoredEdge.SetFace(areaBuildOutParametersValue.supportFace,
+                                    oldSupportCurves[i], oldSupportForward[i]);
                             }
                             margin = null;
                         }
