@@ -3,6 +3,7 @@ using System.Text.RegularExpressions;
 using CyneVia.Ifc;
 using RalveLin;
 using RalveLin.GeoObject;
+using RalveLin.Tests;
 using RalveLin.UserInterface;
 using Xbim.Ifc;
 using Xbim.Ifc4.Interfaces;
@@ -101,22 +102,6 @@ namespace CyneVia.Ifc.Tests
             // position relative to the component's origin; a SINK port's axis runs against its normal
             Assert.Equal(new[] { 4.0, 10.0, 30.0 }, Numbers(e[parts[0]].Args));
             Assert.Equal(new[] { 0.0, 0.0, -1.0 }, Numbers(e[parts[1]].Args));
-        }
-
-        private sealed class ScreenlessCanvas : ICanvas
-        {
-            public ScreenlessCanvas(IFrame frame) { Frame = frame; }
-            public System.Drawing.Rectangle ClientRectangle => new System.Drawing.Rectangle(0, 0, 400, 300);
-            public IFrame Frame { get; }
-            public string Cursor { get; set; } = "";
-            public IPaintTo3D PaintTo3D => null!;
-            public void ShowView(IView toShow) => toShow.Connect(this);
-            public IView GetView() => null!;
-            public System.Drawing.Point PointToClient(System.Drawing.Point mousePosition) => mousePosition;
-            public void Invalidate() { }
-            public void SetRubberBand(System.Drawing.Rectangle rectangle, bool crossing) { }
-            public void ClearRubberBand() { }
-            public void ShowContextMenu(MenuWithHandler[] contextMenu, System.Drawing.Point viewPosition, Action<int>? collapsed = null) { }
         }
 
         // the box inserted through a block reference, seen from above with its corner at pixel (100, 100): a click on its top
