@@ -741,12 +741,9 @@ Partial Public Class fmMain
             AcLayer_not1.Checked = False
             If snapshot IsNot Nothing Then
                 For Each kvp In snapshot
+                    ' Only the display override is cleared; each layer's stored Transparency,
+                    ' including any edit made while focus was on, stays.
                     kvp.Key.SetDisplayTransparencyOverride(Nothing)
-                    ' Transparency is written back only when it differs, so unchanged layers are
-                    ' not modified.
-                    If kvp.Key.Transparency <> kvp.Value Then
-                        kvp.Key.Transparency = kvp.Value
-                    End If
                 Next
             End If
         Finally

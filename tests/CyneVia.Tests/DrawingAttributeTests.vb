@@ -222,6 +222,24 @@ Public Class DrawingAttributeTests
     End Sub
 
     <Fact>
+    Public Sub A_layer_transparency_set_while_active_layer_focus_is_on_stays_when_the_focus_is_turned_off()
+        Dim window = UiThread.StartOnNewDrawing()
+        Try
+            UiThread.Run(
+                Sub()
+                    Dim layer = MdGlobal.myFrame.Project.LayerList(0)
+                    AnnotationCommandTests.Handler(window, "AcLayer_not1_Click")
+                    Assert.True(window.AcLayer_not1.Checked)
+                    Assert.True(New csCyneVia().UpdateLayerByIndex(MdGlobal.myFrame, 0, transparency:=100))
+                    AnnotationCommandTests.Handler(window, "AcLayer_not1_Click")
+                    Assert.Equal(100, layer.Transparency)
+                End Sub)
+        Finally
+            UiThread.CloseAll()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub Hiding_the_draft_lines_in_a_split_viewport_is_one_undo_step()
         Dim window = UiThread.StartOnNewDrawing()
         Try
