@@ -11,7 +11,7 @@ namespace RalveLin.Tests;
 public class GeoObjectModelTests
 {
     /// <summary>An IPaintTo3D that counts what is painted and records display lists to replay them.</summary>
-    sealed class CountingPaint : IPaintTo3D
+    sealed class CountingPaint : IPaintTo3D, ITransientFrameCache
     {
         sealed class Recorded : IPaintTo3DList
         {
@@ -241,6 +241,30 @@ public class GeoObjectModelTests
         listsType.GetMethod("PaintAnnotations", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(lists, new object[] { screen, allVisible });
         Assert.Equal(2, screen.ListsReplayed);
         Assert.True(screen.Triangles > 0);
+    }
+
+    // the first line is given order index 1, the second gets the fallback index (the count so far), also 1
+    [Fact]
+    public void Two_curves_with_the_same_display_order_index_are_both_painted_and_removable()
+    {
+        Type listsType = typeof(IGeoObject).Assembly.GetType("RalveLin.GeoObject.CategorizedDislayLists");
+        Model model = new Model();
+        Line first = Line.MakeLine(GeoPoint.Origin, new GeoPoint(10, 0, 0));
+        Line second = Line.MakeLine(new GeoPoint(0, 5, 0), new GeoPoint(10, 5, 0));
+        model.Add(first);
+        model.Add(second);
+        ICategorizedDislayLists lists = (ICategorizedDislayLists)Activator.CreateInstance(listsType, BindingFlags.Instance | BindingFlags.Public | BindingFlags.NonPublic, null, new object[] { model, false }, null);
+        MethodInfo setIndex = listsType.GetMethod("SetCurrentDisplayOrderIndex", BindingFlags.Instance | BindingFlags.NonPublic);
+        setIndex.Invoke(lists, new object[] { 1 });
+        first.PaintTo3DList(null, lists);
+        setIndex.Invoke(lists, new object[] { -1 });
+        second.PaintTo3DList(null, lists);
+        listsType.GetMethod("Finish").Invoke(lists, new object[] { new CountingPaint() });
+
+        CountingPaint screen = new CountingPaint();
+        listsType.GetMethod("PaintCurvesInDisplayOrder", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(lists, new object[] { screen, null, false });
+        Assert.Equal(2, screen.Polylines);
+        Assert.True((bool)listsType.GetMethod("TryRemoveObject", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(lists, new object[] { first }));
     }
 
     [Fact]

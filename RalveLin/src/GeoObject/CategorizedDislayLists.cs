@@ -56,14 +56,15 @@ namespace RalveLin.GeoObject
 
 		/// <summary>
 		/// A block of at most 512 consecutive order indices, kept separately for draft and normal
-		/// curves. Dirty marks the chunk for rebuilding.
+		/// curves. Objects that share an order index are kept in the order they were added.
+		/// Dirty marks the chunk for rebuilding.
 		/// </summary>
 		private class CurveDisplayOrderChunk
 		{
 			public bool Draft;
 			public int Index;
 			public bool Dirty;
-			public readonly SortedDictionary<int, IGeoObject> Objects = new();
+			public readonly SortedDictionary<int, List<IGeoObject>> Objects = new();
 			public readonly List<CurveDisplayOrderListItem> DisplayLists = new();
 		}
 
@@ -200,8 +201,7 @@ namespace RalveLin.GeoObject
 			// Objects are taken in ascending order index. Each run of consecutive visible objects
 			// on the same layer becomes one display list, so the order A, A, B, A gives three
 			// lists. Invisible objects are skipped and do not split a run.
-			foreach( KeyValuePair<int, IGeoObject> pair in chunk.Objects ) {
-				IGeoObject go = pair.Value;
+			foreach( IGeoObject go in chunk.Objects.Values.SelectMany( sameIndex => sameIndex ) ) {
 				if( go == null || !go.IsVisible ) {
 					continue;
 				}
@@ -236,7 +236,11 @@ namespace RalveLin.GeoObject
 				foreach( IGeoObject go in objects ) {
 					if( go != null && displayOrderIndexByObject.TryGetValue( go, out int orderIndex ) ) {
 						CurveDisplayOrderChunk chunk = GetOrCreateCurveChunk( IsDraftCurve( go ), orderIndex );
-						chunk.Objects[orderIndex] = go;
+						if( !chunk.Objects.TryGetValue( orderIndex, out List<IGeoObject>? sameIndex ) ) {
+							sameIndex = new List<IGeoObject>();
+							chunk.Objects[orderIndex] = sameIndex;
+						}
+						sameIndex.Add( go );
 						curveDisplayOrderChunkByObject[go] = chunk;
 						chunk.Dirty = true;
 						dirtyChunks.Add( chunk );
@@ -259,7 +263,7 @@ namespace RalveLin.GeoObject
 			CurveDisplayOrderChunk currentChunk = new CurveDisplayOrderChunk { Draft = objects.Any( IsDraftCurve ), Index = curveDisplayOrderChunks.Count, Dirty = true };
 			foreach( IGeoObject go in objects ) {
 				if( go != null ) {
-					currentChunk.Objects[index++] = go;
+					currentChunk.Objects[index++] = new List<IGeoObject> { go };
 				}
 			}
 			if( currentChunk.Objects.Count > 0 ) {
@@ -368,7 +372,11 @@ namespace RalveLin.GeoObject
 					}
 				} else {
 					CurveDisplayOrderChunk chunk = GetOrCreateCurveChunk( IsDraftCurve( go ), orderIndex );
-					chunk.Objects[orderIndex] = go;
+					if( !chunk.Objects.TryGetValue( orderIndex, out List<IGeoObject>? sameIndex ) ) {
+						sameIndex = new List<IGeoObject>();
+						chunk.Objects[orderIndex] = sameIndex;
+					}
+					sameIndex.Add( go );
 					chunk.Dirty = true;
 					curveDisplayOrderChunkByObject[go] = chunk;
 				}
@@ -393,11 +401,13 @@ namespace RalveLin.GeoObject
 				// The removal is refused unless the chunk holds this exact object at its recorded
 				// index.
 				if( !displayOrderIndexByObject.TryGetValue( go, out int orderIndex ) ||
-					!curveChunk.Objects.TryGetValue( orderIndex, out IGeoObject? cachedObject ) ||
-					!ReferenceEquals( cachedObject, go ) ) {
+					!curveChunk.Objects.TryGetValue( orderIndex, out List<IGeoObject>? sameIndex ) ||
+					sameIndex.RemoveAll( cachedObject => ReferenceEquals( cachedObject, go ) ) == 0 ) {
 					return false;
 				}
-				curveChunk.Objects.Remove( orderIndex );
+				if( sameIndex.Count == 0 ) {
+					curveChunk.Objects.Remove( orderIndex );
+				}
 				curveDisplayOrderChunkByObject.Remove( go );
 				curveDisplayOrderObjects.Remove( go );
 				curveChunk.Dirty = true;
@@ -451,8 +461,7 @@ namespace RalveLin.GeoObject
 					if( chunk == null || !chunk.Dirty ) {
 						continue;
 					}
-					foreach( KeyValuePair<int, IGeoObject> pair in chunk.Objects ) {
-						IGeoObject go = pair.Value;
+					foreach( IGeoObject go in chunk.Objects.Values.SelectMany( sameIndex => sameIndex ) ) {
 						// A changed owner or draft status would put the object in the wrong chunk,
 						// so it cannot be repaired in place.
 						if( go == null || !ReferenceEquals( go.Owner, displayOrderOwner ) || IsDraftCurve( go ) != chunk.Draft ) {
