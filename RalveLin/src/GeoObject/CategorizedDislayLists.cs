@@ -240,7 +240,10 @@ namespace RalveLin.GeoObject
 							sameIndex = new List<IGeoObject>();
 							chunk.Objects[orderIndex] = sameIndex;
 						}
-						sameIndex.Add( go );
+						// An object added again at its own index is kept once.
+						if( !sameIndex.Contains( go ) ) {
+							sameIndex.Add( go );
+						}
 						curveDisplayOrderChunkByObject[go] = chunk;
 						chunk.Dirty = true;
 						dirtyChunks.Add( chunk );
@@ -376,7 +379,9 @@ namespace RalveLin.GeoObject
 						sameIndex = new List<IGeoObject>();
 						chunk.Objects[orderIndex] = sameIndex;
 					}
-					sameIndex.Add( go );
+					if( !sameIndex.Contains( go ) ) {
+						sameIndex.Add( go );
+					}
 					chunk.Dirty = true;
 					curveDisplayOrderChunkByObject[go] = chunk;
 				}
