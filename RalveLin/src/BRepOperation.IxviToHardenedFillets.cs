@@ -760,11 +760,16 @@ namespace RalveLin {
                 splitFailure = "two-patch transition sharing failed";
                 return false;
               }
-              if (!BRepOperation.ReplaceStripeSectionEdge(stripes.firstStripe.StripeFace, stripes.firstJoint,
-                                      exactFirstSection, ref corner) ||
+              bool firstSectionReplaced = BRepOperation.ReplaceStripeSectionEdge(stripes.firstStripe.StripeFace,
+                                      stripes.firstJoint, exactFirstSection, ref corner);
+              if (!firstSectionReplaced ||
                   !BRepOperation.ReplaceStripeSectionEdge(stripes.secondStripe.StripeFace, stripes.secondJoint,
                                       exactSecondSection, ref corner))
               {
+                // A failed second swap undoes the first, as in the symmetric path.
+                if (firstSectionReplaced)
+                  BRepOperation.ReplaceStripeSectionEdge(stripes.firstStripe.StripeFace, exactFirstSection,
+                                     stripes.firstJoint, ref corner);
                 splitFailure = "two-patch stripe section replacement failed";
                 return false;
               }
