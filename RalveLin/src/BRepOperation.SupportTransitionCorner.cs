@@ -127,9 +127,12 @@ namespace RalveLin
                 }
                 // The stripe joints are replaced only after all patch edges are exact and shared,
                 // so a failure before this point leaves the stripe faces unchanged.
-                if (!cyi(corner.firstStripe.StripeFace, corner.firstJoint, firstExactJoint, ref context) ||
+                bool firstJointReplaced = cyi(corner.firstStripe.StripeFace, corner.firstJoint, firstExactJoint, ref context);
+                if (!firstJointReplaced ||
                     !cyi(corner.secondStripe.StripeFace, corner.secondJoint, secondExactJoint, ref context))
                 {
+                    // A failed second swap undoes the first, so neither stripe is left half updated.
+                    if (firstJointReplaced) cyi(corner.firstStripe.StripeFace, firstExactJoint, corner.firstJoint, ref context);
                     splitFailure = "split stripe section replacement failed";
                     return false;
                 }
