@@ -83,5 +83,22 @@ namespace RalveLin.Tests
             Assert.Equal(800 + 20 * (Math.PI / 8 * 3 + 10), edited.Volume(1e-6), 3);
             Assert.Equal(40 + Math.PI / 4 * 1.4 + 10, SheetMetalBending.Unfold(edited).GetBoundingCube().Xmax, 6);
         }
+        // With the bend suppressed the folded part is one flat sheet. A hole of radius 3 through it is taken over when it is
+        // unfolded; a pocket of the same size from the top side only leaves the two sides of the sheet unequal by 9π and is refused.
+        [Fact]
+        public void ThroughHoleIsTakenOverAndOneSidedPocketIsRefused()
+        {
+            Solid folded = SheetMetalBendManagement.Apply(FlangedPlate(), 0, SheetMetalBendOperation.Suppress);
+            Solid Cut(double bottom)
+            {
+                Solid cut = Solid.Subtract(folded, Make3D.MakeCylinder(new GeoPoint(20, 10, bottom), 3 * GeoVector.XAxis, 20 * GeoVector.ZAxis)).Single();
+                cut.CopyAttributes(folded);
+                return cut;
+            }
+            Assert.Equal(20 * (40 + Math.PI / 2 * 1.4 + 10) - 9 * Math.PI, SheetMetalBending.Unfold(Cut(-5)).Volume(1e-6), 3);
+            var refused = Assert.Throws<InvalidOperationException>(() => SheetMetalBending.Unfold(Cut(0.5)));
+            Assert.Equal(9 * Math.PI, (double)refused.Data["OuterOnly"], 3);
+            Assert.Equal(0, (double)refused.Data["InnerOnly"], 3);
+        }
     }
 }

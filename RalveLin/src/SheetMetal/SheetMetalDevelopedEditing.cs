@@ -527,6 +527,8 @@ namespace RalveLin.SheetMetal
             analysis.Shells[0].CombineConnectedFaces(f => f.Surface is PlaneSurface);
             var regions = Regions(part);
             var plane = PlaneOf(part); double t = part.Rules.Thickness;
+            // The other side of the sheet, a thickness below the plane and facing the other way, in the plane's own u and v.
+            var below = new PlaneSurface(plane.Location - t * plane.Normal.Normalized, plane.DirectionX, plane.DirectionY, -plane.Normal.Normalized);
             // Curved bands are rebuilt from their two material faces, each mapped back flat. The
             // outer and inner projections must agree, or the cut did not pass straight through the
             // band.
@@ -560,9 +562,11 @@ namespace RalveLin.SheetMetal
                 var placement = region.Bend < 0 ? ModOp.Identity : region.Curved ? SheetMetalBending.ParentTransform(part, region.Bend) : SheetMetalBending.PanelTransform(part, region.Bend);
                 CompoundShape Exterior(bool outer)
                 {
-                    var faces = analysis.Shells[0].Faces.Where(face => MaterialFaceMap(face, PlanarMaterialFace(face), out _)).Select(face => (Face)face.Clone()).ToArray();
+                    // The inner side is the plane itself, the outer side the one below it.
+                    Face material = Face.MakeFace(outer ? below : plane, new BoundingRect(0, 0, 1, 1));
+                    var faces = analysis.Shells[0].Faces.Select(face => PlanarMaterialFace((Face)face.Clone())).ToArray();
                     foreach (var face in faces) face.Modify(placement.GetInverse());
-                    CompoundShape area = faces.Aggregate(Empty(), (shape, face) => Union(shape, Area(Solid.Build(new[] { face }, Array.Empty<Edge>()), plane, t)));
+                    CompoundShape area = faces.Aggregate(Empty(), (shape, face) => MaterialFaceMap(face, material, out ModOp2D map) ? Union(shape, new CompoundShape(face.Area.GetModified(map))) : shape);
                     return new(area.SimpleShapes.Where(s => Intersection(new CompoundShape(s), original).Area > 1e-8).ToArray());
                 }
                 var outerArea = Exterior(true); var innerArea = Exterior(false);
