@@ -83,6 +83,21 @@ namespace RalveLin.Tests
             Assert.Equal(800 + 20 * (Math.PI / 8 * 3 + 10), edited.Volume(1e-6), 3);
             Assert.Equal(40 + Math.PI / 4 * 1.4 + 10, SheetMetalBending.Unfold(edited).GetBoundingCube().Xmax, 6);
         }
+        // A second flange of 10 on the top edge of the first bends the other way, so its bend starts on the other side of the
+        // sheet. A hole of radius 3 drilled down through it is taken over when the part is unfolded: both bends are unwrapped back
+        // into their bands, and the blank of 40 + 2 · π/2 · 1.4 + 20 by 20 by 1 keeps the hole (9π).
+        [Fact]
+        public void HoleDrilledThroughAFoldedFlangeIsKeptInTheBlank()
+        {
+            Solid flanged = FlangedPlate();
+            Edge top = flanged.Shells[0].Edges.First(e => e.Curve3D is Line && new[] { e.Curve3D.StartPoint, e.Curve3D.EndPoint }.All(p => Math.Abs(p.x - 42) < 1e-9 && Math.Abs(p.z - 12) < 1e-9));
+            Solid folded = SheetMetalBending.AddFlange(flanged, top, new SheetMetalRules { Thickness = 1, Radius = 1, KFactor = 0.4 }, 10, 90);
+            Solid drilled = Solid.Subtract(folded, Make3D.MakeCylinder(new GeoPoint(49, 10, 0), 3 * GeoVector.XAxis, 30 * GeoVector.ZAxis)).Single();
+            drilled.CopyAttributes(folded);
+            Solid flat = SheetMetalBending.Unfold(drilled);
+            Assert.Equal(20 * (40 + Math.PI * 1.4 + 20) - 9 * Math.PI, flat.Volume(1e-6), 3);
+            Assert.Equal(drilled.Volume(1e-6), SheetMetalBending.Refold(flat).Volume(1e-6), 3);
+        }
         // With the bend suppressed the folded part is one flat sheet. A hole of radius 3 through it is taken over when it is
         // unfolded; a pocket of the same size from the top side only leaves the two sides of the sheet unequal by 9π and is refused.
         [Fact]
