@@ -714,8 +714,8 @@ Partial Public Class fmMain
             Dim layerList As Attribute.LayerList = activeLayerFocusProject.LayerList
             Dim activeLayer As Attribute.Layer = layerList.Current
             For Each layer In layerList.ToArray()
-                ' Layers added after focus was enabled are snapshotted on first sight, so they can
-                ' be restored too.
+                ' Layers added after focus was enabled are snapshotted on first sight, so their
+                ' display override is cleared too.
                 If Not activeLayerTransparencySnapshot.ContainsKey(layer) Then
                     activeLayerTransparencySnapshot(layer) = layer.Transparency
                 End If
