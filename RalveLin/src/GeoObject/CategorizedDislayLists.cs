@@ -66,6 +66,18 @@ namespace RalveLin.GeoObject
 			public bool Dirty;
 			public readonly SortedDictionary<int, List<IGeoObject>> Objects = new();
 			public readonly List<CurveDisplayOrderListItem> DisplayLists = new();
+
+			/// <summary>Adds the object at its order index; an object added again at its own index is kept once.</summary>
+			public void Add( int orderIndex, IGeoObject go )
+			{
+				if( !Objects.TryGetValue( orderIndex, out List<IGeoObject>? sameIndex ) ) {
+					sameIndex = new List<IGeoObject>();
+					Objects[orderIndex] = sameIndex;
+				}
+				if( !sameIndex.Contains( go ) ) {
+					sameIndex.Add( go );
+				}
+			}
 		}
 
 		public CategorizedDislayLists( IGeoObjectOwner? displayOrderOwner = null, bool buildDraftingCurveDisplayLists = false )
@@ -236,14 +248,7 @@ namespace RalveLin.GeoObject
 				foreach( IGeoObject go in objects ) {
 					if( go != null && displayOrderIndexByObject.TryGetValue( go, out int orderIndex ) ) {
 						CurveDisplayOrderChunk chunk = GetOrCreateCurveChunk( IsDraftCurve( go ), orderIndex );
-						if( !chunk.Objects.TryGetValue( orderIndex, out List<IGeoObject>? sameIndex ) ) {
-							sameIndex = new List<IGeoObject>();
-							chunk.Objects[orderIndex] = sameIndex;
-						}
-						// An object added again at its own index is kept once.
-						if( !sameIndex.Contains( go ) ) {
-							sameIndex.Add( go );
-						}
+						chunk.Add( orderIndex, go );
 						curveDisplayOrderChunkByObject[go] = chunk;
 						chunk.Dirty = true;
 						dirtyChunks.Add( chunk );
@@ -375,13 +380,7 @@ namespace RalveLin.GeoObject
 					}
 				} else {
 					CurveDisplayOrderChunk chunk = GetOrCreateCurveChunk( IsDraftCurve( go ), orderIndex );
-					if( !chunk.Objects.TryGetValue( orderIndex, out List<IGeoObject>? sameIndex ) ) {
-						sameIndex = new List<IGeoObject>();
-						chunk.Objects[orderIndex] = sameIndex;
-					}
-					if( !sameIndex.Contains( go ) ) {
-						sameIndex.Add( go );
-					}
+					chunk.Add( orderIndex, go );
 					chunk.Dirty = true;
 					curveDisplayOrderChunkByObject[go] = chunk;
 				}
