@@ -539,12 +539,12 @@ namespace RalveLin.SheetMetal
                 if (!new PlaneSurface(new Plane(bend.Origin, bend.U, bend.Axis.Normalized)).SameGeometry(new BoundingRect(0, 0, 1, 1), bend.N * plane.Normal > 0 ? plane : below, new BoundingRect(0, 0, 1, 1), Epsilon, out ModOp2D toFlat)) throw SheetMetalOperations.Error("SheetEditRegion");
                 var parent = SheetMetalBending.ParentTransform(part, band.Bend);
                 double extent = Math.Max(1, edited.GetExtent(0).Size) * 8 + 100;
+                var faces = analysis.Shells[0].Faces.Select(face => (Face)face.Clone()).ToArray();
+                foreach (var face in faces) face.Modify(parent.GetInverse());
                 CompoundShape Flat(bool side)
                 {
                     double radius = bend.Radius + (side ? bend.Thickness : 0);
                     Face material = Face.MakeFace(new CylindricalSurface(bend.Origin + bend.Radius * bend.N, -radius * bend.N, radius * bend.U, bend.Axis.Normalized), new BoundingRect(0, 0, 1, 1));
-                    var faces = analysis.Shells[0].Faces.Select(face => (Face)face.Clone()).ToArray();
-                    foreach (var face in faces) face.Modify(parent.GetInverse());
                     // Each face on the side's cylinder is unwrapped as FoldBand wraps it: angle times
                     // the neutral-fiber radius R + K·t along U, then from the bend's plane into the part's.
                     CompoundShape area = Domain(part, band, plane, extent, faces.Aggregate(Empty(), (shape, face) => MaterialFaceMap(face, material, out ModOp2D map) ? Union(shape, new CompoundShape(face.Area.GetModified(map).GetModified(ModOp2D.Scale(bend.Radius + bend.KFactor * bend.Thickness, 1)).GetModified(toFlat))) : shape));
